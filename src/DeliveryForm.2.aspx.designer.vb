@@ -1,0 +1,5 @@
+Partial Public Class DeliveryForm
+    Inherits System.Web.UI.Page
+
+
+End Class

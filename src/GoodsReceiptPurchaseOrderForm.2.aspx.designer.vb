@@ -1,0 +1,4 @@
+Partial Public Class GoodsReceiptPurchaseOrderForm
+    Inherits System.Web.UI.Page
+
+End Class

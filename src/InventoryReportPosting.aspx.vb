@@ -1,0 +1,87 @@
+Imports System
+Imports System.Data
+Imports System.Data.SqlClient
+Imports System.Web
+Imports System.Web.HttpContext
+
+Imports MySql.Data.MySqlClient
+
+Imports System.Web.UI.WebControls.Expressions
+Imports System.Web.Services
+
+Imports CrystalDecisions
+Imports CrystalDecisions.ReportSource
+Imports CrystalDecisions.CrystalReports.Engine
+Imports CrystalDecisions.Shared
+
+Partial Public Class InventoryReportPosting
+    Inherits System.Web.UI.Page
+
+    Protected Sub Page_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Load
+        ' Response.Redirect ends the request by default, so the steps below run only when a user
+        ' code is in session.
+        If Trim(Session("usercd")) = "" Then
+            Response.Redirect("../LoginForm.aspx")
+        End If
+
+        Dim clsBase As New BasePage
+        Dim dtlResult As New DataTable
+        Dim mycon As New MySqlConnection
+        Dim mycmd As New MySqlCommand
+        Dim mydataadap As New MySqlDataAdapter
+        Dim dataset As New DataSet
+
+        Dim rptDocument As New CrInventoryPostingReport
+
+        ' The session database name is lower-cased before the connection is looked up.
+        mycon = clsBase.GetConnection(LCase(Session("dbName")))
+        mycon.Open()
+
+        mycmd.Connection = mycon
+        mycmd.CommandText = "InventoryReportPosting"
+        mycmd.CommandType = CommandType.StoredProcedure
+
+        ' Names must match the InventoryReportPosting procedure's parameters; the session keys are
+        ' ItemCode, txtFromDate and txtToDate.
+        mycmd.Parameters.AddWithValue("vitemCode", Session("ItemCode"))
+        mycmd.Parameters.AddWithValue("vdateFrom", Session("txtFromDate"))
+        mycmd.Parameters.AddWithValue("vdateTo", Session("txtToDate"))
+
+        ' 360 seconds, that is six minutes, for this one command.
+        mycmd.CommandTimeout = 360
+        mydataadap = New MySqlDataAdapter(mycmd)
+        mydataadap.Fill(dataset)
+
+        ' Only the first result set is bound to the report.
+        dtlResult = dataset.Tables(0)
+        rptDocument.SetDataSource(dtlResult)
+        CrystalReportViewer1.ReportSource = rptDocument
+
+        Dim strDocName, strDateTime As String
+        Dim DiskOpts As New DiskFileDestinationOptions
+        Dim vFormatPDFOpts As New PdfRtfWordFormatOptions
+
+        ' The stamp is 14 digits and hh is the 12-hour hour, so 14:05:09 ends the name with
+        ' 020509.
+        strDateTime = Format(Now(), "yyyyMMddhhmmss")
+        strDocName = Session("usercd") & strDateTime
+
+        DiskOpts.DiskFileName = Server.MapPath("~/Uploads/" & strDocName & ".pdf")
+
+        With rptDocument.ExportOptions
+            .ExportDestinationType = ExportDestinationType.DiskFile
+            .ExportFormatType = ExportFormatType.PortableDocFormat
+            .DestinationOptions = DiskOpts
+            .FormatOptions = vFormatPDFOpts
+        End With
+        ' Export has to run before Close and Dispose release the document.
+        rptDocument.Export()
+        rptDocument.Close()
+        rptDocument.Dispose()
+
+        'write code for print preview
+        Session("pagePrint") = "~/Uploads/" & strDocName & ".pdf"
+        ' The session path set above must stay in step with DiskOpts.DiskFileName.
+        Response.Redirect("~/Reports/DisplayPrintForm.aspx")
+    End Sub
+End Class

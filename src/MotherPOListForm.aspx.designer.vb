@@ -1,0 +1,24 @@
+Option Strict On
+Option Explicit On
+
+
+Partial Public Class MotherPOListForm
+
+    '''<summary>
+    '''gvList control.
+    '''</summary>
+    '''<remarks>
+    '''Auto-generated field.
+    '''To modify move field declaration from designer file to code-behind file.
+    '''</remarks>
+    Protected WithEvents gvList As Global.System.Web.UI.WebControls.GridView
+
+    '''<summary>
+    '''ActionPanel control.
+    '''</summary>
+    '''<remarks>
+    '''Auto-generated field.
+    '''To modify move field declaration from designer file to code-behind file.
+    '''</remarks>
+    Protected WithEvents ActionPanel As Global.System.Web.UI.WebControls.Panel
+End Class

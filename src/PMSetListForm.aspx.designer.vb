@@ -1,0 +1,23 @@
+Partial Public Class PMSetListForm
+
+    '''<summary>
+    '''txtSearch control.
+    '''</summary>
+    Protected WithEvents txtSearch As Global.System.Web.UI.WebControls.TextBox
+
+    '''<summary>
+    '''btnSearch control.
+    '''</summary>
+    Protected WithEvents btnSearch As Global.System.Web.UI.WebControls.Button
+
+    '''<summary>
+    '''gvList control.
+    '''</summary>
+    Protected WithEvents gvList As Global.System.Web.UI.WebControls.GridView
+
+    '''<summary>
+    '''ActionPanel control.
+    '''</summary>
+    Protected WithEvents ActionPanel As Global.System.Web.UI.WebControls.Panel
+
+End Class
