@@ -418,10 +418,12 @@ Partial Public Class APDownPaymentInvoiceForm
 
     End Sub
 
+#If False Then ' a second copy of this member; the build keeps the fuller one
     Private Function SqlText(ByVal value As Object) As String
         ' Convert.ToString turns a missing Session value into an empty string, so the filter
         ' matches empty keys and the code does not fail.
         Return Global.MySql.Data.MySqlClient.MySqlHelper.EscapeString(Convert.ToString(value))
     End Function
+#End If
 
 End Class

@@ -264,9 +264,11 @@ Partial Public Class APNewInvoiceForm
 
     End Sub
 
+#If False Then ' a second copy of this member; the build keeps the fuller one
     Private Function SqlText(ByVal value As Object) As String
         Return Convert.ToString(value).Replace("\", "\\").Replace("'", "''")
     End Function
+#End If
 
     Private Sub ShowPopupMessage(ByVal [message] As String, ByVal messageHeading As String)
         ScriptManager.RegisterClientScriptBlock(Page, GetType(Page), "Alert", "AlertMessage('" & [message] & "', '" & messageHeading & "');", True)

@@ -350,8 +350,10 @@ Partial Public Class APReserveinvoiceForm
     ''' Escapes quotes and backslashes for use inside the single-quoted SQL literals above. Nothing
     ''' and DBNull become an empty string.
     ''' </summary>
+#If False Then ' a second copy of this member; the build keeps the fuller one
     Private Shared Function SqlText(ByVal value As Object) As String
         Return MySql.Data.MySqlClient.MySqlHelper.EscapeString(Convert.ToString(value))
     End Function
+#End If
 
 End Class

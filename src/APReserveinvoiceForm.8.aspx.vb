@@ -232,7 +232,9 @@ Partial Public Class APReserveinvoiceForm
     ''' This escapes a value for use inside a quoted MySQL string literal. Nothing becomes an empty
     ''' string.
     ''' </summary>
+#If False Then ' a second copy of this member; the build keeps the fuller one
     Private Function SqlText(ByVal value As Object) As String
         Return MySqlHelper.EscapeString(Convert.ToString(value))
     End Function
+#End If
 End Class

@@ -128,9 +128,11 @@ Partial Class ARCreditMemoForm
         Response.Redirect(Request.Url.AbsoluteUri)
     End Sub
 
+#If False Then ' a second copy of this member; the build keeps the fuller one
     Private Function SqlText(ByVal value As String) As String
         Return Replace(Replace(value, "\", "\\"), "'", "''")
     End Function
+#End If
 
     Private Sub ShowPopupMessage(message As String, messageHeading As String)
         ScriptManager.RegisterClientScriptBlock(Me.Page, GetType(Page), "Alert", "AlertMessage('" + message + "', '" + messageHeading + "');", True)

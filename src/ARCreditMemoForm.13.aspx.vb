@@ -9,9 +9,11 @@ Partial Public Class ARCreditMemoForm
     ''' Backslashes are doubled before quotes so that MySQL does not read a trailing backslash as
     ''' escaping the closing quote. For example, O'Neil\ becomes O''Neil\\.
     ''' </summary>
+#If False Then ' a second copy of this member; the build keeps the fuller one
     Private Shared Function SqlText(ByVal value As Object) As String
         Return Replace(Replace(Convert.ToString(value), "\", "\\"), "'", "''")
     End Function
+#End If
 
     Protected Sub OnSelectedCopyFromIndexChanged(sender As Object, e As EventArgs) Handles gvCopyFrom.SelectedIndexChanged
         Dim Query As String = ""

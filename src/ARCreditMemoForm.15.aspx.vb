@@ -376,10 +376,12 @@ Partial Public Class ARCreditMemoForm
         Response.Redirect("ARcreditmemoListForm.aspx")
     End Sub
 
+#If False Then ' a second copy of this member; the build keeps the fuller one
     Private Shared Function SqlText(value As Object) As String
         If value Is Nothing OrElse IsDBNull(value) Then Return ""
         Return MySqlHelper.EscapeString(CStr(value))
     End Function
+#End If
 
     Protected Sub cboPaymentTerms_SelectedIndexChanged(sender As Object, e As EventArgs) Handles cboPaymentTerms.SelectedIndexChanged
         PopulateDates(cboPaymentTerms.SelectedValue)

@@ -14,9 +14,11 @@ Partial Public Class ARCreditMemoForm
     ''' doubled because MySQL treats them as escapes by default, and quotes are doubled. Nothing
     ''' or DBNull becomes an empty string, so an unset Session value is written as ''.
     ''' </summary>
+#If False Then ' a second copy of this member; the build keeps the fuller one
     Private Shared Function SqlText(ByVal value As Object) As String
         Return Convert.ToString(value).Replace("\", "\\").Replace("'", "''")
     End Function
+#End If
 
     ''' <summary>
     ''' Adds one credit-memo line for mItemcode to the transaction in Session("transNo"). A

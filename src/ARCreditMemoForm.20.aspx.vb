@@ -377,9 +377,11 @@ Partial Public Class ARCreditMemoForm
         btnApplyWTAdd.Visible = mEnable
     End Sub
 
+#If False Then ' a second copy of this member; the build keeps the fuller one
     Private Function SqlText(ByVal value As Object) As String
         Return Replace(Replace(Convert.ToString(value), "\", "\\"), "'", "''")
     End Function
+#End If
 
 #End Region
 

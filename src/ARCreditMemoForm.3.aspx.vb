@@ -58,7 +58,7 @@ Partial Public Class ARCreditMemoForm
     ''' level gets the buttons.
     ''' </summary>
     Sub CheckUserAccess(ByVal mModule As QCore.QAccess.UserAccess.QObjModules)
-        mModuleAccess = GetUserAccess(Session("usercd"), mModule, Session("dbName"))
+        mModuleAccess = QUserAccess.GetUserAccess(Session("usercd"), mModule, Session("dbName"))
         If mModuleAccess = UserAccess.AccessType.NoAccess Then
             Response.Redirect("../AccessDeniedForm.aspx")
             Exit Sub

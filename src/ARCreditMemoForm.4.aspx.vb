@@ -48,9 +48,11 @@ Partial Public Class ARCreditMemoForm
     ''' Escapes the value for use only inside a single-quoted MySQL literal; Convert.ToString turns
     ''' Nothing or DBNull into an empty string.
     ''' </summary>
+#If False Then ' a second copy of this member; the build keeps the fuller one
     Private Function SqlText(ByVal value As Object) As String
         Return MySqlHelper.EscapeString(Convert.ToString(value))
     End Function
+#End If
 
     ''' <summary>
     ''' Draft status deletes the saved draft and its lines, withholding tax and serial rows, scoped

@@ -13,9 +13,11 @@ Partial Public Class ARCreditMemoForm
     ''' The escaped text must be placed inside single quotes in the SQL. Convert.ToString turns
     ''' Nothing into an empty string, so a missing session value matches empty columns.
     ''' </summary>
+#If False Then ' a second copy of this member; the build keeps the fuller one
     Private Shared Function SqlText(ByVal value As Object) As String
         Return MySqlHelper.EscapeString(Convert.ToString(value))
     End Function
+#End If
 
     ''' <summary>
     ''' The name is wrapped in backticks and any embedded backtick is doubled. Example: a`b becomes

@@ -7,9 +7,11 @@ Partial Public Class ARDownpaymentInvoiceForm
     ''' Escapes the value only for use inside a single-quoted SQL literal. A Nothing value becomes
     ''' an empty string.
     ''' </summary>
+#If False Then ' a second copy of this member; the build keeps the fuller one
     Private Shared Function SqlText(ByVal value As Object) As String
         Return MySqlHelper.EscapeString(Convert.ToString(value))
     End Function
+#End If
 
     ''' <summary>
     ''' Backtick-quotes an identifier and doubles any embedded backtick, so the name cannot end the

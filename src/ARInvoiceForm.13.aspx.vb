@@ -263,9 +263,11 @@ Partial Public Class ARInvoiceForm
     ''' Concatenating with "" turns Nothing or DBNull into an empty string, so a null column is
     ''' written as '' rather than NULL. Numbers become text using the current culture.
     ''' </summary>
+#If False Then ' a second copy of this member; the build keeps the fuller one
     Private Shared Function SqlText(value As Object) As String
         Return MySqlHelper.EscapeString("" & value)
     End Function
+#End If
 
 
 End Class

@@ -20,9 +20,11 @@ Partial Public Class ARInvoiceForm
     ''' Nothing becomes an empty string, and the result is escaped for use inside a single-quoted
     ''' MySQL literal.
     ''' </summary>
+#If False Then ' a second copy of this member; the build keeps the fuller one
     Private Shared Function SqlText(ByVal value As Object) As String
         Return MySqlHelper.EscapeString(Convert.ToString(value))
     End Function
+#End If
 
     ''' <summary>
     ''' Writes the chosen code into one of the five OcrCode boxes of one invoice line. lblGvDimcoded

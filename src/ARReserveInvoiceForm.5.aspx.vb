@@ -15,7 +15,9 @@ Imports CrystalDecisions.Shared
 Partial Public Class ARReserveInvoiceForm
     Inherits System.Web.UI.Page
 
+#If False Then ' a second copy of this member; the build keeps the fuller one
     Private Property SortDirection() As String
+#End If
 
     ''' <summary>
     ''' Loads the invoice lines into gvList, shows the columns that suit the document type and fills

@@ -590,4 +590,11 @@ Partial Public Class ARReserveInvoiceForm
     '''</remarks>
     Protected WithEvents btnSearchItem As Global.System.Web.UI.WebControls.Button
 
+    '''<summary>
+    '''lblPageFrom control: the page that closed the source document.
+    '''</summary>
+    Protected WithEvents lblPageFrom As Global.System.Web.UI.WebControls.Label
+
+    Private TransactionError As Boolean
+
 End Class

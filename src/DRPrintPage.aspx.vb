@@ -83,13 +83,13 @@ Public Class DRPrintPage
 
 
             mCell_Date.Font.Bold = True
-            mCell_Date.BackColor = Color.DimGray
+            mCell_Date.BackColor = Drawing.Color.DimGray
             mCell_SerialNum.Font.Bold = True
-            mCell_SerialNum.BackColor = Color.DimGray
+            mCell_SerialNum.BackColor = Drawing.Color.DimGray
             mCell_ItemDesc.Font.Bold = True
-            mCell_ItemDesc.BackColor = Color.DimGray
+            mCell_ItemDesc.BackColor = Drawing.Color.DimGray
             mCell_Amount.Font.Bold = True
-            mCell_Amount.BackColor = Color.DimGray
+            mCell_Amount.BackColor = Drawing.Color.DimGray
 
             mCell_Date.Text = Format(CDate(dr("transDate")), "MM/dd/yyyy")
             mCell_SerialNum.Text = Server.HtmlEncode(dr("serno"))
@@ -184,12 +184,12 @@ Public Class DRPrintPage
             Dim mCell_qty = New TableCell
 
             mCell_itemcd.Font.Bold = True
-            mCell_itemcd.BackColor = Color.DimGray
+            mCell_itemcd.BackColor = Drawing.Color.DimGray
             mCell_itemname.Font.Bold = True
             mCell_itemname.HorizontalAlign = HorizontalAlign.Center
-            mCell_itemname.BackColor = Color.DimGray
+            mCell_itemname.BackColor = Drawing.Color.DimGray
             mCell_qty.Font.Bold = True
-            mCell_qty.BackColor = Color.DimGray
+            mCell_qty.BackColor = Drawing.Color.DimGray
 
             mCell_itemcd.Text = Server.HtmlEncode(dr("itemcd"))
             mCell_itemname.Text = Server.HtmlEncode(dr("itemnm"))

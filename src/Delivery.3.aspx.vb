@@ -4,9 +4,11 @@ Imports System.Web.UI.WebControls
 Partial Public Class DeliveryForm
     Inherits System.Web.UI.Page
 
+#If False Then ' a second copy of this member; the build keeps the fuller one
     Private Shared Function EscapeSqlText(value As String) As String
         Return Replace(Replace(value, "\", "\\"), "'", "''")
     End Function
+#End If
 
     Protected Sub OnSelectedItemIndexChanged(sender As Object, e As EventArgs) Handles gvItemList.SelectedIndexChanged
         Dim itemCode As String = gvItemList.SelectedRow.Cells(0).Text

@@ -10,9 +10,11 @@ Partial Public Class DeliveryForm
     ''' and DBNull into an empty string, so a missing session value matches an empty key instead of
     ''' throwing here.
     ''' </summary>
+#If False Then ' a second copy of this member; the build keeps the fuller one
     Private Function SqlText(ByVal value As Object) As String
         Return MySqlHelper.EscapeString(Convert.ToString(value))
     End Function
+#End If
 
     ''' <summary>
     ''' Discards the current user's unsaved delivery lines. For a draft, it first gives back the

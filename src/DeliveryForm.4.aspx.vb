@@ -19,9 +19,11 @@ Partial Public Class DeliveryForm
     ''' Concatenating "" turns a missing value into an empty string before escaping, so the result
     ''' can sit inside a single-quoted SQL literal.
     ''' </summary>
+#If False Then ' a second copy of this member; the build keeps the fuller one
     Private Function SqlText(ByVal value As Object) As String
         Return MySqlHelper.EscapeString(CStr(value) & "")
     End Function
+#End If
 
     Sub PopulateItems()
 

@@ -383,9 +383,11 @@ Partial Public Class GoodsReceiptPurchaseOrderForm
     ''' Nothing becomes "" through Convert.ToString. The escaped text is only valid inside a quoted
     ''' SQL literal, and every caller places it between single quotes.
     ''' </summary>
+#If False Then ' a second copy of this member; the build keeps the fuller one
     Private Function SqlText(value As Object) As String
         Return MySqlHelper.EscapeString(Convert.ToString(value))
     End Function
+#End If
 
     ''' <summary>
     ''' Returns False and sets mMessage at the first active dimension whose box is empty. A

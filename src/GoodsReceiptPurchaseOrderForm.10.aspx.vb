@@ -14,9 +14,11 @@ Imports CrystalDecisions.Shared
 Partial Public Class GoodsReceiptPurchaseOrderForm
     Inherits System.Web.UI.Page
 
+#If False Then ' a second copy of this member; the build keeps the fuller one
     Private Shared Function SqlText(ByVal value As String) As String
         Return Replace(Replace(value, "\", "\\"), "'", "''")
     End Function
+#End If
 
     Protected Sub gvList_OnSelectedItemIndexChanged(sender As Object, e As EventArgs) Handles gvList.SelectedIndexChanged
 

@@ -580,8 +580,10 @@ Partial Class GoodsReceiptPurchaseOrderForm
     ''' quotes, so every caller wraps the result in '...'. Nothing and DBNull both become an empty
     ''' string through Convert.ToString.
     ''' </summary>
+#If False Then ' a second copy of this member; the build keeps the fuller one
     Private Function SqlText(ByVal value As Object) As String
         Return MySqlHelper.EscapeString(Convert.ToString(value))
     End Function
+#End If
 
 End Class

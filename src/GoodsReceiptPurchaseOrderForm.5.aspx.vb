@@ -40,7 +40,7 @@ Partial Class GoodsReceiptPurchaseOrderForm
         End With
         If Session("stat") = "Draft" Then
             ' A draft gets a fresh number before the uniqueness check below.
-            transNo = GenerateNumber("GRPO", Session("brcode"), "grpoh", Session("dbname"), Session("usercd"), False)
+            transNo = New Utilities().GenerateNumber("GRPO", Session("brcode"), "grpoh", Session("dbname"), Session("usercd"), False)
         End If
         ' Repeats until a number not yet in grpoh is found. The loop ends only through the Else
         ' branch, which clears allowLoop before the Try, so a failed save is not retried.
@@ -55,7 +55,7 @@ Partial Class GoodsReceiptPurchaseOrderForm
             dt = sqlDs0.Tables(0)
             If dt.Rows.Count > 0 Then
                 allowLoop = True
-                transNo = GenerateNumber("GRPO", Session("brcode"), "grpoh", Session("dbname"), Session("usercd"), False)
+                transNo = New Utilities().GenerateNumber("GRPO", Session("brcode"), "grpoh", Session("dbname"), Session("usercd"), False)
             Else
                 allowLoop = False
                 Try
@@ -137,7 +137,7 @@ Partial Class GoodsReceiptPurchaseOrderForm
                     Else
                         ' The inserted header and lines use this newly generated number, not the
                         ' one the loop just checked against grpoh.
-                        transNo = GenerateNumber("GRPO", Session("brcode"), "grpoh", Session("dbname"), Session("usercd"), True)
+                        transNo = New Utilities().GenerateNumber("GRPO", Session("brcode"), "grpoh", Session("dbname"), Session("usercd"), True)
                         sqlStr = "Insert Into grpoh ( " &
                                     " transno, " &
                                     " brcode, " &

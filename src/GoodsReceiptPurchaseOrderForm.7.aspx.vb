@@ -355,8 +355,10 @@ Partial Public Class GoodsReceiptPurchaseOrderForm
     ''' Escapes a value for use inside a quoted MySQL string literal. It does not add the quotes
     ''' itself. Nothing and DBNull both convert to an empty string.
     ''' </summary>
+#If False Then ' a second copy of this member; the build keeps the fuller one
     Private Shared Function SqlText(ByVal value As Object) As String
         Return Global.MySql.Data.MySqlClient.MySqlHelper.EscapeString(Convert.ToString(value))
     End Function
+#End If
 
 End Class

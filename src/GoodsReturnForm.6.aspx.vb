@@ -284,8 +284,10 @@ Partial Public Class GoodsReturnForm
     ''' Escaping only protects a value placed inside quotes in the SQL text. Nothing and DBNull
     ''' become an empty string.
     ''' </summary>
+#If False Then ' a second copy of this member; the build keeps the fuller one
     Private Shared Function SqlText(ByVal value As Object) As String
         Return MySqlHelper.EscapeString(Convert.ToString(value))
     End Function
+#End If
 
 End Class

@@ -19,9 +19,11 @@ Partial Public Class LayawayForm
     ''' Every string value spliced into SQL in this class goes through this escape, and the result
     ''' must stay inside single quotes in the statement.
     ''' </summary>
+#If False Then ' a second copy of this member; the build keeps the fuller one
     Private Shared Function SqlText(ByVal value As Object) As String
         Return MySqlHelper.EscapeString(Convert.ToString(value))
     End Function
+#End If
 
 
 #Region "DimensionList"

@@ -211,9 +211,11 @@ Partial Public Class LayawayForm
     ''' A null value becomes an empty string, and quotes are escaped so the value can sit inside a
     ''' single-quoted SQL literal.
     ''' </summary>
+#If False Then ' a second copy of this member; the build keeps the fuller one
     Private Function EscapeSql(ByVal value As Object) As String
         Return MySql.Data.MySqlClient.MySqlHelper.EscapeString(Convert.ToString(value))
     End Function
+#End If
 
     ''' <summary>
     ''' Each delete is limited to rows added by the current user, so other users' rows under the

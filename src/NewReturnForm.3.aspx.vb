@@ -183,7 +183,7 @@ Partial Public Class NewReturnForm
         ' SELECT continues with returnReason. For aliases A and B this gives "ifnull(U_A,'') as
         ' U_A,ifnull(U_B,'') as U_B,". With no custom fields the string stays empty and the column
         ' list is still valid.
-        dtCustomFields = CustomFields(g_TableNameLine)
+        dtCustomFields = Me.CustomFields(g_TableNameLine)
         For Each col As DataRow In dtCustomFields.Rows
             If Trim(customFields) = "" Then
                 customFields = "ifnull(U_" & col("aliasID") & ",'') as U_" & col("aliasID") & ","

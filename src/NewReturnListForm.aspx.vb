@@ -3,7 +3,7 @@ Imports System.Data.SqlClient
 Imports System.Drawing
 Imports System.Web.UI
 Imports System.Web.UI.WebControls
-Imports BeldeTix.QCore.QAccess
+Imports QCore.QAccess
 Imports System.Web
 Imports MySql.Data.MySqlClient
 

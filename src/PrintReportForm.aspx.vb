@@ -60,7 +60,7 @@ Public Class PrintReportForm
                         SQLcommand.Parameters.AddWithValue("vuserCode", Session("usercd"))
                         SQLcommand.Parameters.AddWithValue("pTransNo", transno)
                     Else
-                        For Each int In _dtSP.Rows
+                        For Each int As DataRow In _dtSP.Rows
                             SQLcommand.Parameters.AddWithValue(int("parameter_name"), transno)
                         Next
                     End If

@@ -162,21 +162,21 @@ Partial Public Class ProcurementPlanForm
             If rowPayTerm("DueDateBasedOn") = "Document Date" Then
                 'check what interval and apply  
                 If CDbl(rowPayTerm("StartMonths")) > 0 Then
-                    txtDeliveryDate.Text = Format(DateAdd(DateInterval.Month, rowPayTerm("StartMonths"), txtDocumentDate.Text), "MM/dd/yyyy")
+                    txtDeliveryDate.Text = Format(DateAdd(DateInterval.Month, rowPayTerm("StartMonths"), CDate(txtDocumentDate.Text)), "MM/dd/yyyy")
                 End If
                 ' Days are not added to the months result. Both start again from the base date, so
                 ' with StartMonths 1 and StartDays 10 the delivery date is the base date plus 10
                 ' days.
                 If CDbl(rowPayTerm("StartDays")) > 0 Then
-                    txtDeliveryDate.Text = Format(DateAdd(DateInterval.Day, rowPayTerm("StartDays"), txtDocumentDate.Text), "MM/dd/yyyy")
+                    txtDeliveryDate.Text = Format(DateAdd(DateInterval.Day, rowPayTerm("StartDays"), CDate(txtDocumentDate.Text)), "MM/dd/yyyy")
                 End If
             ElseIf rowPayTerm("DueDateBasedOn") = "Posting Date" Then
                 'check what interval and apply  
                 If CDbl(rowPayTerm("StartMonths")) > 0 Then
-                    txtDeliveryDate.Text = Format(DateAdd(DateInterval.Month, rowPayTerm("StartMonths"), txtTransDate.Text), "MM/dd/yyyy")
+                    txtDeliveryDate.Text = Format(DateAdd(DateInterval.Month, rowPayTerm("StartMonths"), CDate(txtTransDate.Text)), "MM/dd/yyyy")
                 End If
                 If CDbl(rowPayTerm("StartDays")) > 0 Then
-                    txtDeliveryDate.Text = Format(DateAdd(DateInterval.Day, rowPayTerm("StartDays"), txtTransDate.Text), "MM/dd/yyyy")
+                    txtDeliveryDate.Text = Format(DateAdd(DateInterval.Day, rowPayTerm("StartDays"), CDate(txtTransDate.Text)), "MM/dd/yyyy")
                 End If
             ElseIf rowPayTerm("DueDateBasedOn") = "System Date" Then
                 'check what interval and apply  

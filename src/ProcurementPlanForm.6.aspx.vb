@@ -6,7 +6,6 @@ Imports System.Web.UI.WebControls
 Imports System.Web.Services
 Imports CrystalDecisions.CrystalReports.Engine
 Imports CrystalDecisions.Shared
-Imports System.Drawing.Color
 Imports BeldeTix.ModBasic
 Partial Class ProcurementPlanForm
     Inherits System.Web.UI.Page

@@ -124,7 +124,9 @@ Partial Public Class PurchaseOrderForm
     ''' Every embedded value goes through this escape and sits inside single quotes; Nothing becomes
     ''' an empty string.
     ''' </summary>
+#If False Then ' a second copy of this member; the build keeps the fuller one
     Private Shared Function SqlText(value As Object) As String
         Return MySql.Data.MySqlClient.MySqlHelper.EscapeString(Convert.ToString(value))
     End Function
+#End If
 End Class

@@ -248,11 +248,13 @@ Partial Public Class PurchaseOrderForm
         End If
     End Sub
 
+#If False Then ' a second copy of this member; the build keeps the fuller one
     Private Function SqlText(ByVal value As Object) As String
         ' Convert.ToString turns Nothing into "". The result is escaped for use inside
         ' single-quoted MySQL literals.
         Return MySql.Data.MySqlClient.MySqlHelper.EscapeString(Convert.ToString(value))
     End Function
+#End If
 
     Sub CreateButtons()
         Dim btn As New Button

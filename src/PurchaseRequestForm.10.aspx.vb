@@ -383,11 +383,13 @@ Partial Public Class PurchaseRequestForm
     ''' the closing quote. A null value becomes an empty string, so a missing Session key ends up as
     ''' ''.
     ''' </summary>
+#If False Then ' a second copy of this member; the build keeps the fuller one
     Private Function EscapeSqlValue(ByVal value As String) As String
         If value Is Nothing Then
             Return ""
         End If
         Return value.Replace("\", "\\").Replace("'", "''")
     End Function
+#End If
 
 End Class

@@ -444,8 +444,10 @@ Partial Public Class ReceiptFGForm
         End If
     End Sub
 
+#If False Then ' a second copy of this member; the build keeps the fuller one
     Private Function SqlText(ByVal value As Object) As String
         Return MySqlHelper.EscapeString(Convert.ToString(value))
     End Function
+#End If
 
 End Class

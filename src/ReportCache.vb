@@ -29,7 +29,7 @@ Public Class CachedARDownpaymentInvoiceReport
   ''' Always True. A value assigned here is dropped, so turning caching off needs an override of
   ''' this getter, here and in every class below.
   ''' </summary>
-  Public Overridable Property IsCacheable() As Boolean Implements CrystalDecisions.ReportSource.IReportSource.IsCacheable
+  Public Overridable Property IsCacheable() As Boolean Implements CrystalDecisions.ReportSource.ICachedReport.IsCacheable
     Get
       Return True
     End Get
@@ -41,7 +41,7 @@ Public Class CachedARDownpaymentInvoiceReport
   ''' <summary>
   ''' False keeps this report's database logon separate from other reports. Assignments are ignored.
   ''' </summary>
-  Public Overridable Property ShareDBLogonInfo() As Boolean Implements CrystalDecisions.ReportSource.IReportSource.ShareDBLogonInfo
+  Public Overridable Property ShareDBLogonInfo() As Boolean Implements CrystalDecisions.ReportSource.ICachedReport.ShareDBLogonInfo
     Get
       Return False
     End Get
@@ -67,7 +67,7 @@ Public Class CachedARDownpaymentInvoiceReport
   ''' Returns a new report object on each call. Whether a cached copy is reused instead is up to the
   ''' caching layer.
   ''' </summary>
-  Public Overridable Function CreateReport() As CrystalDecisions.CrystalReports.Engine.ReportDocument Implements CrystalDecisions.ReportSource.IReportSource.CreateReport
+  Public Overridable Function CreateReport() As CrystalDecisions.CrystalReports.Engine.ReportDocument Implements CrystalDecisions.ReportSource.ICachedReport.CreateReport
 
     Dim rpt As New ARDownpaymentInvoiceReport()
     ' Handing on this component's Site lets the report reach the same container's services. An
@@ -105,7 +105,7 @@ Public Class CachedARCreditMemoReport
     MyBase.New()
   End Sub
 
-  Public Overridable Property IsCacheable() As Boolean Implements CrystalDecisions.ReportSource.IReportSource.IsCacheable
+  Public Overridable Property IsCacheable() As Boolean Implements CrystalDecisions.ReportSource.ICachedReport.IsCacheable
     Get
       Return True
     End Get
@@ -114,7 +114,7 @@ Public Class CachedARCreditMemoReport
     End Set
   End Property
 
-  Public Overridable Property ShareDBLogonInfo() As Boolean Implements CrystalDecisions.ReportSource.IReportSource.ShareDBLogonInfo
+  Public Overridable Property ShareDBLogonInfo() As Boolean Implements CrystalDecisions.ReportSource.ICachedReport.ShareDBLogonInfo
     Get
       Return False
     End Get
@@ -131,7 +131,7 @@ Public Class CachedARCreditMemoReport
     End Set
   End Property
 
-  Public Overridable Function CreateReport() As CrystalDecisions.CrystalReports.Engine.ReportDocument Implements CrystalDecisions.ReportSource.IReportSource.CreateReport
+  Public Overridable Function CreateReport() As CrystalDecisions.CrystalReports.Engine.ReportDocument Implements CrystalDecisions.ReportSource.ICachedReport.CreateReport
 
     Dim rpt As New ARCreditMemoReport()
     rpt.Site = Me.Site
@@ -158,7 +158,7 @@ Public Class CachedCancelledRefundVoidedReportItems
     MyBase.New()
   End Sub
 
-  Public Overridable Property IsCacheable() As Boolean Implements CrystalDecisions.ReportSource.IReportSource.IsCacheable
+  Public Overridable Property IsCacheable() As Boolean Implements CrystalDecisions.ReportSource.ICachedReport.IsCacheable
     Get
       Return True
     End Get
@@ -167,7 +167,7 @@ Public Class CachedCancelledRefundVoidedReportItems
     End Set
   End Property
 
-  Public Overridable Property ShareDBLogonInfo() As Boolean Implements CrystalDecisions.ReportSource.IReportSource.ShareDBLogonInfo
+  Public Overridable Property ShareDBLogonInfo() As Boolean Implements CrystalDecisions.ReportSource.ICachedReport.ShareDBLogonInfo
     Get
       Return False
     End Get
@@ -184,7 +184,7 @@ Public Class CachedCancelledRefundVoidedReportItems
     End Set
   End Property
 
-  Public Overridable Function CreateReport() As CrystalDecisions.CrystalReports.Engine.ReportDocument Implements CrystalDecisions.ReportSource.IReportSource.CreateReport
+  Public Overridable Function CreateReport() As CrystalDecisions.CrystalReports.Engine.ReportDocument Implements CrystalDecisions.ReportSource.ICachedReport.CreateReport
 
     Dim rpt As New CancelledRefundVoidedReportItems()
     rpt.Site = Me.Site
@@ -211,7 +211,7 @@ Public Class CachedPurchaseReturnReport
     MyBase.New()
   End Sub
 
-  Public Overridable Property IsCacheable() As Boolean Implements CrystalDecisions.ReportSource.IReportSource.IsCacheable
+  Public Overridable Property IsCacheable() As Boolean Implements CrystalDecisions.ReportSource.ICachedReport.IsCacheable
     Get
       Return True
     End Get
@@ -220,7 +220,7 @@ Public Class CachedPurchaseReturnReport
     End Set
   End Property
 
-  Public Overridable Property ShareDBLogonInfo() As Boolean Implements CrystalDecisions.ReportSource.IReportSource.ShareDBLogonInfo
+  Public Overridable Property ShareDBLogonInfo() As Boolean Implements CrystalDecisions.ReportSource.ICachedReport.ShareDBLogonInfo
     Get
       Return False
     End Get
@@ -237,7 +237,7 @@ Public Class CachedPurchaseReturnReport
     End Set
   End Property
 
-  Public Overridable Function CreateReport() As CrystalDecisions.CrystalReports.Engine.ReportDocument Implements CrystalDecisions.ReportSource.IReportSource.CreateReport
+  Public Overridable Function CreateReport() As CrystalDecisions.CrystalReports.Engine.ReportDocument Implements CrystalDecisions.ReportSource.ICachedReport.CreateReport
 
     Dim rpt As New PurchaseReturnReport()
     rpt.Site = Me.Site
@@ -264,7 +264,7 @@ Public Class CachedCoFv2
     MyBase.New()
   End Sub
 
-  Public Overridable Property IsCacheable() As Boolean Implements CrystalDecisions.ReportSource.IReportSource.IsCacheable
+  Public Overridable Property IsCacheable() As Boolean Implements CrystalDecisions.ReportSource.ICachedReport.IsCacheable
     Get
       Return True
     End Get
@@ -273,7 +273,7 @@ Public Class CachedCoFv2
     End Set
   End Property
 
-  Public Overridable Property ShareDBLogonInfo() As Boolean Implements CrystalDecisions.ReportSource.IReportSource.ShareDBLogonInfo
+  Public Overridable Property ShareDBLogonInfo() As Boolean Implements CrystalDecisions.ReportSource.ICachedReport.ShareDBLogonInfo
     Get
       Return False
     End Get
@@ -290,7 +290,7 @@ Public Class CachedCoFv2
     End Set
   End Property
 
-  Public Overridable Function CreateReport() As CrystalDecisions.CrystalReports.Engine.ReportDocument Implements CrystalDecisions.ReportSource.IReportSource.CreateReport
+  Public Overridable Function CreateReport() As CrystalDecisions.CrystalReports.Engine.ReportDocument Implements CrystalDecisions.ReportSource.ICachedReport.CreateReport
 
     Dim rpt As New CoFv2()
     rpt.Site = Me.Site
@@ -317,7 +317,7 @@ Public Class CachedDailySummaryReport
     MyBase.New()
   End Sub
 
-  Public Overridable Property IsCacheable() As Boolean Implements CrystalDecisions.ReportSource.IReportSource.IsCacheable
+  Public Overridable Property IsCacheable() As Boolean Implements CrystalDecisions.ReportSource.ICachedReport.IsCacheable
     Get
       Return True
     End Get
@@ -326,7 +326,7 @@ Public Class CachedDailySummaryReport
     End Set
   End Property
 
-  Public Overridable Property ShareDBLogonInfo() As Boolean Implements CrystalDecisions.ReportSource.IReportSource.ShareDBLogonInfo
+  Public Overridable Property ShareDBLogonInfo() As Boolean Implements CrystalDecisions.ReportSource.ICachedReport.ShareDBLogonInfo
     Get
       Return False
     End Get
@@ -343,7 +343,7 @@ Public Class CachedDailySummaryReport
     End Set
   End Property
 
-  Public Overridable Function CreateReport() As CrystalDecisions.CrystalReports.Engine.ReportDocument Implements CrystalDecisions.ReportSource.IReportSource.CreateReport
+  Public Overridable Function CreateReport() As CrystalDecisions.CrystalReports.Engine.ReportDocument Implements CrystalDecisions.ReportSource.ICachedReport.CreateReport
 
     Dim rpt As New DailySummaryReport()
     rpt.Site = Me.Site
@@ -370,7 +370,7 @@ Public Class CachedDeliveryListReport
     MyBase.New()
   End Sub
 
-  Public Overridable Property IsCacheable() As Boolean Implements CrystalDecisions.ReportSource.IReportSource.IsCacheable
+  Public Overridable Property IsCacheable() As Boolean Implements CrystalDecisions.ReportSource.ICachedReport.IsCacheable
     Get
       Return True
     End Get
@@ -379,7 +379,7 @@ Public Class CachedDeliveryListReport
     End Set
   End Property
 
-  Public Overridable Property ShareDBLogonInfo() As Boolean Implements CrystalDecisions.ReportSource.IReportSource.ShareDBLogonInfo
+  Public Overridable Property ShareDBLogonInfo() As Boolean Implements CrystalDecisions.ReportSource.ICachedReport.ShareDBLogonInfo
     Get
       Return False
     End Get
@@ -396,7 +396,7 @@ Public Class CachedDeliveryListReport
     End Set
   End Property
 
-  Public Overridable Function CreateReport() As CrystalDecisions.CrystalReports.Engine.ReportDocument Implements CrystalDecisions.ReportSource.IReportSource.CreateReport
+  Public Overridable Function CreateReport() As CrystalDecisions.CrystalReports.Engine.ReportDocument Implements CrystalDecisions.ReportSource.ICachedReport.CreateReport
 
     Dim rpt As New DeliveryListReport()
     rpt.Site = Me.Site

@@ -266,9 +266,11 @@ Where p.transno='" & SqlText(Trim(_transNox)) & "'"
     ''' quoted literal as an escape; a trailing backslash would otherwise swallow the closing quote.
     ''' Null and DBNull become an empty string.
     ''' </summary>
+#If False Then ' a second copy of this member; the build keeps the fuller one
     Private Shared Function SqlText(ByVal value As Object) As String
         Return Convert.ToString(value).Replace("\", "\\").Replace("'", "''")
     End Function
+#End If
 
 #End Region
 

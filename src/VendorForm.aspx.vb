@@ -1,7 +1,6 @@
 Imports System.Data
 Imports System.Net.Mail
 Imports System.Security.Cryptography
-Imports System.[String]
 Imports Microsoft.VisualBasic
 Imports System.Web.UI
 Imports System.Web.UI.WebControls
