@@ -1,0 +1,1 @@
+<%@ Application Inherits="BeldeTix.Global_asax" %>
