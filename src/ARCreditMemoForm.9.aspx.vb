@@ -738,7 +738,7 @@ Partial Public Class ARCreditMemoForm
                                         mydataadapter.Fill(dsSerial)
                                         dtL = dsSerial.Tables(0)
 
-                                        For Each x In dtL.Rows
+                                        For Each x As DataRow In dtL.Rows
 
                                             Dim ds1 As New DataSet
                                             Dim dtsOSRI As New DataTable

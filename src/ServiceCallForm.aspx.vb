@@ -394,7 +394,7 @@ Public Class ServiceCallForm
                 chkPMS.Checked = False
             End If
 
-            For Each x In mData.Rows
+            For Each x As DataRow In mData.Rows
                 If Trim(udfFields) = "" Then
                     udfFields = "ifnull(U_" & x("aliasID") & ",'') as U_" & x("aliasID") & ","
                 Else
@@ -908,7 +908,7 @@ Public Class ServiceCallForm
 
         data = GetQueryTable(sql, New MySqlParameter("@code", txtBpCode.Text))
         cboServiceCallCustomerAddress.Items.Clear()
-        For Each x In data.Rows
+        For Each x As DataRow In data.Rows
             If Not x("Address") = "" Then
                 If cboServiceCallCustomerAddress.Items.Contains(New ListItem(x("Address"), x("Address"))) Then
                 Else
@@ -922,7 +922,7 @@ Public Class ServiceCallForm
 
         data = GetQueryTable(sql, New MySqlParameter("@code", txtBpCode.Text))
 
-        For Each x In data.Rows
+        For Each x As DataRow In data.Rows
             If Not x("U_ShipToAddress") = "" Then
                 If cboServiceCallCustomerAddress.Items.Contains(New ListItem(x("U_ShipToAddress"), x("U_ShipToAddress"))) Then
                 Else
@@ -936,7 +936,7 @@ Public Class ServiceCallForm
                     "WHERE code = @code "
 
         data = GetQueryTable(sql, New MySqlParameter("@code", txtBpCode.Text))
-        For Each x In data.Rows
+        For Each x As DataRow In data.Rows
             If Not x("U_BillToAddress") = "" Then
                 If cboServiceCallCustomerAddress.Items.Contains(New ListItem(x("U_BillToAddress"), x("U_BillToAddress"))) Then
                 Else
@@ -1050,7 +1050,7 @@ Public Class ServiceCallForm
 
             data = GetQueryTable(sql, New MySqlParameter("@code", txtBpCode.Text))
             cboServiceCallCustomerAddress.Items.Clear()
-            For Each x In data.Rows
+            For Each x As DataRow In data.Rows
                 If Not x("Address") = "" Then
                     If cboServiceCallCustomerAddress.Items.Contains(New ListItem(x("Address"), x("Address"))) Then
                     Else
@@ -1065,7 +1065,7 @@ Public Class ServiceCallForm
 
             data = GetQueryTable(sql, New MySqlParameter("@code", txtBpCode.Text))
 
-            For Each x In data.Rows
+            For Each x As DataRow In data.Rows
                 If Not x("U_ShipToAddress") = "" Then
                     If cboServiceCallCustomerAddress.Items.Contains(New ListItem(x("U_ShipToAddress"), x("U_ShipToAddress"))) Then
                     Else
@@ -1078,7 +1078,7 @@ Public Class ServiceCallForm
                     "WHERE code = @code "
 
             data = GetQueryTable(sql, New MySqlParameter("@code", txtBpCode.Text))
-            For Each x In data.Rows
+            For Each x As DataRow In data.Rows
                 If Not x("U_BillToAddress") = "" Then
                     If cboServiceCallCustomerAddress.Items.Contains(New ListItem(x("U_BillToAddress"), x("U_BillToAddress"))) Then
                     Else
