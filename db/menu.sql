@@ -1,3 +1,4 @@
+USE beldetix;
 -- The menu of Site.Master: one row per module page a user opens, under a parent row per
 -- module (url 'javascript:;'). menuID is the module id of QCore.QAccess.UserAccess.QObjModules,
 -- which roleaccess, rptlout, appstatus.objType and alertnotification.fromModuleID also hold;
@@ -5,7 +6,7 @@
 -- Role 1 has FullAccess to every row.
 
 INSERT INTO menu (menuID, parentMenuID, title, Description, url, CssFont, OrderNo, isactive, tableHeader) VALUES
-(1, 0, 'Home', 'Home', '/QPortal/Default.aspx', NULL, 1, 1, NULL),
+(1, 0, 'Home', 'Home', '/QPortal/default.aspx', NULL, 1, 1, NULL),
 (2, 0, 'Sales', 'Sales', 'javascript:;', NULL, 2, 1, NULL),
 (3, 0, 'Purchasing', 'Purchasing', 'javascript:;', NULL, 3, 1, NULL),
 (4, 0, 'Inventory', 'Inventory', 'javascript:;', NULL, 4, 1, NULL),

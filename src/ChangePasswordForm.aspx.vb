@@ -23,7 +23,7 @@ Public Class ChangePasswordForm
     End Sub
 
     Protected Sub btnCancel_Click(sender As Object, e As EventArgs) Handles btnCancel.Click
-        Response.Redirect("Default.aspx")
+        Response.Redirect("default.aspx")
     End Sub
 
     Protected Sub btnSave_Click(sender As Object, e As EventArgs) Handles btnSave.Click
@@ -42,7 +42,7 @@ Public Class ChangePasswordForm
         Else
             sqlStr = "Update Users set    pswrd = aes_encrypt('" & MySqlHelper.EscapeString(Trim(TxtNewPassword.Text)) & "','YOUR_ENCRYPTION_KEY') Where usercd= '" & MySqlHelper.EscapeString(Trim(Session("usercd"))) & "'"
             obj.RunSQL(sqlStr, Session("dbName"))
-            Response.Redirect("Default.aspx")
+            Response.Redirect("default.aspx")
         End If
     End Sub
 

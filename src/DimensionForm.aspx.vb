@@ -374,7 +374,7 @@ Public Class DimensionForm
     Protected Sub btnBack_Click(sender As Object, e As EventArgs) Handles btnBack.Click
 
 
-        Response.Redirect("../Default.aspx")
+        Response.Redirect("../default.aspx")
 
     End Sub
     Private Sub ShowPopupMessage(message As String, messageHeading As String)

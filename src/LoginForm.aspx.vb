@@ -202,7 +202,7 @@ Public Class LoginForm
                         Next
                     End If
 
-                    Response.Redirect("Default.aspx")
+                    Response.Redirect("default.aspx")
                 End If
                 Exit For
             Next

@@ -242,7 +242,7 @@ Public Class UserForm
                     & " ) Values (  " _
                     & "'" & Trim(txtCode.Text) & "',  " _
                     & "'" & SqlText(Trim(txtName.Text)) & "',  " _
-                    & "aes_encrypt('" & Trim(txtPassword.Text) & "','AES_KEY_PLACEHOLDER'),  " _
+                    & "aes_encrypt('" & Trim(txtPassword.Text) & "','YOUR_ENCRYPTION_KEY'),  " _
                     & "'" & SqlText(cboBranch.SelectedValue) & "',  " _
                     & "'" & SqlText(cboDepartment.SelectedValue) & "',  " _
                     & "'" & IIf(chkAdmin.Checked = True, 1, 0) & "', " _
@@ -255,7 +255,7 @@ Public Class UserForm
                 mySQL = "Update users set   " _
                     & " usercd= '" & Trim(txtCode.Text) & "', " _
                     & "   usernm = '" & SqlText(Trim(txtName.Text)) & "', " _
-                    & "   pswrd = aes_encrypt('" & Trim(txtPassword.Text) & "','AES_KEY_PLACEHOLDER'), " _
+                    & "   pswrd = aes_encrypt('" & Trim(txtPassword.Text) & "','YOUR_ENCRYPTION_KEY'), " _
                     & "   brcode = '" & SqlText(cboBranch.SelectedValue) & "', " _
                     & "   departmentCode = '" & SqlText(cboDepartment.SelectedValue) & "', " _
                     & "   admin = '" & IIf(chkAdmin.Checked = True, 1, 0) & "', " _

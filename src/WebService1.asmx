@@ -1,0 +1,1 @@
+<%@ WebService Class="BeldeTix.WebService1" %>
