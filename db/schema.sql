@@ -3422,8 +3422,8 @@ CREATE TABLE IF NOT EXISTS `roleaccess` (
   `dtlastModified` DATETIME NULL,
   `isActive` INT NULL,
   `lastModifiedByUser` VARCHAR(255) NULL,
-  `moduleID` VARCHAR(255) NULL,
-  `roleID` VARCHAR(255) NULL,
+  `moduleID` INT NULL,
+  `roleID` INT NULL,
   PRIMARY KEY (`accessID`)
 );
 
