@@ -128,7 +128,7 @@ CREATE TABLE IF NOT EXISTS `customer` (
   `territory` VARCHAR(255) NULL,
   `tinNo` VARCHAR(255) NULL,
   `U_BillToAddress` VARCHAR(255) NULL,
-  `U_BPGroup` INT NULL,
+  `U_BPGroup` VARCHAR(255) NULL,
   `U_ContactPerson` VARCHAR(255) NULL,
   `u_cost_center` INT NULL,
   `U_ctype` VARCHAR(255) NULL,
@@ -136,10 +136,10 @@ CREATE TABLE IF NOT EXISTS `customer` (
   `U_Disc2` DECIMAL(19,6) NULL,
   `U_Disc3` DECIMAL(19,6) NULL,
   `U_Disc4` DECIMAL(19,6) NULL,
-  `U_Discbase1` DECIMAL(19,6) NULL,
-  `U_Discbase2` DECIMAL(19,6) NULL,
-  `U_Discbase3` DECIMAL(19,6) NULL,
-  `U_Discbase4` DECIMAL(19,6) NULL,
+  `U_Discbase1` VARCHAR(255) NULL,
+  `U_Discbase2` VARCHAR(255) NULL,
+  `U_Discbase3` VARCHAR(255) NULL,
+  `U_Discbase4` VARCHAR(255) NULL,
   `U_ShipToAddress` VARCHAR(255) NULL,
   `VatStatus` VARCHAR(255) NULL,
   `wTCode` VARCHAR(255) NULL,
@@ -1026,6 +1026,7 @@ CREATE TABLE IF NOT EXISTS `grpoh` (
   `vendorcode` VARCHAR(255) NULL,
   `vendorRefNo` VARCHAR(255) NULL,
   `vendorContactPerson` VARCHAR(255) NULL,
+  `id` INT AS (`grpoID`) VIRTUAL,
   PRIMARY KEY (`grpoID`)
 );
 
@@ -1802,7 +1803,7 @@ CREATE TABLE IF NOT EXISTS `procurementl` (
   `itemnm` VARCHAR(255) NULL,
   `ItemsPerUnit` VARCHAR(255) NULL,
   `lineCurrency` VARCHAR(255) NULL,
-  `lineID` VARCHAR(255) NULL,
+  `lineID` INT NOT NULL AUTO_INCREMENT,
   `lineTotalForeign` DECIMAL(19,6) NULL,
   `lineTotalLocal` DECIMAL(19,6) NULL,
   `lnstatus` VARCHAR(255) NULL,
@@ -1815,7 +1816,8 @@ CREATE TABLE IF NOT EXISTS `procurementl` (
   `unitPrice` DECIMAL(19,6) NULL,
   `UoMCode` VARCHAR(255) NULL,
   `usercd` VARCHAR(255) NULL,
-  `wrhse` VARCHAR(255) NULL
+  `wrhse` VARCHAR(255) NULL,
+  PRIMARY KEY (`lineID`)
 );
 
 CREATE TABLE IF NOT EXISTS `purchaserequestl` (
@@ -1874,10 +1876,10 @@ CREATE TABLE IF NOT EXISTS `ardownpaymentinvoicel` (
   `discountAmount` DECIMAL(19,6) NULL,
   `dtAdded` DATETIME NULL,
   `exchangeRate` DECIMAL(19,6) NULL,
-  `inventoryUoM` VARCHAR(255) NULL,
+  `inventoryUoM` VARCHAR(255) NULL DEFAULT '',
   `itemcd` VARCHAR(255) NULL,
   `itemnm` VARCHAR(255) NULL,
-  `ItemsPerUnit` VARCHAR(255) NULL,
+  `ItemsPerUnit` VARCHAR(255) NULL DEFAULT '1',
   `lineCurrency` VARCHAR(255) NULL,
   `lineTotalForeign` DECIMAL(19,6) NULL,
   `lineTotalLocal` DECIMAL(19,6) NULL,
@@ -1890,7 +1892,7 @@ CREATE TABLE IF NOT EXISTS `ardownpaymentinvoicel` (
   `openqty` DECIMAL(19,6) NULL,
   `qty` DECIMAL(19,6) NULL,
   `serno` VARCHAR(255) NULL,
-  `taxAmount` DECIMAL(19,6) NULL,
+  `taxAmount` DECIMAL(19,6) NULL DEFAULT 0,
   `taxCode` VARCHAR(255) NULL,
   `transno` VARCHAR(255) NULL,
   `unitprice` DECIMAL(19,6) NULL,
@@ -2262,6 +2264,7 @@ CREATE TABLE IF NOT EXISTS `inpay1` (
 );
 
 CREATE TABLE IF NOT EXISTS `troutln` (
+  `troutln` INT NOT NULL AUTO_INCREMENT,
   `brcode` VARCHAR(255) NULL,
   `docref` VARCHAR(255) NULL,
   `dtAdded` DATETIME NULL,
@@ -2272,10 +2275,10 @@ CREATE TABLE IF NOT EXISTS `troutln` (
   `qty` DECIMAL(19,6) NULL,
   `serNo` VARCHAR(255) NULL,
   `transno` VARCHAR(255) NULL,
-  `troutln` VARCHAR(255) NULL,
   `UoMCode` VARCHAR(255) NULL,
   `usercd` VARCHAR(255) NULL,
-  `wrhse` VARCHAR(255) NULL
+  `wrhse` VARCHAR(255) NULL,
+  PRIMARY KEY (`troutln`)
 );
 
 CREATE TABLE IF NOT EXISTS `apdownpaymentinvoicel` (
@@ -2318,6 +2321,7 @@ CREATE TABLE IF NOT EXISTS `apdownpaymentinvoicel` (
 );
 
 CREATE TABLE IF NOT EXISTS `inventorytransferl` (
+  `troutln` INT NOT NULL AUTO_INCREMENT,
   `brcode` VARCHAR(255) NULL,
   `dtAdded` DATETIME NULL,
   `fromwarehouse` VARCHAR(255) NULL,
@@ -2327,10 +2331,10 @@ CREATE TABLE IF NOT EXISTS `inventorytransferl` (
   `qty` DECIMAL(19,6) NULL,
   `serNo` VARCHAR(255) NULL,
   `transno` VARCHAR(255) NULL,
-  `troutln` INT NULL,
   `uomCode` VARCHAR(255) NULL,
   `usercd` VARCHAR(255) NULL,
-  `wrhse` VARCHAR(255) NULL
+  `wrhse` VARCHAR(255) NULL,
+  PRIMARY KEY (`troutln`)
 );
 
 CREATE TABLE IF NOT EXISTS `jeh` (
@@ -2363,7 +2367,7 @@ CREATE TABLE IF NOT EXISTS `paytype` (
   `hold` DECIMAL(19,6) NULL,
   `paycd` VARCHAR(255) NULL,
   `paynm` VARCHAR(255) NULL,
-  `pricelist` INT NULL,
+  `pricelist` VARCHAR(255) NULL,
   `Type` VARCHAR(255) NULL
 );
 
@@ -2823,6 +2827,21 @@ CREATE TABLE IF NOT EXISTS `apptemp1` (
   `WtmCode` INT NULL
 );
 
+-- approval templates (QCore.QAccess.UserAccess): the template of a module, and each stage's approvers
+CREATE TABLE IF NOT EXISTS `apptemp` (
+  `wtmCode` INT NOT NULL AUTO_INCREMENT,
+  `name` VARCHAR(255) NULL,
+  `objType` INT NULL,
+  `isActive` INT NULL,
+  PRIMARY KEY (`wtmCode`)
+);
+
+CREATE TABLE IF NOT EXISTS `apptemp3` (
+  `wtmCode` VARCHAR(255) NULL,
+  `wstCode` VARCHAR(255) NULL,
+  `UserID` INT NULL
+);
+
 CREATE TABLE IF NOT EXISTS `arcreditmemoschedule` (
   `addedByUser` VARCHAR(255) NULL,
   `amountBalance` DECIMAL(19,6) NULL,
@@ -2921,7 +2940,7 @@ CREATE TABLE IF NOT EXISTS `incomingpaymentl` (
   `dtCheck` DATETIME NULL,
   `glAccount` VARCHAR(255) NULL,
   `isbank` VARCHAR(255) NULL,
-  `isDeposit` INT NULL,
+  `isDeposit` INT NULL DEFAULT 0,
   `payamnt` DECIMAL(19,6) NULL,
   `paytype` VARCHAR(255) NULL,
   `tenderType` VARCHAR(255) NULL,
@@ -2982,7 +3001,7 @@ CREATE TABLE IF NOT EXISTS `jel` (
   `balDueSCDeb` VARCHAR(255) NULL,
   `basetAmount` DECIMAL(19,6) NULL,
   `ContraAct` VARCHAR(255) NULL,
-  `Credit` DATETIME NULL,
+  `Credit` DECIMAL(19,6) NULL,
   `Debit` DECIMAL(19,6) NULL,
   `dtAdded` DATETIME NULL,
   `DueDate` DATETIME NULL,
@@ -2990,7 +3009,7 @@ CREATE TABLE IF NOT EXISTS `jel` (
   `FCCurrency` VARCHAR(255) NULL,
   `FCDebit` DECIMAL(19,6) NULL,
   `isActive` INT NULL,
-  `LineID` VARCHAR(255) NULL,
+  `LineID` INT NULL,
   `LineMemo` TEXT NULL,
   `lType` INT NULL,
   `ocrcode` VARCHAR(255) NULL,
@@ -3004,8 +3023,8 @@ CREATE TABLE IF NOT EXISTS `jel` (
   `remarks` TEXT NULL,
   `SourceID` INT NULL,
   `SourceLine` VARCHAR(255) NULL,
-  `SYSCred` DATETIME NULL,
-  `SYSDeb` DATETIME NULL,
+  `SYSCred` DECIMAL(19,6) NULL,
+  `SYSDeb` DECIMAL(19,6) NULL,
   `transID` VARCHAR(255) NULL,
   `vatAmount` DECIMAL(19,6) NULL,
   `vatCode` VARCHAR(255) NULL
@@ -3618,7 +3637,9 @@ CREATE TABLE IF NOT EXISTS `apcminvoicewtax` (
 CREATE TABLE IF NOT EXISTS `apptemp2` (
   `sortID` INT NULL,
   `wstcode` VARCHAR(255) NULL,
-  `wtmCode` VARCHAR(255) NULL
+  `wtmCode` VARCHAR(255) NULL,
+  `MaxReqr` INT NULL,
+  `MaxRejReqr` INT NULL
 );
 
 CREATE TABLE IF NOT EXISTS `bankhouse` (
@@ -3783,7 +3804,7 @@ CREATE TABLE IF NOT EXISTS `outgoingpaymentl` (
   `dtCheck` DATETIME NULL,
   `glAccount` VARCHAR(255) NULL,
   `isbank` VARCHAR(255) NULL,
-  `isDeposit` INT NULL,
+  `isDeposit` INT NULL DEFAULT 0,
   `payamnt` DECIMAL(19,6) NULL,
   `paytype` VARCHAR(255) NULL,
   `tenderType` VARCHAR(255) NULL,
@@ -3847,9 +3868,11 @@ CREATE TABLE IF NOT EXISTS `recontrans` (
 );
 
 CREATE TABLE IF NOT EXISTS `reftransno` (
+  `id` INT NOT NULL AUTO_INCREMENT,
   `doctype` VARCHAR(255) NULL,
   `lastTransNo` VARCHAR(255) NULL,
-  `user` VARCHAR(255) NULL
+  `user` VARCHAR(255) NULL,
+  PRIMARY KEY (`id`)
 );
 
 CREATE TABLE IF NOT EXISTS `salesopportunitystage` (

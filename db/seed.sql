@@ -23,6 +23,11 @@ VALUES ('ADMIN', 'Administration', 1, now(), 'manager');
 INSERT IGNORE INTO warehouse (warehouseCode, warehouseName, isMain, isactive, clearingWhse, dtAdded, addedByUser)
 VALUES ('WHSEMAIN', 'Main Warehouse', 1, 1, 'N', now(), 'manager');
 
+-- the local currency: the document forms select 'PHP' (generalsettings.currencyCode falls back to it)
+INSERT INTO currencies (currencyCode, currencyName, isactive, dtAdded, addedByUser)
+SELECT 'PHP', 'Philippine Peso', 1, now(), 'manager' FROM DUAL
+WHERE NOT EXISTS (SELECT 1 FROM currencies WHERE currencyCode = 'PHP');
+
 INSERT IGNORE INTO roles (roleID, roleName, isActive, dtAdded, addedByUser)
 VALUES (1, 'Administrator', 1, now(), 'manager');
 
@@ -54,3 +59,90 @@ INSERT INTO company (code, name, address1, address2, address3, tinNo, accreditat
     providerAddress, providerTIN, providerAccreditationNo, providerPTUNo)
 SELECT '001', 'BeldeTix', '', '', '', '', '', '', '', '', '', '', '' FROM DUAL
 WHERE NOT EXISTS (SELECT 1 FROM company);
+
+-- One print layout per document module with a print link (the Print dropdown of its form lists the
+-- active layouts of its module and document type 'I' (Item); the link passes m=<moduleID>, the id
+-- the form's code names: the goods issue form's links pass 31). PrintReportForm runs spName with the
+-- document number. reportType 'L' has one parameter; the sales order procedure takes two ('R').
+-- Authored SYSTEM, so ReportLayoutForm shows them read-only. The .rpt files are not shipped: the
+-- Crystal stand-in lists the rows of the procedure.
+INSERT INTO rptlout (layoutName, moduleID, author, reportType, docType, spName, crystalReportName, crystalPath,
+    isActive, dtAdded, addedByUser)
+SELECT v.layoutName, v.moduleID, 'SYSTEM', v.reportType, 'I', v.spName, v.crystalReportName, v.crystalPath, 1, now(), 'manager'
+FROM (
+    SELECT 'Sales Quotation' AS layoutName, '33' AS moduleID, 'L' AS reportType, 'rpt_SalesQuotation' AS spName, 'SalesQuotationReport' AS crystalReportName, '~/Reports/Sales/SalesQuotationReport.rpt' AS crystalPath
+    UNION ALL SELECT 'Sales Order', '34', 'R', 'SalesOrderItem_Report_V2', 'SalesOrderReport', '~/Reports/Sales/SalesOrderReport.rpt'
+    UNION ALL SELECT 'Delivery Receipt', '35', 'L', 'rpt_Delivery', 'DeliveryReceipt', '~/Reports/Sales/DeliveryReceipt.rpt'
+    UNION ALL SELECT 'Dispatch', '14', 'L', 'rpt_Dispatch', 'DispatchReport', '~/Reports/Sales/DispatchReport.rpt'
+    UNION ALL SELECT 'Pick List', '63', 'L', 'rpt_PickList', 'PickListReport', '~/Reports/Sales/PickListReport.rpt'
+    UNION ALL SELECT 'A/R Invoice', '39', 'L', 'rpt_ARInvoice', 'ARInvoiceReport', '~/Reports/Sales/ARInvoiceReport.rpt'
+    UNION ALL SELECT 'A/R Reserve Invoice', '58', 'L', 'rpt_ARInvoice', 'ARReserveInvoiceReport', '~/Reports/Sales/ARReserveInvoiceReport.rpt'
+    UNION ALL SELECT 'A/R Down Payment Invoice', '16', 'L', 'rpt_ARDownPaymentInvoice', 'ARDownpaymentInvoiceReport', '~/Reports/Sales/ARDownpaymentInvoiceReport.rpt'
+    UNION ALL SELECT 'A/R Credit Memo', '60', 'L', 'rpt_ARCreditMemo', 'ARCreditMemoReport', '~/Reports/Sales/ARCreditMemoReport.rpt'
+    UNION ALL SELECT 'Sales Return', '36', 'L', 'rpt_SalesReturn', 'SalesReturnReport', '~/Reports/Sales/SalesReturnReport.rpt'
+    UNION ALL SELECT 'Lay-Away Invoice', '17', 'L', 'rpt_ARInvoice', 'LayawayReport', '~/Reports/Sales/LayawayReport.rpt'
+    UNION ALL SELECT 'Purchase Order', '23', 'L', 'rpt_PurchaseOrder', 'PurchaseOrderReport', '~/Reports/Purchasing/PurchaseOrderReport.rpt'
+    UNION ALL SELECT 'Goods Receipt PO', '24', 'L', 'rpt_GRPO', 'GRPOReport', '~/Reports/Purchasing/GRPOReport.rpt'
+    UNION ALL SELECT 'Goods Return', '25', 'L', 'rpt_GoodsReturn', 'ReturnSlipReport', '~/Reports/Purchasing/ReturnSlipReport.rpt'
+    UNION ALL SELECT 'A/P Reserve Invoice', '53', 'L', 'rpt_APInvoice', 'APReserveInvoiceReport', '~/Reports/Purchasing/APReserveInvoiceReport.rpt'
+    UNION ALL SELECT 'A/P Down Payment Invoice', '52', 'L', 'rpt_APDownPaymentInvoice', 'APDownpaymentInvoiceReport', '~/Reports/Purchasing/APDownpaymentInvoiceReport.rpt'
+    UNION ALL SELECT 'A/P Invoice', '40', 'L', 'rpt_APInvoice', 'APInvoiceReport', '~/Reports/Purchasing/APInvoiceReport.rpt'
+    UNION ALL SELECT 'A/P Credit Memo', '54', 'L', 'rpt_APCreditMemo', 'APCreditMemoReport', '~/Reports/Purchasing/APCreditMemoReport.rpt'
+    UNION ALL SELECT 'Goods Issue', '31', 'L', 'rpt_GoodsIssue', 'GoodsIssue', '~/Reports/Inventory/GoodsIssue.rpt'
+    UNION ALL SELECT 'Goods Receipt', '32', 'L', 'rpt_GoodsReceipt', 'Goodsreceipt', '~/Reports/Inventory/Goodsreceipt.rpt'
+    UNION ALL SELECT 'Inventory Transfer', '66', 'L', 'rpt_InventoryTransfer', 'InventoryTransfer', '~/Reports/Inventory/InventoryTransfer.rpt'
+    UNION ALL SELECT 'Transfer Out', '31', 'L', 'rpt_TransferOut', 'TransferOut', '~/Reports/Inventory/TransferOut.rpt'
+    UNION ALL SELECT 'Transfer In', '28', 'L', 'rpt_TransferIn', 'TransferIn', '~/Reports/Inventory/TransferIn.rpt'
+    UNION ALL SELECT 'Parent Production Order', '74', 'L', 'rpt_ParentProductionOrder', 'ParentProductionOrderReport', '~/Reports/Production/ParentProductionOrderReport.rpt'
+    UNION ALL SELECT 'Incoming Payment', '45', 'L', 'IncomingPayment', 'incomingpayment', '~/Reports/Banking/IncomingPaymentReport.rpt'
+    UNION ALL SELECT 'Outgoing Payment', '46', 'L', 'rpt_OutgoingPayment', 'OutgoingPaymentReport', '~/Reports/Banking/OutgoingPaymentReport.rpt'
+) v
+WHERE NOT EXISTS (SELECT 1 FROM rptlout r WHERE r.moduleID = v.moduleID AND r.spName = v.spName);
+
+-- customers: a customer group (CustomerForm lists the groups with no placeholder) and the cities and zip
+-- codes of the city autocomplete (CustomerForm, CustomerAddressForm); no page maintains these tables
+INSERT INTO customergroup (groupCode, groupname, isactive)
+SELECT '100', 'Customers', 1 FROM DUAL WHERE NOT EXISTS (SELECT 1 FROM customergroup);
+INSERT INTO city (cityCode, cityName, isActive, provinceCode, ProvinceName, RegionCode, RegionName)
+SELECT * FROM (SELECT 'MNL', 'Manila', 1, 'MM', 'Metro Manila', 'NCR', 'National Capital Region' UNION ALL
+    SELECT 'QZN', 'Quezon City', 1, 'MM', 'Metro Manila', 'NCR', 'National Capital Region' UNION ALL
+    SELECT 'MKT', 'Makati', 1, 'MM', 'Metro Manila', 'NCR', 'National Capital Region' UNION ALL
+    SELECT 'CEB', 'Cebu City', 1, 'CEB', 'Cebu', 'VII', 'Central Visayas' UNION ALL
+    SELECT 'DVO', 'Davao City', 1, 'DVS', 'Davao del Sur', 'XI', 'Davao Region') c
+WHERE NOT EXISTS (SELECT 1 FROM city);
+INSERT INTO zip (cityCode, name, zipcode, zipid)
+SELECT * FROM (SELECT 'MNL', 'Ermita', '1000', 1 UNION ALL SELECT 'MNL', 'Quiapo', '1001', 2 UNION ALL
+    SELECT 'MNL', 'Intramuros', '1002', 3 UNION ALL SELECT 'QZN', 'Diliman', '1101', 4 UNION ALL
+    SELECT 'MKT', 'Makati CBD', '1226', 5 UNION ALL SELECT 'CEB', 'Cebu City', '6000', 6 UNION ALL
+    SELECT 'DVO', 'Davao City', '8000', 7) z
+WHERE NOT EXISTS (SELECT 1 FROM zip);
+
+-- a small chart of accounts: the GL account searches, the payment forms (cash, cheque and bank
+-- accounts are Finanse = 'Y'), other tenders and journal entries pick from it
+INSERT INTO oact (acctCode, acctName, Finanse, Postable, validFor)
+SELECT z.* FROM (SELECT '10100' AS acctCode, 'Cash on Hand' AS acctName, 'Y' AS Finanse, 'Y' AS Postable, 'N' AS validFor UNION ALL
+    SELECT '10200', 'Cash in Bank', 'Y', 'Y', 'N' UNION ALL SELECT '10300', 'Cheques on Hand', 'Y', 'Y', 'N' UNION ALL
+    SELECT '11000', 'Accounts Receivable', 'N', 'Y', 'N' UNION ALL SELECT '11500', 'Credit Card Receivable', 'N', 'Y', 'N' UNION ALL
+    SELECT '12000', 'Input VAT', 'N', 'Y', 'N' UNION ALL SELECT '20000', 'Accounts Payable', 'N', 'Y', 'N' UNION ALL
+    SELECT '21000', 'Output VAT', 'N', 'Y', 'N' UNION ALL SELECT '21500', 'Withholding Tax Payable', 'N', 'Y', 'N' UNION ALL
+    SELECT '40000', 'Sales', 'N', 'Y', 'N' UNION ALL SELECT '50000', 'Cost of Sales', 'N', 'Y', 'N' UNION ALL
+    SELECT '60000', 'Operating Expenses', 'N', 'Y', 'N') z
+WHERE NOT EXISTS (SELECT 1 FROM oact o WHERE o.acctCode = z.acctCode);
+
+-- the banks that cheques are drawn on and deposits go to
+INSERT INTO banks (BankID, bankcode, bankName, isActive)
+SELECT z.* FROM (SELECT 1 AS BankID, 'FB' AS bankcode, 'First Bank' AS bankName, 1 AS isActive UNION ALL
+    SELECT 2, 'SB', 'Second Bank', 1) z
+WHERE NOT EXISTS (SELECT 1 FROM banks b WHERE b.bankcode = z.bankcode);
+
+-- the cost center types CostCenterForm offers
+INSERT INTO costcentertype (typeCode, typeName, isactive)
+SELECT z.* FROM (SELECT 'DEPT' AS typeCode, 'Department' AS typeName, 1 AS isactive UNION ALL
+    SELECT 'PROJ', 'Project', 1) z
+WHERE NOT EXISTS (SELECT 1 FROM costcentertype t WHERE t.typeCode = z.typeCode);
+
+-- the branches and accounts of the banks (BankHouse): OutgoingPaymentForm picks a cheque's branch and account
+INSERT INTO bankhouse (bankCode, branch, account, isActive)
+SELECT z.* FROM (SELECT 'FB' AS bankCode, 'Main' AS branch, '001-000111-1' AS account, 1 AS isActive UNION ALL
+    SELECT 'SB', 'Main', '002-000222-2', 1) z
+WHERE NOT EXISTS (SELECT 1 FROM bankhouse h WHERE h.bankCode = z.bankCode AND h.branch = z.branch);

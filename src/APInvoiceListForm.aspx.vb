@@ -113,7 +113,7 @@ Public Class APInvoiceListForm
     Protected Sub OnSelectedIndexChanged(ByVal sender As Object, ByVal e As EventArgs)
         Dim transNo As String = gvList.SelectedRow.Cells(1).Text
         Session("transNo") = transNo
-        Response.Redirect("APInvoiceForm.aspx")
+        Response.Redirect("APNewInvoiceForm.aspx")
     End Sub
 
     ''' <summary>
@@ -122,7 +122,7 @@ Public Class APInvoiceListForm
     ''' </summary>
     Protected Sub btnNewBranch_Click(sender As Object, e As EventArgs) Handles btnNewBranch.Click
         Session("transNo") = ""
-        Response.Redirect("APInvoiceForm.aspx")
+        Response.Redirect("APNewInvoiceForm.aspx")
     End Sub
 
     ''' <summary>

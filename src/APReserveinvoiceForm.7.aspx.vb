@@ -218,7 +218,7 @@ Partial Public Class APReserveinvoiceForm
 
         ' Redirects to the list after closing, so this form is not shown again for the closed
         ' invoice.
-        Response.Redirect("apreserverinvoiceListForm.aspx")
+        Response.Redirect("APReserveInvoiceListForm.aspx")
     End Sub
 
 

@@ -373,7 +373,7 @@ Partial Public Class ARCreditMemoForm
                    "Where h.transNo='" & SqlText(Trim(txtTransNo.Text)) & "' "
         dba.RunSQL(sqlQuery, Session("dbName"))
 
-        Response.Redirect("ARcreditmemoListForm.aspx")
+        Response.Redirect("ARCreditMemoListForm.aspx")
     End Sub
 
 #If False Then ' a second copy of this member; the build keeps the fuller one

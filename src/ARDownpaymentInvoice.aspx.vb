@@ -433,7 +433,7 @@ Partial Public Class ARDownpaymentInvoiceForm
             RemoveUnSavedLine()
             InitializeSession()
         End If
-        Response.Redirect("ARDownpaymentInvoicelistForm.aspx")
+        Response.Redirect("ARDownpaymentinvoicelistForm.aspx")
     End Sub
 
     Protected Sub DeleteRecord(ByVal sender As Object, ByVal e As EventArgs)

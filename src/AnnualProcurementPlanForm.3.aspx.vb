@@ -475,7 +475,7 @@ Partial Public Class AnnualProcurementPlanForm
         ' The fixed key "Alert" means only the first popup registered in a request is emitted,
         ' because later blocks with the same type and key are ignored. The message and heading go
         ' inside single-quoted JavaScript strings, so callers strip apostrophes first.
-        ScriptManager.RegisterClientScriptBlock(Page, GetType(Page), "Alert", "AlertMessage('" & messageHeading & "', '" & message & "');", True)
+        ScriptManager.RegisterClientScriptBlock(Page, GetType(Page), "Alert", "AlertMessage('" & message & "', '" & messageHeading & "');", True)
     End Sub
 
     Protected Sub btnAddNew_Click(sender As Object, e As EventArgs) Handles btnAddNew.Click

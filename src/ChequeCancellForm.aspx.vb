@@ -297,7 +297,7 @@ Public Class ChequeCancellForm
     End Function
     Protected Sub btnBack_Click(sender As Object, e As EventArgs) Handles btnBack.Click
 
-        Response.Redirect("ChequeCancellForm.aspx")
+        Response.Redirect("ChequeCancellationForm.aspx")
     End Sub
     Private Sub ShowPopupMessage(ByVal message As String, ByVal messageHeading As String)
         ScriptManager.RegisterClientScriptBlock(Page, GetType(Page), "Alert", "AlertMessage('" + HttpUtility.JavaScriptStringEncode(message) + "', '" + HttpUtility.JavaScriptStringEncode(messageHeading) + "');", True)

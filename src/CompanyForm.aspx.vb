@@ -70,7 +70,7 @@ Partial Public Class CompanyForm
         dt = dbPage.GetSQLQuery(mSQL, Session("dbName"))
 
         For Each dr In dt.Rows
-            txtName.Text = dr("prcName")
+            txtName.Text = dr("name")
             txtAddress1.Text = dr("address1")
             txtAddress2.Text = dr("address2")
             txtAddress3.Text = dr("address3")

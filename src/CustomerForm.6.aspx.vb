@@ -362,8 +362,8 @@ Partial Class CustomerForm
         End If
 
 
-        txtConsolidatingBP.Text = code
-        lblCustomerCode.Text = name
+        txtConsolidatingBP.Text = name
+        lblCustomerCode.Text = code
 
 lastly:
         gvCustomerList.DataSource = Nothing
@@ -614,7 +614,7 @@ lastly:
             ShowPopupMessage("Please enter Company Name Before Generate", "No Company Name", PopupMessageType.Message)
             Exit Sub
         End If
-        Dim oUtilities As New Utilities
+        Dim oUtilities As New Utilities With {.dbname = Session("dbName")}
 
         ' The generated code is tied to the "C" type and the session branch code. Disabling the
         ' box keeps it from being edited afterwards.

@@ -378,7 +378,8 @@ Partial Public Class DeliveryForm
                                 " dtAdded, " & _
                                 " addedByuser, " & _
                                 " shipToAddress, " & _
-                                " billToAddress " & _
+                                " billToAddress, " & _
+                                " childBP " & _
                                 " ) " & _
                                 " Values ( " & _
                                 " '" & Trim(transNo) & "', " & _
@@ -405,7 +406,8 @@ Partial Public Class DeliveryForm
                                 " now(), " & _
                                 " '" & Session("usercd") & "', " & _
                                 " '" & Replace(cboShipTo.SelectedValue, "'", "''") & "', " & _
-                                " '" & Replace(cboBillTo.SelectedValue, "'", "''") & "' " & _
+                                " '" & Replace(cboBillTo.SelectedValue, "'", "''") & "', " & _
+                                " '" & Replace(cboChildBP.SelectedValue, "'", "''") & "' " & _
                                 " ) "
 
                         cmd.CommandText = mySQL

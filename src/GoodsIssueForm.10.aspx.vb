@@ -99,12 +99,12 @@ Partial Public Class GoodsIssueForm
 
     End Sub
     ''' <summary>
-    ''' This needs a selected row, and it reads fixed positions (cells 0, 1 and 7), so reordering
+    ''' This needs a selected row, and it reads fixed positions (cells 0, 1 and 9), so reordering
     ''' the columns breaks it.
     ''' </summary>
     Protected Sub btnSearch_Click(sender As Object, e As System.EventArgs) Handles btnSearch.Click
         Dim objectName As String = gvList.SelectedRow.Cells(1).Text
-        Dim batch_control As String = UCase(gvList.SelectedRow.Cells(7).Text)
+        Dim batch_control As String = UCase(gvList.SelectedRow.Cells(9).Text)
         Dim LineID As Label = TryCast(gvList.SelectedRow.Cells(0).FindControl("lblLineID"), Label)
         Dim linenum As String = LineID.Text
         PopulateSerialAndBatches(objectName, Session("transNo"), batch_control, linenum)

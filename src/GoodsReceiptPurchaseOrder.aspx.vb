@@ -7,7 +7,7 @@ Imports QCore
 Partial Public Class GoodsReceiptPurchaseOrderForm
     Inherits System.Web.UI.Page
 
-    Dim u As Utilities
+    Dim u As New Utilities
 
     Sub RemoveUnSavedLine()
         Dim mSQLQuery As String = ""

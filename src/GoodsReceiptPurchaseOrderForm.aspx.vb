@@ -13,5 +13,5 @@ Partial Public Class GoodsReceiptPurchaseOrderForm
     ''' Page fields last one request only, so these must be reset on every postback.
     ''' </summary>
     Private mModuleAccess As QCore.QAccess.UserAccess.AccessType
-    Private QUserAccess As QCore.QAccess.UserAccess
+    Private QUserAccess As New QCore.QAccess.UserAccess
 End Class

@@ -559,6 +559,12 @@ Partial Public Class IncomingPaymentForm
     Protected WithEvents txtPaymentChequeNo As Global.System.Web.UI.WebControls.TextBox
 
     '''<summary>
+    '''txtPaymentChequeAccountNo control: the account the cheque is drawn on, which DepositForm and
+    '''ChequeCancellForm find the cheque by.
+    '''</summary>
+    Protected WithEvents txtPaymentChequeAccountNo As Global.System.Web.UI.WebControls.TextBox
+
+    '''<summary>
     '''txtPaymentChequeAmount control.
     '''</summary>
     '''<remarks>

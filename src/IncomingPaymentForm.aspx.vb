@@ -1810,6 +1810,7 @@ Public Class IncomingPaymentForm
                 " bankCode, " & _
                 " bankName, " & _
                 " bankBranch, " & _
+                " accountNo, " & _
                 " chequeNo " & _
                 " ) " & _
                 "Values " & _
@@ -1824,6 +1825,7 @@ Public Class IncomingPaymentForm
                 " '" & MySqlHelper.EscapeString(cboPaymentChequeBank.SelectedItem.Value) & "', " & _
                 " '" & MySqlHelper.EscapeString(cboPaymentChequeBank.SelectedItem.Text) & "', " & _
                 " '" & MySqlHelper.EscapeString(Trim(txtPaymentChequeBankBranch.Text)) & "', " & _
+                " '" & MySqlHelper.EscapeString(Trim(txtPaymentChequeAccountNo.Text)) & "', " & _
                 " '" & MySqlHelper.EscapeString(Trim(txtPaymentChequeNo.Text)) & "' " & _
                 " ) "
 
@@ -1842,6 +1844,7 @@ Public Class IncomingPaymentForm
         Dim lstr As String = ""
 
         ulPrint.Controls.Clear()
+        Session("searchDockey") = Session("transNo")
 
         sSQL = "SELECT layoutID, " & _
                 "        layoutName FROM RPTLOUT Where isActive=1 " & _

@@ -382,8 +382,9 @@ Partial Public Class JournalEntryForm
                 sql2 = "select ifnull(transID,1) as transID from jeh ORDER BY transID DESC LIMIT 1"
                 tbl2 = obj2.GetSQLQuery(sql2, Session("dbName"))
                 ' The next entry number is the highest transID in jeh plus one; for example, a
-                ' last transID of 41 shows 42. The ifnull only covers a row whose transID is null.
-                Dim transNo As Object = tbl2.Rows(0)("transID")
+                ' last transID of 41 shows 42. The ifnull only covers a row whose transID is null;
+                ' with no entry yet the first number is 1.
+                Dim transNo As Object = If(tbl2.Rows.Count > 0, tbl2.Rows(0)("transID"), 0)
                 Dim transNo2 As Object = transNo + 1
                 txtTransNo2.Text = transNo2
 

@@ -84,7 +84,7 @@ Partial Class JournalEntryForm
                 newTable = dbClass.GetSQLQuery(str, Session("dbName"))
                 For Each mRow In newTable.Rows
                     Call AddRow(mType, mRow("AcctCode"), mRow("Acctname"), mRow("AcctCode"), "", 0, 0, 0, 0, 0, 0, _
-                                txtRemarks.Text, txtRef1.Text, txtRef2.Text, txtRef3.Text, 0, 0, "5", "6", "7", "8", "9", "0")
+                                txtRemarks.Text, txtRef1.Text, txtRef2.Text, txtRef3.Text, 0, 0, "", "", "", "", "", "")
                     ' Only the first matching account is added
                     Exit For
                 Next

@@ -448,7 +448,7 @@ Partial Public Class ProcurementPlanForm
     End Sub
 
     Private Sub ShowPopupMessage(message As String, messageHeading As String)
-        ScriptManager.RegisterClientScriptBlock(Page, GetType(Page), "Alert", "AlertMessage('" & messageHeading & "', '" & message & "');", True)
+        ScriptManager.RegisterClientScriptBlock(Page, GetType(Page), "Alert", "AlertMessage('" & message & "', '" & messageHeading & "');", True)
     End Sub
 
     Protected Sub btnAddNew_Click(sender As Object, e As EventArgs) Handles btnAddNew.Click

@@ -117,7 +117,7 @@ Partial Public Class PurchaseQuotationForm
             btnAddNew.Visible = True
             ' ViewData runs first so lblStatus holds the stored status. A closed quotation cannot
             ' be closed again.
-            If lblStatus.Text = "Close" Then
+            If lblStatus.Text = "Closed" Then
                 btnClose.Visible = False
             End If
 

@@ -94,7 +94,7 @@ Partial Public Class PurchaseRequestForm
 
                 btnAddNew.Visible = True
 
-                If lblStatus.Text = "Close" Then
+                If lblStatus.Text = "Closed" Then
                     btnClose.Visible = False
                 End If
 
@@ -122,7 +122,7 @@ Partial Public Class PurchaseRequestForm
 
 
                 ' A request already closed cannot be closed again, so its Close button is hidden.
-                If lblStatus.Text = "Close" Then
+                If lblStatus.Text = "Closed" Then
                     btnClose.Visible = False
                 End If
 

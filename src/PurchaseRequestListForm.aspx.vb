@@ -95,7 +95,7 @@ Public Class PurchaseRequestListForm
             "Left Join Users u on p.usercode = u.usercd " & _
             "Left Join department d on p.department = d.departmentcode " & _
             "Where p.brcode='" & EscapeSql(Session("brcode")) & "'" & _
-            "   and p.`status` <> 'Close'" & _
+            "   and p.`status` <> 'Closed'" & _
             "   AND (d.departmentname like '%" & search & "%' OR u.usernm like '%" & search & "%' OR p.transno like '%" & search & "%' OR p.doctype like '%" & search & "%' ) " & _
             "Order by p.dtAdded desc "
 

@@ -401,7 +401,7 @@ Public Class SalesOpportunityForm
                     sql = "SElect OpprId from SalesOpprtunity where addedbyUser='" & Session("usercd") & "' order by dtadded desc limit 1 "
                     dt = clsBase.GetSQLQuery(sql, Session("dbName"))
                     For Each row1 In dt.Rows
-                        Session("OpprId") = row1("OpprId")
+                        Session("OpprId") = CStr(row1("OpprId"))
                     Next
 
                 End If

@@ -55,6 +55,9 @@ Public Class UDFMgmtForm
 
     Sub LoadData()
         If Not IsPostBack Then
+            For Each key As String In New String() {"tableid", "ctgid", "subctgid", "AliasID"}
+                Session(key) = Request.QueryString(key)
+            Next
             lblHeader.Text = Session("ctgid")
             lnkBack.Text = Session("tableid") + " " + Session("subctgid")
             lnkBack.Attributes.Add("href", "UDFMgmtTblListForm.aspx")

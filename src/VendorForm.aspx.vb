@@ -513,7 +513,7 @@ Partial Public Class VendorForm
     ''' locked so the generated value is not edited.
     ''' </summary>
     Private Sub btnGenerate_Click(sender As Object, e As EventArgs) Handles btnGenerate.Click
-        Dim utils As New Utilities
+        Dim utils As New Utilities With {.dbname = CStr(Session("dbName"))}
         txtCode.Text = utils.GenerateBPNumber("S", CStr(Session("brcode")), "vendor")
         txtCode.Enabled = False
         utils = Nothing

@@ -417,7 +417,7 @@ Partial Public Class GoodsIssueForm
     Protected Sub OnSelectedTransferItemIndexChanged(sender As Object, e As EventArgs) Handles gvList.SelectedIndexChanged
         Dim itemcode As String = gvList.SelectedRow.Cells(1).Text
         Dim itemname As String = gvList.SelectedRow.Cells(2).Text
-        Dim manage As String = UCase(gvList.SelectedRow.Cells(7).Text)
+        Dim manage As String = UCase(gvList.SelectedRow.Cells(9).Text)
         Dim txtItemQty As TextBox = TryCast(gvList.SelectedRow.Cells(0).FindControl("txtItemQty"), TextBox)
         Dim lblSerID As Label = TryCast(gvList.SelectedRow.Cells(0).FindControl("lblLineID"), Label)
         Dim sSerID As String = lblSerID.Text

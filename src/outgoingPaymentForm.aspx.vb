@@ -1084,7 +1084,7 @@ Public Class OutgoingPaymentForm
         btnSavePaymentCreditCard.Enabled = True
         btnSavePaymentCheque.Enabled = True
         btnSavePaymentOthers.Enabled = True
-        lnkSearch.Style("display") = "none"
+        lnkSearch.Style("display") = "inline"
     End Sub
 
     ''' <summary>

@@ -357,8 +357,8 @@ Partial Public Class PurchaseRequestForm
                  "   h.`dtClosed` = now(), " & _
                  "   h.`closedByUser` = '" & Session("usercd") & "', " & _
                  "   h.`closedFromModule` = 'Sales Order', " & _
-                 "   b.`isComitted` = (b.`isComitted` - l.`openqty`) * ifnull(l.itemsperunit,1) )), " & _
-                 "   i.`isComitted` = (i.`isComitted` - l.`openqty`) * ifnull(l.itemsperunit,1) )), " & _
+                 "   b.`isComitted` = (b.`isComitted` - (l.`openqty` * ifnull(l.itemsperunit,1))), " & _
+                 "   i.`isComitted` = (i.`isComitted` - (l.`openqty` * ifnull(l.itemsperunit,1))), " & _
                  "   l.`openqty` = '0' " & _
                  "Where h.transNo='" & MySqlHelper.EscapeString(Trim(txtTransNo.Text)) & "' "
 

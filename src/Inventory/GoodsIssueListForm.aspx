@@ -1,0 +1,25 @@
+<%@ Page Title="Goods Issue List" MasterPageFile="~/Site.Master" AutoEventWireup="false" Inherits="BeldeTix.GoodsIssueListForm" %>
+
+<asp:Content ID="HeaderContent" runat="server" ContentPlaceHolderID="HeadContent">
+</asp:Content>
+<asp:Content ID="BodyContent" runat="server" ContentPlaceHolderID="MainContent">
+    <asp:Panel ID="pnlSearch" runat="server" DefaultButton="btnSearch">
+        <asp:TextBox ID="txtSearch" runat="server" placeholder="Search by number or reference"></asp:TextBox>
+        <asp:Button ID="btnSearch" runat="server" Text="Search" />
+        <asp:Panel ID="ActionPanel" runat="server" style="display: inline"></asp:Panel>
+    </asp:Panel>
+    <br />
+    <asp:GridView ID="gvList" runat="server" AutoGenerateColumns="false" CssClass="grid" AllowPaging="true" PageSize="20"
+        AllowSorting="true" OnSorting="OnSorting" OnPageIndexChanging="OnPageIndexChanging" EmptyDataText="No goods issues.">
+        <Columns>
+            <asp:CommandField ShowSelectButton="true" SelectText="Open" />
+            <asp:BoundField DataField="transNo" HeaderText="Document No." SortExpression="transNo" />
+            <asp:BoundField DataField="issuetype" HeaderText="Type" SortExpression="issuetype" />
+            <asp:BoundField DataField="docReference" HeaderText="Reference" SortExpression="docReference" />
+            <asp:BoundField DataField="transdate" HeaderText="Date" SortExpression="transdate" />
+            <asp:BoundField DataField="status" HeaderText="Status" SortExpression="status" />
+            <asp:BoundField DataField="approvalStat" HeaderText="Approval" SortExpression="approvalStat" />
+            <asp:BoundField DataField="addedByUser" HeaderText="Added By" SortExpression="addedByUser" />
+        </Columns>
+    </asp:GridView>
+</asp:Content>

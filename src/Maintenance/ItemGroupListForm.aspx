@@ -1,0 +1,22 @@
+<%@ Page Title="Item Group List" MasterPageFile="~/Site.Master" AutoEventWireup="false" Inherits="BeldeTix.ItemGroupListForm" %>
+
+<asp:Content ID="HeaderContent" runat="server" ContentPlaceHolderID="HeadContent">
+</asp:Content>
+<asp:Content ID="BodyContent" runat="server" ContentPlaceHolderID="MainContent">
+    <asp:Panel ID="panelSearch" runat="server" DefaultButton="btnSearch">
+        <asp:TextBox ID="txtSearch" runat="server" placeholder="Code or name"></asp:TextBox>
+        <asp:Button ID="btnSearch" runat="server" Text="Search" />
+    </asp:Panel>
+    <br />
+    <asp:GridView ID="gvList" runat="server" AutoGenerateColumns="false" AllowPaging="true" PageSize="20" CssClass="grid"
+        OnSelectedIndexChanged="OnSelectedIndexChanged" OnPageIndexChanging="OnPageIndexChanging" EmptyDataText="No records.">
+        <Columns>
+            <asp:CommandField ShowSelectButton="true" SelectText="Open" />
+            <asp:BoundField DataField="code" HeaderText="Code" />
+            <asp:BoundField DataField="description" HeaderText="Description" />
+            <asp:BoundField DataField="shortName" HeaderText="Short Name" />
+        </Columns>
+    </asp:GridView>
+    <br />
+    <asp:Button ID="btnNew" runat="server" Text="New" />
+</asp:Content>

@@ -1,0 +1,21 @@
+<%@ Page Title="Warehouse List" MasterPageFile="~/Site.Master" AutoEventWireup="false" Inherits="BeldeTix.WarehouseListForm" %>
+
+<asp:Content ID="HeaderContent" runat="server" ContentPlaceHolderID="HeadContent">
+</asp:Content>
+<asp:Content ID="BodyContent" runat="server" ContentPlaceHolderID="MainContent">
+    <asp:Panel ID="panelSearch" runat="server" DefaultButton="btnSearch">
+        <asp:TextBox ID="txtSearch" runat="server" placeholder="Code or name"></asp:TextBox>
+        <asp:Button ID="btnSearch" runat="server" Text="Search" />
+    </asp:Panel>
+    <br />
+    <asp:GridView ID="gvList" runat="server" AutoGenerateColumns="false" AllowPaging="true" PageSize="20" CssClass="grid"
+        OnSelectedIndexChanged="OnSelectedIndexChanged" OnPageIndexChanging="OnPageIndexChanging" EmptyDataText="No records.">
+        <Columns>
+            <asp:CommandField ShowSelectButton="true" SelectText="Open" />
+            <asp:BoundField DataField="warehouseCode" HeaderText="Code" />
+            <asp:BoundField DataField="warehouseName" HeaderText="Name" />
+        </Columns>
+    </asp:GridView>
+    <br />
+    <asp:Button ID="btnNewBranch" runat="server" Text="New" />
+</asp:Content>

@@ -1,0 +1,23 @@
+<%@ Page Title="Goods Receipt Purchase Order List" MasterPageFile="~/Site.Master" AutoEventWireup="false" Inherits="BeldeTix.GoodsReceiptPurchaseOrderListForm" %>
+
+<asp:Content ID="BodyContent" runat="server" ContentPlaceHolderID="MainContent">
+    <asp:Panel ID="pnlSearch" runat="server" DefaultButton="btnSearch">
+        <asp:TextBox ID="txtSearch" runat="server" placeholder="Search by number, draft, vendor or reference"></asp:TextBox>
+        <asp:Button ID="btnSearch" runat="server" Text="Search" />
+        <asp:Panel ID="ActionPanel" runat="server" style="display: inline"></asp:Panel>
+    </asp:Panel>
+    <br />
+    <asp:GridView ID="gvList" runat="server" AutoGenerateColumns="false" CssClass="grid" AllowPaging="true" PageSize="20"
+        AllowSorting="true" OnSorting="OnSorting" OnPageIndexChanging="OnPageIndexChanging" EmptyDataText="No goods receipts.">
+        <Columns>
+            <asp:CommandField ShowSelectButton="true" SelectText="Open" />
+            <asp:BoundField DataField="transNo" HeaderText="Document No." SortExpression="transNo" />
+            <asp:BoundField DataField="transdate" HeaderText="Date" SortExpression="transdate" />
+            <asp:BoundField DataField="doctype" HeaderText="Type" SortExpression="doctype" />
+            <asp:BoundField DataField="supplier" HeaderText="Vendor" SortExpression="supplier" />
+            <asp:BoundField DataField="qty" HeaderText="Quantity" SortExpression="qty" ItemStyle-HorizontalAlign="Right" />
+            <asp:BoundField DataField="status" HeaderText="Status" SortExpression="status" />
+            <asp:BoundField DataField="approvalStat" HeaderText="Approval" SortExpression="approvalStat" />
+        </Columns>
+    </asp:GridView>
+</asp:Content>

@@ -1,0 +1,25 @@
+<%@ Page Title="Dispatch List" MasterPageFile="~/Site.Master" AutoEventWireup="false" Inherits="BeldeTix.DispatchListForm" %>
+
+<asp:Content ID="HeaderContent" runat="server" ContentPlaceHolderID="HeadContent">
+</asp:Content>
+<asp:Content ID="BodyContent" runat="server" ContentPlaceHolderID="MainContent">
+    <asp:Panel ID="pnlSearch" runat="server" DefaultButton="btnSearch">
+        <asp:TextBox ID="txtSearch" runat="server" placeholder="Search by number, driver, plate or status"></asp:TextBox>
+        <asp:Button ID="btnSearch" runat="server" Text="Search" />
+        <asp:Panel ID="ActionPanel" runat="server" style="display: inline"></asp:Panel>
+    </asp:Panel>
+    <br />
+    <asp:GridView ID="gvList" runat="server" AutoGenerateColumns="false" CssClass="grid" AllowPaging="true" PageSize="20"
+        AllowSorting="true" OnSorting="OnSorting" OnPageIndexChanging="OnPageIndexChanging" EmptyDataText="No dispatches.">
+        <Columns>
+            <asp:CommandField ShowSelectButton="true" SelectText="Open" />
+            <asp:BoundField DataField="transNo" HeaderText="Document No." SortExpression="transNo" />
+            <asp:BoundField DataField="transdate" HeaderText="Date" SortExpression="transdate" />
+            <asp:BoundField DataField="driver" HeaderText="Driver" SortExpression="driver" />
+            <asp:BoundField DataField="plate" HeaderText="Plate No." SortExpression="plate" />
+            <asp:BoundField DataField="approvalStat" HeaderText="Approval" SortExpression="approvalStat" />
+            <asp:BoundField DataField="approvalStat" Visible="false" />
+            <asp:BoundField DataField="status" HeaderText="Status" SortExpression="status" />
+        </Columns>
+    </asp:GridView>
+</asp:Content>

@@ -1,0 +1,26 @@
+<%@ Page Title="Lay Away List" MasterPageFile="~/Site.Master" AutoEventWireup="false" Inherits="BeldeTix.LayawayListForm" %>
+
+<asp:Content ID="HeaderContent" runat="server" ContentPlaceHolderID="HeadContent">
+</asp:Content>
+<asp:Content ID="BodyContent" runat="server" ContentPlaceHolderID="MainContent">
+    <asp:Panel ID="pnlSearch" runat="server" DefaultButton="btnSearch">
+        <asp:TextBox ID="txtSearch" runat="server" placeholder="Search by number, customer or reference"></asp:TextBox>
+        <asp:Button ID="btnSearch" runat="server" Text="Search" />
+        <asp:Panel ID="ActionPanel" runat="server" style="display: inline"></asp:Panel>
+    </asp:Panel>
+    <br />
+    <asp:GridView ID="gvList" runat="server" AutoGenerateColumns="false" CssClass="grid" AllowPaging="true" PageSize="20"
+        AllowSorting="true" OnSorting="OnSorting" OnPageIndexChanging="OnPageIndexChanging" EmptyDataText="No lay-away invoices.">
+        <Columns>
+            <asp:CommandField ShowSelectButton="true" SelectText="Open" />
+            <asp:BoundField DataField="transNo" HeaderText="Document No." SortExpression="transNo" />
+            <asp:BoundField DataField="transdate" HeaderText="Date" SortExpression="transdate" />
+            <asp:BoundField DataField="customerName" HeaderText="Customer" SortExpression="customerName" />
+            <asp:BoundField DataField="totalPaymentDue" HeaderText="Total Payment Due" SortExpression="totalPaymentDue" ItemStyle-HorizontalAlign="Right" />
+            <asp:BoundField DataField="amountPaid" HeaderText="Amount Paid" SortExpression="amountPaid" ItemStyle-HorizontalAlign="Right" />
+            <asp:BoundField DataField="amountBalance" HeaderText="Balance" SortExpression="amountBalance" ItemStyle-HorizontalAlign="Right" />
+            <asp:BoundField DataField="status" HeaderText="Status" SortExpression="status" />
+            <asp:BoundField DataField="approvalStat" HeaderText="Approval" SortExpression="approvalStat" />
+        </Columns>
+    </asp:GridView>
+</asp:Content>

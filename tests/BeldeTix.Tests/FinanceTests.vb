@@ -1,0 +1,652 @@
+Imports System.Collections.Generic
+Imports System.Text.RegularExpressions
+Imports Xunit
+
+''' <summary>
+''' Finance set-up, banking and payments, driven over HTTP as the manager does them from the menu:
+''' journal entries, dimensions, cost centers, tax groups, withholding tax, currencies, payment
+''' terms, other tenders, expense types, incoming and outgoing payments, deposits, cheque
+''' cancellation, reconciliation and collection assignment.
+''' </summary>
+Public Class FinanceTests
+
+    Private Shared ReadOnly Rng As New Random()
+
+    Private Shared Function Suffix() As String
+        SyncLock Rng
+            Return Rng.Next(10000, 99999).ToString()
+        End SyncLock
+    End Function
+
+    Private Shared Function LoggedIn() As Browser
+        Dim b As New Browser
+        b.Login("manager", "manager")
+        Return b
+    End Function
+
+    Private Shared Function F(ParamArray kv As String()) As Dictionary(Of String, String)
+        Dim d As New Dictionary(Of String, String)
+        For i = 0 To kv.Length - 2 Step 2
+            d(kv(i)) = kv(i + 1)
+        Next
+        Return d
+    End Function
+
+    ''' <summary>The texts of the AlertMessage calls the page registered (the master's own script aside).</summary>
+    Private Shared Function Alerts(b As Browser) As String
+        Dim sb As New Text.StringBuilder
+        For Each m As Match In Regex.Matches(b.Html, "AlertMessage\('((?:[^'\\]|\\.)*)',\s*'((?:[^'\\]|\\.)*)'\)")
+            sb.Append(m.Groups(1).Value).Append(" | ").Append(m.Groups(2).Value).Append(" ; ")
+        Next
+        Return sb.ToString()
+    End Function
+
+    ''' <summary>The form field name of a control in a grid row (row 0 is the first data row).</summary>
+    Private Shared Function RowField(grid As String, row As Integer, control As String) As String
+        Return "ctl00$MainContent$" & grid & "$ctl" & (row + 2).ToString("00") & "$" & control
+    End Function
+
+    Private Shared Function Today() As String
+        Return DateTime.Now.ToString("MM/dd/yyyy", Globalization.CultureInfo.InvariantCulture)
+    End Function
+
+    Private Shared Function Num(value As Object) As Decimal
+        Return Convert.ToDecimal(value)
+    End Function
+
+    ''' <summary>A customer with two open A/R invoices (one installment each), as the A/R invoice form leaves them.</summary>
+    Private Shared Function ArFixture(s As String, amount1 As Decimal, amount2 As Decimal) As String
+        Dim code = "FC" & s
+        Db.Execute("INSERT INTO customer (code, customerName, isActive, currencyCode) VALUES (@p0, @p1, 1, 'PHP')", code, "Customer " & s)
+        Dim i = 1
+        For Each amount In {amount1, amount2}
+            Dim transNo = "ARI-" & s & "-" & i
+            Db.Execute("INSERT INTO invoiceh (transNo, brcode, customercode, transDate, documentDate, totalPaymentDue, amountBalance, amountPaid, status, invType, currencyCode) " &
+                       "VALUES (@p0, '000', @p1, curdate(), curdate(), @p2, @p2, 0, 'Open', 'A/R Invoice', 'PHP')", transNo, code, amount)
+            Db.Execute("INSERT INTO invoiceschedule (transNo, sched, invType, customercode, brcode, transDate, duedate, amountDue, amountBalance, amountPaid, dtAdded) " &
+                       "VALUES (@p0, 1, 'A/R Invoice', @p1, '000', curdate(), curdate(), @p2, @p2, 0, now())", transNo, code, amount)
+            i += 1
+        Next
+        Return code
+    End Function
+
+    ''' <summary>A vendor with two open A/P invoices, as the A/P invoice form leaves them.</summary>
+    Private Shared Function ApFixture(s As String, amount1 As Decimal, amount2 As Decimal) As String
+        Dim code = "FV" & s
+        Db.Execute("INSERT INTO vendor (code, vendorname, isActive, currencyCode) VALUES (@p0, @p1, 1, 'PHP')", code, "Vendor " & s)
+        Dim i = 1
+        For Each amount In {amount1, amount2}
+            Dim transNo = "API-" & s & "-" & i
+            Db.Execute("INSERT INTO apinvoiceh (transNo, brcode, vendorcode, transDate, documentDate, totalPaymentDue, amountBalance, amountpaid, status, invType, currencyCode) " &
+                       "VALUES (@p0, '000', @p1, curdate(), curdate(), @p2, @p2, 0, 'Open', 'A/P Invoice', 'PHP')", transNo, code, amount)
+            Db.Execute("INSERT INTO apinvoiceschedule (transNo, sched, invType, vendorcode, brcode, transDate, duedate, amountDue, amountBalance, amountpaid, dtAdded) " &
+                       "VALUES (@p0, 1, 'A/P Invoice', @p1, '000', curdate(), curdate(), @p2, @p2, 0, now())", transNo, code, amount)
+            i += 1
+        Next
+        Return code
+    End Function
+
+    ''' <summary>A posted incoming payment of an A/R invoice by one cheque, as IncomingPaymentForm posts it.</summary>
+    Private Shared Sub ChequePaymentFixture(s As String, customer As String, invoice As String, amount As Decimal)
+        Dim payment = "FIP-" & s
+        Db.Execute("INSERT INTO incomingpaymenth (transNo, status, brcode, docType, customercode, documentDate, transdate, incomingStat, invoiceTransNo, amntdue, amntpaid, remarks) " &
+                   "VALUES (@p0, 'Closed', '000', 'Customer', @p1, curdate(), curdate(), 'Posted', '', @p2, @p2, '')", payment, customer, amount)
+        Db.Execute("INSERT INTO incomingpaymentl (transno, brcode, addedbyuser, paytype, payamnt, dtCheck, bankCode, bankname, bankBranch, accountNo, chequeNo, glAccount) " &
+                   "VALUES (@p0, '000', 'manager', 'Cheque', @p1, curdate(), 'FB', 'First Bank', 'Main', @p2, @p3, '10300')", payment, amount, "AC" & s, "CH" & s)
+        Db.Execute("INSERT INTO incomingpaymentschedule (transno, invTransNo, invSched, invDate, dueDate, invType, InvAmount, amountBalance, totalPayment) " &
+                   "VALUES (@p0, @p1, '1', curdate(), curdate(), 'A/R Invoice', @p2, @p2, @p2)", payment, invoice, amount)
+        Db.Execute("UPDATE invoiceh SET amountPaid = amountPaid + @p1, amountBalance = amountBalance - @p1 WHERE transNo = @p0", invoice, amount)
+        Db.Execute("UPDATE invoiceschedule SET amountPaid = amountPaid + @p1, amountBalance = amountBalance - @p1 WHERE transNo = @p0", invoice, amount)
+    End Sub
+
+    ' ---------------------------------------------------------------------------------------------
+    ' Journal entry
+    ' ---------------------------------------------------------------------------------------------
+
+    ''' <summary>Opens a new journal entry and adds the accounts found by the G/L search (two lines).</summary>
+    Private Shared Function NewJournalEntryWithTwoAccounts() As Browser
+        Dim b = LoggedIn()
+        b.Get("Financials/JournalEntryListForm.aspx")
+        b.Click("btnNewJE")
+        b.Click("btnSearchItem", F("txtSearchItem", "Cash"))
+        Dim boxes = Regex.Matches(b.Html, "name=""(ctl00\$MainContent\$gvItemList\$ctl\d+\$chkRow)""")
+        Assert.True(boxes.Count >= 2, "the G/L search lists the cash accounts")
+        b.Click("btnSelect", F(boxes(0).Groups(1).Value, "on", boxes(1).Groups(1).Value, "on"))
+        Return b
+    End Function
+
+    <Fact>
+    Public Sub JournalEntryPostsBalancedLines()
+        Dim s = Suffix()
+        Dim b = NewJournalEntryWithTwoAccounts()
+        b.Click("btnPost", F("txtRemarks", "JE " & s, "txtRef1", "R" & s,
+                             RowField("gvList", 0, "txtDebit"), "1500", RowField("gvList", 1, "txtCredit"), "1500",
+                             RowField("gvList", 0, "txtRemarks"), "line " & s))
+        Dim h = Db.Table("SELECT transID, transNo, status FROM jeh WHERE remarks = @p0", "JE " & s)
+        Assert.Equal(1, h.Rows.Count)
+        Assert.Equal("Open", h.Rows(0)("status"))
+        Dim transNo = CStr(h.Rows(0)("transNo"))
+        Assert.Matches("^JE-000-\d{6}$", transNo)
+        Dim lines = Db.Table("SELECT Account, Debit, Credit, remarks FROM jel WHERE transID = @p0 ORDER BY LineID", h.Rows(0)("transID"))
+        Assert.Equal(2, lines.Rows.Count)
+        Assert.Equal(1500D, Num(lines.Rows(0)("Debit")))
+        Assert.Equal(1500D, Num(lines.Rows(1)("Credit")))
+        Assert.Equal("line " & s, lines.Rows(0)("remarks"))
+
+        b.Get("Financials/JournalEntryListForm.aspx")
+        b.Click("btnSearch", F("txtSearch", transNo))
+        Assert.Contains(">" & transNo & "<", b.Html)
+        b.PostBack("gvList", "Select$0")
+        Assert.Equal(transNo, b.Text("txtTransNo"))
+        Assert.Contains("value=""1,500.00""", b.Html)
+    End Sub
+
+    <Fact>
+    Public Sub JournalEntryRejectsUnbalancedLinesAndMissingReference()
+        Dim s = Suffix()
+        Dim b = NewJournalEntryWithTwoAccounts()
+        b.Click("btnPost", F("txtRemarks", "JU " & s, "txtRef1", "R" & s,
+                             RowField("gvList", 0, "txtDebit"), "500", RowField("gvList", 1, "txtCredit"), "300"))
+        Assert.Contains("Total Debit and Credit are Not Equal", Alerts(b))
+        b.Click("btnPost", F("txtRemarks", "JU " & s, "txtRef1", "",
+                             RowField("gvList", 0, "txtDebit"), "300", RowField("gvList", 1, "txtCredit"), "300"))
+        Assert.Contains("Please enter ref 1.", Alerts(b))
+        Assert.Equal(0L, Convert.ToInt64(Db.Scalar("SELECT count(*) FROM jeh WHERE remarks = @p0", "JU " & s)))
+    End Sub
+
+    <Fact>
+    Public Sub JournalEntryDraftKeepsItsLinesWhenPosted()
+        Dim s = Suffix()
+        Dim b = NewJournalEntryWithTwoAccounts()
+        b.Click("btnSaveAsDraft", F("txtRemarks", "JD " & s, "txtRef1", "R" & s,
+                                    RowField("gvList", 0, "txtDebit"), "700", RowField("gvList", 1, "txtCredit"), "700"))
+        Dim draft = Db.Table("SELECT transID, transNo, draftNo, status FROM jeh WHERE remarks = @p0", "JD " & s)
+        Assert.Equal("Draft", draft.Rows(0)("status"))
+        Assert.Equal("", draft.Rows(0)("transNo"))
+        Assert.Equal(b.Text("txtTransNo"), draft.Rows(0)("draftNo"))
+        Assert.Equal(2L, Convert.ToInt64(Db.Scalar("SELECT count(*) FROM jel WHERE transID = @p0", draft.Rows(0)("transID"))))
+
+        b.Click("btnEdit")
+        b.Click("btnPost")
+        Dim posted = Db.Table("SELECT transNo, status FROM jeh WHERE transID = @p0", draft.Rows(0)("transID"))
+        Assert.Equal("Open", posted.Rows(0)("status"))
+        Assert.Equal(posted.Rows(0)("transNo"), b.Text("txtTransNo"))
+        Assert.Equal(700D, Num(Db.Scalar("SELECT sum(Debit) FROM jel WHERE transID = @p0", draft.Rows(0)("transID"))))
+    End Sub
+
+    <Fact>
+    Public Sub JournalEntryGoesForApprovalWhenATemplateListsTheUser()
+        Dim s = Suffix()
+        Dim wtm = Convert.ToInt64(Db.Scalar("SELECT ifnull(max(wtmCode),0) + 1000 + @p0 FROM apptemp", CInt(s) Mod 1000))
+        Db.Execute("INSERT INTO apptemp (wtmCode, name, objType, isActive) VALUES (@p0, @p1, 51, 1)", wtm, "JE approval " & s)
+        Db.Execute("INSERT INTO apptemp1 (WtmCode, UserID) SELECT @p0, userid FROM users WHERE usercd = 'manager'", wtm)
+        Db.Execute("INSERT INTO apptemp2 (wtmCode, wstcode, sortID, MaxReqr, MaxRejReqr) VALUES (@p0, @p1, 1, 1, 1)", wtm, "S" & s)
+        Db.Execute("INSERT INTO apptemp3 (wtmCode, wstCode, UserID) SELECT @p0, @p1, userid FROM users WHERE usercd = 'manager'", wtm, "S" & s)
+        Try
+            Dim b = NewJournalEntryWithTwoAccounts()
+            b.Click("btnPost", F("txtRemarks", "JA " & s, "txtRef1", "R" & s,
+                                 RowField("gvList", 0, "txtDebit"), "200", RowField("gvList", 1, "txtCredit"), "200"))
+            Assert.Contains("ShowForApproval();", b.Html)
+            Assert.Equal(0L, Convert.ToInt64(Db.Scalar("SELECT count(*) FROM jeh WHERE remarks = @p0", "JA " & s)))
+            b.Click("btnForApproval", F("txtApprovalRemarks", "please approve " & s))
+            Dim draft = Db.Table("SELECT draftNo, status, approvalStat FROM jeh WHERE remarks = @p0", "JA " & s)
+            Assert.Equal("Draft", draft.Rows(0)("status"))
+            Assert.Equal(1, Convert.ToInt32(draft.Rows(0)("approvalStat")))
+            Assert.Equal(1L, Convert.ToInt64(Db.Scalar("SELECT count(*) FROM appstatus WHERE objType = 51 AND transNo = @p0 AND status = 'P'", draft.Rows(0)("draftNo"))))
+        Finally
+            For Each t In {"apptemp3", "apptemp2", "apptemp1"}
+                Db.Execute("DELETE FROM " & t & " WHERE wtmCode = @p0", wtm)
+            Next
+            Db.Execute("DELETE FROM apptemp WHERE wtmCode = @p0", wtm)
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub JournalEntryLineTakesACostCenterFromTheDimensionSearch()
+        Dim s = Suffix()
+        Db.Execute("INSERT INTO costcenter (prcCode, prcName, dimcode, isActive, locked) VALUES (@p0, @p1, '1', 1, 0)", "DC" & s, "Dim center " & s)
+        Dim b = NewJournalEntryWithTwoAccounts()
+        b.Click("btnSearchDimension", F("txtDimCode", "1", "txtRow", "0", "txtSearchDimension", "DC" & s))
+        Assert.Contains("Dim center " & s, b.Html)
+        b.PostBack("gvDimensionList", "Select$0")
+        b.Click("btnPost", F("txtRemarks", "JC " & s, "txtRef1", "R" & s,
+                             RowField("gvList", 0, "txtDebit"), "90", RowField("gvList", 1, "txtCredit"), "90"))
+        Assert.Equal("DC" & s, Db.Scalar("SELECT l.ocrcode FROM jel l JOIN jeh h ON h.transID = l.transID WHERE h.remarks = @p0 AND l.LineID = 0", "JC " & s))
+    End Sub
+
+    ' ---------------------------------------------------------------------------------------------
+    ' Set-up: dimensions, cost centers, tax groups, withholding tax, currencies, payment terms,
+    ' other tenders, expense types
+    ' ---------------------------------------------------------------------------------------------
+
+    <Fact>
+    Public Sub DimensionsAreRenamedAndActivated()
+        Dim s = Suffix()
+        Dim before = Db.Table("SELECT DimDesc, dimActive FROM dimension WHERE dimName = 'Dimension 5'")
+        Try
+            Dim b = LoggedIn()
+            b.Get("Financials/DimensionForm.aspx")
+            b.Click("btnEdit")
+            b.Click("btnPost", F("txtDimensionName5", "Project " & s, "chkActivated5", "on"))
+            Assert.Contains("Record Successfully Saved!", Alerts(b))
+            Dim after = Db.Table("SELECT DimDesc, dimActive FROM dimension WHERE dimName = 'Dimension 5'")
+            Assert.Equal("Project " & s, after.Rows(0)("DimDesc"))
+            Assert.Equal(1, Convert.ToInt32(after.Rows(0)("dimActive")))
+
+            b.Click("btnEdit")
+            b.Click("btnPost", F("txtDimensionName3", " "))
+            Assert.Contains("Please enter a description for Dimension 3.", Alerts(b))
+        Finally
+            Db.Execute("UPDATE dimension SET DimDesc = @p0, dimActive = @p1 WHERE dimName = 'Dimension 5'", before.Rows(0)("DimDesc"), before.Rows(0)("dimActive"))
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub CostCenterIsCreatedPerDimensionFoundAndEdited()
+        Dim s = Suffix()
+        Dim b = LoggedIn()
+        b.Get("Financials/CostCenterListForm.aspx")
+        b.Click("btnNew")
+        b.Click("btnPost", F("txtPrcCode", "CC" & s, "txtName", "Sales " & s, "cboDimension", "2", "cboCostCenterType", "PROJ", "txtValidFrom", "01/01/2024"))
+        Dim row = Db.Table("SELECT prcName, dimcode, ccTypeCode, validFrom FROM costcenter WHERE prcCode = @p0", "CC" & s)
+        Assert.Equal("2", row.Rows(0)("dimcode"))
+        Assert.Equal("PROJ", row.Rows(0)("ccTypeCode"))
+        Assert.Equal(New DateTime(2024, 1, 1), CDate(row.Rows(0)("validFrom")))
+
+        b.Get("Financials/CostCenterListForm.aspx")
+        b.Click("btnSearch", F("txtSearch", "CC" & s))
+        Assert.Contains("Sales " & s, b.Html)
+        b.PostBack("gvList", "Select$0")
+        Assert.Equal("CC" & s, b.Text("txtPrcCode"))
+        b.Click("btnEdit")
+        b.Click("btnPost", F("txtName", "Service " & s))
+        Assert.Equal("Service " & s, Db.Scalar("SELECT prcName FROM costcenter WHERE prcCode = @p0", "CC" & s))
+
+        b.Click("btnAddNew")
+        b.Click("btnPost", F("txtPrcCode", "CC" & s, "txtName", "Again"))
+        Assert.Contains("Code already exists.", Alerts(b))
+    End Sub
+
+    <Fact>
+    Public Sub TaxGroupIsCreatedListedAndEdited()
+        Dim s = Suffix()
+        Dim b = LoggedIn()
+        b.Get("Financials/TaxGroupListForm.aspx")
+        b.Click("btnNew")
+        b.Click("btnPost", F("txtCode", "TG" & s, "txtName", "VAT " & s, "cboCategory", "O", "txtRate", "abc", "txtEffectivity", "01/15/2024", "txtAccount", "21000"))
+        Assert.Contains("Please enter a valid numeric value for Rate (%).", Alerts(b))
+        b.Click("btnPost", F("txtCode", "TG" & s, "txtName", "VAT " & s, "cboCategory", "O", "txtRate", "12", "txtEffectivity", "01/15/2024", "txtAccount", "21000"))
+        Assert.Equal(12D, Num(Db.Scalar("SELECT rate FROM taxgroup WHERE code = @p0", "TG" & s)))
+
+        b.Get("Financials/TaxGroupListForm.aspx")
+        b.Click("btnSearch", F("txtSearch", "TG" & s))
+        Assert.Contains("<td>Output</td><td>12.00</td>", b.Html)
+        b.PostBack("gvList", "Select$0")
+        b.Click("btnEdit")
+        b.Click("btnPost", F("txtRate", "10"))
+        Assert.Equal(10D, Num(Db.Scalar("SELECT rate FROM taxgroup WHERE code = @p0", "TG" & s)))
+    End Sub
+
+    <Fact>
+    Public Sub WithholdingTaxCodeIsCreatedOnce()
+        Dim s = Suffix()
+        Dim b = LoggedIn()
+        b.Get("Financials/WithHoldingTaxListForm.aspx")
+        b.Click("btnNew")
+        Dim fields = F("txtWTCode", "WT" & s, "txtWTName", "EWT " & s, "cboCategory", "I", "txtRate", "2", "txtEffectivity", "01/15/2024",
+                       "cboBaseType", "N", "txtBaseAmount", "100", "cboRoundingType", "N", "txtOfficialCode", "WC158", "txtAccount", "21500")
+        b.Click("btnPost", fields)
+        Dim row = Db.Table("SELECT WtName, Rate, BaseType, PrctBsAmnt FROM withholdingtax WHERE wtcode = @p0", "WT" & s)
+        Assert.Equal("EWT " & s, row.Rows(0)("WtName"))
+        Assert.Equal(2D, Num(row.Rows(0)("Rate")))
+        Assert.Equal("N", row.Rows(0)("BaseType"))
+
+        b.Get("Financials/WithHoldingTaxListForm.aspx")
+        b.Click("btnSearch", F("txtSearch", "WT" & s))
+        Assert.Contains("EWT " & s, b.Html)
+        b.Click("btnNew")
+        b.Click("btnPost", fields)
+        Assert.Equal(1L, Convert.ToInt64(Db.Scalar("SELECT count(*) FROM withholdingtax WHERE wtcode = @p0", "WT" & s)))
+    End Sub
+
+    <Fact>
+    Public Sub CurrencyIsCreatedEditedAndDeleted()
+        Dim s = Suffix()
+        Dim b = LoggedIn()
+        b.Get("Financials/CurrencyListForm.aspx")
+        b.Click("btnNew")
+        b.Click("btnSave", F("txtCode", "X" & s, "txtName", ""))
+        Assert.Equal("Please enter a Name", b.Text("lblMessagePopupText"))
+        b.Click("btnSave", F("txtCode", "X" & s, "txtName", "Dollar " & s))
+        Assert.Equal("Record Successfully Updated!", b.Text("lblMessagePopupText"))
+        b.Click("btnEdit")
+        b.Click("btnSave", F("txtName", "Euro " & s))
+        Assert.Equal("Euro " & s, Db.Scalar("SELECT currencyName FROM currencies WHERE currencyCode = @p0", "X" & s))
+
+        b.Get("Financials/CurrencyListForm.aspx")
+        b.Click("btnSearch", F("txtSearch", "X" & s))
+        Assert.Contains("Euro " & s, b.Html)
+        b.PostBack("gvList", "Select$0")
+        b.Click("btnDelete")
+        Assert.EndsWith("CurrencyListForm.aspx", b.Url)
+        Assert.DoesNotContain("Euro " & s, b.Html)
+        Assert.Equal(0, Convert.ToInt32(Db.Scalar("SELECT isactive FROM currencies WHERE currencyCode = @p0", "X" & s)))
+    End Sub
+
+    <Fact>
+    Public Sub PaymentTermsSplitTheInstallments()
+        Dim s = Suffix()
+        Dim b = LoggedIn()
+        b.Get("Financials/PaymentTermsListForm.aspx")
+        b.Click("btnNewItem")
+        b.Click("btnPost", F("txtPaymentTermsCode", "PT" & s, "txtStartMonths", "x"))
+        Assert.Contains("Please enter a valid numeric value for Start (months).", Alerts(b))
+        b.Click("txtNoOfInstallments", F("txtPaymentTermsCode", "PT" & s, "cboDueDateBasedOn", "Posting Date", "txtStartMonths", "0", "txtStartDays", "30", "txtNoOfInstallments", "3"))
+        b.Click("btnPost")
+        Assert.Contains("Record Successfully Saved!", Alerts(b))
+        Dim schedule = Db.Table("SELECT months, percentage FROM paymenttermsschedule WHERE paymentTermsCode = @p0 ORDER BY months", "PT" & s)
+        Assert.Equal(3, schedule.Rows.Count)
+        Assert.Equal(33.33D, Num(schedule.Rows(0)("percentage")))
+        Assert.Equal(33.34D, Num(schedule.Rows(2)("percentage")))
+        Assert.Equal("Posting Date", Db.Scalar("SELECT DueDateBasedOn FROM paymentterms WHERE paymentTypeCode = @p0", "PT" & s))
+
+        b.Get("Financials/PaymentTermsListForm.aspx")
+        b.Click("btnSearch", F("txtSearch", "PT" & s))
+        b.PostBack("gvList", "Select$0")
+        b.Click("btnEdit")
+        b.Click("txtNoOfInstallments", F("txtNoOfInstallments", "2"))
+        b.Click("btnPost")
+        Assert.Equal(50D, Num(Db.Scalar("SELECT max(percentage) FROM paymenttermsschedule WHERE paymentTermsCode = @p0", "PT" & s)))
+        Assert.Equal(2L, Convert.ToInt64(Db.Scalar("SELECT count(*) FROM paymenttermsschedule WHERE paymentTermsCode = @p0", "PT" & s)))
+    End Sub
+
+    <Fact>
+    Public Sub OtherTenderTakesItsAccountFromTheGLSearch()
+        Dim s = Suffix()
+        Dim b = LoggedIn()
+        b.Get("Financials/OtherTenderListForm.aspx")
+        b.Click("btnNewBranch")
+        b.Click("btnSave", F("txtTenderName", "Voucher " & s))
+        Assert.Contains("Please select a GL Account.", Alerts(b))
+        b.Click("btnSearchGLAccounts", F("txtSearchGLAccounts", "Credit Card"))
+        b.PostBack("gvGLAccountsList", "Select$0", F("txtTenderName", "Voucher " & s, "cboIsCreditCard", "1"))
+        Assert.Equal("11500", b.Text("txtGLAccountCode"))
+        b.Click("btnSave")
+        Dim row = Db.Table("SELECT tenderID, glAccount, isCreditCard FROM othertenders WHERE tenderName = @p0", "Voucher " & s)
+        Assert.Equal("11500", row.Rows(0)("glAccount"))
+        Assert.Equal(1, Convert.ToInt32(row.Rows(0)("isCreditCard")))
+
+        b.Get("Financials/OtherTenderListForm.aspx")
+        b.Click("btnSearch", F("txtSearch", "Voucher " & s))
+        Assert.Contains("Credit Card Receivable", b.Html)
+        b.PostBack("gvList", "Select$0")
+        b.Click("btnEdit")
+        b.Click("btnSave", F("txtTenderName", "Gift " & s))
+        Assert.Equal("Gift " & s, Db.Scalar("SELECT tenderName FROM othertenders WHERE tenderID = @p0", row.Rows(0)("tenderID")))
+    End Sub
+
+    <Fact>
+    Public Sub ExpenseTypeIsCreatedOnHold()
+        Dim s = Suffix()
+        Dim b = LoggedIn()
+        b.Get("Financials/ExpenseTypeListForm.aspx")
+        b.Click("btnNewBranch")
+        b.Click("btnSave", F("txtCode", "", "txtName", "Fuel " & s))
+        Assert.NotEqual("Record Successfully Saved!", b.Text("lblMessagePopupText"))
+        b.Click("btnSave", F("txtCode", "EX" & s, "txtName", "Fuel " & s, "chkHold", "on"))
+        Assert.Equal("Record Successfully Saved!", b.Text("lblMessagePopupText"))
+        Assert.Equal(1, Convert.ToInt32(Db.Scalar("SELECT onHold FROM expensetype WHERE expCode = @p0", "EX" & s)))
+        b.Get("Financials/ExpenseTypeListForm.aspx")
+        b.Click("btnSearch", F("txtSearch", "Fuel " & s))
+        Assert.Contains("<td>Fuel " & s & "</td><td>Yes</td>", b.Html)
+    End Sub
+
+    ' ---------------------------------------------------------------------------------------------
+    ' Incoming and outgoing payments
+    ' ---------------------------------------------------------------------------------------------
+
+    ''' <summary>Opens a new incoming payment for the customer and applies the payments to its two invoices.</summary>
+    Private Shared Function IncomingPaymentFor(customer As String, payment1 As String, payment2 As String) As Browser
+        Dim b = LoggedIn()
+        b.Get("Banking/IncomingPaymentListForm.aspx")
+        b.Click("btnNewBranch")
+        b.Click("btnSearchCustomer", F("txtSearchCustomer", customer))
+        b.PostBack("gvCustomerList", "Select$0")
+        Assert.Equal(customer, b.Text("txtCustomerCode"))
+        b.Click("btnApply", F(RowField("gvList", 0, "chkRow"), "on", RowField("gvList", 0, "txtPayment"), payment1,
+                              RowField("gvList", 1, "chkRow"), "on", RowField("gvList", 1, "txtPayment"), payment2))
+        Return b
+    End Function
+
+    <Fact>
+    Public Sub IncomingPaymentPaysInvoicesByCashAndChequeAndPrints()
+        Dim s = Suffix()
+        Dim customer = ArFixture(s, 1000, 500)
+        Dim b = IncomingPaymentFor(customer, "1000", "200")
+        Assert.Equal("1,200.00", b.Text("txtTotalAmountDue"))
+        b.Click("btnSavePaymentCash", F("cboGLAccountCash", "10100", "txtPaymentCashAmount", "700"))
+        b.Click("btnSavePaymentCheque", F("cboGLAccountCheque", "10300", "txtPaymentChequeDueDate", Today(), "cboPaymentChequeBank", "FB",
+                                          "txtPaymentChequeBankBranch", "Main", "txtPaymentChequeAccountNo", "AC" & s, "txtPaymentChequeNo", "CH" & s, "txtPaymentChequeAmount", "500"))
+        Assert.Equal("1,200.00", b.Text("txtDownPayment"))
+        b.Click("btnPost")
+        Assert.Contains("Record Successfully Saved!", Alerts(b))
+        Dim transNo = b.Text("txtTransNo")
+        Assert.Matches("^InPay-000-\d{6}$", transNo)
+        Assert.Equal(0D, Num(Db.Scalar("SELECT amountBalance FROM invoiceh WHERE transNo = @p0", "ARI-" & s & "-1")))
+        Assert.Equal("Closed", Db.Scalar("SELECT status FROM invoiceh WHERE transNo = @p0", "ARI-" & s & "-1"))
+        Assert.Equal(300D, Num(Db.Scalar("SELECT amountBalance FROM invoiceh WHERE transNo = @p0", "ARI-" & s & "-2")))
+        Assert.Equal(2L, Convert.ToInt64(Db.Scalar("SELECT count(*) FROM incomingpaymentl WHERE transno = @p0 AND isDeposit = 0", transNo)))
+
+        b.Get("Banking/IncomingPaymentListForm.aspx")
+        b.Click("btnSearch", F("txtSearch", customer))
+        Assert.Contains(">" & transNo & "<", b.Html)
+        b.PostBack("gvList", "Select$0")
+        Assert.Equal(transNo, b.Text("txtTransNo"))
+        Assert.Contains("PrintReportForm.aspx?m=45&amp;l=", b.Html.Replace("&l=", "&amp;l="))
+        b.Get("Reports/rptIncomingPayment.aspx")
+        Assert.EndsWith("DisplayPrintForm.aspx", b.Url)
+        Assert.StartsWith("%PDF", b.Html)
+    End Sub
+
+    <Fact>
+    Public Sub IncomingPaymentMustMatchTheAmountDueAndCanBeCancelled()
+        Dim s = Suffix()
+        Dim customer = ArFixture(s, 800, 100)
+        Dim b = IncomingPaymentFor(customer, "800", "100")
+        b.Click("btnSavePaymentCash", F("cboGLAccountCash", "10100", "txtPaymentCashAmount", "850"))
+        b.Click("btnPost")
+        Assert.Contains("Total amount due and Total payment is not equal.", Alerts(b))
+        b.PostBack(b.FieldName("lnkDeletePay"), "")
+        b.Click("btnSavePaymentCash", F("cboGLAccountCash", "10100", "txtPaymentCashAmount", "900"))
+        b.Click("btnPost")
+        Dim transNo = b.Text("txtTransNo")
+        Assert.Equal(0D, Num(Db.Scalar("SELECT amountBalance FROM invoiceh WHERE transNo = @p0", "ARI-" & s & "-1")))
+
+        b.Click("btnCancel")
+        Assert.Contains("Cancelled Successfully", Alerts(b))
+        Assert.Equal("Cancelled", Db.Scalar("SELECT status FROM incomingpaymenth WHERE transNo = @p0", transNo))
+        Assert.Equal(800D, Num(Db.Scalar("SELECT amountBalance FROM invoiceh WHERE transNo = @p0", "ARI-" & s & "-1")))
+        Assert.Equal("Open", Db.Scalar("SELECT status FROM invoiceh WHERE transNo = @p0", "ARI-" & s & "-1"))
+    End Sub
+
+    <Fact>
+    Public Sub OutgoingPaymentPaysBillsByChequeFromABankBranch()
+        Dim s = Suffix()
+        Dim vendor = ApFixture(s, 800, 300)
+        Dim b = LoggedIn()
+        b.Get("Banking/outgoingPaymentListForm.aspx")
+        b.Click("btnNewBranch")
+        b.Click("btnSearchCustomer", F("txtSearchCustomer", "Vendor " & s))
+        b.PostBack("gvCustomerList", "Select$0")
+        Assert.Equal(vendor, b.Text("txtCustomerCode"))
+        b.Click("btnApply", F(RowField("gvList", 0, "chkRow"), "on", RowField("gvList", 1, "chkRow"), "on", RowField("gvList", 1, "txtPayment"), "100"))
+        Assert.Equal("900.00", b.Text("txtTotalAmountDue"))
+        b.Click("cboPaymentChequeBank", F("cboPaymentChequeBank", "FB"))
+        b.Click("cboPaymentChequeBankBranch", F("cboPaymentChequeBankBranch", "Main"))
+        b.Click("btnSavePaymentCheque", F("cboGLAccountCheque", "10200", "txtPaymentChequeDueDate", Today(), "txtPaymentChequeNo", "OC" & s, "txtPaymentChequeAmount", "600"))
+        b.Click("btnSavePaymentCash", F("cboGLAccountCash", "10100", "txtPaymentCashAmount", "300"))
+        b.Click("btnPost")
+        Assert.Contains("Record Successfully Saved!", Alerts(b))
+        Dim transNo = b.Text("txtTransNo")
+        Assert.Matches("^OutPay-000-\d{6}$", transNo)
+        Assert.Equal("Closed", Db.Scalar("SELECT status FROM apinvoiceh WHERE transNo = @p0", "API-" & s & "-1"))
+        Assert.Equal(200D, Num(Db.Scalar("SELECT amountBalance FROM apinvoiceh WHERE transNo = @p0", "API-" & s & "-2")))
+        Dim cheque = Db.Table("SELECT bankCode, bankBranch, accountNo FROM outgoingpaymentl WHERE transno = @p0 AND paytype = 'Cheque'", transNo)
+        Assert.Equal("FB", cheque.Rows(0)("bankCode"))
+        Assert.Equal("Main", cheque.Rows(0)("bankBranch"))
+        Assert.Equal("001-000111-1", cheque.Rows(0)("accountNo"))
+
+        b.Get("Banking/outgoingPaymentListForm.aspx")
+        b.Click("btnSearch", F("txtSearch", vendor))
+        b.PostBack("gvList", "Select$0")
+        Assert.Equal(transNo, b.Text("txtTransNo"))
+        Assert.Contains("API-" & s & "-2", b.Html)
+    End Sub
+
+    <Fact>
+    Public Sub OutgoingPaymentNeedsAPayment()
+        Dim s = Suffix()
+        Dim vendor = ApFixture(s, 100, 100)
+        Dim b = LoggedIn()
+        b.Get("Banking/outgoingPaymentListForm.aspx")
+        b.Click("btnNewBranch")
+        b.Click("btnSearchCustomer", F("txtSearchCustomer", "Vendor " & s))
+        b.PostBack("gvCustomerList", "Select$0")
+        b.Click("btnPost")
+        Assert.Contains("Please enter an amount to be paid.", Alerts(b))
+        Assert.Equal(0L, Convert.ToInt64(Db.Scalar("SELECT count(*) FROM outgoingpaymenth WHERE vendorcode = @p0", vendor)))
+    End Sub
+
+    ' ---------------------------------------------------------------------------------------------
+    ' Deposit, cheque cancellation
+    ' ---------------------------------------------------------------------------------------------
+
+    <Fact>
+    Public Sub DepositTakesTheUndepositedCheques()
+        Dim s = Suffix()
+        Dim customer = ArFixture(s, 400, 100)
+        ChequePaymentFixture(s, customer, "ARI-" & s & "-1", 400)
+        Dim b = LoggedIn()
+        b.Get("Banking/DepositListForm.aspx")
+        b.Click("btnNewBranch")
+        b.Click("btnFilter", F("cboCustomer", customer))
+        Assert.Contains("CH" & s, b.Html)
+        b.Click("btnApply", F(RowField("gvList", 0, "chkRow"), "on"))
+        Assert.Equal("400.00", b.Text("txtTotalAmount"))
+        Dim header = F("txtDocumentDate", Today(), "cboBank", "FB", "txtBranch", "Main", "txtAccountNo", "001-000111-1",
+                       "txtGLAccount", "10200", "txtBankReferrence", "", "txtPayer", "Cashier")
+        b.Click("btnPost", header)
+        Assert.Contains("Please enter Bank Referrence No.", Alerts(b))
+        header("txtBankReferrence") = "DS" & s
+        b.Click("btnPost", header)
+        Assert.Contains("Record Successfully Saved!", Alerts(b))
+        Dim transNo = b.Text("txtTransNo")
+        Assert.Equal(400D, Num(Db.Scalar("SELECT amount FROM deposith WHERE transNo = @p0", transNo)))
+        Assert.Equal("AC" & s, Db.Scalar("SELECT accountNo FROM depositl WHERE transNo = @p0", transNo))
+        Assert.Equal(1, Convert.ToInt32(Db.Scalar("SELECT isDeposit FROM incomingpaymentl WHERE chequeNo = @p0", "CH" & s)))
+
+        b.Get("Banking/DepositListForm.aspx")
+        Assert.Contains(">" & transNo & "<", b.Html)
+    End Sub
+
+    <Fact>
+    Public Sub CancellingADepositedChequeReopensTheInvoice()
+        Dim s = Suffix()
+        Dim customer = ArFixture(s, 600, 100)
+        ChequePaymentFixture(s, customer, "ARI-" & s & "-1", 600)
+        Db.Execute("INSERT INTO deposith (transNo, brcode, incomingStat, transDate, depositDate, amount, noofcheque, bankCode) VALUES (@p0, '000', 'Posted', curdate(), curdate(), 600, 1, 'FB')", "FDE-" & s)
+        Db.Execute("INSERT INTO depositl (transNo, duedate, customer, bank, branch, accountNo, chequeNo, amount, brcode, addedByUser) VALUES (@p0, curdate(), @p1, 'First Bank', 'Main', @p2, @p3, 600, '000', 'manager')",
+                   "FDE-" & s, "Customer " & s, "AC" & s, "CH" & s)
+        Db.Execute("UPDATE incomingpaymentl SET isDeposit = 1 WHERE chequeNo = @p0", "CH" & s)
+
+        Dim b = LoggedIn()
+        b.Get("Banking/ChequeCancellationForm.aspx")
+        b.Click("btnFilter", F("txtChequeNo", "CH" & s))
+        Assert.Contains("Customer " & s, b.Html)
+        b.PostBack("gvList", "Select$0")
+        Assert.EndsWith("ChequeCancellForm.aspx", b.Url)
+        Assert.Equal("AC" & s, b.Text("txtAccountNo"))
+        Assert.Contains("ARI-" & s & "-1", b.Html)
+        b.Click("btnPost")
+        Assert.Contains("Record Successfully Saved!", Alerts(b))
+        Assert.Equal(600D, Num(Db.Scalar("SELECT amountBalance FROM invoiceh WHERE transNo = @p0", "ARI-" & s & "-1")))
+        Assert.Equal("Open", Db.Scalar("SELECT status FROM invoiceh WHERE transNo = @p0", "ARI-" & s & "-1"))
+        Assert.Equal(1, Convert.ToInt32(Db.Scalar("SELECT stat FROM depositl WHERE chequeNo = @p0", "CH" & s)))
+        Assert.Equal(2, Convert.ToInt32(Db.Scalar("SELECT isDeposit FROM incomingpaymentl WHERE chequeNo = @p0", "CH" & s)))
+
+        b.Get("Banking/ChequeCancellationForm.aspx")
+        b.Click("btnFilter", F("txtChequeNo", "CH" & s))
+        Assert.DoesNotContain("Customer " & s, b.Html)
+    End Sub
+
+    ' ---------------------------------------------------------------------------------------------
+    ' Reconciliation, collection assignment
+    ' ---------------------------------------------------------------------------------------------
+
+    <Fact>
+    Public Sub CustomerReconciliationClosesThePaidInvoice()
+        Dim s = Suffix()
+        Dim customer = ArFixture(s, 1000, 400)
+        Dim b = LoggedIn()
+        b.Get("CustomerListForm.aspx")
+        b.Click("btnSearch", F("txtSearch", customer))
+        b.PostBack("gvList", "Select$0")
+        b.Click("btnRecon")
+        Assert.Contains("Banking/Reconciliation.aspx?t=c", b.Url)
+        Assert.Contains("ARI-" & s & "-2", b.Html)
+        b.Click("btnModify", F(RowField("gvList", 0, "chkRow"), "on"))
+        b.Click("btnReconcile", F(RowField("gvList", 0, "txtAmountPaid"), "1000"))
+        Assert.Contains("Reconciliation Successful!", Alerts(b))
+        Assert.Equal("Paid", Db.Scalar("SELECT status FROM invoiceh WHERE transNo = @p0", "ARI-" & s & "-1"))
+        Assert.Equal(0D, Num(Db.Scalar("SELECT amountBalance FROM invoiceschedule WHERE transNo = @p0", "ARI-" & s & "-1")))
+        Assert.Equal("Closed", Db.Scalar("SELECT reconStatus FROM recontrans WHERE transno = @p0", "ARI-" & s & "-1"))
+        Assert.Equal(400D, Num(Db.Scalar("SELECT amountBalance FROM invoiceh WHERE transNo = @p0", "ARI-" & s & "-2")))
+    End Sub
+
+    <Fact>
+    Public Sub VendorReconciliationLeavesAPartlyPaidBillOpen()
+        Dim s = Suffix()
+        Dim vendor = ApFixture(s, 500, 200)
+        Dim b = LoggedIn()
+        b.Get("Maintenance/VendorListForm.aspx")
+        b.Click("btnSearch", F("txtSearch", vendor))
+        b.PostBack("gvList", "Select$0")
+        b.Click("btnRecon")
+        Assert.Contains("Banking/Reconciliation.aspx?t=v", b.Url)
+        b.Click("btnModify", F(RowField("gvList", 0, "chkRow"), "on"))
+        b.Click("btnReconcile", F(RowField("gvList", 0, "txtAmountPaid"), "150"))
+        Dim bill = Db.Table("SELECT amountBalance, amountpaid, status FROM apinvoiceh WHERE transNo = @p0", "API-" & s & "-1")
+        Assert.Equal(350D, Num(bill.Rows(0)("amountBalance")))
+        Assert.Equal(150D, Num(bill.Rows(0)("amountpaid")))
+        Assert.Equal("Open", bill.Rows(0)("status"))
+    End Sub
+
+    <Fact>
+    Public Sub CollectionAssignmentIsAddedEditedAndDeleted()
+        Dim s = Suffix()
+        Dim customer = ArFixture(s, 100, 100)
+        Dim b = LoggedIn()
+        b.Get("Banking/CollectionAssignmentForm.aspx")
+        b.Click("btnSearchCustomer", F("txtSearchCustomer", "Customer " & s))
+        b.PostBack("gvCustomerList", "Select$0")
+        Assert.Equal(customer, b.Text("txtCode"))
+        b.Click("btnSave", F("txtAddress", "Main St", "txtAssignedDate", "01/15/2025", "cboUsers", "manager", "cboStatus", "0"))
+        Assert.Contains("Please enter status", Alerts(b))
+        b.Click("btnSave", F("txtAddress", "Main St", "txtAssignedDate", "01/15/2025", "cboUsers", "manager", "cboStatus", "1"))
+        Assert.Contains("Record Successfully Updated!", Alerts(b))
+        Assert.Equal("manager", Db.Scalar("SELECT usercd FROM collectassignment WHERE customercode = @p0", customer))
+
+        b.Click("btnSearch", F("txtSearch", customer))
+        b.PostBack("gvList", "Select$0")
+        Assert.Equal("Main St", b.Text("txtAddress"))
+        b.Click("btnEdit")
+        b.Click("btnSave", F("txtAddress", "Second St"))
+        Assert.Equal("Second St", Db.Scalar("SELECT customerAddress FROM collectassignment WHERE customercode = @p0", customer))
+
+        b.Click("btnSearch", F("txtSearch", customer))
+        b.PostBack("gvList", "Select$0")
+        b.Click("btnDelete")
+        Assert.Equal(0L, Convert.ToInt64(Db.Scalar("SELECT count(*) FROM collectassignment WHERE customercode = @p0", customer)))
+    End Sub
+
+End Class
