@@ -449,7 +449,7 @@ Public Class InventoryTests
             Assert.True(RowOf(b, "gvItemList", transferOut) >= 0)
             b.Click("btnSelect", Fields(RowNames(b, "gvItemList", "chkRow")(0), "on"))
         Next
-        Assert.Equal(transferOut, b.Text("gvList").Split({" "c, ChrW(10), ChrW(13)}, StringSplitOptions.RemoveEmptyEntries).FirstOrDefault(Function(t) t = transferOut))
+        Assert.Equal(0, RowOf(b, "gvList", transferOut))
         b.PostBack(RowLinks(b, "gvList", "lnkSerial")(RowOf(b, "gvList", managed)), "")
         b.Click("btnAddSerialNoPop", Fields(RowNames(b, "gvSerial", "chkRow")(RowOf(b, "gvSerial", serial & "<")), "on"))
         b.Click("btnPost", Fields("txtRemarks", "received"))

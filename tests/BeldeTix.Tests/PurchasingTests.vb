@@ -25,6 +25,12 @@ Public Class PurchasingTests
         Return prefix & Guid.NewGuid().ToString("N").Substring(0, 8).ToUpper()
     End Function
 
+    ''' <summary>A fixture document's number: it ends in letters, so the forms' next numbers (the last six
+    ''' characters read as a number) are not pushed on by it.</summary>
+    Private Shared Function FixtureNo(prefix As String) As String
+        Return Code(prefix) & "-FIXTR"
+    End Function
+
     ''' <summary>A new head-office user of role 1, logged in: the lines it stages are its own.</summary>
     Private Shared Function NewUserBrowser() As Browser
         Dim user = Code("p").ToLower()
@@ -136,7 +142,7 @@ Public Class PurchasingTests
 
     ''' <summary>An open purchase request of two lines; returns its number and the lines' IDs.</summary>
     Private Shared Function FixtureRequest(items As String(), qty As Double()) As String
-        Dim pr = Code("PR-")
+        Dim pr = FixtureNo("PR-")
         Db.Execute("insert into purchaserequesth (transNo, brcode, status, transDate, validUntilDate, documentDate, usercode, doctype, refNo, remarks, " &
                    "totalBeforeDiscount, discount, freight, tax, totalPaymentDue, buyer, department, currencyCode, exchangerate, dtAdded, addedByuser) " &
                    "values (@p0, '000', 'Open', now(), date_add(now(), interval 1 month), now(), 'manager', 'Item', 'REF', '', 0, 0, 0, 0, 0, '', 'ADMIN', 'PHP', 1, now(), 'manager')", pr)
@@ -151,7 +157,7 @@ Public Class PurchasingTests
 
     ''' <summary>An open purchase quotation of the vendor for lines of a purchase request.</summary>
     Private Shared Function FixtureQuotation(vendor As String, pr As String, items As String(), qty As Double(), price As Double) As String
-        Dim pq = Code("PQ-")
+        Dim pq = FixtureNo("PQ-")
         Db.Execute("insert into purchasequotationh (transNo, brcode, status, transDate, deliveryDate, documentDate, vendorcode, doctype, vendorRefNo, remarks, " &
                    "totalBeforeDiscount, discount, freight, tax, totalPaymentDue, buyer, paymentTerms, currencyCode, exchangerate, dtAdded, addedByuser) " &
                    "values (@p0, '000', 'Open', now(), now(), now(), @p1, 'Item', '', '', 0, 0, 0, 0, 0, '', @p2, 'PHP', 1, now(), 'manager')", pq, vendor, "T" & vendor)
@@ -167,7 +173,7 @@ Public Class PurchasingTests
 
     ''' <summary>An open purchase order of the vendor, with its lines on order in the main warehouse.</summary>
     Private Shared Function FixtureOrder(vendor As String, items As String(), qty As Double()) As String
-        Dim po = Code("PO-")
+        Dim po = FixtureNo("PO-")
         Db.Execute("insert into purchaseorderh (transNo, brcode, status, transDate, deliveryDate, documentDate, vendorcode, doctype, vendorRefNo, vendorContactPerson, remarks, " &
                    "totalBeforeDiscount, discount, freight, tax, totalPaymentDue, buyer, paymentTerms, currencyCode, exchangerate, PurchaseRequisition, PurchaseOrderReference, dtAdded, addedByUser) " &
                    "values (@p0, '000', 'Open', now(), now(), now(), @p1, 'Item', '', '', '', 0, 0, 0, 0, 0, '', @p2, 'PHP', 1, '', '', now(), 'manager')", po, vendor, "T" & vendor)
@@ -182,7 +188,7 @@ Public Class PurchasingTests
 
     ''' <summary>An open goods receipt PO of the vendor whose lines are in stock in the main warehouse.</summary>
     Private Shared Function FixtureReceipt(vendor As String, items As String(), qty As Double()) As String
-        Dim grpo = Code("GRPO-")
+        Dim grpo = FixtureNo("GRPO-")
         Db.Execute("insert into grpoh (transNo, brcode, status, transDate, deliveryDate, documentDate, vendorcode, doctype, vendorRefNo, vendorContactPerson, remarks, " &
                    "totalBeforeDiscount, discount, freight, tax, totalPaymentDue, buyer, paymentTerms, currencyCode, exchangerate, PurchaseRequisition, PurchaseOrderReference, " &
                    "receivingSlip, dtAdded, addedByUser) " &
@@ -529,7 +535,7 @@ Public Class PurchasingTests
         Dim vendor = NewVendor()
         Dim a = NewItem(vendor), c = NewItem(vendor)
         ' 40 and 80 sold in the last three months: 2.5 and 5 a week, 20 and 40 over 8 weeks of buffer
-        Dim so = Code("SO-")
+        Dim so = FixtureNo("SO-")
         Db.Execute("insert into salesorderh (transNo, brcode, status, documentDate, doctype, remarks, totalBeforeDiscount, totalPaymentDue, paymentTerms, currencyCode, discount, freight, tax) " &
                    "values (@p0, '000', 'Open', now(), 'Item', 'weekly sales', 0, 0, '', 'PHP', 0, 0, 0)", so)
         Db.Execute("insert into salesorderl (transNo, serno, itemcd, itemnm, qty, unitPrice, wrhse, UoMCode, currencyCode, exchangeRate, discount, lineTotalLocal, lineCurrency) " &

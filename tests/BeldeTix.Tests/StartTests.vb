@@ -83,7 +83,7 @@ Public Class StartTests
     Public Sub HomePageChartsGetTodaysDocumentsFromWebService1()
         Dim so = "SO-T" & Guid.NewGuid().ToString("N").Substring(0, 6)
         Db.Execute("insert into salesorderh (transNo, transdate, status) values (@p0, curdate(), 'Open')", so)
-        Dim expected = CInt(Db.Scalar("select count(*) from salesorderh where date(transdate) = curdate()"))
+        Dim expected = CInt(Db.Scalar("select count(*) from salesorderh where transdate = curdate()"))
         Dim b As New Browser
         b.Login("manager", "manager")
         Dim json = b.Json("WebService1.asmx/PrepareSales", "{""dbname"":""beldetix""}")
