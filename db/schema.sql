@@ -1026,7 +1026,6 @@ CREATE TABLE IF NOT EXISTS `grpoh` (
   `vendorcode` VARCHAR(255) NULL,
   `vendorRefNo` VARCHAR(255) NULL,
   `vendorContactPerson` VARCHAR(255) NULL,
-  `id` INT AS (`grpoID`) VIRTUAL,
   PRIMARY KEY (`grpoID`)
 );
 
@@ -1746,7 +1745,7 @@ CREATE TABLE IF NOT EXISTS `itemgroup` (
   `isActive` INT NULL,
   `lastModifiedByUser` VARCHAR(255) NULL,
   `shortName` VARCHAR(255) NULL,
-  `U_leadtime` DATETIME NULL,
+  `U_leadtime` DECIMAL(19,6) NULL,
   `U_orderinterval` VARCHAR(255) NULL
 );
 

@@ -46,6 +46,14 @@ Public Class FinanceTests
         Return "ctl00$MainContent$" & grid & "$ctl" & (row + 2).ToString("00") & "$" & control
     End Function
 
+    ''' <summary>The row (0 = first data row) of the grid that shows the text: the last row control named before it.</summary>
+    Private Shared Function RowOf(b As Browser, grid As String, text As String) As Integer
+        Dim at = b.Html.IndexOf(text)
+        Assert.True(at >= 0, "the grid shows " & text)
+        Dim m = Regex.Match(b.Html.Substring(0, at), "\$" & grid & "\$ctl(\d+)\$", RegexOptions.RightToLeft)
+        Return CInt(m.Groups(1).Value) - 2
+    End Function
+
     Private Shared Function Today() As String
         Return DateTime.Now.ToString("MM/dd/yyyy", Globalization.CultureInfo.InvariantCulture)
     End Function
@@ -392,7 +400,7 @@ Public Class FinanceTests
         b.Get("Financials/ExpenseTypeListForm.aspx")
         b.Click("btnNewBranch")
         b.Click("btnSave", F("txtCode", "", "txtName", "Fuel " & s))
-        Assert.NotEqual("Record Successfully Saved!", b.Text("lblMessagePopupText"))
+        Assert.Equal("Please enter a code.", b.Text("lblMessagePopupText"))
         b.Click("btnSave", F("txtCode", "EX" & s, "txtName", "Fuel " & s, "chkHold", "on"))
         Assert.Equal("Record Successfully Saved!", b.Text("lblMessagePopupText"))
         Assert.Equal(1, Convert.ToInt32(Db.Scalar("SELECT onHold FROM expensetype WHERE expCode = @p0", "EX" & s)))
@@ -406,15 +414,16 @@ Public Class FinanceTests
     ' ---------------------------------------------------------------------------------------------
 
     ''' <summary>Opens a new incoming payment for the customer and applies the payments to its two invoices.</summary>
-    Private Shared Function IncomingPaymentFor(customer As String, payment1 As String, payment2 As String) As Browser
+    Private Shared Function IncomingPaymentFor(customer As String, s As String, payment1 As String, payment2 As String) As Browser
         Dim b = LoggedIn()
         b.Get("Banking/IncomingPaymentListForm.aspx")
         b.Click("btnNewBranch")
         b.Click("btnSearchCustomer", F("txtSearchCustomer", customer))
         b.PostBack("gvCustomerList", "Select$0")
         Assert.Equal(customer, b.Text("txtCustomerCode"))
-        b.Click("btnApply", F(RowField("gvList", 0, "chkRow"), "on", RowField("gvList", 0, "txtPayment"), payment1,
-                              RowField("gvList", 1, "chkRow"), "on", RowField("gvList", 1, "txtPayment"), payment2))
+        Dim first = RowOf(b, "gvList", "ARI-" & s & "-1"), second = RowOf(b, "gvList", "ARI-" & s & "-2")
+        b.Click("btnApply", F(RowField("gvList", first, "chkRow"), "on", RowField("gvList", first, "txtPayment"), payment1,
+                              RowField("gvList", second, "chkRow"), "on", RowField("gvList", second, "txtPayment"), payment2))
         Return b
     End Function
 
@@ -422,7 +431,7 @@ Public Class FinanceTests
     Public Sub IncomingPaymentPaysInvoicesByCashAndChequeAndPrints()
         Dim s = Suffix()
         Dim customer = ArFixture(s, 1000, 500)
-        Dim b = IncomingPaymentFor(customer, "1000", "200")
+        Dim b = IncomingPaymentFor(customer, s, "1000", "200")
         Assert.Equal("1,200.00", b.Text("txtTotalAmountDue"))
         b.Click("btnSavePaymentCash", F("cboGLAccountCash", "10100", "txtPaymentCashAmount", "700"))
         b.Click("btnSavePaymentCheque", F("cboGLAccountCheque", "10300", "txtPaymentChequeDueDate", Today(), "cboPaymentChequeBank", "FB",
@@ -442,7 +451,7 @@ Public Class FinanceTests
         Assert.Contains(">" & transNo & "<", b.Html)
         b.PostBack("gvList", "Select$0")
         Assert.Equal(transNo, b.Text("txtTransNo"))
-        Assert.Contains("PrintReportForm.aspx?m=45&amp;l=", b.Html.Replace("&l=", "&amp;l="))
+        Assert.Contains("PrintReportForm.aspx?m=45&l=", b.Html)
         b.Get("Reports/rptIncomingPayment.aspx")
         Assert.EndsWith("DisplayPrintForm.aspx", b.Url)
         Assert.StartsWith("%PDF", b.Html)
@@ -452,7 +461,7 @@ Public Class FinanceTests
     Public Sub IncomingPaymentMustMatchTheAmountDueAndCanBeCancelled()
         Dim s = Suffix()
         Dim customer = ArFixture(s, 800, 100)
-        Dim b = IncomingPaymentFor(customer, "800", "100")
+        Dim b = IncomingPaymentFor(customer, s, "800", "100")
         b.Click("btnSavePaymentCash", F("cboGLAccountCash", "10100", "txtPaymentCashAmount", "850"))
         b.Click("btnPost")
         Assert.Contains("Total amount due and Total payment is not equal.", Alerts(b))
@@ -462,6 +471,9 @@ Public Class FinanceTests
         Dim transNo = b.Text("txtTransNo")
         Assert.Equal(0D, Num(Db.Scalar("SELECT amountBalance FROM invoiceh WHERE transNo = @p0", "ARI-" & s & "-1")))
 
+        b.Get("Banking/IncomingPaymentListForm.aspx")
+        b.Click("btnSearch", F("txtSearch", transNo))
+        b.PostBack("gvList", "Select$0")
         b.Click("btnCancel")
         Assert.Contains("Cancelled Successfully", Alerts(b))
         Assert.Equal("Cancelled", Db.Scalar("SELECT status FROM incomingpaymenth WHERE transNo = @p0", transNo))
@@ -479,7 +491,8 @@ Public Class FinanceTests
         b.Click("btnSearchCustomer", F("txtSearchCustomer", "Vendor " & s))
         b.PostBack("gvCustomerList", "Select$0")
         Assert.Equal(vendor, b.Text("txtCustomerCode"))
-        b.Click("btnApply", F(RowField("gvList", 0, "chkRow"), "on", RowField("gvList", 1, "chkRow"), "on", RowField("gvList", 1, "txtPayment"), "100"))
+        Dim second = RowOf(b, "gvList", "API-" & s & "-2")
+        b.Click("btnApply", F(RowField("gvList", 1 - second, "chkRow"), "on", RowField("gvList", second, "chkRow"), "on", RowField("gvList", second, "txtPayment"), "100"))
         Assert.Equal("900.00", b.Text("txtTotalAmountDue"))
         b.Click("cboPaymentChequeBank", F("cboPaymentChequeBank", "FB"))
         b.Click("cboPaymentChequeBankBranch", F("cboPaymentChequeBankBranch", "Main"))
@@ -530,8 +543,7 @@ Public Class FinanceTests
         b.Get("Banking/DepositListForm.aspx")
         b.Click("btnNewBranch")
         b.Click("btnFilter", F("cboCustomer", customer))
-        Assert.Contains("CH" & s, b.Html)
-        b.Click("btnApply", F(RowField("gvList", 0, "chkRow"), "on"))
+        b.Click("btnApply", F(RowField("gvList", RowOf(b, "gvList", "<td>CH" & s & "</td>"), "chkRow"), "on"))
         Assert.Equal("400.00", b.Text("txtTotalAmount"))
         Dim header = F("txtDocumentDate", Today(), "cboBank", "FB", "txtBranch", "Main", "txtAccountNo", "001-000111-1",
                        "txtGLAccount", "10200", "txtBankReferrence", "", "txtPayer", "Cashier")
@@ -562,7 +574,7 @@ Public Class FinanceTests
         Dim b = LoggedIn()
         b.Get("Banking/ChequeCancellationForm.aspx")
         b.Click("btnFilter", F("txtChequeNo", "CH" & s))
-        Assert.Contains("Customer " & s, b.Html)
+        Assert.Contains("<td>CH" & s & "</td>", b.Html)
         b.PostBack("gvList", "Select$0")
         Assert.EndsWith("ChequeCancellForm.aspx", b.Url)
         Assert.Equal("AC" & s, b.Text("txtAccountNo"))
@@ -576,7 +588,7 @@ Public Class FinanceTests
 
         b.Get("Banking/ChequeCancellationForm.aspx")
         b.Click("btnFilter", F("txtChequeNo", "CH" & s))
-        Assert.DoesNotContain("Customer " & s, b.Html)
+        Assert.DoesNotContain("<td>CH" & s & "</td>", b.Html)
     End Sub
 
     ' ---------------------------------------------------------------------------------------------
@@ -594,8 +606,9 @@ Public Class FinanceTests
         b.Click("btnRecon")
         Assert.Contains("Banking/Reconciliation.aspx?t=c", b.Url)
         Assert.Contains("ARI-" & s & "-2", b.Html)
-        b.Click("btnModify", F(RowField("gvList", 0, "chkRow"), "on"))
-        b.Click("btnReconcile", F(RowField("gvList", 0, "txtAmountPaid"), "1000"))
+        Dim row = RowOf(b, "gvList", "ARI-" & s & "-1")
+        b.Click("btnModify", F(RowField("gvList", row, "chkRow"), "on"))
+        b.Click("btnReconcile", F(RowField("gvList", row, "txtAmountPaid"), "1000"))
         Assert.Contains("Reconciliation Successful!", Alerts(b))
         Assert.Equal("Paid", Db.Scalar("SELECT status FROM invoiceh WHERE transNo = @p0", "ARI-" & s & "-1"))
         Assert.Equal(0D, Num(Db.Scalar("SELECT amountBalance FROM invoiceschedule WHERE transNo = @p0", "ARI-" & s & "-1")))
@@ -613,8 +626,9 @@ Public Class FinanceTests
         b.PostBack("gvList", "Select$0")
         b.Click("btnRecon")
         Assert.Contains("Banking/Reconciliation.aspx?t=v", b.Url)
-        b.Click("btnModify", F(RowField("gvList", 0, "chkRow"), "on"))
-        b.Click("btnReconcile", F(RowField("gvList", 0, "txtAmountPaid"), "150"))
+        Dim row = RowOf(b, "gvList", "API-" & s & "-1")
+        b.Click("btnModify", F(RowField("gvList", row, "chkRow"), "on"))
+        b.Click("btnReconcile", F(RowField("gvList", row, "txtAmountPaid"), "150"))
         Dim bill = Db.Table("SELECT amountBalance, amountpaid, status FROM apinvoiceh WHERE transNo = @p0", "API-" & s & "-1")
         Assert.Equal(350D, Num(bill.Rows(0)("amountBalance")))
         Assert.Equal(150D, Num(bill.Rows(0)("amountpaid")))

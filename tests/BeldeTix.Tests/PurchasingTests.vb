@@ -204,6 +204,13 @@ Public Class PurchasingTests
     End Function
 
     ''' <summary>Picks the vendor in a document form's vendor search pop-up.</summary>
+    ''' <summary>The document's entry in the Print dropdown, when the module has a print layout.</summary>
+    Private Shared Sub AssertPrintLink(b As Browser, moduleID As Integer, transNo As String)
+        Dim layout = Db.Scalar("select min(layoutID) from rptlout where moduleID=@p0 and docType='I' and isActive=1", moduleID.ToString())
+        If layout Is Nothing OrElse IsDBNull(layout) Then Return
+        Assert.Contains("../Reports/PrintReportForm.aspx?m=" & moduleID & "&l=" & layout.ToString() & "&t=" & transNo, b.Html)
+    End Sub
+
     Private Shared Sub PickVendor(b As Browser, searchBox As String, searchButton As String, grid As String, vendor As String)
         b.Click(searchButton, Fields(searchBox, "Vendor " & vendor))
         SelectRow(b, grid, vendor)
@@ -409,8 +416,7 @@ Public Class PurchasingTests
 
         b.Get("Purchasing/PurchaseOrderListForm.aspx")
         SelectRow(b, "gvList", po)
-        Dim layout = Db.Scalar("select layoutID from rptlout where moduleID='23' and docType='I' and isActive=1 limit 1")
-        If layout IsNot Nothing Then Assert.Contains("../Reports/PrintReportForm.aspx?m=23&l=" & layout.ToString() & "&t=" & po, b.Html)
+        AssertPrintLink(b, 23, po)
         b.Click("btnClose")
         Assert.Equal("Closed", Db.Scalar("select status from purchaseorderh where transNo=@p0", po))
         Assert.Equal(0D, CDec(Db.Scalar("select onOrder from itembranch where itemcode=@p0 and warehouse='WHSEMAIN'", c)))
@@ -453,6 +459,7 @@ Public Class PurchasingTests
         b.Click("btnPost")
         Dim grpo = b.Text("txtTransNo")
         Assert.Matches("^GRPO-000-\d{6}$", grpo)
+        AssertPrintLink(b, 24, grpo)
         Assert.Equal(4D, OnHand(a))
         Assert.Equal(3D, OnHand(c))
         Assert.Equal(0D, CDec(Db.Scalar("select openQty from purchaseorderl where transno=@p0 and itemcd=@p1", po, a)))
@@ -511,6 +518,7 @@ Public Class PurchasingTests
         b.Click("btnPost")
         Dim ret = b.Text("txtTransNo")
         Assert.Matches("^GRET-000-\d{6}$", ret)
+        AssertPrintLink(b, 25, ret)
         Assert.Equal(3D, OnHand(a))
         Assert.Equal(6D, OnHand(c))
         Assert.Equal(2L, CLng(Db.Scalar("select count(*) from goodsreturnl where transno=@p0 and basedTransNo=@p1", ret, grpo)))
