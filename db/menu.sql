@@ -52,7 +52,7 @@ INSERT INTO menu (menuID, parentMenuID, title, Description, url, CssFont, OrderN
 (31, 4, 'Transfer Out', 'Transfer Out', '/QPortal/Inventory/TransferOutListForm.aspx', NULL, 4, 1, 'trout'),
 (28, 4, 'Transfer In', 'Transfer In', '/QPortal/Inventory/TransferInListForm.aspx', NULL, 5, 1, 'trinh'),
 (37, 4, 'Inventory Count', 'Inventory Count', '/QPortal/Inventory/InventoryCountListForm.aspx', NULL, 6, 1, NULL),
-(38, 4, 'Barcode Printing Setup', 'Barcode Printing Setup', '/QPortal/Inventory/ItemForBarcodeListForm.aspx', NULL, 7, 1, NULL),
+(38, 4, 'Barcode Printing Setup', 'Barcode Printing Setup', '/QPortal/Maintenance/ItemForBarcodeListForm.aspx', NULL, 7, 1, NULL),
 (41, 5, 'Bill of Materials', 'Bill of Materials', '/QPortal/Production/BillOfMaterialsListForm.aspx', NULL, 1, 1, NULL),
 (42, 5, 'Production Order', 'Production Order', '/QPortal/Production/ProductionOrderListForm.aspx', NULL, 2, 1, NULL),
 (43, 5, 'Issue for Production', 'Issue for Production', '/QPortal/Production/IssueRawMaterialsListForm.aspx', NULL, 3, 1, NULL),

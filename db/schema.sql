@@ -2177,8 +2177,8 @@ CREATE TABLE IF NOT EXISTS `contracttemplate` (
   `dtLastModified` DATETIME NULL,
   `Duration` VARCHAR(255) NULL,
   `FriEnabled` VARCHAR(255) NULL,
-  `FriEnd` VARCHAR(255) NULL,
-  `FriStart` VARCHAR(255) NULL,
+  `FriEnd` TIME NULL,
+  `FriStart` TIME NULL,
   `InclHldays` VARCHAR(255) NULL,
   `InclParts` VARCHAR(255) NULL,
   `InclTravel` VARCHAR(255) NULL,
@@ -2186,8 +2186,8 @@ CREATE TABLE IF NOT EXISTS `contracttemplate` (
   `isActive` INT NULL,
   `lastModifiedByUser` VARCHAR(255) NULL,
   `MonEnabled` VARCHAR(255) NULL,
-  `MonEnd` VARCHAR(255) NULL,
-  `MonStart` VARCHAR(255) NULL,
+  `MonEnd` TIME NULL,
+  `MonStart` TIME NULL,
   `Remark` TEXT NULL,
   `RemindUnit` VARCHAR(255) NULL,
   `RemindVal` VARCHAR(255) NULL,
@@ -2195,21 +2195,21 @@ CREATE TABLE IF NOT EXISTS `contracttemplate` (
   `ResponsUnt` VARCHAR(255) NULL,
   `ResponsVal` VARCHAR(255) NULL,
   `SatEnabled` VARCHAR(255) NULL,
-  `SatEnd` VARCHAR(255) NULL,
-  `SatStart` VARCHAR(255) NULL,
+  `SatEnd` TIME NULL,
+  `SatStart` TIME NULL,
   `SunEnabled` VARCHAR(255) NULL,
-  `SunEnd` VARCHAR(255) NULL,
-  `SunStrart` VARCHAR(255) NULL,
+  `SunEnd` TIME NULL,
+  `SunStrart` TIME NULL,
   `ThuEnabled` VARCHAR(255) NULL,
-  `ThuEnd` VARCHAR(255) NULL,
-  `ThuStart` VARCHAR(255) NULL,
+  `ThuEnd` TIME NULL,
+  `ThuStart` TIME NULL,
   `TmpltName` VARCHAR(255) NULL,
   `TueEnabled` VARCHAR(255) NULL,
-  `TueEnd` VARCHAR(255) NULL,
-  `TueStart` VARCHAR(255) NULL,
+  `TueEnd` TIME NULL,
+  `TueStart` TIME NULL,
   `WedEnabled` VARCHAR(255) NULL,
-  `WedEnd` VARCHAR(255) NULL,
-  `WedStart` VARCHAR(255) NULL
+  `WedEnd` TIME NULL,
+  `WedStart` TIME NULL
 );
 
 CREATE TABLE IF NOT EXISTS `gissueh` (
@@ -2477,6 +2477,7 @@ CREATE TABLE IF NOT EXISTS `incomingpaymenth` (
 
 CREATE TABLE IF NOT EXISTS `invcount` (
   `brcode` VARCHAR(255) NULL,
+  `countType` INT NULL DEFAULT 0,
   `remarks` TEXT NULL,
   `status` VARCHAR(255) NULL,
   `transDate` DATETIME NULL,
@@ -2740,7 +2741,6 @@ CREATE TABLE IF NOT EXISTS `othertenders` (
   `glAccount` VARCHAR(255) NULL,
   `isCreditCard` INT NULL,
   `tenderName` VARCHAR(255) NULL,
-  `tenderType` VARCHAR(255) NULL,
   PRIMARY KEY (`tenderID`)
 );
 
@@ -3182,7 +3182,7 @@ CREATE TABLE IF NOT EXISTS `ctr1` (
   `ItemGroup` VARCHAR(255) NULL,
   `itemName` VARCHAR(255) NULL,
   `ItmGrpName` VARCHAR(255) NULL,
-  `line` VARCHAR(255) NULL,
+  `line` INT NULL,
   `manufSN` VARCHAR(255) NULL,
   `StartDate` DATETIME NULL,
   `termDate` DATETIME NULL

@@ -30,6 +30,10 @@ WHERE NOT EXISTS (SELECT 1 FROM currencies WHERE currencyCode = 'PHP');
 
 INSERT IGNORE INTO roles (roleID, roleName, isActive, dtAdded, addedByUser)
 VALUES (1, 'Administrator', 1, now(), 'manager');
+-- the roles the service pages pick people by: technicians (roles 2 and 7, TeamForm) and drivers (role 16,
+-- ServiceIteneraryForm and PlateNoForm)
+INSERT IGNORE INTO roles (roleID, roleName, isActive, dtAdded, addedByUser)
+VALUES (2, 'Technician', 1, now(), 'manager'), (7, 'Senior Technician', 1, now(), 'manager'), (16, 'Driver', 1, now(), 'manager');
 
 INSERT INTO users (usercd, usernm, pswrd, brcode, departmentCode, roleID, admin, inactive, defaultWarehouse)
 SELECT 'manager', 'Manager', aes_encrypt('manager', 'YOUR_ENCRYPTION_KEY'), '000', 'ADMIN', 1, 1, 0, 'WHSEMAIN' FROM DUAL
@@ -46,9 +50,9 @@ SELECT '{0:###,##0.00}', '{0:###,##0.00}', '{0:###,##0.00}', 'N', 'N', 'N',
     'N', '0', 'N', 'N', 'N' FROM DUAL
 WHERE NOT EXISTS (SELECT 1 FROM generalsettings);
 
--- DimensionForm and the document forms find the dimensions by these names; all start inactive
+-- DimensionForm and the document forms find the dimensions by these names; Dimension 1, whose box DimensionForm keeps disabled, starts active
 INSERT IGNORE INTO dimension (dimcode, dimName, DimDesc, dimActive) VALUES
-(1, 'Dimension 1', 'Dimension 1', 0),
+(1, 'Dimension 1', 'Dimension 1', 1),
 (2, 'Dimension 2', 'Dimension 2', 0),
 (3, 'Dimension 3', 'Dimension 3', 0),
 (4, 'Dimension 4', 'Dimension 4', 0),
@@ -146,3 +150,13 @@ INSERT INTO bankhouse (bankCode, branch, account, isActive)
 SELECT z.* FROM (SELECT 'FB' AS bankCode, 'Main' AS branch, '001-000111-1' AS account, 1 AS isActive UNION ALL
     SELECT 'SB', 'Main', '002-000222-2', 1) z
 WHERE NOT EXISTS (SELECT 1 FROM bankhouse h WHERE h.bankCode = z.bankCode AND h.branch = z.branch);
+
+-- the problem types and service call types a service call picks from (ServiceCallForm)
+INSERT INTO problemtype (prblmTypID, name, isactive)
+SELECT z.* FROM (SELECT 1 AS prblmTypID, 'Hardware' AS name, 1 AS isactive UNION ALL
+    SELECT 2, 'Software', 1 UNION ALL SELECT 3, 'Preventive Maintenance', 1) z
+WHERE NOT EXISTS (SELECT 1 FROM problemtype p WHERE p.prblmTypID = z.prblmTypID);
+INSERT INTO servicecalltype (servcallTypID, Name, isActive)
+SELECT z.* FROM (SELECT 1 AS servcallTypID, 'Repair' AS Name, 1 AS isActive UNION ALL
+    SELECT 2, 'Installation', 1 UNION ALL SELECT 3, 'Inspection', 1) z
+WHERE NOT EXISTS (SELECT 1 FROM servicecalltype t WHERE t.servcallTypID = z.servcallTypID);

@@ -543,7 +543,7 @@ Public Class BillOfMaterialsForm
             btnAddNew.Visible = False
 
             ShowPopupMessage("Record Successfully Saved!", "Saved!")
-            Response.Redirect("BillOfMaterialsForm.aspx")
+            Response.Redirect("BillofMaterialsForm.aspx")
         End If
     End Sub
 

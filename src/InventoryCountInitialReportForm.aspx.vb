@@ -180,6 +180,9 @@ Public Class InventoryCountInitialReportForm
                 Dim tempgv As New GridView
                 tempgv.DataSource = dt1
                 tempgv.DataBind()
+                ' Export finds the grid on the page by this ID; it joins the page only then.
+                tempgv.ID = "tempgv"
+                If IsPostBack Then Page.Controls.Add(tempgv)
                 btnExport.Enabled = True
             Else
                 btnExport.Enabled = False
@@ -285,6 +288,9 @@ Public Class InventoryCountInitialReportForm
                 Dim tempgv As New GridView
                 tempgv.DataSource = dt1
                 tempgv.DataBind()
+                ' Export finds the grid on the page by this ID; it joins the page only then.
+                tempgv.ID = "tempgv"
+                If IsPostBack Then Page.Controls.Add(tempgv)
                 btnExport.Enabled = True
             Else
                 btnExport.Enabled = False
@@ -511,9 +517,15 @@ Public Class InventoryCountInitialReportForm
         Response.Redirect("InventoryCountForm.aspx")
     End Sub
 
+    ''' <summary>The exported grid is rendered outside the page's form.</summary>
+    Public Overrides Sub VerifyRenderingInServerForm(control As System.Web.UI.Control)
+    End Sub
+
     Private Sub btnExport_Click(sender As Object, e As EventArgs) Handles btnExport.Click
         Dim objUtilities As New Utilities
 
+        ' The grid is built again: it is not kept across the postback.
+        PopulateList()
         ' The file name uses Session("brcode"), not the branch being counted.
         objUtilities.ExportToExcel(Page.FindControl("tempgv"), "IVC_" & Now.ToShortDateString & "_" & Session("brcode") & ".xls", "Inventory Count Initial Report")
         objUtilities = Nothing

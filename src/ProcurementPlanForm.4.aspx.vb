@@ -215,13 +215,13 @@ Partial Public Class ProcurementPlanForm
         Dim dbHandler As New BasePage
 
         ' Only header columns are set. The line join does not change which plan is closed, which
-        ' is picked by transNo alone.
+        ' is picked by its number: the transNo of a posted plan or the draftNo of a draft.
         sSql = "Update Procurementh h Left Join Procurementl l on h.transNo = l.transNo " &
                 "SET    h.`status` = 'Closed', " &
                 "   h.`dtClosed` = now(), " &
                 "   h.`closedByUser` = '" & MySql.Data.MySqlClient.MySqlHelper.EscapeString(Convert.ToString(Session("usercd"))) & "', " &
                 "   h.`closedFromModule` = 'Purchase Order' " &
-                "Where h.transNo='" & MySql.Data.MySqlClient.MySqlHelper.EscapeString(Trim(txtTransNo.Text)) & "' "
+                "Where (h.transNo='" & MySql.Data.MySqlClient.MySqlHelper.EscapeString(Trim(txtTransNo.Text)) & "' or h.draftNo='" & MySql.Data.MySqlClient.MySqlHelper.EscapeString(Trim(txtTransNo.Text)) & "') "
         ' The redirect follows the update, because Response.Redirect ends the response and nothing
         ' after it runs.
         dbHandler.RunSQL(sSql, Session("dbName"))

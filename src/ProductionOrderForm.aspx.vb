@@ -160,7 +160,7 @@ Public Class ProductionOrderForm
 
             txtTransNo.Text = GenerateNewTransNo()
 
-            cboStatus.SelectedValue = "0"
+            cboStatus.SelectedIndex = 0
             cboStatus.Enabled = False
 
             If Session("txtProductNo") <> "" Then
@@ -767,8 +767,8 @@ Public Class ProductionOrderForm
                 & " '0', " _
                 & " '" & CDbl(txtAvailableQty.Text) & "', " _
                 & " '" & Replace(Trim(txtUoM.Text), "'", "''") & "', " _
-                & " '" & Replace(Trim(mIsActive), "'", "''") & "', " _
                 & " 'Manual', " _
+                & " '" & Replace(Trim(txtWareHouse.Text), "'", "''") & "', " _
                 & " '1', " _
                 & " now(), " _
                 & " '" & Session("usercd") & "' " _

@@ -314,7 +314,7 @@ Public Class PurchaseOrderReportForm
         Session("cboDocType") = Me.cboDocType.Text
         ' Registered as a client script, so the window opens only when this postback response
         ' loads in the browser.
-        ScriptManager.RegisterClientScriptBlock(Me.Page, GetType(Page), "Popup", "window.open('../ReportPO.aspx','_blank')", True)
+        ScriptManager.RegisterClientScriptBlock(Me.Page, GetType(Page), "Popup", "window.open('../Reports/ReportPO.aspx','_blank')", True)
     End Sub
 
 End Class

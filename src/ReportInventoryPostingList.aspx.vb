@@ -251,7 +251,7 @@ Public Class ReportInventoryPostingList
         Session("ItemCode") = lblitemCode.Text
         ' The filters are stored in Session before the new window opens, so it sees the values
         ' from the latest print click.
-        ScriptManager.RegisterClientScriptBlock(Page, GetType(Page), "Popup", "window.open('../ReportPO.aspx','_blank')", True)
+        ScriptManager.RegisterClientScriptBlock(Page, GetType(Page), "Popup", "window.open('../Reports/InventoryReportPosting.aspx','_blank')", True)
     End Sub
 
     Protected Sub gvItemList_SelectedIndexChanged(sender As Object, e As EventArgs)

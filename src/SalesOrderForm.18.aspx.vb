@@ -134,7 +134,7 @@ Partial Public Class SalesOrderForm
                 & " '" & EscapeSqlText(r("lineTotalForeign")) & "', " _
                 & " 'SQ', " _
                 & " '" & Replace(Replace(transno, "\", "\\"), "'", "''") & "', " _
-                & " '" & EscapeSqlText(r("dellID")) & "', " _
+                & " '" & EscapeSqlText(r("sqlID")) & "', " _
                 & " '" & EscapeSqlText(r("bomID")) & "', " _
                 & " '" & EscapeSqlText(r("bomClass")) & "', " _
                 & " '" & EscapeSqlText(r("vatinc")) & "', " _

@@ -734,7 +734,7 @@ Partial Public Class ServiceContractForm
                     oServiceCallTable = oList.GetSQLQuery(mSQL, Session("dbName"))
 
                     For Each mRow In oServiceCallTable.Rows
-                        Session("ContractID") = mRow("ContractID")
+                        Session("ContractID") = CStr(mRow("ContractID"))
                     Next
                 End If
                 ' A brand-new contract has no bound lines yet, because lines can only be added in

@@ -703,6 +703,7 @@ Public Class ServicesForm
         Session("rtncustSimcard") = Trim(lblSimCard.Text)
 
     End Sub
+#If False Then ' a second copy of this member; the build keeps the fuller one
     <WebMethod(EnableSession:=True)> _
     Public Shared Function SaveSessionWeb(txtRtnCode As String, _
                                        txtRtnDescription As String, _
@@ -737,6 +738,7 @@ Public Class ServicesForm
 
         Return "Saved"
     End Function
+#End If
     <WebMethod(EnableSession:=True)> _
    Public Shared Function SaveSessionWeb(txtRtnCode As String, _
                                   txtRtnDescription As String, _

@@ -21,7 +21,7 @@
                         <asp:TemplateField HeaderText=""><ItemTemplate></ItemTemplate></asp:TemplateField>
                         <asp:BoundField DataField="months" HeaderText="Month" />
                         <asp:BoundField DataField="days" HeaderText="Days" />
-                        <asp:BoundField DataField="percentage" HeaderText="Percentage" />
+                        <asp:BoundField DataField="percentage" HeaderText="Percentage" DataFormatString="{0:0.00}" />
                     </Columns>
                 </asp:GridView>
             </td>

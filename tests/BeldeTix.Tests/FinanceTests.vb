@@ -62,13 +62,23 @@ Public Class FinanceTests
         Return Convert.ToDecimal(value)
     End Function
 
+    ''' <summary>Fixture document numbers end in letters, so that the forms' next numbers (the highest six
+    ''' trailing digits plus one) are left alone.</summary>
+    Private Shared Function ArNo(s As String, i As Integer) As String
+        Return "ARI-" & s & "-" & i & "X00000"
+    End Function
+
+    Private Shared Function ApNo(s As String, i As Integer) As String
+        Return "API-" & s & "-" & i & "X00000"
+    End Function
+
     ''' <summary>A customer with two open A/R invoices (one installment each), as the A/R invoice form leaves them.</summary>
     Private Shared Function ArFixture(s As String, amount1 As Decimal, amount2 As Decimal) As String
         Dim code = "FC" & s
         Db.Execute("INSERT INTO customer (code, customerName, isActive, currencyCode) VALUES (@p0, @p1, 1, 'PHP')", code, "Customer " & s)
         Dim i = 1
         For Each amount In {amount1, amount2}
-            Dim transNo = "ARI-" & s & "-" & i
+            Dim transNo = ArNo(s, i)
             Db.Execute("INSERT INTO invoiceh (transNo, brcode, customercode, transDate, documentDate, totalPaymentDue, amountBalance, amountPaid, status, invType, currencyCode) " &
                        "VALUES (@p0, '000', @p1, curdate(), curdate(), @p2, @p2, 0, 'Open', 'A/R Invoice', 'PHP')", transNo, code, amount)
             Db.Execute("INSERT INTO invoiceschedule (transNo, sched, invType, customercode, brcode, transDate, duedate, amountDue, amountBalance, amountPaid, dtAdded) " &
@@ -84,7 +94,7 @@ Public Class FinanceTests
         Db.Execute("INSERT INTO vendor (code, vendorname, isActive, currencyCode) VALUES (@p0, @p1, 1, 'PHP')", code, "Vendor " & s)
         Dim i = 1
         For Each amount In {amount1, amount2}
-            Dim transNo = "API-" & s & "-" & i
+            Dim transNo = ApNo(s, i)
             Db.Execute("INSERT INTO apinvoiceh (transNo, brcode, vendorcode, transDate, documentDate, totalPaymentDue, amountBalance, amountpaid, status, invType, currencyCode) " &
                        "VALUES (@p0, '000', @p1, curdate(), curdate(), @p2, @p2, 0, 'Open', 'A/P Invoice', 'PHP')", transNo, code, amount)
             Db.Execute("INSERT INTO apinvoiceschedule (transNo, sched, invType, vendorcode, brcode, transDate, duedate, amountDue, amountBalance, amountpaid, dtAdded) " &
@@ -96,7 +106,7 @@ Public Class FinanceTests
 
     ''' <summary>A posted incoming payment of an A/R invoice by one cheque, as IncomingPaymentForm posts it.</summary>
     Private Shared Sub ChequePaymentFixture(s As String, customer As String, invoice As String, amount As Decimal)
-        Dim payment = "FIP-" & s
+        Dim payment = "FIP-" & s & "X00000"
         Db.Execute("INSERT INTO incomingpaymenth (transNo, status, brcode, docType, customercode, documentDate, transdate, incomingStat, invoiceTransNo, amntdue, amntpaid, remarks) " &
                    "VALUES (@p0, 'Closed', '000', 'Customer', @p1, curdate(), curdate(), 'Posted', '', @p2, @p2, '')", payment, customer, amount)
         Db.Execute("INSERT INTO incomingpaymentl (transno, brcode, addedbyuser, paytype, payamnt, dtCheck, bankCode, bankname, bankBranch, accountNo, chequeNo, glAccount) " &
@@ -270,8 +280,9 @@ Public Class FinanceTests
         b.Click("btnPost", F("txtName", "Service " & s))
         Assert.Equal("Service " & s, Db.Scalar("SELECT prcName FROM costcenter WHERE prcCode = @p0", "CC" & s))
 
-        b.Click("btnAddNew")
-        b.Click("btnPost", F("txtPrcCode", "CC" & s, "txtName", "Again"))
+        b.Get("Financials/CostCenterListForm.aspx")
+        b.Click("btnNew")
+        b.Click("btnPost", F("txtPrcCode", "CC" & s, "txtName", "Again", "cboDimension", "1"))
         Assert.Contains("Code already exists.", Alerts(b))
     End Sub
 
@@ -415,13 +426,15 @@ Public Class FinanceTests
 
     ''' <summary>Opens a new incoming payment for the customer and applies the payments to its two invoices.</summary>
     Private Shared Function IncomingPaymentFor(customer As String, s As String, payment1 As String, payment2 As String) As Browser
+        ' Payment lines not yet posted wait under the user's code: a test stopped half-way leaves none behind.
+        Db.Execute("DELETE FROM incomingpaymentl WHERE transno = 'manager' AND addedbyuser = 'manager'")
         Dim b = LoggedIn()
         b.Get("Banking/IncomingPaymentListForm.aspx")
         b.Click("btnNewBranch")
         b.Click("btnSearchCustomer", F("txtSearchCustomer", customer))
         b.PostBack("gvCustomerList", "Select$0")
         Assert.Equal(customer, b.Text("txtCustomerCode"))
-        Dim first = RowOf(b, "gvList", "ARI-" & s & "-1"), second = RowOf(b, "gvList", "ARI-" & s & "-2")
+        Dim first = RowOf(b, "gvList", ArNo(s, 1)), second = RowOf(b, "gvList", ArNo(s, 2))
         b.Click("btnApply", F(RowField("gvList", first, "chkRow"), "on", RowField("gvList", first, "txtPayment"), payment1,
                               RowField("gvList", second, "chkRow"), "on", RowField("gvList", second, "txtPayment"), payment2))
         Return b
@@ -441,9 +454,9 @@ Public Class FinanceTests
         Assert.Contains("Record Successfully Saved!", Alerts(b))
         Dim transNo = b.Text("txtTransNo")
         Assert.Matches("^InPay-000-\d{6}$", transNo)
-        Assert.Equal(0D, Num(Db.Scalar("SELECT amountBalance FROM invoiceh WHERE transNo = @p0", "ARI-" & s & "-1")))
-        Assert.Equal("Closed", Db.Scalar("SELECT status FROM invoiceh WHERE transNo = @p0", "ARI-" & s & "-1"))
-        Assert.Equal(300D, Num(Db.Scalar("SELECT amountBalance FROM invoiceh WHERE transNo = @p0", "ARI-" & s & "-2")))
+        Assert.Equal(0D, Num(Db.Scalar("SELECT amountBalance FROM invoiceh WHERE transNo = @p0", ArNo(s, 1))))
+        Assert.Equal("Closed", Db.Scalar("SELECT status FROM invoiceh WHERE transNo = @p0", ArNo(s, 1)))
+        Assert.Equal(300D, Num(Db.Scalar("SELECT amountBalance FROM invoiceh WHERE transNo = @p0", ArNo(s, 2))))
         Assert.Equal(2L, Convert.ToInt64(Db.Scalar("SELECT count(*) FROM incomingpaymentl WHERE transno = @p0 AND isDeposit = 0", transNo)))
 
         b.Get("Banking/IncomingPaymentListForm.aspx")
@@ -458,6 +471,34 @@ Public Class FinanceTests
     End Sub
 
     <Fact>
+    Public Sub IncomingPaymentTakesCardBankTransferAndOtherTender()
+        Dim s = Suffix()
+        Dim customer = ArFixture(s, 300, 600)
+        Db.Execute("INSERT INTO othertenders (tenderName, glAccount, isCreditCard) VALUES (@p0, '11500', 1)", "Card " & s)
+        Db.Execute("INSERT INTO othertenders (tenderName, glAccount, isCreditCard) VALUES (@p0, '60000', 0)", "Voucher " & s)
+        Dim card = CStr(Db.Scalar("SELECT tenderID FROM othertenders WHERE tenderName = @p0", "Card " & s))
+        Dim voucher = CStr(Db.Scalar("SELECT tenderID FROM othertenders WHERE tenderName = @p0", "Voucher " & s))
+        Dim b = IncomingPaymentFor(customer, s, "300", "600")
+        b.Click("cboCreditCardType", F("cboCreditCardType", card))
+        Assert.Equal("11500", b.Text("txtGLCreditCard"))
+        b.Click("btnSavePaymentCreditCard", F("txtPaymentCreditCardAmountDue", "300"))
+        b.Click("btnSavePaymentBankTransfer", F("cboGLAccountBankTransfer", "10200", "txtPaymentTransferDate", Today(), "txtPaymentBankTransferReference", "", "txtPaymentBankTransferAmount", "500"))
+        Assert.Contains("Please enter a bank transfer reference.", b.Html)
+        b.Click("btnSavePaymentBankTransfer", F("cboGLAccountBankTransfer", "10200", "txtPaymentTransferDate", Today(), "txtPaymentBankTransferReference", "BT" & s, "txtPaymentBankTransferAmount", "500"))
+        b.Click("cboTenderType", F("cboTenderType", voucher))
+        Assert.Equal("60000", b.Text("txtGLAccount"))
+        b.Click("btnSavePaymentOthers", F("txtPaymentOthersAmount", "100"))
+        Assert.Equal("900.00", b.Text("txtDownPayment"))
+        b.Click("btnPost")
+        Dim lines = Db.Table("SELECT paytype, glAccount, payamnt, bankTransferReference FROM incomingpaymentl WHERE transno = @p0 ORDER BY ip1ID", b.Text("txtTransNo"))
+        Assert.Equal(3, lines.Rows.Count)
+        Assert.Equal("11500", lines.Rows(0)("glAccount"))
+        Assert.Equal("BT" & s, lines.Rows(1)("bankTransferReference"))
+        Assert.Equal("60000", lines.Rows(2)("glAccount"))
+        Assert.Equal("Closed", Db.Scalar("SELECT status FROM invoiceh WHERE transNo = @p0", ArNo(s, 2)))
+    End Sub
+
+    <Fact>
     Public Sub IncomingPaymentMustMatchTheAmountDueAndCanBeCancelled()
         Dim s = Suffix()
         Dim customer = ArFixture(s, 800, 100)
@@ -469,7 +510,7 @@ Public Class FinanceTests
         b.Click("btnSavePaymentCash", F("cboGLAccountCash", "10100", "txtPaymentCashAmount", "900"))
         b.Click("btnPost")
         Dim transNo = b.Text("txtTransNo")
-        Assert.Equal(0D, Num(Db.Scalar("SELECT amountBalance FROM invoiceh WHERE transNo = @p0", "ARI-" & s & "-1")))
+        Assert.Equal(0D, Num(Db.Scalar("SELECT amountBalance FROM invoiceh WHERE transNo = @p0", ArNo(s, 1))))
 
         b.Get("Banking/IncomingPaymentListForm.aspx")
         b.Click("btnSearch", F("txtSearch", transNo))
@@ -477,21 +518,22 @@ Public Class FinanceTests
         b.Click("btnCancel")
         Assert.Contains("Cancelled Successfully", Alerts(b))
         Assert.Equal("Cancelled", Db.Scalar("SELECT status FROM incomingpaymenth WHERE transNo = @p0", transNo))
-        Assert.Equal(800D, Num(Db.Scalar("SELECT amountBalance FROM invoiceh WHERE transNo = @p0", "ARI-" & s & "-1")))
-        Assert.Equal("Open", Db.Scalar("SELECT status FROM invoiceh WHERE transNo = @p0", "ARI-" & s & "-1"))
+        Assert.Equal(800D, Num(Db.Scalar("SELECT amountBalance FROM invoiceh WHERE transNo = @p0", ArNo(s, 1))))
+        Assert.Equal("Open", Db.Scalar("SELECT status FROM invoiceh WHERE transNo = @p0", ArNo(s, 1)))
     End Sub
 
     <Fact>
     Public Sub OutgoingPaymentPaysBillsByChequeFromABankBranch()
         Dim s = Suffix()
         Dim vendor = ApFixture(s, 800, 300)
+        Db.Execute("DELETE FROM outgoingpaymentl WHERE transno = 'temp_manager' AND addedbyuser = 'manager'")
         Dim b = LoggedIn()
         b.Get("Banking/outgoingPaymentListForm.aspx")
         b.Click("btnNewBranch")
         b.Click("btnSearchCustomer", F("txtSearchCustomer", "Vendor " & s))
         b.PostBack("gvCustomerList", "Select$0")
         Assert.Equal(vendor, b.Text("txtCustomerCode"))
-        Dim second = RowOf(b, "gvList", "API-" & s & "-2")
+        Dim second = RowOf(b, "gvList", ApNo(s, 2))
         b.Click("btnApply", F(RowField("gvList", 1 - second, "chkRow"), "on", RowField("gvList", second, "chkRow"), "on", RowField("gvList", second, "txtPayment"), "100"))
         Assert.Equal("900.00", b.Text("txtTotalAmountDue"))
         b.Click("cboPaymentChequeBank", F("cboPaymentChequeBank", "FB"))
@@ -502,8 +544,8 @@ Public Class FinanceTests
         Assert.Contains("Record Successfully Saved!", Alerts(b))
         Dim transNo = b.Text("txtTransNo")
         Assert.Matches("^OutPay-000-\d{6}$", transNo)
-        Assert.Equal("Closed", Db.Scalar("SELECT status FROM apinvoiceh WHERE transNo = @p0", "API-" & s & "-1"))
-        Assert.Equal(200D, Num(Db.Scalar("SELECT amountBalance FROM apinvoiceh WHERE transNo = @p0", "API-" & s & "-2")))
+        Assert.Equal("Closed", Db.Scalar("SELECT status FROM apinvoiceh WHERE transNo = @p0", ApNo(s, 1)))
+        Assert.Equal(200D, Num(Db.Scalar("SELECT amountBalance FROM apinvoiceh WHERE transNo = @p0", ApNo(s, 2))))
         Dim cheque = Db.Table("SELECT bankCode, bankBranch, accountNo FROM outgoingpaymentl WHERE transno = @p0 AND paytype = 'Cheque'", transNo)
         Assert.Equal("FB", cheque.Rows(0)("bankCode"))
         Assert.Equal("Main", cheque.Rows(0)("bankBranch"))
@@ -513,7 +555,7 @@ Public Class FinanceTests
         b.Click("btnSearch", F("txtSearch", vendor))
         b.PostBack("gvList", "Select$0")
         Assert.Equal(transNo, b.Text("txtTransNo"))
-        Assert.Contains("API-" & s & "-2", b.Html)
+        Assert.Contains(ApNo(s, 2), b.Html)
     End Sub
 
     <Fact>
@@ -538,7 +580,7 @@ Public Class FinanceTests
     Public Sub DepositTakesTheUndepositedCheques()
         Dim s = Suffix()
         Dim customer = ArFixture(s, 400, 100)
-        ChequePaymentFixture(s, customer, "ARI-" & s & "-1", 400)
+        ChequePaymentFixture(s, customer, ArNo(s, 1), 400)
         Dim b = LoggedIn()
         b.Get("Banking/DepositListForm.aspx")
         b.Click("btnNewBranch")
@@ -565,10 +607,10 @@ Public Class FinanceTests
     Public Sub CancellingADepositedChequeReopensTheInvoice()
         Dim s = Suffix()
         Dim customer = ArFixture(s, 600, 100)
-        ChequePaymentFixture(s, customer, "ARI-" & s & "-1", 600)
-        Db.Execute("INSERT INTO deposith (transNo, brcode, incomingStat, transDate, depositDate, amount, noofcheque, bankCode) VALUES (@p0, '000', 'Posted', curdate(), curdate(), 600, 1, 'FB')", "FDE-" & s)
+        ChequePaymentFixture(s, customer, ArNo(s, 1), 600)
+        Db.Execute("INSERT INTO deposith (transNo, brcode, incomingStat, transDate, depositDate, amount, noofcheque, bankCode) VALUES (@p0, '000', 'Posted', curdate(), curdate(), 600, 1, 'FB')", "FDE-" & s & "X00000")
         Db.Execute("INSERT INTO depositl (transNo, duedate, customer, bank, branch, accountNo, chequeNo, amount, brcode, addedByUser) VALUES (@p0, curdate(), @p1, 'First Bank', 'Main', @p2, @p3, 600, '000', 'manager')",
-                   "FDE-" & s, "Customer " & s, "AC" & s, "CH" & s)
+                   "FDE-" & s & "X00000", "Customer " & s, "AC" & s, "CH" & s)
         Db.Execute("UPDATE incomingpaymentl SET isDeposit = 1 WHERE chequeNo = @p0", "CH" & s)
 
         Dim b = LoggedIn()
@@ -578,11 +620,11 @@ Public Class FinanceTests
         b.PostBack("gvList", "Select$0")
         Assert.EndsWith("ChequeCancellForm.aspx", b.Url)
         Assert.Equal("AC" & s, b.Text("txtAccountNo"))
-        Assert.Contains("ARI-" & s & "-1", b.Html)
+        Assert.Contains(ArNo(s, 1), b.Html)
         b.Click("btnPost")
         Assert.Contains("Record Successfully Saved!", Alerts(b))
-        Assert.Equal(600D, Num(Db.Scalar("SELECT amountBalance FROM invoiceh WHERE transNo = @p0", "ARI-" & s & "-1")))
-        Assert.Equal("Open", Db.Scalar("SELECT status FROM invoiceh WHERE transNo = @p0", "ARI-" & s & "-1"))
+        Assert.Equal(600D, Num(Db.Scalar("SELECT amountBalance FROM invoiceh WHERE transNo = @p0", ArNo(s, 1))))
+        Assert.Equal("Open", Db.Scalar("SELECT status FROM invoiceh WHERE transNo = @p0", ArNo(s, 1)))
         Assert.Equal(1, Convert.ToInt32(Db.Scalar("SELECT stat FROM depositl WHERE chequeNo = @p0", "CH" & s)))
         Assert.Equal(2, Convert.ToInt32(Db.Scalar("SELECT isDeposit FROM incomingpaymentl WHERE chequeNo = @p0", "CH" & s)))
 
@@ -605,15 +647,15 @@ Public Class FinanceTests
         b.PostBack("gvList", "Select$0")
         b.Click("btnRecon")
         Assert.Contains("Banking/Reconciliation.aspx?t=c", b.Url)
-        Assert.Contains("ARI-" & s & "-2", b.Html)
-        Dim row = RowOf(b, "gvList", "ARI-" & s & "-1")
+        Assert.Contains(ArNo(s, 2), b.Html)
+        Dim row = RowOf(b, "gvList", ArNo(s, 1))
         b.Click("btnModify", F(RowField("gvList", row, "chkRow"), "on"))
         b.Click("btnReconcile", F(RowField("gvList", row, "txtAmountPaid"), "1000"))
         Assert.Contains("Reconciliation Successful!", Alerts(b))
-        Assert.Equal("Paid", Db.Scalar("SELECT status FROM invoiceh WHERE transNo = @p0", "ARI-" & s & "-1"))
-        Assert.Equal(0D, Num(Db.Scalar("SELECT amountBalance FROM invoiceschedule WHERE transNo = @p0", "ARI-" & s & "-1")))
-        Assert.Equal("Closed", Db.Scalar("SELECT reconStatus FROM recontrans WHERE transno = @p0", "ARI-" & s & "-1"))
-        Assert.Equal(400D, Num(Db.Scalar("SELECT amountBalance FROM invoiceh WHERE transNo = @p0", "ARI-" & s & "-2")))
+        Assert.Equal("Paid", Db.Scalar("SELECT status FROM invoiceh WHERE transNo = @p0", ArNo(s, 1)))
+        Assert.Equal(0D, Num(Db.Scalar("SELECT amountBalance FROM invoiceschedule WHERE transNo = @p0", ArNo(s, 1))))
+        Assert.Equal("Closed", Db.Scalar("SELECT reconStatus FROM recontrans WHERE transno = @p0", ArNo(s, 1)))
+        Assert.Equal(400D, Num(Db.Scalar("SELECT amountBalance FROM invoiceh WHERE transNo = @p0", ArNo(s, 2))))
     End Sub
 
     <Fact>
@@ -626,10 +668,10 @@ Public Class FinanceTests
         b.PostBack("gvList", "Select$0")
         b.Click("btnRecon")
         Assert.Contains("Banking/Reconciliation.aspx?t=v", b.Url)
-        Dim row = RowOf(b, "gvList", "API-" & s & "-1")
+        Dim row = RowOf(b, "gvList", ApNo(s, 1))
         b.Click("btnModify", F(RowField("gvList", row, "chkRow"), "on"))
         b.Click("btnReconcile", F(RowField("gvList", row, "txtAmountPaid"), "150"))
-        Dim bill = Db.Table("SELECT amountBalance, amountpaid, status FROM apinvoiceh WHERE transNo = @p0", "API-" & s & "-1")
+        Dim bill = Db.Table("SELECT amountBalance, amountpaid, status FROM apinvoiceh WHERE transNo = @p0", ApNo(s, 1))
         Assert.Equal(350D, Num(bill.Rows(0)("amountBalance")))
         Assert.Equal(150D, Num(bill.Rows(0)("amountpaid")))
         Assert.Equal("Open", bill.Rows(0)("status"))

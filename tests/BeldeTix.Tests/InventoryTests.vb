@@ -35,8 +35,8 @@ Public Class InventoryTests
     ''' <summary>An inventory item of head office with stock in a warehouse, and serials or batches in OSRI.</summary>
     Friend Shared Function NewItem(manageBy As String, onHand As Double, Optional warehouse As String = "WHSEMAIN", Optional serials As String() = Nothing, Optional price As Double = 10) As String
         Dim item = Code("IT")
-        Db.Execute("insert into item (itmcode, itmnme, itemnm, invntItem, invntlItem, isActive, manageItemBy, inventoryUoM, unitprice, barcode, itmsgrpcod, onHand, dtadded, purchaseItem, salesItem) " &
-                   "values (@p0, @p1, @p1, 1, 1, 1, @p2, 'PC', @p3, @p4, '100', @p5, now(), 1, 1)", item, "Item " & item, manageBy, price, "BC" & item, onHand)
+        Db.Execute("insert into item (itmcode, itmnme, itemnm, invntItem, invntlItem, isActive, manageItemBy, inventoryUoM, unitprice, barcode, itmsgrpcod, onHand, dtadded, purchaseItem, salesItem, itemType) " &
+                   "values (@p0, @p1, @p1, 1, 1, 1, @p2, 'PC', @p3, @p4, '100', @p5, now(), 1, 1, 'Items')", item, "Item " & item, manageBy, price, "BC" & item, onHand)
         If onHand <> 0 Then
             Db.Execute("insert into itembranch (itemcode, brcode, warehouse, onHand, isComitted, onOrder) values (@p0, '000', @p1, @p2, 0, 0)", item, warehouse, onHand)
         End If
@@ -465,6 +465,271 @@ Public Class InventoryTests
         b.Click("btnSearch", Fields("txtSearch", transNo))
         b.PostBack("ctl00$MainContent$gvList", "Select$" & RowOf(b, "gvList", transNo))
         Assert.Equal(transNo, b.Text("txtTransNo"))
+    End Sub
+#End Region
+
+#Region "Inventory count"
+    <Fact>
+    Public Sub InventoryCountReportsTheVarianceExportsItAndIsPosted()
+        Dim branch = Code("B")
+        Db.Execute("insert into branch (brCode, brnme, Type) values (@p0, @p1, 'Branch')", branch, "Branch " & branch)
+        Dim counted = NewItem("Serial", 0)
+        Dim missing = NewItem("Serial", 0)
+        For Each s In {"A", "B"}
+            Db.Execute("insert into osri (itemcode, serialNo, sysserial, status, brcode, qty, remqty, warehousecode) values (@p0, @p1, @p1, 0, @p2, 1, 1, 'WHSEMAIN')", counted, counted & s, branch)
+        Next
+        Db.Execute("insert into osri (itemcode, serialNo, sysserial, status, brcode, qty, remqty, warehousecode) values (@p0, @p1, @p1, 0, @p2, 1, 1, 'WHSEMAIN')", missing, missing & "A", branch)
+        Dim extra = NewItem("None", 0)
+
+        Dim b = NewUserBrowser()
+        b.Get("Inventory/InventoryCountListForm.aspx")
+        b.Click("btnNewBranch")
+        Assert.Contains("InventoryCountForm.aspx", b.Url)
+        b.PostBack("cboBranch", "", Fields("cboBranch", branch))
+        Assert.Contains("No Inventory Count", b.Text("lblStatus"))
+        b.Click("btnAddNew", Fields("cboBranch", branch))
+        Assert.Equal("ON-GOING", b.Text("lblStatus"))
+        Dim transNo = CStr(Db.Scalar("select transNo from invcount where brcode=@p0", branch))
+        Assert.StartsWith("IC-" & branch & "-", transNo)
+
+        b.Click("btnAddItem", Fields("cboBranch", branch))
+        Assert.Contains("InventoryCountDetailsForm.aspx", b.Url)
+        Assert.Equal(transNo, b.Text("txtTransNo"))
+        For Each item In {counted, extra}
+            b.Click("btnAddItem", Fields("txtSerialNo", item, "txtDescription", "Item " & item))
+        Next
+        Assert.Equal("2", b.Text("lblTotalQty"))
+        b.Click("btnPost")
+        Assert.Contains("InventoryCountForm.aspx", b.Url)
+
+        b.PostBack("cboBranch", "", Fields("cboBranch", branch))
+        b.Click("btnPost", Fields("cboBranch", branch))
+        Assert.Contains("InventoryCountInitialReportForm.aspx", b.Url)
+        Dim report = b.Text("tblInventoryBalanceReport")
+        Assert.Matches(counted & "\s*Item " & counted & "\s*2\s*1\s*\(1\)", report)
+        Assert.Matches(missing & "\s*Item " & missing & "\s*1\s*0\s*\(1\)", report)
+        Assert.Matches(extra & "\s*Item " & extra & "\s*0\s*1\s*1", report)
+
+        Dim xls = b.Click("btnExport")
+        Assert.Contains("Inventory Count Initial Report", xls)
+        Assert.Contains(counted, xls)
+
+        b.Get("Inventory/InventoryCountInitialReportForm.aspx")
+        b.Click("btnPost")
+        Assert.Equal("POSTED", CStr(Db.Scalar("select status from invcount where transNo=@p0", transNo)))
+        Assert.Equal("VARIANCE", CStr(Db.Scalar("select stat from invcountln where transNo=@p0 and itemcd=@p1", transNo, missing)))
+        b.PostBack("cboBranch", "", Fields("cboBranch", branch))
+        Assert.StartsWith("POSTED (", b.Text("lblStatus"))
+
+        b.Get("Inventory/InventoryCountListForm.aspx")
+        Assert.True(RowOf(b, "gvList", transNo) >= 0)
+    End Sub
+#End Region
+
+#Region "Bill of materials"
+    ''' <summary>Opens the bill of materials form from its list and picks the product through its search.</summary>
+    Private Shared Sub OpenProduct(b As Browser, product As String)
+        b.Get("Production/BillOfMaterialsListForm.aspx")
+        b.Click("btnNewBranch")
+        Assert.Contains("BillofMaterialsForm.aspx", b.Url)
+        b.Click("btnSearchProduct", Fields("txtSearchProduct", product))
+        b.PostBack("ctl00$MainContent$gvProductList", "Select$" & RowOf(b, "gvProductList", product))
+    End Sub
+
+    <Fact>
+    Public Sub BillOfMaterialsIsSavedWithItsRawMaterialsAndByProduct()
+        Dim product = NewItem("None", 0)
+        Dim raw1 = NewItem("None", 0)
+        Dim raw2 = NewItem("None", 0)
+        Dim byProduct = NewItem("None", 0)
+        Dim bomName = Code("BOM")
+        Dim b = NewUserBrowser()
+        OpenProduct(b, product)
+        Assert.Equal("Item " & product, b.Text("lblProductName"))
+        b.Click("btnAddNew")
+        For Each raw In {raw1, raw2}
+            b.Click("btnSearchItem", Fields("txtBoMName", bomName, "txtSearchItem", raw))
+            b.Click("btnSelect", Fields("txtBoMName", bomName, RowNames(b, "gvItemList", "chkRow")(0), "on"))
+        Next
+        Assert.Equal(bomName, b.Text("txtBoMName"))
+        Dim qty = RowNames(b, "gvList", "txtItemQty")
+        b.Click("btnApplyChanges", Fields(qty(RowOf(b, "gvList", raw1)), "2", RowNames(b, "gvList", "txtUnitPrice")(RowOf(b, "gvList", raw1)), "7.5"))
+        b.Click("btnEditList")
+        b.PostBack(RowLinks(b, "gvList", "lnkDelete")(RowOf(b, "gvList", raw2)), "")
+        Assert.Equal(-1, RowOf(b, "gvList", raw2))
+
+        b.Click("btnSearchByProduct", Fields("txtSearchByProduct", "Item " & byProduct))
+        b.PostBack("ctl00$MainContent$gvByProductList", "Select$" & RowOf(b, "gvByProductList", byProduct))
+        Assert.Equal(byProduct, b.Text("txtByProductNo"))
+        b.Click("btnPost", Fields("txtXQty", "1", "txtPlannedAverageProductionSize", "10"))
+
+        Dim bom = Db.Table("select bomID, bomName, byProductNo, bomType from bomproduct where productNo=@p0", product)
+        Assert.Equal(1, bom.Rows.Count)
+        Assert.Equal(bomName, bom.Rows(0)("bomName"))
+        Assert.Equal(byProduct, bom.Rows(0)("byProductNo"))
+        Dim lines = Db.Table("select itemcode, qty, unitPrice from bomrawmaterials where bomID=@p0", bom.Rows(0)("bomID").ToString())
+        Assert.Equal(1, lines.Rows.Count)
+        Assert.Equal(raw1, lines.Rows(0)("itemcode"))
+        Assert.Equal(2D, CDec(lines.Rows(0)("qty")))
+        Assert.Equal(7.5D, CDec(lines.Rows(0)("unitPrice")))
+
+        b.Get("Production/BillOfMaterialsListForm.aspx")
+        b.Click("btnSearch", Fields("txtSearch", product))
+        b.PostBack("ctl00$MainContent$gvList", "Select$" & RowOf(b, "gvList", product))
+        b.PostBack("cboBoMName", "", Fields("cboBoMName", bom.Rows(0)("bomID").ToString()))
+        Assert.True(RowOf(b, "gvList", raw1) >= 0)
+        Assert.Equal(byProduct, b.Text("txtByProductNo"))
+    End Sub
+
+    <Fact>
+    Public Sub BillOfMaterialsNeedsANameThatIsNotTaken()
+        Dim product = NewItem("None", 0)
+        Dim taken = Code("BOM")
+        Db.Execute("insert into bomproduct (bomName, productNo, bomType, isActive, brcode) values (@p0, 'OTHER', 'Production', 1, '000')", taken)
+        Dim b = NewUserBrowser()
+        OpenProduct(b, product)
+        b.Click("btnAddNew")
+        b.Click("btnPost", Fields("txtBoMName", ""))
+        Assert.Contains("Please enter a BOM name", Alert(b))
+        b.Click("btnPost", Fields("txtBoMName", taken))
+        Assert.Contains("BOM name already exists", Alert(b))
+        Assert.Equal(0, CInt(Db.Scalar("select count(*) from bomproduct where productNo=@p0", product)))
+    End Sub
+#End Region
+
+#Region "Production order"
+    ''' <summary>A product with a bill of materials of two raw materials (2 and 1 per unit, from the main warehouse); returns product, BOM id and the raw materials.</summary>
+    Friend Shared Function NewBom(Optional rawOnHand As Double = 100) As String()
+        Dim product = NewItem("None", 0)
+        Dim raw1 = NewItem("None", rawOnHand)
+        Dim raw2 = NewItem("None", rawOnHand)
+        Db.Execute("insert into bomproduct (bomName, productNo, bomType, xQty, brcode, warehouse, plannedAverageProductionSize, prodStandardCost, percentYield, yieldUoM, byProductNo, isActive, dtAdded, addedByUser) " &
+                   "values (@p0, @p1, 'Production', 1, '000', 'WHSEMAIN', 1, 0, 0, 'Percentage', '', 1, now(), 'manager')", "BOM " & product, product)
+        Dim bomID = CStr(Db.Scalar("select bomID from bomproduct where productNo=@p0", product))
+        Db.Execute("insert into bomrawmaterials (bomID, itemcode, qty, UoM, brcode, warehouse, issueMethod, rawType, isActive, dtAdded, addedByUser) values " &
+                   "(@p0, @p1, 2, 'PC', '000', 'WHSEMAIN', 'Manual', 'Item', 1, now(), 'manager'), (@p0, @p2, 1, 'PC', '000', 'WHSEMAIN', 'Manual', 'Item', 1, now(), 'manager')", bomID, raw1, raw2)
+        Return {product, bomID, raw1, raw2}
+    End Function
+
+    ''' <summary>A production order of the product's BOM for the quantity, added from the list page; returns its number.</summary>
+    Friend Shared Function AddProductionOrder(b As Browser, bom As String(), qty As String) As String
+        Dim plant = Code("PL")
+        Db.Execute("insert into q_plant (plantcode, plantName) values (@p0, @p1)", plant, "Plant " & plant)
+        b.Get("Production/ProductionOrderListForm.aspx")
+        b.Click("btnNewBranch")
+        Assert.Contains("ProductionOrderForm.aspx", b.Url)
+        b.Click("btnSearchProduct", Fields("txtSearchProduct", "Item " & bom(0)))
+        b.PostBack("ctl00$MainContent$gvProductList", "Select$" & RowOf(b, "gvProductList", bom(0)))
+        b.PostBack("cboBoMName", "", Fields("cboBoMName", bom(1), "txtPlannedQty", qty))
+        b.Click("btnPost", Fields("cboPlant", plant, "txtRemarks", "from the BOM"))
+        Assert.Contains("Record Successfully Saved", Alert(b))
+        Return b.Text("txtTransNo")
+    End Function
+
+    <Fact>
+    Public Sub ProductionOrderTakesItsMaterialsFromTheBomAndIsReleasedWithAnAddedItem()
+        Dim bom = NewBom()
+        Dim extra = NewItem("None", 10)
+        Dim b = NewUserBrowser()
+        Dim transNo = AddProductionOrder(b, bom, "3")
+        Assert.StartsWith("PROD-000-", transNo)
+        Dim lines = Db.Table("select itemcd, BasedQty, plannedQty, wrhse from productionorderl where transno=@p0 order by itemcd", transNo)
+        Assert.Equal(2, lines.Rows.Count)
+        Assert.Equal(6D, CDec(Db.Scalar("select plannedQty from productionorderl where transno=@p0 and itemcd=@p1", transNo, bom(2))))
+        Assert.Equal(3D, CDec(Db.Scalar("select plannedQty from productionorderl where transno=@p0 and itemcd=@p1", transNo, bom(3))))
+        Assert.Equal("Planned", CStr(Db.Scalar("select productionStat from productionorderh where transno=@p0", transNo)))
+
+        b.Click("btnEdit")
+        b.Click("btnSearchItem", Fields("txtSearchItem", "Item " & extra))
+        b.PostBack("ctl00$MainContent$gvItemList", "Select$" & RowOf(b, "gvItemList", extra))
+        Assert.Contains("ShowEditPop", b.Html)
+        b.Click("btnSaveEdit", Fields("txtQty", "4"))
+        Assert.Equal(4D, CDec(Db.Scalar("select plannedQty from productionorderl where transno=@p0 and itemcd=@p1", transNo, extra)))
+
+        b.Click("btnEdit")
+        b.Click("btnSave", Fields("cboStatus", "Closed"))
+        Assert.Contains("You cannot close", Alert(b))
+        b.Click("btnSave", Fields("cboStatus", "Released"))
+        Assert.Equal("Released", CStr(Db.Scalar("select productionStat from productionorderh where transno=@p0", transNo)))
+
+        b.Get("Production/ProductionOrderListForm.aspx")
+        b.PostBack("ctl00$MainContent$gvList", "Select$" & RowOf(b, "gvList", transNo))
+        Assert.Equal(transNo, b.Text("txtTransNo"))
+        Assert.True(RowOf(b, "gvList", extra) >= 0)
+    End Sub
+
+    <Fact>
+    Public Sub ProductionOrderNeedsAProductAndMaterials()
+        Dim b = NewUserBrowser()
+        b.Get("Production/ProductionOrderListForm.aspx")
+        b.Click("btnNewBranch")
+        b.Click("btnPost", Fields("txtPlannedQty", "1"))
+        Assert.Contains("Please select a product no.", Alert(b))
+        Dim product = NewItem("None", 0)
+        b.Click("btnSearchProduct", Fields("txtSearchProduct", "Item " & product))
+        b.PostBack("ctl00$MainContent$gvProductList", "Select$" & RowOf(b, "gvProductList", product))
+        b.Click("btnPost", Fields("txtPlannedQty", "1"))
+        Assert.Contains("Please add a raw materials first", Alert(b))
+        Assert.Equal(0, CInt(Db.Scalar("select count(*) from productionorderh where productNo=@p0", product)))
+    End Sub
+#End Region
+
+#Region "Issue for production"
+    ''' <summary>A released production order of a new BOM for the quantity; returns the BOM (product, id, raw materials) and the order number last.</summary>
+    Friend Shared Function ReleasedOrder(b As Browser, qty As String) As String()
+        Dim bom = NewBom()
+        Dim transNo = AddProductionOrder(b, bom, qty)
+        b.Click("btnEdit")
+        b.Click("btnSave", Fields("cboStatus", "Released"))
+        Return {bom(0), bom(1), bom(2), bom(3), transNo}
+    End Function
+
+    ''' <summary>Issues what is left of a production order's materials from the main warehouse; returns the issue's number.</summary>
+    Friend Shared Function IssueForProduction(b As Browser, order As String()) As String
+        b.Get("Production/IssueRawMaterialsListForm.aspx")
+        b.Click("btnNewBranch")
+        Assert.Contains("issuerawmaterialsForm.aspx", b.Url)
+        b.Click("btnSearchProduct", Fields("txtSearchProduct", "Item " & order(0)))
+        b.PostBack("ctl00$MainContent$gvProductList", "Select$" & RowOf(b, "gvProductList", order(4)))
+        Assert.Equal(order(4), b.Text("txtProductionOrder"))
+        b.Click("btnApplyChanges", Fields("cboWarehouse", "WHSEMAIN"))
+        b.Click("btnPost", Fields("cboWarehouse", "WHSEMAIN"))
+        Assert.Equal("Posted", b.Text("lblStatus"))
+        Return b.Text("txtTransNo")
+    End Function
+
+    <Fact>
+    Public Sub IssueForProductionTakesTheMaterialsOfAReleasedOrder()
+        Dim b = NewUserBrowser()
+        Dim order = ReleasedOrder(b, "3")
+        Dim transNo = IssueForProduction(b, order)
+        Assert.StartsWith("IR-000-", transNo)
+        Assert.Equal(94.0, OnHand(order(2)))
+        Assert.Equal(97.0, OnHand(order(3)))
+        Assert.Equal(6D, CDec(Db.Scalar("select issued from productionorderl where transno=@p0 and itemcd=@p1", order(4), order(2))))
+
+        b.Get("Production/IssueRawMaterialsListForm.aspx")
+        b.PostBack("ctl00$MainContent$gvList", "Select$" & RowOf(b, "gvList", transNo))
+        Assert.Equal(transNo, b.Text("txtTransNo"))
+        Assert.True(RowOf(b, "gvList", order(2)) >= 0)
+    End Sub
+
+    <Fact>
+    Public Sub IssueForProductionRefusesMoreThanTheStockAndWantsChangesApplied()
+        Dim b = NewUserBrowser()
+        Dim order = ReleasedOrder(b, "3")
+        Db.Execute("update itembranch set onHand=5 where itemcode=@p0", order(2))
+        b.Get("Production/IssueRawMaterialsListForm.aspx")
+        b.Click("btnNewBranch")
+        b.Click("btnSearchProduct", Fields("txtSearchProduct", "Item " & order(0)))
+        b.PostBack("ctl00$MainContent$gvProductList", "Select$" & RowOf(b, "gvProductList", order(4)))
+        b.Click("btnPost", Fields("cboWarehouse", "WHSEMAIN"))
+        Assert.Contains("Apply Changes", Alert(b))
+        b.Click("btnApplyChanges", Fields("cboWarehouse", "WHSEMAIN"))
+        b.Click("btnPost", Fields("cboWarehouse", "WHSEMAIN"))
+        Assert.Contains("greater than the available qty", Alert(b))
+        Assert.Equal(5.0, OnHand(order(2)))
+        Assert.Equal(0D, CDec(Db.Scalar("select issued from productionorderl where transno=@p0 and itemcd=@p1", order(4), order(2))))
     End Sub
 #End Region
 

@@ -59,7 +59,7 @@ Public Class SalesTests
                 Dim item = Code("SI")
                 Db.Execute("insert into item (itmcode, itmnme, itemnm, salesItem, purchaseItem, invntitem, isActive, itemType, manageItemBy, inventoryUoM, salesUOM, " &
                            "numinsales, UgpEntry, itmsgrpcod, bomID, isSalesBom, onHand, isComitted, onOrder, dtadded) " &
-                           "values (@p0, @p1, @p1, 1, 1, 1, 1, 'Items', @p2, 'PC', 'PC', 1, '-1', '100', '0', 0, 50, 0, 0, now())", item, "Item " & item, manageBy)
+                           "values (@p0, @p1, @p1, 1, 1, 1, 1, 'Items', @p2, 'PC', 'PC', 1, '-1', '100', '0', 0, 50, 0, 0, now())", item, "Item " & Customer & " " & i, manageBy)
                 Db.Execute("insert into prclst (brcode, itemcode, listname, pricelist, price) values ('000', @p0, @p1, @p2, @p3)", item, "L" & Customer, listnum, prices(i))
                 Db.Execute("insert into itembranch (brcode, itemcode, warehouse, onHand, isComitted, onOrder, forPick, stat) values ('000', @p0, 'WHSEMAIN', 50, 0, 0, 0, 1)", item)
                 Items.Add(item)
@@ -100,7 +100,7 @@ Public Class SalesTests
     ''' <summary>A quotation or order of the fixture's customer with all its items, quantity <paramref name="qty"/> each, lines applied.</summary>
     Private Shared Sub NewDocumentWithItems(b As Browser, listPage As String, fx As Fixture, qty As String)
         NewDocument(b, listPage, fx.Customer)
-        b.Click("btnSearchItem", Fields("txtSearchItem", fx.Customer.Substring(1)))
+        b.Click("btnSearchItem", Fields("txtSearchItem", fx.Customer))
         Dim f As New Dictionary(Of String, String)
         For Each n In GridFields(b, "gvItemList", "chkRow")
             f(n) = "on"
@@ -178,6 +178,29 @@ Public Class SalesTests
         b.Click("btnCloseDocument")
         Assert.Equal("Closed", Value("select status from salesquotationh where transNo = @p0", first))
         Assert.Equal("0", Value("select count(*) from salesquotationl where transNo = @p0 and openQty > 0", first))
+    End Sub
+
+    <Fact>
+    Public Sub QuotationOfAKitAddsItsComponentsAndKeepsTheChosenWarranty()
+        Dim fx As New Fixture({100, 50})
+        Dim kit = Code("K")
+        Db.Execute("insert into item (itmcode, itmnme, salesItem, invntitem, isActive, itemType, manageItemBy, inventoryUoM, salesUOM, numinsales, UgpEntry, itmsgrpcod, bomID, isSalesBom, dtadded) " &
+                   "values (@p0, @p1, 1, 1, 1, 'Items', 'None', 'PC', 'PC', 1, '-1', '100', @p0, 1, now())", kit, "Kit " & fx.Customer)
+        Db.Execute("insert into bomrawmaterials (bomID, itemcode, qty, isActive, UoM) values (@p0, @p1, 2, 1, 'PC'), (@p0, @p2, 1, 1, 'PC')", kit, fx.Items(0), fx.Items(1))
+        Db.Execute("insert into contracttemplate (TmpltName, isActive) values (@p0, 1)", "W" & kit)
+        Dim user As String = Nothing
+        Dim b = NewUserBrowser(user)
+        NewDocument(b, "Sales/SalesQuotationListForm.aspx", fx.Customer)
+        b.Click("btnSearchItem", Fields("txtSearchItem", "Kit " & fx.Customer))
+        b.Click("btnSelect", Fields(GridFields(b, "gvItemList", "chkRow")(0), "on"))
+        Assert.Equal(3, GridFields(b, "gvList", "txtItemQty").Count)
+        Assert.Equal("2.000000", Value("select qty from salesquotationl where transNo = '' and bomID = @p0 and itemcd = @p1", kit, fx.Items(0)))
+
+        b.Click("btnSearchWarranty", Fields("txtSearchWarranty", "W" & kit, "txtRow", "0"))
+        b.PostBack("gvWarranty", "Select$0")
+        Assert.Equal("W" & kit, b.FormFields()(GridFields(b, "gvList", "txtWarranty")(0)))
+        b.Click("btnApplyChanges", LineFields(b, "txtItemQty", "1"))
+        Assert.Equal("W" & kit, Value("select WarrntTmpl from salesquotationl where transNo = '' and itemcd = @p0 and usercd = @p1", kit, user))
     End Sub
 #End Region
 
@@ -374,10 +397,38 @@ Public Class SalesTests
     End Sub
 
     <Fact>
+    Public Sub DeliveryCopiedFromAPaidReserveInvoiceClosesIt()
+        Dim fx As New Fixture({100, 50})
+        Dim inv = Code("ARR-")
+        Db.Execute("insert into invoiceh (transNo, brcode, customerCode, status, invType, transDate, deliveryDate, documentDate, paymentTerms, currencyCode, exchangeRate, " &
+                   "docType, customerRefNo, totalBeforeDiscount, discount, freight, tax, totalPaymentDue, dtAdded) " &
+                   "values (@p0, '000', @p1, 'Paid', 'A/R Reserve Invoice', curdate(), curdate(), curdate(), @p2, 'PHP', 1, 'Item', 'R1', 401.79, 0, 0, 48.21, 450, now())",
+                   inv, fx.Customer, "T" & fx.Customer)
+        For i = 0 To 1
+            Db.Execute("insert into invoicel (transNo, brcode, itemcd, itemnm, qty, openqty, unitprice, currencyCode, exchangeRate, wrhse, UoMCode, ItemsPerUnit, " &
+                       "taxCode, taxAmount, lineTotalLocal, lineCurrency, vatinc, dtAdded) values (@p0, '000', @p1, @p1, 3, 3, @p2, 'PHP', 1, 'WHSEMAIN', 'PC', 1, 'OV12', 0, @p3, 'PHP', 'Y', now())",
+                       inv, fx.Items(i), 100 / (i + 1), 300 / (i + 1))
+        Next
+        Dim b = NewUserBrowser()
+        NewDocument(b, "Sales/DeliveryListForm.aspx", fx.Customer)
+        b.Click("btnCopyFromARReserve")
+        Assert.Contains(inv, b.Html)
+        b.PostBack("gvCopyFromAR", "Select$0")
+        Assert.Equal("Based From A/R Invoice: " & inv, b.Text("txtRemarks"))
+        b.Click("btnApplyChanges", LineFields(b, "txtItemQty", "3"))
+        b.Click("btnPost")
+        Assert.Contains("Record Successfully Saved!", Alert(b))
+        Assert.Equal("Closed", Value("select status from invoiceh where transNo = @p0", inv))
+        Assert.Equal("2", Value("select count(*) from deliveryl where basedTransNo = @p0 and basedFrom = 'A/R Reserve'", inv))
+        Assert.Equal("47.000000", Value("select onHand from itembranch where itemcode = @p0", fx.Items(1)))
+    End Sub
+
+    <Fact>
     Public Sub DeliveryOfASerialItemNeedsItsSerialsChosen()
         Dim fx As New Fixture({100}, "Serial")
         Dim item = fx.Items(0)
-        Db.Execute("insert into osri (itemcode, serialNo, status, remqty, dtAdded) values (@p0, @p1, '0', 1, now()), (@p0, @p2, '0', 1, now()), (@p0, @p3, '0', 1, now())",
+        Db.Execute("insert into osri (itemcode, serialNo, status, remqty, warehouseCode, brcode, dtAdded) values " &
+                   "(@p0, @p1, '0', 1, 'WHSEMAIN', '000', now()), (@p0, @p2, '0', 1, 'WHSEMAIN', '000', now()), (@p0, @p3, '0', 1, 'WHSEMAIN', '000', now())",
                    item, "SN1" & item, "SN2" & item, "SN3" & item)
         Dim b = NewUserBrowser()
         PostedOrder(b, fx)
@@ -398,6 +449,7 @@ Public Class SalesTests
         Assert.Contains("Record Successfully Saved!", Alert(b))
         Dim del = Value("select transNo from deliveryh where customercode = @p0", fx.Customer)
         Assert.Equal("2", Value("select count(*) from serialtrans where transNo = @p0 and fromModule = 'DEL' and itemCode = @p1", del, item))
+        Assert.Equal("48.000000", Value("select onHand from itembranch where itemcode = @p0", item))
     End Sub
 #End Region
 
@@ -454,7 +506,7 @@ Public Class SalesTests
         Dim id = Value("select max(parentID) from picklistl where transNo = @p0", so)
         Assert.Equal("2", Value("select count(*) from picklistl where parentID = @p0 and releasedQty = 3", id))
         Assert.Equal("3.000000", Value("select pickedQty from salesorderl where transNo = @p0 and itemcd = @p1", so, fx.Items(0)))
-        Assert.Equal("3.000000", Value("select forPick from itembranch where itemcode = @p0", fx.Items(0)))
+        Assert.Equal(3.0, CDbl(Value("select forPick from itembranch where itemcode = @p0", fx.Items(0))))
 
         b.Get("Sales/PicklistListForm.aspx")
         b.Click("btnSearch", Fields("txtSearch", so))

@@ -1,0 +1,31 @@
+<%@ Page Title="Gift Certificate Report" AutoEventWireup="false" Inherits="BeldeTix.DailyCertificateReportForm" %>
+<!DOCTYPE html>
+<html>
+<head runat="server">
+    <title>Gift Certificate Report</title>
+    <style type="text/css">
+        body { font-family: Arial, sans-serif; font-size: 12px; }
+        table.grid { border-collapse: collapse; width: 100%; }
+        table.grid th, table.grid td { border: 1px solid #999; padding: 2px 4px; }
+        @media print { .noprint { display: none; } }
+    </style>
+</head>
+<body>
+    <form id="form1" runat="server">
+        <asp:Panel ID="PanelTransferOut" runat="server" Visible="false">
+            <h3>Gift Certificate Report</h3>
+            <div>Branch: <asp:Label ID="lblBranch" runat="server"></asp:Label></div>
+            <div>From <asp:Label ID="lblStartDate" runat="server"></asp:Label> to <asp:Label ID="lblEndDate" runat="server"></asp:Label></div>
+            <asp:GridView ID="gvList" runat="server" AutoGenerateColumns="false" CssClass="grid" EmptyDataText="No records.">
+                <Columns>
+                    <asp:BoundField DataField="isbank" HeaderText="Bank" />
+                    <asp:BoundField DataField="transCode" HeaderText="Check No" />
+                    <asp:BoundField DataField="dtCheck" HeaderText="Check Date" />
+                    <asp:BoundField DataField="payamnt" HeaderText="Amount" />
+                </Columns>
+            </asp:GridView>
+            <p class="noprint"><input type="button" value="Print" onclick="window.print();" /></p>
+        </asp:Panel>
+    </form>
+</body>
+</html>

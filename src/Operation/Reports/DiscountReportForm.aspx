@@ -1,0 +1,41 @@
+<%@ Page Title="Discount Report" MasterPageFile="~/Site.Master" AutoEventWireup="false" EnableEventValidation="false" Inherits="BeldeTix.DiscountReportForm" %>
+
+<asp:Content ID="HeaderContent" runat="server" ContentPlaceHolderID="HeadContent">
+    <script type="text/javascript">
+        function PrintPreview() {
+            var b = ctl('cboBranch');
+            var url = 'DailyDiscountReportForm.aspx?b=' + encodeURIComponent(b.value) + '&bn=' + encodeURIComponent(b.options[b.selectedIndex].text) +
+                '&s=' + encodeURIComponent(ctl('txtStartDate').value) + '&e=' + encodeURIComponent(ctl('txtEndDate').value);
+            window.open(url, '_blank');
+            return false;
+        }
+    </script>
+</asp:Content>
+<asp:Content ID="BodyContent" runat="server" ContentPlaceHolderID="MainContent">
+    <div class="criteria">
+        Branch <asp:DropDownList ID="cboBranch" runat="server"></asp:DropDownList>
+        From <asp:TextBox ID="txtStartDate" runat="server"></asp:TextBox>
+        <ajaxToolkit:CalendarExtender ID="txtStartDate_CalendarExtender" runat="server" TargetControlID="txtStartDate" Format="MM/dd/yyyy" />
+        To <asp:TextBox ID="txtEndDate" runat="server"></asp:TextBox>
+        <ajaxToolkit:CalendarExtender ID="txtEndDate_CalendarExtender" runat="server" TargetControlID="txtEndDate" Format="MM/dd/yyyy" />
+        <asp:Button ID="btnRefresh" runat="server" Text="Refresh" />
+        <asp:Button ID="btnPrintPreview" runat="server" Text="Print Preview" OnClientClick="return PrintPreview();" />
+        <asp:Button ID="btnExport" runat="server" Text="Export to Excel" OnClick="ExportToExcel" CssClass="noloader" />
+    </div>
+    <asp:GridView ID="gvList" runat="server" AutoGenerateColumns="false" AllowPaging="true" PageSize="20" CssClass="grid"
+        OnSelectedIndexChanged="OnSelectedIndexChanged" OnPageIndexChanging="OnPageIndexChanging" EmptyDataText="No records.">
+        <Columns>
+            <asp:CommandField ShowSelectButton="true" SelectText="Print" />
+            <asp:BoundField DataField="transNo" HeaderText="Trans. No" />
+            <asp:BoundField DataField="transdate" HeaderText="Date" />
+            <asp:BoundField DataField="brnme" HeaderText="Branch" />
+            <asp:BoundField DataField="serno" HeaderText="Serial No" />
+            <asp:BoundField DataField="itemnm" HeaderText="Item" />
+            <asp:BoundField DataField="price" HeaderText="Price" />
+            <asp:BoundField DataField="discount" HeaderText="Discount" />
+            <asp:BoundField DataField="usercd" HeaderText="User" />
+            <asp:BoundField DataField="sempnm" HeaderText="Sales Person" />
+            <asp:BoundField DataField="discountApprovedBy" HeaderText="Approved By" />
+        </Columns>
+    </asp:GridView>
+</asp:Content>

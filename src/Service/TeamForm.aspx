@@ -1,0 +1,57 @@
+<%@ Page Title="Service Team" MasterPageFile="~/Site.Master" AutoEventWireup="false" Inherits="BeldeTix.TeamForm" %>
+
+<asp:Content ID="HeaderContent" runat="server" ContentPlaceHolderID="HeadContent">
+    <style type="text/css">
+        .form td { padding: 2px 6px; vertical-align: top; }
+        .form-group label, .form-group span { display: block; }
+    </style>
+    <script type="text/javascript">
+        function ShowSearchTech() { ShowPopup('divSearchTech'); }
+    </script>
+</asp:Content>
+<asp:Content ID="BodyContent" runat="server" ContentPlaceHolderID="MainContent">
+    <table style="width: 100%"><tr>
+    <td id="tdMain" runat="server" style="width: 75%">
+    <table class="form">
+        <tr><td>Team ID</td><td><asp:TextBox ID="txtCode" runat="server" Enabled="false"></asp:TextBox></td></tr>
+        <tr><td>Team Name</td><td><asp:TextBox ID="txtName" runat="server"></asp:TextBox></td></tr>
+    </table>
+    <h4>Technicians</h4>
+    <asp:GridView ID="gvList" runat="server" AutoGenerateColumns="false" CssClass="grid" EmptyDataText="No technicians.">
+        <Columns>
+            <asp:BoundField DataField="usercd" HeaderText="User Code" />
+            <asp:BoundField DataField="usernm" HeaderText="Name" />
+            <asp:BoundField DataField="userid" HeaderText="User ID" />
+            <asp:TemplateField><ItemTemplate>
+                <asp:LinkButton ID="lnkRemove" runat="server" Text="Remove" CommandArgument='<%# Eval("userid") + ";" + Eval("usercd") + ";" + Eval("usernm") %>' OnClick="DeleteRecord"></asp:LinkButton>
+            </ItemTemplate></asp:TemplateField>
+        </Columns>
+    </asp:GridView>
+    <asp:Button ID="btnAddTech" runat="server" Text="Add Technician" OnClientClick="ShowSearchTech(); return false;" />
+    </td>
+    <td id="tdUDF" runat="server" style="width: 25%"><asp:Panel ID="pnlUDF" runat="server"></asp:Panel></td>
+    </tr></table>
+    <p>
+        <asp:Button ID="btnAdd" runat="server" Text="Add New" />
+        <asp:Button ID="btnEdit" runat="server" Text="Edit" />
+        <asp:Button ID="btnSave" runat="server" Text="Save" />
+        <asp:Button ID="btnCancel" runat="server" Text="Back" />
+    </p>
+    <div id="divSearchTech" class="modal"><div class="modal-content">
+        <h5>Search Technician</h5>
+        <asp:UpdatePanel ID="UpdatePanelTech" runat="server"><ContentTemplate>
+            <asp:TextBox ID="txtSearchTech" runat="server"></asp:TextBox>
+            <asp:Button ID="btnSearchTech" runat="server" Text="Search" />
+            <input type="button" value="Close" onclick="HidePopup('divSearchTech');" />
+            <asp:GridView ID="gvTechList" runat="server" AutoGenerateColumns="false" CssClass="grid">
+                <Columns>
+                    <asp:TemplateField><ItemTemplate><asp:CheckBox ID="chkRow" runat="server" /></ItemTemplate></asp:TemplateField>
+                    <asp:BoundField DataField="userid" HeaderText="User ID" />
+                    <asp:BoundField DataField="usercd" HeaderText="User Code" />
+                    <asp:BoundField DataField="usernm" HeaderText="Name" />
+                </Columns>
+            </asp:GridView>
+            <asp:Button ID="btnSelect" runat="server" Text="Select" />
+        </ContentTemplate><Triggers><asp:PostBackTrigger ControlID="btnSelect" /></Triggers></asp:UpdatePanel>
+    </div></div>
+</asp:Content>

@@ -1,0 +1,421 @@
+Imports System.Collections.Generic
+Imports System.Text.RegularExpressions
+Imports Xunit
+
+''' <summary>
+''' Receivables from the menu's list pages: A/R invoice, A/R reserve invoice, A/R down payment invoice,
+''' A/R credit memo, sales return and lay-away. Customers, items with stock, and the sales orders,
+''' deliveries, invoices and down payments to copy from come from the test's own SQL.
+''' </summary>
+Public Class ReceivablesTests
+
+#Region "Helpers"
+    Private Shared Function Fields(ParamArray pairs() As String) As Dictionary(Of String, String)
+        Dim d As New Dictionary(Of String, String)
+        For i = 0 To pairs.Length - 1 Step 2
+            d(pairs(i)) = pairs(i + 1)
+        Next
+        Return d
+    End Function
+
+    Private Shared Function Code(prefix As String) As String
+        Return prefix & Guid.NewGuid().ToString("N").Substring(0, 8).ToUpper()
+    End Function
+
+    Private Shared Function TodayText() As String
+        Return DateTime.Now.ToString("MM/dd/yyyy")
+    End Function
+
+    ''' <summary>A new head-office user of role 1, logged in, so the lines it stages are its own.</summary>
+    Private Shared Function NewUserBrowser(Optional ByRef user As String = Nothing) As Browser
+        user = Code("r").ToLower()
+        Db.Execute("insert into users (usercd, usernm, brcode, departmentCode, roleID, inactive, admin, pswrd, defaultWarehouse) " &
+                   "values (@p0, @p1, '000', 'ADMIN', 1, 0, 0, aes_encrypt('pw1', 'YOUR_ENCRYPTION_KEY'), 'WHSEMAIN')", user, "User " & user)
+        Dim b As New Browser
+        b.Login(user, "pw1")
+        Return b
+    End Function
+
+    ''' <summary>
+    ''' A customer on a 12% output tax group with its own price list, payment terms, sales employee and
+    ''' addresses, and two items (100 in stock in WHSEMAIN) priced 100 and 50.
+    ''' </summary>
+    Private Class Fixture
+        Public Suffix As String = Code("")
+        Public Customer As String = "C" & Suffix
+        Public Terms As String = "RCV30"
+        Public Tax As String = "OV12"
+        Public Seller As String = "RCVSE"
+        Public ItemA As String = "A" & Suffix
+        Public ItemB As String = "B" & Suffix
+        ''' <summary>A BOM id with no component rows: an item's lines pick up the components of its bomID.</summary>
+        Public NoComponents As String = CStr(900000000 + New Random().Next(99999999))
+
+        Public Sub New()
+            ' tax group, terms and seller are shared by these tests, so the pages' lists do not grow with each run
+            Db.Execute("insert into taxgroup (code, name, rate, category, isactive) select 'OV12', 'Output VAT 12', 12, 'O', 1 from dual " &
+                       "where not exists (select 1 from taxgroup where code = 'OV12')")
+            Db.Execute("insert into paymentterms (paymentTypeCode, DueDateBasedOn, StartDays, StartMonths, NoOfInstallments, isactive) " &
+                       "select @p0, 'Posting Date', 30, 0, 1, 1 from dual where not exists (select 1 from paymentterms where paymentTypeCode = @p0)", Terms)
+            Db.Execute("insert into salesemp (sempcd, sempnm, inactive, brcode) select @p0, 'Receivables Seller', 0, '000' from dual " &
+                       "where not exists (select 1 from salesemp where sempcd = @p0)", Seller)
+            Db.Execute("insert into pricelist (listname, listnum, isactive) select @p0, ifnull(max(listnum), 0) + 1, 1 from pricelist", "L" & Suffix)
+            Db.Execute("insert into customer (code, customerName, isActive, ECVatGroup, VatStatus, wTCode, listnum, paymentTerms, currencyCode, " &
+                       "BPGroup1, BPGroup2, BPGroup3, BPGroup4, BPGroup5, BPGroup6, BPGroup7, BPGroup8, U_Disc1, U_Disc2, U_Disc3, U_Disc4, " &
+                       "U_Discbase1, U_Discbase2, U_Discbase3, U_Discbase4, u_cost_center, U_ShipToAddress, U_BillToAddress) " &
+                       "select @p0, @p1, 1, @p2, 'L', '', listnum, @p3, 'PHP', '', '', '', '', '', '', '', '', 0, 0, 0, 0, '', '', '', '', 0, '', '' " &
+                       "from pricelist where listname = @p4", Customer, "Customer " & Suffix, Tax, Terms, "L" & Suffix)
+            Db.Execute("insert into customeraddress (CardCode, AdresType, Address) values (@p0, 'S', @p1), (@p0, 'B', @p2)", Customer, "Ship " & Suffix, "Bill " & Suffix)
+            For Each item In {ItemA, ItemB}
+                Dim price = If(item = ItemA, 100, 50)
+                Db.Execute("insert into item (itmcode, itmnme, salesItem, isActive, invntitem, manageItemBy, UgpEntry, salesUOM, inventoryUoM, numinsales, " &
+                           "itmsgrpcod, isSalesBom, bomID, unitprice, dtadded) values (@p0, @p1, 1, 1, 1, 'NONE', '-1', 'PC', 'PC', 1, '1', 0, @p3, @p2, now())",
+                           item, "Item " & item, price, NoComponents)
+                Db.Execute("insert into prclst (listname, itemcode, brcode, price) values (@p0, @p1, '000', @p2)", "L" & Suffix, item, price)
+                Db.Execute("insert into itembranch (brcode, itemcode, warehouse, onHand, isComitted, onOrder) values ('000', @p0, 'WHSEMAIN', 100, 0, 0)", item)
+            Next
+        End Sub
+
+        ''' <summary>An open document header of the sales module with two lines (2 x A at 100, 3 x B at 50).</summary>
+        Public Function SalesDocument(table As String, lineTable As String, prefix As String, Optional extra As String = "") As String
+            Dim transNo = prefix & Suffix
+            Dim isInvoice = (table = "invoiceh")
+            Db.Execute("insert into " & table & " (transNo, brcode, customercode, status, transDate, deliveryDate, documentDate, " & If(table = "salesorderh", "doctype", "docType") & ", " &
+                       "paymentTerms, currencyCode, " & If(table = "deliveryh", "exchangerate", "exchangeRate") & ", customerRefNo, totalBeforeDiscount, discount, freight, tax, salesPerson, " &
+                       "totalPaymentDue, shipToAddress, billToAddress, childBP, remarks, dtAdded" & If(isInvoice, ", amountBalance, amountPaid, invType, downpayment, wtaxamount", "") & ") " &
+                       "values (@p0, '000', @p1, 'Open', now(), now(), now(), 'Item', @p2, 'PHP', 1, @p3, 312.5, 0, 0, 37.5, @p4, 350, @p5, @p6, '', '', now()" &
+                       If(isInvoice, ", 350, 0, 'A/R Invoice', 0, 0", "") & ")",
+                       transNo, Customer, Terms, "REF" & Suffix, Seller, "Ship " & Suffix, "Bill " & Suffix)
+            For i = 0 To 1
+                Db.Execute("insert into " & lineTable & " (transno, brcode, itemcd, itemnm, qty, openQty, UoMCode, unitprice, currencyCode, exchangeRate, lnstatus, wrhse, " &
+                           "discount, discountamount, WarrntTmpl, inventoryUOM, ItemsPerUnit, taxCode, taxAmount, lineTotalLocal, lineCurrency, lineTotalForeign, " &
+                           "bomID, bomClass, vatinc, dtAdded" & extra & ") values (@p0, '000', @p1, @p1, @p2, @p2, 'PC', @p3, 'PHP', 1, 'POSTED', 'WHSEMAIN', 0, 0, '', 'PC', '1', @p4, @p7, " &
+                           "@p5, 'PHP', @p5, '0', 'FG', 'Y', now() + interval @p6 second" & If(extra = "", "", ", @p1") & ")",
+                           transNo, If(i = 0, ItemA, ItemB), If(i = 0, 2, 3), If(i = 0, 100, 50), Tax, If(i = 0, 200, 150), i, If(i = 0, 21.428571, 16.071429))
+            Next
+            Return transNo
+        End Function
+
+        Public Function Stock(item As String) As Double
+            Return CDbl(Db.Scalar("select onHand from itembranch where itemcode = @p0 and warehouse = 'WHSEMAIN'", item))
+        End Function
+    End Class
+
+    ''' <summary>The names of a grid's row fields whose control ID is <paramref name="id"/>.</summary>
+    Private Shared Function GridFields(b As Browser, grid As String, id As String) As List(Of String)
+        Dim names As New List(Of String)
+        For Each m As Match In Regex.Matches(b.Html, "name=""([^""]*\$" & grid & "\$ctl\d+\$" & id & ")""")
+            names.Add(m.Groups(1).Value)
+        Next
+        Return names
+    End Function
+
+    ''' <summary>Line fields to post: the given values in order, and a cost centre for each active dimension.</summary>
+    Private Shared Function LineFields(b As Browser, id As String, ParamArray values() As String) As Dictionary(Of String, String)
+        Dim d As New Dictionary(Of String, String)
+        Dim names = GridFields(b, "gvList", id)
+        For i = 0 To Math.Min(names.Count, values.Length) - 1
+            d(names(i)) = values(i)
+        Next
+        For Each m As Match In Regex.Matches(b.Html, "name=""([^""]*\$gvList\$ctl\d+\$txtOcrCode\d?)""")
+            d(m.Groups(1).Value) = "CC"
+        Next
+        Return d
+    End Function
+
+    ''' <summary>The messages the page raised through AlertMessage(message, heading).</summary>
+    Private Shared Function Alerts(b As Browser) As String
+        Return String.Join(" | ", Regex.Matches(b.Html, "AlertMessage\('([^']*)'").Cast(Of Match)().Select(Function(m) m.Groups(1).Value))
+    End Function
+
+    ''' <summary>A label's text; the status label carries an attribute with markup in it.</summary>
+    Private Shared Function Label(b As Browser, id As String) As String
+        Dim m = Regex.Match(b.Html, "<span id=""[^""]*_" & id & """(?:[^>""]|""[^""]*"")*>([^<]*)<")
+        Return If(m.Success, m.Groups(1).Value.Trim(), Nothing)
+    End Function
+
+    ''' <summary>Opens a list page from the menu, starts a new document and picks the fixture's customer.</summary>
+    Private Shared Sub NewDocument(b As Browser, listPage As String, f As Fixture)
+        b.Get(listPage)
+        b.Click("btnNewBranch")
+        b.Click("btnSearchCustomer", Fields("txtSearchCustomer", f.Suffix))
+        b.PostBack("gvCustomerList", "Select$0")
+        Assert.Equal(f.Customer, b.Text("txtCustomerCode"))
+    End Sub
+
+    ''' <summary>Adds both fixture items through the item search, into WHSEMAIN.</summary>
+    Private Shared Sub AddItems(b As Browser, f As Fixture)
+        b.Click("btnSearchItem", Fields("txtSearchItem", f.Suffix, "cboWarehouse", "WHSEMAIN"))
+        Dim pick As New Dictionary(Of String, String)
+        For Each name In GridFields(b, "gvItemList", "chkRow")
+            pick(name) = "on"
+        Next
+        Assert.Equal(2, pick.Count)
+        b.Click("btnSelect", pick)
+        Assert.Equal(2, GridFields(b, "gvList", "txtItemQty").Count)
+    End Sub
+
+    ''' <summary>Opens the document numbered <paramref name="transNo"/> from its list page.</summary>
+    Private Shared Sub OpenFromList(b As Browser, listPage As String, transNo As String)
+        b.Get(listPage)
+        b.Click("btnSearch", Fields("txtSearch", transNo))
+        Dim rows = Regex.Matches(b.Html, "<tr[^>]*>(.*?)</tr>", RegexOptions.Singleline).Cast(Of Match)().
+            Where(Function(m) m.Value.Contains("Select$")).ToList()
+        Dim index = rows.FindIndex(Function(m) m.Value.Contains(">" & transNo & "<"))
+        Assert.True(index >= 0, transNo & " is not in " & listPage)
+        b.PostBack("gvList", "Select$" & index)
+        Assert.Equal(transNo, b.Text("txtTransNo"))
+    End Sub
+
+    Private Shared Function Header(table As String, customer As String, column As String) As Object
+        Return Db.Scalar("select " & column & " from " & table & " where customercode = @p0 order by dtAdded desc limit 1", customer)
+    End Function
+
+    ''' <summary>Logs in with copy-from-sales-order switched on for A/R invoices (a setting read at log in).</summary>
+    Private Shared Function CopyFromSOBrowser() As Browser
+        Dim b As Browser
+        Db.Execute("update generalsettings set CopyFromSOinARI = 'Y'")
+        Try
+            b = NewUserBrowser()
+        Finally
+            Db.Execute("update generalsettings set CopyFromSOinARI = 'N'")
+        End Try
+        Return b
+    End Function
+#End Region
+
+#Region "A/R invoice"
+    <Fact>
+    Public Sub ARInvoice_TwoItemsSavedAsDraftThenPostedFromTheList()
+        Dim f As New Fixture
+        Dim b = NewUserBrowser()
+        NewDocument(b, "Sales/InvoiceListForm.aspx", f)
+        AddItems(b, f)
+        b.Click("btnApplyChanges", LineFields(b, "txtItemQty", "2", "3"))
+        Assert.Equal("350.00", b.Text("txtTotalPaymentDue"))
+        Assert.Equal("37.50", b.Text("txtTax"))
+
+        b.Click("btnSaveAsDraft", Fields("cbosalesPerson", f.Seller, "cboShipTo", "Ship " & f.Suffix, "cboBillTo", "Bill " & f.Suffix, "txtCustomerRefNo", "CR" & f.Suffix))
+        Assert.Contains("Record Successfully Saved!", Alerts(b))
+        Dim draftNo = CStr(Header("invoiceh", f.Customer, "draftNo"))
+        Assert.Equal("Draft", CStr(Header("invoiceh", f.Customer, "status")))
+
+        OpenFromList(b, "Sales/InvoiceListForm.aspx", draftNo)
+        Assert.Equal("Draft", Label(b, "lblStatus"))
+        Assert.Equal(2, Regex.Matches(b.Html, "\$gvList\$ctl\d+\$txtItemQty""").Count)
+        b.Click("btnPost")
+        Assert.Contains("Record Successfully Saved!", Alerts(b))
+
+        Dim transNo = CStr(Header("invoiceh", f.Customer, "transNo"))
+        Assert.StartsWith("AR-000-", transNo)
+        Assert.Equal("Open", CStr(Header("invoiceh", f.Customer, "status")))
+        Assert.Equal(350D, CDec(Header("invoiceh", f.Customer, "totalPaymentDue")))
+        Assert.Equal(98.0, f.Stock(f.ItemA))
+        Assert.Equal(97.0, f.Stock(f.ItemB))
+        OpenFromList(b, "Sales/InvoiceListForm.aspx", transNo)
+        Assert.Equal("Open", Label(b, "lblStatus"))
+    End Sub
+
+    <Fact>
+    Public Sub ARInvoice_CopiedFromSalesOrderWithDownPaymentClosesBoth()
+        Dim f As New Fixture
+        Dim order = f.SalesDocument("salesorderh", "salesorderl", "SO")
+        Dim dp = "DP" & f.Suffix
+        Db.Execute("insert into ardownpaymentinvoiceh (transNo, brcode, customercode, status, transDate, totalPaymentDue, remainingDP, amountBalance, amountPaid, invType, dtAdded) " &
+                   "values (@p0, '000', @p1, 'Open', now(), 100, 100, 0, 100, 'Downpayment', now())", dp, f.Customer)
+        Dim b = CopyFromSOBrowser()
+        NewDocument(b, "Sales/InvoiceListForm.aspx", f)
+        b.Click("btnCopyFromSO")
+        b.PostBack("gvCopyFromSO", "Select$0")
+        Assert.Equal("Based From: " & order, b.Text("txtRemarks"))
+        Assert.Equal(2, GridFields(b, "gvList", "txtItemQty").Count)
+
+        Dim dpRow = GridFields(b, "gridDP", "chkDPRow")
+        Assert.Single(dpRow)
+        b.Click("btnApplyDp", Fields(dpRow(0), "on"))
+        Assert.Equal("100.00", b.Text("txtDownPayment"))
+        Assert.Equal("250.00", b.Text("txtTotalPaymentDue"))
+        b.Click("btnApplyChanges", LineFields(b, "txtItemQty"))
+        b.Click("btnPost", Fields("cbosalesPerson", f.Seller, "cboShipTo", "Ship " & f.Suffix))
+        Assert.Contains("Record Successfully Saved!", Alerts(b))
+
+        Dim transNo = CStr(Header("invoiceh", f.Customer, "transNo"))
+        Assert.Equal(250D, CDec(Header("invoiceh", f.Customer, "totalPaymentDue")))
+        Assert.Equal(transNo, CStr(Db.Scalar("select invtransNo from invoicedp where dptransNo = @p0", dp)))
+        Assert.Equal("Closed", CStr(Db.Scalar("select status from ardownpaymentinvoiceh where transNo = @p0", dp)))
+        Assert.Equal("Closed", CStr(Db.Scalar("select status from salesorderh where transNo = @p0", order)))
+        Assert.Equal(0D, CDec(Db.Scalar("select sum(openQty) from salesorderl where transno = @p0", order)))
+        Assert.Equal(98.0, f.Stock(f.ItemA))
+
+        ' the posted invoice offers its print layouts
+        OpenFromList(b, "Sales/InvoiceListForm.aspx", transNo)
+        Assert.Contains("../Reports/PrintReportForm.aspx?m=39&amp;l=", b.Html.Replace("&l=", "&amp;l="))
+    End Sub
+
+    <Fact>
+    Public Sub ARInvoice_CopiedFromChosenDeliveryLinesLeavesStockAlone()
+        Dim f As New Fixture
+        Dim delivery = f.SalesDocument("deliveryh", "deliveryl", "DL", ", serNo")
+        Dim b = NewUserBrowser()
+        NewDocument(b, "Sales/InvoiceListForm.aspx", f)
+        b.Click("btnCopyFrom")
+        Dim lines = Regex.Matches(b.Html, "class=""chkDelLine"" value='([^']*)'").Cast(Of Match)().Select(Function(m) m.Groups(1).Value).ToList()
+        Assert.Equal(2, lines.Count)
+        b.Click("btnChoose", Fields("hdnSelected", String.Join("", lines.Select(Function(l) l & "@"))))
+        b.Click("btnApplyChanges", LineFields(b, "txtItemQty"))
+        b.Click("btnPost", Fields("cbosalesPerson", f.Seller))
+        Assert.Contains("Record Successfully Saved!", Alerts(b))
+
+        Assert.Equal("Open", CStr(Header("invoiceh", f.Customer, "status")))
+        Assert.Equal("DEL", CStr(Db.Scalar("select basedFrom from invoicel where basedTransNo = @p0 limit 1", delivery)))
+        Assert.Equal("Closed", CStr(Db.Scalar("select status from deliveryh where transNo = @p0", delivery)))
+        Assert.Equal(100.0, f.Stock(f.ItemA))
+        Assert.Equal(100.0, f.Stock(f.ItemB))
+    End Sub
+
+    <Fact>
+    Public Sub ARInvoice_DraftNeedsTheCollectionReceiptNumber()
+        Dim f As New Fixture
+        Dim b = NewUserBrowser()
+        NewDocument(b, "Sales/InvoiceListForm.aspx", f)
+        AddItems(b, f)
+        b.Click("btnSaveAsDraft")
+        Assert.Contains("Kindly click the Apply Changes button before posting.", Alerts(b))
+        b.Click("btnApplyChanges", LineFields(b, "txtItemQty", "1", "1"))
+        b.Click("btnSaveAsDraft", Fields("cbosalesPerson", f.Seller, "cboShipTo", "Ship " & f.Suffix))
+        Assert.Contains("Please enter Collection Receipt No.", Alerts(b))
+        Assert.Null(Header("invoiceh", f.Customer, "status"))
+    End Sub
+#End Region
+
+#Region "A/R reserve invoice and lay-away"
+    <Fact>
+    Public Sub ARReserveInvoice_CopiedFromSalesOrderPostedThenCancelledByManager()
+        Dim f As New Fixture
+        Dim order = f.SalesDocument("salesorderh", "salesorderl", "SR")
+        Dim b As New Browser
+        b.Login("manager", "manager")
+        NewDocument(b, "Sales/ARReserveInvoiceListForm.aspx", f)
+        b.Click("btnCopyFrom")
+        b.PostBack("gvCopyFrom", "Select$0")
+        Assert.Equal(2, GridFields(b, "gvList", "txtItemQty").Count)
+        b.Click("btnApplyChanges", LineFields(b, "txtItemQty"))
+        b.Click("btnPost")
+        Assert.Contains("Record Successfully Saved!", Alerts(b))
+        Dim transNo = CStr(Header("invoiceh", f.Customer, "transNo"))
+        Assert.Equal("A/R Reserve Invoice", CStr(Header("invoiceh", f.Customer, "invType")))
+        Assert.Equal("Closed", CStr(Db.Scalar("select status from salesorderh where transNo = @p0", order)))
+        Assert.Contains("PrintReportForm.aspx?m=58&amp;l=", b.Html.Replace("&l=", "&amp;l="))
+
+        OpenFromList(b, "Sales/ARReserveInvoiceListForm.aspx", transNo)
+        b.Click("btnClose")
+        Assert.Contains("Cancelled Successfully", Alerts(b))
+        Assert.Equal("Cancelled", CStr(Header("invoiceh", f.Customer, "status")))
+        Assert.Equal("Open", CStr(Db.Scalar("select status from salesorderh where transNo = @p0", order)))
+        Assert.Equal(5D, CDec(Db.Scalar("select sum(openQty) from salesorderl where transno = @p0", order)))
+    End Sub
+
+    <Fact>
+    Public Sub Layaway_CopiedFromSalesOrderAndPosted()
+        Dim f As New Fixture
+        Dim order = f.SalesDocument("salesorderh", "salesorderl", "SL")
+        Dim b = NewUserBrowser()
+        NewDocument(b, "Sales/LayawayListForm.aspx", f)
+        b.Click("btnCopyFrom")
+        b.PostBack("gvCopyFrom", "Select$0")
+        b.Click("btnApplyChanges", LineFields(b, "txtItemQty"))
+        b.Click("btnPost", Fields("txtDeliveryDate", TodayText()))
+        Assert.Contains("Record Successfully Saved!", Alerts(b))
+        Dim transNo = CStr(Header("invoiceh", f.Customer, "transNo"))
+        Assert.StartsWith("LA-000-", transNo)
+        Assert.Equal("Lay Away", CStr(Header("invoiceh", f.Customer, "invType")))
+        Assert.Equal(350D, CDec(Header("invoiceh", f.Customer, "totalPaymentDue")))
+        Assert.Equal("Closed", CStr(Db.Scalar("select status from salesorderh where transNo = @p0", order)))
+        OpenFromList(b, "Sales/LayawayListForm.aspx", transNo)
+        Assert.Contains("PrintReportForm.aspx?m=17&amp;l=", b.Html.Replace("&l=", "&amp;l="))
+    End Sub
+#End Region
+
+#Region "A/R down payment invoice"
+    <Fact>
+    Public Sub ARDownpaymentInvoice_TwoLinesAtFiftyPercentPosted()
+        Dim f As New Fixture
+        Dim b = NewUserBrowser()
+        NewDocument(b, "Sales/ARDownpaymentinvoicelistForm.aspx", f)
+        For Each line In {({f.ItemA, "2"}), ({f.ItemB, "3"})}
+            b.Click("btnSearchItem", Fields("txtSearchItem", line(0)))
+            b.PostBack("gvItemList", "Select$0")
+            Assert.Equal(line(0), b.Text("txtItemCode"))
+            b.Click("btnSaveEdit", Fields("txtQty", line(1)))
+        Next
+        Assert.Equal(2, GridFields(b, "gvList", "txtItemQty").Count)
+        b.Click("btnApplyDP", Fields("txtDownPaymentPercent", "50"))
+        Assert.Contains("Kindly click the Apply Changes first before applying a downpayment.", Alerts(b))
+        b.Click("btnApplyChanges", LineFields(b, "txtItemQty"))
+        Assert.Equal("350.00", b.Text("txtTotalPaymentDue"))
+        b.Click("btnApplyDP", Fields("txtDownPaymentPercent", "150"))
+        Assert.Contains("Please enter a value from 1 to 100 for DPM %", Alerts(b))
+        b.Click("btnApplyDP", Fields("txtDownPaymentPercent", "50"))
+        Assert.Equal("175.00", b.Text("txtDownPayment"))
+        Assert.Equal("175.00", b.Text("txtTotalPaymentDue"))
+        b.Click("btnPost", Fields("txtDeliveryDate", TodayText(), "cboShipTo", "Ship " & f.Suffix))
+        Assert.Contains("Record Successfully Saved!", Alerts(b))
+
+        Dim transNo = CStr(Header("ardownpaymentinvoiceh", f.Customer, "transNo"))
+        Assert.Equal("Open", CStr(Header("ardownpaymentinvoiceh", f.Customer, "status")))
+        Assert.Equal(175D, CDec(Header("ardownpaymentinvoiceh", f.Customer, "totalPaymentDue")))
+        Assert.Equal(2L, CLng(Db.Scalar("select count(*) from ardownpaymentinvoicel where transno = @p0", transNo)))
+        OpenFromList(b, "Sales/ARDownpaymentinvoicelistForm.aspx", transNo)
+        Assert.Contains("PrintReportForm.aspx?m=16&amp;l=", b.Html.Replace("&l=", "&amp;l="))
+    End Sub
+#End Region
+
+#Region "A/R credit memo and sales return"
+    <Fact>
+    Public Sub ARCreditMemo_CopiedFromInvoiceClosesItAndRestocks()
+        Dim f As New Fixture
+        Dim invoice = f.SalesDocument("invoiceh", "invoicel", "IV", ", serNo")
+        Dim b = NewUserBrowser()
+        NewDocument(b, "Sales/ARCreditMemoListForm.aspx", f)
+        b.Click("btnCopyFrom")
+        b.PostBack("gvCopyFrom", "Select$0")
+        Assert.Equal(2, GridFields(b, "gvList", "txtItemQty").Count)
+        b.Click("btnApplyChanges", LineFields(b, "txtItemQty"))
+        b.Click("btnPost")
+        Assert.Contains("Record Successfully Saved!", Alerts(b))
+
+        Dim transNo = CStr(Header("arcreditmemoh", f.Customer, "transNo"))
+        Assert.StartsWith("ARCM-000-", transNo)
+        Assert.Equal(350D, CDec(Header("arcreditmemoh", f.Customer, "totalPaymentDue")))
+        Assert.Equal("Closed", CStr(Db.Scalar("select status from invoiceh where transNo = @p0", invoice)))
+        Assert.Equal(102.0, f.Stock(f.ItemA))
+        Assert.Equal(103.0, f.Stock(f.ItemB))
+        OpenFromList(b, "Sales/ARCreditMemoListForm.aspx", transNo)
+        Assert.Contains("PrintReportForm.aspx?m=60&amp;l=", b.Html.Replace("&l=", "&amp;l="))
+    End Sub
+
+    <Fact>
+    Public Sub SalesReturn_CopiedFromDeliveryBringsStockBack()
+        Dim f As New Fixture
+        Dim delivery = f.SalesDocument("deliveryh", "deliveryl", "RD", ", serNo")
+        Dim b = NewUserBrowser()
+        NewDocument(b, "Sales/newreturnlistForm.aspx", f)
+        b.Click("btnCopyFrom")
+        b.PostBack("gvCopyFrom", "Select$0")
+        Assert.Equal(2, GridFields(b, "gvList", "txtItemQty").Count)
+        b.Click("btnApplyChanges", LineFields(b, "txtItemQty"))
+        b.Click("btnPost")
+        Assert.Contains("Please select return type.", Alerts(b))
+        b.Click("btnPost", Fields("cboReturnType", "Return"))
+        Assert.Contains("Record Successfully Saved!", Alerts(b))
+
+        Dim transNo = CStr(Header("returnh", f.Customer, "transNo"))
+        Assert.StartsWith("RET-000-", transNo)
+        Assert.Equal("Closed", CStr(Db.Scalar("select status from deliveryh where transNo = @p0", delivery)))
+        Assert.Equal(102.0, f.Stock(f.ItemA))
+        Assert.Equal(103.0, f.Stock(f.ItemB))
+        Assert.Contains("PrintReportForm.aspx?m=36&amp;l=", b.Html.Replace("&l=", "&amp;l="))
+    End Sub
+#End Region
+
+End Class

@@ -1,0 +1,404 @@
+Imports System.Collections.Generic
+Imports System.IO
+Imports System.IO.Compression
+Imports System.Linq
+Imports System.Net
+Imports System.Reflection
+Imports System.Text
+Imports System.Text.RegularExpressions
+Imports Xunit
+
+''' <summary>
+''' Reports, each opened from the menu and run on documents that the test puts in: the sales and
+''' inventory report menus, the point-of-sale sales reports with their printable daily versions, the
+''' inventory reports, and the ERP reports whose Crystal print (the stand-in) lists the rows of its
+''' stored procedure in a PDF.
+''' </summary>
+Public Class ReportsTests
+
+#Region "Helpers"
+    Private Shared ReadOnly Rng As New Random()
+
+    Private Shared Function Suffix() As String
+        SyncLock Rng
+            Return Rng.Next(100000, 999999).ToString()
+        End SyncLock
+    End Function
+
+    ''' <summary>A day of its own for a test's documents, so that other documents stay out of its date range.</summary>
+    Private Shared Function RandomDay() As Date
+        SyncLock Rng
+            Return New Date(2001, 1, 1).AddDays(Rng.Next(0, 3650))
+        End SyncLock
+    End Function
+
+    Private Shared Function F(ParamArray kv As String()) As Dictionary(Of String, String)
+        Dim d As New Dictionary(Of String, String)
+        For i = 0 To kv.Length - 2 Step 2
+            d(kv(i)) = kv(i + 1)
+        Next
+        Return d
+    End Function
+
+    Private Shared Function Mdy(d As Date) As String
+        Return d.ToString("MM/dd/yyyy", Globalization.CultureInfo.InvariantCulture)
+    End Function
+
+    Private Shared Function Ymd(d As Date) As String
+        Return d.ToString("yyyy/MM/dd", Globalization.CultureInfo.InvariantCulture)
+    End Function
+
+    Private Shared Function LoggedIn(Optional user As String = "manager", Optional password As String = "manager") As Browser
+        Dim b As New Browser
+        b.Login(user, password)
+        Return b
+    End Function
+
+    ''' <summary>Opens the page of a menu row by the row's own URL, as the master's menu does.</summary>
+    Private Shared Sub OpenMenu(b As Browser, menuID As Integer)
+        Dim url = CStr(Db.Scalar("select url from menu where menuID = @p0", menuID))
+        b.Get(url.Substring("/QPortal/".Length))
+        Assert.Equal(HttpStatusCode.OK, b.Status)
+        Assert.DoesNotContain("Server Error", b.Html)
+    End Sub
+
+    ''' <summary>The rows of a table (grid or asp:Table) by control ID, each row its cells' texts.</summary>
+    Private Shared Function Rows(b As Browser, id As String) As List(Of String())
+        Dim result As New List(Of String())
+        Dim m = Regex.Match(b.Html, "<table[^>]*id=""[^""]*_" & id & """.*?</table>", RegexOptions.Singleline)
+        If Not m.Success Then m = Regex.Match(b.Html, "<table[^>]*id=""" & id & """.*?</table>", RegexOptions.Singleline)
+        If Not m.Success Then Return result
+        For Each r As Match In Regex.Matches(m.Value, "<tr.*?</tr>", RegexOptions.Singleline)
+            Dim cells As New List(Of String)
+            For Each c As Match In Regex.Matches(r.Value, "<t[dh][^>]*>(.*?)</t[dh]>", RegexOptions.Singleline)
+                cells.Add(WebUtility.HtmlDecode(Regex.Replace(c.Groups(1).Value, "<[^>]*>", "")).Replace(ChrW(160), " "c).Trim())
+            Next
+            result.Add(cells.ToArray())
+        Next
+        Return result
+    End Function
+
+    ''' <summary>The row of a table whose cells hold <paramref name="text"/>, or Nothing.</summary>
+    Private Shared Function RowWith(b As Browser, id As String, text As String) As String()
+        For Each r In Rows(b, id)
+            If Array.Exists(r, Function(c) c = text) Then Return r
+        Next
+        Return Nothing
+    End Function
+
+    Private Shared Function Alerts(b As Browser) As String
+        Dim sb As New StringBuilder
+        For Each m As Match In Regex.Matches(b.Html, "AlertMessage\('((?:[^'\\]|\\.)*)',\s*'((?:[^'\\]|\\.)*)'\)")
+            sb.Append(m.Groups(1).Value).Append(" | ").Append(m.Groups(2).Value).Append(" ; ")
+        Next
+        Return sb.ToString()
+    End Function
+
+    ''' <summary>
+    ''' Opens a Crystal report page in the browser's session, as the window the list page opens does,
+    ''' and returns the text of the PDF it hands on: the report's title and a "column: value" line for
+    ''' each column of each row. Browser reads answers as text, so the PDF is fetched here as bytes.
+    ''' </summary>
+    Private Shared Function PdfText(b As Browser, path As String) As String
+        Dim cookies = CType(GetType(Browser).GetField("cookies", BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(b), CookieContainer)
+        Dim request = CType(WebRequest.Create(Browser.BaseUrl & path), HttpWebRequest)
+        request.CookieContainer = cookies
+        request.Timeout = 300000
+        Dim data As Byte()
+        Using response = CType(request.GetResponse(), HttpWebResponse), s = response.GetResponseStream(), ms As New MemoryStream
+            Assert.EndsWith("DisplayPrintForm.aspx", response.ResponseUri.AbsolutePath)
+            s.CopyTo(ms)
+            data = ms.ToArray()
+        End Using
+        Dim raw = Encoding.GetEncoding(28591).GetString(data)
+        Assert.StartsWith("%PDF", raw)
+        Dim text As New StringBuilder
+        For Each m As Match In Regex.Matches(raw, "/FlateDecode[^>]*>>\s*stream\r?\n")
+            Dim start = m.Index + m.Length
+            Dim stop_ = raw.IndexOf("endstream", start, StringComparison.Ordinal)
+            ' a zlib stream: two header bytes, then deflate
+            Using z As New DeflateStream(New MemoryStream(data, start + 2, stop_ - start - 2), CompressionMode.Decompress), r As New StreamReader(z, Encoding.GetEncoding(28591))
+                Dim content As String
+                Try
+                    content = r.ReadToEnd()
+                Catch ex As InvalidDataException
+                    Continue For
+                End Try
+                For Each t As Match In Regex.Matches(content, "\(((?:[^()\\]|\\.)*)\) Tj")
+                    text.AppendLine(Regex.Replace(t.Groups(1).Value, "\\(.)", "$1"))
+                Next
+            End Using
+        Next
+        Return text.ToString()
+    End Function
+
+    Private Shared Sub AddBranch(code As String, name As String)
+        Db.Execute("insert into branch (brCode, brnme, Type) values (@p0, @p1, 'Branch')", code, name)
+    End Sub
+
+    Private Shared Sub AddItem(code As String, name As String, Optional group As String = "100")
+        Db.Execute("insert into item (itmcode, itmnme, itemnm, isActive, invntItem, invntlItem, purchaseItem, salesItem, inventoryUoM, itmsgrpcod, manageItemBy, dtadded) " &
+                   "values (@p0, @p1, @p1, 1, 1, 1, 1, 1, 'PC', @p2, 'S', now())", code, name, group)
+    End Sub
+#End Region
+
+#Region "Report menus"
+    ''' <summary>Each link of the two report menus opens its report page.</summary>
+    <Fact>
+    Public Sub ReportMenusOpenEachReport()
+        Dim b = LoggedIn()
+        Dim salesLinks = New Dictionary(Of String, String) From {
+            {"SalesReportLink", "Daily Sales Report"}, {"SalesReportperItemLink", "Sales Report per Item Report"},
+            {"SalesReportperItemwithSerialLink", "Sales Report per Item With Serial Report"}, {"SalesReportperBranchLink", "Sales Report per Branch"},
+            {"SalesReportperBranchWithAmountLink", "Sales Report per Branch (with Amount)"}, {"ExchangeReportLink", "Daily Exchange Report"},
+            {"ReturnReportLink", "Daily Return Report"}, {"DiscountReportLink", "Discount Report"},
+            {"CheckTransactionReportLink", "Check Transaction Report"}, {"GiftCertificateReportLink", "Gift Certificate Report"}}
+        For Each kv In salesLinks
+            OpenMenu(b, 102)
+            b.Click(kv.Key)
+            Assert.Contains("/Operation/Reports/", b.Url)
+            Assert.Equal(kv.Value, b.Text("lblModule"))
+        Next
+        Dim inventoryLinks = New Dictionary(Of String, String) From {
+            {"InventoryBalanceReportLink", "tblInventoryBalanceReport"}, {"InventoryBalanceReportperSerialLink", "tblInventoryBalanceReport"},
+            {"InventoryBalanceReportperBranchLink", "tblSalesReport"}, {"InventoryBalanceReportperBranchWithAmountLink", "tblSalesReport"},
+            {"InventoryCountedItemsLink", "txtTransNo"}, {"InventoryDetailsLink", "txtTransNo"}, {"SearchItemLink", "txtItem"},
+            {"SearchItemBySerialLink", "txtItem"}, {"AuditTrailPerSerialLink", "txtItem"}, {"DailyPullOutReportLink", "tblReport"},
+            {"DailyExpectedTransferLink", "tblReport"}, {"DeliveyReceiptReportLink", "gvList"}}
+        For Each kv In inventoryLinks
+            OpenMenu(b, 103)
+            b.Click(kv.Key)
+            Assert.Contains("/Operation/Reports/", b.Url)
+            Assert.Equal(HttpStatusCode.OK, b.Status)
+            Assert.Contains("_" & kv.Value & """", b.Html)
+        Next
+    End Sub
+
+    ''' <summary>The audit trail link is for head office sessions only.</summary>
+    <Fact>
+    Public Sub AuditTrailLinkShowsOnlyForHeadOffice()
+        Dim b = LoggedIn()
+        OpenMenu(b, 103)
+        Assert.Contains("AuditTrailPerSerialLink", b.Html)
+        Dim s = Suffix(), branch = "RB" & s, user = "ru" & s
+        AddBranch(branch, "Branch " & s)
+        Db.Execute("insert into users (usercd, usernm, brcode, departmentCode, roleID, inactive, admin, pswrd, defaultWarehouse) " &
+                   "values (@p0, @p0, @p1, 'ADMIN', 1, 0, 0, aes_encrypt('pw1', 'YOUR_ENCRYPTION_KEY'), 'WHSEMAIN')", user, branch)
+        Dim bb = LoggedIn(user, "pw1")
+        OpenMenu(bb, 103)
+        Assert.Contains("InventoryBalanceReportLink", bb.Html)
+        Assert.DoesNotContain("AuditTrailPerSerialLink", bb.Html)
+    End Sub
+#End Region
+
+#Region "POS sales reports"
+    ''' <summary>Point-of-sale documents of two new branches on a day of their own.</summary>
+    Private Class PosData
+        Public S, B1, B2, N1, N2, ItemA, ItemB, Inv1, Inv2, Inv3, Exch, Refund As String
+        Public Day As Date
+    End Class
+
+    Private Shared Function NewPosData() As PosData
+        Dim p As New PosData
+        p.S = Suffix() : p.Day = RandomDay()
+        p.B1 = "RA" & p.S : p.B2 = "RB" & p.S : p.N1 = "Branch A " & p.S : p.N2 = "Branch B " & p.S
+        AddBranch(p.B1, p.N1) : AddBranch(p.B2, p.N2)
+        p.ItemA = "RP" & p.S & "A" : p.ItemB = "RP" & p.S & "B"
+        AddItem(p.ItemA, "Phone A " & p.S) : AddItem(p.ItemB, "Phone B " & p.S)
+        For Each pt In {"CASH|Cash|Cash", "CHK-D|Dated Cheque|Cheque", "GC|Gift Certificate|Other"}
+            Dim v = pt.Split("|"c)
+            Db.Execute("insert into paytype (paycd, paynm, Type, hold) select @p0, @p1, @p2, 0 from dual where not exists (select 1 from paytype where paycd = @p0)", v(0), v(1), v(2))
+        Next
+        Db.Execute("insert into salesemp (sempcd, sempnm, brcode, inactive) values (@p0, @p1, @p2, 0)", "SP" & p.S, "Seller " & p.S, p.B1)
+        p.Inv1 = "INV-" & p.S & "-1" : p.Inv2 = "INV-" & p.S & "-2" : p.Inv3 = "INV-" & p.S & "-3"
+        ' invoice, branch, item, serial, price, discount, tender, amount
+        For Each inv In {New Object() {p.Inv1, p.B1, p.ItemA, "SA1" & p.S, 100, 10, "CASH", 90},
+                         New Object() {p.Inv2, p.B1, p.ItemB, "SB1" & p.S, 200, 0, "CHK-D", 200},
+                         New Object() {p.Inv3, p.B2, p.ItemA, "SA2" & p.S, 150, 0, "GC", 150}}
+            Db.Execute("insert into invh (transNo, brcode, transDate, invno, orno, saleper, paytype, status, discountApprovedBy, custname) " &
+                       "values (@p0, @p1, @p2, @p3, @p4, @p5, @p6, 'Posted', @p7, 'Walk-in')",
+                       inv(0), inv(1), p.Day.AddHours(10), "SI" & inv(0), "OR" & inv(0), "SP" & p.S, inv(6), If(CInt(inv(5)) > 0, "supervisor", ""))
+            Db.Execute("insert into invl (transNo, brcode, itemcd, itemnm, serno, qty, price, discount, linettl, vatamt, usercd) " &
+                       "values (@p0, @p1, @p2, (select itmnme from item where itmcode = @p2), @p3, 1, @p4, @p5, @p6, 0, 'manager')",
+                       inv(0), inv(1), inv(2), inv(3), inv(4), inv(5), inv(7))
+            Db.Execute("insert into inpay2 (transNo, amntpaid, amntdue) values (@p0, @p1, @p1)", inv(0), inv(7))
+            Db.Execute("insert into inpay1 (transno, brcode, paytype, payamnt, isbank, dtCheck, transCode, checkBranch, usercd) " &
+                       "values (@p0, @p1, @p2, @p3, @p4, @p5, @p6, @p7, 'manager')",
+                       inv(0), inv(1), inv(6), inv(7), If(CStr(inv(6)) = "CASH", "", "BANK" & p.S), p.Day.AddDays(30), "CK" & inv(0), "Main")
+        Next
+        p.Exch = "EX-" & p.S
+        Db.Execute("insert into exch (transno, brcode, transDate, status, hserno, hitemnm, reason) values (@p0, @p1, @p2, 'Posted', @p3, @p4, 'Defective')",
+                   p.Exch, p.B1, p.Day.AddHours(11), "SA1" & p.S, "Phone A " & p.S)
+        Db.Execute("insert into exchl (transno, brcode, serno, itemnm) values (@p0, @p1, @p2, @p3)", p.Exch, p.B1, "SA9" & p.S, "Phone A " & p.S)
+        p.Refund = "RF-" & p.S
+        Db.Execute("insert into refndh (transno, brcode, transDate, status, rpayType, cancelAmount, cashOut, totalAmountRefund, reason) " &
+                   "values (@p0, @p1, @p2, 'Posted', 'CASH', 150, '150', 150, 'Changed mind')", p.Refund, p.B2, p.Day.AddHours(12))
+        Db.Execute("insert into refndl (transNo, serNo, itemnm) values (@p0, @p1, @p2)", p.Refund, "SA2" & p.S, "Phone A " & p.S)
+        Return p
+    End Function
+
+    Private Shared Sub RunPosReport(b As Browser, link As String, p As PosData, branch As String)
+        OpenMenu(b, 102)
+        b.Click(link)
+        b.Click("btnRefresh", F("cboBranch", branch, "txtStartDate", Mdy(p.Day), "txtEndDate", Mdy(p.Day)))
+    End Sub
+
+    ''' <summary>
+    ''' The daily sales report lists the posted sales of the day with their payments and cash / other
+    ''' totals, for all branches or one; its printable version and its Excel export show the same.
+    ''' </summary>
+    <Fact>
+    Public Sub SalesReportListsSalesPaymentsAndTotalsPrintsAndExports()
+        Dim p = NewPosData()
+        Dim b = LoggedIn()
+        RunPosReport(b, "SalesReportLink", p, "999")
+        Dim r = RowWith(b, "gvList", p.Inv1)
+        Assert.Equal({"Print", p.Inv1, Mdy(p.Day), "SI" & p.Inv1, "OR" & p.Inv1, "Seller " & p.S, "90.00", "SA1" & p.S, "Phone A " & p.S, "100.00", "10.00", "CASH"}, r)
+        Assert.NotNull(RowWith(b, "gvList", p.Inv2))
+        Assert.NotNull(RowWith(b, "gvList", p.Inv3))
+        Assert.Equal("90.00", b.Text("lblTotalCash"))
+        Assert.Equal("350.00", b.Text("lblTotalOther"))
+        Assert.Equal("440.00", b.Text("lblTotalSales"))
+        Assert.Equal("200.00", RowWith(b, "gripPay", "Dated Cheque")(1))
+
+        ' one branch
+        b.Click("btnRefresh", F("cboBranch", p.B1))
+        Assert.NotNull(RowWith(b, "gvList", p.Inv2))
+        Assert.Null(RowWith(b, "gvList", p.Inv3))
+        Assert.Equal("290.00", b.Text("lblTotalSales"))
+
+        ' the export holds the grid's rows
+        b.Click("btnExport")
+        Assert.Contains(p.Inv1, b.Html)
+        Assert.Contains(p.Inv2, b.Html)
+        Assert.DoesNotContain(p.Inv3, b.Html)
+
+        ' the printable version, as the print preview opens it
+        b.Get("Operation/Reports/DailySalesReportForm.aspx?b=999&bn=All%20Branches&s=" & Mdy(p.Day) & "&e=" & Mdy(p.Day))
+        Assert.Equal("All Branches", b.Text("lblBranch"))
+        Assert.NotNull(RowWith(b, "gvList", p.Inv3))
+        Assert.Equal("440.00", b.Text("lblTotalSales"))
+        Assert.Equal("90.00", b.Text("lblTotalCash"))
+    End Sub
+
+    ''' <summary>The exchange, return and discount reports list the day's posted documents, on screen and printed.</summary>
+    <Fact>
+    Public Sub ExchangeReturnAndDiscountReportsListTheDocuments()
+        Dim p = NewPosData()
+        Dim b = LoggedIn()
+        RunPosReport(b, "ExchangeReportLink", p, "999")
+        Assert.Equal({"Print", p.Exch, Mdy(p.Day), p.N1, "SA1" & p.S, "Phone A " & p.S, "SA9" & p.S & "-Phone A " & p.S, "Defective"}, RowWith(b, "gvList", p.Exch))
+        b.Get("Operation/Reports/DailyExchangeReportForm.aspx?b=" & p.B2 & "&bn=B&s=" & Mdy(p.Day) & "&e=" & Mdy(p.Day))
+        Assert.Null(RowWith(b, "gvList", p.Exch))
+        b.Get("Operation/Reports/DailyExchangeReportForm.aspx?b=" & p.B1 & "&bn=A&s=" & Mdy(p.Day) & "&e=" & Mdy(p.Day))
+        Assert.NotNull(RowWith(b, "gvList", p.Exch))
+
+        RunPosReport(b, "ReturnReportLink", p, p.B2)
+        Assert.Equal({"Print", p.Refund, Mdy(p.Day), p.N2, "SA2" & p.S & "-Phone A " & p.S, "CASH", "150.00", "150.00", "150.00", "Changed mind"}, RowWith(b, "gvList", p.Refund))
+        b.Get("Operation/Reports/DailyReturnReportForm.aspx?b=999&bn=All&s=" & Mdy(p.Day) & "&e=" & Mdy(p.Day))
+        Assert.NotNull(RowWith(b, "gvList", p.Refund))
+
+        ' only the discounted line
+        RunPosReport(b, "DiscountReportLink", p, "999")
+        Assert.Equal({"Print", p.Inv1, Mdy(p.Day), p.N1, "SA1" & p.S, "Phone A " & p.S, "100.00", "10.00", "manager", "Seller " & p.S, "supervisor"}, RowWith(b, "gvList", p.Inv1))
+        Assert.Null(RowWith(b, "gvList", p.Inv2))
+        b.Get("Operation/Reports/DailyDiscountReportForm.aspx?b=999&bn=All&s=" & Mdy(p.Day) & "&e=" & Mdy(p.Day))
+        Assert.NotNull(RowWith(b, "gvList", p.Inv1))
+        Assert.Null(RowWith(b, "gvList", p.Inv3))
+    End Sub
+
+    ''' <summary>The cheque and gift certificate reports list the day's tenders of their kind only.</summary>
+    <Fact>
+    Public Sub ChequeAndGiftCertificateReportsListTheirTenders()
+        Dim p = NewPosData()
+        Dim b = LoggedIn()
+        RunPosReport(b, "CheckTransactionReportLink", p, "999")
+        Dim found = Rows(b, "gvList").FindAll(Function(r) r.Length > 1 AndAlso r(1) = "BANK" & p.S)
+        Assert.Single(found)
+        Assert.Equal({"Print", "BANK" & p.S, Mdy(p.Day.AddDays(30)), "CK" & p.Inv2, "Main", "200.00"}, found(0))
+        b.Get("Operation/Reports/DailyCheckTransactionReportForm.aspx?b=999&bn=All&s=" & Mdy(p.Day) & "&e=" & Mdy(p.Day))
+        Assert.NotNull(RowWith(b, "gvList", "CK" & p.Inv2))
+
+        RunPosReport(b, "GiftCertificateReportLink", p, "999")
+        found = Rows(b, "gvList").FindAll(Function(r) r.Length > 1 AndAlso r(1) = "BANK" & p.S)
+        Assert.Single(found)
+        Assert.Equal({"Print", "BANK" & p.S, "CK" & p.Inv3, Mdy(p.Day.AddDays(30)), "150.00"}, found(0))
+        b.Get("Operation/Reports/DailyCertificateReportForm.aspx?b=" & p.B1 & "&bn=A&s=" & Mdy(p.Day) & "&e=" & Mdy(p.Day))
+        Assert.Null(RowWith(b, "gvList", "CK" & p.Inv3))
+    End Sub
+
+    ''' <summary>The cross-tabs count the items sold per branch (with their amounts); the per-item
+    ''' reports give each item's total, its subtotal per branch and the sales with their serials.</summary>
+    <Fact>
+    Public Sub SalesCrossTabsAndPerItemReportsCountTheItemsSold()
+        Dim p = NewPosData()
+        Dim b = LoggedIn()
+        Dim criteria = F("txtFromItem", p.ItemA, "txtToItem", p.ItemB, "cboBranch", "999", "txtStartDate", Mdy(p.Day), "txtEndDate", Mdy(p.Day))
+        OpenMenu(b, 102)
+        b.Click("SalesReportperBranchLink")
+        b.Click("btnRefresh", criteria)
+        Dim head = Rows(b, "GridViewItems")(0)
+        Dim c1 = Array.IndexOf(head, p.N1), c2 = Array.IndexOf(head, p.N2), total = Array.IndexOf(head, "TOTAL")
+        Dim a = RowWith(b, "GridViewItems", p.ItemA), bb = RowWith(b, "GridViewItems", p.ItemB)
+        Assert.Equal({"1", "1", "2"}, {a(c1), a(c2), a(total)})
+        Assert.Equal({"1", "0", "1"}, {bb(c1), bb(c2), bb(total)})
+        Dim totals = Rows(b, "GridViewItems").FindLast(Function(r) r(0) = "TOTAL")
+        Assert.Equal({"2", "1", "3"}, {totals(c1), totals(c2), totals(total)})
+
+        OpenMenu(b, 102)
+        b.Click("SalesReportperBranchWithAmountLink")
+        b.Click("btnRefresh", criteria)
+        head = Rows(b, "GridViewItems")(0)
+        a = RowWith(b, "GridViewItems", p.ItemA)
+        Assert.Equal("1 = 90.00", a(Array.IndexOf(head, p.N1)))
+        Assert.Equal("2 = 240.00", a(Array.IndexOf(head, "TOTAL")))
+
+        OpenMenu(b, 102)
+        b.Click("SalesReportperItemLink")
+        b.Click("btnRefresh", F("txtItem", "Phone A " & p.S, "cboBranch", "999", "txtStartDate", Mdy(p.Day), "txtEndDate", Mdy(p.Day)))
+        Dim text = String.Join("|", Rows(b, "tblSalesReport").ConvertAll(Function(r) String.Join(";", r)))
+        Assert.Contains("Phone A " & p.S & ";" & p.Day.ToString("MM-dd-yyyy") & " to " & p.Day.ToString("MM-dd-yyyy") & ";Total: 2", text)
+        Assert.Contains(p.N1 & ";Sub Total: 1", text)
+        Assert.Contains(p.Inv3 & ";SA2" & p.S & ";SI" & p.Inv3 & ";OR" & p.Inv3 & ";1", text)
+        Assert.DoesNotContain("Phone B " & p.S, text)
+
+        OpenMenu(b, 102)
+        b.Click("SalesReportperItemwithSerialLink")
+        b.Click("btnRefresh", F("txtItem", "Phone A " & p.S, "cboBranch", p.B2, "txtStartDate", Mdy(p.Day), "txtEndDate", Mdy(p.Day)))
+        text = String.Join("|", Rows(b, "tblSalesReport").ConvertAll(Function(r) String.Join(";", r)))
+        Assert.Contains("Total: 1", text)
+        Assert.Contains("SA2" & p.S, text)
+        Assert.DoesNotContain("SA1" & p.S, text)
+    End Sub
+
+    ''' <summary>A branch user sees only the own branch, with today's dates locked, even when the
+    ''' printable version is asked for all branches.</summary>
+    <Fact>
+    Public Sub BranchUserSeesOnlyTheOwnBranch()
+        Dim p = NewPosData()
+        Dim user = "rp" & p.S
+        Db.Execute("insert into users (usercd, usernm, brcode, departmentCode, roleID, inactive, admin, pswrd, defaultWarehouse) " &
+                   "values (@p0, @p0, @p1, 'ADMIN', 1, 0, 0, aes_encrypt('pw1', 'YOUR_ENCRYPTION_KEY'), 'WHSEMAIN')", user, p.B1)
+        Dim b = LoggedIn(user, "pw1")
+        OpenMenu(b, 102)
+        b.Click("SalesReportLink")
+        Assert.Contains("disabled", Regex.Match(b.Html, "<select[^>]*_cboBranch""[^>]*>").Value)
+        Assert.Contains("disabled", Regex.Match(b.Html, "<input[^>]*_txtStartDate""[^>]*>").Value)
+        Assert.Equal({p.B1}, Regex.Matches(Regex.Match(b.Html, "_cboBranch"".*?</select>", RegexOptions.Singleline).Value, "value=""([^""]*)""").Cast(Of Match)().Select(Function(m) m.Groups(1).Value).ToArray())
+        b.Get("Operation/Reports/DailySalesReportForm.aspx?b=999&bn=All&s=" & Mdy(p.Day) & "&e=" & Mdy(p.Day))
+        Assert.NotNull(RowWith(b, "gvList", p.Inv1))
+        Assert.Null(RowWith(b, "gvList", p.Inv3))
+        Assert.Equal("290.00", b.Text("lblTotalSales"))
+    End Sub
+
+    ''' <summary>A printable report asked with dates that are not dates shows today's.</summary>
+    <Fact>
+    Public Sub PrintableReportWithoutDatesShowsToday()
+        Dim b = LoggedIn()
+        b.Get("Operation/Reports/DailyReturnReportForm.aspx?b=999&bn=All&s=yesterday&e=")
+        Assert.Equal(Mdy(Date.Now), b.Text("lblStartDate"))
+        Assert.Equal(Mdy(Date.Now), b.Text("lblEndDate"))
+    End Sub
+#End Region
+
+End Class
