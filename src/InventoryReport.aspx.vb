@@ -326,7 +326,7 @@ Public Class InventoryReport
         ElseIf modFrom = "GOODS RETURN" Then
             ScriptManager.RegisterClientScriptBlock(Me.Page, GetType(Page), "Popup", "window.open('../../Purchasing/GoodsReturnForm.aspx','_blank')", True)
         ElseIf modFrom = "APCM" Then
-            ScriptManager.RegisterClientScriptBlock(Me.Page, GetType(Page), "Popup", "window.open('../../Purchasing/APCreditMemoForm.aspx','_blank')", True)
+            ScriptManager.RegisterClientScriptBlock(Me.Page, GetType(Page), "Popup", "window.open('../../Purchasing/apcreditMemoForm.aspx','_blank')", True)
         ElseIf modFrom = "AP" Then
             ScriptManager.RegisterClientScriptBlock(Me.Page, GetType(Page), "Popup", "window.open('../../Sales/APNewInvoiceForm.aspx','_blank')", True)
         ElseIf modFrom = "DELIVERY" Then

@@ -272,7 +272,7 @@ Partial Public Class APCreditMemoForm
                "Where h.transNo='" & EscapeSqlText(Trim(Me.txtTransNo.Text)) & "' "
         ibase.RunSQL(mSQL, Session("dbName"))
 
-        Response.Redirect("apcreditmemoListForm.aspx")
+        Response.Redirect("apcreditMemoListForm.aspx")
     End Sub
 
 

@@ -187,7 +187,10 @@ Public Class MotherPOForm
 
             btnPost.Visible = False
             btnCancel.Visible = False
-            btnPrints.Disabled = True
+            ' A saved parent order lists its print layouts, for its own number.
+            Session("docEntry") = txtDocEntry.Text
+            GetPrintLayout()
+            btnPrints.Disabled = False
 
             Dim btnAddNew As Button
             btnAddNew = TryCast(ActionPanel.FindControl("btnAddNew"), Button)

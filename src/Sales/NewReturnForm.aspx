@@ -331,7 +331,7 @@
             <asp:TextBox ID="txtItemNamePop" runat="server" ReadOnly="true"></asp:TextBox><br />
             Quantity <asp:TextBox ID="txtItemQtyPop" runat="server" ReadOnly="true" Width="70px"></asp:TextBox>
             <asp:Label ID="lblUOMPop" runat="server"></asp:Label>
-            Items per unit <asp:TextBox ID="txtItemsPerUnitPop" runat="server" ReadOnly="true" Width="60px"></asp:TextBox>
+            Items per unit <asp:TextBox ID="txtItemsPerUnitPop" runat="server" ReadOnly="true" Width="60px" Text="1"></asp:TextBox>
             <span style="display: none"><asp:TextBox ID="txtLineIDPop" runat="server"></asp:TextBox><asp:TextBox ID="txtOperation" runat="server"></asp:TextBox></span>
             <table>
                 <tr><td>Auto create</td><td>prefix <asp:TextBox ID="txtString" runat="server" Width="80px"></asp:TextBox>

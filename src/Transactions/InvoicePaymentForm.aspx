@@ -72,7 +72,7 @@
         <asp:Button ID="btnAddNew" runat="server" Text="Add New" />
         <asp:Button ID="btnPost" runat="server" Text="Post" />
         <asp:Button ID="btnCancel" runat="server" Text="Cancel" />
-        <asp:Button ID="btnPrint" runat="server" Text="Print" OnClientClick="window.open('Printpage.aspx', '_blank'); return false;" />
+        <asp:Button ID="btnPrint" runat="server" Text="Print" OnClientClick="window.open('Printpage.aspx?m=ip&id=' + encodeURIComponent(ctl('txtTransNo').value), '_blank'); return false;" />
         <asp:Button ID="btnBack" runat="server" Text="Back" />
     </p>
 

@@ -599,8 +599,8 @@ Public Class InventoryTests
 
 #Region "Production order"
     ''' <summary>A product with a bill of materials of two raw materials (2 and 1 per unit, from the main warehouse); returns product, BOM id and the raw materials.</summary>
-    Friend Shared Function NewBom(Optional rawOnHand As Double = 100) As String()
-        Dim product = NewItem("None", 0)
+    Friend Shared Function NewBom(Optional rawOnHand As Double = 100, Optional productManagedBy As String = "None") As String()
+        Dim product = NewItem(productManagedBy, 0)
         Dim raw1 = NewItem("None", rawOnHand)
         Dim raw2 = NewItem("None", rawOnHand)
         Db.Execute("insert into bomproduct (bomName, productNo, bomType, xQty, brcode, warehouse, plannedAverageProductionSize, prodStandardCost, percentYield, yieldUoM, byProductNo, isActive, dtAdded, addedByUser) " &
@@ -676,8 +676,8 @@ Public Class InventoryTests
 
 #Region "Issue for production"
     ''' <summary>A released production order of a new BOM for the quantity; returns the BOM (product, id, raw materials) and the order number last.</summary>
-    Friend Shared Function ReleasedOrder(b As Browser, qty As String) As String()
-        Dim bom = NewBom()
+    Friend Shared Function ReleasedOrder(b As Browser, qty As String, Optional productManagedBy As String = "None") As String()
+        Dim bom = NewBom(productManagedBy:=productManagedBy)
         Dim transNo = AddProductionOrder(b, bom, qty)
         b.Click("btnEdit")
         b.Click("btnSave", Fields("cboStatus", "Released"))
@@ -730,6 +730,91 @@ Public Class InventoryTests
         Assert.Contains("greater than the available qty", Alert(b))
         Assert.Equal(5.0, OnHand(order(2)))
         Assert.Equal(0D, CDec(Db.Scalar("select issued from productionorderl where transno=@p0 and itemcd=@p1", order(4), order(2))))
+    End Sub
+#End Region
+
+#Region "Receipt from production"
+    <Fact>
+    Public Sub ReceiptFromProductionCreatesTheSerialsOfTheGoodsAndTheOrderCanThenBeClosed()
+        Dim b = NewUserBrowser()
+        Dim order = ReleasedOrder(b, "2", "Serial")
+        IssueForProduction(b, order)
+        b.Get("Production/ReceiptFromProductionListForm.aspx")
+        b.Click("btnNewBranch")
+        Assert.Contains("ReceiptFGForm.aspx", b.Url)
+        b.Click("btnSearchProduct", Fields("txtSearchProduct", "Item " & order(0)))
+        b.PostBack("ctl00$MainContent$gvProductList", "Select$" & RowOf(b, "gvProductList", order(4)))
+        Assert.Equal(order(4), b.Text("txtProductionOrder"))
+        b.Click("btnApplyChanges")
+        b.PostBack("ctl00$MainContent$gvList", "Select$" & RowOf(b, "gvList", order(0)))
+        Dim prefix = Code("FG") & "-"
+        b.Click("btnAutoCreate", Fields("txtString", prefix, "txtNumber", "1"))
+        Assert.Equal("2.000000", b.Text("lblTotalSelected"))
+        b.Click("btnSerialPopClose")
+        b.Click("btnApplyChanges")
+        b.Click("btnPost")
+        Assert.Equal("Posted", b.Text("lblStatus"))
+        Dim transNo = b.Text("txtTransNo")
+        Assert.Equal(2.0, OnHand(order(0)))
+        Assert.Equal(2, CInt(Db.Scalar("select count(*) from osri where itemcode=@p0 and status=0 and remqty>0", order(0))))
+        Assert.Equal(2D, CDec(Db.Scalar("select completedQty from productionorderh where transno=@p0", order(4))))
+
+        b.Get("Production/ReceiptFromProductionListForm.aspx")
+        b.PostBack("ctl00$MainContent$gvList", "Select$" & RowOf(b, "gvList", transNo))
+        Assert.Equal(transNo, b.Text("txtTransNo"))
+
+        b.Get("Production/ProductionOrderListForm.aspx")
+        b.PostBack("ctl00$MainContent$gvList", "Select$" & RowOf(b, "gvList", order(4)))
+        b.Click("btnEdit")
+        b.Click("btnSave", Fields("cboStatus", "Closed"))
+        Assert.Contains("ProductionOrderListForm.aspx", b.Url)
+        Assert.Equal("Closed", CStr(Db.Scalar("select productionStat from productionorderh where transno=@p0", order(4))))
+    End Sub
+#End Region
+
+#Region "Parent production"
+    <Fact>
+    Public Sub ParentProductionGathersItsChildOrdersReceivesThemAndPrints()
+        Dim b = NewUserBrowser()
+        Dim order = ReleasedOrder(b, "2")
+        Dim plant = CStr(Db.Scalar("select plantCode from productionorderh where transno=@p0", order(4)))
+        Dim second = ReleasedOrder(b, "1")
+        Db.Execute("update productionorderh set plantCode=@p0 where transno=@p1", plant, second(4))
+
+        b.Get("Production/MotherPOlistForm.aspx")
+        b.Click("btnNewBranch")
+        Assert.Contains("motherPoForm.aspx", b.Url)
+        b.Click("btnPost", Fields("cboPlant", ""))
+        Assert.Contains("Please select a plant.", Alert(b))
+        b.Click("btnPost", Fields("cboPlant", plant))
+        Dim docEntry = b.Text("txtDocEntry")
+        Assert.Equal("Open", Status(b))
+        Assert.Equal(plant, CStr(Db.Scalar("select Plant from productionparent where docEntry=@p0", docEntry)))
+
+        b.Click("btnSearchItem", Fields("txtSearchItem", ""))
+        Assert.True(RowOf(b, "gvItemList", order(4)) >= 0)
+        Assert.True(RowOf(b, "gvItemList", second(4)) >= 0)
+        Dim checks = RowNames(b, "gvItemList", "chkRow")
+        b.Click("btnSelect", Fields(checks(RowOf(b, "gvItemList", order(4))), "on", checks(RowOf(b, "gvItemList", second(4))), "on"))
+        Assert.Equal(2, CInt(Db.Scalar("select count(*) from productionparent1 where docEntry=@p0", docEntry)))
+        Assert.True(RowOf(b, "gvList", order(4)) >= 0)
+
+        Dim row = RowOf(b, "gvList", order(4))
+        b.PostBack("ctl00$MainContent$gvList", "Select$" & row, Fields(
+            RowNames(b, "gvList", "txtReceiptDate")(row), Now.ToString("MM/dd/yyyy"),
+            RowNames(b, "gvList", "txtGoodQty")(row), "2",
+            RowNames(b, "gvList", "cboGvGoodWhse")(row), "WHSEMAIN",
+            RowNames(b, "gvList", "txtSampleQty")(row), "0",
+            RowNames(b, "gvList", "txtDentedQty")(row), "0"))
+        Assert.Equal(2.0, OnHand(order(0)))
+        Assert.Equal(2D, CDec(Db.Scalar("select completedQty from productionorderh where transno=@p0", order(4))))
+        Print(b, 74, docEntry)
+
+        b.Get("Production/MotherPOlistForm.aspx")
+        b.PostBack("ctl00$MainContent$gvList", "Select$" & RowOf(b, "gvList", ">" & docEntry & "<"))
+        Assert.Equal(docEntry, b.Text("txtDocEntry"))
+        b.Click("btnIssueForProduction")
+        Assert.Contains("issuerawmaterialsForm.aspx", b.Url)
     End Sub
 #End Region
 

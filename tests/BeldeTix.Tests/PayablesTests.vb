@@ -138,11 +138,11 @@ Public Class PayablesTests
         End While
     End Sub
 
-    ''' <summary>Runs the body with every dimension inactive (other tests may leave one required), then
-    ''' puts them back.</summary>
-    Private Shared Sub WithoutDimensions(body As Action)
+    ''' <summary>Runs the body with only the given dimension active (0: none; other tests may leave one
+    ''' required), then puts the dimensions back.</summary>
+    Private Shared Sub WithDimensions(active As Integer, body As Action)
         Dim saved = Db.Table("select dimcode, dimActive from dimension")
-        Db.Execute("update dimension set dimActive = 0")
+        Db.Execute("update dimension set dimActive = (dimcode = @p0)", active)
         Try
             body()
         Finally
@@ -268,13 +268,22 @@ Public Class PayablesTests
 
     <Fact>
     Public Sub APInvoice_WithItemLines_PostsWithTaxAndOpensFromBothLists()
-        WithoutDimensions(
+        WithDimensions(1,
             Sub()
                 Dim vendor = NewVendor(taxCode:=NewTaxCode())
                 NewItem(vendor, "A")
                 NewItem(vendor, "B")
+                Dim center = Code("CC")
+                Db.Execute("insert into costcenter (prcCode, prcName, dimcode, isActive) values (@p0, @p1, '1', 1)", center, "Center " & center)
                 Dim b = NewUserBrowser()
                 NewItemInvoice(b, vendor)
+                ' Dimension 1 is required: each line gets a cost center from the dimension search
+                Assert.Equal("Kindly choose an entry for Dimension 1.", Alert(b))
+                For row = 0 To 1
+                    b.Click("btnSearchDimension", Fields("txtRow", row.ToString(), "txtDimCode", "1", "txtSearchDimension", center))
+                    b.PostBack("gvDimensionList", "Select$0")
+                Next
+                b.Click("btnApplyChanges")
                 Assert.Equal("36.00", b.Text("txtTax"))
                 Assert.Equal("336.00", b.Text("txtTotalPaymentDue"))
                 b.Click("btnPost")
@@ -285,7 +294,7 @@ Public Class PayablesTests
                 Assert.Equal("A/P Invoice", h("invType"))
                 Assert.Equal("Open", h("status"))
                 Assert.Equal(336.0, Num(h("amountBalance")))
-                Assert.Equal(2L, CLng(Db.Scalar("select count(*) from apinvoicel where transno=@p0", transNo)))
+                Assert.Equal(2L, CLng(Db.Scalar("select count(*) from apinvoicel where transno=@p0 and ocrCode=@p1", transNo, center)))
                 Assert.Equal(336.0, Num(Db.Scalar("select sum(amountDue) from apinvoiceschedule where transNo=@p0", transNo)))
 
                 OpenFromList(b, "Sales/APNewInvoiceListForm.aspx", transNo)
@@ -299,7 +308,7 @@ Public Class PayablesTests
 
     <Fact>
     Public Sub APInvoice_CopiedFromGoodsReceipt_AppliesAPaidDownPayment()
-        WithoutDimensions(
+        WithDimensions(0,
             Sub()
                 Dim tax = NewTaxCode()
                 Dim vendor = NewVendor(taxCode:=tax)
@@ -344,7 +353,7 @@ Public Class PayablesTests
 
     <Fact>
     Public Sub APInvoice_WithServiceLines_IsSavedAsDraftThenPostedFromTheList()
-        WithoutDimensions(
+        WithDimensions(0,
             Sub()
                 Dim vendor = NewVendor(taxCode:=NewTaxCode())
                 For Each acct In {Code("6"), Code("7")}
@@ -381,7 +390,7 @@ Public Class PayablesTests
 
     <Fact>
     Public Sub APInvoice_OfAWithholdingVendor_WithholdsTwoPercentOfTheNetAmount()
-        WithoutDimensions(
+        WithDimensions(0,
             Sub()
                 Dim wt = Code("W")
                 Db.Execute("insert into withholdingtax (wtcode, WtName, Rate, BaseType, category, account, effecDate, isActive) values (@p0, 'EWT 2%', 2, 'N', 'I', '20500', '2020-01-01', 1)", wt)
@@ -405,7 +414,7 @@ Public Class PayablesTests
 
     <Fact>
     Public Sub APInvoice_NeedingApproval_IsPostedOnlyOnceApproved()
-        WithoutDimensions(
+        WithDimensions(0,
             Sub()
                 Dim vendor = NewVendor(taxCode:=NewTaxCode())
                 NewItem(vendor, "A")
@@ -444,7 +453,7 @@ Public Class PayablesTests
 #Region "A/P credit memo"
     <Fact>
     Public Sub CreditMemo_CopiedFromAPInvoice_PostsAndSettlesTheInvoice()
-        WithoutDimensions(
+        WithDimensions(0,
             Sub()
                 Dim tax = NewTaxCode()
                 Dim vendor = NewVendor(taxCode:=tax)
@@ -480,6 +489,36 @@ Public Class PayablesTests
                 Assert.Equal(0.0, Num(invoice("amountBalance")))
                 FindInList(b, "Purchasing/apcreditMemoListForm.aspx", transNo)
                 Assert.True(RowIndex(b, "gvList", transNo) >= 0)
+            End Sub)
+    End Sub
+
+    <Fact>
+    Public Sub CreditMemo_CopiedFromGoodsReturn_TakesTheReturnedLines()
+        WithDimensions(0,
+            Sub()
+                Dim vendor = NewVendor()
+                Dim itemA = NewItem(vendor, "A"), itemB = NewItem(vendor, "B")
+                Dim ret = FixtureNo("GRT")
+                Db.Execute("insert into goodsreturnh (transNo, brcode, status, transDate, deliveryDate, documentDate, vendorcode, vendorRefNo, totalBeforeDiscount, discount, freight, tax, " &
+                           "totalPaymentDue, paymentTerms, docType, dtAdded, addedByUser) values (@p0, '000', 'Open', now(), now(), now(), @p1, 'RT', 150, 0, 0, 0, 150, @p2, 'Item', now(), 'manager')", ret, vendor, "T" & vendor)
+                Dim line = "insert into goodsreturnl (transno, brcode, usercd, serNo, itemcd, itemnm, qty, openQty, unitPrice, UoMCode, wrhse, itemsperunit, lnstatus, dtAdded) " &
+                           "values (@p0, '000', 'manager', @p1, @p1, @p1, 1, 1, @p2, 'PC', 'WHSEMAIN', 1, '', now())"
+                Db.Execute(line, ret, itemA, 100)
+                Db.Execute(line, ret, itemB, 50)
+
+                Dim b = NewUserBrowser()
+                b.Get("Purchasing/apcreditMemoListForm.aspx")
+                b.Click("btnNewBranch")
+                b.Click("btnSearchVendor", Fields("txtSearchVendor", vendor))
+                b.PostBack("gvVendorList", "Select$0")
+                b.Click("btnCopyFromReturn")
+                b.PostBack("gvCopyFromReturn", "Select$" & RowIndex(b, "gvCopyFromReturn", ret))
+                Assert.Equal("Based From: " & ret, b.Text("txtRemarks"))
+                b.Click("btnApplyChanges")
+                Assert.Equal("150.00", b.Text("txtTotalPaymentDue"))
+                b.Click("btnPost")
+                Assert.Equal("Record Successfully Saved!", Alert(b))
+                Assert.Equal(2L, CLng(Db.Scalar("select count(*) from apcreditmemol where transno=@p0 and basedTransNo=@p1", b.Text("txtTransNo"), ret)))
             End Sub)
     End Sub
 #End Region

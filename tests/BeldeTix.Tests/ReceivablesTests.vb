@@ -286,6 +286,73 @@ Public Class ReceivablesTests
         Assert.Contains("Please enter Collection Receipt No.", Alerts(b))
         Assert.Null(Header("invoiceh", f.Customer, "status"))
     End Sub
+
+    <Fact>
+    Public Sub ARInvoice_WithholdingTaxAndWarrantyKeptOnPosting()
+        Dim f As New Fixture
+        Dim delivery = f.SalesDocument("deliveryh", "deliveryl", "DW", ", serNo")
+        Dim wt = "W" & f.Suffix
+        Db.Execute("insert into withholdingtax (wtcode, WtName, Rate, category, BaseType, effecDate, isActive, account) values (@p0, @p1, 2, 'I', 'N', now() - interval 1 day, 1, '2100')", wt, "EWT " & wt)
+        Db.Execute("insert into bptax (bpType, code, wtCode) values ('C', @p0, @p1)", f.Customer, wt)
+        Dim warranty = "WARR" & f.Suffix
+        Db.Execute("insert into contracttemplate (TmpltName, Description, isActive) values (@p0, @p0, 1)", warranty)
+        Dim b = NewUserBrowser()
+        NewDocument(b, "Sales/InvoiceListForm.aspx", f)
+        b.Click("btnCopyFrom")
+        b.PostBack("gvCopyFrom", "Select$0")
+
+        ' warranty of the first line, picked from the search
+        b.Click("btnSearchWarranty", Fields("txtRow", "0", "txtSearchWarranty", warranty))
+        b.PostBack("gvWarranty", "Select$0")
+        Assert.Equal(warranty, b.FormFields()(GridFields(b, "gvList", "txtWarranty")(0)))
+        Dim lines = LineFields(b, "txtItemQty")
+        For Each name In GridFields(b, "gvList", "cboGvWtax")
+            lines(name) = "Y"
+        Next
+        b.Click("btnApplyChanges", lines)
+        Assert.Equal("312.5", b.Text("txtWTaxLiableNet"))
+
+        b.Click("btnSearchWTax")
+        b.Click("btnSelectWTax", Fields(GridFields(b, "gvWTaxList", "chkRow")(0), "on"))
+        Assert.Equal("6.25", b.Text("txtWtaxAmount"))
+        b.Click("btnApplyWTAdd")
+        Assert.Equal("343.75", b.Text("txtTotalPaymentDue"))
+        b.Click("btnPost", Fields("cbosalesPerson", f.Seller, "cboShipTo", "Ship " & f.Suffix))
+        Assert.Contains("Record Successfully Saved!", Alerts(b))
+
+        Dim transNo = CStr(Header("invoiceh", f.Customer, "transNo"))
+        Assert.Equal(6.25D, CDec(Header("invoiceh", f.Customer, "wtaxamount")))
+        Assert.Equal(343.75D, CDec(Header("invoiceh", f.Customer, "totalPaymentDue")))
+        Assert.Equal(6.25D, CDec(Db.Scalar("select wtamntSC from invoicewtax where transNo = @p0 and wtcode = @p1", transNo, wt)))
+        Assert.Equal(warranty, CStr(Db.Scalar("select WarrntTmpl from invoicel where transno = @p0 and itemcd = @p1", transNo, f.ItemA)))
+    End Sub
+
+    <Fact>
+    Public Sub ARInvoice_PostingWithAnApprovalTemplateSendsItForApproval()
+        Dim f As New Fixture
+        f.SalesDocument("deliveryh", "deliveryl", "DA", ", serNo")
+        Dim user As String = Nothing
+        Dim b = NewUserBrowser(user)
+        Db.Execute("insert into apptemp (name, objType, isActive) values (@p0, 39, 1)", "A/R invoice " & user)
+        Dim wtm = CInt(Db.Scalar("select max(wtmCode) from apptemp"))
+        Db.Execute("insert into apptemp1 (WtmCode, UserID) select @p0, userid from users where usercd = @p1", wtm, user)
+        Db.Execute("insert into apptemp2 (wtmCode, wstcode, sortID, MaxReqr, MaxRejReqr) values (@p0, 'S1', 1, 1, 1)", wtm)
+        Db.Execute("insert into apptemp3 (wtmCode, wstCode, UserID) select @p0, 'S1', userid from users where usercd = 'manager'", wtm)
+        NewDocument(b, "Sales/InvoiceListForm.aspx", f)
+        b.Click("btnCopyFrom")
+        b.PostBack("gvCopyFrom", "Select$0")
+        b.Click("btnApplyChanges", LineFields(b, "txtItemQty"))
+        b.Click("btnPost", Fields("cbosalesPerson", f.Seller, "cboShipTo", "Ship " & f.Suffix))
+        Assert.Contains("ShowForApproval();", Regex.Replace(b.Html, "function ShowForApproval\(\)", ""))
+        Assert.Null(Header("invoiceh", f.Customer, "status"))
+
+        b.Click("btnForApproval", Fields("txtApprovalRemarks", "please approve"))
+        Assert.Equal("Pending", Label(b, "lblApprovalStatus"))
+        Dim draftNo = CStr(Header("invoiceh", f.Customer, "draftNo"))
+        Assert.Equal("Draft", CStr(Header("invoiceh", f.Customer, "status")))
+        Assert.Equal(1, CInt(Header("invoiceh", f.Customer, "approvalStat")))
+        Assert.Equal("manager", CStr(Db.Scalar("select toUserCd from alertnotification where transNo = @p0 and fromModuleID = 39", draftNo)))
+    End Sub
 #End Region
 
 #Region "A/R reserve invoice and lay-away"
@@ -340,6 +407,11 @@ Public Class ReceivablesTests
     <Fact>
     Public Sub ARDownpaymentInvoice_TwoLinesAtFiftyPercentPosted()
         Dim f As New Fixture
+        ' two instalments of half each
+        Db.Execute("insert into paymentterms (paymentTypeCode, DueDateBasedOn, StartDays, StartMonths, NoOfInstallments, isactive) " &
+                   "select 'RCV2X', 'Posting Date', 0, 0, 2, 1 from dual where not exists (select 1 from paymentterms where paymentTypeCode = 'RCV2X')")
+        Db.Execute("insert into paymenttermsschedule (paymentTermsCode, months, days, percentage) select 'RCV2X', m, 0, 50 from " &
+                   "(select 1 as m union select 2) x where not exists (select 1 from paymenttermsschedule where paymentTermsCode = 'RCV2X')")
         Dim b = NewUserBrowser()
         NewDocument(b, "Sales/ARDownpaymentinvoicelistForm.aspx", f)
         For Each line In {({f.ItemA, "2"}), ({f.ItemB, "3"})}
@@ -358,13 +430,17 @@ Public Class ReceivablesTests
         b.Click("btnApplyDP", Fields("txtDownPaymentPercent", "50"))
         Assert.Equal("175.00", b.Text("txtDownPayment"))
         Assert.Equal("175.00", b.Text("txtTotalPaymentDue"))
-        b.Click("btnPost", Fields("txtDeliveryDate", TodayText(), "cboShipTo", "Ship " & f.Suffix))
+        b.Click("btnPost", Fields("txtDeliveryDate", TodayText(), "cboShipTo", "Ship " & f.Suffix, "cboPaymentTerms", "RCV2X"))
         Assert.Contains("Record Successfully Saved!", Alerts(b))
 
         Dim transNo = CStr(Header("ardownpaymentinvoiceh", f.Customer, "transNo"))
         Assert.Equal("Open", CStr(Header("ardownpaymentinvoiceh", f.Customer, "status")))
         Assert.Equal(175D, CDec(Header("ardownpaymentinvoiceh", f.Customer, "totalPaymentDue")))
         Assert.Equal(2L, CLng(Db.Scalar("select count(*) from ardownpaymentinvoicel where transno = @p0", transNo)))
+        Dim schedule = Db.Table("select sched, amountDue from ardownpaymentinvoiceschedule where transNo = @p0 order by sched", transNo)
+        Assert.Equal(2, schedule.Rows.Count)
+        Assert.Equal("2 of 2", CStr(schedule.Rows(1)("sched")))
+        Assert.Equal(87.5D, CDec(schedule.Rows(1)("amountDue")))
         OpenFromList(b, "Sales/ARDownpaymentinvoicelistForm.aspx", transNo)
         Assert.Contains("PrintReportForm.aspx?m=16&amp;l=", b.Html.Replace("&l=", "&amp;l="))
     End Sub
@@ -395,6 +471,60 @@ Public Class ReceivablesTests
     End Sub
 
     <Fact>
+    Public Sub ARCreditMemo_CopiedFromReturnClosesItWithoutRestocking()
+        Dim f As New Fixture
+        Dim ret = "RT" & f.Suffix
+        Db.Execute("insert into returnh (transNo, brcode, customercode, status, transDate, deliveryDate, documentDate, docType, paymentTerms, currencyCode, exchangeRate, " &
+                   "customerRefNo, totalBeforeDiscount, discount, freight, tax, salesPerson, totalPaymentDue, remarks, dtAdded) " &
+                   "values (@p0, '000', @p1, 'Open', now(), now(), now(), 'Item', @p2, 'PHP', 1, @p0, 312.5, 0, 0, 37.5, @p3, 350, '', now())", ret, f.Customer, f.Terms, f.Seller)
+        For i = 0 To 1
+            Db.Execute("insert into returnl (transno, brcode, itemcd, itemnm, qty, openQty, UoMCode, unitPrice, currencyCode, exchangeRate, lnstatus, wrhse, discount, " &
+                       "inventoryUOM, ItemsPerUnit, taxCode, taxAmount, lineTotalLocal, lineCurrency, lineTotalForeign, bomID, bomClass, vatinc, dtAdded, serNo) " &
+                       "values (@p0, '000', @p1, @p1, @p2, @p2, 'PC', @p3, 'PHP', 1, 'POSTED', 'WHSEMAIN', 0, 'PC', '1', @p4, @p5, @p6, 'PHP', @p6, '0', 'FG', 'Y', now() + interval @p7 second, @p1)",
+                       ret, If(i = 0, f.ItemA, f.ItemB), If(i = 0, 2, 3), If(i = 0, 100, 50), f.Tax, If(i = 0, 21.428571, 16.071429), If(i = 0, 200, 150), i)
+        Next
+        Dim b = NewUserBrowser()
+        NewDocument(b, "Sales/ARCreditMemoListForm.aspx", f)
+        b.Click("btnCopyFromReturn")
+        b.PostBack("gvCopyFromReturn", "Select$0")
+        Assert.Equal(2, GridFields(b, "gvList", "txtItemQty").Count)
+        b.Click("btnApplyChanges", LineFields(b, "txtItemQty"))
+        b.Click("btnPost")
+        Assert.Contains("Record Successfully Saved!", Alerts(b))
+        Assert.Equal(350D, CDec(Header("arcreditmemoh", f.Customer, "totalPaymentDue")))
+        Assert.Equal("RETURN", CStr(Db.Scalar("select basedFrom from arcreditmemol where basedTransNo = @p0 limit 1", ret)))
+        Assert.Equal("Closed", CStr(Db.Scalar("select status from returnh where transNo = @p0", ret)))
+        Assert.Equal(100.0, f.Stock(f.ItemA))
+    End Sub
+
+    <Fact>
+    Public Sub ARCreditMemo_SerialsCreatedAutomaticallyComeBackInStock()
+        Dim f As New Fixture
+        Db.Execute("update item set manageItemBy = 'SERIAL' where itmcode = @p0", f.ItemA)
+        For Each n In {"001", "002"}
+            ' serials the customer bought
+            Db.Execute("insert into osri (brcode, itemcode, serialNo, qty, remQty, status, warehouseCode, dtAdded) values ('000', @p0, @p1, 1, 0, 1, 'WHSEMAIN', now())", f.ItemA, "CM" & f.Suffix & n)
+        Next
+        Dim b = NewUserBrowser()
+        NewDocument(b, "Sales/ARCreditMemoListForm.aspx", f)
+        AddItems(b, f)
+        b.Click("btnApplyChanges", LineFields(b, "txtItemQty", "2", "3"))
+        Dim row = If(Regex.Matches(b.Html, "<td>([AB][0-9A-F]{8})</td>")(0).Groups(1).Value = f.ItemA, 0, 1)
+        b.Click("btnPost")
+        Assert.Contains("Please enter a serial/batch no", Alerts(b))
+        b.PostBack(GridFields(b, "gvList", "txtItemQty")(row).Replace("txtItemQty", "lnkSerial"), "")
+        Assert.Equal(f.ItemA, b.Text("txtItemCodePop"))
+        b.Click("btnAutoCreate", Fields("txtString", "CM" & f.Suffix, "txtNumber", "001"))
+        b.Click("btnPost")
+        Assert.Contains("Record Successfully Saved!", Alerts(b))
+
+        Dim transNo = CStr(Header("arcreditmemoh", f.Customer, "transNo"))
+        Assert.Equal(2L, CLng(Db.Scalar("select count(*) from serialtrans where itemcode = @p0 and transNo = @p1 and fromModule = 'ARCM'", f.ItemA, transNo)))
+        Assert.Equal(2L, CLng(Db.Scalar("select count(*) from osri where itemcode = @p0 and status = 0", f.ItemA)))
+        Assert.Equal(102.0, f.Stock(f.ItemA))
+    End Sub
+
+    <Fact>
     Public Sub SalesReturn_CopiedFromDeliveryBringsStockBack()
         Dim f As New Fixture
         Dim delivery = f.SalesDocument("deliveryh", "deliveryl", "RD", ", serNo")
@@ -415,6 +545,34 @@ Public Class ReceivablesTests
         Assert.Equal(102.0, f.Stock(f.ItemA))
         Assert.Equal(103.0, f.Stock(f.ItemB))
         Assert.Contains("PrintReportForm.aspx?m=36&amp;l=", b.Html.Replace("&l=", "&amp;l="))
+    End Sub
+
+    <Fact>
+    Public Sub SalesReturn_SerialsCreatedAutomaticallyAndViewedAfterPosting()
+        Dim f As New Fixture
+        Db.Execute("update item set manageItemBy = 'SERIAL' where itmcode = @p0", f.ItemA)
+        Dim b = NewUserBrowser()
+        NewDocument(b, "Sales/newreturnlistForm.aspx", f)
+        AddItems(b, f)
+        b.Click("btnApplyChanges", LineFields(b, "txtItemQty", "2", "3"))
+        Dim row = If(Regex.Matches(b.Html, "<td>([AB][0-9A-F]{8})</td>")(0).Groups(1).Value = f.ItemA, 0, 1)
+        b.PostBack(GridFields(b, "gvList", "txtItemQty")(row).Replace("txtItemQty", "lnkSerial"), "")
+        Assert.Equal(f.ItemA, b.Text("txtItemCodePop"))
+        b.Click("btnAutoCreate", Fields("txtString", "SN" & f.Suffix, "txtNumber", "001"))
+        Assert.Equal(2L, CLng(Db.Scalar("select count(*) from serialtrans where itemcode = @p0 and fromModule = 'RETURN'", f.ItemA)))
+        b.Click("btnPost", Fields("cboReturnType", "Return"))
+        Assert.Contains("Record Successfully Saved!", Alerts(b))
+
+        Dim transNo = CStr(Header("returnh", f.Customer, "transNo"))
+        Assert.Equal(2L, CLng(Db.Scalar("select count(*) from serialtrans where itemcode = @p0 and transNo = @p1", f.ItemA, transNo)))
+        Assert.Equal(2L, CLng(Db.Scalar("select count(*) from osri where itemcode = @p0 and status = 0 and warehouseCode = 'WHSEMAIN'", f.ItemA)))
+        Assert.Equal(102.0, f.Stock(f.ItemA))
+
+        OpenFromList(b, "Sales/newreturnlistForm.aspx", transNo)
+        Dim links = Regex.Matches(b.Html, "__doPostBack\(&#39;([^&]*\$lnkViewSerial)&#39;").Cast(Of Match)().Select(Function(m) m.Groups(1).Value).ToList()
+        b.PostBack(links(row), "")
+        Assert.Contains("SN" & f.Suffix & "001", b.Html)
+        Assert.Contains("SN" & f.Suffix & "002", b.Html)
     End Sub
 #End Region
 

@@ -382,7 +382,7 @@ Public Class ReportsTests
         Dim b = LoggedIn(user, "pw1")
         OpenMenu(b, 102)
         b.Click("SalesReportLink")
-        Assert.Contains("disabled", Regex.Match(b.Html, "<select[^>]*_cboBranch""[^>]*>").Value)
+        Assert.Matches("disabled|aspNetDisabled", Regex.Match(b.Html, "<select[^>]*_cboBranch""[^>]*>").Value)
         Assert.Contains("disabled", Regex.Match(b.Html, "<input[^>]*_txtStartDate""[^>]*>").Value)
         Assert.Equal({p.B1}, Regex.Matches(Regex.Match(b.Html, "_cboBranch"".*?</select>", RegexOptions.Singleline).Value, "value=""([^""]*)""").Cast(Of Match)().Select(Function(m) m.Groups(1).Value).ToArray())
         b.Get("Operation/Reports/DailySalesReportForm.aspx?b=999&bn=All&s=" & Mdy(p.Day) & "&e=" & Mdy(p.Day))
@@ -398,6 +398,416 @@ Public Class ReportsTests
         b.Get("Operation/Reports/DailyReturnReportForm.aspx?b=999&bn=All&s=yesterday&e=")
         Assert.Equal(Mdy(Date.Now), b.Text("lblStartDate"))
         Assert.Equal(Mdy(Date.Now), b.Text("lblEndDate"))
+    End Sub
+#End Region
+
+#Region "Inventory reports"
+    ''' <summary>Serials of two items in two new branches, a posted transfer out of one to the other on a
+    ''' day of its own, a posted inventory count and the stock card of a serial.</summary>
+    Private Class InvData
+        Public S, B1, B2, N1, N2, ItemA, ItemB, NameA, NameB, Trout, Count As String
+        Public Day As Date
+    End Class
+
+    Private Shared Function NewInvData() As InvData
+        Dim p As New InvData
+        p.S = Suffix() : p.Day = RandomDay()
+        p.B1 = "RC" & p.S : p.B2 = "RD" & p.S : p.N1 = "Store C " & p.S : p.N2 = "Store D " & p.S
+        AddBranch(p.B1, p.N1) : AddBranch(p.B2, p.N2)
+        p.ItemA = "RQ" & p.S & "A" : p.ItemB = "RQ" & p.S & "B" : p.NameA = "Watch A " & p.S : p.NameB = "Watch B " & p.S
+        AddItem(p.ItemA, p.NameA) : AddItem(p.ItemB, p.NameB)
+        ' item, serial, branch, status (1 = sold)
+        For Each o In {New Object() {p.ItemA, "WA1", p.B1, 0}, New Object() {p.ItemA, "WA2", p.B1, 0}, New Object() {p.ItemA, "WA3", p.B2, 0},
+                       New Object() {p.ItemB, "WB1", p.B1, 0}, New Object() {p.ItemB, "WB2", p.B1, 1}}
+            Db.Execute("insert into osri (itemcode, serialNo, sysserial, status, brcode, dtAdded, isLayAway, qty, remqty, warehousecode) values (@p0, @p1, @p1, @p2, @p3, now(), 0, 1, 1, 'WHSEMAIN')",
+                       o(0), o(1) & p.S, o(3), o(2))
+        Next
+        Db.Execute("insert into prclst (itemcode, listname, price, pricelist) values (@p0, 'LPP', 100, 'LPP'), (@p1, 'LPP', 50, 'LPP')", p.ItemA, p.ItemB)
+        p.Trout = "TO-" & p.S
+        Db.Execute("insert into trout (transno, brcode, tobrncd, tobrnnm, transDate, status, ttlqty, nobox, remarks) values (@p0, @p1, @p2, @p3, @p4, 'Posted', 2, 1, 'Pull out')",
+                   p.Trout, p.B1, p.B2, p.N2, p.Day.AddHours(9))
+        Db.Execute("insert into troutln (transno, brcode, itemcd, itemnm, serNo, qty) values (@p0, @p1, @p2, @p3, @p4, 1), (@p0, @p1, @p5, @p6, @p7, 1)",
+                   p.Trout, p.B1, p.ItemA, p.NameA, "WA1" & p.S, p.ItemB, p.NameB, "WB1" & p.S)
+        p.Count = "IC-" & p.S
+        Db.Execute("insert into invcount (transNo, brcode, transDate, status, ttlqty) values (@p0, @p1, @p2, 'POSTED', 3)", p.Count, p.B1, p.Day)
+        For Each c In {New Object() {"WA1", 0}, New Object() {"WA2", 1}, New Object() {"WA9", -1}}
+            Db.Execute("insert into invcountln (transNo, brCode, itemcd, itemnm, serNo, qty, varianceCount, stat, usercd, dtAdded) values (@p0, @p1, @p2, @p3, @p4, 1, @p5, @p6, 'manager', @p7)",
+                       p.Count, p.B1, p.ItemA, p.NameA, c(0) & p.S, c(1), If(CInt(c(1)) = 0, "COUNTED", "VARIANCE"), p.Day.AddHours(15))
+        Next
+        Db.Execute("insert into transmaster (transCode, transName) select 'TO', 'Transfer Out' from dual where not exists (select 1 from transmaster where transCode = 'TO')")
+        Db.Execute("insert into stockcard (serialNo, itemCode, transno, stat, brcode, usercd, dateAdded) values (@p0, @p1, @p2, 'TO', @p3, 'manager', @p4)",
+                   "WA1" & p.S, p.ItemA, p.Trout, p.B1, p.Day.AddHours(9))
+        Return p
+    End Function
+
+    Private Shared Function TableText(b As Browser, id As String) As String
+        Return String.Join("|", Rows(b, id).ConvertAll(Function(r) String.Join(";", r)))
+    End Function
+
+    ''' <summary>
+    ''' The balances count the unsold serials per branch and item (per serial, and with their amounts
+    ''' at the LPP price list); the quantity opens the item's serials in the balance popup.
+    ''' </summary>
+    <Fact>
+    Public Sub InventoryBalancesCountTheUnsoldSerialsPerBranch()
+        Dim p = NewInvData()
+        Dim b = LoggedIn()
+        OpenMenu(b, 103)
+        b.Click("InventoryBalanceReportLink")
+        b.Click("btnRefresh", F("cboBranch", p.B1))
+        Dim text = TableText(b, "tblInventoryBalanceReport")
+        Assert.Contains("Branch Code:" & p.B1 & ";Branch Name:" & p.N1, text)
+        Assert.Contains(p.ItemA & ";" & p.NameA & ";2", text)
+        Assert.Contains(p.ItemB & ";" & p.NameB & ";1", text)
+        Assert.Contains("OpenDetails('" & p.B1 & "','" & p.ItemA & "')", WebUtility.HtmlDecode(b.Html))
+        b.Get("Operation/Reports/InventoryBalancePopForm.aspx?brcode=" & p.B1 & "&itemCode=" & p.ItemA)
+        text = TableText(b, "tblInventoryBalanceReport")
+        Assert.Contains(p.ItemA & ";" & p.NameA & ";2", text)
+        Assert.Contains("WA1" & p.S, text)
+        Assert.Contains("WA2" & p.S, text)
+        Assert.DoesNotContain("WA3" & p.S, text)
+
+        OpenMenu(b, 103)
+        b.Click("InventoryBalanceReportperSerialLink")
+        b.Click("btnRefresh", F("cboBranch", p.B2))
+        text = TableText(b, "tblInventoryBalanceReport")
+        Assert.Contains(p.ItemA & ";" & p.NameA & ";1", text)
+        Assert.Contains("WA3" & p.S, text)
+        Assert.DoesNotContain(p.ItemB, text)
+
+        Dim criteria = F("txtFromItem", p.ItemA, "txtToItem", p.ItemB, "cboBranch", "999", "txtStartDate", Mdy(p.Day), "txtEndDate", Mdy(p.Day))
+        OpenMenu(b, 103)
+        b.Click("InventoryBalanceReportperBranchLink")
+        b.Click("btnRefresh", criteria)
+        Dim head = Rows(b, "GridViewItems")(0)
+        Dim c1 = Array.IndexOf(head, p.N1), c2 = Array.IndexOf(head, p.N2), total = Array.IndexOf(head, "TOTAL")
+        Dim a = RowWith(b, "GridViewItems", p.ItemA), bb = RowWith(b, "GridViewItems", p.ItemB)
+        Assert.Equal({"2", "1", "3"}, {a(c1), a(c2), a(total)})
+        Assert.Equal({"1", "0", "1"}, {bb(c1), bb(c2), bb(total)})
+
+        OpenMenu(b, 103)
+        b.Click("InventoryBalanceReportperBranchWithAmountLink")
+        b.Click("btnRefresh", criteria)
+        head = Rows(b, "GridViewItems")(0)
+        a = RowWith(b, "GridViewItems", p.ItemA)
+        Assert.Equal("2 = 200.00", a(Array.IndexOf(head, p.N1)))
+        Assert.Equal("3 = 300.00", a(Array.IndexOf(head, "TOTAL")))
+    End Sub
+
+    ''' <summary>The count reports list the counted serials per item, a variance marked; the searches
+    ''' find an item's stock per branch and a serial's branch and status; the audit trail lists a
+    ''' serial's movements and counts.</summary>
+    <Fact>
+    Public Sub CountSearchAndAuditTrailReportsFollowTheSerials()
+        Dim p = NewInvData()
+        Dim b = LoggedIn()
+        OpenMenu(b, 103)
+        b.Click("InventoryCountedItemsLink")
+        b.Click("btnRefresh", F("txtTransNo", p.Count))
+        Dim text = TableText(b, "tblInventoryBalanceReport")
+        Assert.Contains(p.ItemA & ";" & p.NameA & ";2", text)
+        Assert.Contains("WA1" & p.S, text)
+        Assert.Contains("WA2" & p.S & "*", text)
+        Assert.DoesNotContain("WA9" & p.S, text)
+
+        OpenMenu(b, 103)
+        b.Click("InventoryDetailsLink")
+        b.Click("btnRefresh", F("txtTransNo", p.Count))
+        text = TableText(b, "tblInventoryBalanceReport")
+        Assert.Contains(p.ItemA & ";" & p.NameA & ";3", text)
+        Assert.Contains("(WA9" & p.S & ")", text)
+
+        OpenMenu(b, 103)
+        b.Click("SearchItemLink")
+        b.Click("btnRefresh", F("txtItem", p.NameA))
+        text = TableText(b, "tblInventoryBalanceReport")
+        Assert.Contains(p.N1 & ";" & p.ItemA & ";" & p.NameA & ";2", text)
+        Assert.Contains(p.N2 & ";" & p.ItemA & ";" & p.NameA & ";1", text)
+
+        OpenMenu(b, 103)
+        b.Click("SearchItemBySerialLink")
+        b.Click("btnRefresh", F("txtItem", "WB2" & p.S))
+        Assert.Contains(p.N1 & ";" & p.ItemB & ";" & p.NameB & ";Unavailable", TableText(b, "tblInventoryBalanceReport"))
+        b.Click("btnRefresh", F("txtItem", "WA3" & p.S))
+        Assert.Contains(p.N2 & ";" & p.ItemA & ";" & p.NameA & ";Available", TableText(b, "tblInventoryBalanceReport"))
+
+        OpenMenu(b, 103)
+        b.Click("AuditTrailPerSerialLink")
+        b.Click("btnRefresh", F("txtItem", "WA1" & p.S))
+        text = TableText(b, "tblInventoryBalanceReport")
+        Assert.Contains("Transfer Out;" & p.N1 & " to " & p.N2 & ";" & p.Trout, text)
+        Assert.Contains("Inventory Count;" & p.N1 & ";" & p.Count, text)
+    End Sub
+
+    ''' <summary>The pull-out report lists the day's transfers out per originating branch, the expected
+    ''' transfers and the delivery receipts those per receiving branch, with their lines; the receipt
+    ''' summary prints them.</summary>
+    <Fact>
+    Public Sub TransferReportsListTheDaysTransfers()
+        Dim p = NewInvData()
+        Dim b = LoggedIn()
+        Dim criteria = F("txtStartDate", Mdy(p.Day), "txtEndDate", Mdy(p.Day))
+        OpenMenu(b, 103)
+        b.Click("DailyPullOutReportLink")
+        criteria("cboBranch") = p.B1
+        b.Click("btnRefresh", criteria)
+        Dim text = TableText(b, "tblReport")
+        Assert.Contains("Originating Branch: " & p.N1, text)
+        Assert.Contains(Mdy(p.Day) & ";" & p.Trout & ";" & p.N2 & ";2", text)
+        Assert.Contains(p.ItemA & ";" & p.NameA & ";WA1" & p.S, text)
+        Assert.Contains(p.ItemB & ";" & p.NameB & ";WB1" & p.S, text)
+
+        OpenMenu(b, 103)
+        b.Click("DailyExpectedTransferLink")
+        criteria("cboBranch") = p.B1
+        b.Click("btnRefresh", criteria)
+        Assert.DoesNotContain(p.Trout, TableText(b, "tblReport"))
+        criteria("cboBranch") = p.B2
+        b.Click("btnRefresh", criteria)
+        text = TableText(b, "tblReport")
+        Assert.Contains(Mdy(p.Day) & ";" & p.Trout & ";" & p.N2 & ";2", text)
+        Assert.Contains("WB1" & p.S, text)
+
+        OpenMenu(b, 103)
+        b.Click("DeliveyReceiptReportLink")
+        b.Click("btnRefresh", criteria)
+        Assert.Equal({"Print", p.Trout, Mdy(p.Day), p.N1, "2.000000", "1", "Pull out"}, RowWith(b, "gvList", p.Trout))
+        b.Get("Operation/Reports/DRSummaryForm.aspx?b=" & p.B2 & "&bn=D&s=" & Mdy(p.Day) & "&e=" & Mdy(p.Day))
+        Assert.NotNull(RowWith(b, "gvList", p.Trout))
+        b.Get("Operation/Reports/DRSummaryForm.aspx?b=" & p.B1 & "&bn=C&s=" & Mdy(p.Day) & "&e=" & Mdy(p.Day))
+        Assert.Null(RowWith(b, "gvList", p.Trout))
+    End Sub
+#End Region
+
+#Region "ERP reports"
+    ''' <summary>An item of a new group with two serials in a new warehouse of head office, received and
+    ''' partly issued on a day of its own; a vendor and a customer.</summary>
+    Private Class ErpData
+        Public S, Group, Item, ItemName, Warehouse, WarehouseName, Vendor, Customer, CustomerName As String
+        Public Day As Date
+    End Class
+
+    Private Shared Function NewErpData() As ErpData
+        Dim p As New ErpData
+        p.S = Suffix() : p.Day = RandomDay()
+        p.Group = "RG" & p.S
+        Db.Execute("insert into itemgroup (code, description, shortName, isActive) values (@p0, @p1, @p1, 1)", p.Group, "Group " & p.S)
+        p.Item = "RE" & p.S : p.ItemName = "Laptop " & p.S
+        AddItem(p.Item, p.ItemName, p.Group)
+        p.Warehouse = "RW" & p.S : p.WarehouseName = "Store Room " & p.S
+        Db.Execute("insert into warehouse (warehouseCode, warehouseName, isactive, isMain, clearingWhse, dtAdded, addedByUser) values (@p0, @p1, 1, 0, 'N', now(), 'manager')", p.Warehouse, p.WarehouseName)
+        Db.Execute("insert into itembranch (itemcode, brcode, warehouse, onHand, isComitted, onOrder) values (@p0, '000', @p1, 3, 0, 0)", p.Item, p.Warehouse)
+        Db.Execute("insert into serialtrans (itemcode, serialNo, dtAdded, qty, remqty, transNo, fromModule, isActive) values (@p0, @p1, now() - interval 40 day, 1, 1, @p3, 'GRPO', 1), (@p0, @p2, now() - interval 10 day, 1, 1, @p3, 'GRPO', 1)",
+                   p.Item, "SX1" & p.S, "SX2" & p.S, "GRPO-" & p.S)
+        Db.Execute("insert into osri (itemcode, serialNo, sysserial, status, brcode, dtAdded, isLayAway, qty, remqty, warehousecode) values (@p0, @p1, @p1, 0, '000', now(), 0, 1, 1, @p2)", p.Item, "SX1" & p.S, p.Warehouse)
+        Db.Execute("insert into greceipth (transno, brcode, transDate, status, toWarehouse) values (@p0, '000', @p1, 'Posted', @p2)", "GR-" & p.S, p.Day, p.Warehouse)
+        Db.Execute("insert into inventorymovement (itemcode, itemname, fromModule, transno, warehouseCode, InQty, OutQty, beginQty, endQty, unitPrice, dtAdded) values " &
+                   "(@p0, @p1, 'GR', @p2, @p3, 5, 0, 0, 5, 1000, @p4), (@p0, @p1, 'GI', @p5, @p3, 0, 2, 5, 3, 1000, @p6)",
+                   p.Item, p.ItemName, "GR-" & p.S, p.Warehouse, p.Day.AddHours(9), "GI-" & p.S, p.Day.AddHours(10))
+        p.Vendor = "RV" & p.S
+        Db.Execute("insert into vendor (code, vendorname, isActive, currencyCode) values (@p0, @p1, 1, 'PHP')", p.Vendor, "Supplier " & p.S)
+        p.Customer = "RK" & p.S : p.CustomerName = "Client " & p.S
+        Db.Execute("insert into customer (code, customerName, isActive, currencyCode) values (@p0, @p1, 1, 'PHP')", p.Customer, p.CustomerName)
+        Return p
+    End Function
+
+    ''' <summary>Inventory aging lists the serials of the branch with their age for the group and
+    ''' warehouse chosen; its print lists the same rows.</summary>
+    <Fact>
+    Public Sub InventoryAgingListsAndPrintsTheSerialsAge()
+        Dim p = NewErpData()
+        Db.Execute("insert into grpol (transno, itemcd, itemnm, qty) values (@p0, @p1, @p2, 2)", "GRPO-" & p.S, p.Item, p.ItemName)
+        Dim b = LoggedIn()
+        OpenMenu(b, 104)
+        b.Click("btnOk", F("cboWarehouse", p.Warehouse, "cboItemgroup", p.Group))
+        Dim found = Rows(b, "gvList").FindAll(Function(r) r.Length > 4 AndAlso r(4).EndsWith(p.S))
+        Assert.Equal({"SX2" & p.S, "SX1" & p.S}, found.ConvertAll(Function(r) r(4)).ToArray())
+        Assert.Equal({p.ItemName, "2.000000", "Group " & p.S, "SX1" & p.S, p.WarehouseName}, found(1).Skip(1).Take(5).ToArray())
+        Assert.Equal("40", found(1)(7))
+        b.Click("btnPrint", F("cboWarehouse", p.Warehouse, "cboItemgroup", p.Group))
+        Assert.Contains("InventoryAgingReport.aspx", b.Html)
+        Dim pdf = PdfText(b, "Reports/InventoryAgingReport.aspx")
+        Assert.Contains("serialNo: SX1" & p.S & vbCrLf & "warehouseName: " & p.WarehouseName, pdf.Replace(vbCrLf, vbLf).Replace(vbLf, vbCrLf))
+        Assert.Contains("Age: 10", pdf)
+        Assert.Contains("Age: 40", pdf)
+    End Sub
+
+    ''' <summary>The inventory movement report lists an item's movements of the date range with their
+    ''' warehouses and quantities; the store inventory report its stock per serial and warehouse; each
+    ''' prints its rows.</summary>
+    <Fact>
+    Public Sub InventoryMovementAndStoreInventoryListAndPrintTheStock()
+        Dim p = NewErpData()
+        Dim b = LoggedIn()
+        OpenMenu(b, 105)
+        b.Click("btnSearch", F("txtSearch", p.Item))
+        b.PostBack("gvList", "Select$0")
+        Assert.Equal(p.Item, b.Text("txtItemCode"))
+        Dim criteria = F("txtFromDate", Ymd(p.Day), "txtToDate", Ymd(p.Day), "cboGrpName", "all", "cboWarehouse", "all")
+        b.Click("btnsearchPopulate", criteria)
+        Assert.Equal({p.Item, p.ItemName, "", "", p.WarehouseName, "GR", "GR-" & p.S, p.Warehouse, "0.00", "5.000000", "5.00", p.Day.ToString("yyyy-MM-dd")}, RowWith(b, "gvlist2", "GR-" & p.S))
+        Assert.Equal("-2.000000", RowWith(b, "gvlist2", "GI-" & p.S)(9))
+        b.Click("btnPrint", criteria)
+        Dim pdf = PdfText(b, "Reports/ReportInventory.aspx")
+        Assert.StartsWith("Inv_tbl", pdf)
+        Assert.Contains("transNo: GR-" & p.S, pdf)
+        Assert.Contains("transNo: GI-" & p.S, pdf)
+        Assert.Contains("warehouseNameTO: " & p.WarehouseName, pdf)
+        Assert.Contains("QTY: -2.000000", pdf)
+
+        OpenMenu(b, 106)
+        b.Click("btnSearch", F("txtSearch", p.Item))
+        b.PostBack("gvList", "Select$0")
+        criteria = F("cboWarehouse", p.Warehouse)
+        b.Click("btnsearchPopulate", criteria)
+        Assert.Equal({"GR-" & p.S, p.Item, p.ItemName, "SX1" & p.S, p.WarehouseName, "1.00"}, RowWith(b, "gvlist2", "SX1" & p.S).Take(6).ToArray())
+        b.Click("btnPrint", criteria)
+        pdf = PdfText(b, "Reports/StoreReportInventory.aspx")
+        Assert.Contains("itemcode: " & p.Item, pdf)
+        Assert.Contains("serialNo: SX1" & p.S, pdf)
+    End Sub
+
+    ''' <summary>The inventory posting list shows an item's postings with their balances and prints
+    ''' them; searching without an item is refused.</summary>
+    <Fact>
+    Public Sub InventoryPostingListShowsAndPrintsAnItemsPostings()
+        Dim p = NewErpData()
+        Dim b = LoggedIn()
+        OpenMenu(b, 108)
+        b.Click("btnSearch")
+        Assert.Contains("Please Select Item.", Alerts(b))
+        b.Click("btnSearchItem", F("txtSearchItem", p.ItemName))
+        b.PostBack("gvItemList", "Select$0")
+        Assert.Equal(p.ItemName, b.Text("txtItemname"))
+        Dim criteria = F("txtFromDate", Ymd(p.Day), "txtToDate", Ymd(p.Day))
+        b.Click("btnSearch", criteria)
+        Assert.Equal({p.Day.ToString("MMMM dd, yyyy", Globalization.CultureInfo.InvariantCulture), "GI", p.Warehouse, p.ItemName, "PC", "5.00", "0.00", "2.00", "3.00", "1,000.00"}, RowWith(b, "gvList", "GI"))
+        b.Click("btnPrint", criteria)
+        Assert.Contains("Reports/InventoryReportPosting.aspx", b.Html)
+        Dim pdf = PdfText(b, "Reports/InventoryReportPosting.aspx")
+        Assert.Contains("transno: GR-" & p.S, pdf)
+        Assert.Contains("Document: GI", pdf)
+        Assert.Contains("Balance: 3.000000", pdf)
+    End Sub
+
+    ''' <summary>The purchase order, goods receipt PO and delivery list reports list the documents of
+    ''' the date range, type and status, and print their lines.</summary>
+    <Fact>
+    Public Sub PurchaseGoodsReceiptAndDeliveryListsShowAndPrintTheDocuments()
+        Dim p = NewErpData()
+        Dim po = "PO-" & p.S, po2 = "PO-" & p.S & "C", grpo = "GRPO-" & p.S, del = "DEL-" & p.S, so = "SO-" & p.S
+        For Each d In {New Object() {po, "Open", 500}, New Object() {po2, "Closed", 300}}
+            Db.Execute("insert into purchaseorderh (transNo, brcode, transDate, documentDate, doctype, status, vendorcode, totalPaymentDue, addedByUser, approvalStat) values (@p0, '000', @p1, @p1, 'Item', @p2, @p3, @p4, 'manager', 2)",
+                       d(0), p.Day, d(1), p.Vendor, d(2))
+            Db.Execute("insert into purchaseorderl (transno, itemcd, itemnm, qty, UoMCode, unitprice, discount, taxAmount, lineTotalLocal) values (@p0, @p1, @p2, 5, 'PC', 100, 0, 0, @p3)",
+                       d(0), p.Item, p.ItemName, d(2))
+        Next
+        Db.Execute("insert into grpoh (transNo, brcode, transDate, docType, status, vendorcode, receivingSlip, PurchaseOrderReference, totalPaymentDue) values (@p0, '000', @p1, 'Item', 'Open', @p2, @p3, @p4, 500)",
+                   grpo, p.Day, p.Vendor, "RS" & p.S, po)
+        Db.Execute("insert into grpol (transno, basedTransNo, itemcd, itemnm, qty, UoMCode, unitPrice, lineTotalLocal) values (@p0, @p1, @p2, @p3, 5, 'PC', 100, 500)", grpo, po, p.Item, p.ItemName)
+        Db.Execute("insert into deliveryh (transNo, brcode, transDate, drNo, customercode, status) values (@p0, '000', @p1, @p2, @p3, 'Open')", del, p.Day, "DR" & p.S, p.Customer)
+        Db.Execute("insert into deliveryl (transno, basedTransNo, itemcd, itemnm, qty, UoMCode, unitprice, lineTotalLocal) values (@p0, @p1, @p2, @p3, 2, 'PC', 1500, 3000)", del, so, p.Item, p.ItemName)
+        Dim b = LoggedIn()
+
+        OpenMenu(b, 107)
+        Dim criteria = F("txtFromDate", Ymd(p.Day), "txtToDate", Ymd(p.Day), "cboDocType", "All", "cboStatus", "All")
+        b.Click("btnSearch", criteria)
+        Assert.Equal({"Open", po, Mdy(p.Day), "Item", "Supplier " & p.S, "500.00", "Open", "Approved", "manager"}, RowWith(b, "gvList", po))
+        Assert.NotNull(RowWith(b, "gvList", po2))
+        criteria("cboStatus") = "Open"
+        b.Click("btnSearch", criteria)
+        Assert.Null(RowWith(b, "gvList", po2))
+        b.Click("btnPrint", criteria)
+        Assert.Contains("Reports/ReportPO.aspx", b.Html)
+        Dim pdf = PdfText(b, "Reports/ReportPO.aspx")
+        Assert.Contains("transNo: " & po & vbLf, pdf.Replace(vbCrLf, vbLf))
+        Assert.Contains("supplier: Supplier " & p.S, pdf)
+        Assert.Contains("lineTotalLocal: 500.000000", pdf)
+        Assert.DoesNotContain(po2, pdf)
+
+        OpenMenu(b, 109)
+        b.Click("btnSearch", F("txtFromDate", Ymd(p.Day), "txtToDate", ""))
+        Assert.Contains("Missing Date To", Alerts(b))
+        criteria = F("txtFromDate", Ymd(p.Day), "txtToDate", Ymd(p.Day), "cboDocType", "Item", "cboStatus", "Open")
+        b.Click("btnSearch", criteria)
+        Assert.Equal({Ymd(p.Day), grpo, "Item", "RS" & p.S, po, po, "Supplier " & p.S, "Open"}, RowWith(b, "gvList", grpo))
+        b.Click("btnPrint", criteria)
+        pdf = PdfText(b, "Reports/GRPOReport.aspx")
+        Assert.StartsWith("GRPOListReport", pdf)
+        Assert.Contains("transNo: " & grpo, pdf)
+        Assert.Contains("PO_Ref: " & po, pdf)
+
+        OpenMenu(b, 110)
+        criteria = F("txtFromDate", Ymd(p.Day), "txtToDate", Ymd(p.Day.AddDays(1)))
+        b.Click("btnSearch", criteria)
+        Assert.Equal({Ymd(p.Day), del, "DR" & p.S, p.CustomerName, so}, RowWith(b, "gvList", del))
+        b.Click("btnPrint", criteria)
+        pdf = PdfText(b, "Reports/DeliveryReport.aspx")
+        Assert.Contains("transNo: " & del, pdf)
+        Assert.Contains("customerName: " & p.CustomerName, pdf)
+        Assert.Contains("lineTotalLocal: 3000.000000", pdf)
+    End Sub
+
+    ''' <summary>Sales order aging puts each open order of the customer in the column of its age.</summary>
+    <Fact>
+    Public Sub SalesOrderAgingPutsOrdersInTheirAgeColumn()
+        Dim p = NewErpData()
+        Db.Execute("insert into salesorderh (transNo, brcode, transDate, documentDate, deliveryDate, customercode, customerRefNo, status) values " &
+                   "(@p0, '000', now(), now() - interval 45 day, now(), @p2, 'REF1', 'Open'), (@p1, '000', now(), now() - interval 5 day, now(), @p2, 'REF2', 'Open')",
+                   "SO-" & p.S & "A", "SO-" & p.S & "B", p.Customer)
+        Dim b = LoggedIn()
+        OpenMenu(b, 111)
+        b.Click("btnSearchCustomer", F("txtSearchCustomer", p.CustomerName))
+        b.PostBack("gvCustomerList", "Select$0")
+        Assert.Equal(p.Customer, b.Text("lblCustomerCode"))
+        b.Click("btnSearch")
+        Dim head = Rows(b, "gvList")(0)
+        Dim a = RowWith(b, "gvList", "REF1"), bb = RowWith(b, "gvList", "REF2")
+        Assert.Equal("SO-" & p.S & "A", a(Array.IndexOf(head, "31-60")))
+        Assert.Equal("", a(Array.IndexOf(head, "0-30")))
+        Assert.Equal("SO-" & p.S & "B", bb(Array.IndexOf(head, "0-30")))
+        Assert.Equal(3, Rows(b, "gvList").Count)
+    End Sub
+
+    ''' <summary>The daily summary shows the chosen report's rows for the branch and dates in the
+    ''' viewer (the financial report with its tender subreport) and prints them.</summary>
+    <Fact>
+    Public Sub DailySummaryShowsAndPrintsEachReport()
+        Dim p = NewPosData()
+        Dim b = LoggedIn()
+        OpenMenu(b, 112)
+        Dim criteria = F("ddlType", "sumSales", "ddlBranch", p.B1, "txtFrom", Ymd(p.Day), "txtTo", Ymd(p.Day))
+        b.Click("btnPrintReportForm", criteria)
+        Assert.Contains("DisplayPrintForm.aspx", b.Html)
+        Dim viewer = Regex.Match(b.Html, "id=""[^""]*CrystalReportViewer1"".*?</div>", RegexOptions.Singleline).Value
+        Assert.Contains("DailySalesReport", viewer)
+        Assert.Contains(">" & p.Inv1 & "<", viewer)
+        Assert.Contains(">" & p.Inv2 & "<", viewer)
+        Assert.DoesNotContain(p.Inv3, viewer)
+
+        criteria("ddlType") = "FinancialTemp"
+        criteria("ddlBranch") = "All"
+        b.Click("btnPrintReportForm", criteria)
+        viewer = Regex.Match(b.Html, "id=""[^""]*CrystalReportViewer1"".*?</div>", RegexOptions.Singleline).Value
+        Assert.Matches(">" & p.B1 & "<[^\n]*?>2<", viewer)
+        Assert.Contains("FinancialTempSUB", viewer)
+        Assert.Contains(">Dated Cheque<", viewer)
+        Dim pdf = PdfText(b, "Reports/DisplayPrintForm.aspx")
+        Assert.StartsWith("FinancialReport", pdf)
+        Assert.Contains("branchName: " & p.N2, pdf)
+        Assert.Contains("tenderName: Gift Certificate", pdf)
+    End Sub
+
+    ''' <summary>The vendor list prints the active vendors.</summary>
+    <Fact>
+    Public Sub VendorListPrintsTheVendors()
+        Dim p = NewErpData()
+        Dim b = LoggedIn()
+        b.Get("Maintenance/VendorListForm.aspx")
+        b.Click("btnPrint")
+        Dim pdf = PdfText(b, "Reports/CustomerVendorListReportForm.aspx")
+        Assert.StartsWith("CustomerVendorListReport", pdf)
+        Assert.Contains("code: " & p.Vendor & vbLf & "name: Supplier " & p.S, pdf.Replace(vbCrLf, vbLf))
     End Sub
 #End Region
 

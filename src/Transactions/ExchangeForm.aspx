@@ -1,0 +1,137 @@
+<%@ Page Title="Exchange Details" MasterPageFile="~/Site.Master" AutoEventWireup="false" Inherits="BeldeTix.ExchangeForm" %>
+
+<asp:Content ID="HeaderContent" runat="server" ContentPlaceHolderID="HeadContent">
+    <style type="text/css">
+        .form td { padding: 2px 6px; vertical-align: top; }
+        .popup { background: #fff; border: 1px solid #888; padding: 10px 14px; min-width: 360px; }
+    </style>
+</asp:Content>
+<asp:Content ID="BodyContent" runat="server" ContentPlaceHolderID="MainContent">
+    <p>Status: <asp:Label ID="lblStatus" runat="server"></asp:Label></p>
+    <table class="form">
+        <tr><td>Trans. No.</td><td><asp:TextBox ID="txtTransNo" runat="server"></asp:TextBox></td>
+            <td>Date</td><td><asp:TextBox ID="txtTransDate" runat="server"></asp:TextBox>
+                <ajaxToolkit:CalendarExtender ID="CalendarExtender1" runat="server" TargetControlID="txtTransDate" Format="MM/dd/yyyy" /></td></tr>
+        <tr><td colspan="4"><b>Unit returned</b></td></tr>
+        <tr><td>Serial No.</td><td><asp:TextBox ID="txtRtnSerialNo" runat="server" AutoPostBack="true"></asp:TextBox></td>
+            <td>Item</td><td><asp:TextBox ID="txtRtnCode" runat="server" ReadOnly="true"></asp:TextBox>
+                <asp:TextBox ID="txtRtnDescription" runat="server" ReadOnly="true"></asp:TextBox></td></tr>
+        <tr><td>Qty</td><td><asp:TextBox ID="txtRtnQty" runat="server" Text="1" ReadOnly="true"></asp:TextBox></td>
+            <td>Price</td><td><asp:TextBox ID="txtRtnPrice" runat="server"></asp:TextBox></td></tr>
+        <tr><td>Discount</td><td><asp:TextBox ID="txtRtnDiscount" runat="server"></asp:TextBox></td>
+            <td>Total</td><td><asp:TextBox ID="txtRtnTotal" runat="server"></asp:TextBox></td></tr>
+        <tr><td colspan="4"><b>Sale</b></td></tr>
+        <tr><td>Date Sold</td><td><asp:TextBox ID="lblTransDate" runat="server"></asp:TextBox>
+                <ajaxToolkit:CalendarExtender ID="lblTransDate_CalendarExtender" runat="server" TargetControlID="lblTransDate" Format="MM/dd/yyyy" /></td>
+            <td>Sale No.</td><td><asp:TextBox ID="lblTransNo" runat="server"></asp:TextBox></td></tr>
+        <tr><td>Invoice No.</td><td><asp:TextBox ID="lblInvNo" runat="server"></asp:TextBox></td>
+            <td>OR No.</td><td><asp:TextBox ID="lblOrNo" runat="server"></asp:TextBox></td></tr>
+        <tr><td>Payment Type</td><td><asp:DropDownList ID="lblPaymentType" runat="server"></asp:DropDownList></td>
+            <td>Customer</td><td><asp:TextBox ID="lblCustCode" runat="server"></asp:TextBox>
+                <asp:TextBox ID="lblCustName" runat="server"></asp:TextBox></td></tr>
+        <tr><td>Plan</td><td><asp:TextBox ID="lblPlan" runat="server"></asp:TextBox></td>
+            <td>SIM Card</td><td><asp:TextBox ID="lblSimCard" runat="server"></asp:TextBox></td></tr>
+    </table>
+
+    <h4>Replacement <asp:LinkButton ID="AddItemLink" runat="server" CssClass="noloader">Add Item</asp:LinkButton></h4>
+    <asp:GridView ID="gvList" runat="server" AutoGenerateColumns="false" CssClass="grid" OnSelectedIndexChanged="OnSelectedIndexChanged" EmptyDataText="No items.">
+        <Columns>
+            <asp:CommandField ShowSelectButton="true" SelectText="Edit" />
+            <asp:BoundField DataField="serno" HeaderText="Serial No." />
+            <asp:BoundField DataField="itemcd" HeaderText="Item Code" />
+            <asp:BoundField DataField="itemnm" HeaderText="Description" />
+            <asp:BoundField DataField="qty" HeaderText="Qty" DataFormatString="{0:0}" />
+            <asp:BoundField DataField="price" HeaderText="Price" />
+            <asp:BoundField DataField="discount" HeaderText="Discount" />
+            <asp:BoundField DataField="linettl" HeaderText="Total" />
+            <asp:TemplateField><ItemTemplate>
+                <asp:LinkButton ID="lnkRemove" runat="server" Text="Remove" CommandArgument='<%# Eval("itemcd") %>' OnClick="DeleteRecord"></asp:LinkButton>
+            </ItemTemplate></asp:TemplateField>
+        </Columns>
+    </asp:GridView>
+    <table class="form">
+        <tr><td>Vatable</td><td><asp:Label ID="lblVatable" runat="server"></asp:Label></td>
+            <td>VAT</td><td><asp:Label ID="lblVat" runat="server"></asp:Label></td>
+            <td>Total Due</td><td><b><asp:Label ID="lblTotalDue" runat="server"></asp:Label></b></td></tr>
+    </table>
+    <p>Reason <asp:TextBox ID="txtReason" runat="server"></asp:TextBox></p>
+    <p>Remarks <asp:TextBox ID="txtRemarks" runat="server" TextMode="MultiLine" Rows="2" Columns="60"></asp:TextBox></p>
+
+    <h4>Payments <asp:LinkButton ID="AddPaymentLink" runat="server" CssClass="noloader">Add Payment</asp:LinkButton></h4>
+    <asp:GridView ID="gridPaylist" runat="server" AutoGenerateColumns="false" CssClass="grid" EmptyDataText="No payments.">
+        <Columns>
+            <asp:BoundField DataField="payno" HeaderText="Pay No." />
+            <asp:BoundField DataField="paytype" HeaderText="Payment Type" />
+            <asp:BoundField DataField="payamnt" HeaderText="Amount" />
+            <asp:BoundField DataField="transcode" HeaderText="Approval Code" />
+            <asp:BoundField DataField="isbank" HeaderText="Issuing Bank" />
+            <asp:TemplateField><ItemTemplate>
+                <asp:LinkButton ID="lnkRemovePay" runat="server" Text="Remove" CommandArgument='<%# Eval("paytype") %>' OnClick="DeletePayRecord"></asp:LinkButton>
+            </ItemTemplate></asp:TemplateField>
+        </Columns>
+    </asp:GridView>
+    <table class="form">
+        <tr><td>Amount Due</td><td><asp:TextBox ID="txtAmountdue" runat="server"></asp:TextBox></td></tr>
+        <tr><td>Amount Received</td><td><asp:TextBox ID="txtAmountReceived" runat="server" AutoPostBack="true"></asp:TextBox></td></tr>
+        <tr><td>Change</td><td><asp:TextBox ID="txtChange" runat="server"></asp:TextBox></td></tr>
+        <tr><td>Amount Paid</td><td><asp:TextBox ID="txtAmountPaid" runat="server" ReadOnly="true"></asp:TextBox></td></tr>
+    </table>
+
+    <p>
+        <asp:Button ID="btnAddNew" runat="server" Text="Add New" />
+        <asp:Button ID="btnPost" runat="server" Text="Post" />
+        <asp:Button ID="btnCancel" runat="server" Text="Cancel" />
+        <asp:Button ID="btnPrint" runat="server" Text="Print" OnClientClick="window.open('Printpage.aspx?m=ex&id=' + encodeURIComponent(ctl('txtTransNo').value), '_blank'); return false;" />
+        <asp:Button ID="btnBack" runat="server" Text="Back" />
+    </p>
+
+    <ajaxToolkit:ModalPopupExtender ID="ModalPopupExtender1" runat="server" TargetControlID="AddItemLink" PopupControlID="Panel1" CancelControlID="btnAddItemClose" />
+    <asp:Panel ID="Panel1" runat="server" CssClass="popup">
+        <h5>Item</h5>
+        <table class="form">
+            <tr><td>Serial No.</td><td><asp:TextBox ID="txtSerialNo" runat="server" AutoPostBack="true"></asp:TextBox></td></tr>
+            <tr><td>Item Code</td><td><asp:TextBox ID="txtCode" runat="server" ReadOnly="true"></asp:TextBox></td></tr>
+            <tr><td>Description</td><td><asp:TextBox ID="txtDescription" runat="server"></asp:TextBox></td></tr>
+            <tr><td>Qty</td><td><asp:TextBox ID="txtQty" runat="server" Text="1" ReadOnly="true"></asp:TextBox></td></tr>
+            <tr><td>Price</td><td><asp:TextBox ID="txtPrice" runat="server"></asp:TextBox></td></tr>
+            <tr><td>Discount</td><td><asp:TextBox ID="txtDiscount" runat="server" AutoPostBack="true"></asp:TextBox></td></tr>
+            <tr><td>Total</td><td><asp:TextBox ID="txtTotal" runat="server"></asp:TextBox></td></tr>
+        </table>
+        <asp:Button ID="btnAddItem" runat="server" Text="Add" /> <input type="button" id="btnAddItemClose" value="Close" />
+    </asp:Panel>
+
+    <ajaxToolkit:ModalPopupExtender ID="ModalPopupExtender2" runat="server" TargetControlID="AddPaymentLink" PopupControlID="Panel2" CancelControlID="btnAddPaymentClose" />
+    <asp:Panel ID="Panel2" runat="server" CssClass="popup">
+        <h5>Payment</h5>
+        <table class="form">
+            <tr><td>Payment Type</td><td><asp:DropDownList ID="cboDivPaymentType" runat="server"></asp:DropDownList></td></tr>
+            <tr><td>Amount</td><td><asp:TextBox ID="txtPayAmount" runat="server"></asp:TextBox></td></tr>
+            <tr><td>Approval Code</td><td><asp:TextBox ID="txtApprovalCode" runat="server"></asp:TextBox></td></tr>
+            <tr><td>Issuing Bank</td><td><asp:TextBox ID="txtIssuingBank" runat="server"></asp:TextBox></td></tr>
+            <tr><td>Check Branch</td><td><asp:TextBox ID="txtCheckBranch" runat="server"></asp:TextBox></td></tr>
+            <tr><td>Check Date / GC Valid Until</td><td><asp:TextBox ID="txtDtCheck" runat="server"></asp:TextBox>
+                <ajaxToolkit:CalendarExtender ID="txtDtCheck_CalendarExtender" runat="server" TargetControlID="txtDtCheck" Format="MM/dd/yyyy" /></td></tr>
+        </table>
+        <asp:Button ID="btnAddPayment" runat="server" Text="Add" /> <input type="button" id="btnAddPaymentClose" value="Close" />
+    </asp:Panel>
+
+    <%-- confirmation boxes the page declares (not used by its code) --%>
+    <div style="display: none">
+        <asp:Panel ID="pnlPopup" runat="server"><asp:Button ID="btnYes" runat="server" Text="Yes" /><asp:Button ID="btnNo" runat="server" Text="No" /></asp:Panel>
+        <asp:Panel ID="pnlPopups" runat="server"><asp:Button ID="btnYess" runat="server" Text="Yes" /><asp:Button ID="btnNos" runat="server" Text="No" /></asp:Panel>
+        <asp:Button ID="btnMessagePopupTargetButton" runat="server" Text="" />
+    </div>
+    <ajaxToolkit:ConfirmButtonExtender ID="cbe" runat="server" TargetControlID="btnYes" ConfirmText="Are you sure?" />
+    <ajaxToolkit:ModalPopupExtender ID="mpe" runat="server" TargetControlID="btnYes" PopupControlID="pnlPopup" CancelControlID="btnNo" />
+    <ajaxToolkit:ConfirmButtonExtender ID="cbes" runat="server" TargetControlID="btnYess" ConfirmText="Are you sure?" />
+    <ajaxToolkit:ModalPopupExtender ID="mpes" runat="server" TargetControlID="btnYess" PopupControlID="pnlPopups" CancelControlID="btnNos" />
+
+    <%-- the page's message box (ShowPopupMessage) --%>
+    <ajaxToolkit:ModalPopupExtender ID="mpeMessagePopup" runat="server" TargetControlID="btnMessagePopupTargetButton" PopupControlID="pnlMessageBox" OkControlID="btnOk" CancelControlID="LinkButton1" />
+    <asp:Panel ID="pnlMessageBox" runat="server" CssClass="popup">
+        <h5><asp:Label ID="lblMessagePopupHeading" runat="server"></asp:Label> <asp:LinkButton ID="LinkButton1" runat="server" CssClass="noloader">&times;</asp:LinkButton></h5>
+        <asp:Literal ID="ltrMessagePopupImage" runat="server"></asp:Literal>
+        <asp:Label ID="lblMessagePopupText" runat="server"></asp:Label>
+        <p><asp:LinkButton ID="btnOk" runat="server" CssClass="noloader">OK</asp:LinkButton> <asp:LinkButton ID="btnOk2" runat="server" CssClass="noloader" OnClientClick="ajt.hide(ctl('pnlMessageBox').id); ajt.show(ctl('Panel2').id); return false;">OK</asp:LinkButton></p>
+    </asp:Panel>
+</asp:Content>
