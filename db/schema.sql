@@ -1738,13 +1738,13 @@ CREATE TABLE IF NOT EXISTS `itemgroup` (
   `addedByUser` VARCHAR(255) NULL,
   `code` VARCHAR(255) NULL,
   `deletedByUser` VARCHAR(255) NULL,
-  `description` VARCHAR(255) NULL,
+  `description` VARCHAR(255) NULL DEFAULT '',
   `dtAdded` DATETIME NULL,
   `dtDeleted` DATETIME NULL,
   `dtlastModified` DATETIME NULL,
   `isActive` INT NULL,
   `lastModifiedByUser` VARCHAR(255) NULL,
-  `shortName` VARCHAR(255) NULL,
+  `shortName` VARCHAR(255) NULL DEFAULT '',
   `U_leadtime` DECIMAL(19,6) NULL,
   `U_orderinterval` VARCHAR(255) NULL
 );

@@ -625,7 +625,7 @@ Public Class EquipmentCardForm
                 ds = oBase.GetSQLQuery(sSql, Session("dbName"))
                 Dim row As Object
                 For Each row In ds.Rows
-                    Session("insID") = CStr(row("insID"))
+                    Session("insID") = row("insID")
                 Next
             End If
 

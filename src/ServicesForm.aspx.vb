@@ -53,8 +53,8 @@ Public Class ServicesForm
     End Sub
 
     Protected Sub Page_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Load
-        PopulateBranch()
         If Not IsPostBack Then
+            PopulateBranch()
             LoadData()
         End If
     End Sub

@@ -10,7 +10,7 @@
     <table class="form">
         <tr><td>Code</td><td><asp:TextBox ID="txtCode" runat="server"></asp:TextBox></td></tr>
         <tr><td>Name</td><td><asp:TextBox ID="txtName" runat="server"></asp:TextBox></td></tr>
-        <tr><td>Type</td><td><asp:DropDownList ID="cboType" runat="server"><asp:ListItem Value="HO" Text="Head Office"></asp:ListItem><asp:ListItem Value="BR" Text="Branch"></asp:ListItem></asp:DropDownList></td></tr>
+        <tr><td>Type</td><td><asp:DropDownList ID="cboType" runat="server"><asp:ListItem Value="HO" Text="Head Office"></asp:ListItem><asp:ListItem Value="Branch" Text="Branch"></asp:ListItem><asp:ListItem Value="Service" Text="Service Center"></asp:ListItem></asp:DropDownList></td></tr>
     </table>
     <p>
         <asp:Button ID="btnEdit" runat="server" Text="Edit" />

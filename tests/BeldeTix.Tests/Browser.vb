@@ -80,7 +80,7 @@ Public Class Browser
         Dim sb As New StringBuilder
         For Each kv In form
             If sb.Length > 0 Then sb.Append("&")
-            sb.Append(Uri.EscapeDataString(kv.Key)).Append("=").Append(Uri.EscapeDataString(If(kv.Value, "")))
+            sb.Append(WebUtility.UrlEncode(kv.Key)).Append("=").Append(WebUtility.UrlEncode(If(kv.Value, "")))
         Next
         Return Send(target, Encoding.UTF8.GetBytes(sb.ToString()), "application/x-www-form-urlencoded")
     End Function

@@ -808,13 +808,34 @@ Public Class InventoryTests
             RowNames(b, "gvList", "txtDentedQty")(row), "0"))
         Assert.Equal(2.0, OnHand(order(0)))
         Assert.Equal(2D, CDec(Db.Scalar("select completedQty from productionorderh where transno=@p0", order(4))))
-        Print(b, 74, docEntry)
 
         b.Get("Production/MotherPOlistForm.aspx")
         b.PostBack("ctl00$MainContent$gvList", "Select$" & RowOf(b, "gvList", ">" & docEntry & "<"))
         Assert.Equal(docEntry, b.Text("txtDocEntry"))
+        Print(b, 74, docEntry)
+        b.Get("Production/motherPoForm.aspx?id=" & docEntry)
         b.Click("btnIssueForProduction")
         Assert.Contains("issuerawmaterialsForm.aspx", b.Url)
+    End Sub
+#End Region
+
+#Region "Barcode printing set-up"
+    <Fact>
+    Public Sub BarcodeSetUpListsTheItemsFromOneCodeToAnother()
+        Dim prefix = Code("BC")
+        For Each n In {"1", "2", "3"}
+            Db.Execute("insert into item (itmcode, itmnme, stockCode, isActive, weight, SRP, UoM, karatofgold, dtadded) values (@p0, @p1, @p2, 1, 1.5, 99, 'pc', '18', now())", prefix & n, "Ring " & n, "S" & n)
+        Next
+        Dim b = NewUserBrowser()
+        b.Get("Maintenance/ItemForBarcodeListForm.aspx")
+        Assert.Equal(-1, RowOf(b, "gvList", prefix))
+        b.Click("btnExtract", Fields("txtFromItem", prefix & "1", "txtToItem", prefix & "2"))
+        Assert.True(RowOf(b, "gvList", prefix & "1") >= 0)
+        Assert.True(RowOf(b, "gvList", prefix & "2") >= 0)
+        Assert.Equal(-1, RowOf(b, "gvList", prefix & "3"))
+        Assert.Contains("99.00", b.Html)
+        b.PostBack("ctl00$MainContent$gvList", "Select$" & RowOf(b, "gvList", prefix & "2"))
+        Assert.Contains("Maintenance/ItemForm.aspx", b.Url)
     End Sub
 #End Region
 

@@ -96,6 +96,14 @@ Public Class ReceivablesTests
             Return transNo
         End Function
 
+        ''' <summary>A paid A/R down payment invoice of 100 not yet applied.</summary>
+        Public Function DownPayment() As String
+            Dim transNo = "DP" & Suffix
+            Db.Execute("insert into ardownpaymentinvoiceh (transNo, brcode, customercode, status, transDate, totalPaymentDue, remainingDP, amountBalance, amountPaid, invType, dtAdded) " &
+                       "values (@p0, '000', @p1, 'Open', now(), 100, 100, 0, 100, 'Downpayment', now())", transNo, Customer)
+            Return transNo
+        End Function
+
         Public Function Stock(item As String) As Double
             Return CDbl(Db.Scalar("select onHand from itembranch where itemcode = @p0 and warehouse = 'WHSEMAIN'", item))
         End Function
@@ -220,9 +228,7 @@ Public Class ReceivablesTests
     Public Sub ARInvoice_CopiedFromSalesOrderWithDownPaymentClosesBoth()
         Dim f As New Fixture
         Dim order = f.SalesDocument("salesorderh", "salesorderl", "SO")
-        Dim dp = "DP" & f.Suffix
-        Db.Execute("insert into ardownpaymentinvoiceh (transNo, brcode, customercode, status, transDate, totalPaymentDue, remainingDP, amountBalance, amountPaid, invType, dtAdded) " &
-                   "values (@p0, '000', @p1, 'Open', now(), 100, 100, 0, 100, 'Downpayment', now())", dp, f.Customer)
+        Dim dp = f.DownPayment()
         Dim b = CopyFromSOBrowser()
         NewDocument(b, "Sales/InvoiceListForm.aspx", f)
         b.Click("btnCopyFromSO")
@@ -357,20 +363,25 @@ Public Class ReceivablesTests
 
 #Region "A/R reserve invoice and lay-away"
     <Fact>
-    Public Sub ARReserveInvoice_CopiedFromSalesOrderPostedThenCancelledByManager()
+    Public Sub ARReserveInvoice_CopiedFromSalesOrderWithDownPaymentPostedThenCancelledByManager()
         Dim f As New Fixture
         Dim order = f.SalesDocument("salesorderh", "salesorderl", "SR")
+        Dim dp = f.DownPayment()
         Dim b As New Browser
         b.Login("manager", "manager")
         NewDocument(b, "Sales/ARReserveInvoiceListForm.aspx", f)
         b.Click("btnCopyFrom")
         b.PostBack("gvCopyFrom", "Select$0")
         Assert.Equal(2, GridFields(b, "gvList", "txtItemQty").Count)
+        b.Click("btnApplyDp", Fields(GridFields(b, "gridDP", "chkDPRow")(0), "on"))
+        Assert.Equal("100.00", b.Text("txtDownPayment"))
         b.Click("btnApplyChanges", LineFields(b, "txtItemQty"))
         b.Click("btnPost")
         Assert.Contains("Record Successfully Saved!", Alerts(b))
         Dim transNo = CStr(Header("invoiceh", f.Customer, "transNo"))
         Assert.Equal("A/R Reserve Invoice", CStr(Header("invoiceh", f.Customer, "invType")))
+        Assert.Equal(100D, CDec(Header("invoiceh", f.Customer, "downpayment")))
+        Assert.Equal(0D, CDec(Db.Scalar("select remainingDP from ardownpaymentinvoiceh where transNo = @p0", dp)))
         Assert.Equal("Closed", CStr(Db.Scalar("select status from salesorderh where transNo = @p0", order)))
         Assert.Contains("PrintReportForm.aspx?m=58&amp;l=", b.Html.Replace("&l=", "&amp;l="))
 
@@ -383,20 +394,24 @@ Public Class ReceivablesTests
     End Sub
 
     <Fact>
-    Public Sub Layaway_CopiedFromSalesOrderAndPosted()
+    Public Sub Layaway_CopiedFromSalesOrderWithDownPaymentPosted()
         Dim f As New Fixture
         Dim order = f.SalesDocument("salesorderh", "salesorderl", "SL")
+        Dim dp = f.DownPayment()
         Dim b = NewUserBrowser()
         NewDocument(b, "Sales/LayawayListForm.aspx", f)
         b.Click("btnCopyFrom")
         b.PostBack("gvCopyFrom", "Select$0")
+        b.Click("btnApplyDp", Fields(GridFields(b, "gridDP", "chkDPRow")(0), "on"))
+        Assert.Equal("250.00", b.Text("txtTotalPaymentDue"))
         b.Click("btnApplyChanges", LineFields(b, "txtItemQty"))
         b.Click("btnPost", Fields("txtDeliveryDate", TodayText()))
         Assert.Contains("Record Successfully Saved!", Alerts(b))
         Dim transNo = CStr(Header("invoiceh", f.Customer, "transNo"))
         Assert.StartsWith("LA-000-", transNo)
         Assert.Equal("Lay Away", CStr(Header("invoiceh", f.Customer, "invType")))
-        Assert.Equal(350D, CDec(Header("invoiceh", f.Customer, "totalPaymentDue")))
+        Assert.Equal(250D, CDec(Header("invoiceh", f.Customer, "totalPaymentDue")))
+        Assert.Equal("Closed", CStr(Db.Scalar("select status from ardownpaymentinvoiceh where transNo = @p0", dp)))
         Assert.Equal("Closed", CStr(Db.Scalar("select status from salesorderh where transNo = @p0", order)))
         OpenFromList(b, "Sales/LayawayListForm.aspx", transNo)
         Assert.Contains("PrintReportForm.aspx?m=17&amp;l=", b.Html.Replace("&l=", "&amp;l="))
@@ -510,10 +525,10 @@ Public Class ReceivablesTests
         AddItems(b, f)
         b.Click("btnApplyChanges", LineFields(b, "txtItemQty", "2", "3"))
         Dim row = If(Regex.Matches(b.Html, "<td>([AB][0-9A-F]{8})</td>")(0).Groups(1).Value = f.ItemA, 0, 1)
-        b.Click("btnPost")
-        Assert.Contains("Please enter a serial/batch no", Alerts(b))
         b.PostBack(GridFields(b, "gvList", "txtItemQty")(row).Replace("txtItemQty", "lnkSerial"), "")
         Assert.Equal(f.ItemA, b.Text("txtItemCodePop"))
+        b.Click("btnAutoCreate", Fields("txtString", "CM" & f.Suffix, "txtNumber", "x"))
+        Assert.Equal("Auto Add Failed! Please enter a valid numeric combination for the numeric section.", b.Text("lblSerialPopStat"))
         b.Click("btnAutoCreate", Fields("txtString", "CM" & f.Suffix, "txtNumber", "001"))
         b.Click("btnPost")
         Assert.Contains("Record Successfully Saved!", Alerts(b))

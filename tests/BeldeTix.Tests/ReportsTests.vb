@@ -259,7 +259,7 @@ Public Class ReportsTests
         Assert.Equal("90.00", b.Text("lblTotalCash"))
         Assert.Equal("350.00", b.Text("lblTotalOther"))
         Assert.Equal("440.00", b.Text("lblTotalSales"))
-        Assert.Equal("200.00", RowWith(b, "gripPay", "Dated Cheque")(1))
+        Assert.Equal("200.00", RowWith(b, "gripPay", CStr(Db.Scalar("select paynm from paytype where paycd = 'CHK-D'")))(1))
 
         ' one branch
         b.Click("btnRefresh", F("cboBranch", p.B1))
@@ -791,11 +791,11 @@ Public Class ReportsTests
         viewer = Regex.Match(b.Html, "id=""[^""]*CrystalReportViewer1"".*?</div>", RegexOptions.Singleline).Value
         Assert.Matches(">" & p.B1 & "<[^\n]*?>2<", viewer)
         Assert.Contains("FinancialTempSUB", viewer)
-        Assert.Contains(">Dated Cheque<", viewer)
+        Assert.Contains(">" & CStr(Db.Scalar("select paynm from paytype where paycd = 'CHK-D'")) & "<", viewer)
         Dim pdf = PdfText(b, "Reports/DisplayPrintForm.aspx")
         Assert.StartsWith("FinancialReport", pdf)
         Assert.Contains("branchName: " & p.N2, pdf)
-        Assert.Contains("tenderName: Gift Certificate", pdf)
+        Assert.Contains("tenderName: " & CStr(Db.Scalar("select paynm from paytype where paycd = 'GC'")), pdf)
     End Sub
 
     ''' <summary>The vendor list prints the active vendors.</summary>

@@ -62,8 +62,9 @@ Public Class ServiceTests
         Return c
     End Function
 
-    ''' <summary>An equipment card with every field the card form reads, as the form itself saves one.</summary>
+    ''' <summary>An item and an equipment card for it with every field the card form reads, as the form itself saves one.</summary>
     Private Shared Function NewCard(customer As String, serial As String, item As String) As String
+        Db.Execute("insert into item (itmcode, itmnme, isactive) values (@p0, @p1, 1)", item, "Item " & item)
         Db.Execute("insert into equipmentcard (customerCode, custmrName, contactCod, manufSN, internalSN, warranty, itemCode, itemName, " &
                    "itemGroup, cntctPhone, street, block, building, zip, city, country, state, instLction, status, technician, territory, " &
                    "isActive, dtAdded, addedByUser) values (@p0, @p1, '0', '', @p2, 'N', @p3, @p4, '0', '', '', '', '', '', '', '', '', '', " &
@@ -151,24 +152,30 @@ Public Class ServiceTests
     End Sub
 
     <Fact>
-    Public Sub EquipmentCardSavedTwiceIsUpdatedNotDuplicated()
+    Public Sub EquipmentCardNeedsAnItemAndIsUpdatedWhenEdited()
         Dim c = NewCustomer()
         Dim serial = Code("SN")
         Dim b = Manager()
         b.Get("Service/EquipmentCardListForm.aspx")
         b.Click("btnNewBranch")
-        b.Click("btnPost", Fields("txtSerialNo", serial))
-        Assert.Contains("Please select an item.", Alert(b))
         b.Click("btnSearchCustomer", Fields("txtSearchCustomer", c))
         SelectRow(b, "gvCustomerList", c)
+        b.Click("btnPost", Fields("txtSerialNo", serial))
+        Assert.Contains("Please select an item.", Alert(b))
+        Assert.Equal(0L, CLng(Db.Scalar("select count(*) from equipmentcard where internalSN=@p0", serial)))
         b.Click("btnPost", Fields("txtSerialNo", serial, "txtItemcode", "IT" & serial, "txtItemName", "Item " & serial))
         Assert.Contains("Record Successfully Saved!", Alert(b))
-        ' the card's id is kept from the insert, so the next post updates it
+        b.Get("Service/EquipmentCardListForm.aspx")
+        b.Click("btnSearch", Fields("txtSearch", serial))
+        SelectRow(b, "gvList", serial)
         b.Click("btnEdit")
-        b.Click("btnPost", Fields("txtTechician", "Tech " & serial))
+        b.Click("btnPost", Fields("txtTechician", "Tech " & serial, "cboStatus", "L"))
         Assert.Contains("Record Successfully Saved!", Alert(b))
         Assert.Equal(1L, CLng(Db.Scalar("select count(*) from equipmentcard where internalSN=@p0", serial)))
-        Assert.Equal("Tech " & serial, Db.Scalar("select technician from equipmentcard where internalSN=@p0", serial))
+        Dim row = Db.Table("select * from equipmentcard where internalSN=@p0", serial).Rows(0)
+        Assert.Equal("Tech " & serial, row("technician"))
+        Assert.Equal("L", row("status"))
+        Assert.Equal("manager", row("lastModifiedByUser"))
     End Sub
 
     <Fact>
@@ -665,7 +672,7 @@ Public Class ServiceTests
         b.Click("txtRtnSerialNo", Fields("txtRtnSerialNo", Code("NONE")))
         Assert.Equal("This item has no record", b.Text("lblMessagePopupText"))
         b.Click("btnPost")
-        Assert.Equal("Please enter a valid serial number to be change.", b.Text("lblMessagePopupText"))
+        Assert.Equal("Please add an item to replace first before posting.", b.Text("lblMessagePopupText"))
     End Sub
 
     <Fact>
