@@ -300,11 +300,11 @@ CREATE TABLE IF NOT EXISTS `paymentterms` (
 
 CREATE TABLE IF NOT EXISTS `itembranch` (
   `brcode` VARCHAR(255) NULL,
-  `forPick` INT NULL,
-  `isComitted` DECIMAL(19,6) NULL,
+  `forPick` DECIMAL(19,6) NULL DEFAULT 0,
+  `isComitted` DECIMAL(19,6) NULL DEFAULT 0,
   `itemcode` VARCHAR(255) NULL,
-  `onHand` DECIMAL(19,6) NULL,
-  `onOrder` DECIMAL(19,6) NULL,
+  `onHand` DECIMAL(19,6) NULL DEFAULT 0,
+  `onOrder` DECIMAL(19,6) NULL DEFAULT 0,
   `stat` INT NULL,
   `warehouse` VARCHAR(255) NULL
 );

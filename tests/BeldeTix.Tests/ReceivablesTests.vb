@@ -253,9 +253,11 @@ Public Class ReceivablesTests
         Assert.Equal(0D, CDec(Db.Scalar("select sum(openQty) from salesorderl where transno = @p0", order)))
         Assert.Equal(98.0, f.Stock(f.ItemA))
 
-        ' the posted invoice offers its print layouts
+        ' the posted invoice offers its print layouts, which print it
         OpenFromList(b, "Sales/InvoiceListForm.aspx", transNo)
-        Assert.Contains("../Reports/PrintReportForm.aspx?m=39&amp;l=", b.Html.Replace("&l=", "&amp;l="))
+        Dim print = Regex.Match(b.Html, "\.\./Reports/(PrintReportForm\.aspx\?m=39&(amp;)?l=\d+&(amp;)?t=" & transNo & ")").Groups(1).Value
+        Assert.NotEqual("", print)
+        Assert.StartsWith("%PDF", b.Get("Reports/" & Net.WebUtility.HtmlDecode(print)))
     End Sub
 
     <Fact>

@@ -45,15 +45,17 @@ Public Class SalesTests
             Customer = Code("C")
             Db.Execute("insert into taxgroup (code, name, rate, category, isactive) select 'OV12', 'Output VAT 12', 12, 'O', 1 from dual " &
                        "where not exists (select 1 from taxgroup where code = 'OV12')")
-            Db.Execute("insert into salesemp (sempcd, sempnm, inactive, brcode) values (@p0, @p1, 0, '000')", "E" & Customer, "Seller " & Customer)
-            Db.Execute("insert into paymentterms (paymentTypeCode, DueDateBasedOn, StartDays, StartMonths, NoOfInstallments, isactive) values (@p0, 'Document Date', 0, 0, 1, 1)", "T" & Customer)
+            Db.Execute("insert into salesemp (sempcd, sempnm, inactive, brcode) select 'SALES7', 'Sales Seven', 0, '000' from dual " &
+                       "where not exists (select 1 from salesemp where sempcd = 'SALES7')")
+            Db.Execute("insert into paymentterms (paymentTypeCode, DueDateBasedOn, StartDays, StartMonths, NoOfInstallments, isactive) select 'NOW7', 'Document Date', 0, 0, 1, 1 from dual " &
+                       "where not exists (select 1 from paymentterms where paymentTypeCode = 'NOW7')")
             Db.Execute("insert into pricelist (listname, listnum, isactive) select @p0, ifnull(max(listnum), 0) + 1, 1 from pricelist", "L" & Customer)
             Dim listnum = CInt(Db.Scalar("select listnum from pricelist where listname = @p0", "L" & Customer))
             Db.Execute("insert into customer (code, customerName, isActive, ECVatGroup, VatStatus, listnum, paymentTerms, currencyCode, slpcode, groupCode, " &
                        "BPGroup1, BPGroup2, BPGroup3, BPGroup4, BPGroup5, BPGroup6, BPGroup7, BPGroup8, U_Disc1, U_Disc2, U_Disc3, U_Disc4, " &
                        "U_Discbase1, U_Discbase2, U_Discbase3, U_Discbase4, u_cost_center, U_ShipToAddress, U_BillToAddress) " &
                        "values (@p0, @p1, 1, 'OV12', 'L', @p2, @p3, 'PHP', @p4, '', '', '', '', '', '', '', '', '', 0, 0, 0, 0, 0, 0, 0, 0, 0, @p5, @p6)",
-                       Customer, "Customer " & Customer, listnum, "T" & Customer, "E" & Customer, "Ship " & Customer, "Bill " & Customer)
+                       Customer, "Customer " & Customer, listnum, "NOW7", "SALES7", "Ship " & Customer, "Bill " & Customer)
             Db.Execute("insert into customeraddress (CardCode, AdresType, Address) values (@p0, 'S', @p1), (@p0, 'B', @p2)", Customer, "Ship " & Customer, "Bill " & Customer)
             For i = 0 To prices.Length - 1
                 Dim item = Code("SI")
@@ -228,7 +230,10 @@ Public Class SalesTests
             Assert.Equal("3.000000", Value("select isComitted from itembranch where itemcode = @p0 and warehouse = 'WHSEMAIN'", item))
         Next
         Assert.Equal("Closed", Value("select status from salesquotationh where transNo = @p0", sq))
-        Assert.Matches("PrintReportForm\.aspx\?m=34&(amp;)?l=\d+&(amp;)?t=" & so, b.Html)
+        ' the Print dropdown's layout opens the order as a PDF
+        Dim print = Regex.Match(b.Html, "(PrintReportForm\.aspx\?m=34&(amp;)?l=\d+&(amp;)?t=" & so & ")")
+        Assert.True(print.Success)
+        Assert.StartsWith("%PDF", b.Get("Reports/" & WebUtility.HtmlDecode(print.Groups(1).Value)))
     End Sub
 
     <Fact>
@@ -394,6 +399,32 @@ Public Class SalesTests
         b.PostBack("gvList", "Select$0")
         Assert.Equal(del, b.Text("txtTransNo"))
         Assert.Matches("PrintReportForm\.aspx\?m=35&(amp;)?l=\d+&(amp;)?t=" & del, b.Html)
+        ' only the named managers may close a delivery
+        b.Click("btnClose")
+        Assert.Contains("You are not authorized to cancel this document.", Alert(b))
+    End Sub
+
+    <Fact>
+    Public Sub DeliveryOfPickedItemsIsPostedAndClosedByTheManager()
+        Dim fx As New Fixture({100, 50})
+        Dim b As New Browser
+        b.Login("manager", "manager")
+        NewDocument(b, "Sales/DeliveryListForm.aspx", fx.Customer)
+        b.Click("btnSearchItem", Fields("txtSearchItem", fx.Customer))
+        Dim f As New Dictionary(Of String, String)
+        For Each n In GridFields(b, "gvItemList", "chkRow")
+            f(n) = "on"
+        Next
+        b.Click("btnSelect", f)
+        b.Click("btnApplyChanges", LineFields(b, "txtItemQty", "2"))
+        b.Click("btnPost")
+        Assert.Contains("Record Successfully Saved!", Alert(b))
+        Dim del = Value("select transNo from deliveryh where customercode = @p0", fx.Customer)
+        Assert.Equal("48.000000", Value("select onHand from itembranch where itemcode = @p0", fx.Items(0)))
+
+        b.Click("btnClose")
+        Assert.Contains("Delivery closed Successfully!", Alert(b))
+        Assert.Equal("Closed", Value("select status from deliveryh where transNo = @p0", del))
     End Sub
 
     <Fact>
@@ -403,7 +434,7 @@ Public Class SalesTests
         Db.Execute("insert into invoiceh (transNo, brcode, customerCode, status, invType, transDate, deliveryDate, documentDate, paymentTerms, currencyCode, exchangeRate, " &
                    "docType, customerRefNo, totalBeforeDiscount, discount, freight, tax, totalPaymentDue, dtAdded) " &
                    "values (@p0, '000', @p1, 'Paid', 'A/R Reserve Invoice', curdate(), curdate(), curdate(), @p2, 'PHP', 1, 'Item', 'R1', 401.79, 0, 0, 48.21, 450, now())",
-                   inv, fx.Customer, "T" & fx.Customer)
+                   inv, fx.Customer, "NOW7")
         For i = 0 To 1
             Db.Execute("insert into invoicel (transNo, brcode, itemcd, itemnm, qty, openqty, unitprice, currencyCode, exchangeRate, wrhse, UoMCode, ItemsPerUnit, " &
                        "taxCode, taxAmount, lineTotalLocal, lineCurrency, vatinc, dtAdded) values (@p0, '000', @p1, @p1, 3, 3, @p2, 'PHP', 1, 'WHSEMAIN', 'PC', 1, 'OV12', 0, @p3, 'PHP', 'Y', now())",
@@ -540,12 +571,12 @@ Public Class SalesTests
         b.Click("btnSearchCustomer", Fields("txtSearchCustomer", "Customer " & fx.Customer))
         b.PostBack("gvCustomerList", "Select$0")
         b.Click("btnPost", Fields("txtOppotunityName", "Deal " & fx.Customer, "txtStartDate", "01/10/2026", "txtProdictedClosing", "2",
-                                  "cboProdictedClosing", "Months", "txtPotentialAmount", "5000", "cboSalesEmployee", "E" & fx.Customer))
+                                  "cboProdictedClosing", "Months", "txtPotentialAmount", "5000", "cboSalesEmployee", "SALES7"))
         Assert.Contains("Record Successfully Saved!", b.Html)
         Dim id = Value("select OpprId from salesopprtunity where bpCode = @p0", fx.Customer)
         Assert.Equal("03/10/2026", Value("select date_format(predictedClosingDate, '%m/%d/%Y') from salesopprtunity where OpprId = @p0", id))
 
-        b.Click("btnSaveEdit", Fields("txtStageStart", "01/11/2026", "cboStageSalesEmployee", "E" & fx.Customer, "cboStageStage", "71",
+        b.Click("btnSaveEdit", Fields("txtStageStart", "01/11/2026", "cboStageSalesEmployee", "SALES7", "cboStageStage", "71",
                                       "txtStageClosingPercentage", "40", "txtStagePotentialAmount", "5000"))
         Assert.Contains("Lead", b.Html)
         Assert.Equal("40.000000", Value("select CloPrcnt from salesopprtunity where OpprId = @p0", id))
