@@ -126,7 +126,7 @@ Public Class CheckTransactionReportForm
     Protected Sub OnSelectedIndexChanged(sender As Object, e As EventArgs)
         Dim transNo As String = gvList.SelectedRow.Cells(1).Text
         Session("transNo") = transNo
-        Response.Redirect("Transactions/Printpage.aspx?m=to")
+        Response.Redirect("~/Transactions/Printpage.aspx?m=to&id=" & HttpUtility.UrlEncode(Session("transNo")))
     End Sub
 
     Protected Sub OnPageIndexChanging(sender As Object, e As GridViewPageEventArgs)

@@ -141,7 +141,7 @@ Public Class DeliveyReceiptReportForm
         Dim custID = row.Cells(1).Text
 
         Session("transNo") = custID
-        Response.Redirect("Transactions/Printpage.aspx?m=to")
+        Response.Redirect("~/Transactions/Printpage.aspx?m=to&id=" & HttpUtility.UrlEncode(Session("transNo")))
     End Sub
 
     Protected Sub OnPageIndexChanging(sender As Object, e As GridViewPageEventArgs)

@@ -170,7 +170,7 @@ Partial Public Class DiscountReportForm
         Session("transNo") = transNo
 
 
-        Response.Redirect("Transactions/Printpage.aspx?m=to")
+        Response.Redirect("~/Transactions/Printpage.aspx?m=to&id=" & HttpUtility.UrlEncode(Session("transNo")))
     End Sub
 
     Protected Sub OnPageIndexChanging(sender As Object, e As GridViewPageEventArgs)

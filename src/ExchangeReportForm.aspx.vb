@@ -158,7 +158,7 @@ Public Class ExchangeReportForm
         fID = gvList.SelectedRow.Cells(1).Text
         Session("transNo") = fID
 
-        Response.Redirect("Transactions/Printpage.aspx?m=to")
+        Response.Redirect("~/Transactions/Printpage.aspx?m=to&id=" & HttpUtility.UrlEncode(Session("transNo")))
     End Sub
 
     Protected Sub OnPageIndexChanging(sender As Object, e As GridViewPageEventArgs)

@@ -150,7 +150,7 @@ Public Class GiftCertificateReportForm
         transNo = gvList.SelectedRow.Cells(1).Text
 
         Session("transNo") = transNo
-        Response.Redirect("Transactions/Printpage.aspx?m=to")
+        Response.Redirect("~/Transactions/Printpage.aspx?m=to&id=" & HttpUtility.UrlEncode(Session("transNo")))
 
     End Sub
 

@@ -199,7 +199,7 @@ Public Class SaleReportForm
         ' the print page receives.
         Dim transNo As String = gvList.SelectedRow.Cells(1).Text
         Session("transNo") = transNo
-        Response.Redirect("Transactions/Printpage.aspx?m=to")
+        Response.Redirect("~/Transactions/Printpage.aspx?m=to&id=" & HttpUtility.UrlEncode(Session("transNo")))
     End Sub
     Protected Sub OnPageIndexChanging(sender As Object, e As GridViewPageEventArgs)
         gvList.PageIndex = e.NewPageIndex

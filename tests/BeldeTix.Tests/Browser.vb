@@ -21,7 +21,7 @@ Public Class Browser
         End Get
     End Property
 
-    Private ReadOnly cookies As New CookieContainer
+    Public ReadOnly Cookies As New CookieContainer
     Public Property Html As String = ""
     Public Property Url As String = ""
     Public Property Status As HttpStatusCode

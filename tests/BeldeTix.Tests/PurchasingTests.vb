@@ -127,7 +127,7 @@ Public Class PurchasingTests
         write("--" & boundary & "--" & vbCrLf)
         Dim action = Regex.Match(b.Html, "<form[^>]*action=""([^""]*)""").Groups(1).Value
         Dim request = CType(WebRequest.Create(New Uri(New Uri(b.Url), WebUtility.HtmlDecode(action))), HttpWebRequest)
-        request.CookieContainer = CType(GetType(Browser).GetField("cookies", BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(b), CookieContainer)
+        request.CookieContainer = b.Cookies
         request.Method = "POST"
         request.ContentType = "multipart/form-data; boundary=" & boundary
         Dim data = body.ToArray()

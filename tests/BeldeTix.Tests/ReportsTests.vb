@@ -100,7 +100,7 @@ Public Class ReportsTests
     ''' each column of each row. Browser reads answers as text, so the PDF is fetched here as bytes.
     ''' </summary>
     Private Shared Function PdfText(b As Browser, path As String) As String
-        Dim cookies = CType(GetType(Browser).GetField("cookies", BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(b), CookieContainer)
+        Dim cookies = b.Cookies
         Dim request = CType(WebRequest.Create(Browser.BaseUrl & path), HttpWebRequest)
         request.CookieContainer = cookies
         request.Timeout = 300000
