@@ -3,7 +3,7 @@ USE beldetix;
 -- module (url 'javascript:;'). menuID is the module id of QCore.QAccess.UserAccess.QObjModules,
 -- which roleaccess, rptlout, appstatus.objType and alertnotification.fromModuleID also hold;
 -- tableHeader is the document header table that approvals update. Menu 1 (Home) is always shown.
--- Role 1 has FullAccess to every row.
+-- Role 1 has FullAccess to every row. Reconciliation (49) opens from a customer or vendor (it needs one), so its row is not shown.
 
 INSERT INTO menu (menuID, parentMenuID, title, Description, url, CssFont, OrderNo, isactive, tableHeader) VALUES
 (1, 0, 'Home', 'Home', '/QPortal/default.aspx', NULL, 1, 1, NULL),
@@ -62,7 +62,7 @@ INSERT INTO menu (menuID, parentMenuID, title, Description, url, CssFont, OrderN
 (46, 6, 'Outgoing Payment', 'Outgoing Payment', '/QPortal/Banking/outgoingPaymentListForm.aspx', NULL, 2, 1, 'outgoingpaymenth'),
 (47, 6, 'Deposit', 'Deposit', '/QPortal/Banking/DepositListForm.aspx', NULL, 3, 1, NULL),
 (48, 6, 'Cheque Cancellation', 'Cheque Cancellation', '/QPortal/Banking/ChequeCancellationForm.aspx', NULL, 4, 1, NULL),
-(49, 6, 'Reconciliation', 'Reconciliation', '/QPortal/Banking/Reconciliation.aspx', NULL, 5, 1, NULL),
+(49, 6, 'Reconciliation', 'Reconciliation', '/QPortal/Banking/Reconciliation.aspx', NULL, 5, 0, NULL),
 (50, 6, 'Collection Assignment', 'Collection Assignment', '/QPortal/Banking/CollectionAssignmentForm.aspx', NULL, 6, 1, NULL),
 (51, 7, 'Journal Entry', 'Journal Entry', '/QPortal/Financials/JournalEntryListForm.aspx', NULL, 1, 1, 'jeh'),
 (55, 7, 'Dimensions', 'Dimensions', '/QPortal/Financials/DimensionForm.aspx', NULL, 2, 1, NULL),
