@@ -248,6 +248,26 @@ Public Class InventoryTests
         Assert.Equal("", CStr(Db.Scalar("select transno from gissuel where itemcd=@p0", item)))
         Assert.Equal(2.0, OnHand(item))
     End Sub
+    <Fact>
+    Public Sub GoodsIssueKeepsItsUserDefinedField()
+        Db.Execute("alter table gissueh add column if not exists U_GINOTE varchar(50) null")
+        Db.Execute("delete from oudf where tableID='gissueh' and aliasID='GINOTE'")
+        Db.Execute("insert into oudf (tableID, fieldID, aliasID, descr, datatype, structureType, typeSize, validationType, isActive) values ('gissueh', 0, 'GINOTE', 'Issue Note', 'A', 'R', '50', 'N', 1)")
+        Try
+            Dim type = NewIssueType()
+            Dim item = NewItem("None", 4)
+            Dim b = NewUserBrowser()
+            NewGoodsIssue(b, type, item)
+            b.Click("btnApplyChanges", Dimensions(b, "gvList"))
+            b.Click("btnPost", Fields("cboType", type, "txtDocReference", "UDF1", "txtU_GINOTE", "for the kitchen"))
+            Assert.Equal("Posted", Status(b))
+            Dim transNo = b.Text("txtTransNo")
+            Assert.Equal("for the kitchen", CStr(Db.Scalar("select U_GINOTE from gissueh where transno=@p0", transNo)))
+            Assert.Equal("for the kitchen", b.Text("txtU_GINOTE"))
+        Finally
+            Db.Execute("delete from oudf where tableID='gissueh' and aliasID='GINOTE'")
+        End Try
+    End Sub
 #End Region
 
 #Region "Goods receipt"
