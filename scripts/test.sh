@@ -32,8 +32,11 @@ dotnet build "$PROJ" -nologo -v q -clp:ErrorsOnly || finish "0 passed, 1 failed"
 NUGET="$(dotnet nuget locals global-packages -l | sed 's/^global-packages: *//')"
 RUNNER="${NUGET%/}/xunit.runner.console/2.9.3/tools/net472/xunit.console.exe"
 OUT="$RUN/test-output.txt"
-mono "$RUNNER" tests/BeldeTix.Tests/bin/BeldeTix.Tests.dll -noshadow "$@" 2>&1 | tee "$OUT"
+# -noappdomain: Mono can hang unloading the tests' AppDomain once they have finished; the time limit is a
+# last guard against a runner that hangs after printing its summary (timeout's 124 then counts as done)
+timeout -k 30 45m mono "$RUNNER" tests/BeldeTix.Tests/bin/BeldeTix.Tests.dll -noshadow -noappdomain "$@" 2>&1 | tee "$OUT"
 rc=${PIPESTATUS[0]}
+[ "$rc" -eq 124 ] && grep -q "TEST EXECUTION SUMMARY" "$OUT" && rc=0
 
 # the runner's summary: "Total: 3, Errors: 0, Failed: 1, Skipped: 0" (Errors: failures outside a test)
 read -r total errors failed skipped <<<"$(sed -n \
