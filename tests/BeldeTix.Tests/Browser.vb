@@ -182,3 +182,20 @@ Public Class Browser
         Return WebUtility.HtmlDecode(Regex.Replace(If(e >= 0, rest.Substring(0, e), rest), "<[^>]*>", "")).Trim()
     End Function
 End Class
+
+''' <summary>What every test writes: the fields a user fills, and codes no other run has used.</summary>
+Public Module Fixtures
+    ''' <summary>Form fields from pairs of control ID and value.</summary>
+    Public Function Fields(ParamArray pairs() As String) As Dictionary(Of String, String)
+        Dim d As New Dictionary(Of String, String)
+        For i = 0 To pairs.Length - 1 Step 2
+            d(pairs(i)) = pairs(i + 1)
+        Next
+        Return d
+    End Function
+
+    ''' <summary>A code of the prefix and 8 random characters.</summary>
+    Public Function Code(prefix As String) As String
+        Return prefix & Guid.NewGuid().ToString("N").Substring(0, 8).ToUpper()
+    End Function
+End Module

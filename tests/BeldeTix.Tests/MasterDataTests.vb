@@ -10,18 +10,6 @@ Imports Xunit
 Public Class MasterDataTests
 
 #Region "Helpers"
-    Private Shared Function Fields(ParamArray pairs() As String) As Dictionary(Of String, String)
-        Dim d As New Dictionary(Of String, String)
-        For i = 0 To pairs.Length - 1 Step 2
-            d(pairs(i)) = pairs(i + 1)
-        Next
-        Return d
-    End Function
-
-    Private Shared Function Code(prefix As String) As String
-        Return prefix & Guid.NewGuid().ToString("N").Substring(0, 8).ToUpper()
-    End Function
-
     Private Shared Function Manager() As Browser
         Dim b As New Browser
         b.Login("manager", "manager")

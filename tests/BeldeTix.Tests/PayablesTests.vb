@@ -12,18 +12,6 @@ Imports Xunit
 Public Class PayablesTests
 
 #Region "Helpers"
-    Private Shared Function Fields(ParamArray pairs() As String) As Dictionary(Of String, String)
-        Dim d As New Dictionary(Of String, String)
-        For i = 0 To pairs.Length - 1 Step 2
-            d(pairs(i)) = pairs(i + 1)
-        Next
-        Return d
-    End Function
-
-    Private Shared Function Code(prefix As String) As String
-        Return prefix & Guid.NewGuid().ToString("N").Substring(0, 8).ToUpper()
-    End Function
-
     ''' <summary>A fixture document's number: it ends in letters, so the forms' next numbers (the last six
     ''' characters read as a number) are not pushed on by it.</summary>
     Private Shared Function FixtureNo(prefix As String) As String

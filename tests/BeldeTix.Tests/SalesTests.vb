@@ -11,18 +11,6 @@ Imports Xunit
 Public Class SalesTests
 
 #Region "Helpers"
-    Private Shared Function Fields(ParamArray pairs() As String) As Dictionary(Of String, String)
-        Dim d As New Dictionary(Of String, String)
-        For i = 0 To pairs.Length - 1 Step 2
-            d(pairs(i)) = pairs(i + 1)
-        Next
-        Return d
-    End Function
-
-    Private Shared Function Code(prefix As String) As String
-        Return prefix & Guid.NewGuid().ToString("N").Substring(0, 8).ToUpper()
-    End Function
-
     ''' <summary>A new head-office user of role 1, logged in: the lines it stages and the lists it sees are its own.</summary>
     Private Shared Function NewUserBrowser(Optional ByRef user As String = Nothing) As Browser
         user = Code("s").ToLower()

@@ -12,14 +12,6 @@ Public Class StartTests
         Return code
     End Function
 
-    Private Shared Function Fields(ParamArray pairs() As String) As Dictionary(Of String, String)
-        Dim d As New Dictionary(Of String, String)
-        For i = 0 To pairs.Length - 1 Step 2
-            d(pairs(i)) = pairs(i + 1)
-        Next
-        Return d
-    End Function
-
     <Fact>
     Public Sub ManagerLogsInAndAWrongPasswordIsRefused()
         Dim b As New Browser
