@@ -185,7 +185,7 @@
         <asp:Button ID="btnCancel" runat="server" Text="Cancel" />
         <asp:Button ID="btnClose" runat="server" Text="Close Document" />
         <ajaxToolkit:ConfirmButtonExtender ID="cbeClose" runat="server" TargetControlID="btnClose" ConfirmText="Close this purchase quotation?" />
-        <asp:Button ID="btnPrint" runat="server" Text="Print" OnClientClick="window.print(); return false;" />
+        <asp:Button ID="btnPrint" runat="server" Text="Print" OnClientClick="window.open('../Reports/PrintReportForm.aspx', '_blank'); return false;" />
         <asp:Button ID="uploadModal" runat="server" Text="Attachments" OnClick="uploadModal_Click" />
         <asp:Button ID="btnBack" runat="server" Text="Back" />
     </p>

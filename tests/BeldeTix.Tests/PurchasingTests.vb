@@ -246,6 +246,14 @@ Public Class PurchasingTests
         b.Get("Purchasing/purchaseRequestListForm.aspx")
         SelectRow(b, "gvList", pr)
         Assert.Equal(pr, b.Text("txtTransNo"))
+        ' its Print button prints the request the form shows
+        Assert.Contains("../Reports/PrintReportForm.aspx", b.Html)
+        b.Get("Reports/PrintReportForm.aspx")
+        Assert.EndsWith("/Reports/DisplayPrintForm.aspx", b.Url)
+        Assert.StartsWith("%PDF", b.Html)
+
+        b.Get("Purchasing/purchaseRequestListForm.aspx")
+        SelectRow(b, "gvList", pr)
         b.Click("btnClose")
         Assert.Equal("Closed", Db.Scalar("select status from purchaserequesth where transNo=@p0", pr))
         Assert.Equal(0D, CDec(Db.Scalar("select sum(openQty) from purchaserequestl where transno=@p0", pr)))
@@ -288,6 +296,12 @@ Public Class PurchasingTests
         Assert.Matches("^PQ-000-\d{6}$", pq)
         Assert.Equal(vendor, Db.Scalar("select vendorcode from purchasequotationh where transNo=@p0 and status='Open'", pq))
         Assert.Equal(2L, CLng(Db.Scalar("select count(*) from purchasequotationl where transno=@p0 and basedFrom='PR' and basedTransNo=@p1", pq, pr)))
+
+        b.Get("Purchasing/PurchaseQuotationListForm.aspx")
+        SelectRow(b, "gvList", pq)
+        Assert.Contains("../Reports/PrintReportForm.aspx", b.Html)
+        b.Get("Reports/PrintReportForm.aspx")
+        Assert.StartsWith("%PDF", b.Html)
 
         b.Get("Purchasing/PurchaseQuotationListForm.aspx")
         SelectRow(b, "gvList", pq)
