@@ -600,6 +600,7 @@ Public Class MasterDataTests
     Public Sub SpecialPriceNeedsItsEffectivityDates()
         Dim item = Code("IP")
         Db.Execute("insert into item (itmcode, itmnme, isActive, salesItem) values (@p0, @p1, 1, 1)", item, "Special " & item)
+        Db.Execute("insert into pricelist (listname, isactive) values (@p0, 1)", "PL" & item)
         Dim b = Manager()
         b.Get("Maintenance/ItemPriceListForm.aspx")
         b.Click("btnFilter", Fields("txtItem", "Special " & item))
