@@ -250,14 +250,4 @@ Public Class PaymentTypeForm
             ValidateFields = True
         End With
     End Function
-
-    ''' <summary>
-    ''' A message box cannot open on the web server: the message goes to the browser through the
-    ''' master page's AlertMessage, and the answer is the box's default button.
-    ''' </summary>
-    Private Function MsgBox(prompt As String, Optional buttons As MsgBoxStyle = MsgBoxStyle.OkOnly, Optional title As String = "") As MsgBoxResult
-        ScriptManager.RegisterClientScriptBlock(Me, GetType(Page), "MsgBox", "AlertMessage(" & HttpUtility.JavaScriptStringEncode(Replace(prompt, vbCrLf, "<br>"), True) & ", " & HttpUtility.JavaScriptStringEncode(title, True) & ");", True)
-        If (buttons And MsgBoxStyle.YesNo) = MsgBoxStyle.YesNo Then Return If((buttons And MsgBoxStyle.DefaultButton2) <> 0, MsgBoxResult.No, MsgBoxResult.Yes)
-        Return MsgBoxResult.Ok
-    End Function
 End Class
