@@ -1827,7 +1827,7 @@ CREATE TABLE IF NOT EXISTS `purchaserequestl` (
   `bomID` VARCHAR(255) NULL,
   `brcode` VARCHAR(255) NULL,
   `currencyCode` VARCHAR(255) NULL,
-  `discount` DECIMAL(19,6) NULL,
+  `discount` DECIMAL(19,6) NULL DEFAULT 0,
   `dtAdded` DATETIME NULL,
   `exchangeRate` DECIMAL(19,6) NULL,
   `inventoryUoM` VARCHAR(255) NULL,
@@ -3593,39 +3593,6 @@ CREATE TABLE IF NOT EXISTS `activity` (
   `servcallTypID` VARCHAR(255) NULL,
   `status` VARCHAR(255) NULL,
   PRIMARY KEY (`activityID`)
-);
-
-CREATE TABLE IF NOT EXISTS `annualprocurementh` (
-  `paymentTerms` VARCHAR(255) NULL,
-  `status` VARCHAR(255) NULL,
-  `transdate` DATETIME NULL,
-  `transNo` VARCHAR(255) NULL,
-  `vendorCode` VARCHAR(255) NULL,
-  `brcode` VARCHAR(255) NULL,
-  `remarks` TEXT NULL,
-  `deliveryDate` DATETIME NULL,
-  `documentDate` DATETIME NULL,
-  `vendorRefNo` VARCHAR(255) NULL,
-  `totalBeforeDiscount` DECIMAL(19,6) NULL,
-  `discount` DECIMAL(19,6) NULL,
-  `freight` DECIMAL(19,6) NULL,
-  `tax` DECIMAL(19,6) NULL,
-  `buyer` VARCHAR(255) NULL,
-  `totalPaymentDue` DECIMAL(19,6) NULL,
-  `vendorContactPerson` VARCHAR(255) NULL
-);
-
-CREATE TABLE IF NOT EXISTS `annualprocurementl` (
-  `bomClass` VARCHAR(255) NULL,
-  `bomID` INT NULL,
-  `dtAdded` DATETIME NULL,
-  `itemcd` VARCHAR(255) NULL,
-  `itemnm` VARCHAR(255) NULL,
-  `openqty` DECIMAL(19,6) NULL,
-  `qty` DECIMAL(19,6) NULL,
-  `transno` VARCHAR(255) NULL,
-  `unitPrice` DECIMAL(19,6) NULL,
-  `UoMCode` VARCHAR(255) NULL
 );
 
 CREATE TABLE IF NOT EXISTS `apcminvoicewtax` (

@@ -53,7 +53,7 @@ Partial Public Class PurchaseRequestForm
             btnApplyChanges.Enabled = True
             btnEditList.Enabled = False
             btnEditList.Enabled = False
-            btnCopyFrom.Enabled = False
+            btnCopyFrom.Enabled = True
 
             txtUserCode.Text = Session("Usercd")
             txtUserName.Text = Session("Usernm")

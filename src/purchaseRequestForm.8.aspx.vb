@@ -69,7 +69,7 @@ Partial Public Class PurchaseRequestForm
         btnPrint.Visible = False
         btnClose.Visible = False
 
-        btnCopyFrom.Visible = False
+        btnCopyFrom.Visible = True
         btnAddNew.Visible = False
 
         lnkSearchUser.Style("display") = "inline"
@@ -161,7 +161,7 @@ Partial Public Class PurchaseRequestForm
         cboCurrency.SelectedValue = "PHP"
         txtExchangeRate.Text = "1"
 
-        btnCopyFrom.Visible = False
+        btnCopyFrom.Enabled = True
         ScriptManager.RegisterClientScriptBlock(Page, GetType(Page), "Pop", "HideSearchvendor();", True)
     End Sub
 
@@ -183,9 +183,8 @@ Partial Public Class PurchaseRequestForm
         strSQL = "select transNo," & _
               "        date_format(transdate,'%m/%d/%Y') as transdate," & _
               "        '" & MySqlHelper.EscapeString(txtUserName.Text) & "' as vendorName " & _
-              "From annualprocurementh " & _
-              " where vendorCode = '" & MySqlHelper.EscapeString(txtUserCode.Text) & "'" & _
-              "    and `status` = 'Open'" & _
+              "From aprocurementh " & _
+              " where `status` = 'Approved'" & _
               "    and transNo like '%" & MySqlHelper.EscapeString(Trim(mTransNo)) & "%' " & _
               "Order by transDate desc, transNo desc"
 
@@ -214,8 +213,9 @@ Partial Public Class PurchaseRequestForm
                        " " & _
                        "       ifnull(i.isSalesBom,0) as isSalesBom, " & _
                        "       ifnull(p.bomID,0) as bomID, " & _
-                       "       ifnull(p.bomClass,'') as bomClass " & _
-                       "From annualprocurementl p " & _
+                       "       ifnull(p.bomClass,'') as bomClass, " & _
+                       "       p.lineID, p.wrhse " & _
+                       "From aprocurementl p " & _
                        "Left Join Item I on p.itemcd = I.itmcode " & _
                        "where p.transno='" & MySqlHelper.EscapeString(strTransNo) & "'" & _
                        "and p.openqty > 0 " & _
@@ -263,8 +263,8 @@ Partial Public Class PurchaseRequestForm
                             " '" & CDbl(rw.Item("uprice")) & "', " & _
                             " '', " & _
                             " '" & rw.Item("wrhse") & "', " & _
-                            " 'APP', " & _
-                            " '" & MySqlHelper.EscapeString(strTransNo) & "', " & _
+                            " 'APPP', " & _
+                            " '" & rw.Item("lineID") & "', " & _
                             " now(), " & _
                             " '" & rw.Item("bomClass") & "', " & _
                             " '" & rw.Item("bomID") & "' " & _
@@ -292,7 +292,7 @@ Partial Public Class PurchaseRequestForm
         "    tax," & _
         "    buyer," & _
         "    totalPaymentDue " & _
-        "From annualprocurementh p " & _
+        "From aprocurementh p " & _
         "Left Join vendor V on p.vendorCode = V.code " & _
         "Where p.transno='" & MySqlHelper.EscapeString(Trim(strTransNo)) & "'"
 
@@ -312,7 +312,6 @@ Partial Public Class PurchaseRequestForm
             txtTax.Text = rw("tax")
             txtTotalPaymentDue.Text = FormatNumber(CDbl(rw("totalPaymentDue")), 2)
             txtBuyer.Text = rw("buyer")
-            cboDepartment.SelectedValue = rw.Item("paymentTerms")
 
             Exit For
 

@@ -261,6 +261,38 @@ Public Class PurchasingTests
     End Sub
 
     <Fact>
+    Public Sub PurchaseRequestCopiesTheApprovedAnnualPlanAndLowersItsOpenQuantity()
+        Dim vendor = NewVendor()
+        Dim a = NewItem(vendor), c = NewItem(vendor)
+        Dim app = FixtureNo("APP")
+        Db.Execute("insert into aprocurementh (transNo, brcode, status, transDate, deliveryDate, documentDate, vendorcode, vendorRefNo, remarks, totalBeforeDiscount, discount, freight, tax, " &
+                   "totalPaymentDue, buyer, budgetYear, paymentTerms, currencyCode, exchangerate, dtAdded, addedByuser) " &
+                   "values (@p0, '000', 'Approved', now(), now(), now(), '', '', '', 110, 0, 0, 0, 110, '', '2100', '', 'PHP', 1, now(), 'manager')", app)
+        ' basedFrom is the plan line's own project plan line; a null one would hide every project plan line from the next plan
+        Dim line = "insert into aprocurementl (transno, brcode, usercd, serNo, itemcd, itemnm, qty, openQty, unitPrice, UoMCode, wrhse, departmentCode, bomClass, bomID, basedFrom, lnstatus, dtAdded) " &
+                   "values (@p0, '000', 'manager', @p1, @p1, @p1, @p2, @p2, 10, 'PC', 'WHSEMAIN', 'ADMIN', '', 0, '0', 'POSTED', now())"
+        Db.Execute(line, app, a, 4)
+        Db.Execute(line, app, c, 7)
+
+        Dim b = NewUserBrowser()
+        b.Get("Purchasing/purchaseRequestListForm.aspx")
+        b.Click("btnNewBranch")
+        b.Click("btnCopyFrom", Fields("cboDepartment", "ADMIN"))
+        b.Click("btnSearchTransNo", Fields("txtFindTransNo", app, "cboDepartment", "ADMIN"))
+        SelectRow(b, "gvCopyFrom", app, Fields("cboDepartment", "ADMIN"))
+        Assert.Equal("Based From: " & app, b.Text("txtRemarks"))
+        Assert.Equal(2, RowFields(b, "gvList", "txtItemQty").Count)
+        b.Click("uploadModal")
+        Upload(b, "UploadFileAttachment", "FileUploadAttatchement", "plan.txt", "the plan's page")
+        b.Click("btnApplyChanges", Fields("cboDepartment", "ADMIN"))
+        b.Click("btnPost", Fields("cboDepartment", "ADMIN"))
+        Dim pr = b.Text("txtTransNo")
+        Assert.Matches("^PR-000-\d{6}$", pr)
+        Assert.Equal(11D, CDec(Db.Scalar("select sum(openQty) from purchaserequestl where transno=@p0 and basedFrom='APPP'", pr)))
+        Assert.Equal(0D, CDec(Db.Scalar("select sum(openQty) from aprocurementl where transno=@p0", app)))
+    End Sub
+
+    <Fact>
     Public Sub PurchaseRequestWithoutItemsIsNotPosted()
         Dim b = NewUserBrowser()
         b.Get("Purchasing/purchaseRequestListForm.aspx")
