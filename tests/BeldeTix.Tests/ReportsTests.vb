@@ -327,6 +327,29 @@ Public Class ReportsTests
         Assert.Null(RowWith(b, "gvList", "CK" & p.Inv3))
     End Sub
 
+    ''' <summary>The cheques for deposit report lists a branch's point-of-sale cheques due by the date
+    ''' and not deposited; a date that is not one stands for today.</summary>
+    <Fact>
+    Public Sub ChequeForDepositReportListsTheDueUndepositedCheques()
+        Dim p = NewPosData()
+        Db.Execute("insert into inpay1 (transno, brcode, paytype, payamnt, isbank, dtCheck, transCode, checkBranch, usercd) " &
+                   "values (@p0, @p1, 'CHK-D', 50, @p2, @p3, @p4, 'Main', 'manager')", p.Inv2, p.B1, "BANK" & p.S, p.Day, "CKD" & p.S)
+        Db.Execute("insert into depositl (transNo, duedate, bank, chequeNo, amount, brcode) values (@p0, @p1, @p2, @p3, 50, @p4)",
+                   "DEP-" & p.S, p.Day, "BANK" & p.S, "CKD" & p.S, p.B1)
+        Dim b = LoggedIn()
+        OpenMenu(b, 102)
+        b.Click("ChequeForDepositReportLink")
+        Assert.Equal("Cheque for Deposit Report", b.Text("lblModule"))
+        b.Click("btnRefresh", F("cboBranch", p.B1, "txtDueDate", Mdy(p.Day.AddDays(29))))
+        Assert.Null(RowWith(b, "gvList", "CK" & p.Inv2))
+        b.Click("btnRefresh", F("txtDueDate", "someday"))
+        Assert.Equal(Mdy(Date.Now), b.Text("txtDueDate"))
+        Assert.Equal({"BANK" & p.S, Mdy(p.Day.AddDays(30)), "CK" & p.Inv2, "Main", "200.00"}, RowWith(b, "gvList", "CK" & p.Inv2))
+        Assert.Null(RowWith(b, "gvList", "CKD" & p.S))
+        b.Click("btnExport")
+        Assert.Contains("CK" & p.Inv2, b.Html)
+    End Sub
+
     ''' <summary>The cross-tabs count the items sold per branch (with their amounts); the per-item
     ''' reports give each item's total, its subtotal per branch and the sales with their serials.</summary>
     <Fact>
