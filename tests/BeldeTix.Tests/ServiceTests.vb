@@ -5,7 +5,7 @@ Imports Xunit
 ''' <summary>
 ''' Service management and the retail point of sale: equipment cards and the home page's PMs due, service
 ''' calls, contract templates and service contracts, itineraries, teams, vehicles, PM sets, repair services,
-''' cash sales, exchanges, the returns list and the POS print slip.
+''' cash sales, exchanges, refunds, the returns list and the POS print slip.
 ''' </summary>
 Public Class ServiceTests
 
@@ -661,6 +661,41 @@ Public Class ServiceTests
         Assert.Equal("This item has no record", b.Text("lblMessagePopupText"))
         b.Click("btnPost")
         Assert.Equal("Please add an item to replace first before posting.", b.Text("lblMessagePopupText"))
+    End Sub
+
+    <Fact>
+    Public Sub RefundTakesASoldPieceBackIntoStockAndIsListedAndReported()
+        Dim cash = NewPayType()
+        Dim piece = NewPiece(900, True)
+        Dim sale = Sold(piece, cash)
+        Dim b = Manager()
+        b.Get("Transactions/ReturnListForm.aspx")
+        b.Click("btnNewBranch")
+        b.Click("btnPost")
+        Assert.Equal("Please add an item first before posting.", b.Text("lblMessagePopupText"))
+        b.Click("btnAddItem", Fields("txtSerialNo", Code("NONE")))
+        Assert.Equal("This item has no sale record.", b.Text("lblMessagePopupText"))
+        ' the piece's sale is found by its serial
+        b.Click("btnAddItem", Fields("txtSerialNo", piece))
+        Assert.Contains(sale, b.Text("gvList"))
+        Assert.Equal("900.00", b.Text("txtTotalRefund"))
+        b.Click("btnPost", Fields("txtCMNo", "CM" & piece, "cboPayType", cash, "txtReason", "Changed mind"))
+        Assert.Equal("Record Successfully Saved!", b.Text("lblMessagePopupText"))
+        Dim transNo = b.Text("txtTransNo")
+        Dim head = Db.Table("select * from refndh where transno=@p0", transNo).Rows(0)
+        Assert.Equal("CM" & piece, head("CMNo"))
+        Assert.Equal(900D, CDec(head("totalAmountRefund")))
+        Assert.Equal(piece, Db.Scalar("select serNo from refndl where transNo=@p0", transNo))
+        ' the piece is back in stock
+        Assert.Equal(0, CInt(Db.Scalar("select status from osri where itemcode=@p0", piece)))
+
+        b.Get("Transactions/ReturnListForm.aspx")
+        SelectRow(b, "gvList", transNo)
+        Assert.Equal("CM" & piece, b.Text("txtCMNo"))
+        Assert.Contains(piece, b.Text("gvList"))
+        Dim day = Date.Today.ToString("MM/dd/yyyy", Globalization.CultureInfo.InvariantCulture)
+        b.Get("Operation/Reports/DailyReturnReportForm.aspx?b=999&bn=All&s=" & day & "&e=" & day)
+        Assert.Contains(piece & "-Ring " & piece, b.Text("gvList"))
     End Sub
 
     <Fact>
