@@ -121,7 +121,7 @@ INSERT INTO menu (menuID, parentMenuID, title, Description, url, CssFont, OrderN
 (113, 12, 'Users', 'Users', '/QPortal/Maintenance/UserListForm.aspx', NULL, 1, 1, NULL),
 (114, 12, 'Roles', 'Roles', '/QPortal/Maintenance/RoleListForm.aspx', NULL, 2, 1, NULL),
 (115, 12, 'Report Layouts', 'Report Layouts', '/QPortal/Maintenance/ReportLayoutListForm.aspx', NULL, 3, 1, NULL),
-(116, 12, 'User-Defined Fields', 'User-Defined Fields', '/QPortal/Maintenance/UDFMgmtForm.aspx?tableid=item', NULL, 4, 1, NULL);
+(116, 12, 'User-Defined Fields', 'User-Defined Fields', '/QPortal/Maintenance/UDFMgmtTblListForm.aspx', NULL, 4, 1, NULL);
 
 INSERT INTO roleaccess (roleID, moduleID, accessType, isActive, dtAdded, addedByuser)
 SELECT 1, menuID, 'FullAccess', 1, now(), 'manager' FROM menu;

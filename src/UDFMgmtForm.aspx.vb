@@ -142,7 +142,7 @@ Public Class UDFMgmtForm
 
                 fsql = "insert into oudf" +
                             " Select '" + Session("tableid") + "' TableID, " +
-                            " case when IFNULL(Max(FieldID),0) = 0 then 0 else   IFNULL(Max(FieldID),0) +1 end FieldID, " +
+                            " IFNULL(Max(FieldID) + 1, 0) FieldID, " +
                             "'" + txtAlias.Text.Trim + "' AliasID, " +
                             "'" + SqlEscape(txtDescription.Text.Trim) + "'  Descr, " +
                             "'" + ddlDataType.SelectedValue + "'  datatype, " +

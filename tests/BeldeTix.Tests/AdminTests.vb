@@ -269,7 +269,6 @@ Public Class AdminTests
     Public Sub AUserDefinedFieldShowsOnItsTablesFormAndIsSavedWithIt()
         Dim b As New Browser
         b.Login("manager", "manager")
-        Assert.Contains("href=""/QPortal/Maintenance/UDFMgmtForm.aspx?tableid=item""", b.Html)
         Dim link = "Maintenance/UDFMgmtForm.aspx?tableid=paymentterms&ctgid=Financials&subctgid=Payment%20Terms"
         b.Get(link)
         Assert.Equal("Financials", b.Text("lblHeader"))
@@ -301,6 +300,53 @@ Public Class AdminTests
             Assert.Equal("Blue", CStr(Db.Scalar("select U_" & field & " from paymentterms where paymentTypeCode = @p0", terms)))
         Finally
             Db.Execute("update oudf set isActive = 0 where aliasID = @p0", field)
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub TheUDFTableListAddsAFieldToADocumentTableAndOpensItAgain()
+        Dim b As New Browser
+        b.Login("manager", "manager")
+        Assert.Contains("href=""/QPortal/Maintenance/UDFMgmtTblListForm.aspx""", b.Html)
+        b.Get("Maintenance/UDFMgmtTblListForm.aspx")
+        Dim add = Regex.Match(b.Html, "href=""(UDFMgmtForm\.aspx\?tableid=apcreditmemoh&[^""]*)"">Add New Field<")
+        Assert.True(add.Success, "no add link for apcreditmemoh")
+        b.Get("Maintenance/" & Net.WebUtility.HtmlDecode(add.Groups(1).Value))
+        Assert.Equal("Purchasing", b.Text("lblHeader"))
+        Dim field = Unique("Ref")
+        b.Click("btnSave", Fields("txtAlias", field & "-1", "txtDescription", "Vessel " & field, "txtTypeSize", "15"))
+        Assert.Equal("Special Characters found.: Alias can only accept Alpha and Numeric values.", Alert(b))
+        Try
+            b.Click("btnSave", Fields("txtAlias", field, "txtDescription", "Vessel " & field, "txtTypeSize", "15"))
+            Assert.Equal("Saved!: Record Successfully Saved!", Alert(b))
+            b.Click("btnCancel")
+            Dim open = Regex.Match(b.Html, "href=""([^""]*)"">U_" & field & " - Vessel " & field & "<")
+            Assert.True(open.Success, field & " is not in the list")
+            b.Get("Maintenance/" & Net.WebUtility.HtmlDecode(open.Groups(1).Value))
+            Assert.Equal({field, "Vessel " & field, "15"}, {b.Text("txtAlias"), b.Text("txtDescription"), b.Text("txtTypeSize")})
+        Finally
+            Db.Execute("delete from oudf where aliasID = @p0", field)
+            Db.Execute("alter table apcreditmemoh drop column if exists U_" & field)
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub TwoFieldsAddedToOneTableGetTheirOwnFieldIDs()
+        Dim b As New Browser
+        b.Login("manager", "manager")
+        b.Get("Maintenance/UDFMgmtForm.aspx?tableid=department&ctgid=Master%20Data&subctgid=Departments")
+        Dim first = Unique("A"), second = Unique("B")
+        Try
+            b.Click("btnSave", Fields("txtAlias", first, "txtDescription", first, "ddlValidationType", "V", "txtTypeSize", "10"))
+            b.Click("btnAdd")
+            b.Click("btnSave", Fields("txtAlias", second, "txtDescription", second, "ddlValidationType", "V", "txtTypeSize", "10"))
+            Assert.Equal("Saved!: Record Successfully Saved!", Alert(b))
+            Dim ids = Db.Table("select fieldID from oudf where tableID = 'department' and aliasID in (@p0, @p1)", first, second)
+            Assert.Equal(2, ids.Rows.Count)
+            Assert.NotEqual(ids.Rows(0)(0), ids.Rows(1)(0))
+        Finally
+            Db.Execute("delete from oudf where aliasID in (@p0, @p1)", first, second)
+            Db.Execute("alter table department drop column if exists U_" & first & ", drop column if exists U_" & second)
         End Try
     End Sub
 
