@@ -1,9 +1,3 @@
-Imports System
-Imports System.Data
-Imports System.Web
-Imports System.Web.UI
-Imports System.Web.UI.WebControls
-
 Public Class UDFMgmtTblListForm
     Inherits System.Web.UI.Page
 
