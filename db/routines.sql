@@ -256,8 +256,8 @@ BEGIN
     SELECT DATE_FORMAT(i.transDate,'%Y/%m/%d') AS salesDate, i.brcode, IFNULL(b.brnme,'') AS branchName,
            COUNT(DISTINCT i.transNo) AS transactions,
            SUM(IFNULL(d.linettl,0)) AS grossSales,
-           SUM(IFNULL(d.linettl,0) - IFNULL(d.vatamt,0)) AS vatableSales,
-           SUM(IFNULL(d.vatamt,0)) AS vatAmount,
+           SUM(IFNULL(d.vatamt,0)) AS vatableSales,
+           SUM(IFNULL(d.linettl,0) - IFNULL(d.vatamt,0)) AS vatAmount,
            SUM(IFNULL(d.discount,0)) AS discount
       FROM invh i
       JOIN invl d ON d.transNo = i.transNo
@@ -352,8 +352,8 @@ BEGIN
            SUM(IFNULL(t.linettl,0) + IFNULL(t.discount,0)) AS grossSales,
            SUM(IFNULL(t.discount,0)) AS discount,
            SUM(IFNULL(t.linettl,0)) AS netSales,
-           SUM(IFNULL(t.vatamt,0)) AS vatAmount,
-           SUM(IFNULL(t.linettl,0) - IFNULL(t.vatamt,0)) AS netOfVat,
+           SUM(IFNULL(t.linettl,0) - IFNULL(t.vatamt,0)) AS vatAmount,
+           SUM(IFNULL(t.vatamt,0)) AS netOfVat,
            SUM(IFNULL(p.amntpaid,0)) AS amountCollected,
            ROUND(SUM(IFNULL(t.linettl,0)) / COUNT(*), 2) AS averageSale
       FROM invh i
