@@ -160,3 +160,29 @@ INSERT INTO servicecalltype (servcallTypID, Name, isActive)
 SELECT z.* FROM (SELECT 1 AS servcallTypID, 'Repair' AS Name, 1 AS isActive UNION ALL
     SELECT 2, 'Installation', 1 UNION ALL SELECT 3, 'Inspection', 1) z
 WHERE NOT EXISTS (SELECT 1 FROM servicecalltype t WHERE t.servcallTypID = z.servcallTypID);
+
+-- the goods receipt and goods issue types (GoodsReceiptForm, GoodsIssueForm): a document is posted with a
+-- type, whose G/L account its lines take
+INSERT INTO goodsreceipttype (typeCode, typename, glaccount, isActive)
+SELECT 'ADJ', 'Stock Adjustment', '50000', 1 FROM DUAL WHERE NOT EXISTS (SELECT 1 FROM goodsreceipttype WHERE typeCode = 'ADJ');
+INSERT INTO goodsissuetype (typeCode, typename, glaccount, isActive)
+SELECT 'ADJ', 'Stock Adjustment', '50000', 1 FROM DUAL WHERE NOT EXISTS (SELECT 1 FROM goodsissuetype WHERE typeCode = 'ADJ');
+
+-- the plant and shift of production orders and parent production orders (ProductionOrderForm, motherPOForm)
+INSERT INTO q_plant (plantcode, plantName) SELECT 'Main', 'Main Plant' FROM DUAL WHERE NOT EXISTS (SELECT 1 FROM q_plant WHERE plantcode = 'Main');
+INSERT INTO shift (shiftID, shiftName) SELECT 1, 'Day Shift' FROM DUAL WHERE NOT EXISTS (SELECT 1 FROM shift WHERE shiftID = 1);
+
+-- the reason a sales quotation's or order's open lines are closed with (Close Document)
+INSERT INTO soclosing (code, name) SELECT 'Cancelled', 'Cancelled by the customer' FROM DUAL
+WHERE NOT EXISTS (SELECT 1 FROM soclosing WHERE code = 'Cancelled');
+
+-- the stage a sales opportunity takes (SalesOpportunityForm)
+INSERT INTO opportunitystage (Num, Descript, StepId) SELECT 1, 'Lead', 1 FROM DUAL
+WHERE NOT EXISTS (SELECT 1 FROM opportunitystage WHERE Num = 1);
+
+-- the names of the transaction codes the pages write into the stock card (AuditTrailPerSerialForm reads
+-- them, with a trailing X dropped): Cash Sales (InvoicePaymentForm), Exchange, Transfer Out
+INSERT INTO transmaster (transCode, transName)
+SELECT z.* FROM (SELECT 'IP' AS transCode, 'Cash Sales' AS transName UNION ALL
+    SELECT 'EC', 'Exchange' UNION ALL SELECT 'TO', 'Transfer Out') z
+WHERE NOT EXISTS (SELECT 1 FROM transmaster t WHERE t.transCode = z.transCode);
