@@ -111,11 +111,8 @@ Public Class InventoryTests
 #End Region
 
 #Region "Goods issue"
-    Private Shared Function NewIssueType() As String
-        Dim type = Code("GIT")
-        Db.Execute("insert into goodsissuetype (typeCode, typename, glaccount, isActive) values (@p0, @p1, '5000', 1)", type, "Issue " & type)
-        Return type
-    End Function
+    ''' <summary>The goods issue type that db/seed.sql ships.</summary>
+    Private Const IssueType = "ADJ"
 
     ''' <summary>Opens a new goods issue from the list and adds the items through the item search.</summary>
     Private Shared Sub NewGoodsIssue(b As Browser, type As String, ParamArray items() As String)
@@ -130,7 +127,7 @@ Public Class InventoryTests
 
     <Fact>
     Public Sub GoodsIssueIsPostedWithASerialAndTakesTheStockOut()
-        Dim type = NewIssueType()
+        Dim type = IssueType
         Dim plain = NewItem("None", 10)
         Dim serial = Code("SN")
         Dim managed = NewItem("Serial", 2, serials:={serial, serial & "B"})
@@ -182,7 +179,7 @@ Public Class InventoryTests
 
     <Fact>
     Public Sub GoodsIssueDraftGoesForApprovalAndIsPostedOnceApproved()
-        Dim type = NewIssueType()
+        Dim type = IssueType
         Dim item1 = NewItem("None", 5)
         Dim item2 = NewItem("None", 5)
         Dim b = NewUserBrowser()
@@ -221,7 +218,7 @@ Public Class InventoryTests
 
     <Fact>
     Public Sub GoodsIssueAsksForAReferenceAndRefusesMoreThanTheStock()
-        Dim type = NewIssueType()
+        Dim type = IssueType
         Dim item = NewItem("None", 2)
         Dim b = NewUserBrowser()
         NewGoodsIssue(b, type, item)
@@ -242,7 +239,7 @@ Public Class InventoryTests
         Db.Execute("delete from oudf where tableID='gissueh' and aliasID='GINOTE'")
         Db.Execute("insert into oudf (tableID, fieldID, aliasID, descr, datatype, structureType, typeSize, validationType, isActive) values ('gissueh', 0, 'GINOTE', 'Issue Note', 'A', 'R', '50', 'N', 1)")
         Try
-            Dim type = NewIssueType()
+            Dim type = IssueType
             Dim item = NewItem("None", 4)
             Dim b = NewUserBrowser()
             NewGoodsIssue(b, type, item)
@@ -259,15 +256,12 @@ Public Class InventoryTests
 #End Region
 
 #Region "Goods receipt"
-    Private Shared Function NewReceiptType() As String
-        Dim type = Code("GRT")
-        Db.Execute("insert into goodsreceipttype (typeCode, typename, glaccount, isActive) values (@p0, @p1, '4000', 1)", type, "Receipt " & type)
-        Return type
-    End Function
+    ''' <summary>The goods receipt type that db/seed.sql ships.</summary>
+    Private Const ReceiptType = "ADJ"
 
     <Fact>
     Public Sub GoodsReceiptCreatesItsSerialsAndPutsTheStockIn()
-        Dim type = NewReceiptType()
+        Dim type = ReceiptType
         Dim plain = NewItem("None", 0)
         Dim managed = NewItem("Serial", 0)
         Dim b = NewUserBrowser()
@@ -309,7 +303,7 @@ Public Class InventoryTests
 
     <Fact>
     Public Sub GoodsReceiptWantsAllItsSerialsBeforeItIsPostedOrSaved()
-        Dim type = NewReceiptType()
+        Dim type = ReceiptType
         Dim managed = NewItem("Serial", 0)
         Dim b = NewUserBrowser()
         b.Get("Inventory/GoodsReceiptListForm.aspx")
@@ -606,6 +600,9 @@ Public Class InventoryTests
 #End Region
 
 #Region "Production order"
+    ''' <summary>The plant that db/seed.sql ships.</summary>
+    Private Const Plant = "Main"
+
     ''' <summary>A product with a bill of materials of two raw materials (2 and 1 per unit, from the main warehouse); returns product, BOM id and the raw materials.</summary>
     Friend Shared Function NewBom(Optional rawOnHand As Double = 100, Optional productManagedBy As String = "None") As String()
         Dim product = NewItem(productManagedBy, 0)
@@ -621,15 +618,13 @@ Public Class InventoryTests
 
     ''' <summary>A production order of the product's BOM for the quantity, added from the list page; returns its number.</summary>
     Friend Shared Function AddProductionOrder(b As Browser, bom As String(), qty As String) As String
-        Dim plant = Code("PL")
-        Db.Execute("insert into q_plant (plantcode, plantName) values (@p0, @p1)", plant, "Plant " & plant)
         b.Get("Production/ProductionOrderListForm.aspx")
         b.Click("btnNewBranch")
         Assert.Contains("ProductionOrderForm.aspx", b.Url)
         b.Click("btnSearchProduct", Fields("txtSearchProduct", "Item " & bom(0)))
         b.PostBack("ctl00$MainContent$gvProductList", "Select$" & RowOf(b, "gvProductList", bom(0)))
         b.PostBack("cboBoMName", "", Fields("cboBoMName", bom(1), "txtPlannedQty", qty))
-        b.Click("btnPost", Fields("cboPlant", plant, "txtRemarks", "from the BOM"))
+        b.Click("btnPost", Fields("cboPlant", Plant, "txtRemarks", "from the BOM"))
         Assert.Contains("Record Successfully Saved", Alert(b))
         Return b.Text("txtTransNo")
     End Function
@@ -785,25 +780,23 @@ Public Class InventoryTests
     Public Sub ParentProductionGathersItsChildOrdersReceivesThemAndPrints()
         Dim b = NewUserBrowser()
         Dim order = ReleasedOrder(b, "2")
-        Dim plant = CStr(Db.Scalar("select plantCode from productionorderh where transno=@p0", order(4)))
         Dim second = ReleasedOrder(b, "1")
-        Db.Execute("update productionorderh set plantCode=@p0 where transno=@p1", plant, second(4))
 
         b.Get("Production/MotherPOlistForm.aspx")
         b.Click("btnNewBranch")
         Assert.Contains("motherPoForm.aspx", b.Url)
         b.Click("btnPost", Fields("cboPlant", ""))
         Assert.Contains("Please select a plant.", Alert(b))
-        b.Click("btnPost", Fields("cboPlant", plant))
+        b.Click("btnPost", Fields("cboPlant", Plant, "cboShift", "Day Shift"))
         Dim docEntry = b.Text("txtDocEntry")
         Assert.Equal("Open", Status(b))
-        Assert.Equal(plant, CStr(Db.Scalar("select Plant from productionparent where docEntry=@p0", docEntry)))
+        Assert.Equal("Main|Day Shift", CStr(Db.Scalar("select concat(Plant, '|', Shift) from productionparent where docEntry=@p0", docEntry)))
 
-        b.Click("btnSearchItem", Fields("txtSearchItem", ""))
-        Assert.True(RowOf(b, "gvItemList", order(4)) >= 0)
-        Assert.True(RowOf(b, "gvItemList", second(4)) >= 0)
-        Dim checks = RowNames(b, "gvItemList", "chkRow")
-        b.Click("btnSelect", Fields(checks(RowOf(b, "gvItemList", order(4))), "on", checks(RowOf(b, "gvItemList", second(4))), "on"))
+        ' the search lists the plant's open orders, other runs' too: each child is searched by its number
+        For Each child In {order(4), second(4)}
+            b.Click("btnSearchItem", Fields("txtSearchItem", child))
+            b.Click("btnSelect", Fields(RowNames(b, "gvItemList", "chkRow")(0), "on"))
+        Next
         Assert.Equal(2, CInt(Db.Scalar("select count(*) from productionparent1 where docEntry=@p0", docEntry)))
         Assert.True(RowOf(b, "gvList", order(4)) >= 0)
 

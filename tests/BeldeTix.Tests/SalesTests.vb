@@ -270,6 +270,7 @@ Public Class SalesTests
         b.Click("btnCloseDocument")
         Assert.Contains("SalesOrderListForm.aspx", b.Url)
         Assert.Equal("Closed", Value("select status from salesorderh where transNo = @p0", so))
+        Assert.Equal("Cancelled", Value("select group_concat(distinct closedReason) from salesorderl where transNo = @p0", so))
         Assert.Equal("0.000000", Value("select isComitted from itembranch where itemcode = @p0", fx.Items(1)))
     End Sub
 
@@ -549,7 +550,6 @@ Public Class SalesTests
     <Fact>
     Public Sub OpportunityWithAStageIsPostedAndListed()
         Dim fx As New Fixture({100})
-        Db.Execute("insert into opportunitystage (Num, Descript, StepId) select 71, 'Lead', 1 from dual where not exists (select 1 from opportunitystage where Num = 71)")
         Dim b = NewUserBrowser()
         b.Get("Sales/SalesOpportunityListForm.aspx")
         b.Click("btnNewBranch")
@@ -564,7 +564,7 @@ Public Class SalesTests
         Dim id = Value("select OpprId from salesopprtunity where bpCode = @p0", fx.Customer)
         Assert.Equal("03/10/2026", Value("select date_format(predictedClosingDate, '%m/%d/%Y') from salesopprtunity where OpprId = @p0", id))
 
-        b.Click("btnSaveEdit", Fields("txtStageStart", "01/11/2026", "cboStageSalesEmployee", "SALES7", "cboStageStage", "71",
+        b.Click("btnSaveEdit", Fields("txtStageStart", "01/11/2026", "cboStageSalesEmployee", "SALES7", "cboStageStage", "1",
                                       "txtStageClosingPercentage", "40", "txtStagePotentialAmount", "5000"))
         Assert.Contains("Lead", b.Html)
         Assert.Equal("40.000000", Value("select CloPrcnt from salesopprtunity where OpprId = @p0", id))
