@@ -181,8 +181,9 @@ INSERT INTO opportunitystage (Num, Descript, StepId) SELECT 1, 'Lead', 1 FROM DU
 WHERE NOT EXISTS (SELECT 1 FROM opportunitystage WHERE Num = 1);
 
 -- the names of the transaction codes the pages write into the stock card (AuditTrailPerSerialForm reads
--- them, with a trailing X dropped): Cash Sales (InvoicePaymentForm), Exchange, Transfer Out
+-- them, with a trailing X dropped), and those of the other stock movements
 INSERT INTO transmaster (transCode, transName)
 SELECT z.* FROM (SELECT 'IP' AS transCode, 'Cash Sales' AS transName UNION ALL
-    SELECT 'EC', 'Exchange' UNION ALL SELECT 'TO', 'Transfer Out') z
+    SELECT 'EC', 'Exchange' UNION ALL SELECT 'TO', 'Transfer Out' UNION ALL SELECT 'TI', 'Transfer In' UNION ALL
+    SELECT 'GR', 'Goods Receipt' UNION ALL SELECT 'GI', 'Goods Issue') z
 WHERE NOT EXISTS (SELECT 1 FROM transmaster t WHERE t.transCode = z.transCode);
