@@ -29,6 +29,11 @@ Partial Public Class JournalEntryForm
         ' becomes Date.MinValue, and the IsDate check returns before that value is compared.
         Dim postDate As Date = If(IsDate(txtPostingDate.Text), CDate(Format(CDate(txtPostingDate.Text), "MM/dd/yyyy")), Date.MinValue)
         Dim documentDate As Date = If(IsDate(txtDocumentDate.Text), CDate(Format(CDate(txtDocumentDate.Text), "MM/dd/yyyy")), Date.MinValue)
+        ' The line count is checked first: a grid with no lines has no footer row to read.
+        If gvList.Rows.Count = 0 Then
+            ShowPopupMessage("Please add an item line first before posting.", "No Item found!")
+            Return False
+        End If
         Dim footerRow As GridViewRow = gvList.FooterRow
         Dim lblTotalDebit As Literal = CType(footerRow.FindControl("litTotalDebit"), Literal)
         Dim lblTotalCredit As Literal = CType(footerRow.FindControl("litTotalCredit"), Literal)
@@ -69,12 +74,6 @@ Partial Public Class JournalEntryForm
         End If
         If Trim(txtRef1.Text) = "" Then
             ShowPopupMessage("Please enter ref 1.", "No Entry!")
-            Return False
-        End If
-        ' The line count is checked last, so a grid with no lines is first judged on its footer
-        ' totals.
-        If gvList.Rows.Count = 0 Then
-            ShowPopupMessage("Please add an item line first before posting.", "No Item found!")
             Return False
         End If
         Return True

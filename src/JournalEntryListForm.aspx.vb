@@ -82,7 +82,7 @@ Public Class JournalEntryListForm
         Dim dt As New DataTable
         Dim strSQL As String = ""
         Dim filter As String = ""
-        strSQL = "SELECT transNo, Origin, postingDate, dueDate, docdate, ref1, ref2, ref3 FROM jeh "
+        strSQL = "SELECT (case status when 'Draft' then draftNo else transNo end) as transNo, Origin, postingDate, dueDate, docdate, ref1, ref2, ref3, status FROM jeh "
         If txtSearch.Text <> "" Then
             strSQL = strSQL & "WHERE transNo = '" & Replace(Replace(txtSearch.Text, "\", "\\"), "'", "''") & "' "
         End If
@@ -109,6 +109,7 @@ Public Class JournalEntryListForm
     Protected Sub OnSelectedIndexChanged(sender As Object, e As EventArgs) Handles gvList.SelectedIndexChanged
         Dim mTransno As String = gvList.SelectedRow.Cells(1).Text
         Session("transNo") = mTransno
+        Session("stat") = gvList.SelectedRow.Cells(9).Text
         Response.Redirect("JournalEntryForm.aspx")
     End Sub
 

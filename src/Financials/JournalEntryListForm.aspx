@@ -19,6 +19,7 @@
             <asp:BoundField DataField="ref1" HeaderText="Ref. 1" SortExpression="ref1" />
             <asp:BoundField DataField="ref2" HeaderText="Ref. 2" SortExpression="ref2" />
             <asp:BoundField DataField="ref3" HeaderText="Ref. 3" SortExpression="ref3" />
+            <asp:BoundField DataField="status" HeaderText="Status" SortExpression="status" />
         </Columns>
     </asp:GridView>
 </asp:Content>

@@ -173,6 +173,17 @@ Public Class FinanceTests
     End Sub
 
     <Fact>
+    Public Sub JournalEntryWithNoLinesAsksForALine()
+        Dim s = Suffix()
+        Dim b = LoggedIn()
+        b.Get("Financials/JournalEntryListForm.aspx")
+        b.Click("btnNewJE")
+        b.Click("btnPost", F("txtRemarks", "JN " & s, "txtRef1", "R" & s))
+        Assert.Equal(Net.HttpStatusCode.OK, b.Status)
+        Assert.Contains("Please add an item line first before posting.", Alerts(b))
+    End Sub
+
+    <Fact>
     Public Sub JournalEntryDraftKeepsItsLinesWhenPosted()
         Dim s = Suffix()
         Dim b = NewJournalEntryWithTwoAccounts()
@@ -190,6 +201,28 @@ Public Class FinanceTests
         Assert.Equal("Open", posted.Rows(0)("status"))
         Assert.Equal(posted.Rows(0)("transNo"), b.Text("txtTransNo"))
         Assert.Equal(700D, Num(Db.Scalar("SELECT sum(Debit) FROM jel WHERE transID = @p0", draft.Rows(0)("transID"))))
+    End Sub
+
+    <Fact>
+    Public Sub JournalEntryDraftOpensFromTheList()
+        Dim s = Suffix()
+        Dim b = NewJournalEntryWithTwoAccounts()
+        b.Click("btnSaveAsDraft", F("txtRemarks", "JO " & s, "txtRef1", "R" & s,
+                                    RowField("gvList", 0, "txtDebit"), "400", RowField("gvList", 1, "txtCredit"), "400"))
+        Dim draftNo = CStr(Db.Scalar("SELECT draftNo FROM jeh WHERE remarks = @p0", "JO " & s))
+        b.Get("Financials/JournalEntryListForm.aspx")
+        Dim page = 1
+        While Not b.Html.Contains(">" & draftNo & "<")
+            page += 1
+            Assert.Contains("Page$" & page, b.Html)
+            b.PostBack("gvList", "Page$" & page)
+        End While
+        Dim row = Regex.Match(b.Html.Substring(0, b.Html.IndexOf(">" & draftNo & "<")), "Select\$(\d+)", RegexOptions.RightToLeft)
+        b.PostBack("gvList", row.Value)
+        Assert.Equal(Net.HttpStatusCode.OK, b.Status)
+        Assert.Equal(draftNo, b.Text("txtTransNo"))
+        Assert.Equal("JO " & s, b.Text("txtRemarks"))
+        Assert.Contains("value=""400.00""", b.Html)
     End Sub
 
     <Fact>
