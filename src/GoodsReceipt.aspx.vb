@@ -365,7 +365,7 @@ GenerateNewTransNo:
                        "   '" & Replace(Trim(dr.Item("itemcode")), "'", "''") & "', " & _
                        "   '" & Replace(Trim(dr.Item("itemname")), "'", "''") & "', " & _
                        "   'GR', " & _
-                       "   '" & Replace(Trim(txtTransNo.Text), "'", "''") & "', " & _
+                       "   '" & Replace(Trim(transNo), "'", "''") & "', " & _
                        "   '" & dr.Item("troutln") & "', " & _
                        "   '" & CDbl(dr.Item("qty")) & "', " & _
                        "   '0', " & _
@@ -396,7 +396,7 @@ GenerateNewTransNo:
                                     " From SerialTrans S " & _
                                     " where itemcode='" & Replace(Trim(dr.Item("itemcode")), "'", "''") & "' " & _
                                     "       and LID = '" & dr.Item("troutln") & "' " & _
-                                    "       and transNo ='" & Replace(Trim(txtTransNo.Text), "'", "''") & "'"
+                                    "       and transNo ='" & Replace(Trim(transNo), "'", "''") & "'"
                         With cm
                             .CommandText = sqlStmt
                             .CommandTimeout = 360
@@ -496,7 +496,7 @@ GenerateNewTransNo:
                                "   '" & Replace(Trim(dr.Item("itemcode")), "'", "''") & "', " & _
                                "   '" & Replace(Trim(dr.Item("itemname")), "'", "''") & "', " & _
                                "   'GR', " & _
-                               "   '" & Replace(Trim(txtTransNo.Text), "'", "''") & "', " & _
+                               "   '" & Replace(Trim(transNo), "'", "''") & "', " & _
                                "   '" & dr.Item("troutln") & "', " & _
                                "   '" & CDbl(obj.Item("qty")) & "', " & _
                                "   '0', " & _

@@ -337,6 +337,34 @@ Public Class InventoryTests
         Assert.Equal(0.0, OnHand(managed))
         Assert.Equal("", CStr(Db.Scalar("select transno from greceiptl where itemcd=@p0", managed)))
     End Sub
+
+    <Fact>
+    Public Sub GoodsReceiptPostedFromADraftMovesTheStockUnderItsOwnNumber()
+        Dim type = NewReceiptType()
+        Dim managed = NewItem("Serial", 0)
+        Dim b = NewUserBrowser()
+        b.Get("Inventory/GoodsReceiptListForm.aspx")
+        b.Click("btnNewBranch")
+        b.Click("btnSearchItem", Fields("cboToWarehouse", "WHSEMAIN", "cboType", type, "txtSearchItem", managed))
+        b.Click("btnSelect", Fields(RowNames(b, "gvItemList", "chkRow")(0), "on"))
+        Dim lines = Dimensions(b, "gvList")
+        lines(RowNames(b, "gvList", "txtItemQty")(0)) = "2"
+        b.Click("btnApplyChanges", lines)
+        b.PostBack(RowLinks(b, "gvList", "lnkSerial")(0), "")
+        b.Click("btnAutoCreate", Fields("txtString", Code("S") & "-", "txtNumber", "001"))
+        b.Click("btnSerialPopClose")
+        b.Click("btnSaveAsDraft", Fields("cboType", type, "txtDocReference", "GR3"))
+        Assert.Equal("Draft", Status(b))
+
+        b.Click("btnEdit")
+        b.Click("btnPost", Fields("cboType", type, "txtDocReference", "GR3"))
+        Assert.Equal("Posted", Status(b))
+        Dim transNo = b.Text("txtTransNo")
+        Assert.StartsWith("GR-", transNo)
+        Assert.Equal(transNo, CStr(Db.Scalar("select transno from inventorymovement where itemcode=@p0", managed)))
+        Assert.Equal(2, CInt(Db.Scalar("select count(*) from serialbatchinventorymovement where itemcode=@p0 and transno=@p1", managed, transNo)))
+        Assert.Equal(2, CInt(Db.Scalar("select count(*) from osri where itemcode=@p0 and remqty=1", managed)))
+    End Sub
 #End Region
 
 #Region "Inventory transfer"
