@@ -201,12 +201,12 @@ Partial Public Class PurchaseOrderForm
         ' saved.
         txtTransNo.Text = ""
         Session("duplicate") = GenerateNewTransNo()
+        lblStatus.Text = "New"
 
         btnCopyFrom.Visible = False
         btnClose.Enabled = False
 
-        ' lblStatus still shows the source order's status at this point, so printing follows that
-        ' status.
+        ' The copy is a new order, so printing stays off until it is posted.
         If lblStatus.Text = "Draft" Or lblStatus.Text = "Closed" Or lblStatus.Text = "Open" Then
             btnPrints.Disabled = False
         Else

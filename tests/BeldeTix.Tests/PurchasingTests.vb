@@ -471,6 +471,26 @@ Public Class PurchasingTests
         b.Click("btnPost")
         Assert.Contains("Kindly click the Apply Changes button before posting.", Alerts(b))
     End Sub
+
+    <Fact>
+    Public Sub PurchaseOrderDuplicateIsPostedAsANewOrder()
+        Dim vendor = NewVendor()
+        Dim a = NewItem(vendor)
+        Dim tax = NewTaxCode()
+        Dim po = FixtureOrder(vendor, {a}, {4})
+        Db.Execute("update purchaseorderl set taxCode=@p1 where transno=@p0", po, tax)
+        Dim b = NewUserBrowser()
+        b.Get("Purchasing/PurchaseOrderListForm.aspx")
+        SelectRow(b, "gvList", po)
+        b.Click("btnDuplicate")
+        PickVendor(b, "txtSearchCustomer", "btnSearchCustomer", "gvCustomerList", vendor)
+        b.Click("btnApplyChanges", Fields("cboDefVatInc", "N"))
+        b.Click("btnPost")
+        Dim copy = b.Text("txtTransNo")
+        Assert.Matches("^PO-000-\d{6}$", copy)
+        Assert.Equal(vendor, Db.Scalar("select vendorcode from purchaseorderh where transNo=@p0 and status='Open'", copy))
+        Assert.Equal(4D, CDec(Db.Scalar("select openqty from purchaseorderl where transno=@p0 and itemcd=@p1", copy, a)))
+    End Sub
 #End Region
 
 #Region "Goods receipt PO"
