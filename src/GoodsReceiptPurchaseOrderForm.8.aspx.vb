@@ -179,6 +179,8 @@ Partial Public Class GoodsReceiptPurchaseOrderForm
         Session("Discount") = ""
         Session("Freight") = ""
         Session("Tax") = ""
+        Session("TotalBeforeDiscount") = ""
+        Session("TotalPaymentDue") = ""
         Session("paymentTerms") = ""
         Session("Buyer") = ""
         Session("Remarks") = ""
@@ -205,6 +207,8 @@ Partial Public Class GoodsReceiptPurchaseOrderForm
             txtDiscount.Text = Session("Discount")
             txtFreight.Text = Session("Freight")
             txtTax.Text = Session("Tax")
+            txtTotalBeforeDiscount.Text = Session("TotalBeforeDiscount")
+            txtTotalPaymentDue.Text = Session("TotalPaymentDue")
             txtBuyer.Text = Session("Buyer")
             txtRemarks.Text = Session("Remarks")
             txtPurchaseRequisition.Text = Session("PurchaseRequisition")
@@ -228,6 +232,8 @@ Partial Public Class GoodsReceiptPurchaseOrderForm
         Session("Discount") = Trim(txtDiscount.Text)
         Session("Freight") = Trim(txtFreight.Text)
         Session("Tax") = Trim(txtTax.Text)
+        Session("TotalBeforeDiscount") = Trim(txtTotalBeforeDiscount.Text)
+        Session("TotalPaymentDue") = Trim(txtTotalPaymentDue.Text)
         Session("Buyer") = txtBuyer.Text
         Session("Remarks") = Trim(txtRemarks.Text)
         Session("PurchaseRequisition") = txtPurchaseRequisition.Text

@@ -526,6 +526,25 @@ Public Class PurchasingTests
     End Sub
 
     <Fact>
+    Public Sub GoodsReceiptFromAnOrderKeepsTheOrderTotals()
+        Dim vendor = NewVendor()
+        Dim a = NewItem(vendor)
+        Dim po = FixtureOrder(vendor, {a}, {4})
+        Db.Execute("update purchaseorderh set totalBeforeDiscount=40, tax=4.8, totalPaymentDue=44.8 where transNo=@p0", po)
+        Dim b = NewUserBrowser()
+        b.Get("Purchasing/GoodsReceiptPurchaseOrderListForm.aspx")
+        b.Click("btnNewBranch")
+        PickVendor(b, "txtSearchCustomer", "btnSearchCustomer", "gvCustomerList", vendor)
+        b.Click("btnCopyFrom")
+        SelectRow(b, "gvCopyFrom", po)
+        Assert.Equal("44.80", b.Text("txtTotalPaymentDue"))
+        b.Click("btnApplyChanges")
+        b.Click("btnPost")
+        Dim grpo = b.Text("txtTransNo")
+        Assert.Equal(44.8D, CDec(Db.Scalar("select totalPaymentDue from grpoh where transNo=@p0", grpo)))
+    End Sub
+
+    <Fact>
     Public Sub GoodsReceiptOfASerialItemNeedsItsSerialsAndCreatesThem()
         Dim vendor = NewVendor()
         Dim s = NewItem(vendor, "Serial", 50)
