@@ -980,6 +980,7 @@ Public Class ICO
                                 & " unitprice, " _
                                 & " currencycode, " _
                                 & " qty, " _
+                                & " openqty, " _
                                 & " lnstatus, " _
                                 & " wrhse, " _
                                 & " uomcode, " _
@@ -1007,6 +1008,7 @@ Public Class ICO
                                & " '" & itemnm & "', " _
                                & " '" & unitprice & "', " _
                                & " '" & currencycode & "', " _
+                               & " '" & suggsOrdpcs & "', " _
                                & " '" & suggsOrdpcs & "', " _
                                & " '', " _
                                & " '" & wrhse & "', " _

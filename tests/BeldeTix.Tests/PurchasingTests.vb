@@ -644,6 +644,35 @@ Public Class PurchasingTests
         Assert.Matches("^PO-000-\d{6}$", po)
         Assert.Equal(vendor, Db.Scalar("select vendorcode from purchaseorderh where transNo=@p0", po))
     End Sub
+
+    <Fact>
+    Public Sub SuggestedOrderSentAsAnOrderCanBeReceived()
+        Dim vendor = NewVendor()
+        Dim a = NewItem(vendor)
+        Dim so = FixtureNo("SO-")
+        Db.Execute("insert into salesorderh (transNo, brcode, status, documentDate, doctype, remarks, totalBeforeDiscount, totalPaymentDue, paymentTerms, currencyCode, discount, freight, tax) " &
+                   "values (@p0, '000', 'Open', now(), 'Item', 'weekly sales', 0, 0, '', 'PHP', 0, 0, 0)", so)
+        Db.Execute("insert into salesorderl (transNo, serno, itemcd, itemnm, qty, unitPrice, wrhse, UoMCode, currencyCode, exchangeRate, discount, lineTotalLocal, lineCurrency) " &
+                   "values (@p0, '1', @p1, @p1, 40, 10, 'WHSEMAIN', 'PC', 'PHP', 1, 0, 400, 'PHP')", so, a)
+        Dim b = NewUserBrowser()
+        b.Get("Purchasing/ICO.aspx")
+        b.Click("btnSearchCustomer", Fields("txtSearchCustomer", "Vendor " & vendor, "selectType", "Sales Order"))
+        SelectRow(b, "gvCustomerList", vendor)
+        b.Click("btnweeksbuffer", Fields("txtmodalweeksBuffer", "8"))
+        b.Click("btnOk")
+        b.Click("btnsave")
+        b.Click("btnForApproval")
+        Dim po = b.Text("txtPoTransNo")
+        Assert.Matches("^PO-000-\d{6}$", po)
+
+        b.Get("Purchasing/GoodsReceiptPurchaseOrderListForm.aspx")
+        b.Click("btnNewBranch")
+        PickVendor(b, "txtSearchCustomer", "btnSearchCustomer", "gvCustomerList", vendor)
+        b.Click("btnCopyFrom")
+        SelectRow(b, "gvCopyFrom", po)
+        Assert.Equal(1, RowFields(b, "gvList", "txtItemQty").Count)
+        Assert.Equal(20D, CDec(Db.Scalar("select openqty from purchaseorderl where transno=@p0 and itemcd=@p1", po, a)))
+    End Sub
 #End Region
 
 End Class
