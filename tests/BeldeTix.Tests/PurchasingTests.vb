@@ -471,6 +471,26 @@ Public Class PurchasingTests
         b.Click("btnPost")
         Assert.Contains("Kindly click the Apply Changes button before posting.", Alerts(b))
     End Sub
+
+    <Fact>
+    Public Sub PurchaseOrderDuplicateIsPostedAsANewOrder()
+        Dim vendor = NewVendor()
+        Dim a = NewItem(vendor)
+        Dim tax = NewTaxCode()
+        Dim po = FixtureOrder(vendor, {a}, {4})
+        Db.Execute("update purchaseorderl set taxCode=@p1 where transno=@p0", po, tax)
+        Dim b = NewUserBrowser()
+        b.Get("Purchasing/PurchaseOrderListForm.aspx")
+        SelectRow(b, "gvList", po)
+        b.Click("btnDuplicate")
+        PickVendor(b, "txtSearchCustomer", "btnSearchCustomer", "gvCustomerList", vendor)
+        b.Click("btnApplyChanges", Fields("cboDefVatInc", "N"))
+        b.Click("btnPost")
+        Dim copy = b.Text("txtTransNo")
+        Assert.Matches("^PO-000-\d{6}$", copy)
+        Assert.Equal(vendor, Db.Scalar("select vendorcode from purchaseorderh where transNo=@p0 and status='Open'", copy))
+        Assert.Equal(4D, CDec(Db.Scalar("select openqty from purchaseorderl where transno=@p0 and itemcd=@p1", copy, a)))
+    End Sub
 #End Region
 
 #Region "Goods receipt PO"
@@ -503,6 +523,25 @@ Public Class PurchasingTests
         b.Get("Purchasing/GoodsReceiptPurchaseOrderListForm.aspx")
         SelectRow(b, "gvList", grpo)
         Assert.Equal(grpo, b.Text("txtTransNo"))
+    End Sub
+
+    <Fact>
+    Public Sub GoodsReceiptFromAnOrderKeepsTheOrderTotals()
+        Dim vendor = NewVendor()
+        Dim a = NewItem(vendor)
+        Dim po = FixtureOrder(vendor, {a}, {4})
+        Db.Execute("update purchaseorderh set totalBeforeDiscount=40, tax=4.8, totalPaymentDue=44.8 where transNo=@p0", po)
+        Dim b = NewUserBrowser()
+        b.Get("Purchasing/GoodsReceiptPurchaseOrderListForm.aspx")
+        b.Click("btnNewBranch")
+        PickVendor(b, "txtSearchCustomer", "btnSearchCustomer", "gvCustomerList", vendor)
+        b.Click("btnCopyFrom")
+        SelectRow(b, "gvCopyFrom", po)
+        Assert.Equal("44.80", b.Text("txtTotalPaymentDue"))
+        b.Click("btnApplyChanges")
+        b.Click("btnPost")
+        Dim grpo = b.Text("txtTransNo")
+        Assert.Equal(44.8D, CDec(Db.Scalar("select totalPaymentDue from grpoh where transNo=@p0", grpo)))
     End Sub
 
     <Fact>
@@ -604,6 +643,35 @@ Public Class PurchasingTests
         Dim po = b.Text("txtPoTransNo")
         Assert.Matches("^PO-000-\d{6}$", po)
         Assert.Equal(vendor, Db.Scalar("select vendorcode from purchaseorderh where transNo=@p0", po))
+    End Sub
+
+    <Fact>
+    Public Sub SuggestedOrderSentAsAnOrderCanBeReceived()
+        Dim vendor = NewVendor()
+        Dim a = NewItem(vendor)
+        Dim so = FixtureNo("SO-")
+        Db.Execute("insert into salesorderh (transNo, brcode, status, documentDate, doctype, remarks, totalBeforeDiscount, totalPaymentDue, paymentTerms, currencyCode, discount, freight, tax) " &
+                   "values (@p0, '000', 'Open', now(), 'Item', 'weekly sales', 0, 0, '', 'PHP', 0, 0, 0)", so)
+        Db.Execute("insert into salesorderl (transNo, serno, itemcd, itemnm, qty, unitPrice, wrhse, UoMCode, currencyCode, exchangeRate, discount, lineTotalLocal, lineCurrency) " &
+                   "values (@p0, '1', @p1, @p1, 40, 10, 'WHSEMAIN', 'PC', 'PHP', 1, 0, 400, 'PHP')", so, a)
+        Dim b = NewUserBrowser()
+        b.Get("Purchasing/ICO.aspx")
+        b.Click("btnSearchCustomer", Fields("txtSearchCustomer", "Vendor " & vendor, "selectType", "Sales Order"))
+        SelectRow(b, "gvCustomerList", vendor)
+        b.Click("btnweeksbuffer", Fields("txtmodalweeksBuffer", "8"))
+        b.Click("btnOk")
+        b.Click("btnsave")
+        b.Click("btnForApproval")
+        Dim po = b.Text("txtPoTransNo")
+        Assert.Matches("^PO-000-\d{6}$", po)
+
+        b.Get("Purchasing/GoodsReceiptPurchaseOrderListForm.aspx")
+        b.Click("btnNewBranch")
+        PickVendor(b, "txtSearchCustomer", "btnSearchCustomer", "gvCustomerList", vendor)
+        b.Click("btnCopyFrom")
+        SelectRow(b, "gvCopyFrom", po)
+        Assert.Equal(1, RowFields(b, "gvList", "txtItemQty").Count)
+        Assert.Equal(20D, CDec(Db.Scalar("select openqty from purchaseorderl where transno=@p0 and itemcd=@p1", po, a)))
     End Sub
 #End Region
 
