@@ -264,7 +264,7 @@ Partial Public Class ARInvoiceForm
                                     & "   '" & CDbl(txtDPPrice.Text) & "' " _
                                 & ")"
                     bp.RunSQL(linestring, Session("dbName"))
-                    dpAmount = dpAmount + CDbl(dpNet)
+                    dpAmount = dpAmount + CDbl(txtDPPrice.Text)
                 End If
             Else
                 If chkRow.Checked = True Then
@@ -285,7 +285,7 @@ Partial Public Class ARInvoiceForm
                                     & "   and addedByUser = '" & SqlText(Session("usercd")) & "'"
                     End If
                     bp.RunSQL(linestring, Session("dbName"))
-                    dpAmount = dpAmount + CDbl(dpNet)
+                    dpAmount = dpAmount + CDbl(txtDPPrice.Text)
                 Else
                     If Trim(Session("transNo")) <> "" Then
                         linestring = "Delete from invoiceDP where invTransNo='" & SqlText(Session("transNo")) & "' " _

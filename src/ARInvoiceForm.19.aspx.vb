@@ -68,6 +68,7 @@ Partial Public Class ARInvoiceForm
               "       ifnull(p.bomID,0) as bomID, " & _
               "       ifnull(p.bomClass,'') as bomClass, " & _
               "       ifnull(p.vatinc,'N') as vatinc, " & _
+              "       ifnull((select if(ifnull(c.wTCode,'')='','N','Y') from deliveryh h join customer c on c.code=h.customercode where h.transNo=p.transno limit 1),'N') as wTax, " & _
               "       ifnull(ocrCode,'') as ocrCode, " & _
               "       ifnull(ocrCode2,'') as ocrCode2, " & _
               "       ifnull(ocrCode3,'') as ocrCode3, " & _
@@ -114,6 +115,7 @@ Partial Public Class ARInvoiceForm
                   " bomID, " & _
                   " bomClass, " & _
                   " vatinc, " & _
+                  " wTax, " & _
                   " ocrCode, " & _
                   " ocrCode2, " & _
                   " ocrCode3, " & _
@@ -150,6 +152,7 @@ Partial Public Class ARInvoiceForm
                   " '" & SqlText(dr.Item("bomID")) & "', " & _
                   " '" & SqlText(dr.Item("bomClass")) & "', " & _
                   " '" & SqlText(dr.Item("vatinc")) & "', " & _
+                  " '" & SqlText(dr.Item("wTax")) & "', " & _
                   " '" & SqlText(dr.Item("ocrCode")) & "', " & _
                   " '" & SqlText(dr.Item("ocrCode2")) & "', " & _
                   " '" & SqlText(dr.Item("ocrCode3")) & "', " & _

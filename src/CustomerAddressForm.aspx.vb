@@ -69,11 +69,11 @@ Public Class CustomerAddressForm
             Response.Redirect("~/LoginForm.aspx")
         End If
 
-        ' Only the first load reads the record; postbacks keep control state. The session
-        ' AddressType, when set, overrides the type read from the row.
+        ' Only the first load reads the record; postbacks keep control state. A new address
+        ' takes the type chosen on the list.
         If Not IsPostBack Then
             LoadData()
-            If Session("AddressType") <> Nothing Then
+            If Session("AddressType") <> Nothing And Session("address") = "" Then
                 cboAdresType.SelectedValue = Session("AddressType")
             End If
         End If

@@ -7,7 +7,7 @@ Public Class EquipmentCardListForm
     Inherits System.Web.UI.Page
 
     Private Sub EquipmentCardListForm_Init(sender As Object, e As EventArgs) Handles Me.Init
-        Call InitiatePageDisplay("Goods Issue List")
+        Call InitiatePageDisplay("Equipment Card List")
     End Sub
 
     Public Sub InitiatePageDisplay(ByVal mTitle As String)

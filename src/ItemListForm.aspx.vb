@@ -73,9 +73,9 @@ Public Class ItemListForm
                  "From ITEM S " &
                  "Left Join Itemgroup ig on ig.code=s.itmsgrpcod " &
                   "Left Join manufacturer mf on S.firmcode = mf.code " &
-                 "Where S.itmnme like '%" & vSearch & "%' " &
+                 "Where S.isActive = 1 and (S.itmnme like '%" & vSearch & "%' " &
                  "       or S.itmcode = '" & vSearch & "' " &
-                 "       or mf.description like '%" & vSearch & "%' " &
+                 "       or mf.description like '%" & vSearch & "%') " &
                  "Order by S.itmnme "
 
         dt = db.GetSQLQuery(vSql, Session("dbName"))

@@ -52,7 +52,7 @@ Partial Public Class JournalEntryForm
     ''' LoadData and DisableButtons look it up by ID.
     ''' </summary>
     Private Sub PurchaseOrderForm_Init(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Init
-        InitiatePageDisplay("Purchase Order Details")
+        InitiatePageDisplay("Journal Entry Details")
         CheckUserAccess(QObjModules.GLChartofAccountsJournalEntry)
 
 

@@ -260,7 +260,7 @@ Partial Public Class LayawayForm
                                      "   '" & CDbl(txtDPPrice.Text) & "' " &
                                      ")"
                     obj.RunSQL(sqlStr, Session("dbName"))
-                    totalDP = totalDP + CDbl(dpAmount)
+                    totalDP = totalDP + CDbl(txtDPPrice.Text)
 
                 End If
             Else
@@ -288,7 +288,7 @@ Partial Public Class LayawayForm
                                      "   and addedByUser = '" & SqlText(Session("usercd")) & "'"
                     End If
                     obj.RunSQL(sqlStr, Session("dbName"))
-                    totalDP = totalDP + CDbl(dpAmount)
+                    totalDP = totalDP + CDbl(txtDPPrice.Text)
 
                 Else
                     'delete

@@ -10,7 +10,7 @@ Public Class MessageListForm
     Inherits System.Web.UI.Page
 
     Private Sub CurrencyListForm_Init(sender As Object, e As EventArgs) Handles Me.Init
-        InitiatePageDisplay("Currency List")
+        InitiatePageDisplay("Message List")
     End Sub
 
     Public Sub InitiatePageDisplay(mTitle As String)

@@ -44,7 +44,7 @@ Public Class SalesOpportunityListForm
     ''' requests.
     ''' </summary>
     Private Sub SalesOpportunityListForm_Init(sender As Object, e As EventArgs) Handles Me.Init
-        InitiatePageDisplay("Goods Issue List")
+        InitiatePageDisplay("Sales Opportunity List")
         CheckUserAccess()
     End Sub
 

@@ -165,7 +165,7 @@ Partial Public Class SalesQuotationForm
                          " where (itmnme like '%" & Trim(Replace(txtSearchItem.Text, "'", "''")) & "%' " & _
                          "   or mf.description like '%" & Trim(Replace(txtSearchItem.Text, "'", "''")) & "%' " & _
                          "        or itmcode = '" & Trim(Replace(txtSearchItem.Text, "'", "''")) & "') " & _
-                         "    and ( (i.salesItem = 1) ) " & filter & _
+                         "    and ( (i.salesItem = 1) ) and i.isActive = 1 " & filter & _
                          "Order by itmnme Limit 20 "
         End Select
 

@@ -653,7 +653,7 @@ Public Class ServiceCallForm
                         "   dtClosed, " &
                         "   closedByUser, " &
                         "   dtAdded, " &
-                        " servcallTypID, " & udfFields &
+                        " servcallTypID, internalSN, itemCode, " & udfFields &
                        "   addedByUser ) values (" &
                        "   '" + Replace(txtSubject.Text, "'", "''") + "', " &
                        "   '" + Replace(txtBpCode.Text, "'", "''") + "', " &
@@ -691,7 +691,7 @@ Public Class ServiceCallForm
                        "   null, " &
                        "   null, " &
                        "   now(), " &
-                       "   '" & Replace(cboServiceCallType.SelectedValue, "'", "''") & "', " & udfValues &
+                       "   '" & Replace(cboServiceCallType.SelectedValue, "'", "''") & "', @internalSN, @itemCode, " & udfValues &
                        "   '" & Session("usercd") & "' " &
                        ")"
             Else
@@ -795,7 +795,7 @@ Public Class ServiceCallForm
                        "Where callID = '" & Session("callID") & "' "
             End If
             Try
-                BasePage.RunSQL(mSQL, Session("dbName"))
+                RunQuery(mSQL, New MySqlParameter("@internalSN", Trim(Session("sSerialNo"))), New MySqlParameter("@itemCode", Trim(Session("sItemCode"))))
                 If Not IsNumeric(Session("callID")) Then
                     Dim data As New DataTable
                     mSQL = "SElect callID from serviceCall " & "where addedbyUser='" & Session("usercd") & "' order by dtadded desc limit 1 "

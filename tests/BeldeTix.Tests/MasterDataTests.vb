@@ -163,6 +163,25 @@ Public Class MasterDataTests
     End Sub
 
     <Fact>
+    Public Sub CustomerAddressOpenedFromTheListKeepsItsType()
+        Dim c = NewCustomer()
+        Db.Execute("insert into customeraddress (CardCode, AdresType, Address, Country) values (@p0, 'B', @p1, 'PH')", c, "Bill " & c)
+        Dim b = Manager()
+        Find(b, "CustomerListForm.aspx", c)
+        ' a new ship-to address is started and given up
+        b.Click("lnkShipTo")
+        b.Click("btnNew")
+        b.Click("btnCancel")
+        b.Click("btnBack")
+        b.Click("lnkBillTo")
+        OpenRow(b, "Bill " & c)
+        b.Click("btnEdit")
+        b.Click("btnSave")
+        Assert.Equal("Record Successfully Updated!", b.Text("lblMessagePopupText"))
+        Assert.Equal("B", Db.Scalar("select AdresType from customeraddress where CardCode=@p0", c))
+    End Sub
+
+    <Fact>
     Public Sub CustomerAddressNeedsACountry()
         Dim c = NewCustomer()
         Dim b = Manager()
@@ -358,6 +377,18 @@ Public Class MasterDataTests
         Assert.Equal("Widget " & item, b.Text("txtDescription"))
         b.Click("btnDelete")
         Assert.Equal(0, CInt(Db.Scalar("select isActive from item where itmcode=@p0", item)))
+    End Sub
+
+    <Fact>
+    Public Sub DeletedItemLeavesTheItemList()
+        Dim item = Code("IT")
+        Db.Execute("insert into item (itmcode, itmnme, isActive, onhold) values (@p0, @p1, 1, '0')", item, "Gone " & item)
+        Dim b = Manager()
+        Find(b, "Maintenance/ItemListForm.aspx", item)
+        b.Click("btnDelete")
+        b.Get("Maintenance/ItemListForm.aspx")
+        b.Click("btnSearch", Fields("txtSearch", item))
+        Assert.DoesNotContain(">" & item & "<", b.Html)
     End Sub
 
     <Fact>

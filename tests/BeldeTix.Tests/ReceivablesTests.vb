@@ -270,6 +270,36 @@ Public Class ReceivablesTests
     End Sub
 
     <Fact>
+    Public Sub ARInvoice_CopiedFromDeliveryCarriesTheCustomersWithholdingFlag()
+        Dim f As New Fixture
+        f.SalesDocument("deliveryh", "deliveryl", "DT", ", serNo")
+        Db.Execute("update customer set wTCode = 'WC' where code = @p0", f.Customer)
+        Dim b = NewUserBrowser()
+        NewDocument(b, "Sales/InvoiceListForm.aspx", f)
+        b.Click("btnCopyFrom")
+        Dim lines = Regex.Matches(b.Html, "class=""chkDelLine"" value='([^']*)'").Cast(Of Match)().Select(Function(m) m.Groups(1).Value)
+        b.Click("btnChoose", Fields("hdnSelected", String.Join("", lines.Select(Function(l) l & "@"))))
+        Assert.Equal("312.5", b.Text("txtWTaxLiableNet"))
+    End Sub
+
+    <Fact>
+    Public Sub ARInvoiceAndLayaway_BookTheDownPaymentAmountApplied()
+        For Each list In {"Sales/InvoiceListForm.aspx", "Sales/LayawayListForm.aspx"}
+            Dim f As New Fixture
+            f.SalesDocument("salesorderh", "salesorderl", "SD")
+            f.DownPayment()
+            Dim b = NewUserBrowser()
+            NewDocument(b, list, f)
+            If list.Contains("Layaway") Then
+                b.Click("btnCopyFrom")
+                b.PostBack("gvCopyFrom", "Select$0")
+            End If
+            b.Click("btnApplyDp", Fields(GridFields(b, "gridDP", "chkDPRow")(0), "on", GridFields(b, "gridDP", "txtDPPrice")(0), "40"))
+            Assert.Equal("40.00", b.Text("txtDownPayment"))
+        Next
+    End Sub
+
+    <Fact>
     Public Sub ARInvoice_DraftNeedsTheCollectionReceiptNumber()
         Dim f As New Fixture
         Dim b = NewUserBrowser()

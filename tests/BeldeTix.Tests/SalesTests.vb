@@ -192,6 +192,17 @@ Public Class SalesTests
         b.Click("btnApplyChanges", LineFields(b, "txtItemQty", "1"))
         Assert.Equal("W" & kit, Value("select WarrntTmpl from salesquotationl where transNo = '' and itemcd = @p0 and usercd = @p1", kit, user))
     End Sub
+
+    <Fact>
+    Public Sub QuotationItemSearchLeavesOutDeletedItems()
+        Dim fx As New Fixture({100, 50})
+        Db.Execute("update item set isActive = 0 where itmcode = @p0", fx.Items(1))
+        Dim b = NewUserBrowser()
+        NewDocument(b, "Sales/SalesQuotationListForm.aspx", fx.Customer)
+        b.Click("btnSearchItem", Fields("txtSearchItem", fx.Customer))
+        Assert.Contains(fx.Items(0), b.Html)
+        Assert.DoesNotContain(fx.Items(1), b.Html)
+    End Sub
 #End Region
 
 #Region "Sales order"

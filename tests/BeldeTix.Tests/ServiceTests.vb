@@ -245,6 +245,27 @@ Public Class ServiceTests
     End Sub
 
     <Fact>
+    Public Sub ServiceCallAddedFromAnEquipmentCardKeepsItsSerialAndItemAndIsListedOnTheCard()
+        Dim c = NewCustomer()
+        Dim serial = Code("SN")
+        NewCard(c, serial, "IT" & serial)
+        Dim b = Manager()
+        b.Get("Service/EquipmentCardListForm.aspx")
+        b.Click("btnSearch", Fields("txtSearch", serial))
+        SelectRow(b, "gvList", serial)
+        b.Click("btnAddService")
+        b.Click("btnPost", Fields("txtSubject", "Jammed " & serial, "cboProblemType", "1"))
+        Assert.Contains("Record Successfully Saved!", Alert(b))
+        Dim row = Db.Table("select * from servicecall where callID=@p0", b.Text("txtCallID")).Rows(0)
+        Assert.Equal(serial, row("internalSN"))
+        Assert.Equal("IT" & serial, row("itemCode"))
+        b.Get("Service/EquipmentCardListForm.aspx")
+        b.Click("btnSearch", Fields("txtSearch", serial))
+        SelectRow(b, "gvList", serial)
+        Assert.Contains(">Jammed " & serial & "<", b.Html)
+    End Sub
+
+    <Fact>
     Public Sub ServiceCallNeedsAProblemTypeAndAnActivityAValidSchedule()
         Dim c = NewCustomer()
         NewCard(c, Code("SN"), Code("IT"))

@@ -44,6 +44,17 @@ Public Class StartTests
     End Sub
 
     <Fact>
+    Public Sub PagesShowTheirOwnTitles()
+        Dim b As New Browser
+        b.Login("manager", "manager")
+        For Each p In {"Sales/SalesOpportunityListForm.aspx|Sales Opportunity List", "Service/EquipmentCardListForm.aspx|Equipment Card List",
+                       "Financials/JournalEntryForm.aspx|Journal Entry Details", "Maintenance/MessagesListForm.aspx|Message List"}
+            b.Get(p.Split("|"c)(0))
+            Assert.Equal(p.Split("|"c)(1), b.Text("lblModule"))
+        Next
+    End Sub
+
+    <Fact>
     Public Sub LogoutEndsTheSession()
         Dim b As New Browser
         b.Login("manager", "manager")
