@@ -334,7 +334,7 @@ Public Class InventoryTests
 
     <Fact>
     Public Sub GoodsReceiptPostedFromADraftMovesTheStockUnderItsOwnNumber()
-        Dim type = NewReceiptType()
+        Dim type = ReceiptType
         Dim managed = NewItem("Serial", 0)
         Dim b = NewUserBrowser()
         b.Get("Inventory/GoodsReceiptListForm.aspx")
