@@ -181,7 +181,7 @@
         <asp:Button ID="btnApproved" runat="server" Text="Approve" Visible="false" />
         <asp:Button ID="btnCancel" runat="server" Text="Cancel" />
         <asp:Button ID="btnClose" runat="server" Text="Close Document" />
-        <asp:Button ID="btnPrint" runat="server" Text="Print" OnClick="EditRecord" />
+        <asp:Button ID="btnPrint" runat="server" Text="Print" OnClientClick="window.open('../Reports/PrintReportForm.aspx', '_blank'); return false;" />
         <asp:Button ID="btnBack" runat="server" Text="Back to List" />
     </p>
 
