@@ -95,7 +95,7 @@ FROM (
     UNION ALL SELECT 'Goods Issue', '31', 'L', 'rpt_GoodsIssue', 'GoodsIssue', '~/Reports/Inventory/GoodsIssue.rpt'
     UNION ALL SELECT 'Goods Receipt', '32', 'L', 'rpt_GoodsReceipt', 'Goodsreceipt', '~/Reports/Inventory/Goodsreceipt.rpt'
     UNION ALL SELECT 'Inventory Transfer', '66', 'L', 'rpt_InventoryTransfer', 'InventoryTransfer', '~/Reports/Inventory/InventoryTransfer.rpt'
-    UNION ALL SELECT 'Transfer Out', '31', 'L', 'rpt_TransferOut', 'TransferOut', '~/Reports/Inventory/TransferOut.rpt'
+    UNION ALL SELECT 'Transfer Out', '30', 'L', 'rpt_TransferOut', 'TransferOut', '~/Reports/Inventory/TransferOut.rpt'
     UNION ALL SELECT 'Transfer In', '28', 'L', 'rpt_TransferIn', 'TransferIn', '~/Reports/Inventory/TransferIn.rpt'
     UNION ALL SELECT 'Parent Production Order', '74', 'L', 'rpt_ParentProductionOrder', 'ParentProductionOrderReport', '~/Reports/Production/ParentProductionOrderReport.rpt'
     UNION ALL SELECT 'Incoming Payment', '45', 'L', 'IncomingPayment', 'incomingpayment', '~/Reports/Banking/IncomingPaymentReport.rpt'

@@ -230,7 +230,7 @@ Public Class AdminTests
 
     <Fact>
     Public Sub EveryDocumentModuleWithAPrintLinkHasALayoutWhoseProcedureExists()
-        Dim modules = {"33", "34", "35", "14", "63", "39", "58", "16", "60", "36", "17", "23", "24", "25", "53", "52", "40", "54", "31", "32", "66", "28", "74", "45", "46"}
+        Dim modules = {"33", "34", "35", "14", "63", "39", "58", "16", "60", "36", "17", "23", "24", "25", "53", "52", "40", "54", "31", "30", "32", "66", "28", "74", "45", "46"}
         For Each m In modules
             Assert.True(CInt(Db.Scalar("select count(*) from rptlout r join information_schema.routines p on p.routine_schema = database() and p.routine_name = r.spName " &
                                        "where r.isActive = 1 and r.docType = 'I' and r.moduleID = @p0", m)) > 0, "module " & m)

@@ -95,10 +95,14 @@ Public Class InventoryTests
         Return If(m.Success, m.Groups(1).Value.Trim(), Nothing)
     End Function
 
-    ''' <summary>Opens the form's first print layout of the module and checks that it prints the document.</summary>
-    Private Shared Sub Print(b As Browser, moduleID As Integer, transNo As String)
+    ''' <summary>Opens the form's first print layout of the module and checks that it prints the document;
+    ''' given spName, every layout the Print dropdown lists is one of the module's, of that procedure.</summary>
+    Private Shared Sub Print(b As Browser, moduleID As Integer, transNo As String, Optional spName As String = Nothing)
         Dim link = Regex.Match(b.Html, "Reports/PrintReportForm\.aspx\?m=" & moduleID & "&(amp;)?l=(\d+)&(amp;)?t=" & Regex.Escape(transNo))
         Assert.True(link.Success, "no print layout of module " & moduleID)
+        For Each listed As Match In Regex.Matches(b.Html, "Reports/PrintReportForm\.aspx\?m=(\d+)&(amp;)?l=(\d+)")
+            If spName IsNot Nothing Then Assert.Equal(moduleID & " " & spName, listed.Groups(1).Value & " " & CStr(Db.Scalar("select spName from rptlout where layoutID=@p0", listed.Groups(3).Value)))
+        Next
         Dim pdf = b.Get("Reports/PrintReportForm.aspx?m=" & moduleID & "&l=" & link.Groups(2).Value & "&t=" & transNo)
         Assert.StartsWith("%PDF", pdf)
     End Sub
@@ -156,7 +160,7 @@ Public Class InventoryTests
         Assert.Equal(1.0, OnHand(managed))
         Assert.Equal("1", CStr(Db.Scalar("select status from osri where itemcode=@p0 and serialNo=@p1", managed, serial)))
         Assert.Equal(4.0, CDbl(Db.Scalar("select ttlqty from gissueh where transno=@p0", transNo)))
-        Print(b, 31, transNo)
+        Print(b, 31, transNo, "rpt_GoodsIssue")
 
         b.Get("Inventory/GoodsIssueListForm.aspx")
         b.Click("btnSearch", Fields("txtSearch", transNo))
@@ -186,7 +190,7 @@ Public Class InventoryTests
         Dim item1 = NewItem("None", 5)
         Dim item2 = NewItem("None", 5)
         Dim b = NewUserBrowser()
-        NeedsApproval(UserOf(b), 30)
+        NeedsApproval(UserOf(b), 31)
         NewGoodsIssue(b, type, item1, item2)
         b.Click("btnApplyChanges", Dimensions(b, "gvList"))
         b.Click("btnPost", Fields("cboType", type, "txtDocReference", "APP1"))
@@ -425,7 +429,7 @@ Public Class InventoryTests
         Assert.Equal(0.0, OnHand(managed))
         Assert.Equal(1.0, OnHand(managed, clearing))
         Assert.Equal(2.0, CDbl(Db.Scalar("select nobox from trout where transno=@p0", transNo)))
-        Print(b, 31, transNo)
+        Print(b, 30, transNo, "rpt_TransferOut")
 
         b.Get("Transactions/Printpage.aspx?m=to&id=" & transNo)
         Assert.Equal(transNo, b.Text("lblTransOutNo"))
