@@ -1,5 +1,3 @@
-Imports System.Data
-Imports System.Web.UI.WebControls
 Imports MySql.Data.MySqlClient
 Imports VB = Microsoft.VisualBasic
 

@@ -263,6 +263,19 @@ Public Class InventoryTests
     ''' <summary>The goods receipt type that db/seed.sql ships.</summary>
     Private Const ReceiptType = "ADJ"
 
+    ''' <summary>A new goods receipt, from the list, of two pieces of an item into the main warehouse.</summary>
+    Private Shared Function NewReceiptOfTwo(type As String, item As String) As Browser
+        Dim b = NewUserBrowser()
+        b.Get("Inventory/GoodsReceiptListForm.aspx")
+        b.Click("btnNewBranch")
+        b.Click("btnSearchItem", Fields("cboToWarehouse", "WHSEMAIN", "cboType", type, "txtSearchItem", item))
+        b.Click("btnSelect", Fields(RowNames(b, "gvItemList", "chkRow")(0), "on"))
+        Dim lines = Dimensions(b, "gvList")
+        lines(RowNames(b, "gvList", "txtItemQty")(0)) = "2"
+        b.Click("btnApplyChanges", lines)
+        Return b
+    End Function
+
     <Fact>
     Public Sub GoodsReceiptCreatesItsSerialsAndPutsTheStockIn()
         Dim type = ReceiptType
@@ -309,14 +322,7 @@ Public Class InventoryTests
     Public Sub GoodsReceiptWantsAllItsSerialsBeforeItIsPostedOrSaved()
         Dim type = ReceiptType
         Dim managed = NewItem("Serial", 0)
-        Dim b = NewUserBrowser()
-        b.Get("Inventory/GoodsReceiptListForm.aspx")
-        b.Click("btnNewBranch")
-        b.Click("btnSearchItem", Fields("cboToWarehouse", "WHSEMAIN", "cboType", type, "txtSearchItem", managed))
-        b.Click("btnSelect", Fields(RowNames(b, "gvItemList", "chkRow")(0), "on"))
-        Dim lines = Dimensions(b, "gvList")
-        lines(RowNames(b, "gvList", "txtItemQty")(0)) = "2"
-        b.Click("btnApplyChanges", lines)
+        Dim b = NewReceiptOfTwo(type, managed)
 
         ' one serial of two, typed by hand; an existing serial is refused
         Dim taken = Code("SN")
@@ -340,14 +346,7 @@ Public Class InventoryTests
     Public Sub GoodsReceiptPostedFromADraftMovesTheStockUnderItsOwnNumber()
         Dim type = ReceiptType
         Dim managed = NewItem("Serial", 0)
-        Dim b = NewUserBrowser()
-        b.Get("Inventory/GoodsReceiptListForm.aspx")
-        b.Click("btnNewBranch")
-        b.Click("btnSearchItem", Fields("cboToWarehouse", "WHSEMAIN", "cboType", type, "txtSearchItem", managed))
-        b.Click("btnSelect", Fields(RowNames(b, "gvItemList", "chkRow")(0), "on"))
-        Dim lines = Dimensions(b, "gvList")
-        lines(RowNames(b, "gvList", "txtItemQty")(0)) = "2"
-        b.Click("btnApplyChanges", lines)
+        Dim b = NewReceiptOfTwo(type, managed)
         b.PostBack(RowLinks(b, "gvList", "lnkSerial")(0), "")
         b.Click("btnAutoCreate", Fields("txtString", Code("S") & "-", "txtNumber", "001"))
         b.Click("btnSerialPopClose")
