@@ -117,8 +117,8 @@ Partial Public Class JournalEntryForm
                         QueryString = "Select transID From JEH Where addedByUser = '" & Session("usercd") & "' " &
                                       "Order By dtAdded desc " &
                                       "Limit 1 "
-                        cmd.CommandText = QueryString
-                        Dim mTransID As Object = cmd.ExecuteScalar()
+                        ' The header just inserted: the newest by dtAdded may be another entry of the same second.
+                        Dim mTransID As Object = cmd.LastInsertedId
                         Dim mLineID As Integer = 0
 
                         ' The draft's lines, as PostDocument writes them when it posts a new entry.
