@@ -183,7 +183,7 @@ Public Class Browser
     End Function
 End Class
 
-''' <summary>What every test writes: the fields a user fills, and codes no other run has used.</summary>
+''' <summary>What every test writes: the fields a user fills, the list rows it opens, and codes no other run has used.</summary>
 Public Module Fixtures
     ''' <summary>Form fields from pairs of control ID and value.</summary>
     Public Function Fields(ParamArray pairs() As String) As Dictionary(Of String, String)
@@ -193,6 +193,31 @@ Public Module Fixtures
         Next
         Return d
     End Function
+
+    ''' <summary>Opens the row of the list page's grid that shows <paramref name="key"/>, as its Open link does.</summary>
+    Public Sub OpenRow(b As Browser, key As String)
+        Dim page = 1
+        Do
+            For Each row As Match In Regex.Matches(b.Html, "<tr[^>]*>(.*?)</tr>", RegexOptions.Singleline)
+                Dim sel = Regex.Match(row.Value, "Select\$(\d+)")
+                If sel.Success AndAlso row.Value.Contains(">" & key & "<") Then
+                    b.PostBack("gvList", "Select$" & sel.Groups(1).Value)
+                    Return
+                End If
+            Next
+            page += 1
+            If Not b.Html.Contains("Page$" & page & "&#39;") AndAlso Not b.Html.Contains("Page$" & page & "'") Then Exit Do
+            b.PostBack("gvList", "Page$" & page)
+        Loop
+        Throw New Xunit.Sdk.XunitException("no row " & key & " in the list")
+    End Sub
+
+    ''' <summary>The list page searched for <paramref name="key"/> and the row that shows it opened.</summary>
+    Public Sub Find(b As Browser, listPage As String, key As String)
+        b.Get(listPage)
+        b.Click("btnSearch", Fields("txtSearch", key))
+        OpenRow(b, key)
+    End Sub
 
     ''' <summary>A code of the prefix and 8 random characters.</summary>
     Public Function Code(prefix As String) As String

@@ -211,14 +211,7 @@ Public Class FinanceTests
                                     RowField("gvList", 0, "txtDebit"), "400", RowField("gvList", 1, "txtCredit"), "400"))
         Dim draftNo = CStr(Db.Scalar("SELECT draftNo FROM jeh WHERE remarks = @p0", "JO " & s))
         b.Get("Financials/JournalEntryListForm.aspx")
-        Dim page = 1
-        While Not b.Html.Contains(">" & draftNo & "<")
-            page += 1
-            Assert.Contains("Page$" & page, b.Html)
-            b.PostBack("gvList", "Page$" & page)
-        End While
-        Dim row = Regex.Match(b.Html.Substring(0, b.Html.IndexOf(">" & draftNo & "<")), "Select\$(\d+)", RegexOptions.RightToLeft)
-        b.PostBack("gvList", row.Value)
+        OpenRow(b, draftNo)
         Assert.Equal(Net.HttpStatusCode.OK, b.Status)
         Assert.Equal(draftNo, b.Text("txtTransNo"))
         Assert.Equal("JO " & s, b.Text("txtRemarks"))

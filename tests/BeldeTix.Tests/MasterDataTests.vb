@@ -16,31 +16,6 @@ Public Class MasterDataTests
         Return b
     End Function
 
-    ''' <summary>Opens the row of the list page's grid that shows <paramref name="key"/>, as its Open link does.</summary>
-    Private Shared Sub OpenRow(b As Browser, key As String)
-        Dim page = 1
-        Do
-            For Each row As Match In Regex.Matches(b.Html, "<tr[^>]*>(.*?)</tr>", RegexOptions.Singleline)
-                Dim sel = Regex.Match(row.Value, "Select\$(\d+)")
-                If sel.Success AndAlso row.Value.Contains(">" & key & "<") Then
-                    b.PostBack("gvList", "Select$" & sel.Groups(1).Value)
-                    Return
-                End If
-            Next
-            page += 1
-            If Not b.Html.Contains("Page$" & page & "&#39;") AndAlso Not b.Html.Contains("Page$" & page & "'") Then Exit Do
-            b.PostBack("gvList", "Page$" & page)
-        Loop
-        Throw New Xunit.Sdk.XunitException("no row " & key & " in the list")
-    End Sub
-
-    ''' <summary>The list page searched for <paramref name="key"/> and the row that shows it opened.</summary>
-    Private Shared Sub Find(b As Browser, listPage As String, key As String)
-        b.Get(listPage)
-        b.Click("btnSearch", Fields("txtSearch", key))
-        OpenRow(b, key)
-    End Sub
-
     ''' <summary>The script message of a page that answers through the master's AlertMessage.</summary>
     Private Shared Function Alert(b As Browser) As String
         Dim m = Regex.Match(b.Html, "AlertMessage\(('[^']*'|""[^""]*"")\s*,\s*('[^']*'|""[^""]*"")\)")
