@@ -620,13 +620,7 @@ Public Class EquipmentCardForm
             RunCommand(cmd)
 
             If Session("insID") = "" Then
-                Dim ds As New DataTable
-                sSql = "SElect insID from equipmentCard where addedbyUser='" & Session("usercd") & "' order by dtadded desc limit 1 "
-                ds = oBase.GetSQLQuery(sSql, Session("dbName"))
-                Dim row As Object
-                For Each row In ds.Rows
-                    Session("insID") = row("insID")
-                Next
+                Session("insID") = cmd.LastInsertedId
             End If
 
 

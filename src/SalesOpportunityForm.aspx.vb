@@ -398,7 +398,7 @@ Public Class SalesOpportunityForm
                 clsBase.RunSQL(sql, Session("dbName"))
                 If Session("OpprId") = "" Then 'get OpprId
                     dt = New DataTable
-                    sql = "SElect OpprId from SalesOpprtunity where addedbyUser='" & Session("usercd") & "' order by dtadded desc limit 1 "
+                    sql = "SElect OpprId from SalesOpprtunity where addedbyUser='" & Session("usercd") & "' order by OpprId desc limit 1 "
                     dt = clsBase.GetSQLQuery(sql, Session("dbName"))
                     For Each row1 In dt.Rows
                         Session("OpprId") = CStr(row1("OpprId"))

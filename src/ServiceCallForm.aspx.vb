@@ -798,7 +798,7 @@ Public Class ServiceCallForm
                 RunQuery(mSQL, New MySqlParameter("@internalSN", Trim(Session("sSerialNo"))), New MySqlParameter("@itemCode", Trim(Session("sItemCode"))))
                 If Not IsNumeric(Session("callID")) Then
                     Dim data As New DataTable
-                    mSQL = "SElect callID from serviceCall " & "where addedbyUser='" & Session("usercd") & "' order by dtadded desc limit 1 "
+                    mSQL = "SElect callID from serviceCall " & "where addedbyUser='" & Session("usercd") & "' order by callID desc limit 1 "
                     data = BasePage.GetSQLQuery(mSQL, Session("dbName"))
 
                     For Each r In data.Rows

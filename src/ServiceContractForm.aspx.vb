@@ -727,10 +727,10 @@ Partial Public Class ServiceContractForm
                 If Session("ContractID") = "" Then
                     Dim oServiceCallTable As New DataTable
 
-                    ' A new contract's ID is found by taking the row this user added most recently
-                    ' (dtAdded comes from now() in the insert). Session("ContractID") must be set
+                    ' A new contract's ID is found by taking the row this user added last (the
+                    ' highest ContractID; dtAdded ties within a second). Session("ContractID") must be set
                     ' here, because SaveItems, ViewData and the item insert all key on it.
-                    mSQL = "Select ContractID from octr where addedbyUser='" & EscapeSql(Session("usercd")) & "' order by dtadded desc limit 1 "
+                    mSQL = "Select ContractID from octr where addedbyUser='" & EscapeSql(Session("usercd")) & "' order by ContractID desc limit 1 "
                     oServiceCallTable = oList.GetSQLQuery(mSQL, Session("dbName"))
 
                     For Each mRow In oServiceCallTable.Rows

@@ -258,6 +258,25 @@ Public Class ServiceTests
     End Sub
 
     <Fact>
+    Public Sub NewServiceCallOpensAsItselfWhenTheUsersNewestByDateIsAnotherCall()
+        Dim c = NewCustomer()
+        Dim serial = Code("SN")
+        NewCard(c, serial, "IT" & serial)
+        ' a tie within a second can make another call of the same user the newest by dtAdded
+        Dim other = NewCall(c, "Later " & serial)
+        Db.Execute("update servicecall set dtAdded = now() + interval 1 day where callID=@p0", other)
+        Try
+            Dim b = Manager()
+            Find(b, "Service/EquipmentCardListForm.aspx", serial)
+            b.Click("btnAddService")
+            b.Click("btnPost", Fields("txtSubject", "Fresh " & serial, "cboProblemType", "1"))
+            Assert.Equal("Fresh " & serial, Db.Scalar("select subject from servicecall where callID=@p0", b.Text("txtCallID")))
+        Finally
+            Db.Execute("delete from servicecall where callID=@p0", other)
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub ServiceCallNeedsAProblemTypeAndAnActivityAValidSchedule()
         Dim c = NewCustomer()
         NewCard(c, Code("SN"), Code("IT"))
