@@ -319,7 +319,6 @@ Public Class EquipmentCardForm
 
 
     Protected Sub btnPost_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles btnPost.Click
-        Dim oBase As New BasePage
 
         If ValidateFields() = False Then
             Exit Sub

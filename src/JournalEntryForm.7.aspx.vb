@@ -114,9 +114,6 @@ Partial Public Class JournalEntryForm
                         cmd.Parameters.AddWithValue("@addedByUser", Session("usercd"))
                         cmd.ExecuteNonQuery()
 
-                        QueryString = "Select transID From JEH Where addedByUser = '" & Session("usercd") & "' " &
-                                      "Order By dtAdded desc " &
-                                      "Limit 1 "
                         ' The header just inserted: the newest by dtAdded may be another entry of the same second.
                         Dim mTransID As Object = cmd.LastInsertedId
                         Dim mLineID As Integer = 0

@@ -60,6 +60,16 @@ Public Class ServiceTests
         Return CStr(Db.Scalar("select max(insID) from equipmentcard where internalSN=@p0", serial))
     End Function
 
+    ''' <summary>A new customer's equipment card of <paramref name="serial"/>, and a service call posted for it from the card's Add Service Call.</summary>
+    Private Shared Function PostCallFromNewCard(serial As String, subject As String) As Browser
+        NewCard(NewCustomer(), serial, "IT" & serial)
+        Dim b = Manager()
+        Find(b, "Service/EquipmentCardListForm.aspx", serial)
+        b.Click("btnAddService")
+        b.Click("btnPost", Fields("txtSubject", subject, "cboProblemType", "1"))
+        Return b
+    End Function
+
     Private Shared Function NewUser(roleID As Integer, Optional department As String = "") As String
         Dim u = Code("u").ToLower()
         Db.Execute("insert into users (usercd, usernm, brcode, departmentCode, roleID, inactive, admin, pswrd) " &
@@ -242,13 +252,8 @@ Public Class ServiceTests
 
     <Fact>
     Public Sub ServiceCallAddedFromAnEquipmentCardKeepsItsSerialAndItemAndIsListedOnTheCard()
-        Dim c = NewCustomer()
         Dim serial = Code("SN")
-        NewCard(c, serial, "IT" & serial)
-        Dim b = Manager()
-        Find(b, "Service/EquipmentCardListForm.aspx", serial)
-        b.Click("btnAddService")
-        b.Click("btnPost", Fields("txtSubject", "Jammed " & serial, "cboProblemType", "1"))
+        Dim b = PostCallFromNewCard(serial, "Jammed " & serial)
         Assert.Contains("Record Successfully Saved!", Alert(b))
         Dim row = Db.Table("select * from servicecall where callID=@p0", b.Text("txtCallID")).Rows(0)
         Assert.Equal(serial, row("internalSN"))
@@ -259,17 +264,12 @@ Public Class ServiceTests
 
     <Fact>
     Public Sub NewServiceCallOpensAsItselfWhenTheUsersNewestByDateIsAnotherCall()
-        Dim c = NewCustomer()
         Dim serial = Code("SN")
-        NewCard(c, serial, "IT" & serial)
         ' a tie within a second can make another call of the same user the newest by dtAdded
-        Dim other = NewCall(c, "Later " & serial)
+        Dim other = NewCall(NewCustomer(), "Later " & serial)
         Db.Execute("update servicecall set dtAdded = now() + interval 1 day where callID=@p0", other)
         Try
-            Dim b = Manager()
-            Find(b, "Service/EquipmentCardListForm.aspx", serial)
-            b.Click("btnAddService")
-            b.Click("btnPost", Fields("txtSubject", "Fresh " & serial, "cboProblemType", "1"))
+            Dim b = PostCallFromNewCard(serial, "Fresh " & serial)
             Assert.Equal("Fresh " & serial, Db.Scalar("select subject from servicecall where callID=@p0", b.Text("txtCallID")))
         Finally
             Db.Execute("delete from servicecall where callID=@p0", other)
