@@ -619,7 +619,7 @@ Public Class EquipmentCardForm
             RunCommand(cmd)
 
             If Session("insID") = "" Then
-                Session("insID") = cmd.LastInsertedId
+                Session("insID") = CStr(cmd.LastInsertedId)
             End If
 
 

@@ -21,7 +21,7 @@ Partial Public Class ServiceContractForm
 
 
         ' Runs at Init, before Page_Load, so the login redirect happens before any data is read.
-        InitiatePageDisplay("Equipment Card")
+        InitiatePageDisplay("Service Contract")
 
     End Sub
 
@@ -275,6 +275,8 @@ Partial Public Class ServiceContractForm
             txtBpCode.Text = mRow("CstmrCode")
             txtBPName.Text = mRow("CstmrName")
             txtDescription.Text = mRow("Descriptio")
+            txtContractTemplateRemarks.Text = mRow("Remarks1")
+            txtRemarks.Text = mRow("Remarks2")
             cboVisit.SelectedValue = mRow("pmsVisit")
             txtVisit.Text = mRow("pmxNoofVisit")
             txtContractNo.Text = mRow("ContractID")

@@ -70,6 +70,16 @@ Public Class ServiceTests
         Return b
     End Function
 
+    ''' <summary>The service contract list's New, with customer <paramref name="customer"/> taken from the search.</summary>
+    Private Shared Function NewContract(customer As String) As Browser
+        Dim b = Manager()
+        b.Get("Service/ServiceContractListForm.aspx")
+        b.Click("btnNewBranch")
+        b.Click("btnSearchCustomer", Fields("txtSearchCustomer", "Customer " & customer))
+        SelectRow(b, "gvCustomerList", customer)
+        Return b
+    End Function
+
     Private Shared Function NewUser(roleID As Integer, Optional department As String = "") As String
         Dim u = Code("u").ToLower()
         Db.Execute("insert into users (usercd, usernm, brcode, departmentCode, roleID, inactive, admin, pswrd) " &
@@ -131,6 +141,10 @@ Public Class ServiceTests
         Assert.Equal("Printer " & item, b.Text("txtItemName"))
         b.Click("btnPost", Fields("txtSerialNo", serial, "txtMfrSerialNo", "MF" & serial, "txtFirstPM", "01/15/2027", "txtSecondPM", "07/15/2027"))
         Assert.Contains("Record Successfully Saved!", Alert(b))
+        ' opened again in the same session, the page shows the card it has just saved
+        b.Get("Service/EquipmentCardForm.aspx")
+        Assert.Equal(200, CInt(b.Status))
+        Assert.Equal(serial, b.Text("txtSerialNo"))
         Dim row = Db.Table("select * from equipmentcard where internalSN=@p0", serial).Rows(0)
         Assert.Equal(c, row("customerCode"))
         Assert.Equal(item, row("itemCode"))
@@ -347,11 +361,7 @@ Public Class ServiceTests
         NewCard(c, s2, "IT" & s2)
         Dim template = Code("TPL")
         Db.Execute("insert into contracttemplate (TmpltName, Description, isActive) values (@p0, 'Cover', 1)", template)
-        Dim b = Manager()
-        b.Get("Service/ServiceContractListForm.aspx")
-        b.Click("btnNewBranch")
-        b.Click("btnSearchCustomer", Fields("txtSearchCustomer", "Customer " & c))
-        SelectRow(b, "gvCustomerList", c)
+        Dim b = NewContract(c)
         b.Click("btnPost", Fields("txtStartDate", "01/01/2027", "txtEndDate", "12/31/2027", "txtDescription", "Contract " & c,
                                   "cboTemplate", template, "chkMonday", "on", "txtMondayStart", "08:00", "txtMondayEnd", "17:00"))
         Assert.Contains("Record Successfully Saved!", Alert(b))
@@ -382,6 +392,19 @@ Public Class ServiceTests
         b.Click("btnSearch", Fields("txtSearch", c))
         Assert.Contains("Contract " & c, b.Html)
         Assert.Contains(">Approved<", b.Html)
+    End Sub
+
+    <Fact>
+    Public Sub ServiceContractOpenedAgainShowsItsRemarksAndKeepsThemThroughEditAndPost()
+        Dim c = NewCustomer()
+        Dim b = NewContract(c)
+        b.Click("btnPost", Fields("txtStartDate", "01/01/2027", "txtEndDate", "12/31/2027", "txtDescription", "Contract " & c, "txtRemarks", "Remark " & c))
+        Find(b, "Service/ServiceContractListForm.aspx", c)
+        Assert.Equal("Remark " & c, b.Text("txtRemarks"))
+        b.Click("btnEdit")
+        b.Click("btnPost")
+        Assert.Contains("Record Successfully Saved!", Alert(b))
+        Assert.Equal("Remark " & c, Db.Scalar("select Remarks2 from octr where CstmrCode=@p0", c))
     End Sub
 
     <Fact>
