@@ -103,9 +103,9 @@ Partial Class APCreditMemoForm
                         " '', " & _
                         " '" & QuoteText(Session("brcode")) & "', " & _
                         " '" & QuoteText(Session("usercd")) & "', " & _
-                        " '" & Replace(Trim(row.Item("itemcd")), "'", "''") & "', " & _
-                        " '" & Replace(Trim(row.Item("itemcd")), "'", "''") & "', " & _
-                        " '" & Replace(Trim(row.Item("itemnm")), "'", "''") & "', " & _
+                        " '" & QuoteText(Trim(row.Item("itemcd"))) & "', " & _
+                        " '" & QuoteText(Trim(row.Item("itemcd"))) & "', " & _
+                        " '" & QuoteText(Trim(row.Item("itemnm"))) & "', " & _
                         " '" & CDbl(row.Item("unitprice")) & "', " & _
                         " '" & QuoteText(row.Item("currencyCode")) & "', " & _
                          " '" & CDbl(row.Item("exchangeRate")) & "', " & _
