@@ -33,7 +33,7 @@ Partial Public Class APCreditMemoForm
         mTransNo = gvCopyFromReturn.SelectedRow.Cells(0).Text
 
         ' Only lines with openqty above zero are copied. Currency and rate are fixed to PHP and 1.
-        ' Each line total is openqty times qty, so openqty 3 and qty 5 give 15.
+        ' Each line total is openqty times unitprice, so openqty 3 and unitprice 5 give 15.
         mySQL = "select p.itemcd, " & _
                 "       p.itemcd, " & _
                 "       p.itemnm, " & _
@@ -52,9 +52,9 @@ Partial Public Class APCreditMemoForm
                 "       p.ItemsPerUnit, " & _
                 "       '' as taxCode, " & _
                 "       '0' as taxAmount, " & _
-                "       (p.openqty * p.qty) as lineTotalLocal, " & _
+                "       (p.openqty * p.unitprice) as lineTotalLocal, " & _
                 "       'PHP' as lineCurrency, " & _
-                "       (p.openqty * p.qty) as lineTotalForeign, " & _
+                "       (p.openqty * p.unitprice) as lineTotalForeign, " & _
                 "       ifnull(i.isSalesBom,0) as isSalesBom, " & _
                 "       ifnull(p.bomID,0) as bomID, " & _
                 "       ifnull(p.bomClass,'') as bomClass, " & _
