@@ -87,17 +87,19 @@ Partial Public Class APCreditMemoForm
                 Dim lblDiscount As Label = TryCast(gvRow.Cells(0).FindControl("lblDiscount"), Label)
                 Dim txtDiscountAmount As TextBox = TryCast(gvRow.Cells(0).FindControl("txtDiscountAmount"), TextBox)
                 Dim lblDiscountAmount As Label = TryCast(gvRow.Cells(0).FindControl("lblDiscountAmount"), Label)
+                If IsNumeric(txtDiscount.Text) AndAlso IsNumeric(txtDiscountAmount.Text) AndAlso IsNumeric(txtUnitPrice.Text) Then
                 If CDbl(txtDiscount.Text) > 0 Then
                     If CDbl(txtDiscountAmount.Text) = 0 Then
                         txtDiscountAmount.Text = CDbl(txtUnitPrice.Text) * (CDbl(txtDiscount.Text) / 100)
-                    Else
+                    ElseIf CDbl(txtUnitPrice.Text) <> 0 Then
                         txtDiscount.Text =
                             CDbl(txtDiscountAmount.Text) / CDbl(txtUnitPrice.Text) * 100
                     End If
                 Else
-                    If CDbl(txtDiscountAmount.Text) > 0 Then
+                    If CDbl(txtDiscountAmount.Text) > 0 AndAlso CDbl(txtUnitPrice.Text) <> 0 Then
                         txtDiscount.Text = CDbl(txtDiscountAmount.Text) / CDbl(txtUnitPrice.Text) * 100
                     End If
+                End If
                 End If
 
                 Dim lblItemGroup As Label = TryCast(gvRow.Cells(15).FindControl("lblItemGroup"), Label)
@@ -137,9 +139,9 @@ Partial Public Class APCreditMemoForm
                             Case "N"
                                 Dim txtUField As TextBox = TryCast(gvRow.Cells(0).FindControl("txtU_" & C("aliasID")), TextBox)
                                 If Trim(strUField) = "" Then
-                                    strUField = "U_" & C("aliasID") & " = '" & Trim(Replace(txtUField.Text, "'", "''")) & "',"
+                                    strUField = "U_" & C("aliasID") & " = '" & Trim(Replace(Replace(txtUField.Text, "\", "\\"), "'", "''")) & "',"
                                 Else
-                                    strUField = strUField & "U_" & C("aliasID") & " = '" & Trim(Replace(txtUField.Text, "'", "''")) & "',"
+                                    strUField = strUField & "U_" & C("aliasID") & " = '" & Trim(Replace(Replace(txtUField.Text, "\", "\\"), "'", "''")) & "',"
                                 End If
 
                             Case "V"
@@ -165,6 +167,7 @@ Partial Public Class APCreditMemoForm
                                     ShowPopupMessage("Please enter a valid numeric value for " &
                                                      Replace(C("descr"), "'", "") &
                                                      "", "Invalid entry")
+                                    Exit Sub
                                 End If
 
                             Case "V"
@@ -179,6 +182,7 @@ Partial Public Class APCreditMemoForm
                                     ShowPopupMessage("Please enter a valid numeric value for " &
                                                      Replace(C("descr"), "'", "") &
                                                      "", "Invalid entry")
+                                    Exit Sub
                                 End If
 
                         End Select
@@ -340,6 +344,12 @@ Partial Public Class APCreditMemoForm
                                 End If
 
                                 invUom = lblInventoryUoM.Text
+                                If Not IsNumeric(txtItemsPerUnit.Text) Then
+                                    ShowPopupMessage("You have entered an invalid Items per Unit for item code " &
+                                                     Replace(lineCode, "'", ""),
+                                                     "Invalid Items per Unit")
+                                    Exit Sub
+                                End If
                                 ItemQty = txtItemsPerUnit.Text
                             End If
 
@@ -369,9 +379,15 @@ Partial Public Class APCreditMemoForm
 
                                 For Each rw In withHoldingTaxData.Rows
                                     If Trim(rw("BaseType")) = "N" Then
-                                        lineWtaxAmount =
-                                            (CDbl(txtUnitPrice.Text) * CDbl(txtItemQty.Text) - ItemDiscount) *
-                                            (CDbl(rw("rate")) / 100)
+                                        If UCase(cboVATInc.SelectedValue) = "Y" Then
+                                            lineWtaxAmount =
+                                                (CDbl(txtUnitPrice.Text) * CDbl(txtItemQty.Text) - ItemDiscount -
+                                                 taxAmount) * (CDbl(rw("rate")) / 100)
+                                        Else
+                                            lineWtaxAmount =
+                                                (CDbl(txtUnitPrice.Text) * CDbl(txtItemQty.Text) - ItemDiscount) *
+                                                (CDbl(rw("rate")) / 100)
+                                        End If
                                     Else
                                         If UCase(cboVATInc.SelectedValue) = "Y" Then
                                             lineWtaxAmount =
@@ -406,13 +422,13 @@ Partial Public Class APCreditMemoForm
                             foreignTotal = localTotal * CDbl(txtExchangeRate.Text)
 
                             Dim txtQuery = "Update apcreditmemol set " &
-                                   "  itemnm = '" & Replace(Trim(txtDescription.Text), "'", "''") & "', " &
+                                   "  itemnm = '" & Replace(Replace(Trim(txtDescription.Text), "\", "\\"), "'", "''") & "', " &
                                    "   unitprice = '" & CDbl(txtUnitPrice.Text) & "', " &
                                    "   currencyCode  = '" & localCurr & "', " &
                                    "   exchangeRate = '" & CDbl(txtExchangeRate.Text) & "', " &
                                    "   qty = '" & CDbl(txtItemQty.Text) & "', " &
                                    "   wrhse = '" & Replace(cboGvWarehouse.SelectedValue, "'", "''") & "', " &
-                                   "    UoMCode = '" & Replace(UoMCode, "'", "''") & "', " &
+                                   "    UoMCode = '" & Replace(Replace(UoMCode, "\", "\\"), "'", "''") & "', " &
                                    "   discount = '" & CDbl(txtDiscount.Text) & "', " &
                                    "   inventoryUOM = '" & Replace(invUom, "'", "''") & "', " &
                                    "   ItemsPerUnit = '" & ItemQty & "', " &
@@ -424,11 +440,11 @@ Partial Public Class APCreditMemoForm
                                    "   Wtax = '" & Replace(cboGvWtax.SelectedValue, "'", "''") & "', " & strUField & "   WtaxAmount = '" _
                                    & lineWtaxAmount & "', " &
                                    "   vatinc = '" & Replace(cboVATInc.SelectedValue, "'", "''") & "', " &
-                                   "   ocrCode = '" & Trim(Replace(txtOcrCode.Text, "'", "''")) & "', " &
-                                   "  ocrCode2 = '" & Trim(Replace(txtOcrCode2.Text, "'", "''")) & "', " &
-                                   "  ocrCode3 = '" & Trim(Replace(txtOcrCode3.Text, "'", "''")) & "', " &
-                                   "  ocrCode4 = '" & Trim(Replace(txtOcrCode4.Text, "'", "''")) & "', " &
-                                   "  ocrCode5 = '" & Trim(Replace(txtOcrCode5.Text, "'", "''")) & "' " &
+                                   "   ocrCode = '" & Trim(Replace(Replace(txtOcrCode.Text, "\", "\\"), "'", "''")) & "', " &
+                                   "  ocrCode2 = '" & Trim(Replace(Replace(txtOcrCode2.Text, "\", "\\"), "'", "''")) & "', " &
+                                   "  ocrCode3 = '" & Trim(Replace(Replace(txtOcrCode3.Text, "\", "\\"), "'", "''")) & "', " &
+                                   "  ocrCode4 = '" & Trim(Replace(Replace(txtOcrCode4.Text, "\", "\\"), "'", "''")) & "', " &
+                                   "  ocrCode5 = '" & Trim(Replace(Replace(txtOcrCode5.Text, "\", "\\"), "'", "''")) & "' " &
                                    "where ID = '" & Replace(intLineID, "'", "''") & "' "
 
                             DBSetting.RunSQL(txtQuery, Session("dbName"))
@@ -635,13 +651,13 @@ Partial Public Class APCreditMemoForm
                             foreignTotal = localTotal * CDbl(txtExchangeRate.Text)
 
                             Dim txtQuery = "Update apcreditmemol set " & _
-                                           "  itemnm = '" & Replace(Trim(txtDescription.Text), "'", "''") & "', " & _
+                                           "  itemnm = '" & Replace(Replace(Trim(txtDescription.Text), "\", "\\"), "'", "''") & "', " & _
                                            "   unitprice = '" & CDbl(txtUnitPrice.Text) & "', " & _
                                            "   currencyCode  = '" & localCurr & "', " & _
                                            "   exchangeRate = '" & CDbl(txtExchangeRate.Text) & "', " & _
                                            "   qty = '" & CDbl(txtItemQty.Text) & "', " & _
                                            "   wrhse = '" & Replace(cboGvWarehouse.SelectedValue, "'", "''") & "', " & _
-                                           "    UoMCode = '" & Replace(UoMCode, "'", "''") & "', " & _
+                                           "    UoMCode = '" & Replace(Replace(UoMCode, "\", "\\"), "'", "''") & "', " & _
                                            "   discount = '" & CDbl(txtDiscount.Text) & "', " & _
                                            "   inventoryUOM = '" & Replace(invUom, "'", "''") & "', " & _
                                            "   ItemsPerUnit = '" & ItemQty & "', " & _
@@ -653,11 +669,11 @@ Partial Public Class APCreditMemoForm
                                            "   Wtax = '" & Replace(cboGvWtax.SelectedValue, "'", "''") & "', " & _
                                            "   WtaxAmount = '" & lineWtaxAmount & "', " & _
                                            "   vatinc = '" & Replace(cboVATInc.SelectedValue, "'", "''") & "', " & _
-                                           "   ocrCode = '" & Trim(Replace(txtOcrCode.Text, "'", "''")) & "', " & _
-                                           "  ocrCode2 = '" & Trim(Replace(txtOcrCode2.Text, "'", "''")) & "', " & _
-                                           "  ocrCode3 = '" & Trim(Replace(txtOcrCode3.Text, "'", "''")) & "', " & _
-                                           "  ocrCode4 = '" & Trim(Replace(txtOcrCode4.Text, "'", "''")) & "', " & _
-                                           "  ocrCode5 = '" & Trim(Replace(txtOcrCode5.Text, "'", "''")) & "' " & _
+                                           "   ocrCode = '" & Trim(Replace(Replace(txtOcrCode.Text, "\", "\\"), "'", "''")) & "', " & _
+                                           "  ocrCode2 = '" & Trim(Replace(Replace(txtOcrCode2.Text, "\", "\\"), "'", "''")) & "', " & _
+                                           "  ocrCode3 = '" & Trim(Replace(Replace(txtOcrCode3.Text, "\", "\\"), "'", "''")) & "', " & _
+                                           "  ocrCode4 = '" & Trim(Replace(Replace(txtOcrCode4.Text, "\", "\\"), "'", "''")) & "', " & _
+                                           "  ocrCode5 = '" & Trim(Replace(Replace(txtOcrCode5.Text, "\", "\\"), "'", "''")) & "' " & _
                                            "where ID = '" & Replace(intLineID, "'", "''") & "' "
 
                             DBSetting.RunSQL(txtQuery, Session("dbName"))
