@@ -49,7 +49,7 @@ Partial Public Class APCreditMemoForm
                     "         ifnull(t.rate,'0') as rate" & _
                     " From Vendor c Left Join TaxGroup T on c.ECVatGroup = T.code" & _
                     "               Left Join pricelist P on c.listnum=P.listnum" & _
-                    " where c.code = '" & Replace(Trim(txtVendorCode.Text), "'", "''") & "' "
+                    " where c.code = '" & SqlText(Trim(txtVendorCode.Text)) & "' "
 
         dt = oCommon.GetSQLQuery(strSQL, Session("dbName"))
         For Each r As Object In dt.Rows
@@ -83,8 +83,8 @@ Partial Public Class APCreditMemoForm
                       "       ifnull(i.itmsgrpcod,'') as itmsgrpcod, " & _
                       "       ifnull(i.isSalesBom,0) as isSalesBom, " & _
                       "       ifnull(i.bomID,0) as bomID FROM ITEM i" & _
-                      " LEFT JOIN prclst p on i.itmcode=p.itemcode and p.listname='" & priceList & "' and p.brcode='" & Session("brcode") & "' " & _
-                      "Where i.itmcode = '" & Replace(mItemcode, "'", "''") & "'"
+                      " LEFT JOIN prclst p on i.itmcode=p.itemcode and p.listname='" & SqlText(priceList) & "' and p.brcode='" & Session("brcode") & "' " & _
+                      "Where i.itmcode = '" & SqlText(mItemcode) & "'"
 
             dtItems = oCommon.GetSQLQuery(strSQL, Session("dbName"))
             For Each r As Object In dtItems.Rows
@@ -204,8 +204,8 @@ Partial Public Class APCreditMemoForm
                 For Each r As Object In ocrRow.Rows
                     ocrCd = r("queryString")
                 Next
-                ocrCd = Replace(ocrCd, "@vendorCode", Trim(Replace(txtVendorCode.Text, "'", "''")))
-                ocrCd = Replace(ocrCd, "@itemCode", Trim(Replace(mItemcode, "'", "''")))
+                ocrCd = Replace(ocrCd, "@vendorCode", Trim(SqlText(txtVendorCode.Text)))
+                ocrCd = Replace(ocrCd, "@itemCode", Trim(SqlText(mItemcode)))
                 ocrCd = Replace(ocrCd, "@usercd", Trim(Replace(Session("usercd"), "'", "''")))
             Else
                 ocrCd = "''"
@@ -219,8 +219,8 @@ Partial Public Class APCreditMemoForm
                 For Each r As Object In ocrRow.Rows
                     ocrCd2 = r("queryString")
                 Next
-                ocrCd2 = Replace(ocrCd2, "@vendorCode", Trim(Replace(txtVendorCode.Text, "'", "''")))
-                ocrCd2 = Replace(ocrCd2, "@itemCode", Trim(Replace(mItemcode, "'", "''")))
+                ocrCd2 = Replace(ocrCd2, "@vendorCode", Trim(SqlText(txtVendorCode.Text)))
+                ocrCd2 = Replace(ocrCd2, "@itemCode", Trim(SqlText(mItemcode)))
                 ocrCd2 = Replace(ocrCd2, "@usercd", Trim(Replace(Session("usercd"), "'", "''")))
             Else
                 ocrCd2 = "''"
@@ -234,8 +234,8 @@ Partial Public Class APCreditMemoForm
                 For Each r As Object In ocrRow.Rows
                     ocrCd3 = r("queryString")
                 Next
-                ocrCd3 = Replace(ocrCd3, "@vendorCode", Trim(Replace(txtVendorCode.Text, "'", "''")))
-                ocrCd3 = Replace(ocrCd3, "@itemCode", Trim(Replace(mItemcode, "'", "''")))
+                ocrCd3 = Replace(ocrCd3, "@vendorCode", Trim(SqlText(txtVendorCode.Text)))
+                ocrCd3 = Replace(ocrCd3, "@itemCode", Trim(SqlText(mItemcode)))
                 ocrCd3 = Replace(ocrCd3, "@usercd", Trim(Replace(Session("usercd"), "'", "''")))
             Else
                 ocrCd3 = "''"
@@ -249,8 +249,8 @@ Partial Public Class APCreditMemoForm
                 For Each r As Object In ocrRow.Rows
                     ocrCd4 = r("queryString")
                 Next
-                ocrCd4 = Replace(ocrCd4, "@vendorCode", Trim(Replace(txtVendorCode.Text, "'", "''")))
-                ocrCd4 = Replace(ocrCd4, "@itemCode", Trim(Replace(mItemcode, "'", "''")))
+                ocrCd4 = Replace(ocrCd4, "@vendorCode", Trim(SqlText(txtVendorCode.Text)))
+                ocrCd4 = Replace(ocrCd4, "@itemCode", Trim(SqlText(mItemcode)))
                 ocrCd4 = Replace(ocrCd4, "@usercd", Trim(Replace(Session("usercd"), "'", "''")))
             Else
                 ocrCd4 = "''"
@@ -264,8 +264,8 @@ Partial Public Class APCreditMemoForm
                 For Each r As Object In ocrRow.Rows
                     ocrCd5 = r("queryString")
                 Next
-                ocrCd5 = Replace(ocrCd5, "@vendorCode", Trim(Replace(txtVendorCode.Text, "'", "''")))
-                ocrCd5 = Replace(ocrCd5, "@itemCode", Trim(Replace(mItemcode, "'", "''")))
+                ocrCd5 = Replace(ocrCd5, "@vendorCode", Trim(SqlText(txtVendorCode.Text)))
+                ocrCd5 = Replace(ocrCd5, "@itemCode", Trim(SqlText(mItemcode)))
                 ocrCd5 = Replace(ocrCd5, "@usercd", Trim(Replace(Session("usercd"), "'", "''")))
             Else
                 ocrCd5 = "''"
@@ -306,9 +306,9 @@ Partial Public Class APCreditMemoForm
                     "  '" & Session("transNo") & "', " & _
                     "  '" & Session("brcode") & "', " & _
                     "  '" & Session("usercd") & "', " & _
-                    "  '" & Replace(Trim(mItemcode), "'", "''") & "', " & _
-                    "  '" & Replace(Trim(mItemcode), "'", "''") & "', " & _
-                    "  '" & Replace(Trim(itmnme), "'", "''") & "', " & _
+                    "  '" & SqlText(Trim(mItemcode)) & "', " & _
+                    "  '" & SqlText(Trim(mItemcode)) & "', " & _
+                    "  '" & SqlText(Trim(itmnme)) & "', " & _
                     "  '" & lineTotal & "', " & _
                     "  '" & currencyCode & "', " & _
                     "  '" & CDbl(txtExchangeRate.Text) & "', " & _
@@ -429,8 +429,8 @@ Partial Public Class APCreditMemoForm
                 For Each r As Object In ocrRow.Rows
                     ocrCd = r("queryString")
                 Next
-                ocrCd = Replace(ocrCd, "@vendorCode", Trim(Replace(txtVendorCode.Text, "'", "''")))
-                ocrCd = Replace(ocrCd, "@itemCode", Trim(Replace(mItemcode, "'", "''")))
+                ocrCd = Replace(ocrCd, "@vendorCode", Trim(SqlText(txtVendorCode.Text)))
+                ocrCd = Replace(ocrCd, "@itemCode", Trim(SqlText(mItemcode)))
                 ocrCd = Replace(ocrCd, "@usercd", Trim(Replace(Session("usercd"), "'", "''")))
             Else
                 ocrCd = "''"
@@ -444,8 +444,8 @@ Partial Public Class APCreditMemoForm
                 For Each r As Object In ocrRow.Rows
                     ocrCd2 = r("queryString")
                 Next
-                ocrCd2 = Replace(ocrCd2, "@vendorCode", Trim(Replace(txtVendorCode.Text, "'", "''")))
-                ocrCd2 = Replace(ocrCd2, "@itemCode", Trim(Replace(mItemcode, "'", "''")))
+                ocrCd2 = Replace(ocrCd2, "@vendorCode", Trim(SqlText(txtVendorCode.Text)))
+                ocrCd2 = Replace(ocrCd2, "@itemCode", Trim(SqlText(mItemcode)))
                 ocrCd2 = Replace(ocrCd2, "@usercd", Trim(Replace(Session("usercd"), "'", "''")))
             Else
                 ocrCd2 = "''"
@@ -459,8 +459,8 @@ Partial Public Class APCreditMemoForm
                 For Each r As Object In ocrRow.Rows
                     ocrCd3 = r("queryString")
                 Next
-                ocrCd3 = Replace(ocrCd3, "@vendorCode", Trim(Replace(txtVendorCode.Text, "'", "''")))
-                ocrCd3 = Replace(ocrCd3, "@itemCode", Trim(Replace(mItemcode, "'", "''")))
+                ocrCd3 = Replace(ocrCd3, "@vendorCode", Trim(SqlText(txtVendorCode.Text)))
+                ocrCd3 = Replace(ocrCd3, "@itemCode", Trim(SqlText(mItemcode)))
                 ocrCd3 = Replace(ocrCd3, "@usercd", Trim(Replace(Session("usercd"), "'", "''")))
             Else
                 ocrCd3 = "''"
@@ -474,8 +474,8 @@ Partial Public Class APCreditMemoForm
                 For Each r As Object In ocrRow.Rows
                     ocrCd4 = r("queryString")
                 Next
-                ocrCd4 = Replace(ocrCd4, "@vendorCode", Trim(Replace(txtVendorCode.Text, "'", "''")))
-                ocrCd4 = Replace(ocrCd4, "@itemCode", Trim(Replace(mItemcode, "'", "''")))
+                ocrCd4 = Replace(ocrCd4, "@vendorCode", Trim(SqlText(txtVendorCode.Text)))
+                ocrCd4 = Replace(ocrCd4, "@itemCode", Trim(SqlText(mItemcode)))
                 ocrCd4 = Replace(ocrCd4, "@usercd", Trim(Replace(Session("usercd"), "'", "''")))
             Else
                 ocrCd4 = "''"
@@ -489,8 +489,8 @@ Partial Public Class APCreditMemoForm
                 For Each r As Object In ocrRow.Rows
                     ocrCd5 = r("queryString")
                 Next
-                ocrCd5 = Replace(ocrCd5, "@vendorCode", Trim(Replace(txtVendorCode.Text, "'", "''")))
-                ocrCd5 = Replace(ocrCd5, "@itemCode", Trim(Replace(mItemcode, "'", "''")))
+                ocrCd5 = Replace(ocrCd5, "@vendorCode", Trim(SqlText(txtVendorCode.Text)))
+                ocrCd5 = Replace(ocrCd5, "@itemCode", Trim(SqlText(mItemcode)))
                 ocrCd5 = Replace(ocrCd5, "@usercd", Trim(Replace(Session("usercd"), "'", "''")))
             Else
                 ocrCd5 = "''"
@@ -535,9 +535,9 @@ Partial Public Class APCreditMemoForm
                     "       '" & Session("transNo") & "', " & _
                     "       '" & Session("brcode") & "', " & _
                     "       '" & Session("usercd") & "', " & _
-                    "       '" & Replace(Trim(mItemcode), "'", "''") & "', " & _
-                    "       '" & Replace(Trim(mItemcode), "'", "''") & "', " & _
-                    "       '" & Replace(Trim(itmnme), "'", "''") & "', " & _
+                    "       '" & SqlText(Trim(mItemcode)) & "', " & _
+                    "       '" & SqlText(Trim(mItemcode)) & "', " & _
+                    "       '" & SqlText(Trim(itmnme)) & "', " & _
                     "       '" & lineTotal & "', " & _
                     "       '" & currencyCode & "', " & _
                     "       '" & CDbl(txtExchangeRate.Text) & "', " & _
