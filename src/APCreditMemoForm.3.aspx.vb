@@ -192,7 +192,10 @@ Partial Public Class APCreditMemoForm
                 cboGvTaxCode.DataBind()
                 Dim tempItemCode As String = CType(e.Row.FindControl("lblTaxCode"), Label).Text
                 ' FindByValue returns Nothing when the saved tax code is not an active item tax
-                ' group, so the row's code must be blank or in that list.
+                ' group, so such a code is added to the list to keep the row's saved value.
+                If IsNothing(cboGvTaxCode.Items.FindByValue(tempItemCode)) Then
+                    cboGvTaxCode.Items.Add(New ListItem(tempItemCode, tempItemCode))
+                End If
                 cboGvTaxCode.Items.FindByValue(tempItemCode).Selected = True
 
                 cboGvWtax.Items.Clear()
@@ -259,8 +262,11 @@ Partial Public Class APCreditMemoForm
 
                 Dim warehouseCode As String = UCase(CType(e.Row.FindControl("lblWrhse"), Label).Text)
                 ' Both sides are upper-cased, so case differences between the saved warehouse and
-                ' the list do not matter. The saved code must still be an active, non-variance
-                ' warehouse.
+                ' the list do not matter. A saved code that is no longer an active, non-variance
+                ' warehouse is added to the list to keep the row's saved value.
+                If IsNothing(cboGvWarehouse.Items.FindByValue(warehouseCode)) Then
+                    cboGvWarehouse.Items.Add(New ListItem(warehouseCode, warehouseCode))
+                End If
                 cboGvWarehouse.Items.FindByValue(warehouseCode).Selected = True
 
 
