@@ -207,7 +207,7 @@ Partial Public Class APCreditMemoForm
                                "       p.itemcd," & _
                                "       p.itemnm," & _
                                "       p.qty," & _
-                               "       p.qty as openQty," & _
+                               "       p.openQty," & _
                                "       ifnull(p.UoMCode,'') as UoMCode," & _
                                "       ifnull(i.UgpEntry,'-1') as UgpEntry," & _
                                "       ifNull(i.itmsgrpcod,0) as itmsgrpcod," & _
