@@ -111,6 +111,11 @@ Partial Public Class APCreditMemoForm
                                             End If
                                         Else
                                             ShowPopupMessage("Please enter a valid numeric value for " & Replace(drCUDF("descr"), "'", ""), "Invalid entry")
+                                            trans.Rollback()
+                                            da.Dispose()
+                                            cmd.Dispose()
+                                            conn.Close()
+                                            Exit Sub
                                         End If
                                     Case "V"
                                         Dim ctrlDropDownListN As DropDownList = pnlUDF.FindControl("cboU_" & drCUDF("aliasID"))
@@ -122,6 +127,11 @@ Partial Public Class APCreditMemoForm
                                             End If
                                         Else
                                             ShowPopupMessage("Please enter a valid numeric value for " & Replace(drCUDF("descr"), "'", ""), "Invalid entry")
+                                            trans.Rollback()
+                                            da.Dispose()
+                                            cmd.Dispose()
+                                            conn.Close()
+                                            Exit Sub
                                         End If
                                     Case Else
 
@@ -216,6 +226,11 @@ Partial Public Class APCreditMemoForm
                                             End If
                                         Else
                                             ShowPopupMessage("Please enter a valid numeric value for " & Replace(drCUDF("descr"), "'", ""), "Invalid entry")
+                                            trans.Rollback()
+                                            da.Dispose()
+                                            cmd.Dispose()
+                                            conn.Close()
+                                            Exit Sub
                                         End If
                                     Case "V"
                                         Dim ctrlDropDownListN As DropDownList = pnlUDF.FindControl("cboU_" & drCUDF("aliasID"))
@@ -227,6 +242,11 @@ Partial Public Class APCreditMemoForm
                                             End If
                                         Else
                                             ShowPopupMessage("Please enter a valid numeric value for " & Replace(drCUDF("descr"), "'", ""), "Invalid entry")
+                                            trans.Rollback()
+                                            da.Dispose()
+                                            cmd.Dispose()
+                                            conn.Close()
+                                            Exit Sub
                                         End If
                                     Case Else
 
@@ -335,7 +355,7 @@ Partial Public Class APCreditMemoForm
                                 Case "Posting Date"
                                     xDate = CDate(txtTransDate.Text)
                                 Case "System Date"
-                                    xDate = CDate(txtTransDate.Text)
+                                    xDate = Date.Today
                                 Case Else
                                     xDate = CDate(txtDocumentDate.Text)
                             End Select
@@ -411,7 +431,7 @@ Partial Public Class APCreditMemoForm
                                 Case "Posting Date"
                                     xDate = CDate(txtTransDate.Text)
                                 Case "System Date"
-                                    xDate = CDate(txtTransDate.Text)
+                                    xDate = Date.Today
                                 Case Else
                                     xDate = CDate(txtDocumentDate.Text)
                             End Select
@@ -820,7 +840,7 @@ Partial Public Class APCreditMemoForm
 
                             strSQL = "Update apinvoiceh " & _
                                         "set    `status` = 'Closed', " & _
-                                        "   amountpaid = amountpaid, " & _
+                                        "   amountpaid = (ifnull(amountPaid,0) + " & currentAmountBalance_RS & "), " & _
                                         "   amountBalance = 0 " & _
                                         " where transNo ='" & Replace(Trim(appliedToTransNo), "'", "''") & "' "
                             cmd.CommandText = strSQL
