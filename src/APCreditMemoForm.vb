@@ -143,7 +143,7 @@ Partial Public Class APCreditMemoForm
             ' shows as "1,234.57".
             txtTotalBeforeDiscount.Text = FormatNumber(CDbl(dr2("totalBeforeDiscount")), 2)
             txtDiscount.Text = FormatNumber(CDbl(dr2("discount")), 2)
-            txtFreight.Text = 0
+            txtFreight.Text = FormatNumber(If(IsDBNull(dr2("freight")), 0, CDbl(dr2("freight"))), 2)
             txtTax.Text = dr2("tax")
             txtWtaxAmount.Text = dr2("wtaxamount")
             txtTotalPaymentDue.Text = FormatNumber(CDbl(dr2("totalPaymentDue")), 2)
