@@ -270,6 +270,9 @@ Partial Public Class APDownPaymentInvoiceForm
             End If
         Catch ex As Exception
             ShowPopupMessage("Error:" & Replace(ex.Message, "'", ""), "Not Saved!")
+        Finally
+            trans.Dispose()
+            conn.Close()
         End Try
 
         ScriptManager.RegisterClientScriptBlock(Me.Page, GetType(Page), "Pop", "HideclickUpload();", True)
