@@ -32,6 +32,7 @@ Partial Public Class APDownPaymentInvoiceForm
             ' Repeats until the invoice number on the form is not already in the header table.
             ' Each pass rebuilds the parameters, so @transNo picks up a number written back at the
             ' end of the previous pass.
+            Try
             While needRefresh = True
                 Dim ds As New DataSet
                 cmd.Parameters.Clear()
@@ -365,7 +366,7 @@ Partial Public Class APDownPaymentInvoiceForm
                                 ' A receipt closes once all its lines together have no open
                                 ' quantity; a receipt with no lines counts as 0 and closes too.
                                 ' Receipts already closed are skipped. Otherwise dtClosed and
-                                ' closedByuser are stamped even when the status stays Open.
+                                ' closedByuser are stamped only when the status becomes Closed.
                                 strSQL = "Update grpoh set    " & _
                                         "`status` = (Case ifnull((Select sum(openQty) " & _
                                         "                           From grpol  " & _
@@ -373,9 +374,9 @@ Partial Public Class APDownPaymentInvoiceForm
                                         "                   When 0 then 'Closed' " & _
                                         "                   Else 'Open' " & _
                                         "              End), " & _
-                                        "   dtClosed = now(), " & _
-                                        "   closedByuser = '" & Session("usercd") & "', " & _
-                                        "   closedFromModule = 'apdownpaymentinvoice' " & _
+                                        "   dtClosed = if(`status` = 'Closed', now(), dtClosed), " & _
+                                        "   closedByuser = if(`status` = 'Closed', '" & Session("usercd") & "', closedByuser), " & _
+                                        "   closedFromModule = if(`status` = 'Closed', 'apdownpaymentinvoice', closedFromModule) " & _
                                         " where transNo =@basedTransNo " & _
                                         "   and `status` <> 'Closed' "
 
@@ -428,6 +429,11 @@ Partial Public Class APDownPaymentInvoiceForm
                     End Try
                 End If
             End While
+            Catch ex As Exception
+                Trans.Rollback()
+                Con.Close()
+                Throw
+            End Try
 
         End If
     End Sub
