@@ -72,7 +72,8 @@ Partial Public Class APDownPaymentInvoiceForm
 
     Protected Sub OnSelectedCustomerIndexChanged(sender As Object, e As EventArgs) Handles gvCustomerList.SelectedIndexChanged
         Dim mPaymentTerms As String
-        mPaymentTerms = gvCustomerList.SelectedRow.Cells(2).Text
+        mPaymentTerms = HttpUtility.HtmlDecode(gvCustomerList.SelectedRow.Cells(2).Text)
+        If mPaymentTerms = ChrW(160) Then mPaymentTerms = ""
         ' The vendor's payment terms must be one of the list's values, or setting SelectedValue
         ' throws.
         cboPaymentTerms.SelectedValue = mPaymentTerms
@@ -187,7 +188,7 @@ Partial Public Class APDownPaymentInvoiceForm
         "From purchaseOrderh  where vendorcode = '" & MySqlHelper.EscapeString(txtCustomerCode.Text) & "'  " & _
         "  and `status` = 'Open'  " & _
         "  and transNo like '%" & MySqlHelper.EscapeString(Trim(mTransNo)) & "%' " & _
-        "Order by transDate desc, transNo desc"
+        "Order by purchaseOrderh.transDate desc, transNo desc"
 
         mList = bp.GetSQLQuery(SQL, Session("dbName"))
 
