@@ -140,7 +140,7 @@ Partial Public Class APDownPaymentInvoiceForm
 
             txtCustomerCode.Text = dr("vendorCode")
             txtCustomerName.Text = dr("vendorname")
-            txtCustomerRefNo.Text = dr("vendorRefNo")
+            txtCustomerRefNo.Text = If(IsDBNull(dr("vendorRefNo")), "", CStr(dr("vendorRefNo")))
 
             txtTotalBeforeDiscount.Text = FormatNumber(CDbl(dr("totalBeforeDiscount")), 2)
             txtDiscount.Text = FormatNumber(CDbl(dr("discount")), 2)
@@ -266,7 +266,7 @@ Partial Public Class APDownPaymentInvoiceForm
                    "                  and serialNo = O.serialNo " & _
                    "                  and addedByUser = '" & SqlText(Session("usercd")) & "' " & _
                    "                  and isActive = '1' " & _
-                   "                  and fromModule = 'DEL' " & _
+                   "                  and fromModule = 'APDP' " & _
                    "                  and transNo = '' " & _
                    "             ), 0) as qty " & _
                    "From OSRI O " & _
