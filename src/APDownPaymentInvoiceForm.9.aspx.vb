@@ -36,23 +36,21 @@ Partial Class APDownPaymentInvoiceForm
                         ScriptManager.RegisterClientScriptBlock(Page, GetType(Page), "SerialPopup", "ShowSerialPop();", True)
                         Exit Sub
                     End If
-                    ' CInt rounds fractions to the nearest whole number, with halves going to
-                    ' even. For example, "2.5" becomes 2 and "3.5" becomes 4. The check therefore
-                    ' compares rounded values, while the insert below stores CDbl(selectedqty) as
-                    ' typed.
-                    If CInt(selectedqty) > CInt(textqty) Then
+                    ' The check compares the values as typed, matching the CDbl(selectedqty)
+                    ' stored by the insert below.
+                    If CDbl(selectedqty) > CDbl(textqty) Then
                         lblSerialPopStat.Text = "Invalid Selected Qty! The selected qty for serial/batch no " & itemcode & " is greater than the remaining qty."
                         ScriptManager.RegisterClientScriptBlock(Page, GetType(Page), "SerialPopup", "ShowSerialPop();", True)
                         Exit Sub
                     Else
-                        totalSelected += CInt(Trim(selectedqty))
+                        totalSelected += CDbl(Trim(selectedqty))
                     End If
 
                 End If
             End If
         Next
 
-        ' The total is shown with six decimals even though it is summed from whole numbers.
+        ' The total is shown with six decimals.
         lblTotalSelected.Text = FormatNumber(totalSelected, 6)
 
         ' A zero total is rejected before the quantity comparisons, so nothing is deleted or
@@ -91,10 +89,10 @@ Partial Class APDownPaymentInvoiceForm
                          " Where itemcode = '" & MySqlHelper.EscapeString(txtItemCodePop.Text) & "' " &
                          "   and addedByUser = '" & Session("usercd") & "' " &
                          "   and isActive = '1' " &
-                         "   and fromModule = 'AP' " &
+                         "   and fromModule = 'APDP' " &
                          "   and transNo = '' "
         ' This removes only this user's active draft rows for the popup item (empty transNo,
-        ' fromModule 'AP') before the checked rows are inserted.
+        ' fromModule 'APDP') before the checked rows are inserted.
         clsBase.RunSQL(sqlCommand, Session("dbName"))
 
         For Each row As GridViewRow In gvSerial.Rows
@@ -350,6 +348,10 @@ Partial Class APDownPaymentInvoiceForm
 
                             Dim uprice As String = ""
                             uprice = txtUnitPricerm.Text
+                            If Not IsNumeric(uprice) Then
+                                ShowPopupMessage("You have entered an invalid Unit Price for item code " & Replace(rmitemcode, "'", ""), "Invalid unit price")
+                                Exit Sub
+                            End If
 
                             Dim cdblPricerm As Double = 0
                             cdblPricerm = CDbl(uprice)
