@@ -174,6 +174,7 @@ Partial Public Class APDownPaymentInvoiceListForm
     End Sub
 
     Protected Sub btnSearch_Click(sender As Object, e As EventArgs) Handles btnSearch.Click
+        Session("pagesession") = 0
         PopulateList()
     End Sub
 #End Region
