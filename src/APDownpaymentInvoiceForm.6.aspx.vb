@@ -234,7 +234,7 @@ Partial Public Class APDownPaymentInvoiceForm
               " where transno=''" &
               "        and brcode='" & Session("brcode") & "' " &
               "       and usercd='" & Session("usercd") & "' " &
-              "       and itemcd='" & Replace(Trim(txtItemCode.Text), "'", "''") & "' "
+              "       and itemcd='" & MySqlHelper.EscapeString(Trim(txtItemCode.Text)) & "' "
         ds = bp.GetSQLQuery(Sql, Session("dbName"))
         If ds.Rows.Count = 0 Then
             Sql = "Insert Into apdownpaymentinvoicel ( " &
@@ -255,10 +255,10 @@ Partial Public Class APDownPaymentInvoiceForm
                 " '', " &
                 " '" & Session("brcode") & "', " &
                 " '" & Session("usercd") & "', " &
-                " '" & Replace(Trim(txtItemCode.Text), "'", "''") & "', " &
-                " '" & Replace(Trim(txtItemCode.Text), "'", "''") & "', " &
-                " '" & Replace(Trim(txtDescription.Text), "'", "''") & "', " &
-                " '" & Replace(Trim(txtUoM.Text), "'", "''") & "', " &
+                " '" & MySqlHelper.EscapeString(Trim(txtItemCode.Text)) & "', " &
+                " '" & MySqlHelper.EscapeString(Trim(txtItemCode.Text)) & "', " &
+                " '" & MySqlHelper.EscapeString(Trim(txtDescription.Text)) & "', " &
+                " '" & MySqlHelper.EscapeString(Trim(txtUoM.Text)) & "', " &
                 " '" & CDbl(txtPrice.Text) & "', " &
                 " '" & CDbl(txtQty.Text) & "', " &
                 " '" & CDbl(txtQty.Text) & "', " &
@@ -274,7 +274,7 @@ Partial Public Class APDownPaymentInvoiceForm
                       "   unitprice = '" & CDbl(txtPrice.Text) & "', " &
                       "   qty = '" & CDbl(txtQty.Text) & "' " &
                       " Where transno = ''" &
-                      "        and itemcd = '" & Replace(Trim(txtItemCode.Text), "'", "''") & "'" &
+                      "        and itemcd = '" & MySqlHelper.EscapeString(Trim(txtItemCode.Text)) & "'" &
                       "        and usercd = '" & Session("usercd") & "' "
             Else
                 Sql = "Update apdownpaymentinvoicel" &
@@ -282,7 +282,7 @@ Partial Public Class APDownPaymentInvoiceForm
                      "   unitprice = '" & CDbl(txtPrice.Text) & "', " &
                      "   qty = '" & CDbl(txtQty.Text) & "' " &
                      " Where transno = '" & Trim(Session("transNo")) & "' " &
-                     "       and itemcd = '" & Replace(Trim(txtItemCode.Text), "'", "''") & "' "
+                     "       and itemcd = '" & MySqlHelper.EscapeString(Trim(txtItemCode.Text)) & "' "
             End If
 
 
