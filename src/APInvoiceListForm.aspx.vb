@@ -92,7 +92,7 @@ Public Class APInvoiceListForm
                 "From " & _
                 "apinvoiceh " & _
                 "Where brcode='" & Session("brcode") & "' " & _
-                "Order by transDate DESC, dtadded desc "
+                "Order by apinvoiceh.transDate DESC, dtadded desc "
 
         dt = cReports.GetSQLQuery(mySQL, Session("dbName"))
         gvList.DataSource = dt
