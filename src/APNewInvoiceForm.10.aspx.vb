@@ -103,9 +103,9 @@ Partial Public Class APNewInvoiceForm
                 "       ifnull(VendorRefNo, '') as refno, " &
                 "       date_format(transdate,'%m/%d/%Y') as transdate, " &
                 "       '" & Replace(txtVendorName.Text, "'", "''") & "' as Vendorname " &
-                "From grpoh  where Vendorcode = '" & Replace(txtVendorCode.Text, "'", "''") & "' " &
+                "From grpoh  where Vendorcode = '" & SqlText(txtVendorCode.Text) & "' " &
                 "   and `status` = 'Open' " &
-                "   and transNo like '%" & Replace(Trim(mTransNo), "'", "''") & "%' " &
+                "   and transNo like '%" & SqlText(Trim(mTransNo)) & "%' " &
                 "Order by transDate desc, transNo desc"
 
         iDs = DB.GetSQLQuery(sSQL, Session("dbName"))
@@ -275,7 +275,7 @@ Partial Public Class APNewInvoiceForm
             txtDocumentDate.Text = Format(CDate(r("documentDate")), "MM/dd/yyyy")
             txtVendorCode.Text = r("Vendorcode")
             txtVendorName.Text = r("Vendorname")
-            txtVendorRefNo.Text = r("VendorRefNo")
+            txtVendorRefNo.Text = Convert.ToString(r("VendorRefNo"))
             txtTotalBeforeDiscount.Text = FormatNumber(CDbl(r("totalBeforeDiscount")), 2)
             txtDiscount.Text = FormatNumber(CDbl(r("discount")), 2)
             txtFreight.Text = FormatNumber(CDbl(r("freight")), 2)
