@@ -30,9 +30,9 @@ Partial Public Class APNewInvoiceForm
 
         ''show the check box column only for a new transaction
         If Session("transNo") = "" Then
-            gvSerial.Columns(2).Visible = True
+            gvSerial.Columns(0).Visible = True
         Else
-            gvSerial.Columns(2).Visible = False
+            gvSerial.Columns(0).Visible = False
         End If
 
         'Disable the Add button once the rows equal the requested qty
@@ -194,7 +194,7 @@ Partial Public Class APNewInvoiceForm
                         " Where itemcode = '" & MySqlHelper.EscapeString(txtItemCodePop.Text) & "' " &
                         "   and addedByUser = '" & MySqlHelper.EscapeString(Convert.ToString(Session("usercd"))) & "' " &
                         "   and isActive = '1' " &
-                        "   and fromModule = 'ARI' " &
+                        "   and fromModule = 'AP' " &
                         "   and transNo = '' "
                 RMOD.RunSQL(mySQL, Session("dbName"))
 
@@ -234,7 +234,7 @@ Partial Public Class APNewInvoiceForm
                                     "    addedByUser," &
                                     "    dtAdded" &
                                     "  ) Values ( " &
-                                    "    'ARI'," &
+                                    "    'AP'," &
                                     "    '" & MySqlHelper.EscapeString(Trim(Session("transNo"))) & "'," &
                                     "    '" & MySqlHelper.EscapeString(Trim(txtItemCodePop.Text)) & "'," &
                                     "    '" & MySqlHelper.EscapeString(Trim(serialNo)) & "'," &
