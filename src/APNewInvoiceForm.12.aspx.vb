@@ -128,6 +128,7 @@ Partial Class APNewInvoiceForm
                                     End If
                                 Else
                                     ShowPopupMessage("Please enter a valid numeric value for " & Replace(dr("descr"), "'", ""), "Invalid entry")
+                                    Exit Sub
                                 End If
                             Case "V"    'if Valid values
                                 ddlBox = TryCast(gvr.Cells(0).FindControl("cboU_" & dr("aliasID")), DropDownList)
@@ -292,6 +293,10 @@ Partial Class APNewInvoiceForm
                                     UoMCode_O = str(0)
                                 End If
                                 InvtryUOM_0 = invtoryUOM.Text
+                                If Not IsNumeric(itemsPerUnit_2.Text) Then
+                                    ShowPopupMessage("You have entered an invalid Items per Unit for item code " & Replace(itemCode, "'", ""), "Invalid Items per Unit")
+                                    Exit Sub
+                                End If
                                 Itemsperunit_O = CDbl(itemsPerUnit_2.Text)
                             End If
 
@@ -325,8 +330,13 @@ Partial Class APNewInvoiceForm
                                     docCurrency = Trim(dr("account"))
 
                                     If Trim(dr("BaseType")) = "N" Then
-                                        wtaxamount_O = ((CDbl(unitPrice.Text) * CDbl(itemQty.Text)) - discount_O) * (CDbl(dr("rate")) / 100)
-                                        taxTotal = taxTotal + (CDbl(unitPrice.Text) * CDbl(itemQty.Text) - discount_O)
+                                        If UCase(vatInc.SelectedValue) = "Y" Then
+                                            wtaxamount_O = ((CDbl(unitPrice.Text) * CDbl(itemQty.Text)) - discount_O - taxtotal_O) * (CDbl(dr("rate")) / 100)
+                                            taxTotal = taxTotal + (CDbl(unitPrice.Text) * CDbl(itemQty.Text) - discount_O - taxtotal_O)
+                                        Else
+                                            wtaxamount_O = ((CDbl(unitPrice.Text) * CDbl(itemQty.Text)) - discount_O) * (CDbl(dr("rate")) / 100)
+                                            taxTotal = taxTotal + (CDbl(unitPrice.Text) * CDbl(itemQty.Text) - discount_O)
+                                        End If
                                     Else
                                         If UCase(vatInc.SelectedValue) = "Y" Then
                                             wtaxamount_O = ((CDbl(unitPrice.Text) * CDbl(itemQty.Text)) - discount_O) * (CDbl(dr("rate")) / 100)
@@ -353,6 +363,9 @@ Partial Class APNewInvoiceForm
                                 linetotfc_O = (CDbl(unitPrice.Text) * CDbl(itemQty.Text)) - discount_O
                             Else
                                 linetotfc_O = (CDbl(unitPrice.Text) * CDbl(itemQty.Text)) - discount_O + taxtotal_O
+                            End If
+                            If Not IsNumeric(txtExchangeRate.Text) Then
+                                txtExchangeRate.Text = "1"
                             End If
                             linetotal_O = linetotfc_O * CDbl(txtExchangeRate.Text)
 
@@ -561,6 +574,9 @@ Partial Class APNewInvoiceForm
                             linetotfc_O = (CDbl(unitPrice.Text) * CDbl(itemQty.Text)) - discount_O
                         Else
                             linetotfc_O = (CDbl(unitPrice.Text) * CDbl(itemQty.Text)) - discount_O + taxtotal_O
+                        End If
+                        If Not IsNumeric(txtExchangeRate.Text) Then
+                            txtExchangeRate.Text = "1"
                         End If
                         linetotal_O = linetotfc_O * CDbl(txtExchangeRate.Text)
 
