@@ -339,6 +339,7 @@ Partial Public Class APNewInvoiceForm
                     ' A non-numeric value is replaced with 0 before CDbl, which would throw on
                     ' text such as "abc" or an empty box.
                     If Not IsNumeric(txtQty.Text) Then txtQty.Text = 0
+                    If Not IsNumeric(txtItemsPerUnit.Text) Then txtItemsPerUnit.Text = 0
                     txtItemsPerUnit.Text = String.Format("{0:###,##0.######}", CDbl(txtItemsPerUnit.Text))
                     ' The format shows up to six decimals and drops trailing zeros. For example,
                     ' 1234.5 shows as "1,234.5", 0.1234567 as "0.123457", and 0 as "0".
