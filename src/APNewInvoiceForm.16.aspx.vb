@@ -214,7 +214,7 @@ Partial Public Class APNewInvoiceForm
                         ")"
 
                     bs.RunSQL(strChk, Session("dbName"))
-                    ttlDp = ttlDp + strAmount
+                    ttlDp = ttlDp + CDbl(txtDPPrice.Text)
                 End If
             Else
                 If chkDPRow.Checked = True Then
@@ -236,7 +236,7 @@ Partial Public Class APNewInvoiceForm
                     End If
 
                     bs.RunSQL(strChk, Session("dbName"))
-                    ttlDp = ttlDp + strAmount
+                    ttlDp = ttlDp + CDbl(txtDPPrice.Text)
 
                 Else
                     If Trim(Session("transNo")) <> "" Then
@@ -346,7 +346,7 @@ Partial Public Class APNewInvoiceForm
 
 
         For Each dr As Object In dt.Rows
-            base = dr("baseAmount")
+            base = If(IsNumeric(dr("baseAmount")), CDbl(dr("baseAmount")), 0)
 
             If cboCurrency.SelectedValue = "PHP" Then
                 TotalWTSC += CDbl(dr("WTAmntSC"))
