@@ -28,10 +28,14 @@ Partial Public Class APNewInvoiceForm
                   "       wtName, " & _
                   "       rate From withHoldingtax i where wtcode in (select wtCode from BpTax where bpType = 'S' and code = '" & MySqlHelper.EscapeString(Trim(txtVendorCode.Text)) & "') " & _
                   "   and wtcode not in (select wtcode from apInvoiceWTax where transNo = '" & Session("transno") & "' and addedByUser = '" & Session("usercd") & "') " & _
+                  "   and (wtCode like @search or wtName like @search) " & _
                   "Order by wtName " & _
                   "Limit 20 "
 
-        oDt = basePage.GetSQLQuery(sqlcode, Session("dbName"))
+        Dim cmd As New MySqlCommand(sqlcode, basePage.GetConnection(Session("dbName")))
+        cmd.Parameters.AddWithValue("@search", "%" & Trim(txtSearchWTax.Text) & "%")
+        Dim adp As New MySqlDataAdapter(cmd)
+        adp.Fill(oDt)
 
         gvWTaxList.DataSource = oDt
         gvWTaxList.DataBind()
@@ -169,8 +173,8 @@ Partial Public Class APNewInvoiceForm
 
         Dim oDt As New DataTable
 
-        Dim withHoldingBase As Double = 0
-        Dim withHoldingBaseWTAmnt As Double = 0
+        Dim withHoldingBase As Decimal = 0
+        Dim withHoldingBaseWTAmnt As Decimal = 0
         lblWTMessage.Text = ""
 
         For Each gridRow As GridViewRow In gridWT.Rows
@@ -183,9 +187,9 @@ Partial Public Class APNewInvoiceForm
             If IsNumeric(txtWTax.Text) = False Then : txtWTax.Text = 0 : End If
 
             Dim baseAmount As Label = CType(gridRow.FindControl("lblbaseAmount"), Label)
-            withHoldingBaseWTAmnt = CDbl(baseAmount.Text)
+            withHoldingBaseWTAmnt = CDec(baseAmount.Text)
 
-            withHoldingBase = CDbl(withHoldingBase) + CDbl(txtTaxAmount.Text)
+            withHoldingBase = withHoldingBase + CDec(txtTaxAmount.Text)
         Next
 
         If withHoldingBaseWTAmnt <> withHoldingBase Then
@@ -260,6 +264,9 @@ Partial Public Class APNewInvoiceForm
             If FileUploadAttatchement.HasFile Then
 
                 'Save to Folder in DBFiles and Get Directory....
+                If transNo.Contains("..") Then
+                    Throw New ArgumentException("Invalid transaction number.")
+                End If
                 Dim sFileDir As String = Server.MapPath("~/Uploads/" & dbName & "/APNewInvoice/" & transNo & "/")
                 Dim sFilepath As String = sFileDir
 
@@ -286,6 +293,9 @@ Partial Public Class APNewInvoiceForm
             End If
         Catch ex As Exception
             ShowPopupMessage("Error:" & Replace(ex.Message, "'", ""), "Not Saved!")
+        Finally
+            trans.Dispose()
+            con.Close()
         End Try
         ScriptManager.RegisterClientScriptBlock(Page, GetType(Page), "Pop", "HideclickUpload();", True)
     End Sub
