@@ -50,7 +50,8 @@ Partial Public Class APNewInvoiceForm
                 cboGvTaxCode.DataBind()
                 Dim lblTaxCode As String = CType(e.Row.FindControl("lblTaxCode"), Label).Text
                 ' FindByValue returns Nothing unless the stored code is blank or an active input
-                ' tax group. This line needs that value to be in the list.
+                ' tax group, so a stored code missing from the list is added to it.
+                If cboGvTaxCode.Items.FindByValue(lblTaxCode) Is Nothing Then cboGvTaxCode.Items.Add(New ListItem(lblTaxCode, lblTaxCode))
                 cboGvTaxCode.Items.FindByValue(lblTaxCode).Selected = True
 
                 cboGvWtax.Items.Clear()
@@ -119,6 +120,7 @@ Partial Public Class APNewInvoiceForm
 
                 ' Upper-cased because the warehouse list holds upper-case codes.
                 Dim lblWrhse As String = UCase(CType(e.Row.FindControl("lblWrhse"), Label).Text)
+                If cboGvWarehouse.Items.FindByValue(lblWrhse) Is Nothing Then cboGvWarehouse.Items.Add(New ListItem(lblWrhse, lblWrhse))
                 cboGvWarehouse.SelectedValue = lblWrhse
 
 
@@ -132,6 +134,7 @@ Partial Public Class APNewInvoiceForm
                 cboGvTaxCode.DataValueField = "code"
                 cboGvTaxCode.DataBind()
                 Dim lblTaxCode As String = CType(e.Row.FindControl("lblTaxCode"), Label).Text
+                If cboGvTaxCode.Items.FindByValue(lblTaxCode) Is Nothing Then cboGvTaxCode.Items.Add(New ListItem(lblTaxCode, lblTaxCode))
                 cboGvTaxCode.Items.FindByValue(lblTaxCode).Selected = True
 
                 cboGvWtax.Items.Clear()
