@@ -12,8 +12,8 @@ Partial Class APNewInvoiceForm
     ''' <summary>
     ''' Saves the invoice on the form as a draft: insert for a new invoice, update for an existing
     ''' one, with user-defined fields in either case. On success it locks the form, reloads the
-    ''' record and shows the buttons for a saved draft. On any error it rolls back and leaves the
-    ''' form as it was.
+    ''' record and shows the buttons for a saved draft. On an error before the commit it rolls back
+    ''' and leaves the form as it was.
     ''' </summary>
     Public Sub SaveDraftDocument()
         Dim rptLayout As New BasePage
@@ -37,7 +37,7 @@ Partial Class APNewInvoiceForm
             ' tried. A failed save therefore shows its error once and is not retried with another
             ' number.
             While isLoop = True
-                strAutoNum = "Select * From salesorderh where draftNo = '" & Trim(txtTransNo.Text) & "'"
+                strAutoNum = "Select * From apinvoiceh where draftNo = '" & Trim(txtTransNo.Text) & "'"
                 dtExist = rptLayout.GetSQLQuery(strAutoNum, Session("dbName"))
                 If dtExist.Rows.Count > 0 Then    'Document no already exist
                     isLoop = True
@@ -56,6 +56,7 @@ Partial Class APNewInvoiceForm
                     ' or all are rolled back in the Catch below. Anything added to this save must
                     ' use myCommand, or at least myTrans, to stay inside that unit.
                     Dim myTrans As MySqlTransaction = myConnection.BeginTransaction(IsolationLevel.ReadCommitted)
+                    Dim isCommitted As Boolean = False
                     With myCommand
                         .Connection = myConnection
                         .Transaction = myTrans
@@ -84,6 +85,8 @@ Partial Class APNewInvoiceForm
                             ' "@U_X,@U_Y,". Each list keeps a trailing comma because wtaxamount
                             ' follows it in the statement.
                             For Each drow As DataRow In dtudf.Rows
+                                Dim udfPrevFields As String = UDFFields
+                                Dim udfParamCount As Integer = myCommand.Parameters.Count
                                 If Trim(UDFFields) = "" Then
                                     UDFFields = "U_" & drow("aliasID") & ","
                                 Else
@@ -151,6 +154,7 @@ Partial Class APNewInvoiceForm
                                             End If
                                     End Select
                                 End If
+                                If myCommand.Parameters.Count = udfParamCount Then UDFFields = udfPrevFields
                             Next
 
                             ' A new header has an empty transno, status 'Draft' and amountPaid 0.
@@ -451,6 +455,7 @@ Partial Class APNewInvoiceForm
                         ' state are changed after this point, so a rollback leaves the form
                         ' editable and unsaved.
                         myTrans.Commit()
+                        isCommitted = True
                         myDaAdapter.Dispose()
                         myCommand.Dispose()
                         myConnection.Close()
@@ -512,11 +517,13 @@ Partial Class APNewInvoiceForm
                     Catch ex As Exception
                         ' Rollback undoes the header write and any re-pointed rows together.
                         ' Apostrophes are removed from the error text before it is shown.
-                        myTrans.Rollback()
+                        If Not isCommitted Then
+                            myTrans.Rollback()
+                        End If
                         myDaAdapter.Dispose()
                         myCommand.Dispose()
                         myConnection.Close()
-                        ShowPopupMessage("Error:" & Replace(ex.Message, "'", ""), "Not Saved!")
+                        ShowPopupMessage("Error:" & Replace(ex.Message, "'", ""), If(isCommitted, "Saved!", "Not Saved!"))
                     End Try
                 End If
             End While
@@ -530,6 +537,7 @@ Partial Class APNewInvoiceForm
             myConnection = rptLayout.GetConnection(Session("dbName"))
             myConnection.Open()
             Dim myTrans As MySqlTransaction = myConnection.BeginTransaction(IsolationLevel.ReadCommitted)
+            Dim isCommitted As Boolean = False
             With myCommand
                 .Connection = myConnection
                 .Transaction = myTrans
@@ -669,6 +677,7 @@ Partial Class APNewInvoiceForm
                 myCommand.Parameters.Clear()
 
                 myTrans.Commit()
+                isCommitted = True
                 myDaAdapter.Dispose()
                 myCommand.Dispose()
                 myConnection.Close()
@@ -720,11 +729,13 @@ Partial Class APNewInvoiceForm
                 ' stays in edit mode so the user can correct the form and save again.
                 Session("EditMode") = "False"
             Catch ex As Exception
-                myTrans.Rollback()
+                If Not isCommitted Then
+                    myTrans.Rollback()
+                End If
                 myDaAdapter.Dispose()
                 myCommand.Dispose()
                 myConnection.Close()
-                ShowPopupMessage("Error:" & Replace(ex.Message, "'", ""), "Not Saved!")
+                ShowPopupMessage("Error:" & Replace(ex.Message, "'", ""), If(isCommitted, "Saved!", "Not Saved!"))
             End Try
         End If
     End Sub
