@@ -146,17 +146,17 @@ Partial Public Class APNewInvoiceForm
                 Return False
             End If
         Else
-            Dim TotalLiable = 0.0, TotalBase As Double = 0.0
+            Dim TotalLiable As Decimal = 0D, TotalBase As Decimal = 0D
             For Each objrow In objPOItemOrders.Rows
                 If objrow("baseType") = "N" Then
-                    TotalBase = CDbl(txtWTaxLiableNet.Text)
+                    TotalBase = CDec(txtWTaxLiableNet.Text)
                 ElseIf objrow("baseType") = "G" Then
-                    TotalBase = CDbl(txtWTaxLiableGross.Text)
+                    TotalBase = CDec(txtWTaxLiableGross.Text)
                 End If
                 If cboCurrency.SelectedValue = "PHP" Then
-                    TotalLiable = TotalLiable + objrow("txblamntSC")
+                    TotalLiable = TotalLiable + CDec(objrow("txblamntSC"))
                 Else
-                    TotalLiable = TotalLiable + objrow("txblamntFC")
+                    TotalLiable = TotalLiable + CDec(objrow("txblamntFC"))
                 End If
             Next
             If TotalBase <> TotalLiable Then
@@ -188,7 +188,7 @@ Partial Public Class APNewInvoiceForm
         Dim retValue As Long = 0
         Dim objBP As New BasePage
         sql = "SELECT  ifnull(max(cast(right(DraftNo,6) as unsigned)),0) as MaxTrans " & _
-                    "FROM apinvoiceh where brcode='" & Session("brcode") & "'"
+                    "FROM apinvoiceh"
         objCheck = objBP.GetSQLQuery(sql, Session("dbName"))
         For Each objRow1 In objCheck.Rows
             retValue = objRow1("MaxTrans")
