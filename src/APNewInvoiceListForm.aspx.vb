@@ -111,6 +111,7 @@ Partial Public Class APNewInvoiceListForm
         End Set
     End Property
     Protected Sub OnSorting(sender As Object, e As GridViewSortEventArgs)
+        ViewState("SortExpression") = e.SortExpression
         PopulateList(e.SortExpression)
     End Sub
     Sub PopulateList(Optional ByVal sortExpression As String = Nothing)
@@ -177,6 +178,11 @@ Partial Public Class APNewInvoiceListForm
             ' Dates and amounts come back as formatted text, so sorting on them follows text
             ' order.
             dv.Sort = sortExpression & " " & SortDirection
+            Me.gvList.DataSource = dv
+        ElseIf ViewState("SortExpression") IsNot Nothing Then
+            ' Keeps the last chosen sort without flipping its direction.
+            Dim dv As DataView = dt.AsDataView()
+            dv.Sort = Convert.ToString(ViewState("SortExpression")) & " " & SortDirection
             Me.gvList.DataSource = dv
         Else
             Me.gvList.DataSource = dt
