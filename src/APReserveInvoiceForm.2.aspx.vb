@@ -256,8 +256,9 @@ Partial Public Class APReserveinvoiceForm
                 End Select
             Next
             Dim val1 As String = DirectCast(e.Row.FindControl("lblWrhse"), Label).Text
-            ' The line's stored warehouse must be in the list, because FindByValue returns Nothing
-            ' for a value it does not hold.
+            ' A stored warehouse that is not in the list is added to it, because FindByValue returns
+            ' Nothing for a value it does not hold.
+            If sda0.Items.FindByValue(val1) Is Nothing Then sda0.Items.Add(New System.Web.UI.WebControls.ListItem(val1, val1))
             sda0.Items.FindByValue(val1).Selected = True
 
 
@@ -272,8 +273,9 @@ Partial Public Class APReserveinvoiceForm
             sdaTAxCode1.DataValueField = "code"
             sdaTAxCode1.DataBind()
             Dim valTC As String = DirectCast(e.Row.FindControl("lblTaxCode"), Label).Text
-            ' As with the warehouse, the stored tax code must be in this list for FindByValue to
-            ' return an item.
+            ' As with the warehouse, a stored tax code missing from this list is added so that
+            ' FindByValue returns an item.
+            If sdaTAxCode1.Items.FindByValue(valTC) Is Nothing Then sdaTAxCode1.Items.Add(New System.Web.UI.WebControls.ListItem(valTC, valTC))
             sdaTAxCode1.Items.FindByValue(valTC).Selected = True
 
         End If
