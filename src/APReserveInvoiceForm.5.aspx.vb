@@ -218,10 +218,15 @@ Partial Class APReserveinvoiceForm
         Dim data As New BasePage
 
         Dim tbl As New DataTable
-        sql = "Select * from apinvoicel where transno=''" & _
-           "        and brcode='" & Session("brcode") & "' " & _
-           "       and usercd='" & Session("usercd") & "' " & _
-           "       and itemcd='" & Replace(Trim(txtItemCode.Text), "'", "''") & "' "
+        If Trim(Session("transNo")) = "" Then
+            sql = "Select * from apinvoicel where transno=''" & _
+               "        and brcode='" & Session("brcode") & "' " & _
+               "       and usercd='" & Session("usercd") & "' " & _
+               "       and itemcd='" & Replace(Trim(txtItemCode.Text), "'", "''") & "' "
+        Else
+            sql = "Select * from apinvoicel where transno='" & Trim(Session("transNo")) & "'" & _
+               "       and itemcd='" & Replace(Trim(txtItemCode.Text), "'", "''") & "' "
+        End If
 
         tbl = data.GetSQLQuery(sql, Session("dbName"))
         If tbl.Rows.Count = 0 Then
