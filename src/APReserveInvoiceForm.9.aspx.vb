@@ -205,9 +205,11 @@ Partial Public Class APReserveinvoiceForm
                     If mValidation = "N" Then
                         Dim txtU_ As TextBox = DirectCast(row.FindControl("txtU_" & oRowDetail("aliasID")), TextBox)
                         txtU_.CssClass = "gvText"
+                        txtU_.Enabled = mEnable
                     ElseIf mValidation = "V" Then
                         Dim cboU_ As DropDownList = DirectCast(row.FindControl("cboU_" & oRowDetail("aliasID")), DropDownList)
                         cboU_.CssClass = "gvText"
+                        cboU_.Enabled = mEnable
                     End If
                 Next
             Next
@@ -299,6 +301,8 @@ Partial Public Class APReserveinvoiceForm
             End If
         Catch ex As Exception
             ShowPopupMessage("Error:" + Replace(ex.Message, "'", ""), "Not Saved!")
+        Finally
+            oConn.Close()
         End Try
 
         ScriptManager.RegisterClientScriptBlock(Me.Page, GetType(Page), "Pop", "HideclickUpload();", True)
