@@ -102,10 +102,10 @@ Partial Public Class APReserveinvoiceForm
                         " '" & SqlText(Trim(DRRow("itemcd"))) & "', " &
                         " '" & SqlText(Trim(DRRow("itemcd"))) & "', " &
                         " '" & SqlText(Trim(DRRow("itemnm"))) & "', " &
-                        " '" & CDbl(DRRow("unitprice")) & "', " &
+                        " '" & Convert.ToString(CDbl(DRRow("unitprice")), System.Globalization.CultureInfo.InvariantCulture) & "', " &
                         " '" & SqlText(DRRow("currencyCode")) & "', " &
-                        " '" & CDbl(DRRow("exchangeRate")) & "', " &
-                        " '" & CDbl(DRRow("openqty")) & "', " &
+                        " '" & Convert.ToString(CDbl(DRRow("exchangeRate")), System.Globalization.CultureInfo.InvariantCulture) & "', " &
+                        " '" & Convert.ToString(CDbl(DRRow("openqty")), System.Globalization.CultureInfo.InvariantCulture) & "', " &
                         " '', " &
                         " '" & SqlText(DRRow("wrhse")) & "', " &
                         " '" & SqlText(DRRow("UoMCode")) & "', " &
@@ -130,7 +130,7 @@ Partial Public Class APReserveinvoiceForm
                         " ) "
             ' The qty column takes openqty, not the ordered qty. For example, ordered 10 with 4
             ' already handled gives openqty 6, so the invoice line gets 6. Values passed through
-            ' CDbl are written with the current culture's decimal separator.
+            ' CDbl are written with the invariant culture's decimal separator.
             p.RunSQL(SQLString, Session("dbName"))
 
         Next
