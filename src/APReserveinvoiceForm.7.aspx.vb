@@ -48,17 +48,18 @@ Partial Public Class APReserveinvoiceForm
         Next
         lblTotalSelected.Text = FormatNumber(totalSelected, 6)
         ' The checked rows must add up to exactly the required qty. For example, with 10 required,
-        ' 4 + 6 passes, 4 + 5 is "not equal" and 4 + 7 is "over selected". The comparison is an
-        ' exact Double equality.
+        ' 4 + 6 passes, 4 + 5 is "not equal" and 4 + 7 is "over selected". Both sides are
+        ' rounded to the 6 decimals shown before they are compared.
+        totalSelected = Round(totalSelected, 6)
         If totalSelected = 0 Then
             lblSerialPopStat.Text = "No selected qty! Kindly select and input a qty."
             ScriptManager.RegisterClientScriptBlock(Page, GetType(Page), "SerialPopup", "ShowSerialPop();", True)
             Exit Sub
-        ElseIf totalSelected > CDbl(txtItemQtyPop.Text) Then
+        ElseIf totalSelected > Round(CDbl(txtItemQtyPop.Text), 6) Then
             lblSerialPopStat.Text = "Over Selected! The total selected qty is greater than the qty required."
             ScriptManager.RegisterClientScriptBlock(Page, GetType(Page), "SerialPopup", "ShowSerialPop();", True)
             Exit Sub
-        ElseIf totalSelected <> CDbl(txtItemQtyPop.Text) Then
+        ElseIf totalSelected <> Round(CDbl(txtItemQtyPop.Text), 6) Then
             lblSerialPopStat.Text = "Selected Qty not Equal to the qty required!"
             ScriptManager.RegisterClientScriptBlock(Page, GetType(Page), "SerialPopup", "ShowSerialPop();", True)
             Exit Sub
@@ -175,7 +176,7 @@ Partial Public Class APReserveinvoiceForm
         "Left Join prclst p on i.itmcode=p.itemcode And listname = 'Regular Purchase Price' " & _
         "where i.isActive = 1 " & _
         "   and ( (i.purchaseItem = 1) ) " & _
-        "   and  i.itmcode='" & Replace(Replace(Trim(itmcode), "\", "\\"), "'", "''") & "' "
+        "   and  i.itmcode='" & Replace(Replace(Trim(HttpUtility.HtmlDecode(itmcode)), "\", "\\"), "'", "''") & "' "
         data = base.GetSQLQuery(sql, Session("dbName"))
 
         ' Only the first matching row is used. If no active purchase item matches, price, UoM and
@@ -197,12 +198,13 @@ Partial Public Class APReserveinvoiceForm
         Dim sql As String = ""
         Dim base As New BasePage
 
-        ' This single multi-table UPDATE closes the header and, for each line, subtracts the
-        ' line's open qty from the committed qty on the item and on its itemBranch row, then
+        ' This single multi-table UPDATE closes the header and, for each item, subtracts the
+        ' total open qty of its lines from the committed qty on the item and on its itemBranch row, then
         ' zeroes the open qty. Only the itemBranch row for the session's branch and
         ' fgWarehouseCode is touched; lines without such a row leave branch commitment unchanged.
         sql = "Update apinvoiceh h " & _
             "Left Join apinvoicel l on h.transNo = l.transNo " & _
+            "Left Join (select itemcd, sum(openqty) as openqty from apinvoicel where transNo='" & Replace(Replace(Trim(txtTransNo.Text), "\", "\\"), "'", "''") & "' group by itemcd) s on s.itemcd = l.itemcd " & _
             "Left Join itemBranch B on b.itemcode = l.itemcd and B.brcode = '" & Session("brcode") & "' and B.warehouse = '" & Session("fgWarehouseCode") & "' " & _
             "Left Join item i on i.itmcode = l.itemcd " & _
             "SET " & _
@@ -210,8 +212,8 @@ Partial Public Class APReserveinvoiceForm
             "   h.`dtClosed` = now(), " & _
             "   h.`closedByUser` = '" & Session("usercd") & "', " & _
             "   h.`closedFromModule` = 'Sales Order', " & _
-            "   b.`isComitted` = (b.`isComitted` - l.`openqty`), " & _
-            "   i.`isComitted` = (i.`isComitted` - l.`openqty`), " & _
+            "   b.`isComitted` = (b.`isComitted` - s.`openqty`), " & _
+            "   i.`isComitted` = (i.`isComitted` - s.`openqty`), " & _
             "   l.`openqty` = '0' " & _
             "Where h.transNo='" & Replace(Replace(Trim(txtTransNo.Text), "\", "\\"), "'", "''") & "' "
         base.RunSQL(sql, Session("dbName"))
