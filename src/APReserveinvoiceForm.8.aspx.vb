@@ -94,10 +94,10 @@ Partial Public Class APReserveinvoiceForm
                 ' its bomID.
                 If CDbl(lblBomId.Text) > 0 And UCase(lblBomClass.Text) = "FG" Then
 
-                    ' The parent line is written only when quantity or price differs from the
-                    ' label holding the bound value. Custom field values are saved only as part of
-                    ' that update.
-                    If lblItemQty.Text <> txtItemQty.Text Or lblUnitPrice.Text <> txtUnitPrice.Text Then
+                    ' The parent line is written when quantity or price differs from the
+                    ' label holding the bound value, or when there are custom field values to save.
+                    ' Custom field values are saved only as part of that update.
+                    If lblItemQty.Text <> txtItemQty.Text Or lblUnitPrice.Text <> txtUnitPrice.Text Or strUserFieldUpdate <> "" Then
                         If Not IsNumeric(txtItemQty.Text) Then
                             ShowPopupMessage("You have entered an invalid quantity for item code " & Replace(Itemcode, "'", ""), "Invalid quantity")
                             ' Leaving here skips the later rows and the grid refresh, so the page
@@ -162,6 +162,10 @@ Partial Public Class APReserveinvoiceForm
                             txtRMUnitPrice = DirectCast(rowInner.Cells(5).FindControl("txtRMUnitPrice"), TextBox)
                             Dim strUnitPrice As String = ""
                             strUnitPrice = txtRMUnitPrice.Text
+                            If Not IsNumeric(strUnitPrice) Then
+                                ShowPopupMessage("You have entered an invalid Unit Price for item code " & Replace(rmItemCode, "'", ""), "Invalid unit price")
+                                Exit Sub
+                            End If
                             Dim my_unitRMPrice As Double = 0
                             my_unitRMPrice = strUnitPrice
                             'update child
@@ -181,7 +185,7 @@ Partial Public Class APReserveinvoiceForm
                 Else
                     ' Lines without a BOM are matched by item code alone within the user's pending
                     ' lines.
-                    If lblItemQty.Text <> txtItemQty.Text Or lblUnitPrice.Text <> txtUnitPrice.Text Then
+                    If lblItemQty.Text <> txtItemQty.Text Or lblUnitPrice.Text <> txtUnitPrice.Text Or strUserFieldUpdate <> "" Then
                         If Not IsNumeric(txtItemQty.Text) Then
                             ShowPopupMessage("You have entered an invalid quantity for item code " & Replace(Itemcode, "'", ""), "Invalid quantity")
                             Exit Sub
