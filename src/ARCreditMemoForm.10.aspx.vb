@@ -53,10 +53,10 @@ Partial Public Class ARCreditMemoForm
         If Session("transNo") = "" Then
             txtTransNo.Text = GenerateNewDraftNo()
 
-            ' The loop keeps drawing numbers until salesorderh has no row with that draftNo. Only
+            ' The loop keeps drawing numbers until arcreditmemoh has no row with that draftNo. Only
             ' then does it try a save.
             Do While blnIsNotDraft = True
-                sqlstring = "Select * From salesorderh where draftNo = '" & Trim(txtTransNo.Text) & "'"
+                sqlstring = "Select * From arcreditmemoh where draftNo = '" & Trim(txtTransNo.Text) & "'"
                 odt_Customer = ogen.GetSQLQuery(sqlstring, Session("dbName"))
                 If odt_Customer.Rows.Count > 0 Then
                     blnIsNotDraft = True
@@ -618,10 +618,10 @@ Partial Public Class ARCreditMemoForm
                 cmd.ExecuteNonQuery()
 
 
-                ' Only serial records already on the previous number are renumbered. Records still
-                ' carrying an empty transno are not attached in this branch.
+                ' Serial records already on the previous number are renumbered, and records still
+                ' carrying an empty transno are attached to the draft.
                 sqlstring = "Update serialtrans set " & _
-                  "   transno=@transNo where transno=@oldTransNo " & _
+                  "   transno=@transNo where (transno='' or transno=@oldTransNo) " & _
                   "       and fromModule = 'ARCM' " & _
                   "       and isActive = '1' " & _
                   "       and addedByUser=@usercd"
