@@ -17,7 +17,7 @@ Partial Class ARCreditMemoForm
 
         Dim sqlData As New BasePage
 
-        mQuery = "SELECT  ifnull(max(cast(right(DraftNo,6) as unsigned)),0) as MaxTrans FROM arcreditmemoh where brcode='" & Session("brcode") & "'"
+        mQuery = "SELECT  ifnull(max(cast(right(DraftNo,6) as unsigned)),0) as MaxTrans FROM arcreditmemoh"
 
         mTable = sqlData.GetSQLQuery(mQuery, Session("dbName"))
 
@@ -297,7 +297,7 @@ Partial Class ARCreditMemoForm
         Dim mCode As String = HttpUtility.HtmlDecode(gvCustomerList.SelectedRow.Cells(0).Text)
         Dim mName As String = HttpUtility.HtmlDecode(gvCustomerList.SelectedRow.Cells(1).Text)
         Dim mPaymentTerms As String = HttpUtility.HtmlDecode(gvCustomerList.SelectedRow.Cells(2).Text)
-        Dim mCurCode As String = gvCustomerList.SelectedRow.Cells(3).Text
+        Dim mCurCode As String = HttpUtility.HtmlDecode(gvCustomerList.SelectedRow.Cells(3).Text).Trim()
 
         txtCustomerCode.Text = mCode
         txtCustomerName.Text = HttpUtility.HtmlDecode(mName)
@@ -397,9 +397,9 @@ Partial Class ARCreditMemoForm
         mQuery = "select transNo, " & _
                  "       ifnull(customerRefNo, '') as refno, " & _
                  "       date_format(transdate,'%m/%d/%Y') as transdate, " & _
-                 "       '" & Replace(txtCustomerName.Text, "'", "''") & "' as customername " & _
+                 "       '" & SqlText(txtCustomerName.Text) & "' as customername " & _
                  "From invoiceh " & _
-                 " where customercode = '" & Replace(txtCustomerCode.Text, "'", "''") & "' " & _
+                 " where customercode = '" & SqlText(txtCustomerCode.Text) & "' " & _
                  "   and `status` = 'Open' " & _
                  "   and transNo like '%" & Replace(Replace(Trim(mTransNo), "\", "\\"), "'", "''") & "%' " & _
                  "Order by transDate desc, transNo desc"
@@ -417,9 +417,9 @@ Partial Class ARCreditMemoForm
         mQuery = "select transNo, " & _
                  "       ifnull(customerRefNo, '') as refno, " & _
                  "       date_format(transdate,'%m/%d/%Y') as transdate, " & _
-                 "       '" & Replace(txtCustomerName.Text, "'", "''") & "' as customername " & _
+                 "       '" & SqlText(txtCustomerName.Text) & "' as customername " & _
                  "From returnh " & _
-                 " where customercode = '" & Replace(txtCustomerCode.Text, "'", "''") & "' " & _
+                 " where customercode = '" & SqlText(txtCustomerCode.Text) & "' " & _
                  "   and `status` = 'Open' " & _
                  "   and transNo like '%" & Replace(Replace(Trim(mTransNo), "\", "\\"), "'", "''") & "%' " & _
                  "Order by transDate desc, transNo desc"
