@@ -113,10 +113,10 @@ Partial Public Class ARCreditMemoForm
                     " '" & SqlText(Trim(DRow("itemcd"))) & "', " & _
                     " '" & SqlText(Trim(DRow("itemcd"))) & "', " & _
                     " '" & SqlText(Trim(DRow("itemnm"))) & "', " & _
-                    " '" & CDbl(DRow("unitprice")) & "', " & _
+                    " '" & Convert.ToString(CDbl(DRow("unitprice")), System.Globalization.CultureInfo.InvariantCulture) & "', " & _
                     " '" & SqlText(DRow("currencyCode")) & "', " & _
-                    " '" & CDbl(DRow("exchangeRate")) & "', " & _
-                    " '" & CDbl(DRow("openqty")) & "', " & _
+                    " '" & Convert.ToString(CDbl(DRow("exchangeRate")), System.Globalization.CultureInfo.InvariantCulture) & "', " & _
+                    " '" & Convert.ToString(CDbl(DRow("openqty")), System.Globalization.CultureInfo.InvariantCulture) & "', " & _
                     " '', " & _
                     " '" & SqlText(DRow("wrhse")) & "', " & _
                     " '" & SqlText(DRow("UoMCode")) & "', " & _
@@ -143,15 +143,14 @@ Partial Public Class ARCreditMemoForm
                     " '" & SqlText(DRow("ocrCode5")) & "', " & _
                     " '" & SqlText(DRow("discountamount")) & "' " & _
                     " ) "
-            oBase.RunSQL(Query, Session("dbName"))
+            Dim insertQuery As String = Query
 
             'GET PDLID
             Dim PDLID As Double = 0
             Dim rsLatest As New DataTable
-            ' The new memo line's ID is taken as the highest invlID among this user's memo lines.
-            ' Serial rows below are tied to it, so nothing may insert another line for this user
-            ' between the insert and this read.
-            Query = "Select max(invlID) as invlID From arcreditmemol Where usercd = '" & SqlText(Session("usercd")) & "' "
+            ' The new memo line's ID is read with LAST_INSERT_ID() in the same batch as the insert,
+            ' so it comes from the same connection. Serial rows below are tied to it.
+            Query = insertQuery & "; Select LAST_INSERT_ID() as invlID"
             rsLatest = oBase.GetSQLQuery(Query, Session("dbName"))
             For Each DRL In rsLatest.Rows
                 PDLID = DRL("invlID")
