@@ -313,7 +313,7 @@ Partial Public Class ARCreditMemoForm
                      ")"
             dba.RunSQL(sqlQuery, Session("dbName"))
         Else
-            For x As Integer = 1 To CInt(txtItemQtyPop.Text) * CDbl(txtItemsPerUnitPop.Text)
+            For x As Integer = 1 To CInt(CDbl(txtItemQtyPop.Text) * CDbl(txtItemsPerUnitPop.Text))
                 pString = txtString.Text + mLast.ToString().PadLeft(mLen, "0"c)
 
                 sqlQuery = "Insert Into serialtrans ( " & _
