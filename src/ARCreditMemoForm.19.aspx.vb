@@ -465,8 +465,9 @@ Partial Public Class ARCreditMemoForm
             Else
                 recalcAmount = (newPrice * qty) - discamnt + adjvat
             End If
-            ' When the currency is PHP, nothing above has checked the text box, so it must
-            ' already hold a number for CDbl to succeed.
+            ' When the currency is PHP, nothing above has checked the text box, so a
+            ' non-numeric rate is replaced by 1 here, as on the service path.
+            If Not IsNumeric(txtExchangeRate.Text) Then txtExchangeRate.Text = 1
             recalcpriceWithVat = recalcAmount * CDbl(txtExchangeRate.Text)
             Dim DimActive, DimDesc, Accountcode, dim4Active, dim5Active As String
             Dim ocrcode1, ocrcode2, ocrcode3, ocrcode4, ocrcode5 As String
@@ -656,7 +657,7 @@ Partial Public Class ARCreditMemoForm
                   "       IFNULL((" & ocrcode4 & "),''), " & _
                   "       IFNULL((" & ocrcode5 & "),'') " & _
                   "   ) " & _
-                  "   UNION " & _
+                  "   UNION ALL " & _
                   "   ( " & _
                   "     SELECT  " & _
                   "       '" & SqlText(Session("transNo")) & "', " & _
