@@ -123,7 +123,7 @@ Partial Public Class ARCreditMemoForm
         gridWT.DataBind()
         Dim wTaxAmount As Double = 0
         For Each r In itemsDT.Rows
-            BaseAmount = CDbl(r("baseAmount"))
+            If IsNumeric(r("baseAmount")) Then BaseAmount = CDbl(r("baseAmount"))
             If cboCurrency.SelectedValue = "PHP" Then
                 wTaxAmount += CDbl(r("WTAmntSC"))
             Else
@@ -136,7 +136,7 @@ Partial Public Class ARCreditMemoForm
             txtWtaxAmount.Text = DisplayPrice(wTaxAmount)
         Else
             If cboCurrency.SelectedValue <> "PHP" Then
-                txtWtaxAmount.Text = DisplayPrice(wTaxAmount * CDbl(txtExchangeRate.Text))
+                txtWtaxAmount.Text = DisplayPrice(wTaxAmount)
             Else
                 txtWtaxAmount.Text = DisplayPrice(wTaxAmount)
             End If
@@ -183,9 +183,13 @@ Partial Public Class ARCreditMemoForm
         & "       wtName, " _
         & "       rate From withHoldingtax i where wtcode in (select wtCode from BpTax where bpType = 'C' and code = '" & SqlText(Trim(txtCustomerCode.Text)) & "') " _
         & "   and wtcode not in (select wtcode from arcmInvoiceWTax where transNo = '" & Session("transno") & "' and addedByUser = '" & Session("usercd") & "') " _
+        & "   and (wtCode like @search or wtName like @search) " _
         & "Order by wtName " _
         & "Limit 20 "
-        dt = Base.GetSQLQuery(strSQL, Session("dbName"))
+        Dim cmd As New MySql.Data.MySqlClient.MySqlCommand(strSQL, Base.GetConnection(Session("dbName")))
+        cmd.Parameters.AddWithValue("@search", "%" & Trim(txtSearchWTax.Text) & "%")
+        Dim adp As New MySql.Data.MySqlClient.MySqlDataAdapter(cmd)
+        adp.Fill(dt)
         gvWTaxList.DataSource = dt
         gvWTaxList.DataBind()
 
