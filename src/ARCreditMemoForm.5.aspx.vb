@@ -51,6 +51,7 @@ Partial Public Class ARCreditMemoForm
                 cboGvTaxCode.DataBind()
 
                 Dim strTaxCode1 As String = CType(e.Row.FindControl("lblTaxCode"), Label).Text
+                If cboGvTaxCode.Items.FindByValue(strTaxCode1) Is Nothing Then cboGvTaxCode.Items.Add(New ListItem(strTaxCode1, strTaxCode1))
                 cboGvTaxCode.Items.FindByValue(strTaxCode1).Selected = True
 
 
@@ -127,6 +128,7 @@ Partial Public Class ARCreditMemoForm
 
                 ' The stored code is uppercased to match the uppercased list values.
                 Dim tWarehouseCode As String = UCase(CType(e.Row.FindControl("lblWrhse"), Label).Text)
+                If cboGvWarehouse.Items.FindByValue(tWarehouseCode) Is Nothing Then cboGvWarehouse.Items.Add(New ListItem(tWarehouseCode, tWarehouseCode))
                 cboGvWarehouse.Items.FindByValue(tWarehouseCode).Selected = True
 
                 Dim dt0 As New DataTable
@@ -138,6 +140,7 @@ Partial Public Class ARCreditMemoForm
                 cboGvTaxCode.DataBind()
 
                 Dim strTaxCode1 As String = CType(e.Row.FindControl("lblTaxCode"), Label).Text
+                If cboGvTaxCode.Items.FindByValue(strTaxCode1) Is Nothing Then cboGvTaxCode.Items.Add(New ListItem(strTaxCode1, strTaxCode1))
                 cboGvTaxCode.SelectedValue = strTaxCode1
 
                 '==========================================================================
