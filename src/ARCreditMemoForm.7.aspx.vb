@@ -333,7 +333,7 @@ Partial Public Class ARCreditMemoForm
                             "       p.qty, " & _
                             "       p.qty as openQty, " & _
                             "       ifnull(p.UoMCode,'') as UoMCode, " & _
-                            "       format(ifnull(p.exchangeRate,0),2) as exchangeRate, " & _
+                            "       format(ifnull(p.exchangeRate,0),6) as exchangeRate, " & _
                             "       format(ifnull(p.unitPrice,0),2) as uprice, " & _
                             "       ifnull(p.bomID,'0') as bomID, " & _
                             "       ifnull(p.bomClass,'') as bomClass, " & _
@@ -365,16 +365,16 @@ Partial Public Class ARCreditMemoForm
                       "           ) " & _
                       "Order by p.dtAdded desc "
         Else
-            ' lineTotal, uprice and exchangeRate come back as text from MySQL format(...,2),
+            ' lineTotal and uprice come back as text from MySQL format(...,2),
             ' rounded to two decimals with thousands separators. For example 1234.5 becomes
-            ' "1,234.50". All sums below work on these rounded values.
+            ' "1,234.50". exchangeRate is formatted the same way but with six decimals.
             strSQL = "select p.serNo, " & _
                             "       p.itemcd, " & _
                             "       p.itemnm, " & _
                             "       p.qty, " & _
                             "       p.qty as openQty, " & _
                             "       ifnull(p.UoMCode,'') as UoMCode, " & _
-                            "       format(ifnull(p.exchangeRate,0),2) as exchangeRate, " & _
+                            "       format(ifnull(p.exchangeRate,0),6) as exchangeRate, " & _
                             "       format(ifnull(p.unitPrice,0),2) as uprice, " & _
                             "       ifnull(p.bomID,'0') as bomID, " & _
                             "       ifnull(p.bomClass,'') as bomClass, " & _
@@ -435,8 +435,7 @@ Partial Public Class ARCreditMemoForm
             Else
                 totLineTotal = totLineTotal + CDbl(r.Item("lineTotal"))
             End If
-            ' The rate was already rounded to two decimals by the query, so the six-place display
-            ' ends in zeros. For example 56.1234 shows as 56.120000.
+            ' The query returns the rate with six decimals, matching the six-place display.
             txtExchangeRate.Text = FormatNumber(CDbl(r.Item("exchangeRate")), 6)
             If r.Item("wTax") = "Y" Then
                 If r.Item("vatinc") = "Y" Then
@@ -457,10 +456,8 @@ Partial Public Class ARCreditMemoForm
 
         txtDocCurrency.Text = cboCurrency.SelectedValue
 
-        ' At this point dt holds the taxgroup lookup whenever any line exists, and the line list
-        ' only when there are no lines. So the document type is locked only when the latest line's
-        ' tax code is found in taxgroup.
-        If dt.Rows.Count > 0 Then
+        ' The document type is locked whenever any line exists.
+        If dtTax.Rows.Count > 0 Then
             cboDocType.Enabled = False
         End If
 
