@@ -149,7 +149,7 @@ Partial Public Class ARCreditMemoForm
             txtCustomerRefNo.Text = r("customerRefNo")
             txtTotalBeforeDiscount.Text = FormatNumber(CDbl(r("totalBeforeDiscount")), 2)
             txtDiscount.Text = FormatNumber(CDbl(r("discount")), 2)
-            txtFreight.Text = 0
+            txtFreight.Text = FormatNumber(CDbl(IIf(IsDBNull(r("freight")), 0, r("freight"))), 2)
             txtTax.Text = r("tax")
             txtWtaxAmount.Text = r("wtaxamount")
             txtTotalPaymentDue.Text = FormatNumber(CDbl(r("totalPaymentDue")), 2)
