@@ -125,6 +125,9 @@ Partial Public Class ARCreditMemoForm
                                             End If
                                         Else
                                             ShowPopupMessage("Please enter a valid numeric value for " & Replace(row("descr"), "'", ""), "Invalid entry")
+                                            Mytran.Rollback()
+                                            myConnection.Close()
+                                            Exit Sub
                                         End If
 
                                     Case "V"
@@ -137,6 +140,9 @@ Partial Public Class ARCreditMemoForm
                                             End If
                                         Else
                                             ShowPopupMessage("Please enter a valid numeric value for " & Replace(row("descr"), "'", ""), "Invalid entry")
+                                            Mytran.Rollback()
+                                            myConnection.Close()
+                                            Exit Sub
                                         End If
 
                                 End Select
@@ -234,6 +240,8 @@ Partial Public Class ARCreditMemoForm
                                         Else
                                             data1 = data1 & "@U_" & row("aliasID") & ","
                                         End If
+                                    Case Else
+                                        data1 = data1 & "DEFAULT,"
                                 End Select
                             ElseIf row("dataType") = "N" Then 'Numbers
                                 Select Case row("validationType")
@@ -247,6 +255,9 @@ Partial Public Class ARCreditMemoForm
                                             End If
                                         Else
                                             ShowPopupMessage("Please enter a valid numeric value for " & Replace(row("descr"), "'", ""), "Invalid entry")
+                                            Mytran.Rollback()
+                                            myConnection.Close()
+                                            Exit Sub
                                         End If
 
                                     Case "V"
@@ -259,9 +270,16 @@ Partial Public Class ARCreditMemoForm
                                             End If
                                         Else
                                             ShowPopupMessage("Please enter a valid numeric value for " & Replace(row("descr"), "'", ""), "Invalid entry")
+                                            Mytran.Rollback()
+                                            myConnection.Close()
+                                            Exit Sub
                                         End If
 
+                                    Case Else
+                                        data1 = data1 & "DEFAULT,"
                                 End Select
+                            Else
+                                data1 = data1 & "DEFAULT,"
                             End If
                         Next
 
@@ -377,7 +395,7 @@ Partial Public Class ARCreditMemoForm
                                 Case "Posting Date"
                                     d0 = CDate(txtTransDate.Text)
                                 Case "System Date"
-                                    d0 = CDate(txtTransDate.Text)
+                                    d0 = Date.Today
                                 Case Else
                                     d0 = CDate(txtDocumentDate.Text)
                             End Select
@@ -453,7 +471,7 @@ Partial Public Class ARCreditMemoForm
                                 Case "Posting Date"
                                     d0 = CDate(txtTransDate.Text)
                                 Case "System Date"
-                                    d0 = CDate(txtTransDate.Text)
+                                    d0 = Date.Today
                                 Case Else
                                     d0 = CDate(txtDocumentDate.Text)
                             End Select
@@ -562,9 +580,9 @@ Partial Public Class ARCreditMemoForm
                                   "                   When 0 then 'Closed' " & _
                                   "                   Else 'Open' " & _
                                   "              End), " & _
-                                  "   dtClosed = now(), " & _
-                                  "   closedByuser = '" & Session("usercd") & "', " & _
-                                  "   closedFromModule = 'ar credit memo' " & _
+                                  "   dtClosed = if(`status` = 'Closed', now(), dtClosed), " & _
+                                  "   closedByuser = if(`status` = 'Closed', '" & Session("usercd") & "', closedByuser), " & _
+                                  "   closedFromModule = if(`status` = 'Closed', 'ar credit memo', closedFromModule) " & _
                                   " where transNo ='" & Replace(Trim(row("basedTransNo")), "'", "''") & "' " & _
                                   "   and `status` <> 'Closed' "
                             myCommand.CommandText = Sql
@@ -603,9 +621,9 @@ Partial Public Class ARCreditMemoForm
                                       "                   When 0 then 'Closed' " & _
                                       "                   Else 'Open' " & _
                                       "              End), " & _
-                                      "   dtClosed = now(), " & _
-                                      "   closedByuser = '" & Session("usercd") & "', " & _
-                                      "   closedFromModule = 'ar credit memo' " & _
+                                      "   dtClosed = if(`status` = 'Closed', now(), dtClosed), " & _
+                                      "   closedByuser = if(`status` = 'Closed', '" & Session("usercd") & "', closedByuser), " & _
+                                      "   closedFromModule = if(`status` = 'Closed', 'ar credit memo', closedFromModule) " & _
                                       " where transNo ='" & Replace(Trim(row("basedTransNo")), "'", "''") & "' " & _
                                       "   and `status` <> 'Closed' "
                                 myCommand.CommandText = Sql
@@ -911,7 +929,7 @@ Partial Public Class ARCreditMemoForm
 
                             Sql = "Update invoiceh set " & _
                                     "   `status` = 'Closed', " & _
-                                    "   amountpaid = amountpaid, " & _
+                                    "   amountpaid = (ifnull(amountPaid,0) + " & cBalOld & "), " & _
                                     "   amountBalance = 0 " & _
                                     " where transNo ='" & Replace(Trim(InvNo), "'", "''") & "' "
 
