@@ -280,10 +280,9 @@ Partial Public Class ARDownpaymentInvoiceForm
         Dim DBSetting As New BasePage
         Dim iNextDocNo As Long = 0
 
-        ' Counted per branch from the last six characters of DraftNo.
+        ' Counted across all branches from the last six characters of DraftNo.
         QueryString = "SELECT  ifnull(max(cast(right(DraftNo,6) as unsigned)),0) as MaxTrans " +
-                      "FROM ardownpaymentinvoiceh " +
-                      "where brcode='" & SqlText(Session("brcode")) & "'"
+                      "FROM ardownpaymentinvoiceh "
 
         oDataTable = DBSetting.GetSQLQuery(QueryString, Session("dbName"))
 
@@ -345,11 +344,12 @@ Partial Public Class ARDownpaymentInvoiceForm
         Dim DBSetting As New BasePage
         Dim oDataTable As New DataTable
 
-        ' The lookup covers only unsaved lines of this branch and user. An item already on the
-        ' list is updated instead of added a second time.
+        ' The lookup covers the lines of the document in session (unsaved ones, with an empty
+        ' transno, for a new document) of this branch and user. An item already on the list is
+        ' updated instead of added a second time.
         sSqlQuery = "Select * " +
                     "from ardownpaymentinvoicel " +
-                    "where transno=''" +
+                    "where transno='" & SqlText(Trim(Session("transNo"))) & "'" +
                     "        and brcode='" & SqlText(Session("brcode")) & "' " +
                     "       and usercd='" & SqlText(Session("usercd")) & "' " +
                     "       and itemcd='" & SqlText(Trim(txtItemCode.Text)) & "' "
