@@ -70,8 +70,8 @@ Partial Class ARDownpaymentInvoiceForm
                 "       c.u_cost_center, " & _
                 "       c.ECVatGroup, " & _
                 "        ifnull((select rate from taxgroup where code=c.ECVatGroup) ,0) as taxrate, " & _
-                "       IFNULL((select s.U_SalesEmpCode from salesemp s join customer ct on ct.slpcode=s.sempcd where ct.code = '" & Replace(Trim(txtCustomerCode.Text), "'", "''") & "'),'') as U_SalesEmpCode, " & _
-                "       'ALL' as u_brand From customer c Where c.code = '" & Replace(rCardCode, "'", "''") & "'"
+                "       IFNULL((select s.U_SalesEmpCode from salesemp s join customer ct on ct.slpcode=s.sempcd where ct.code = '" & SqlText(Trim(txtCustomerCode.Text)) & "'),'') as U_SalesEmpCode, " & _
+                "       'ALL' as u_brand From customer c Where c.code = '" & SqlText(rCardCode) & "'"
         hdTable = gcon.GetSQLQuery(sSQL, Session("dbName"))
 
         For Each hdRow In hdTable.Rows
@@ -195,9 +195,9 @@ Partial Class ARDownpaymentInvoiceForm
                             Case "N"
                                 Dim txt As TextBox = TryCast(gvrow.Cells(0).FindControl("txtU_" & hdCfRow.Item("aliasID")), TextBox)
                                 If Trim(sUpdateCols) = "" Then
-                                    sUpdateCols = "U_" & hdCfRow.Item("aliasID") & " = '" & Trim(Replace(txt.Text, "'", "''")) & "',"
+                                    sUpdateCols = "U_" & hdCfRow.Item("aliasID") & " = '" & Trim(SqlText(txt.Text)) & "',"
                                 Else
-                                    sUpdateCols = sUpdateCols & "U_" & hdCfRow.Item("aliasID") & " = '" & Trim(Replace(txt.Text, "'", "''")) & "',"
+                                    sUpdateCols = sUpdateCols & "U_" & hdCfRow.Item("aliasID") & " = '" & Trim(SqlText(txt.Text)) & "',"
                                 End If
                                 Exit Select
                             Case "V"
@@ -244,6 +244,10 @@ Partial Class ARDownpaymentInvoiceForm
                     Exit Sub
                 Else
                     If CDbl(txtItemQty.Text) > 0 Then
+                        If Not IsNumeric(txtDiscountAmount.Text) Then
+                            ShowPopupMessage("You have entered an invalid Discount Amount for item code " & Replace(itemCode, "'", ""), "Invalid Discount Amount")
+                            Exit Sub
+                        End If
                         If (CDbl(lblBomID.Text) > 0) And (UCase(lblBomClass.Text) = "FG") Then
                             If Not IsNumeric(txtItemQty.Text) Then
                                 ShowPopupMessage("You have entered an invalid quantity for item code " & Replace(itemCode, "'", ""), "Invalid quantity")
@@ -294,161 +298,7 @@ Partial Class ARDownpaymentInvoiceForm
 
                                 Dim dtTaxI As New DataTable
                                 sSQL = "select  ifnull(t.name,'') as taxName, " & _
-                         "         ifnull((SELECT wTCode from customer where code='" & Replace(txtCustomerCode.Text, "'", "''") & "'),'') as wTCode, " & _
-                         "         ifnull(t.rate,'0') as rate From TaxGroup t where t.code = '" & Replace(Trim(cboGvTaxCode.SelectedValue), "'", "''") & "' "
-                                dtTaxI = gcon.GetSQLQuery(sSQL, Session("dbName"))
-
-                                For Each dtTRow In dtTaxI.Rows
-                                    sDisType = cboGvTaxCode.SelectedValue
-                                    dTaxRate = dtTRow.Item("rate")
-                                    sWTaxCode = dtTRow.Item("wTCode")
-                                    Session("taxrate") = dTaxRate
-                                Next
-
-                                If Trim(sDisType) = "" Then
-                                    sTaxCode = "E"
-                                Else
-                                    sTaxCode = "L"
-                                End If
-
-                                If cboDocType.SelectedValue = "Service" Then
-                                    sUOMCode = ""
-                                    sInvUOMCode = ""
-                                    dExRate = 1
-                                Else
-                                    Dim dtUOM As New DataTable
-                                    sSQL = " Select i.UomCode, " & _
-                                           "         i.inventoryUoM, " & _
-                                           "         i.itemsperunit " & _
-                                           " From ardownpaymentinvoicel i " & _
-                                           " where i.invlID='" & SqlText(pBillItemID) & "' "
-                                    dtUOM = gcon.GetSQLQuery(sSQL, Session("dbName"))
-                                    For Each dtURow In dtUOM.Rows
-                                        sUOMCode = Trim(UCase(dtURow.Item("UomCode")))
-                                        sInvUOMCode = Trim(UCase(dtURow.Item("inventoryUoM")))
-                                        dExRate = dtURow.Item("itemsperunit")
-                                    Next
-                                End If
-                                dDiscPrcnt = CDbl(txtUnitPrice.Text) * CDbl(txtItemQty.Text) * (CDbl(txtDiscount.Text) / 100)
-                                '=============Computation for taxes ==========================================
-                                If dTaxRate > 0 And sTaxCode = "L" Then
-                                    If UCase(cboGvVatInclusive.SelectedValue) = "Y" Then
-                                        dTaxAmnt = ((CDbl(txtUnitPrice.Text) * CDbl(txtItemQty.Text)) - dDiscPrcnt) - ((CDbl(txtUnitPrice.Text) * CDbl(txtItemQty.Text)) - dDiscPrcnt) / (1 + (dTaxRate / 100))
-                                    Else
-                                        dTaxAmnt = ((CDbl(txtUnitPrice.Text) * CDbl(txtItemQty.Text)) - dDiscPrcnt) * (dTaxRate / 100)
-                                    End If
-                                Else
-                                    dTaxAmnt = 0
-                                End If
-                                '==============================================================================
-                                '==============Computation for witholding taxes====================================
-                                If cboGvWtax.SelectedValue = "Y" Then
-                                    Dim dtWT As New DataTable
-                                    sSQL = "Select Rate, " & _
-                                           "       category, " & _
-                                           "       BaseType FRom withholdingtax Where wtcode = '" & SqlText(sWTaxCode) & "'    and effecDate < now() Order by effecdate desc Limit 1"
-                                    dtWT = gcon.GetSQLQuery(sSQL, Session("dbName"))
-                                    For Each dtWRow In dtWT.Rows
-                                        If Trim(dtWRow.Item("BaseType")) = "N" Then
-                                            dWTaxAmnt = ((CDbl(txtUnitPrice.Text) * CDbl(txtItemQty.Text)) - dDiscPrcnt) * (CDbl(dtWRow.Item("rate")) / 100)
-                                        Else
-                                            If UCase(cboGvVatInclusive.SelectedValue) = "Y" Then
-                                                dWTaxAmnt = ((CDbl(txtUnitPrice.Text) * CDbl(txtItemQty.Text)) - dDiscPrcnt) * (CDbl(dtWRow.Item("rate")) / 100)
-                                            Else
-                                                dWTaxAmnt = (((CDbl(txtUnitPrice.Text) * CDbl(txtItemQty.Text)) - dDiscPrcnt) + dTaxAmnt) * (CDbl(dtWRow.Item("rate")) / 100)
-                                            End If
-                                        End If
-                                        'compute amount base on category if Income or expense
-                                        If Trim(dtWRow.Item("category")) = "I" Then
-                                            dWTaxAmnt = dWTaxAmnt
-                                        Else
-                                            dWTaxAmnt = dWTaxAmnt
-                                        End If
-                                    Next
-                                Else
-                                    dWTaxAmnt = 0
-                                End If
-                                '========================================================================
-                                If UCase(cboGvVatInclusive.SelectedValue) = "Y" Then
-                                    dLineTotLocal = ((CDbl(txtUnitPrice.Text) * CDbl(txtItemQty.Text)) - dDiscPrcnt)
-                                Else
-                                    dLineTotLocal = ((CDbl(txtUnitPrice.Text) * CDbl(txtItemQty.Text)) - dDiscPrcnt) + dTaxAmnt
-                                End If
-                                dLineTotFrgn = dLineTotLocal * CDbl(txtExchangeRate.Text)
-                                sSQL = "Update ardownpaymentinvoicel set" & _
-                  "   unitprice = '" & CDbl(txtUnitPrice.Text) & "', " & _
-                  "   currencyCode  = '" & sCurrency & "', " & _
-                  "   exchangeRate = '" & CDbl(txtExchangeRate.Text) & "', " & _
-                  "   qty = '" & CDbl(txtItemQty.Text) & "', " & _
-                  "   wrhse = '" & SqlText(cboGvWarehouse.SelectedValue) & "', " & _
-                  "    UoMCode = '" & SqlText(sUOMCode) & "', " & _
-                  "   discount = '" & CDbl(txtDiscount.Text) & "', " & _
-                  "   inventoryUOM = '" & SqlText(sInvUOMCode) & "', " & _
-                  "   ItemsPerUnit = '" & dExRate & "', " & _
-                  "   taxCode = '" & SqlText(sDisType) & "', " & sUpdateCols & _
-                  "   taxAmount = '" & dTaxAmnt & "', " & _
-                  "   lineTotalLocal = '" & dLineTotLocal & "', " & _
-                  "   lineCurrency = '" & SqlText(cboCurrency.SelectedValue) & "', " & _
-                  "   lineTotalForeign = '" & dLineTotFrgn & "', " & _
-                  "   Wtax = '" & SqlText(cboGvWtax.SelectedValue) & "', " & _
-                  "   WtaxAmount = '" & dWTaxAmnt & "', " & _
-                  "   vatinc = '" & SqlText(cboGvVatInclusive.SelectedValue) & "', " & _
-                  "   ocrCode = '" & Trim(Replace(txtOcrCode.Text, "'", "''")) & "', " & _
-                  "  ocrCode2 = '" & Trim(Replace(txtOcrCode2.Text, "'", "''")) & "', " & _
-                  "  ocrCode3 = '" & Trim(Replace(txtOcrCode3.Text, "'", "''")) & "', " & _
-                  "  ocrCode4 = '" & Trim(Replace(txtOcrCode4.Text, "'", "''")) & "', " & _
-                  "  ocrCode5 = '" & Trim(Replace(txtOcrCode5.Text, "'", "''")) & "', " & _
-                  "   discountAmount = " & CDbl(txtDiscountAmount.Text) & " where invlID = '" & SqlText(pBillItemID) & "' "
-                                gcon.RunSQL(sSQL, Session("dbName"))
-                                'RM
-                                sSQL = "Update ardownpaymentinvoicel ln JOIN bomrawmaterials b on b.bomID = ln.bomID and ln.itemcd= b.itemcode  " & _
-                    "set   ln.qty = (" & CDbl(txtItemQty.Text) & " * b.qty) " & _
-                    "where ln.transno='' " & _
-                    "       and ln.brcode='" & Session("brcode") & "' " & _
-                    "       and ln.usercd='" & Session("usercd") & "' " & _
-                    "       and ln.bomID='" & SqlText(lblBomID.Text) & "' " & _
-                    "       and ln.bomClass='RM' "
-                                gcon.RunSQL(sSQL, Session("dbName"))
-                            End If
-                        Else
-                            If txtItemQty.Text <> lblItemQty.Text Or txtUnitPrice.Text <> lblUnitPrice.Text Or txtDiscount.Text <> lblDiscount.Text Or cboGvTaxCode.SelectedValue <> lblTaxCode.Text Or cboGvWarehouse.SelectedValue <> lblWrhse.Text Or txtOcrCode.Text <> lblOcrCode.Text Or txtOcrCode2.Text <> lblOcrCode2.Text Or txtOcrCode3.Text <> lblOcrCode3.Text Or txtOcrCode4.Text <> lblOcrCode4.Text Or txtOcrCode5.Text <> lblOcrCode5.Text Or txtItemQty.Text > 0 Then
-                                If Not IsNumeric(txtItemQty.Text) Then
-                                    ShowPopupMessage("You have entered an invalid quantity for item code " & Replace(itemCode, "'", ""), "Invalid quantity")
-                                    Exit Sub
-                                End If
-                                If Not IsNumeric(txtUnitPrice.Text) Then
-                                    ShowPopupMessage("You have entered an invalid Unit Price for item code " & Replace(itemCode, "'", ""), "Invalid unit price")
-                                    Exit Sub
-                                End If
-                                If Not IsNumeric(txtDiscount.Text) Then
-                                    ShowPopupMessage("You have entered an invalid Discount % for item code " & Replace(itemCode, "'", ""), "Invalid Discount %")
-                                    Exit Sub
-                                End If
-                                Dim dUnitPrice As Double = 0
-                                If cboCurrency.SelectedValue = "PHP" Then
-                                    dUnitPrice = CDbl(txtUnitPrice.Text)
-                                Else
-                                    If Not IsNumeric(txtExchangeRate.Text) Then txtExchangeRate.Text = "1"
-                                    If CDbl(txtExchangeRate.Text) = 0 Then txtExchangeRate.Text = "1"
-                                    dUnitPrice = CDbl(txtUnitPrice.Text) * CDbl(txtExchangeRate.Text)
-                                End If
-                                Dim dExRate As Double = 1
-                                Dim sUOMCode As String = ""
-                                Dim sInvUOMCode As String = ""
-                                Dim dDiscPrcnt As Double = 0
-                                Dim sDisType As String = ""
-                                Dim sTaxCode As String = ""
-                                Dim dTaxRate As Double = 0
-                                Dim dTaxAmnt As Double = 0
-                                Dim sCurrency As String = "PHP"
-                                Dim dLineTotLocal As Double = 0
-                                Dim dLineTotFrgn As Double = 0
-                                Dim sWTaxCode As String = ""
-                                Dim dWTaxAmnt As Double = 0
-
-                                Dim dtTaxI As New DataTable
-                                sSQL = "select  ifnull(t.name,'') as taxName, " & _
-                         "         ifnull((SELECT wTCode from customer where code='" & Replace(txtCustomerCode.Text, "'", "''") & "'),'') as wTCode, " & _
+                         "         ifnull((SELECT wTCode from customer where code='" & SqlText(txtCustomerCode.Text) & "'),'') as wTCode, " & _
                          "         ifnull(t.rate,'0') as rate From TaxGroup t where t.code = '" & Replace(Trim(cboGvTaxCode.SelectedValue), "'", "''") & "' "
                                 dtTaxI = gcon.GetSQLQuery(sSQL, Session("dbName"))
 
@@ -551,11 +401,169 @@ Partial Class ARDownpaymentInvoiceForm
                   "   Wtax = '" & SqlText(cboGvWtax.SelectedValue) & "', " & _
                   "   WtaxAmount = '" & dWTaxAmnt & "', " & _
                   "   vatinc = '" & SqlText(cboGvVatInclusive.SelectedValue) & "', " & _
-                  "   ocrCode = '" & Trim(Replace(txtOcrCode.Text, "'", "''")) & "', " & _
-                  "  ocrCode2 = '" & Trim(Replace(txtOcrCode2.Text, "'", "''")) & "', " & _
-                  "  ocrCode3 = '" & Trim(Replace(txtOcrCode3.Text, "'", "''")) & "', " & _
-                  "  ocrCode4 = '" & Trim(Replace(txtOcrCode4.Text, "'", "''")) & "', " & _
-                  "  ocrCode5 = '" & Trim(Replace(txtOcrCode5.Text, "'", "''")) & "', " & _
+                  "   ocrCode = '" & Trim(SqlText(txtOcrCode.Text)) & "', " & _
+                  "  ocrCode2 = '" & Trim(SqlText(txtOcrCode2.Text)) & "', " & _
+                  "  ocrCode3 = '" & Trim(SqlText(txtOcrCode3.Text)) & "', " & _
+                  "  ocrCode4 = '" & Trim(SqlText(txtOcrCode4.Text)) & "', " & _
+                  "  ocrCode5 = '" & Trim(SqlText(txtOcrCode5.Text)) & "', " & _
+                  "   discountAmount = " & CDbl(txtDiscountAmount.Text) & " where invlID = '" & SqlText(pBillItemID) & "' "
+                                gcon.RunSQL(sSQL, Session("dbName"))
+                                'RM
+                                sSQL = "Update ardownpaymentinvoicel ln JOIN bomrawmaterials b on b.bomID = ln.bomID and ln.itemcd= b.itemcode  " & _
+                    "set   ln.qty = (" & CDbl(txtItemQty.Text) & " * b.qty) " & _
+                    "where ln.transno='' " & _
+                    "       and ln.brcode='" & Session("brcode") & "' " & _
+                    "       and ln.usercd='" & Session("usercd") & "' " & _
+                    "       and ln.bomID='" & SqlText(lblBomID.Text) & "' " & _
+                    "       and ln.bomClass='RM' "
+                                gcon.RunSQL(sSQL, Session("dbName"))
+                            End If
+                        Else
+                            If txtItemQty.Text <> lblItemQty.Text Or txtUnitPrice.Text <> lblUnitPrice.Text Or txtDiscount.Text <> lblDiscount.Text Or cboGvTaxCode.SelectedValue <> lblTaxCode.Text Or cboGvWarehouse.SelectedValue <> lblWrhse.Text Or txtOcrCode.Text <> lblOcrCode.Text Or txtOcrCode2.Text <> lblOcrCode2.Text Or txtOcrCode3.Text <> lblOcrCode3.Text Or txtOcrCode4.Text <> lblOcrCode4.Text Or txtOcrCode5.Text <> lblOcrCode5.Text Or txtItemQty.Text > 0 Then
+                                If Not IsNumeric(txtItemQty.Text) Then
+                                    ShowPopupMessage("You have entered an invalid quantity for item code " & Replace(itemCode, "'", ""), "Invalid quantity")
+                                    Exit Sub
+                                End If
+                                If Not IsNumeric(txtUnitPrice.Text) Then
+                                    ShowPopupMessage("You have entered an invalid Unit Price for item code " & Replace(itemCode, "'", ""), "Invalid unit price")
+                                    Exit Sub
+                                End If
+                                If Not IsNumeric(txtDiscount.Text) Then
+                                    ShowPopupMessage("You have entered an invalid Discount % for item code " & Replace(itemCode, "'", ""), "Invalid Discount %")
+                                    Exit Sub
+                                End If
+                                Dim dUnitPrice As Double = 0
+                                If cboCurrency.SelectedValue = "PHP" Then
+                                    dUnitPrice = CDbl(txtUnitPrice.Text)
+                                Else
+                                    If Not IsNumeric(txtExchangeRate.Text) Then txtExchangeRate.Text = "1"
+                                    If CDbl(txtExchangeRate.Text) = 0 Then txtExchangeRate.Text = "1"
+                                    dUnitPrice = CDbl(txtUnitPrice.Text) * CDbl(txtExchangeRate.Text)
+                                End If
+                                Dim dExRate As Double = 1
+                                Dim sUOMCode As String = ""
+                                Dim sInvUOMCode As String = ""
+                                Dim dDiscPrcnt As Double = 0
+                                Dim sDisType As String = ""
+                                Dim sTaxCode As String = ""
+                                Dim dTaxRate As Double = 0
+                                Dim dTaxAmnt As Double = 0
+                                Dim sCurrency As String = "PHP"
+                                Dim dLineTotLocal As Double = 0
+                                Dim dLineTotFrgn As Double = 0
+                                Dim sWTaxCode As String = ""
+                                Dim dWTaxAmnt As Double = 0
+
+                                Dim dtTaxI As New DataTable
+                                sSQL = "select  ifnull(t.name,'') as taxName, " & _
+                         "         ifnull((SELECT wTCode from customer where code='" & SqlText(txtCustomerCode.Text) & "'),'') as wTCode, " & _
+                         "         ifnull(t.rate,'0') as rate From TaxGroup t where t.code = '" & Replace(Trim(cboGvTaxCode.SelectedValue), "'", "''") & "' "
+                                dtTaxI = gcon.GetSQLQuery(sSQL, Session("dbName"))
+
+                                For Each dtTRow In dtTaxI.Rows
+                                    sDisType = cboGvTaxCode.SelectedValue
+                                    dTaxRate = dtTRow.Item("rate")
+                                    sWTaxCode = dtTRow.Item("wTCode")
+                                    Session("taxrate") = dTaxRate
+                                Next
+
+                                If Trim(sDisType) = "" Then
+                                    sTaxCode = "E"
+                                Else
+                                    sTaxCode = "L"
+                                End If
+
+                                If cboDocType.SelectedValue = "Service" Then
+                                    sUOMCode = ""
+                                    sInvUOMCode = ""
+                                    dExRate = 1
+                                Else
+                                    Dim dtUOM As New DataTable
+                                    sSQL = " Select i.UomCode, " & _
+                                           "         i.inventoryUoM, " & _
+                                           "         i.itemsperunit " & _
+                                           " From ardownpaymentinvoicel i " & _
+                                           " where i.invlID='" & SqlText(pBillItemID) & "' "
+                                    dtUOM = gcon.GetSQLQuery(sSQL, Session("dbName"))
+                                    For Each dtURow In dtUOM.Rows
+                                        sUOMCode = Trim(UCase(dtURow.Item("UomCode")))
+                                        sInvUOMCode = Trim(UCase(dtURow.Item("inventoryUoM")))
+                                        dExRate = dtURow.Item("itemsperunit")
+                                    Next
+                                End If
+                                dDiscPrcnt = CDbl(txtUnitPrice.Text) * CDbl(txtItemQty.Text) * (CDbl(txtDiscount.Text) / 100)
+                                '=============Computation for taxes ==========================================
+                                If dTaxRate > 0 And sTaxCode = "L" Then
+                                    If UCase(cboGvVatInclusive.SelectedValue) = "Y" Then
+                                        dTaxAmnt = ((CDbl(txtUnitPrice.Text) * CDbl(txtItemQty.Text)) - dDiscPrcnt) - ((CDbl(txtUnitPrice.Text) * CDbl(txtItemQty.Text)) - dDiscPrcnt) / (1 + (dTaxRate / 100))
+                                    Else
+                                        dTaxAmnt = ((CDbl(txtUnitPrice.Text) * CDbl(txtItemQty.Text)) - dDiscPrcnt) * (dTaxRate / 100)
+                                    End If
+                                Else
+                                    dTaxAmnt = 0
+                                End If
+                                '==============================================================================
+                                '==============Computation for witholding taxes====================================
+                                If cboGvWtax.SelectedValue = "Y" Then
+                                    Dim dtWT As New DataTable
+                                    sSQL = "Select Rate, " & _
+                                           "       category, " & _
+                                           "       BaseType FRom withholdingtax Where wtcode = '" & SqlText(sWTaxCode) & "'    and effecDate < now() Order by effecdate desc Limit 1"
+                                    dtWT = gcon.GetSQLQuery(sSQL, Session("dbName"))
+                                    For Each dtWRow In dtWT.Rows
+                                        If Trim(dtWRow.Item("BaseType")) = "N" Then
+                                            If UCase(cboGvVatInclusive.SelectedValue) = "Y" Then
+                                                dWTaxAmnt = ((CDbl(txtUnitPrice.Text) * CDbl(txtItemQty.Text)) - dDiscPrcnt - dTaxAmnt) * (CDbl(dtWRow.Item("rate")) / 100)
+                                            Else
+                                                dWTaxAmnt = ((CDbl(txtUnitPrice.Text) * CDbl(txtItemQty.Text)) - dDiscPrcnt) * (CDbl(dtWRow.Item("rate")) / 100)
+                                            End If
+                                        Else
+                                            If UCase(cboGvVatInclusive.SelectedValue) = "Y" Then
+                                                dWTaxAmnt = ((CDbl(txtUnitPrice.Text) * CDbl(txtItemQty.Text)) - dDiscPrcnt) * (CDbl(dtWRow.Item("rate")) / 100)
+                                            Else
+                                                dWTaxAmnt = (((CDbl(txtUnitPrice.Text) * CDbl(txtItemQty.Text)) - dDiscPrcnt) + dTaxAmnt) * (CDbl(dtWRow.Item("rate")) / 100)
+                                            End If
+                                        End If
+                                        'compute amount base on category if Income or expense
+                                        If Trim(dtWRow.Item("category")) = "I" Then
+                                            dWTaxAmnt = dWTaxAmnt
+                                        Else
+                                            dWTaxAmnt = dWTaxAmnt
+                                        End If
+                                    Next
+                                Else
+                                    dWTaxAmnt = 0
+                                End If
+                                '========================================================================
+                                If UCase(cboGvVatInclusive.SelectedValue) = "Y" Then
+                                    dLineTotLocal = ((CDbl(txtUnitPrice.Text) * CDbl(txtItemQty.Text)) - dDiscPrcnt)
+                                Else
+                                    dLineTotLocal = ((CDbl(txtUnitPrice.Text) * CDbl(txtItemQty.Text)) - dDiscPrcnt) + dTaxAmnt
+                                End If
+                                dLineTotFrgn = dLineTotLocal * CDbl(txtExchangeRate.Text)
+                                sSQL = "Update ardownpaymentinvoicel set" & _
+                  "   unitprice = '" & CDbl(txtUnitPrice.Text) & "', " & _
+                  "   currencyCode  = '" & sCurrency & "', " & _
+                  "   exchangeRate = '" & CDbl(txtExchangeRate.Text) & "', " & _
+                  "   qty = '" & CDbl(txtItemQty.Text) & "', " & _
+                  "   wrhse = '" & SqlText(cboGvWarehouse.SelectedValue) & "', " & _
+                  "    UoMCode = '" & SqlText(sUOMCode) & "', " & _
+                  "   discount = '" & CDbl(txtDiscount.Text) & "', " & _
+                  "   inventoryUOM = '" & SqlText(sInvUOMCode) & "', " & _
+                  "   ItemsPerUnit = '" & dExRate & "', " & _
+                  "   taxCode = '" & SqlText(sDisType) & "', " & sUpdateCols & _
+                  "   taxAmount = '" & dTaxAmnt & "', " & _
+                  "   lineTotalLocal = '" & dLineTotLocal & "', " & _
+                  "   lineCurrency = '" & SqlText(cboCurrency.SelectedValue) & "', " & _
+                  "   lineTotalForeign = '" & dLineTotFrgn & "', " & _
+                  "   Wtax = '" & SqlText(cboGvWtax.SelectedValue) & "', " & _
+                  "   WtaxAmount = '" & dWTaxAmnt & "', " & _
+                  "   vatinc = '" & SqlText(cboGvVatInclusive.SelectedValue) & "', " & _
+                  "   ocrCode = '" & Trim(SqlText(txtOcrCode.Text)) & "', " & _
+                  "  ocrCode2 = '" & Trim(SqlText(txtOcrCode2.Text)) & "', " & _
+                  "  ocrCode3 = '" & Trim(SqlText(txtOcrCode3.Text)) & "', " & _
+                  "  ocrCode4 = '" & Trim(SqlText(txtOcrCode4.Text)) & "', " & _
+                  "  ocrCode5 = '" & Trim(SqlText(txtOcrCode5.Text)) & "', " & _
                   "   discountAmount = " & CDbl(txtDiscountAmount.Text) & " where invlID = '" & SqlText(pBillItemID) & "' "
                                 gcon.RunSQL(sSQL, Session("dbName"))
                             End If
@@ -675,6 +683,8 @@ Partial Class ARDownpaymentInvoiceForm
                             dDiscountAmnt = dItemPriceVal * (Disc2_Value / 100)
                         Case "NET"
                             dDiscountAmnt = dUnitPrice * (Disc2_Value / 100)
+                        Case Else
+                            dDiscountAmnt = 0
                     End Select
                     dUnitPrice = dUnitPrice - dDiscountAmnt
                     If Trim(Disc2_Desc) <> "" Then
@@ -701,6 +711,8 @@ Partial Class ARDownpaymentInvoiceForm
                             dDiscountAmnt = dItemPriceVal * (Disc3_Value / 100)
                         Case "NET"
                             dDiscountAmnt = dUnitPrice * (Disc3_Value / 100)
+                        Case Else
+                            dDiscountAmnt = 0
                     End Select
                     dUnitPrice = dUnitPrice - dDiscountAmnt
                     If Trim(Disc3_Desc) <> "" Then
@@ -725,6 +737,8 @@ Partial Class ARDownpaymentInvoiceForm
                             dDiscountAmnt = dItemPriceVal * (Disc4_Value / 100)
                         Case "NET"
                             dDiscountAmnt = dUnitPrice * (Disc4_Value / 100)
+                        Case Else
+                            dDiscountAmnt = 0
                     End Select
                     dUnitPrice = dUnitPrice - dDiscountAmnt
                     If Trim(Disc4_Desc) <> "" Then
