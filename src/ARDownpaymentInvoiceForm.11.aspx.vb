@@ -299,7 +299,7 @@ Partial Class ARDownpaymentInvoiceForm
                 txtDescription.CssClass = "gvText"
                 WtaxCodeCtrl.CssClass = "gvText"
             Next
-            gvList.Columns(14).Visible = False
+            gvList.Columns(8).Visible = False
             AddItemLink.Visible = False
 
         End If
