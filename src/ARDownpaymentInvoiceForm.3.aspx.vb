@@ -76,14 +76,17 @@ Partial Public Class ARDownpaymentInvoiceForm
                     End Select
                 Next
                 Dim sBranch As String = DirectCast(e.Row.FindControl("lblWrhse"), Label).Text
-                ' The warehouse is selected only after binding; the line's warehouse must be
-                ' active and not a "variance" one, or it is not in the list.
+                ' The warehouse is selected only after binding; a line's warehouse that is not
+                ' in the list (inactive or a "variance" one) is added so it can be kept.
+                If cboGvWarehouse.Items.FindByValue(sBranch) Is Nothing Then
+                    cboGvWarehouse.Items.Add(New ListItem(sBranch, sBranch))
+                End If
                 cboGvWarehouse.SelectedValue = sBranch
 
                 Dim cboGvTaxCode As DropDownList = DirectCast(e.Row.FindControl("cboGvTaxCode"), DropDownList)
                 Dim dt As New DataTable
                 ' The leading empty code gives an empty first entry in the tax code list.
-                varFullSQL = "(select '' as code) Union (select code from taxgroup where isactive=1 and category='O' Order by Code) "
+                varFullSQL = "(select '' as code) Union (select code from taxgroup where isactive=1 and category='O') Order by code "
                 dt = .GetSQLQuery(varFullSQL, Session("dbName"))
                 cboGvTaxCode.DataSource = dt
                 cboGvTaxCode.DataTextField = "code"
@@ -91,8 +94,11 @@ Partial Public Class ARDownpaymentInvoiceForm
                 cboGvTaxCode.DataBind()
 
                 Dim sTaxCode As String = DirectCast(e.Row.FindControl("lblTaxCode"), Label).Text
-                ' The tax code in lblTaxCode must be one of the listed codes; the blank entry from
-                ' the union is what lets lines without a tax code match.
+                ' A tax code in lblTaxCode that is not one of the listed codes is added to the list;
+                ' the blank entry from the union is what lets lines without a tax code match.
+                If cboGvTaxCode.Items.FindByValue(sTaxCode) Is Nothing Then
+                    cboGvTaxCode.Items.Add(New ListItem(sTaxCode, sTaxCode))
+                End If
                 cboGvTaxCode.Items.FindByValue(sTaxCode).Selected = True
                 cboGvWtax.Items.Clear()
                 cboGvWtax.Items.Add(New ListItem("Yes", "Y"))
