@@ -324,6 +324,7 @@ Partial Public Class ARDownpaymentInvoiceForm   'VB.NET
                                                 End If
                                                 cm.Parameters.AddWithValue("@U_" & drCF.Item("aliasID"), CDbl(txt.Text))
                                             Else
+                                                flds = Left(flds, Len(flds) - Len("U_" & drCF.Item("aliasID") & ","))
                                                 ShowPopupMessage("Please enter a valid numeric value for " & Replace(drCF.Item("descr"), "'", ""), "Invalid entry")
                                             End If
                                         Case "V"
@@ -336,6 +337,7 @@ Partial Public Class ARDownpaymentInvoiceForm   'VB.NET
                                                 End If
                                                 cm.Parameters.AddWithValue("@U_" & drCF.Item("aliasID"), CDbl(cbo.SelectedValue))
                                             Else
+                                                flds = Left(flds, Len(flds) - Len("U_" & drCF.Item("aliasID") & ","))
                                                 ShowPopupMessage("Please enter a valid numeric value for " & Replace(drCF.Item("descr"), "'", ""), "Invalid entry")
                                             End If
                                     End Select
