@@ -14,7 +14,7 @@ Partial Class ARDownpaymentInvoiceForm
             txtTransNo.Text = GenerateNewDraftNo()
 
             Do While addNew = True
-                strSQL = "Select * From salesorderh where draftNo = '" & Trim(txtTransNo.Text) & "'"
+                strSQL = "Select * From ardownpaymentinvoiceh where draftNo = '" & Trim(txtTransNo.Text) & "'"
                 dtChecker = clsBase.GetSQLQuery(strSQL, Session("dbName"))
                 If dtChecker.Rows.Count > 0 Then
                     addNew = True
@@ -89,7 +89,7 @@ Partial Class ARDownpaymentInvoiceForm
 
                                                 End If
                                             Else
-                                                ShowPopupMessage("Please enter a valid numeric value for " & Replace(dRow.Item("descr"), "'", ""), "Invalid entry")
+                                                Throw New Exception("Please enter a valid numeric value for " & Replace(dRow.Item("descr"), "'", ""))
                                             End If
 
                                         Case "V"
@@ -103,7 +103,7 @@ Partial Class ARDownpaymentInvoiceForm
                                                     strValue = strValue & "'" & CDbl(cboUDTFValue.SelectedValue) & "', "
                                                 End If
                                             Else
-                                                ShowPopupMessage("Please enter a valid numeric value for " & Replace(dRow.Item("descr"), "'", ""), "Invalid entry")
+                                                Throw New Exception("Please enter a valid numeric value for " & Replace(dRow.Item("descr"), "'", ""))
                                             End If
 
 
@@ -420,7 +420,7 @@ Partial Class ARDownpaymentInvoiceForm
 
                                     End If
                                 Else
-                                    ShowPopupMessage("Please enter a valid numeric value for " & Replace(dRow.Item("descr"), "'", ""), "Invalid entry")
+                                    Throw New Exception("Please enter a valid numeric value for " & Replace(dRow.Item("descr"), "'", ""))
                                 End If
 
                             Case "V"
@@ -435,7 +435,7 @@ Partial Class ARDownpaymentInvoiceForm
 
                                     End If
                                 Else
-                                    ShowPopupMessage("Please enter a valid numeric value for " & Replace(dRow.Item("descr"), "'", ""), "Invalid entry")
+                                    Throw New Exception("Please enter a valid numeric value for " & Replace(dRow.Item("descr"), "'", ""))
                                 End If
 
 
@@ -445,7 +445,7 @@ Partial Class ARDownpaymentInvoiceForm
                 Next
 
                 ''Update Header
-                strSQL = "Update invoiceh Set  " & _
+                strSQL = "Update ardownpaymentinvoiceh Set  " & _
                   "  brcode = '" & Session("brcode") & "', " & _
                   "   status = 'Draft', " & _
                   "   transDate = '" & Format(CDate(txtTransDate.Text), "yyyy-MM-dd") & "', " & _
@@ -457,7 +457,8 @@ Partial Class ARDownpaymentInvoiceForm
                   "   remarks = '" & MySqlHelper.EscapeString(Trim(txtRemarks.Text)) & "', " & _
                   "   totalBeforeDiscount = '" & CDbl(txtTotalPaymentDue.Text) & "', " & _
                   "   discount = '" & CDbl(txtDiscount.Text) & "', " & _
-                  "   freight = '" & CDbl(txtFreight.Text) & "', " & _
+                  "   downpayment = '" & CDbl(txtDownPayment.Text) & "', " & _
+                  "   dpm = '" & CDbl(txtDownPaymentPercent.Text) & "', " & _
                   "   tax = '" & CDbl(txtTax.Text) & "', " & _
                   strUDTFUpdate & _
                   "   wtaxamount  = '" & CDbl(txtWtaxAmount.Text) & "', " & _
@@ -476,7 +477,7 @@ Partial Class ARDownpaymentInvoiceForm
 
                 ''Update Lines
 
-                strSQL = "Update invoicel set  " & _
+                strSQL = "Update ardownpaymentinvoicel set  " & _
                 "  transno='" & Trim(txtTransNo.Text) & "', " & _
                 "   openqty=qty, " & _
                 "   lnstatus='POSTED'" & _
@@ -484,6 +485,9 @@ Partial Class ARDownpaymentInvoiceForm
                 "        and lnstatus=''" & _
                 "        and brcode='" & Session("brcode") & "'" & _
                 "       and usercd='" & Session("usercd") & "'"
+                MyCommand.CommandText = strSQL
+                MyCommand.CommandType = CommandType.Text
+                MyCommand.ExecuteNonQuery()
 
                 MyTransaction.Commit()
                 ODBCDataAdp.Dispose()
