@@ -12,15 +12,15 @@ Partial Public Class ARDownpaymentInvoiceForm
         Dim data As String = ""
         Dim b As New BasePage
         ' CommandArgument holds code;description;qty;price;uom. A ';' inside the description
-        ' shifts every later field.
+        ' is kept by reading the last three fields from the end.
         Dim vArgs As String() = TryCast(sender, LinkButton).CommandArgument.ToString().Split(";")
 
         txtItemCode.Text = vArgs(0)
-        txtDescription.Text = vArgs(1)
+        txtDescription.Text = String.Join(";", vArgs, 1, vArgs.Length - 4)
         ' Quantity keeps 6 decimals and price keeps 2. CDbl parses with the current culture.
-        txtQty.Text = FormatNumber(CDbl(vArgs(2)), 6)
-        txtPrice.Text = FormatNumber(CDbl(vArgs(3)), 2)
-        txtUoM.Text = vArgs(4)
+        txtQty.Text = FormatNumber(CDbl(vArgs(vArgs.Length - 3)), 6)
+        txtPrice.Text = FormatNumber(CDbl(vArgs(vArgs.Length - 2)), 2)
+        txtUoM.Text = vArgs(vArgs.Length - 1)
 
         ' Registering through ScriptManager lets the script also run after a partial (UpdatePanel)
         ' postback.
