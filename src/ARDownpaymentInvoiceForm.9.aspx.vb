@@ -11,7 +11,7 @@ Partial Public Class ARDownpaymentInvoiceForm
     Protected Sub gvList_OnSelectedItemIndexChanged(ByVal sender As Object, ByVal e As EventArgs) Handles gvList.SelectedIndexChanged
         ' Cell positions follow the grid's column layout. Cell 9 is the manage-by column, compared
         ' without regard to case.
-        Dim mItemcode As String = gvList.SelectedRow.Cells(1).Text
+        Dim mItemcode As String = HttpUtility.HtmlDecode(gvList.SelectedRow.Cells(1).Text)
         Dim mItemName As String = gvList.SelectedRow.Cells(2).Text
         Dim mItemQty As String = gvList.SelectedRow.Cells(3).Text
         Dim mManageItemBy As String = UCase(gvList.SelectedRow.Cells(9).Text)
@@ -52,7 +52,7 @@ Partial Public Class ARDownpaymentInvoiceForm
                 " From serialtrans " & _
                 " where itemcode = '" & EscapeSql(mItemCode) & "' " & _
                 "   and isActive = '1' " & _
-                "   and fromModule = 'DEL' " & _
+                "   and fromModule = 'APRI' " & _
                 "   and transNo = '" & EscapeSql(Trim(mTransNo)) & "'" & _
                 " Order by serialNo, dtAdded"
 
@@ -101,7 +101,7 @@ Partial Public Class ARDownpaymentInvoiceForm
                   "                  and serialNo = O.serialNo " & _
                   "                  and addedByUser = '" & EscapeSql(Session("usercd")) & "' " & _
                   "                  and isActive = '1' " & _
-                  "                  and fromModule = 'DEL' " & _
+                  "                  and fromModule = 'APRI' " & _
                   "                  and transNo = '' " & _
                   "              ), 0) as qty " & _
                   "From OSRI O " & _
@@ -124,7 +124,7 @@ Partial Public Class ARDownpaymentInvoiceForm
                 " From serialtrans " & _
                 " where itemcode = '" & EscapeSql(mItemCode) & "' " & _
                 "   and isActive = '1' " & _
-                "   and fromModule = 'DEL' " & _
+                "   and fromModule = 'APRI' " & _
                 "   and transNo = '" & EscapeSql(Trim(mTransNo)) & "'" & _
                 " Order by serialNo, dtAdded"
 
@@ -338,7 +338,7 @@ Partial Public Class ARDownpaymentInvoiceForm
                 " Left Join prclst p on i.itmcode=p.itemcode And listname = 'Regular Selling Price'" & _
                 " where i.isActive = 1 " & _
                 "   and ( (i.salesItem = 1) ) " & _
-                "   and  i.itmcode='" & EscapeSql(Trim(mItemcode)) & "' "
+                "   and  i.itmcode='" & EscapeSql(Trim(HttpUtility.HtmlDecode(mItemcode))) & "' "
 
         dt = mClass.GetSQLQuery(mSQL, Session("dbName"))
         ' Only the first row is used. If the item is inactive or not a sales item, no row is
