@@ -112,6 +112,7 @@ Public Class ARDownpaymentInvoiceListForm
     End Property
 
     Protected Sub OnSorting(ByVal sender As Object, ByVal e As GridViewSortEventArgs)
+        ViewState("SortExpression") = e.SortExpression
         PopulateList(e.SortExpression)
     End Sub
     Sub PopulateList(Optional ByVal sortExpression As String = Nothing)
@@ -175,11 +176,11 @@ Public Class ARDownpaymentInvoiceListForm
 
         ' Users outside this list of user codes see only the invoices they added. Users in the
         ' list see every matching row of the branch.
-        If Session("usercd") <> "manager" And Session("usercd") <> "jdoe" And Session("usercd") <> "asmith" And Session("usercd") <> "bjones" And Session("usercd") <> "opsone" And Session("usercd") <> "opstwo" Then
+        If Session("usercd") <> "manager" And Session("usercd") <> "jdoe" And Session("usercd") <> "asmith" And Session("usercd") <> "bjones" And Session("usercd") <> "opsone" And Session("usercd") <> "opstwo" And Session("usercd") <> "cwhite" And Session("usercd") <> "dgreen" Then
             sqlStr += "AND p.addedByUser = '" & Session("usercd") & "' "
         End If
         If Session("usercd") = "cwhite" Or Session("usercd") = "dgreen" Then
-            sqlStr += "OR p.addedByUser = 'cwhite' OR p.addedByUser = 'dgreen' "
+            sqlStr += "AND (p.addedByUser = 'cwhite' OR p.addedByUser = 'dgreen') "
         End If
         ' Only the 1000 most recently added rows are fetched. Grid sorting and paging work on that
         ' set only.
@@ -228,7 +229,12 @@ Public Class ARDownpaymentInvoiceListForm
     Protected Sub OnPageIndexChanging(sender As Object, e As System.Web.UI.WebControls.GridViewPageEventArgs)
         gvList.PageIndex = e.NewPageIndex
         Session("pagesession") = e.NewPageIndex
-        PopulateList()
+        Dim mSortExpression As String = TryCast(ViewState("SortExpression"), String)
+        If mSortExpression IsNot Nothing Then
+            ' PopulateList flips the direction, so flip it first to keep the current one.
+            SortDirection = IIf(SortDirection = "ASC", "DESC", "ASC")
+        End If
+        PopulateList(mSortExpression)
     End Sub
     Protected Sub btnSearch_Click(sender As Object, e As EventArgs) Handles btnSearch.Click
         PopulateList()
