@@ -124,12 +124,12 @@ Partial Public Class ARInvoiceForm
                      " '" & EscapeSqlValue(Session("usercd")) & "', " & _
                      " '" & EscapeSqlValue(Trim(drLine("itemcd"))) & "', " & _
                      " '" & EscapeSqlValue(Trim(drLine("itemcd"))) & "', " & _
-                     " '" & EscapeSqlValue(Trim(drLine("itemnm"))) & "', " & _
-                     " '" & CDbl(drLine("unitprice")) & "', " & _
+                     " '" & EscapeSqlValue(Trim(Convert.ToString(drLine("itemnm")))) & "', " & _
+                     " '" & CDbl(drLine("unitprice")).ToString(System.Globalization.CultureInfo.InvariantCulture) & "', " & _
                      " '" & EscapeSqlValue(drLine("currencyCode")) & "', " & _
-                     " '" & CDbl(drLine("exchangeRate")) & "', " & _
-                     " '" & CDbl(drLine("qty")) & "', " & _
-                     " '" & CDbl(drLine("openqty")) & "', " & _
+                     " '" & CDbl(drLine("exchangeRate")).ToString(System.Globalization.CultureInfo.InvariantCulture) & "', " & _
+                     " '" & CDbl(drLine("qty")).ToString(System.Globalization.CultureInfo.InvariantCulture) & "', " & _
+                     " '" & CDbl(drLine("openqty")).ToString(System.Globalization.CultureInfo.InvariantCulture) & "', " & _
                      " '', " & _
                      " '" & EscapeSqlValue(drLine("wrhse")) & "', " & _
                      " '" & EscapeSqlValue(drLine("UoMCode")) & "', " & _
@@ -291,7 +291,7 @@ Partial Public Class ARInvoiceForm
                     Select Case drUDF("validationType")
                         Case "N"
                             Dim txtUDF As TextBox = pnlUDF.FindControl("txtU_" & drUDF("aliasID"))
-                            txtUDF.Text = DisplayPrice(CDbl(drHeader("U_" & drUDF("aliasID"))))
+                            txtUDF.Text = If(Trim(Convert.ToString(drHeader("U_" & drUDF("aliasID")))) = "", "", DisplayPrice(CDbl(drHeader("U_" & drUDF("aliasID")))))
                         Case "V"
                             Dim cboUDF As DropDownList = pnlUDF.FindControl("cboU_" & drUDF("aliasID"))
                             cboUDF.SelectedValue = drHeader("U_" & drUDF("aliasID"))
