@@ -40,7 +40,7 @@ Partial Public Class ARInvoiceForm
                           "          ifnull(t.rate,'0') as rate " &
         "From Customer c Left Join TaxGroup T on c.ECVatGroup = T.code " &
         "Left Join pricelist P on c.listnum=P.listnum " &
-        "where c.code = '" & Replace(Trim(txtCustomerCode.Text), "'", "''") & "' "
+        "where c.code = '" & MySql.Data.MySqlClient.MySqlHelper.EscapeString(Trim(txtCustomerCode.Text)) & "' "
 
         dtT = objGlobal.GetSQLQuery(strSQL, Session("dbName"))
         For Each irow In dtT.Rows
@@ -78,7 +78,7 @@ Partial Public Class ARInvoiceForm
                         "       ifnull(i.bomID,0) as bomID, " &
                         "       ifnull(i.WarrntTmpl,'') as WarrntTmpl " &
                         "FROM ITEM i LEFT JOIN prclst p on i.itmcode=p.itemcode and p.listname='" & mpricelist & "' and p.brcode='" & Session("brcode") & "' " &
-                        "Where i.itmcode = '" & Replace(mItemcode, "'", "''") & "' and i.isactive=1 "
+                        "Where i.itmcode = '" & MySql.Data.MySqlClient.MySqlHelper.EscapeString(mItemcode) & "' and i.isactive=1 "
             mydt = objGlobal.GetSQLQuery(strSQL, Session("dbName"))
             For Each mrow In mydt.Rows
                 mPrice = mrow("price")
@@ -210,8 +210,8 @@ Partial Public Class ARInvoiceForm
                     dimColumn = row("queryString")
                 Next
 
-                dimColumn = Replace(dimColumn, "@customerCode", Trim(Replace(txtCustomerCode.Text, "'", "''")))
-                dimColumn = Replace(dimColumn, "@itemCode", Trim(Replace(mItemcode, "'", "''")))
+                dimColumn = Replace(dimColumn, "@customerCode", MySql.Data.MySqlClient.MySqlHelper.EscapeString(Trim(txtCustomerCode.Text)))
+                dimColumn = Replace(dimColumn, "@itemCode", MySql.Data.MySqlClient.MySqlHelper.EscapeString(Trim(mItemcode)))
                 dimColumn = Replace(dimColumn, "@usercd", Trim(Replace(Session("usercd"), "'", "''")))
             Else
                 dimColumn = "''"
@@ -227,8 +227,8 @@ Partial Public Class ARInvoiceForm
                     dimColumn2 = row("queryString")
                 Next
 
-                dimColumn2 = Replace(dimColumn2, "@customerCode", Trim(Replace(txtCustomerCode.Text, "'", "''")))
-                dimColumn2 = Replace(dimColumn2, "@itemCode", Trim(Replace(mItemcode, "'", "''")))
+                dimColumn2 = Replace(dimColumn2, "@customerCode", MySql.Data.MySqlClient.MySqlHelper.EscapeString(Trim(txtCustomerCode.Text)))
+                dimColumn2 = Replace(dimColumn2, "@itemCode", MySql.Data.MySqlClient.MySqlHelper.EscapeString(Trim(mItemcode)))
                 dimColumn2 = Replace(dimColumn2, "@usercd", Trim(Replace(Session("usercd"), "'", "''")))
             Else
                 dimColumn2 = "''"
@@ -244,8 +244,8 @@ Partial Public Class ARInvoiceForm
                     dimColumn3 = row("queryString")
                 Next
 
-                dimColumn3 = Replace(dimColumn3, "@customerCode", Trim(Replace(txtCustomerCode.Text, "'", "''")))
-                dimColumn3 = Replace(dimColumn3, "@itemCode", Trim(Replace(mItemcode, "'", "''")))
+                dimColumn3 = Replace(dimColumn3, "@customerCode", MySql.Data.MySqlClient.MySqlHelper.EscapeString(Trim(txtCustomerCode.Text)))
+                dimColumn3 = Replace(dimColumn3, "@itemCode", MySql.Data.MySqlClient.MySqlHelper.EscapeString(Trim(mItemcode)))
                 dimColumn3 = Replace(dimColumn3, "@usercd", Trim(Replace(Session("usercd"), "'", "''")))
             Else
                 dimColumn3 = "''"
@@ -261,8 +261,8 @@ Partial Public Class ARInvoiceForm
                     dimColumn4 = row("queryString")
                 Next
 
-                dimColumn4 = Replace(dimColumn4, "@customerCode", Trim(Replace(txtCustomerCode.Text, "'", "''")))
-                dimColumn4 = Replace(dimColumn4, "@itemCode", Trim(Replace(mItemcode, "'", "''")))
+                dimColumn4 = Replace(dimColumn4, "@customerCode", MySql.Data.MySqlClient.MySqlHelper.EscapeString(Trim(txtCustomerCode.Text)))
+                dimColumn4 = Replace(dimColumn4, "@itemCode", MySql.Data.MySqlClient.MySqlHelper.EscapeString(Trim(mItemcode)))
                 dimColumn4 = Replace(dimColumn4, "@usercd", Trim(Replace(Session("usercd"), "'", "''")))
             Else
                 dimColumn4 = "''"
@@ -278,8 +278,8 @@ Partial Public Class ARInvoiceForm
                     dimColumn5 = row("queryString")
                 Next
 
-                dimColumn5 = Replace(dimColumn5, "@customerCode", Trim(Replace(txtCustomerCode.Text, "'", "''")))
-                dimColumn5 = Replace(dimColumn5, "@itemCode", Trim(Replace(mItemcode, "'", "''")))
+                dimColumn5 = Replace(dimColumn5, "@customerCode", MySql.Data.MySqlClient.MySqlHelper.EscapeString(Trim(txtCustomerCode.Text)))
+                dimColumn5 = Replace(dimColumn5, "@itemCode", MySql.Data.MySqlClient.MySqlHelper.EscapeString(Trim(mItemcode)))
                 dimColumn5 = Replace(dimColumn5, "@usercd", Trim(Replace(Session("usercd"), "'", "''")))
             Else
                 dimColumn5 = "''"
@@ -323,8 +323,8 @@ Partial Public Class ARInvoiceForm
                       " '', " &
                       " '" & Session("brcode") & "', " &
                       " '" & Session("usercd") & "', " &
-                      " '" & Replace(Trim(mItemcode), "'", "''") & "', " &
-                      " '" & Replace(Trim(mItemcode), "'", "''") & "', " &
+                      " '" & MySql.Data.MySqlClient.MySqlHelper.EscapeString(Trim(mItemcode)) & "', " &
+                      " '" & MySql.Data.MySqlClient.MySqlHelper.EscapeString(Trim(mItemcode)) & "', " &
                       " '" & Replace(Trim(mDocnme), "'", "''") & "', " &
                       " '" & mLinetotal & "', " &
                       " '" & mCurrency & "', " &
@@ -359,6 +359,10 @@ Partial Public Class ARInvoiceForm
 
             Dim items As New DataTable
             mDiscAmount = 0
+
+            If Not IsNumeric(txtExchangeRate.Text) Then
+                txtExchangeRate.Text = 1
+            End If
 
             If mVatrate > 0 And mVatCategory = "L" Then
                 If UCase(mVatInc) = "Y" Then
@@ -454,8 +458,8 @@ Partial Public Class ARInvoiceForm
                     dimColumn = row("queryString")
                 Next
 
-                dimColumn = Replace(dimColumn, "@customerCode", Trim(Replace(txtCustomerCode.Text, "'", "''")))
-                dimColumn = Replace(dimColumn, "@itemCode", Trim(Replace(mItemcode, "'", "''")))
+                dimColumn = Replace(dimColumn, "@customerCode", MySql.Data.MySqlClient.MySqlHelper.EscapeString(Trim(txtCustomerCode.Text)))
+                dimColumn = Replace(dimColumn, "@itemCode", MySql.Data.MySqlClient.MySqlHelper.EscapeString(Trim(mItemcode)))
                 dimColumn = Replace(dimColumn, "@usercd", Trim(Replace(Session("usercd"), "'", "''")))
             Else
                 dimColumn = "''"
@@ -471,8 +475,8 @@ Partial Public Class ARInvoiceForm
                     dimColumn2 = row("queryString")
                 Next
 
-                dimColumn2 = Replace(dimColumn2, "@customerCode", Trim(Replace(txtCustomerCode.Text, "'", "''")))
-                dimColumn2 = Replace(dimColumn2, "@itemCode", Trim(Replace(mItemcode, "'", "''")))
+                dimColumn2 = Replace(dimColumn2, "@customerCode", MySql.Data.MySqlClient.MySqlHelper.EscapeString(Trim(txtCustomerCode.Text)))
+                dimColumn2 = Replace(dimColumn2, "@itemCode", MySql.Data.MySqlClient.MySqlHelper.EscapeString(Trim(mItemcode)))
                 dimColumn2 = Replace(dimColumn2, "@usercd", Trim(Replace(Session("usercd"), "'", "''")))
             Else
                 dimColumn2 = "''"
@@ -488,8 +492,8 @@ Partial Public Class ARInvoiceForm
                     dimColumn3 = row("queryString")
                 Next
 
-                dimColumn3 = Replace(dimColumn3, "@customerCode", Trim(Replace(txtCustomerCode.Text, "'", "''")))
-                dimColumn3 = Replace(dimColumn3, "@itemCode", Trim(Replace(mItemcode, "'", "''")))
+                dimColumn3 = Replace(dimColumn3, "@customerCode", MySql.Data.MySqlClient.MySqlHelper.EscapeString(Trim(txtCustomerCode.Text)))
+                dimColumn3 = Replace(dimColumn3, "@itemCode", MySql.Data.MySqlClient.MySqlHelper.EscapeString(Trim(mItemcode)))
                 dimColumn3 = Replace(dimColumn3, "@usercd", Trim(Replace(Session("usercd"), "'", "''")))
             Else
                 dimColumn3 = "''"
@@ -505,8 +509,8 @@ Partial Public Class ARInvoiceForm
                     dimColumn4 = row("queryString")
                 Next
 
-                dimColumn4 = Replace(dimColumn4, "@customerCode", Trim(Replace(txtCustomerCode.Text, "'", "''")))
-                dimColumn4 = Replace(dimColumn4, "@itemCode", Trim(Replace(mItemcode, "'", "''")))
+                dimColumn4 = Replace(dimColumn4, "@customerCode", MySql.Data.MySqlClient.MySqlHelper.EscapeString(Trim(txtCustomerCode.Text)))
+                dimColumn4 = Replace(dimColumn4, "@itemCode", MySql.Data.MySqlClient.MySqlHelper.EscapeString(Trim(mItemcode)))
                 dimColumn4 = Replace(dimColumn4, "@usercd", Trim(Replace(Session("usercd"), "'", "''")))
             Else
                 dimColumn4 = "''"
@@ -522,8 +526,8 @@ Partial Public Class ARInvoiceForm
                     dimColumn5 = row("queryString")
                 Next
 
-                dimColumn5 = Replace(dimColumn5, "@customerCode", Trim(Replace(txtCustomerCode.Text, "'", "''")))
-                dimColumn5 = Replace(dimColumn5, "@itemCode", Trim(Replace(mItemcode, "'", "''")))
+                dimColumn5 = Replace(dimColumn5, "@customerCode", MySql.Data.MySqlClient.MySqlHelper.EscapeString(Trim(txtCustomerCode.Text)))
+                dimColumn5 = Replace(dimColumn5, "@itemCode", MySql.Data.MySqlClient.MySqlHelper.EscapeString(Trim(mItemcode)))
                 dimColumn5 = Replace(dimColumn5, "@usercd", Trim(Replace(Session("usercd"), "'", "''")))
             Else
                 dimColumn5 = "''"
@@ -569,8 +573,8 @@ Partial Public Class ARInvoiceForm
                   "     '', " & _
                   "       '" & Session("brcode") & "', " & _
                   "       '" & Session("usercd") & "', " & _
-                  "       '" & Replace(Trim(mItemcode), "'", "''") & "', " & _
-                  "       '" & Replace(Trim(mItemcode), "'", "''") & "', " & _
+                  "       '" & MySql.Data.MySqlClient.MySqlHelper.EscapeString(Trim(mItemcode)) & "', " & _
+                  "       '" & MySql.Data.MySqlClient.MySqlHelper.EscapeString(Trim(mItemcode)) & "', " & _
                   "       '" & Replace(Trim(mDocnme), "'", "''") & "', " & _
                   "       '" & mLinetotal & "', " & _
                   "       '" & mCurrency & "', " & _
@@ -601,7 +605,7 @@ Partial Public Class ARInvoiceForm
                   "       IFNULL((" & dimColumn4 & "),''), " & _
                   "       IFNULL((" & dimColumn5 & "),'') " & _
                   "   ) " & _
-                  "   UNION " & _
+                  "   UNION ALL " & _
                  "   ( " & _
                  "     SELECT  " & _
                  "       '', " & _
