@@ -138,6 +138,9 @@ Partial Class ARInvoiceForm
                                                 End If
                                             Else
                                                 ShowPopupMessage("Please enter a valid numeric value for " & Replace(r("descr"), "'", ""), "Invalid entry")
+                                                objTrans.Rollback()
+                                                objConnection.Close()
+                                                Exit Sub
                                             End If
 
                                         Case "V"
@@ -553,6 +556,9 @@ Partial Class ARInvoiceForm
                                     End If
                                 Else
                                     ShowPopupMessage("Please enter a valid numeric value for " & Replace(r("descr"), "'", ""), "Invalid entry")
+                                    objTrans.Rollback()
+                                    objConnection.Close()
+                                    Exit Sub
                                 End If
 
                             Case "V"
@@ -637,6 +643,9 @@ Partial Class ARInvoiceForm
                    "       and lnstatus='' " & _
                    "       and brcode=@brcode" & _
                    "       and usercd=@usercd"
+                objCommand.CommandText = strSQL
+                objCommand.CommandType = CommandType.Text
+                objCommand.ExecuteNonQuery()
 
                 'update InvoiceWTax table
                 strSQL = "Update InvoiceWTax set " & _
