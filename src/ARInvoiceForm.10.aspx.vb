@@ -172,7 +172,8 @@ Partial Public Class ARInvoiceForm
                         sqlStr = "select ifnull(sum(qty),0) as serialCount From serialtrans p where p.transno='" & Session("transNo") & "' " _
                             & "       and p.isActive = '1' " _
                             & "       and p.fromModule = 'ARI' " _
-                            & "       and p.LID = '" & dr.Item("invlID") & "' " _
+                            & "       and p.LID in (select l.invlID from invoicel l where l.transno = p.transno and l.itemcd = p.itemcode" _
+                            & If(Session("transNo") = "", " and l.brcode='" & Session("brcode") & "' and l.usercd='" & Session("usercd") & "'", "") & ") " _
                             & "       and p.itemcode ='" & Replace(dr.Item("itemcd"), "'", "''") & "' "
                         dtCheckSerial = bp.GetSQLQuery(sqlStr, Session("dbName"))
                         If dtCheckSerial.Rows.Count > 0 Then
@@ -189,7 +190,8 @@ Partial Public Class ARInvoiceForm
                             sqlStr = "select itemCode, serialNo From serialtrans p where p.transno='" & Session("transNo") & "' " _
                                 & "       and p.isActive = '1' " _
                                 & "       and p.fromModule = 'ARI' " _
-                                & "       and p.LID = '" & dr.Item("invlID") & "' " _
+                                & "       and p.LID in (select l.invlID from invoicel l where l.transno = p.transno and l.itemcd = p.itemcode" _
+                                & If(Session("transNo") = "", " and l.brcode='" & Session("brcode") & "' and l.usercd='" & Session("usercd") & "'", "") & ") " _
                                 & "       and p.itemcode ='" & Replace(dr.Item("itemcd"), "'", "''") & "' "
                             dtIsSerialManaged = bp.GetSQLQuery(sqlStr, Session("dbName"))
                             For Each drIsSerialManaged In dtIsSerialManaged.Rows
@@ -240,7 +242,7 @@ Partial Public Class ARInvoiceForm
         Dim sqlStr As String = ""
         Dim newTransNo As Long = 0
         Dim bp As New BasePage
-        sqlStr = "SELECT  ifnull(max(cast(right(DraftNo,6) as unsigned)),0) as MaxTrans FROM invoiceh where brcode='" & Session("brcode") & "'"
+        sqlStr = "SELECT  ifnull(max(cast(right(DraftNo,6) as unsigned)),0) as MaxTrans FROM invoiceh"
         dt = bp.GetSQLQuery(sqlStr, Session("dbName"))
         For Each dr In dt.Rows
             newTransNo = dr.Item("MaxTrans")
