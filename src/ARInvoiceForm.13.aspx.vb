@@ -120,7 +120,7 @@ Partial Public Class ARInvoiceForm
                                        " '" & Session("usercd") & "', " &
                                        " '" & MySqlHelper.EscapeString(Trim(dr.Item("itemcd"))) & "', " &
                                        " '" & MySqlHelper.EscapeString(Trim(dr.Item("itemcd"))) & "', " &
-                                       " '" & MySqlHelper.EscapeString(Trim(dr.Item("itemnm"))) & "', " &
+                                       " '" & MySqlHelper.EscapeString(Trim("" & dr.Item("itemnm"))) & "', " &
                                        " '" & CDbl(dr.Item("unitprice")) & "', " &
                                        " '" & SqlText(dr.Item("currencyCode")) & "', " &
                                        " '" & CDbl(dr.Item("exchangeRate")) & "', " &
@@ -235,9 +235,9 @@ Partial Public Class ARInvoiceForm
                     Select Case dr.Item("validationType")
                         Case "N"
                             ' For dataType "N", the value is converted with CDbl. An ifnull
-                            ' default of '' would make that conversion throw.
+                            ' default of '' is left as empty text, since that conversion would throw.
                             CType(pnlUDF.FindControl("txtU_" & dr.Item("aliasID")), TextBox).Text = _
-                                DisplayPrice(CDbl(dr1.Item("U_" & dr.Item("aliasID"))))
+                                If(("" & dr1.Item("U_" & dr.Item("aliasID"))) = "", "", CStr(DisplayPrice(CDbl(dr1.Item("U_" & dr.Item("aliasID"))))))
                         Case "V"
                             CType(pnlUDF.FindControl("cboU_" & dr.Item("aliasID")), DropDownList).SelectedValue = _
                                dr1.Item("U_" & dr.Item("aliasID"))
