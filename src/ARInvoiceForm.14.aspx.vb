@@ -196,11 +196,11 @@ Partial Public Class ARInvoiceForm
             Exit Sub
         End If
 
-        If mSelectedQty > CDbl(txtItemQtyPop.Text) Then
+        If Math.Round(mSelectedQty, 6) > Math.Round(CDbl(txtItemQtyPop.Text), 6) Then
             lblSerialPopStat.Text = "Over Selected! The total selected qty is greater than the qty required."
             ScriptManager.RegisterClientScriptBlock(Me.Page, GetType(Page), "SerialPopup", "ShowSerialPop();", True)
             Exit Sub
-        ElseIf mSelectedQty <> CDbl(txtItemQtyPop.Text) Then
+        ElseIf Math.Round(mSelectedQty, 6) <> Math.Round(CDbl(txtItemQtyPop.Text), 6) Then
             lblSerialPopStat.Text = "Selected Qty not Equal to the qty required!"
             ScriptManager.RegisterClientScriptBlock(Me.Page, GetType(Page), "SerialPopup", "ShowSerialPop();", True)
             Exit Sub
@@ -258,7 +258,7 @@ Partial Public Class ARInvoiceForm
                                 "    '" & Replace(Trim(mSerialNo), "'", "''") & "', " &
                                 "    '" & CDbl(mSelected) * CDbl(txtItemsPerUnitPop.Text) & "', " &
                                 "    '" & Replace(txtItemLineID.Text, "'", "''") & "', " &
-                                "    '" & CDbl(mRemQty) & "',  " &
+                                "    '" & CDbl(mRemQty) * CDbl(txtItemsPerUnitPop.Text) & "',  " &
                                     IIf(Not IsNothing(expDate), "'" & Format(expDate, "yyyy-MM-dd") & "'", "null") & ", " &
                                 "   '1', " &
                                 "   '" & Trim(Session("usercd")) & "', " &
@@ -285,9 +285,9 @@ Partial Public Class ARInvoiceForm
             strSQL = "select itmnme, " &
                              "       itmcode From Item i " &
                              "Left Join manufacturer mf on i.firmcode = mf.code " &
-                             "where (itmnme like '%" & Trim(Replace(txtSearchItem.Text, "'", "''")) & "%' " &
-                             "   or mf.description like '%" & Trim(Replace(txtSearchItem.Text, "'", "''")) & "%' " &
-                             "        or itmcode LIKE '%" & Trim(Replace(txtSearchItem.Text, "'", "''")) & "%') " &
+                             "where (itmnme like '%" & Trim(Replace(Replace(txtSearchItem.Text, "\", "\\"), "'", "''")) & "%' " &
+                             "   or mf.description like '%" & Trim(Replace(Replace(txtSearchItem.Text, "\", "\\"), "'", "''")) & "%' " &
+                             "        or itmcode LIKE '%" & Trim(Replace(Replace(txtSearchItem.Text, "\", "\\"), "'", "''")) & "%') " &
                              "   and ( (i.salesItem = 1) ) " &
                              "Order by itmnme Limit 20 "
         Else
@@ -296,8 +296,8 @@ Partial Public Class ARInvoiceForm
                         " where Postable = 'Y' " &
                         "    and validFor = 'N' " &
                         "    /*and (acctCode like '4%' or acctCode like '5%' or acctCode like '6%' or acctCode like '7%' or acctCode like '8%')*/ " &
-                        "    and (acctCode like '%" & Trim(Replace(txtSearchItem.Text, "'", "''")) & "%' " &
-                        "        or acctName like '%" & Trim(Replace(txtSearchItem.Text, "'", "''")) & "%') " &
+                        "    and (acctCode like '%" & Trim(Replace(Replace(txtSearchItem.Text, "\", "\\"), "'", "''")) & "%' " &
+                        "        or acctName like '%" & Trim(Replace(Replace(txtSearchItem.Text, "\", "\\"), "'", "''")) & "%') " &
                         "   /*and (cast(left(acctCode,3) as unsigned) < 521 or cast(left(acctCode,3) as unsigned) > 611 )*/ " &
                         " Order by acctCode Limit 20 "
         End If
