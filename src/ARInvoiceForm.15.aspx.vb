@@ -86,9 +86,9 @@ Partial Public Class ARInvoiceForm
                     "       c.u_cost_center, " & _
                     "       c.ECVatGroup, " & _
                     "        ifnull((select rate from taxgroup where code=c.ECVatGroup) ,0) as taxrate, " & _
-                    "       IFNULL((select s.U_SalesEmpCode from salesemp s join customer ct on ct.slpcode=s.sempcd where ct.code = '" & Replace(Trim(txtCustomerCode.Text), "'", "''") & "'),'') as U_SalesEmpCode, " & _
+                    "       IFNULL((select s.U_SalesEmpCode from salesemp s join customer ct on ct.slpcode=s.sempcd where ct.code = '" & MySqlHelper.EscapeString(Trim(txtCustomerCode.Text)) & "'),'') as U_SalesEmpCode, " & _
                     "       'ALL' as u_brand" & _
-                    " From customer c Where c.code = '" & Replace(customercode, "'", "''") & "'"
+                    " From customer c Where c.code = '" & MySqlHelper.EscapeString(customercode) & "'"
 
         dt = helper.GetSQLQuery(SQLString, Session.Item("dbName"))
         For Each row In dt.Rows
@@ -116,7 +116,7 @@ Partial Public Class ARInvoiceForm
 
         If Trim(BPGroup1) <> "" Then
             SQLString = "Delete from invoicel " & _
-                        "Where transNo='' " & _
+                        "Where transNo='" & Session.Item("transNo") & "' " & _
                         "       and brCode = '" & Session.Item("brcode") & "'" & _
                         "       and usercd = '" & Session.Item("usercd") & "'" & _
                         "       and itemcd = (select itmcode from item where itmnme = '" & Replace(BPGroup1, "'", "''") & "' order by dtadded limit 1) "
@@ -125,7 +125,7 @@ Partial Public Class ARInvoiceForm
 
         If Trim(BPGroup2) <> "" Then
             SQLString = "Delete from invoicel " & _
-                        "Where transNo='' " & _
+                        "Where transNo='" & Session.Item("transNo") & "' " & _
                         "       and brCode = '" & Session.Item("brcode") & "'" & _
                         "       and usercd = '" & Session.Item("usercd") & "'" & _
                         "       and itemcd = (select itmcode from item where itmnme = '" & Replace(BPGroup2, "'", "''") & "' order by dtadded limit 1) "
@@ -134,7 +134,7 @@ Partial Public Class ARInvoiceForm
 
         If Trim(BPGroup3) <> "" Then
             SQLString = "Delete from invoicel " & _
-                        "Where transNo='' " & _
+                        "Where transNo='" & Session.Item("transNo") & "' " & _
                         "       and brCode = '" & Session.Item("brcode") & "'" & _
                         "       and usercd = '" & Session.Item("usercd") & "'" & _
                         "       and itemcd = (select itmcode from item where itmnme = '" & Replace(BPGroup3, "'", "''") & "' order by dtadded limit 1) "
@@ -143,7 +143,7 @@ Partial Public Class ARInvoiceForm
 
         If Trim(BPGroup4) <> "" Then
             SQLString = "Delete from invoicel " & _
-                        "Where transNo='' " & _
+                        "Where transNo='" & Session.Item("transNo") & "' " & _
                         "       and brCode = '" & Session.Item("brcode") & "'" & _
                         "       and usercd = '" & Session.Item("usercd") & "'" & _
                         "       and itemcd = (select itmcode from item where itmnme = '" & Replace(BPGroup4, "'", "''") & "' order by dtadded limit 1) "
@@ -152,7 +152,7 @@ Partial Public Class ARInvoiceForm
 
         If Trim(BPGroup5) <> "" Then
             SQLString = "Delete from invoicel " & _
-                        "Where transNo='' " & _
+                        "Where transNo='" & Session.Item("transNo") & "' " & _
                         "       and brCode = '" & Session.Item("brcode") & "'" & _
                         "       and usercd = '" & Session.Item("usercd") & "'" & _
                         "       and itemcd = (select itmcode from item where itmnme = '" & Replace(BPGroup5, "'", "''") & "' order by dtadded limit 1) "
@@ -161,7 +161,7 @@ Partial Public Class ARInvoiceForm
 
         If Trim(BPGroup6) <> "" Then
             SQLString = "Delete from invoicel " & _
-                        "Where transNo='' " & _
+                        "Where transNo='" & Session.Item("transNo") & "' " & _
                         "       and brCode = '" & Session.Item("brcode") & "'" & _
                         "       and usercd = '" & Session.Item("usercd") & "'" & _
                         "       and itemcd = (select itmcode from item where itmnme = '" & Replace(BPGroup6, "'", "''") & "' order by dtadded limit 1) "
@@ -170,7 +170,7 @@ Partial Public Class ARInvoiceForm
 
         If Trim(BPGroup7) <> "" Then
             SQLString = "Delete from invoicel " & _
-                        "Where transNo='' " & _
+                        "Where transNo='" & Session.Item("transNo") & "' " & _
                         "       and brCode = '" & Session.Item("brcode") & "'" & _
                         "       and usercd = '" & Session.Item("usercd") & "'" & _
                         "       and itemcd = (select itmcode from item where itmnme = '" & Replace(BPGroup7, "'", "''") & "' order by dtadded limit 1) "
@@ -179,7 +179,7 @@ Partial Public Class ARInvoiceForm
 
         If Trim(BPGroup8) <> "" Then
             SQLString = "Delete from invoicel " & _
-                        "Where transNo='' " & _
+                        "Where transNo='" & Session.Item("transNo") & "' " & _
                         "       and brCode = '" & Session.Item("brcode") & "'" & _
                         "       and usercd = '" & Session.Item("usercd") & "'" & _
                         "       and itemcd = (select itmcode from item where itmnme = '" & Replace(BPGroup8, "'", "''") & "' order by dtadded limit 1) "
@@ -214,15 +214,17 @@ Partial Public Class ARInvoiceForm
                 Dim txtgvDiscountAmount As TextBox = TryCast(gRow.Cells(0).FindControl("txtDiscountAmount"), TextBox)
                 Dim lblDiscountAmount As Label = TryCast(gRow.Cells(0).FindControl("lblDiscountAmount"), Label)
 
-                If txtgvDiscount.Text > 0 Then
-                    If txtgvDiscountAmount.Text = 0 Then
-                        txtgvDiscountAmount.Text = txtUnitPrice.Text * (txtgvDiscount.Text / 100)
+                If IsNumeric(txtgvDiscount.Text) AndAlso IsNumeric(txtgvDiscountAmount.Text) Then
+                    If txtgvDiscount.Text > 0 Then
+                        If txtgvDiscountAmount.Text = 0 OrElse txtgvDiscount.Text <> lblgvDiscount.Text Then
+                            txtgvDiscountAmount.Text = txtUnitPrice.Text * (txtgvDiscount.Text / 100)
+                        Else
+                            txtgvDiscount.Text = (txtgvDiscountAmount.Text / txtUnitPrice.Text) * 100
+                        End If
                     Else
-                        txtgvDiscount.Text = (txtgvDiscountAmount.Text / txtUnitPrice.Text) * 100
-                    End If
-                Else
-                    If txtgvDiscountAmount.Text > 0 Then
-                        txtgvDiscount.Text = (txtgvDiscountAmount.Text / txtUnitPrice.Text) * 100
+                        If txtgvDiscountAmount.Text > 0 Then
+                            txtgvDiscount.Text = (txtgvDiscountAmount.Text / txtUnitPrice.Text) * 100
+                        End If
                     End If
                 End If
 
@@ -264,9 +266,9 @@ Partial Public Class ARInvoiceForm
                             Case "N"
                                 Dim txtCF As TextBox = TryCast(gRow.Cells(0).FindControl("txtU_" & dRow("aliasID")), TextBox)
                                 If Trim(txtUserFields) = "" Then
-                                    txtUserFields = "U_" & dRow("aliasID") & " = '" & Trim(Replace(txtCF.Text, "'", "''")) & "',"
+                                    txtUserFields = "U_" & dRow("aliasID") & " = '" & MySqlHelper.EscapeString(Trim(txtCF.Text)) & "',"
                                 Else
-                                    txtUserFields = txtUserFields & "U_" & dRow("aliasID") & " = '" & Trim(Replace(txtCF.Text, "'", "''")) & "',"
+                                    txtUserFields = txtUserFields & "U_" & dRow("aliasID") & " = '" & MySqlHelper.EscapeString(Trim(txtCF.Text)) & "',"
                                 End If
                             Case "V"
                                 Dim cboCF As DropDownList = TryCast(gRow.Cells(0).FindControl("cboU_" & dRow("aliasID")), DropDownList)
@@ -290,6 +292,7 @@ Partial Public Class ARInvoiceForm
                                     End If
                                 Else
                                     ShowPopupMessage("Please enter a valid numeric value for " & Replace(dRow("descr"), "'", ""), "Invalid entry")
+                                    Exit Sub
                                 End If
 
                             Case "V"
@@ -447,7 +450,7 @@ Partial Public Class ARInvoiceForm
                             'get tax info
                             Dim dtTaxInfo As New DataTable
                             SQLString = "select  ifnull(t.name,'') as taxName, " & _
-                                        "         ifnull((SELECT wTCode from customer where code='" & Replace(txtCustomerCode.Text, "'", "''") & "'),'') as wTCode, " & _
+                                        "         ifnull((SELECT wTCode from customer where code='" & MySqlHelper.EscapeString(txtCustomerCode.Text) & "'),'') as wTCode, " & _
                                         "         ifnull(t.rate,'0') as rate " & _
                                         "From TaxGroup t where t.code = '" & Replace(Trim(cboTaxCode.SelectedValue), "'", "''") & "' "
                             dtTaxInfo = helper.GetSQLQuery(SQLString, Session.Item("dbName"))
@@ -539,13 +542,13 @@ Partial Public Class ARInvoiceForm
                             lineTotalPHP = lineTotalForeign * CDbl(txtExchangeRate.Text)
 
                             SQLString = "Update invoicel set" & _
-                             "   itemnm = '" & Replace(Trim(txtgvDescription.Text), "'", "''") & "', " & _
+                             "   itemnm = '" & MySqlHelper.EscapeString(Trim(txtgvDescription.Text)) & "', " & _
                              "   unitprice = '" & CDbl(txtUnitPrice.Text) & "', " & _
                              "   currencyCode  = '" & currency & "', " & _
                              "   exchangeRate = '" & CDbl(txtExchangeRate.Text) & "', " & _
                              "   qty = '" & CDbl(txtItemQty.Text) & "', " & _
                              "   wrhse = '" & MySqlHelper.EscapeString(cboWhse.SelectedValue) & "', " & _
-                             "    UoMCode = '" & Replace(Uom, "'", "''") & "', " & _
+                             "    UoMCode = '" & MySqlHelper.EscapeString(Uom) & "', " & _
                              "   discount = '" & CDbl(txtgvDiscount.Text) & "', " & _
                              "   discountamount = '" & CDbl(txtgvDiscountAmount.Text) & "', " & _
                              "   inventoryUOM = '" & MySqlHelper.EscapeString(inventUoM) & "', " & _
@@ -558,13 +561,13 @@ Partial Public Class ARInvoiceForm
                              "   Wtax = '" & MySqlHelper.EscapeString(cboWtax.SelectedValue) & "', " & _
                              "   WtaxAmount = '" & wtaxamount & "', " & _
                              "   vatinc = '" & MySqlHelper.EscapeString(cboVatInc.SelectedValue) & "', " & _
-                             "" & txtUserFields & "   ocrCode = '" & Trim(Replace(txtOCRCode.Text, "'", "''")) & "',  " & _
-                              " ocrCode2 = '" & Trim(Replace(txtOCRCode2.Text, "'", "''")) & "',  " & _
-                              " ocrCode3 = '" & Trim(Replace(txtOCRCode3.Text, "'", "''")) & "',  " & _
-                              " ocrCode4 = '" & Trim(Replace(txtOCRCode4.Text, "'", "''")) & "',  " & _
-                              " ocrCode5 = '" & Trim(Replace(txtOCRCode5.Text, "'", "''")) & "', " & _
-                               "   U_ADetail = '" & Trim(Replace(txtADetail.Text, "'", "''")) & "', " & _
-                               "   WarrntTmpl = '" & Trim(Replace(txtWarranty.Text, "'", "''")) & "'" & _
+                             "" & txtUserFields & "   ocrCode = '" & MySqlHelper.EscapeString(Trim(txtOCRCode.Text)) & "',  " & _
+                              " ocrCode2 = '" & MySqlHelper.EscapeString(Trim(txtOCRCode2.Text)) & "',  " & _
+                              " ocrCode3 = '" & MySqlHelper.EscapeString(Trim(txtOCRCode3.Text)) & "',  " & _
+                              " ocrCode4 = '" & MySqlHelper.EscapeString(Trim(txtOCRCode4.Text)) & "',  " & _
+                              " ocrCode5 = '" & MySqlHelper.EscapeString(Trim(txtOCRCode5.Text)) & "', " & _
+                               "   U_ADetail = '" & MySqlHelper.EscapeString(Trim(txtADetail.Text)) & "', " & _
+                               "   WarrntTmpl = '" & MySqlHelper.EscapeString(Trim(txtWarranty.Text)) & "'" & _
                             "where invlID = '" & MySqlHelper.EscapeString(rowID) & "' "
                             helper.RunSQL(SQLString, Session.Item("dbName"))
 
@@ -573,7 +576,7 @@ Partial Public Class ARInvoiceForm
                                         "JOIN bomrawmaterials b on b.bomID = ln.bomID and ln.itemcd= b.itemcode " & _
                                         " set   " & _
                                         "ln.qty = (" & CDbl(txtItemQty.Text) & " * b.qty) " & _
-                                        "where ln.transno='' " & _
+                                        "where ln.transno='" & Session.Item("transNo") & "' " & _
                                         "       and ln.brcode='" & Session.Item("brcode") & "' " & _
                                         "       and ln.usercd='" & Session.Item("usercd") & "' " & _
                                         "       and ln.bomID='" & MySqlHelper.EscapeString(lblBomID.Text) & "' " & _
@@ -608,7 +611,7 @@ Partial Public Class ARInvoiceForm
                                     ShowPopupMessage("You have entered an invalid Items per Unit for item code " & Replace(itemcd, "'", ""), "Invalid Items per Unit")
                                     Exit Sub
                                 End If
-                            Else
+                            End If
                                 If Not IsNumeric(txtUnitPrice.Text) Then
                                     ShowPopupMessage("You have entered an invalid Unit Price for item code " & Replace(itemcd, "'", ""), "Invalid unit price")
                                     Exit Sub
@@ -640,7 +643,6 @@ Partial Public Class ARInvoiceForm
                                         Exit Sub
                                     End If
                                 End If
-                            End If
 
                             Dim lineTotalPHP As Double = 0
                             If cboCurrency.SelectedValue = "PHP" Then
@@ -671,7 +673,7 @@ Partial Public Class ARInvoiceForm
                             'get tax info
                             Dim dtTaxInfo As New DataTable
                             SQLString = "select  ifnull(t.name,'') as taxName, " & _
-                                            "         ifnull((SELECT wTCode from customer where code='" & Replace(txtCustomerCode.Text, "'", "''") & "'),'') as wTCode, " & _
+                                            "         ifnull((SELECT wTCode from customer where code='" & MySqlHelper.EscapeString(txtCustomerCode.Text) & "'),'') as wTCode, " & _
                                             "         ifnull(t.rate,'0') as rate " & _
                                             "From TaxGroup t where t.code = '" & Replace(Trim(cboTaxCode.SelectedValue), "'", "''") & "' "
                             dtTaxInfo = helper.GetSQLQuery(SQLString, Session.Item("dbName"))
@@ -768,13 +770,13 @@ Partial Public Class ARInvoiceForm
                             lineTotalPHP = lineTotalForeign * CDbl(txtExchangeRate.Text)
 
                             SQLString = "Update invoicel set" & _
-                                        "   itemnm = '" & Replace(Trim(txtgvDescription.Text), "'", "''") & "', " & _
+                                        "   itemnm = '" & MySqlHelper.EscapeString(Trim(txtgvDescription.Text)) & "', " & _
                                         "   unitprice = '" & CDbl(txtUnitPrice.Text) & "', " & _
                                         "   currencyCode  = '" & currency & "', " & _
                                         "   exchangeRate = '" & CDbl(txtExchangeRate.Text) & "', " & _
                                         "   qty = '" & CDbl(txtItemQty.Text) & "', " & _
                                         "   wrhse = '" & MySqlHelper.EscapeString(cboWhse.SelectedValue) & "', " & _
-                                        "    UoMCode = '" & Replace(Uom, "'", "''") & "', " & _
+                                        "    UoMCode = '" & MySqlHelper.EscapeString(Uom) & "', " & _
                                          "   discount = '" & CDbl(txtgvDiscount.Text) & "', " & _
                                         "   discountamount = '" & CDbl(txtgvDiscountAmount.Text) & "', " & _
                                         "   inventoryUOM = '" & MySqlHelper.EscapeString(inventUoM) & "', " & _
@@ -787,13 +789,13 @@ Partial Public Class ARInvoiceForm
                                         "   Wtax = '" & MySqlHelper.EscapeString(cboWtax.SelectedValue) & "', " & _
                                         "   WtaxAmount = '" & wtaxamount & "', " & _
                                         "   vatinc = '" & MySqlHelper.EscapeString(cboVatInc.SelectedValue) & "', " & _
-                                        "" & txtUserFields & "   ocrCode = '" & Trim(Replace(txtOCRCode.Text, "'", "''")) & "',  " & _
-                                        " ocrCode2 = '" & Trim(Replace(txtOCRCode2.Text, "'", "''")) & "',  " & _
-                                        " ocrCode3 = '" & Trim(Replace(txtOCRCode3.Text, "'", "''")) & "',  " & _
-                                        " ocrCode4 = '" & Trim(Replace(txtOCRCode4.Text, "'", "''")) & "',  " & _
-                                        " ocrCode5 = '" & Trim(Replace(txtOCRCode5.Text, "'", "''")) & "', " & _
-                                          "   U_ADetail = '" & Trim(Replace(txtADetail.Text, "'", "''")) & "', " & _
-                                          "   WarrntTmpl = '" & Trim(Replace(txtWarranty.Text, "'", "''")) & "'" & _
+                                        "" & txtUserFields & "   ocrCode = '" & MySqlHelper.EscapeString(Trim(txtOCRCode.Text)) & "',  " & _
+                                        " ocrCode2 = '" & MySqlHelper.EscapeString(Trim(txtOCRCode2.Text)) & "',  " & _
+                                        " ocrCode3 = '" & MySqlHelper.EscapeString(Trim(txtOCRCode3.Text)) & "',  " & _
+                                        " ocrCode4 = '" & MySqlHelper.EscapeString(Trim(txtOCRCode4.Text)) & "',  " & _
+                                        " ocrCode5 = '" & MySqlHelper.EscapeString(Trim(txtOCRCode5.Text)) & "', " & _
+                                          "   U_ADetail = '" & MySqlHelper.EscapeString(Trim(txtADetail.Text)) & "', " & _
+                                          "   WarrntTmpl = '" & MySqlHelper.EscapeString(Trim(txtWarranty.Text)) & "'" & _
                                         "where invlID = '" & MySqlHelper.EscapeString(rowID) & "' "
                             helper.RunSQL(SQLString, Session.Item("dbName"))
 
@@ -930,7 +932,7 @@ Partial Public Class ARInvoiceForm
                                         " ocrCode3, " & _
                                         " taxCode, taxAmount " & _
                                         " ) " & _
-                                        "   SELECT         '', " & _
+                                        "   SELECT         '" & Session.Item("transNo") & "', " & _
                                         "       '" & Session.Item("brcode") & "', " & _
                                         "       '" & Session.Item("usercd") & "', " & _
                                         "       itmcode, " & _
@@ -989,7 +991,7 @@ Partial Public Class ARInvoiceForm
                                         " ocrCode3, " & _
                                         " taxCode, taxAmount " & _
                                         " ) " & _
-                                        "   SELECT         '', " & _
+                                        "   SELECT         '" & Session.Item("transNo") & "', " & _
                                         "       '" & Session.Item("brcode") & "', " & _
                                         "       '" & Session.Item("usercd") & "', " & _
                                         "       itmcode, " & _
@@ -1049,7 +1051,7 @@ Partial Public Class ARInvoiceForm
                                         " ocrCode3, " & _
                                         " taxCode, taxAmount " & _
                                         " ) " & _
-                                        "   SELECT         '', " & _
+                                        "   SELECT         '" & Session.Item("transNo") & "', " & _
                                         "       '" & Session.Item("brcode") & "', " & _
                                         "       '" & Session.Item("usercd") & "', " & _
                                         "       itmcode, " & _
@@ -1108,7 +1110,7 @@ Partial Public Class ARInvoiceForm
                                         " ocrCode3, " & _
                                         " taxCode, taxAmount " & _
                                         " ) " & _
-                                        "   SELECT         '', " & _
+                                        "   SELECT         '" & Session.Item("transNo") & "', " & _
                                         "       '" & Session.Item("brcode") & "', " & _
                                         "       '" & Session.Item("usercd") & "', " & _
                                         "       itmcode, " & _
@@ -1167,7 +1169,7 @@ Partial Public Class ARInvoiceForm
                                         " ocrCode3, " & _
                                         " taxCode, taxAmount " & _
                                         " ) " & _
-                                        "   SELECT         '', " & _
+                                        "   SELECT         '" & Session.Item("transNo") & "', " & _
                                         "       '" & Session.Item("brcode") & "', " & _
                                         "       '" & Session.Item("usercd") & "', " & _
                                         "       itmcode, " & _
@@ -1226,7 +1228,7 @@ Partial Public Class ARInvoiceForm
                                         " ocrCode3, " & _
                                         " taxCode, taxAmount " & _
                                         " ) " & _
-                                        "   SELECT         '', " & _
+                                        "   SELECT         '" & Session.Item("transNo") & "', " & _
                                         "       '" & Session.Item("brcode") & "', " & _
                                         "       '" & Session.Item("usercd") & "', " & _
                                         "       itmcode, " & _
@@ -1285,7 +1287,7 @@ Partial Public Class ARInvoiceForm
                                         " ocrCode3, " & _
                                         " taxCode, taxAmount " & _
                                         " ) " & _
-                                        "   SELECT         '', " & _
+                                        "   SELECT         '" & Session.Item("transNo") & "', " & _
                                         "       '" & Session.Item("brcode") & "', " & _
                                         "       '" & Session.Item("usercd") & "', " & _
                                         "       itmcode, " & _
@@ -1344,7 +1346,7 @@ Partial Public Class ARInvoiceForm
                                         " ocrCode3, " & _
                                         " taxCode, taxAmount " & _
                                         " ) " & _
-                                        "   SELECT         '', " & _
+                                        "   SELECT         '" & Session.Item("transNo") & "', " & _
                                         "       '" & Session.Item("brcode") & "', " & _
                                         "       '" & Session.Item("usercd") & "', " & _
                                         "       itmcode, " & _
@@ -1427,6 +1429,7 @@ Partial Public Class ARInvoiceForm
 
                     If U_Disc2 > 0 Then
                         Dim gvStyle As String = UCase(Trim(U_Discbase2))
+                        gvDiscountAmt = 0
                         Select Case gvStyle
                             Case "GROSS"
                                 gvDiscountAmt = totItem * (U_Disc2 / 100)
@@ -1457,6 +1460,7 @@ Partial Public Class ARInvoiceForm
 
                     If U_Disc3 > 0 Then
                         Dim gvStyle As String = UCase(Trim(U_Discbase3))
+                        gvDiscountAmt = 0
                         Select Case gvStyle
                             Case "GROSS"
                                 gvDiscountAmt = totItem * (U_Disc3 / 100)
@@ -1484,6 +1488,7 @@ Partial Public Class ARInvoiceForm
 
                     If U_Disc4 > 0 Then
                         Dim gvStyle As String = UCase(Trim(U_Discbase4))
+                        gvDiscountAmt = 0
                         Select Case gvStyle
                             Case "GROSS"
                                 gvDiscountAmt = totItem * (U_Disc4 / 100)
@@ -1538,7 +1543,7 @@ Partial Public Class ARInvoiceForm
                             " ocrCode3, " & _
                             " taxCode, taxAmount " & _
                             " ) " & _
-                            "   SELECT         '', " & _
+                            "   SELECT         '" & Session.Item("transNo") & "', " & _
                             "       '" & Session.Item("brcode") & "', " & _
                             "       '" & Session.Item("usercd") & "', " & _
                             "       itmcode, " & _
@@ -1597,7 +1602,7 @@ Partial Public Class ARInvoiceForm
                             " ocrCode3, " & _
                             " taxCode, taxAmount " & _
                             " ) " & _
-                            "   SELECT         '', " & _
+                            "   SELECT         '" & Session.Item("transNo") & "', " & _
                             "       '" & Session.Item("brcode") & "', " & _
                             "       '" & Session.Item("usercd") & "', " & _
                             "       itmcode, " & _
@@ -1657,7 +1662,7 @@ Partial Public Class ARInvoiceForm
                             " ocrCode3, " & _
                             " taxCode, taxAmount " & _
                             " ) " & _
-                            "   SELECT         '', " & _
+                            "   SELECT         '" & Session.Item("transNo") & "', " & _
                             "       '" & Session.Item("brcode") & "', " & _
                             "       '" & Session.Item("usercd") & "', " & _
                             "       itmcode, " & _
@@ -1716,7 +1721,7 @@ Partial Public Class ARInvoiceForm
                             " ocrCode3, " & _
                             " taxCode, taxAmount " & _
                             " ) " & _
-                            "   SELECT         '', " & _
+                            "   SELECT         '" & Session.Item("transNo") & "', " & _
                             "       '" & Session.Item("brcode") & "', " & _
                             "       '" & Session.Item("usercd") & "', " & _
                             "       itmcode, " & _
@@ -1775,7 +1780,7 @@ Partial Public Class ARInvoiceForm
                             " ocrCode3, " & _
                             " taxCode, taxAmount " & _
                             " ) " & _
-                            "   SELECT         '', " & _
+                            "   SELECT         '" & Session.Item("transNo") & "', " & _
                             "       '" & Session.Item("brcode") & "', " & _
                             "       '" & Session.Item("usercd") & "', " & _
                             "       itmcode, " & _
@@ -1834,7 +1839,7 @@ Partial Public Class ARInvoiceForm
                             " ocrCode3, " & _
                             " taxCode, taxAmount " & _
                             " ) " & _
-                            "   SELECT         '', " & _
+                            "   SELECT         '" & Session.Item("transNo") & "', " & _
                             "       '" & Session.Item("brcode") & "', " & _
                             "       '" & Session.Item("usercd") & "', " & _
                             "       itmcode, " & _
@@ -1893,7 +1898,7 @@ Partial Public Class ARInvoiceForm
                             " ocrCode3, " & _
                             " taxCode, taxAmount " & _
                             " ) " & _
-                            "   SELECT         '', " & _
+                            "   SELECT         '" & Session.Item("transNo") & "', " & _
                             "       '" & Session.Item("brcode") & "', " & _
                             "       '" & Session.Item("usercd") & "', " & _
                             "       itmcode, " & _
@@ -1952,7 +1957,7 @@ Partial Public Class ARInvoiceForm
                             " ocrCode3, " & _
                             " taxCode, taxAmount " & _
                             " ) " & _
-                            "   SELECT         '', " & _
+                            "   SELECT         '" & Session.Item("transNo") & "', " & _
                             "       '" & Session.Item("brcode") & "', " & _
                             "       '" & Session.Item("usercd") & "', " & _
                             "       itmcode, " & _
