@@ -53,7 +53,7 @@ Partial Public Class ARInvoiceForm
     End Sub
 
     Protected Sub OnSelectedWarrantyIndexChanged(sender As Object, e As EventArgs) Handles gvWarranty.SelectedIndexChanged
-        Dim sWarranty As String = gvWarranty.SelectedRow.Cells(0).Text
+        Dim sWarranty As String = HttpUtility.HtmlDecode(gvWarranty.SelectedRow.Cells(0).Text)
         ' txtRow must hold a valid index into gvList rows. An empty, non-numeric or out-of-range
         ' value throws here.
         Dim lvRow As GridViewRow = gvList.Rows(CInt(txtRow.Text))
