@@ -127,7 +127,7 @@ Partial Public Class ARInvoiceForm
                   " '" & SqlText(Session("usercd")) & "', " & _
                   " '" & SqlText(Trim(dr.Item("itemcd"))) & "', " & _
                   " '" & SqlText(Trim(dr.Item("itemcd"))) & "', " & _
-                  " '" & SqlText(Trim(dr.Item("itemnm"))) & "', " & _
+                  " '" & SqlText(Trim(Convert.ToString(dr.Item("itemnm")))) & "', " & _
                   " '" & CDbl(dr.Item("unitprice")) & "', " & _
                   " '" & SqlText(dr.Item("currencyCode")) & "', " & _
                   " '" & CDbl(dr.Item("exchangeRate")) & "', " & _
@@ -249,7 +249,7 @@ Partial Public Class ARInvoiceForm
             ' not added twice. For example, "Based From: D1 x" becomes "Based From: D1 x AND Based
             ' From: D2 y".
             If txtRemarks.Text <> "" Then
-                If InStr(txtRemarks.Text, transno) = 0 Then
+                If InStr(txtRemarks.Text & " ", "Based From: " & transno & " ") = 0 Then
                     txtRemarks.Text = txtRemarks.Text & " AND Based From: " & transno & " " & dr.Item("remarks")
                 End If
             Else
@@ -302,8 +302,8 @@ Partial Public Class ARInvoiceForm
                         Case "N"
                             Dim txtU_Custom As TextBox = TryCast(pnlUDF.FindControl("txtU_" & drFill.Item("aliasID")), TextBox)
                             ' Numeric fields are shown through DisplayPrice. The ifnull default ''
-                            ' would make CDbl throw, so these columns need a value.
-                            txtU_Custom.Text = DisplayPrice(CDbl(dr.Item("U_" & drFill.Item("aliasID"))))
+                            ' stays empty text, since CDbl would throw on it.
+                            txtU_Custom.Text = If(Trim(Convert.ToString(dr.Item("U_" & drFill.Item("aliasID")))) = "", "", DisplayPrice(CDbl(dr.Item("U_" & drFill.Item("aliasID")))))
                         Case "V"
                             Dim cboU_Custom As DropDownList = TryCast(pnlUDF.FindControl("cboU_" & drFill.Item("aliasID")), DropDownList)
                             cboU_Custom.SelectedValue = dr.Item("U_" & drFill.Item("aliasID"))
