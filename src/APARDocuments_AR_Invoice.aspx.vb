@@ -28,10 +28,14 @@ Partial Public Class ARInvoiceForm
                  "       wtName, " & _
                  "       rate From withHoldingtax i where wtcode in (select wtCode from BpTax where bpType = 'C' and code = '" & MySqlHelper.EscapeString(Trim(txtCustomerCode.Text)) & "') " & _
                  "   and wtcode not in (select wtcode from InvoiceWTax where transNo = '" & MySqlHelper.EscapeString(Convert.ToString(Session("transno"))) & "' and addedByUser = '" & MySqlHelper.EscapeString(Convert.ToString(Session("usercd"))) & "') " & _
+                 "   and (wtCode like @search or wtName like @search) " & _
                  "Order by wtName " & _
                  "Limit 20 "
 
-        objResult = MyDB.GetSQLQuery(sqlStr, Session("dbName"))
+        Dim cmd As New MySqlCommand(sqlStr, MyDB.GetConnection(Session("dbName")))
+        cmd.Parameters.AddWithValue("@search", "%" & Trim(txtSearchWTax.Text) & "%")
+        Dim adp As New MySqlDataAdapter(cmd)
+        adp.Fill(objResult)
 
         gvWTaxList.DataSource = objResult
         gvWTaxList.DataBind()

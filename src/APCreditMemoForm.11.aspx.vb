@@ -115,15 +115,14 @@ Partial Public Class APCreditMemoForm
                     " '" & SqlString(r("ocrCode4")) & "', " & _
                     " '" & SqlString(r("ocrCode5")) & "' " & _
                     " ) "
-            v.RunSQL(mySQL, Session.Item("dbName"))
 
             'loop for serial
 
             Dim invlID As Double = 0
             Dim dt3 As New DataTable
-            ' The highest id for this user is taken as the id of the line just inserted. This only
-            ' holds if no other insert for the same user falls between the two statements.
-            mySQL = "Select max(id) as invlID From apcreditmemol Where usercd = '" & SqlString(Session.Item("usercd")) & "' "
+            ' The new line's id is read with LAST_INSERT_ID() in the same batch as the insert, so it
+            ' comes from the same connection.
+            mySQL = mySQL & "; Select LAST_INSERT_ID() as invlID"
             dt3 = v.GetSQLQuery(mySQL, Session.Item("dbName"))
             For Each r3 In dt3.Rows
                 invlID = r3("invlID")

@@ -565,7 +565,7 @@ Partial Public Class APCreditMemoForm
                     "       IFNULL((" & ocrCd4 & "),''), " & _
                     "       IFNULL((" & ocrCd5 & "),'') " & _
                     "   ) " & _
-                    "   UNION " & _
+                    "   UNION ALL " & _
                     "   ( " & _
                     "     SELECT  " & _
                     "       '" & Session("transNo") & "', " & _

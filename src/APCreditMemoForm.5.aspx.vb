@@ -323,7 +323,7 @@ Partial Public Class APCreditMemoForm
                             "       p.qty," & _
                             "       p.qty as openQty," & _
                             "       ifnull(p.UoMCode,'') as UoMCode," & _
-                            "       format(ifnull(p.exchangeRate,0),2) as exchangeRate," & _
+                            "       format(ifnull(p.exchangeRate,0),6) as exchangeRate," & _
                             "       format(ifnull(p.unitPrice,0),2) as uprice," & _
                             "       ifnull(p.bomID,'0') as bomID," & _
                             "       ifnull(p.bomClass,'') as bomClass," & _
@@ -361,7 +361,7 @@ Partial Public Class APCreditMemoForm
                             "       p.qty," & _
                             "       p.qty as openQty," & _
                             "       ifnull(p.UoMCode,'') as UoMCode," & _
-                            "       format(ifnull(p.exchangeRate,0),2) as exchangeRate," & _
+                            "       format(ifnull(p.exchangeRate,0),6) as exchangeRate," & _
                             "       format(ifnull(p.unitPrice,0),2) as uprice," & _
                             "       ifnull(p.bomID,'0') as bomID," & _
                             "       ifnull(p.bomClass,'') as bomClass," & _
@@ -404,7 +404,7 @@ Partial Public Class APCreditMemoForm
             ' DBNull throws.
             TaxTotal += CDbl(r("taxAmount"))
             ' computed fix exchange rate, set it from table apcreditmemol field exchangeRate
-            txtExchangeRate.Text = FormatNumber(CDbl(r("exchangeRate")), 2)
+            txtExchangeRate.Text = FormatNumber(CDbl(r("exchangeRate")), 6)
 
             ' A VAT-inclusive line total already contains its tax, so the tax is removed to get
             ' the net. Example: lineTotal 112.00 and taxAmount 12.00 add 100.00. A line with any

@@ -538,9 +538,9 @@ Partial Public Class APCreditMemoForm
                                     "                   When 0 then 'Closed' " & _
                                     "                   Else 'Open'" & _
                                     "              End), " & _
-                                    "   dtClosed = now(), " & _
-                                    "   closedByuser = '" & Session("usercd") & "', " & _
-                                    "   closedFromModule = 'ap credit memo' " & _
+                                    "   dtClosed = if(`status` = 'Closed', now(), dtClosed), " & _
+                                    "   closedByuser = if(`status` = 'Closed', '" & Session("usercd") & "', closedByuser), " & _
+                                    "   closedFromModule = if(`status` = 'Closed', 'ap credit memo', closedFromModule) " & _
                                     " where transNo ='" & Replace(Trim(dr("basedTransNo")), "'", "''") & "' " & _
                                     "   and `status` <> 'Closed' "
                             cmd.CommandText = strSQL
@@ -576,9 +576,9 @@ Partial Public Class APCreditMemoForm
                                             "                   When 0 then 'Closed' " & _
                                             "                   Else 'Open'" & _
                                             "              End), " & _
-                                            "   dtClosed = now(), " & _
-                                            "   closedByuser = '" & Session("usercd") & "', " & _
-                                            "   closedFromModule = 'ap credit memo' " & _
+                                            "   dtClosed = if(`status` = 'Closed', now(), dtClosed), " & _
+                                            "   closedByuser = if(`status` = 'Closed', '" & Session("usercd") & "', closedByuser), " & _
+                                            "   closedFromModule = if(`status` = 'Closed', 'ap credit memo', closedFromModule) " & _
                                             " where transNo ='" & Replace(Trim(dr("basedTransNo")), "'", "''") & "' " & _
                                             "   and `status` <> 'Closed' "
                                 cmd.CommandText = strSQL

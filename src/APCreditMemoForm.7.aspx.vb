@@ -87,6 +87,11 @@ Partial Class APCreditMemoForm
                                                 End If
                                             Else
                                                 ShowPopupMessage("Please enter a valid numeric value for " & Replace(drUDFlist("descr"), "'", "") & "", "Invalid entry")
+                                                trnTransaction.Rollback()
+                                                sdaTransaction.Dispose()
+                                                cmdTrans.Dispose()
+                                                conTrans.Close()
+                                                Exit Sub
                                             End If
 
                                         Case "V" 'Combo Box
@@ -99,6 +104,11 @@ Partial Class APCreditMemoForm
                                                 End If
                                             Else
                                                 ShowPopupMessage("Please enter a valid numeric value for " & Replace(drUDFlist("descr"), "'", "") & "", "Invalid entry")
+                                                trnTransaction.Rollback()
+                                                sdaTransaction.Dispose()
+                                                cmdTrans.Dispose()
+                                                conTrans.Close()
+                                                Exit Sub
                                             End If
                                     End Select
                                 End If
@@ -213,6 +223,11 @@ Partial Class APCreditMemoForm
                                                 End If
                                             Else
                                                 ShowPopupMessage("Please enter a valid numeric value for " & Replace(drUDFlist("descr"), "'", "") & "", "Invalid entry")
+                                                trnTransaction.Rollback()
+                                                sdaTransaction.Dispose()
+                                                cmdTrans.Dispose()
+                                                conTrans.Close()
+                                                Exit Sub
                                             End If
 
                                         Case "V" 'Combo Box
@@ -225,6 +240,11 @@ Partial Class APCreditMemoForm
                                                 End If
                                             Else
                                                 ShowPopupMessage("Please enter a valid numeric value for " & Replace(drUDFlist("descr"), "'", "") & "", "Invalid entry")
+                                                trnTransaction.Rollback()
+                                                sdaTransaction.Dispose()
+                                                cmdTrans.Dispose()
+                                                conTrans.Close()
+                                                Exit Sub
                                             End If
                                     End Select
                                 End If
@@ -376,6 +396,11 @@ Partial Class APCreditMemoForm
                                     End If
                                 Else
                                     ShowPopupMessage("Please enter a valid numeric value for " & Replace(drUDFlist("descr"), "'", "") & "", "Invalid entry")
+                                    trnTransaction.Rollback()
+                                    sdaTransaction.Dispose()
+                                    cmdTrans.Dispose()
+                                    conTrans.Close()
+                                    Exit Sub
                                 End If
 
                             Case "V" 'Combo Box
@@ -388,6 +413,11 @@ Partial Class APCreditMemoForm
                                     End If
                                 Else
                                     ShowPopupMessage("Please enter a valid numeric value for " & Replace(drUDFlist("descr"), "'", "") & "", "Invalid entry")
+                                    trnTransaction.Rollback()
+                                    sdaTransaction.Dispose()
+                                    cmdTrans.Dispose()
+                                    conTrans.Close()
+                                    Exit Sub
                                 End If
                         End Select
                     End If

@@ -161,14 +161,14 @@ Partial Public Class APDownPaymentInvoiceForm
 
 
                                 Dim basedDate As Date
-                                ' "Posting Date" and "System Date" both start from the transaction
-                                ' date. Any other value starts from the document date.
+                                ' "Posting Date" starts from the transaction date, "System Date"
+                                ' from today. Any other value starts from the document date.
                                 Select Case Trim(row("DueDateBasedOn"))
                                     Case "Posting Date"
                                         basedDate = txtTransDate.Text
 
                                     Case "System Date"
-                                        basedDate = txtTransDate.Text
+                                        basedDate = Date.Today
                                     Case Else
                                         basedDate = txtDocumentDate.Text
                                 End Select
@@ -258,7 +258,7 @@ Partial Public Class APDownPaymentInvoiceForm
                                     Case "Posting Date"
                                         dueDate = txtTransDate.Text
                                     Case "System Date"
-                                        dueDate = txtTransDate.Text
+                                        dueDate = Date.Today
                                     Case Else
                                         dueDate = txtDocumentDate.Text
                                 End Select

@@ -230,11 +230,17 @@ Partial Public Class APDownPaymentInvoiceForm
         Dim Sql As String = ""
         Dim bp As New BasePage
         Dim ds As New DataTable
-        Sql = "Select * from apdownpaymentinvoicel" &
-              " where transno=''" &
-              "        and brcode='" & Session("brcode") & "' " &
-              "       and usercd='" & Session("usercd") & "' " &
-              "       and itemcd='" & MySqlHelper.EscapeString(Trim(txtItemCode.Text)) & "' "
+        If Trim(Session("transNo")) = "" Then
+            Sql = "Select * from apdownpaymentinvoicel" &
+                  " where transno=''" &
+                  "        and brcode='" & Session("brcode") & "' " &
+                  "       and usercd='" & Session("usercd") & "' " &
+                  "       and itemcd='" & MySqlHelper.EscapeString(Trim(txtItemCode.Text)) & "' "
+        Else
+            Sql = "Select * from apdownpaymentinvoicel" &
+                  " where transno='" & Trim(Session("transNo")) & "'" &
+                  "       and itemcd='" & MySqlHelper.EscapeString(Trim(txtItemCode.Text)) & "' "
+        End If
         ds = bp.GetSQLQuery(Sql, Session("dbName"))
         If ds.Rows.Count = 0 Then
             Sql = "Insert Into apdownpaymentinvoicel ( " &
@@ -349,10 +355,10 @@ Partial Public Class APDownPaymentInvoiceForm
         arg = TryCast(sender, LinkButton).CommandArgument.ToString().Split(New Char() {";"c})
 
         txtItemCode.Text = arg(0)
-        txtDescription.Text = arg(1)
-        txtQty.Text = (FormatNumber(CDbl(arg(2)), 6))
-        txtPrice.Text = (FormatNumber(CDbl(arg(3)), 2))
-        txtUoM.Text = arg(4)
+        txtDescription.Text = String.Join(";", arg, 1, arg.Length - 4)
+        txtQty.Text = (FormatNumber(CDbl(arg(arg.Length - 3)), 6))
+        txtPrice.Text = (FormatNumber(CDbl(arg(arg.Length - 2)), 2))
+        txtUoM.Text = arg(arg.Length - 1)
 
         ScriptManager.RegisterClientScriptBlock(Page, GetType(Page), "ShowEditPop", "ShowEditPop();", True)
     End Sub

@@ -106,7 +106,7 @@ Partial Public Class APNewInvoiceForm
                 "From grpoh  where Vendorcode = '" & SqlText(txtVendorCode.Text) & "' " &
                 "   and `status` = 'Open' " &
                 "   and transNo like '%" & SqlText(Trim(mTransNo)) & "%' " &
-                "Order by transDate desc, transNo desc"
+                "Order by grpoh.transDate desc, transNo desc"
 
         iDs = DB.GetSQLQuery(sSQL, Session("dbName"))
 

@@ -172,15 +172,16 @@ Partial Public Class APNewInvoiceForm
         Next
 
         lblTotalSelected.Text = FormatNumber(totalSelected, 6)
+        totalSelected = Math.Round(totalSelected, 6)
 
         If totalSelected = 0 Then
             lblSerialPopStat.Text = "No selected qty! Kindly select and input a qty."
             System.Web.UI.ScriptManager.RegisterClientScriptBlock(Page, GetType(Page), "SerialPopup", "ShowSerialPop();", True)
         Else
-            If totalSelected > CDbl(txtItemQtyPop.Text) Then
+            If totalSelected > Math.Round(CDbl(txtItemQtyPop.Text), 6) Then
                 lblSerialPopStat.Text = "Over Selected! The total selected qty is greater than the qty required."
                 System.Web.UI.ScriptManager.RegisterClientScriptBlock(Page, GetType(Page), "SerialPopup", "ShowSerialPop();", True)
-            ElseIf totalSelected <> CDbl(txtItemQtyPop.Text) Then
+            ElseIf totalSelected <> Math.Round(CDbl(txtItemQtyPop.Text), 6) Then
                 lblSerialPopStat.Text = "Selected Qty not Equal to the qty required!"
                 System.Web.UI.ScriptManager.RegisterClientScriptBlock(Page, GetType(Page), "SerialPopup", "ShowSerialPop();", True)
             Else

@@ -45,7 +45,7 @@ Partial Public Class APNewInvoiceForm
             & "         ifnull(c.WtCode,'') as WtCode, " _
             & "         ifnull(t.rate,'0') as rate " _
             & "From Vendor c Left Join TaxGroup T " _
-            & "on c.ECVatGroup = T.code Left Join pricelist P on c.listnum=P.listnum where c.code = '" + Replace(Trim(txtVendorCode.Text), "'", "''") + "' "
+            & "on c.ECVatGroup = T.code Left Join pricelist P on c.listnum=P.listnum where c.code = '" + SqlText(Trim(txtVendorCode.Text)) + "' "
 
         dt = mydb.GetSQLQuery(lsSQL, Session("dbName"))
         For Each row As DataRow In dt.Rows
@@ -76,8 +76,8 @@ Partial Public Class APNewInvoiceForm
                         & "       ifnull(i.itmsgrpcod,'') as itmsgrpcod, " _
                         & "       ifnull(i.isSalesBom,0) as isSalesBom, " _
                         & "       ifnull(i.bomID,0) as bomID FROM ITEM i " _
-                        & "LEFT JOIN prclst p on i.itmcode=p.itemcode and p.listname='" & mPriceListName & "' and p.brcode='" & Session("brcode") & "' " _
-                        & "Where i.itmcode = '" & Replace(mItemcode, "'", "''") & "' and i.isactive=1 "
+                        & "LEFT JOIN prclst p on i.itmcode=p.itemcode and p.listname='" & SqlText(mPriceListName) & "' and p.brcode='" & Session("brcode") & "' " _
+                        & "Where i.itmcode = '" & SqlText(mItemcode) & "' and i.isactive=1 "
             mytable = mydb.GetSQLQuery(lsSQL, Session("dbName"))
             For Each row As DataRow In mytable.Rows
                 mDBPrice = row("price")
@@ -206,8 +206,8 @@ Partial Public Class APNewInvoiceForm
                 For Each row As DataRow In mdt.Rows
                     mOcrCode = row("queryString")
                 Next
-                mOcrCode = Replace(mOcrCode, "@vendorCode", Trim(Replace(txtVendorCode.Text, "'", "''")))
-                mOcrCode = Replace(mOcrCode, "@itemCode", Trim(Replace(mItemcode, "'", "''")))
+                mOcrCode = Replace(mOcrCode, "@vendorCode", Trim(SqlText(txtVendorCode.Text)))
+                mOcrCode = Replace(mOcrCode, "@itemCode", Trim(SqlText(mItemcode)))
                 mOcrCode = Replace(mOcrCode, "@usercd", Trim(Replace(Session("usercd"), "'", "''")))
             Else
                 mOcrCode = "''"
@@ -220,8 +220,8 @@ Partial Public Class APNewInvoiceForm
                 For Each row As DataRow In mdt2.Rows
                     mOcrCode2 = row("queryString")
                 Next
-                mOcrCode2 = Replace(mOcrCode2, "@vendorCode", Trim(Replace(txtVendorCode.Text, "'", "''")))
-                mOcrCode2 = Replace(mOcrCode2, "@itemCode", Trim(Replace(mItemcode, "'", "''")))
+                mOcrCode2 = Replace(mOcrCode2, "@vendorCode", Trim(SqlText(txtVendorCode.Text)))
+                mOcrCode2 = Replace(mOcrCode2, "@itemCode", Trim(SqlText(mItemcode)))
                 mOcrCode2 = Replace(mOcrCode2, "@usercd", Trim(Replace(Session("usercd"), "'", "''")))
             Else
                 mOcrCode2 = "''"
@@ -234,8 +234,8 @@ Partial Public Class APNewInvoiceForm
                 For Each row As DataRow In mdt3.Rows
                     mOcrCode3 = row("queryString")
                 Next
-                mOcrCode3 = Replace(mOcrCode3, "@vendorCode", Trim(Replace(txtVendorCode.Text, "'", "''")))
-                mOcrCode3 = Replace(mOcrCode3, "@itemCode", Trim(Replace(mItemcode, "'", "''")))
+                mOcrCode3 = Replace(mOcrCode3, "@vendorCode", Trim(SqlText(txtVendorCode.Text)))
+                mOcrCode3 = Replace(mOcrCode3, "@itemCode", Trim(SqlText(mItemcode)))
                 mOcrCode3 = Replace(mOcrCode3, "@usercd", Trim(Replace(Session("usercd"), "'", "''")))
             Else
                 mOcrCode3 = "''"
@@ -248,8 +248,8 @@ Partial Public Class APNewInvoiceForm
                 For Each row As DataRow In mdt4.Rows
                     mOcrCode4 = row("queryString")
                 Next
-                mOcrCode4 = Replace(mOcrCode4, "@vendorCode", Trim(Replace(txtVendorCode.Text, "'", "''")))
-                mOcrCode4 = Replace(mOcrCode4, "@itemCode", Trim(Replace(mItemcode, "'", "''")))
+                mOcrCode4 = Replace(mOcrCode4, "@vendorCode", Trim(SqlText(txtVendorCode.Text)))
+                mOcrCode4 = Replace(mOcrCode4, "@itemCode", Trim(SqlText(mItemcode)))
                 mOcrCode4 = Replace(mOcrCode4, "@usercd", Trim(Replace(Session("usercd"), "'", "''")))
             Else
                 mOcrCode4 = "''"
@@ -262,8 +262,8 @@ Partial Public Class APNewInvoiceForm
                 For Each row As DataRow In mdt5.Rows
                     mOcrCode5 = row("queryString")
                 Next
-                mOcrCode5 = Replace(mOcrCode5, "@vendorCode", Trim(Replace(txtVendorCode.Text, "'", "''")))
-                mOcrCode5 = Replace(mOcrCode5, "@itemCode", Trim(Replace(mItemcode, "'", "''")))
+                mOcrCode5 = Replace(mOcrCode5, "@vendorCode", Trim(SqlText(txtVendorCode.Text)))
+                mOcrCode5 = Replace(mOcrCode5, "@itemCode", Trim(SqlText(mItemcode)))
                 mOcrCode5 = Replace(mOcrCode5, "@usercd", Trim(Replace(Session("usercd"), "'", "''")))
             Else
                 mOcrCode5 = "''"
@@ -305,9 +305,9 @@ Partial Public Class APNewInvoiceForm
                 & " '', " _
                 & " '" & Session("brcode") & "', " _
                 & " '" & Session("usercd") & "', " _
-                & " '" & Replace(Trim(mItemcode), "'", "''") & "', " _
-                & " '" & Replace(Trim(mItemcode), "'", "''") & "', " _
-                & " '" & Replace(Trim(mcode), "'", "''") & "', " _
+                & " '" & SqlText(Trim(mItemcode)) & "', " _
+                & " '" & SqlText(Trim(mItemcode)) & "', " _
+                & " '" & SqlText(Trim(mcode)) & "', " _
                 & " '" & muprice & "', " _
                 & " '" & mListName & "', " _
                 & " '" & CDbl(txtExchangeRate.Text) & "', " _
@@ -427,8 +427,8 @@ Partial Public Class APNewInvoiceForm
                 For Each row As DataRow In mdt.Rows
                     mOcrCode = row("queryString")
                 Next
-                mOcrCode = Replace(mOcrCode, "@vendorCode", Trim(Replace(txtVendorCode.Text, "'", "''")))
-                mOcrCode = Replace(mOcrCode, "@itemCode", Trim(Replace(mItemcode, "'", "''")))
+                mOcrCode = Replace(mOcrCode, "@vendorCode", Trim(SqlText(txtVendorCode.Text)))
+                mOcrCode = Replace(mOcrCode, "@itemCode", Trim(SqlText(mItemcode)))
                 mOcrCode = Replace(mOcrCode, "@usercd", Trim(Replace(Session("usercd"), "'", "''")))
             Else
                 mOcrCode = "''"
@@ -441,8 +441,8 @@ Partial Public Class APNewInvoiceForm
                 For Each row As DataRow In mdt2.Rows
                     mOcrCode2 = row("queryString")
                 Next
-                mOcrCode2 = Replace(mOcrCode2, "@vendorCode", Trim(Replace(txtVendorCode.Text, "'", "''")))
-                mOcrCode2 = Replace(mOcrCode2, "@itemCode", Trim(Replace(mItemcode, "'", "''")))
+                mOcrCode2 = Replace(mOcrCode2, "@vendorCode", Trim(SqlText(txtVendorCode.Text)))
+                mOcrCode2 = Replace(mOcrCode2, "@itemCode", Trim(SqlText(mItemcode)))
                 mOcrCode2 = Replace(mOcrCode2, "@usercd", Trim(Replace(Session("usercd"), "'", "''")))
             Else
                 mOcrCode2 = "''"
@@ -455,8 +455,8 @@ Partial Public Class APNewInvoiceForm
                 For Each row As DataRow In mdt3.Rows
                     mOcrCode3 = row("queryString")
                 Next
-                mOcrCode3 = Replace(mOcrCode3, "@vendorCode", Trim(Replace(txtVendorCode.Text, "'", "''")))
-                mOcrCode3 = Replace(mOcrCode3, "@itemCode", Trim(Replace(mItemcode, "'", "''")))
+                mOcrCode3 = Replace(mOcrCode3, "@vendorCode", Trim(SqlText(txtVendorCode.Text)))
+                mOcrCode3 = Replace(mOcrCode3, "@itemCode", Trim(SqlText(mItemcode)))
                 mOcrCode3 = Replace(mOcrCode3, "@usercd", Trim(Replace(Session("usercd"), "'", "''")))
             Else
                 mOcrCode3 = "''"
@@ -469,8 +469,8 @@ Partial Public Class APNewInvoiceForm
                 For Each row As DataRow In mdt4.Rows
                     mOcrCode4 = row("queryString")
                 Next
-                mOcrCode4 = Replace(mOcrCode4, "@vendorCode", Trim(Replace(txtVendorCode.Text, "'", "''")))
-                mOcrCode4 = Replace(mOcrCode4, "@itemCode", Trim(Replace(mItemcode, "'", "''")))
+                mOcrCode4 = Replace(mOcrCode4, "@vendorCode", Trim(SqlText(txtVendorCode.Text)))
+                mOcrCode4 = Replace(mOcrCode4, "@itemCode", Trim(SqlText(mItemcode)))
                 mOcrCode4 = Replace(mOcrCode4, "@usercd", Trim(Replace(Session("usercd"), "'", "''")))
             Else
                 mOcrCode4 = "''"
@@ -483,8 +483,8 @@ Partial Public Class APNewInvoiceForm
                 For Each row As DataRow In mdt5.Rows
                     mOcrCode5 = row("queryString")
                 Next
-                mOcrCode5 = Replace(mOcrCode5, "@vendorCode", Trim(Replace(txtVendorCode.Text, "'", "''")))
-                mOcrCode5 = Replace(mOcrCode5, "@itemCode", Trim(Replace(mItemcode, "'", "''")))
+                mOcrCode5 = Replace(mOcrCode5, "@vendorCode", Trim(SqlText(txtVendorCode.Text)))
+                mOcrCode5 = Replace(mOcrCode5, "@itemCode", Trim(SqlText(mItemcode)))
                 mOcrCode5 = Replace(mOcrCode5, "@usercd", Trim(Replace(Session("usercd"), "'", "''")))
             Else
                 mOcrCode5 = "''"
@@ -528,9 +528,9 @@ Partial Public Class APNewInvoiceForm
                 & "       '', " _
                 & "       '" & Session("brcode") & "', " _
                 & "       '" & Session("usercd") & "', " _
-                & "       '" & Replace(Trim(mItemcode), "'", "''") & "', " _
-                & "       '" & Replace(Trim(mItemcode), "'", "''") & "', " _
-                & "       '" & Replace(Trim(mcode), "'", "''") & "', " _
+                & "       '" & SqlText(Trim(mItemcode)) & "', " _
+                & "       '" & SqlText(Trim(mItemcode)) & "', " _
+                & "       '" & SqlText(Trim(mcode)) & "', " _
                 & "       '" & muprice & "', " _
                 & "       '" & mListName & "', " _
                 & "       '" & CDbl(txtExchangeRate.Text) & "', " _
@@ -558,7 +558,7 @@ Partial Public Class APNewInvoiceForm
                 & "       IFNULL((" & mOcrCode4 & "),''), " _
                 & "       IFNULL((" & mOcrCode5 & "),'') " _
                 & "   ) " _
-                & "   UNION " _
+                & "   UNION ALL " _
                 & "   ( " _
                 & "     SELECT  " _
                 & "       '', " _

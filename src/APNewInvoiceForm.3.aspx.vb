@@ -17,7 +17,7 @@ Partial Public Class APNewInvoiceForm
                      "       and usercd = '" & Session("usercd") & "'"
             proc.RunSQL(strSQL, Session("dbName"))
 
-            strSQL = "Delete From serialtrans Where fromModule='API' " &
+            strSQL = "Delete From serialtrans Where fromModule='AP' " &
                      "     and transno='" & Session("transNo") & "'" &
                      "      and addedByUser = '" & Session("usercd") & "' "
             proc.RunSQL(strSQL, Session("dbName"))
@@ -35,7 +35,7 @@ Partial Public Class APNewInvoiceForm
                      "       and usercd = '" & Session("usercd") & "'"
             proc.RunSQL(strSQL, Session("dbName"))
 
-            strSQL = "Delete From serialtrans Where fromModule='API' " &
+            strSQL = "Delete From serialtrans Where fromModule='AP' " &
                      "      and transno=''" &
                      "       and addedByUser = '" & Session("usercd") & "' "
             proc.RunSQL(strSQL, Session("dbName"))

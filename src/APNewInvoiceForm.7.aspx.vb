@@ -12,6 +12,7 @@ Partial Public Class APNewInvoiceForm
         Dim AllowedToSave As Boolean = True
         Dim mycon As New MySqlConnection, mycmd As New MySqlCommand, mytrans As MySqlTransaction
         Dim myAdapter As New MySqlDataAdapter, mydataset As New DataSet, intCount As Long = 0
+        Dim isCommitted As Boolean = False
 
         mycon = mydbHelper.GetConnection(Session("dbName"))
 
@@ -381,7 +382,7 @@ Partial Public Class APNewInvoiceForm
                                 Case "Posting Date"
                                     myduedate = CDate(txtTransDate.Text)
                                 Case "System Date"
-                                    myduedate = CDate(txtTransDate.Text)
+                                    myduedate = Date.Today
                                 Case Else
                                     myduedate = CDate(txtDocumentDate.Text)
                             End Select
@@ -457,7 +458,7 @@ Partial Public Class APNewInvoiceForm
                                 Case "Posting Date"
                                     myduedate = CDate(txtTransDate.Text)
                                 Case "System Date"
-                                    myduedate = CDate(txtTransDate.Text)
+                                    myduedate = Date.Today
                                 Case Else
                                     myduedate = CDate(txtDocumentDate.Text)
                             End Select
@@ -550,9 +551,9 @@ Partial Public Class APNewInvoiceForm
                                     "                   When 0 then 'Closed' " & _
                                     "                   Else 'Open' " & _
                                     "              End), " & _
-                                    "   dtClosed = now(), " & _
-                                    "   closedByuser = '" & Session("usercd") & "', " & _
-                                    "   closedFromModule = 'invoice' " & _
+                                    "   dtClosed = if(`status` = 'Closed', now(), dtClosed), " & _
+                                    "   closedByuser = if(`status` = 'Closed', '" & Session("usercd") & "', closedByuser), " & _
+                                    "   closedFromModule = if(`status` = 'Closed', 'invoice', closedFromModule) " & _
                                     " where transNo ='" & Replace(Trim(dr("basedTransNo")), "'", "''") & "' " & _
                                     "   and `status` <> 'Closed' "
                             mycmd.CommandText = strSQL
@@ -584,9 +585,9 @@ Partial Public Class APNewInvoiceForm
                                     "                   When 0 then 'Closed' " & _
                                     "                   Else 'Open' " & _
                                     "              End), " & _
-                                    "   dtClosed = now(), " & _
-                                    "   closedByuser = '" & Session("usercd") & "', " & _
-                                    "   closedFromModule = 'ar invoice' " & _
+                                    "   dtClosed = if(`status` = 'Closed', now(), dtClosed), " & _
+                                    "   closedByuser = if(`status` = 'Closed', '" & Session("usercd") & "', closedByuser), " & _
+                                    "   closedFromModule = if(`status` = 'Closed', 'ar invoice', closedFromModule) " & _
                                     " where transNo ='" & Replace(Trim(dr("basedTransNo")), "'", "''") & "' " & _
                                     "   and `status` <> 'Closed' "
                             mycmd.CommandText = strSQL
@@ -597,6 +598,7 @@ Partial Public Class APNewInvoiceForm
                     Next
 
                     mytrans.Commit()
+                    isCommitted = True
                     myAdapter.Dispose()
                     mycmd.Dispose()
                     mycon.Close()
@@ -633,12 +635,14 @@ Partial Public Class APNewInvoiceForm
                     btnApplyChanges.Enabled = False
                     btnEditList.Enabled = False
                 Catch ex As Exception
-                    mytrans.Rollback()
+                    If Not isCommitted Then
+                        mytrans.Rollback()
+                    End If
                     myAdapter.Dispose()
                     mycmd.Dispose()
                     mycon.Close()
 
-                    ShowPopupMessage("Error:" & Replace(ex.Message, "'", ""), "Not Saved!")
+                    ShowPopupMessage("Error:" & Replace(ex.Message, "'", ""), If(isCommitted, "Saved!", "Not Saved!"))
                     Exit Sub
                 End Try
             End If

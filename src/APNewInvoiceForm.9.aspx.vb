@@ -419,7 +419,7 @@ Partial Public Class APNewInvoiceForm
         vendorCode = HttpUtility.HtmlDecode(gvVendorList.SelectedRow.Cells(0).Text)
         vendorName = HttpUtility.HtmlDecode(gvVendorList.SelectedRow.Cells(1).Text)
         vendorTerms = HttpUtility.HtmlDecode(gvVendorList.SelectedRow.Cells(2).Text)
-        currencyCode = gvVendorList.SelectedRow.Cells(3).Text
+        currencyCode = HttpUtility.HtmlDecode(gvVendorList.SelectedRow.Cells(3).Text).Trim()
 
         txtVendorCode.Text = vendorCode
         txtVendorName.Text = HttpUtility.HtmlDecode(vendorName)

@@ -219,6 +219,7 @@ Partial Public Class APNewInvoiceListForm
         PopulateList()
     End Sub
     Protected Sub btnSearch_Click(sender As Object, e As EventArgs) Handles btnSearch.Click
+        Session("pagesession") = 0
         PopulateList()
     End Sub
 End Class

@@ -222,10 +222,10 @@ Partial Class APReserveinvoiceForm
             sql = "Select * from apinvoicel where transno=''" & _
                "        and brcode='" & Session("brcode") & "' " & _
                "       and usercd='" & Session("usercd") & "' " & _
-               "       and itemcd='" & Replace(Trim(txtItemCode.Text), "'", "''") & "' "
+               "       and itemcd='" & SqlText(Trim(txtItemCode.Text)) & "' "
         Else
             sql = "Select * from apinvoicel where transno='" & Trim(Session("transNo")) & "'" & _
-               "       and itemcd='" & Replace(Trim(txtItemCode.Text), "'", "''") & "' "
+               "       and itemcd='" & SqlText(Trim(txtItemCode.Text)) & "' "
         End If
 
         tbl = data.GetSQLQuery(sql, Session("dbName"))
@@ -248,10 +248,10 @@ Partial Class APReserveinvoiceForm
                                        " '', " & _
                                        " '" & Session("brcode") & "', " & _
                                        " '" & Session("usercd") & "', " & _
-                                       " '" & Replace(Trim(txtItemCode.Text), "'", "''") & "', " & _
-                                       " '" & Replace(Trim(txtItemCode.Text), "'", "''") & "', " & _
-                                       " '" & Replace(Trim(txtDescription.Text), "'", "''") & "', " & _
-                                       " '" & Replace(Trim(txtUoM.Text), "'", "''") & "', " & _
+                                       " '" & SqlText(Trim(txtItemCode.Text)) & "', " & _
+                                       " '" & SqlText(Trim(txtItemCode.Text)) & "', " & _
+                                       " '" & SqlText(Trim(txtDescription.Text)) & "', " & _
+                                       " '" & SqlText(Trim(txtUoM.Text)) & "', " & _
                                        " '" & CDbl(txtPrice.Text) & "', " & _
                                        " '" & CDbl(txtQty.Text) & "', " & _
                                        " '" & CDbl(txtQty.Text) & "', " & _
@@ -267,14 +267,14 @@ Partial Class APReserveinvoiceForm
                 "   unitprice = '" & CDbl(txtPrice.Text) & "', " & _
                 "   qty = '" & CDbl(txtQty.Text) & "' " & _
                 " Where transno = ''" & _
-                "       and itemcd = '" & Replace(Trim(txtItemCode.Text), "'", "''") & "'" & _
+                "       and itemcd = '" & SqlText(Trim(txtItemCode.Text)) & "'" & _
                 "       and usercd = '" & Session("usercd") & "' "
             Else
                 sql = "Update apinvoicel Set " & _
                 "   unitprice = '" & CDbl(txtPrice.Text) & "', " & _
                 "   qty = '" & CDbl(txtQty.Text) & "' " & _
                 " Where transno = '" & Trim(Session("transNo")) & "'" & _
-                "       and itemcd = '" & Replace(Trim(txtItemCode.Text), "'", "''") & "' "
+                "       and itemcd = '" & SqlText(Trim(txtItemCode.Text)) & "' "
 
             End If
             data.RunSQL(sql, Session("dbName"))
@@ -332,10 +332,10 @@ Partial Class APReserveinvoiceForm
 
         Dim s As String() = (CType(sender, LinkButton)).CommandArgument.ToString().Split(New Char() {";"c})
         txtItemCode.Text = s(0)
-        txtDescription.Text = s(1)
-        txtQty.Text = FormatNumber(CDbl(s(2)), 6)
-        txtPrice.Text = FormatNumber(CDbl(s(3)), 2)
-        txtUoM.Text = s(4)
+        txtDescription.Text = String.Join(";", s, 1, s.Length - 4)
+        txtQty.Text = FormatNumber(CDbl(s(s.Length - 3)), 6)
+        txtPrice.Text = FormatNumber(CDbl(s(s.Length - 2)), 2)
+        txtUoM.Text = s(s.Length - 1)
 
         ScriptManager.RegisterClientScriptBlock(Me.Page, GetType(Page), "ShowEditPop", "ShowEditPop();", True)
     End Sub

@@ -261,14 +261,14 @@ Partial Public Class APReserveinvoiceForm
                             ' for the full total.
                             If row("NoOfInstallments") > 1 Then
                                 Dim v_basedate As Date
-                                ' "Posting Date" and "System Date" both start from the
-                                ' transaction date text box; any other value starts from the
+                                ' "Posting Date" starts from the transaction date text box,
+                                ' "System Date" from today; any other value starts from the
                                 ' document date.
                                 Select Case Trim(row("DueDateBasedOn"))
                                     Case "Posting Date"
                                         v_basedate = CDate(txtTransDate.Text)
                                     Case "System Date"
-                                        v_basedate = CDate(txtTransDate.Text)
+                                        v_basedate = Date.Today
                                     Case Else
                                         v_basedate = CDate(txtDocumentDate.Text)
                                 End Select
@@ -382,7 +382,7 @@ Partial Public Class APReserveinvoiceForm
                                     Case "Posting Date"
                                         v_dueDate = CDate(txtTransDate.Text)
                                     Case "System Date"
-                                        v_dueDate = CDate(txtTransDate.Text)
+                                        v_dueDate = Date.Today
                                     Case Else
                                         v_dueDate = CDate(txtDocumentDate.Text)
                                 End Select

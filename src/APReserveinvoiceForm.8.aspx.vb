@@ -68,10 +68,8 @@ Partial Public Class APReserveinvoiceForm
                                         strUserFieldUpdate += "U_" & dr("aliasID") & " = '" & CDbl(txtNumeric.Text) & "',"
                                     End If
                                 Else
-                                    ' An invalid numeric custom field only shows a message; that
-                                    ' column is left out of the SET list and the row is still
-                                    ' saved.
                                     ShowPopupMessage("Please enter a valid numeric value for " & Replace(dr("descr"), "'", ""), "Invalid entry")
+                                    Exit Sub
                                 End If
                             Case "V"
                                 Dim cboNumeric As DropDownList = TryCast(row.Cells(0).FindControl("cboU_" & dr("aliasID")), DropDownList)
@@ -83,6 +81,7 @@ Partial Public Class APReserveinvoiceForm
                                     End If
                                 Else
                                     ShowPopupMessage("Please enter a valid numeric value for " & Replace(dr("descr"), "'", ""), "Invalid entry")
+                                    Exit Sub
                                 End If
                         End Select
                     End If

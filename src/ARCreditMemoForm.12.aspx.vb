@@ -402,7 +402,7 @@ Partial Class ARCreditMemoForm
                  " where customercode = '" & SqlText(txtCustomerCode.Text) & "' " & _
                  "   and `status` = 'Open' " & _
                  "   and transNo like '%" & Replace(Replace(Trim(mTransNo), "\", "\\"), "'", "''") & "%' " & _
-                 "Order by transDate desc, transNo desc"
+                 "Order by invoiceh.transDate desc, transNo desc"
 
         mTable = sqlData.GetSQLQuery(mQuery, Session("dbName"))
         gvCopyFrom.DataSource = mTable
@@ -422,7 +422,7 @@ Partial Class ARCreditMemoForm
                  " where customercode = '" & SqlText(txtCustomerCode.Text) & "' " & _
                  "   and `status` = 'Open' " & _
                  "   and transNo like '%" & Replace(Replace(Trim(mTransNo), "\", "\\"), "'", "''") & "%' " & _
-                 "Order by transDate desc, transNo desc"
+                 "Order by returnh.transDate desc, transNo desc"
 
         mTable = sqlData.GetSQLQuery(mQuery, Session("dbName"))
         gvCopyFromReturn.DataSource = mTable

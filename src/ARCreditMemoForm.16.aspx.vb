@@ -75,10 +75,10 @@ Partial Public Class ARCreditMemoForm
               "       c.u_cost_center, " & _
               "       c.ECVatGroup, " & _
               "        ifnull((select rate from taxgroup where code=c.ECVatGroup) ,0) as taxrate, " & _
-              "       IFNULL((select s.U_SalesEmpCode from salesemp s join customer ct on ct.slpcode=s.sempcd where ct.code = '" & Replace(Trim(txtCustomerCode.Text), "'", "''") & "'),'') as U_SalesEmpCode, " & _
+              "       IFNULL((select s.U_SalesEmpCode from salesemp s join customer ct on ct.slpcode=s.sempcd where ct.code = '" & SqlText(Trim(txtCustomerCode.Text)) & "'),'') as U_SalesEmpCode, " & _
               "       'ALL' as u_brand " & _
               "From customer c " & _
-              "Where c.code = '" & Replace(custcode, "'", "''") & "'"
+              "Where c.code = '" & SqlText(custcode) & "'"
         groupDt = DBase.GetSQLQuery(SQL, CType(Session("dbName"), String))
         For Each dr1 As Object In groupDt.Rows
             BPGroup1 = dr1("BPGroup1")
@@ -225,9 +225,9 @@ Partial Public Class ARCreditMemoForm
                             Case "N"
                                 Dim txtU_Custom As TextBox = TryCast(row.Cells(0).FindControl("txtU_" & arr0("aliasID")), TextBox)
                                 If Trim(updtStr) = "" Then
-                                    updtStr = "U_" & arr0("aliasID") & " = '" & Trim(Replace(txtU_Custom.Text, "'", "''")) & "',"
+                                    updtStr = "U_" & arr0("aliasID") & " = '" & Trim(SqlText(txtU_Custom.Text)) & "',"
                                 Else
-                                    updtStr = updtStr & "U_" & arr0("aliasID") & " = '" & Trim(Replace(txtU_Custom.Text, "'", "''")) & "',"
+                                    updtStr = updtStr & "U_" & arr0("aliasID") & " = '" & Trim(SqlText(txtU_Custom.Text)) & "',"
                                 End If
                             Case "V"
                                 Dim cboU_Custom As DropDownList = TryCast(row.Cells(0).FindControl("cboU_" & arr0("aliasID")), DropDownList)
@@ -358,7 +358,7 @@ Partial Public Class ARCreditMemoForm
                             Dim wTaxAmount As Double = 0
                             Dim dt As New DataTable
                             SQL = "select  ifnull(t.name,'') as taxName, " & _
-                                  "         ifnull((SELECT wTCode from customer where code='" & Replace(txtCustomerCode.Text, "'", "''") & "'),'') as wTCode, " & _
+                                  "         ifnull((SELECT wTCode from customer where code='" & SqlText(txtCustomerCode.Text) & "'),'') as wTCode, " & _
                                   "         ifnull(t.rate,'0') as rate " & _
                                   "From TaxGroup t where t.code = '" & Replace(Trim(cboGvTaxCode.SelectedValue), "'", "''") & "' "
                             dt = DBase.GetSQLQuery(SQL, CType(Session("dbName"), String))
@@ -417,7 +417,11 @@ Partial Public Class ARCreditMemoForm
                                 taxWd = DBase.GetSQLQuery(SQL, CType(Session("dbName"), String))
                                 For Each dr In taxWd.Rows
                                     If Trim(dr("BaseType")) = "N" Then  'Net
-                                        wTaxAmount = (CDbl(txtUnitPrice.Text) * CDbl(txtItemQty.Text) - vDiscount) * (CDbl(dr("rate")) / 100)
+                                        If UCase(cboGvVatInc.SelectedValue) = "Y" Then
+                                            wTaxAmount = (CDbl(txtUnitPrice.Text) * CDbl(txtItemQty.Text) - vDiscount - taxVatAmount) * (CDbl(dr("rate")) / 100)
+                                        Else
+                                            wTaxAmount = (CDbl(txtUnitPrice.Text) * CDbl(txtItemQty.Text) - vDiscount) * (CDbl(dr("rate")) / 100)
+                                        End If
                                     Else
                                         If UCase(cboGvVatInc.SelectedValue) = "Y" Then
                                             wTaxAmount = ((CDbl(txtUnitPrice.Text) * CDbl(txtItemQty.Text) - vDiscount)) * (CDbl(dr("rate")) / 100)
@@ -444,13 +448,13 @@ Partial Public Class ARCreditMemoForm
                             linetotalForeign = linetotallocal * txtExchangeRate.Text
 
                             SQL = "Update arcreditmemol set  " & _
-                                  " itemnm = '" & Replace(Trim(txtDescription.Text), "'", "''") & "', " & _
+                                  " itemnm = '" & SqlText(Trim(txtDescription.Text)) & "', " & _
                                   " unitprice = '" & CDbl(txtUnitPrice.Text) & "', " & _
                                   " currencyCode  = '" & currencyLocal & "', " & _
                                   " exchangeRate = '" & CDbl(txtExchangeRate.Text) & "', " & _
                                   " qty = '" & CDbl(txtItemQty.Text) & "', " & _
                                   " wrhse = '" & SqlText(cboGvWarehouse.SelectedValue) & "', " & _
-                                  " UoMCode = '" & Replace(vUoMCode, "'", "''") & "', " & _
+                                  " UoMCode = '" & SqlText(vUoMCode) & "', " & _
                                   " discount = '" & CDbl(txtDiscount.Text) & "', " & _
                                   " discountamount = '" & CDbl(txtDiscountAmount.Text) & "', " & _
                                   " inventoryUOM = '" & SqlText(vInventoryUom) & "', " & _
@@ -464,11 +468,11 @@ Partial Public Class ARCreditMemoForm
                                   " Wtax = '" & SqlText(cboGvWtax.SelectedValue) & "', " & _
                                   " WtaxAmount = '" & wTaxAmount & "', " & _
                                   " vatinc = '" & SqlText(cboGvVatInc.SelectedValue) & "', " & _
-                                  " ocrCode = '" & Trim(Replace(txtOcrCode.Text, "'", "''")) & "', " & _
-                                  "  ocrCode2 = '" & Trim(Replace(txtOcrCode2.Text, "'", "''")) & "', " & _
-                                  "  ocrCode3 = '" & Trim(Replace(txtOcrCode3.Text, "'", "''")) & "', " & _
-                                  "  ocrCode4 = '" & Trim(Replace(txtOcrCode4.Text, "'", "''")) & "', " & _
-                                  "  ocrCode5 = '" & Trim(Replace(txtOcrCode5.Text, "'", "''")) & "' " & _
+                                  " ocrCode = '" & Trim(SqlText(txtOcrCode.Text)) & "', " & _
+                                  "  ocrCode2 = '" & Trim(SqlText(txtOcrCode2.Text)) & "', " & _
+                                  "  ocrCode3 = '" & Trim(SqlText(txtOcrCode3.Text)) & "', " & _
+                                  "  ocrCode4 = '" & Trim(SqlText(txtOcrCode4.Text)) & "', " & _
+                                  "  ocrCode5 = '" & Trim(SqlText(txtOcrCode5.Text)) & "' " & _
                                   " where invlID = '" & SqlText(rowId) & "' "
                             DBase.RunSQL(SQL, CType(Session("dbName"), String))
 
@@ -550,7 +554,7 @@ Partial Public Class ARCreditMemoForm
                             Dim wTaxAmount As Double = 0
                             Dim dt As New DataTable
                             SQL = "select  ifnull(t.name,'') as taxName, " & _
-                                  "         ifnull((SELECT wTCode from customer where code='" & Replace(txtCustomerCode.Text, "'", "''") & "'),'') as wTCode, " & _
+                                  "         ifnull((SELECT wTCode from customer where code='" & SqlText(txtCustomerCode.Text) & "'),'') as wTCode, " & _
                                   "         ifnull(t.rate,'0') as rate " & _
                                   "From TaxGroup t where t.code = '" & Replace(Trim(cboGvTaxCode.SelectedValue), "'", "''") & "' "
                             dt = DBase.GetSQLQuery(SQL, CType(Session("dbName"), String))
@@ -639,13 +643,13 @@ Partial Public Class ARCreditMemoForm
                             linetotalForeign = linetotallocal * txtExchangeRate.Text
 
                             SQL = "Update arcreditmemol set  " & _
-                                  " itemnm = '" & Replace(Trim(txtDescription.Text), "'", "''") & "', " & _
+                                  " itemnm = '" & SqlText(Trim(txtDescription.Text)) & "', " & _
                                   " unitprice = '" & CDbl(txtUnitPrice.Text) & "', " & _
                                   " currencyCode  = '" & currencyLocal & "', " & _
                                   " exchangeRate = '" & CDbl(txtExchangeRate.Text) & "', " & _
                                   " qty = '" & CDbl(txtItemQty.Text) & "', " & _
                                   " wrhse = '" & SqlText(cboGvWarehouse.SelectedValue) & "', " & _
-                                  " UoMCode = '" & Replace(vUoMCode, "'", "''") & "', " & _
+                                  " UoMCode = '" & SqlText(vUoMCode) & "', " & _
                                   " discount = '" & CDbl(txtDiscount.Text) & "', " & _
                                   " discountamount = '" & CDbl(txtDiscountAmount.Text) & "', " & _
                                   " inventoryUOM = '" & SqlText(vInventoryUom) & "', " & _
@@ -659,11 +663,11 @@ Partial Public Class ARCreditMemoForm
                                   " Wtax = '" & SqlText(cboGvWtax.SelectedValue) & "', " & _
                                   " WtaxAmount = '" & wTaxAmount & "', " & _
                                   " vatinc = '" & SqlText(cboGvVatInc.SelectedValue) & "', " & _
-                                  " ocrCode = '" & Trim(Replace(txtOcrCode.Text, "'", "''")) & "', " & _
-                                  "  ocrCode2 = '" & Trim(Replace(txtOcrCode2.Text, "'", "''")) & "', " & _
-                                  "  ocrCode3 = '" & Trim(Replace(txtOcrCode3.Text, "'", "''")) & "', " & _
-                                  "  ocrCode4 = '" & Trim(Replace(txtOcrCode4.Text, "'", "''")) & "', " & _
-                                  "  ocrCode5 = '" & Trim(Replace(txtOcrCode5.Text, "'", "''")) & "' " & _
+                                  " ocrCode = '" & Trim(SqlText(txtOcrCode.Text)) & "', " & _
+                                  "  ocrCode2 = '" & Trim(SqlText(txtOcrCode2.Text)) & "', " & _
+                                  "  ocrCode3 = '" & Trim(SqlText(txtOcrCode3.Text)) & "', " & _
+                                  "  ocrCode4 = '" & Trim(SqlText(txtOcrCode4.Text)) & "', " & _
+                                  "  ocrCode5 = '" & Trim(SqlText(txtOcrCode5.Text)) & "' " & _
                                   " where invlID = '" & SqlText(rowId) & "' "
                             DBase.RunSQL(SQL, CType(Session("dbName"), String))
                         End If
@@ -1277,6 +1281,8 @@ Partial Public Class ARCreditMemoForm
                                 ldiscountamt = loritotaldisc * (U_Disc2 / 100)
                             Case "NET"
                                 ldiscountamt = ldisprice * (U_Disc2 / 100)
+                            Case Else
+                                ldiscountamt = 0
                         End Select
                         ldisprice = ldisprice - ldiscountamt
                         If Trim(BPGroup2) <> "" Then
@@ -1302,6 +1308,8 @@ Partial Public Class ARCreditMemoForm
                                 ldiscountamt = loritotaldisc * (U_Disc3 / 100)
                             Case "NET"
                                 ldiscountamt = ldisprice * (U_Disc3 / 100)
+                            Case Else
+                                ldiscountamt = 0
                         End Select
                         ldisprice = ldisprice - ldiscountamt
                         If Trim(BPGroup3) <> "" Then
@@ -1325,6 +1333,8 @@ Partial Public Class ARCreditMemoForm
                                 ldiscountamt = loritotaldisc * (U_Disc4 / 100)
                             Case "NET"
                                 ldiscountamt = ldisprice * (U_Disc4 / 100)
+                            Case Else
+                                ldiscountamt = 0
                         End Select
                         ldisprice = ldisprice - ldiscountamt
                         If Trim(BPGroup4) <> "" Then

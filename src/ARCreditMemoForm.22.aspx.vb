@@ -246,6 +246,7 @@ Public Class ARCreditMemoListForm
     End Sub
     'search
     Protected Sub btnSearch_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles btnSearch.Click
+        Session("pagesession") = 0
         PopulateList()
     End Sub
 

@@ -159,7 +159,7 @@ Partial Public Class ARDownpaymentInvoiceForm
                        "       p.qty," & _
                        "       IFNULL(p.openQty, 0) AS openQty," & _
                        "       ifnull(p.UoMCode,'') as UoMCode," & _
-                       "       format(ifnull(p.exchangeRate,0),2) as exchangeRate," & _
+                       "       format(ifnull(p.exchangeRate,0),6) as exchangeRate," & _
                        "       format(ifnull(p.unitPrice,0),2) as uprice," & _
                        "       ifnull(p.bomID,'0') as bomID," & _
                        "       ifnull(p.bomClass,'') as bomClass," & _
@@ -195,7 +195,7 @@ Partial Public Class ARDownpaymentInvoiceForm
                        "       p.qty," & _
                        "       IFNULL(p.openQty, 0) AS openQty," & _
                        "       ifnull(p.UoMCode,'') as UoMCode," & _
-                       "       format(ifnull(p.exchangeRate,0),2) as exchangeRate," & _
+                       "       format(ifnull(p.exchangeRate,0),6) as exchangeRate," & _
                        "       format(ifnull(p.unitPrice,0),2) as uprice," & _
                        "       ifnull(p.bomID,'0') as bomID," & _
                        "       ifnull(p.bomClass,'') as bomClass," & _

@@ -475,13 +475,13 @@ Partial Public Class ARDownpaymentInvoiceForm   'VB.NET
                         ' total.
                         If dr1.Item("NoOfInstallments") > 1 Then
                             Dim x2 As Date
-                            ' "Posting Date" and "System Date" both start from the transaction
-                            ' date; any other basis starts from the document date.
+                            ' "Posting Date" starts from the transaction date, "System Date" from
+                            ' today; any other basis starts from the document date.
                             Select Case Trim(dr1.Item("DueDateBasedOn"))
                                 Case "Posting Date"
                                     x2 = CDate(txtTransDate.Text)
                                 Case "System Date"
-                                    x2 = CDate(txtTransDate.Text)
+                                    x2 = Date.Today
                                 Case Else
                                     x2 = CDate(txtDocumentDate.Text)
                             End Select
@@ -582,7 +582,7 @@ Partial Public Class ARDownpaymentInvoiceForm   'VB.NET
                                 Case "Posting Date"
                                     x2 = CDate(txtTransDate.Text)
                                 Case "System Date"
-                                    x2 = CDate(txtTransDate.Text)
+                                    x2 = Date.Today
                                 Case Else
                                     x2 = CDate(txtDocumentDate.Text)
                             End Select

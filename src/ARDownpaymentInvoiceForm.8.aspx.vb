@@ -361,7 +361,7 @@ Partial Public Class ARDownpaymentInvoiceForm
         " where customercode = '" & Replace(Replace(txtCustomerCode.Text, "\", "\\"), "'", "''") & "' " & _
         "   and `status` = 'Open' " & _
         "   and transNo like '%" & Replace(Replace(Trim(mTransNo), "\", "\\"), "'", "''") & "%'" & _
-        " Order by transDate desc, transNo desc"
+        " Order by salesOrderh.transDate desc, transNo desc"
         dt = b.GetSQLQuery(sqlStr, Session("dbName"))
         gvCopyFrom.DataSource = dt
         gvCopyFrom.DataBind()

@@ -358,12 +358,13 @@ Partial Public Class ARDownpaymentInvoiceForm
         Dim mSQL As String = ""
         Dim mClass As New BasePage
 
-        ' Closing sets the header to Closed and takes each line's open quantity off the committed
+        ' Closing sets the header to Closed and takes each item's total open quantity off the committed
         ' totals for the branch warehouse and for the item, then sets the open quantity to zero.
         ' Left joins keep the header update even when a line has no matching itemBranch or item
         ' row.
         mSQL = "Update ardownpaymentinvoiceh h" & _
                 " Left Join ardownpaymentinvoicel l on h.transNo = l.transNo" & _
+                " Left Join (select itemcd, sum(openqty) as openqty from ardownpaymentinvoicel where transNo='" & EscapeSql(Trim(txtTransNo.Text)) & "' group by itemcd) s on s.itemcd = l.itemcd" & _
                 " Left Join itemBranch B on b.itemcode = l.itemcd and B.brcode = '" & EscapeSql(Session("brcode")) & "' and B.warehouse = '" & EscapeSql(Session("fgWarehouseCode")) & "' " & _
                 "Left Join item i on i.itmcode = l.itemcd " & _
                 "SET " & _
@@ -371,8 +372,8 @@ Partial Public Class ARDownpaymentInvoiceForm
                 "   h.`dtClosed` = now(), " & _
                 "   h.`closedByUser` = '" & EscapeSql(Session("usercd")) & "', " & _
                 "   h.`closedFromModule` = 'Sales Order', " & _
-                "   b.`isComitted` = (b.`isComitted` - l.`openqty`), " & _
-                "   i.`isComitted` = (i.`isComitted` - l.`openqty`), " & _
+                "   b.`isComitted` = (b.`isComitted` - s.`openqty`), " & _
+                "   i.`isComitted` = (i.`isComitted` - s.`openqty`), " & _
                 "   l.`openqty` = '0' " & _
                 "Where h.transNo='" & EscapeSql(Trim(txtTransNo.Text)) & "' "
         mClass.RunSQL(mSQL, Session("dbName"))

@@ -237,6 +237,7 @@ Public Class ARDownpaymentInvoiceListForm
         PopulateList(mSortExpression)
     End Sub
     Protected Sub btnSearch_Click(sender As Object, e As EventArgs) Handles btnSearch.Click
+        Session("pagesession") = 0
         PopulateList()
     End Sub
 End Class

@@ -156,13 +156,13 @@ Partial Public Class ARInvoiceForm
                      " '" & EscapeSqlValue(drLine("ocrCode5")) & "' " & _
                      " ) "
 
-            objBasePage.RunSQL(strSQL, Session("dbName"))
+            Dim insertQuery As String = strSQL
 
-            ' lID takes the highest invlID among this user's invoice lines, and the serial rows
-            ' copied below are linked to the new line through that value as LID.
+            ' lID takes the new line's invlID, read with LAST_INSERT_ID() in the same batch as the
+            ' insert, and the serial rows copied below are linked to the new line through it as LID.
             Dim lID As Double = 0
             Dim dtResult As DataTable = New DataTable
-            strSQL = "Select max(invlID) as invlID From invoicel Where usercd = '" & EscapeSqlValue(Session("usercd")) & "' "
+            strSQL = insertQuery & "; Select LAST_INSERT_ID() as invlID"
             dtResult = objBasePage.GetSQLQuery(strSQL, Session("dbName"))
             For Each drResult In dtResult.Rows
                 lID = drResult("invlID")

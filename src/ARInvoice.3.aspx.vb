@@ -77,7 +77,7 @@ Partial Public Class ARInvoiceForm
                         "       ifnull(i.isSalesBom,0) as isSalesBom, " &
                         "       ifnull(i.bomID,0) as bomID, " &
                         "       ifnull(i.WarrntTmpl,'') as WarrntTmpl " &
-                        "FROM ITEM i LEFT JOIN prclst p on i.itmcode=p.itemcode and p.listname='" & mpricelist & "' and p.brcode='" & Session("brcode") & "' " &
+                        "FROM ITEM i LEFT JOIN prclst p on i.itmcode=p.itemcode and p.listname='" & MySql.Data.MySqlClient.MySqlHelper.EscapeString(mpricelist) & "' and p.brcode='" & Session("brcode") & "' " &
                         "Where i.itmcode = '" & MySql.Data.MySqlClient.MySqlHelper.EscapeString(mItemcode) & "' and i.isactive=1 "
             mydt = objGlobal.GetSQLQuery(strSQL, Session("dbName"))
             For Each mrow In mydt.Rows

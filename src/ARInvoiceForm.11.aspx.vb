@@ -264,7 +264,7 @@ Partial Public Class ARInvoiceForm
         Dim customerCode As String = Web.HttpUtility.HtmlDecode(gvCustomerList.SelectedRow.Cells(0).Text)
         Dim customerName As String = Web.HttpUtility.HtmlDecode(gvCustomerList.SelectedRow.Cells(1).Text)
         Dim paymentTerms As String = Web.HttpUtility.HtmlDecode(gvCustomerList.SelectedRow.Cells(2).Text)
-        Dim currencyCode As String = gvCustomerList.SelectedRow.Cells(3).Text
+        Dim currencyCode As String = Web.HttpUtility.HtmlDecode(gvCustomerList.SelectedRow.Cells(3).Text).Trim()
         txtCustomerCode.Text = customerCode
         txtCustomerName.Text = Web.HttpUtility.HtmlDecode(customerName)
         cboPaymentTerms.SelectedValue = paymentTerms
@@ -401,7 +401,7 @@ Partial Public Class ARInvoiceForm
             " where customerCode = '" & Replace(txtCustomerCode.Text, "'", "''") & "' " &
             "   and transNo like '%" & Replace(Replace(Trim(mTransNo), "\", "\\"), "'", "''") & "%' " &
             "   and `status` = 'Open' " &
-            "Order by transDate desc, transNo desc"
+            "Order by salesorderh.transDate desc, transNo desc"
 
         lDt = lBase.GetSQLQuery(lStr, Session("dbName"))
         gvCopyFromSO.DataSource = lDt

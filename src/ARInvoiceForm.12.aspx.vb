@@ -29,7 +29,7 @@ Partial Public Class ARInvoiceForm
                "where customercode = '" & MySqlHelper.EscapeString(txtCustomerCode.Text) & "' " & _
                "   and `status` = 'Open' " & _
                "   and transNo like '%" & MySqlHelper.EscapeString(Trim(mTransNo)) & "%' " & _
-               "Order by transDate desc, transNo desc"
+               "Order by deliveryh.transDate desc, transNo desc"
 
         mdt = mdb.GetSQLQuery(mSql, Session("dbName"))
 

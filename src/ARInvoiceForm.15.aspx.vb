@@ -511,7 +511,11 @@ Partial Public Class ARInvoiceForm
                                 taxDT = helper.GetSQLQuery(SQLString, Session.Item("dbName"))
                                 For Each taxRow In taxDT.Rows
                                     If Trim(taxRow("BaseType")) = "N" Then 'total + vatamt
-                                        wtaxamount = ((CDbl(txtUnitPrice.Text) * CDbl(txtItemQty.Text)) - lineTotal) * (CDbl(taxRow("rate")) / 100)
+                                        If UCase(cboVatInc.SelectedValue) = "Y" Then
+                                            wtaxamount = ((CDbl(txtUnitPrice.Text) * CDbl(txtItemQty.Text)) - lineTotal - taxamount) * (CDbl(taxRow("rate")) / 100)
+                                        Else
+                                            wtaxamount = ((CDbl(txtUnitPrice.Text) * CDbl(txtItemQty.Text)) - lineTotal) * (CDbl(taxRow("rate")) / 100)
+                                        End If
 
                                     Else  'total only
                                         If UCase(cboVatInc.SelectedValue) = "Y" Then

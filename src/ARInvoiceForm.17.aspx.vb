@@ -406,7 +406,7 @@ Partial Public Class ARInvoiceForm
         For Each row As Object In dt.Rows
             ' baseAmount keeps only the last row's value, and that value alone is compared with
             ' the summed taxable amount.
-            baseAmount = row("baseAmount")
+            If IsNumeric(row("baseAmount")) Then baseAmount = CDbl(row("baseAmount"))
 
 
             ' An empty currency also sums the FC columns, and the check below then shows that
@@ -424,9 +424,7 @@ Partial Public Class ARInvoiceForm
             txtWtaxAmount.Text = DisplayPrice(totalWTAmount)
         Else
             If cboCurrency.SelectedValue <> "PHP" Then
-                ' Foreign amounts are converted for display, e.g. 100.00 at rate 50 shows
-                ' 5,000.00.
-                txtWtaxAmount.Text = DisplayPrice(totalWTAmount * CDbl(txtExchangeRate.Text))
+                txtWtaxAmount.Text = DisplayPrice(totalWTAmount)
             Else
                 txtWtaxAmount.Text = DisplayPrice(totalWTAmount)
             End If

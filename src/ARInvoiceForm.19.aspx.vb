@@ -159,13 +159,13 @@ Partial Public Class ARInvoiceForm
                   " '" & SqlText(dr.Item("ocrCode4")) & "', " & _
                   " '" & SqlText(dr.Item("ocrCode5")) & "' " & _
                   " ) "
-            objBase.RunSQL(sql, Session("dbName"))
+            Dim insertQuery As String = sql
 
             Dim lid As Double = 0
             Dim dstemp As New DataTable
-            ' After the insert above, this returns the highest invlID this user has in invoicel.
-            ' That value becomes the LID of the copied serials.
-            sql = "Select max(invlID) as invlID From invoicel Where usercd = '" & SqlText(Session("usercd")) & "' "
+            ' The new line's invlID is read with LAST_INSERT_ID() in the same batch as the insert,
+            ' so it comes from the same connection. That value becomes the LID of the copied serials.
+            sql = insertQuery & "; Select LAST_INSERT_ID() as invlID"
             dstemp = objBase.GetSQLQuery(sql, Session("dbName"))
             For Each dr3 As DataRow In dstemp.Rows
                 lid = dr3.Item("invlID")

@@ -51,8 +51,7 @@ Partial Class ARInvoiceForm
                 cboTaxCode_gvList.DataBind()
 
                 Dim Taxcode_gvlist As String = DirectCast(e.Row.FindControl("lblTaxCode"), Label).Text
-                ' FindByValue returns Nothing if the saved code is not blank or an active category
-                ' 'O' code, and the Selected assignment then throws.
+                If cboTaxCode_gvList.Items.FindByValue(Taxcode_gvlist) Is Nothing Then cboTaxCode_gvList.Items.Add(New ListItem(Taxcode_gvlist, Taxcode_gvlist))
                 cboTaxCode_gvList.Items.FindByValue(Taxcode_gvlist).Selected = True
 
                 cboGvWtax.Items.Clear()
@@ -133,8 +132,7 @@ Partial Class ARInvoiceForm
                 ' Warehouse
                 '-----------------------------
                 Dim warehouse_gvlist As String = UCase(DirectCast(e.Row.FindControl("lblWrhse"), Label).Text)
-                ' The saved warehouse must be active and not a variance warehouse, or FindByValue
-                ' returns Nothing.
+                If cboWarehouse_gvlist.Items.FindByValue(warehouse_gvlist) Is Nothing Then cboWarehouse_gvlist.Items.Add(New ListItem(warehouse_gvlist, warehouse_gvlist))
                 cboWarehouse_gvlist.Items.FindByValue(warehouse_gvlist).Selected = True
 
                 '------------------------------------------------------------------------------------
@@ -150,6 +148,7 @@ Partial Class ARInvoiceForm
                 cboTaxCode_gvList.DataBind()
 
                 Dim Taxcode_gvlist As String = DirectCast(e.Row.FindControl("lblTaxCode"), Label).Text
+                If cboTaxCode_gvList.Items.FindByValue(Taxcode_gvlist) Is Nothing Then cboTaxCode_gvList.Items.Add(New ListItem(Taxcode_gvlist, Taxcode_gvlist))
                 cboTaxCode_gvList.Items.FindByValue(Taxcode_gvlist).Selected = True
 
                 cboGvWtax.Items.Clear()

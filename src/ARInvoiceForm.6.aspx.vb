@@ -268,7 +268,7 @@ Partial Public Class ARInvoiceForm
                   "       p.qty," & _
                   "       p.qty as openQty," & _
                   "       ifnull(p.UoMCode,'') as UoMCode," & _
-                  "       format(ifnull(p.exchangeRate,0),2) as exchangeRate," & _
+                  "       format(ifnull(p.exchangeRate,0),6) as exchangeRate," & _
                   "       format(ifnull(p.unitPrice,0),2) as uprice, " & _
                   "       /*ifnull(p.bomID,'0')*/0 as bomID," & _
                   "       ifnull(p.bomClass,'') as bomClass," & _
@@ -309,7 +309,7 @@ Partial Public Class ARInvoiceForm
                   "       p.qty," & _
                   "       p.qty as openQty," & _
                   "       ifnull(p.UoMCode,'') as UoMCode," & _
-                  "       format(ifnull(p.exchangeRate,0),2) as exchangeRate," & _
+                  "       format(ifnull(p.exchangeRate,0),6) as exchangeRate," & _
                   "       format(ifnull(p.unitPrice,0),2) as uprice, " & _
                   "       /*ifnull(p.bomID,'0')*/0 as bomID," & _
                   "       ifnull(p.bomClass,'') as bomClass, " & custom & _
@@ -388,7 +388,7 @@ Partial Public Class ARInvoiceForm
         cboWarehouse.SelectedValue = zWarehouse
         txtDocCurrency.Text = cboCurrency.SelectedValue
 
-        If dtItems.Rows.Count > 0 Then
+        If dt.Rows.Count > 0 Then
             cboDocType.Enabled = False
         End If
 

@@ -206,7 +206,7 @@ Partial Public Class ARInvoiceForm
             txtCustomerRefNo.Text = r("customerRefNo")
             txtTotalBeforeDiscount.Text = FormatNumber(CDbl(r("totalBeforeDiscount")), 2)
             txtDiscount.Text = FormatNumber(CDbl(r("discount")), 2)
-            txtFreight.Text = 0
+            txtFreight.Text = FormatNumber(If(IsDBNull(r("freight")), 0, CDbl(r("freight"))), 2)
             txtTax.Text = r("tax")
             txtWtaxAmount.Text = r("wtaxamount")
             txtDownPayment.Text = FormatNumber(CDbl(r("downpayment")), 2)

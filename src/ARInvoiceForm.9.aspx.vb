@@ -100,6 +100,11 @@ Partial Public Class ARInvoiceForm
                                         End If
                                     Else
                                         ShowPopupMessage("Please enter a valid numeric value for " & Replace(dr("descr"), "'", ""), "Invalid entry")
+                                        sqlTran.Rollback()
+                                        Call adapter.Dispose()
+                                        sqlComm.Dispose()
+                                        sqlConn.Close()
+                                        Exit Sub
                                     End If
 
                                 Case "V"
@@ -112,6 +117,11 @@ Partial Public Class ARInvoiceForm
                                         End If
                                     Else
                                         ShowPopupMessage("Please enter a valid numeric value for " & Replace(dr("descr"), "'", ""), "Invalid entry")
+                                        sqlTran.Rollback()
+                                        Call adapter.Dispose()
+                                        sqlComm.Dispose()
+                                        sqlConn.Close()
+                                        Exit Sub
                                     End If
                             End Select
                         End If
@@ -238,6 +248,11 @@ Partial Public Class ARInvoiceForm
                                             End If
                                         Else
                                             ShowPopupMessage("Please enter a valid numeric value for " & Replace(UDF("descr"), "'", ""), "Invalid entry")
+                                            sqlTran.Rollback()
+                                            Call adapter.Dispose()
+                                            sqlComm.Dispose()
+                                            sqlConn.Close()
+                                            Exit Sub
                                         End If
 
                                     Case "V"
@@ -250,6 +265,11 @@ Partial Public Class ARInvoiceForm
                                             End If
                                         Else
                                             ShowPopupMessage("Please enter a valid numeric value for " & Replace(UDF("descr"), "'", ""), "Invalid entry")
+                                            sqlTran.Rollback()
+                                            Call adapter.Dispose()
+                                            sqlComm.Dispose()
+                                            sqlConn.Close()
+                                            Exit Sub
                                         End If
                                 End Select
                             End If
@@ -418,7 +438,7 @@ Partial Public Class ARInvoiceForm
                                 Case "Posting Date"
                                     dDueDate = CDate(txtTransDate.Text)
                                 Case "System Date"
-                                    dDueDate = CDate(txtTransDate.Text)
+                                    dDueDate = Date.Today
                                 Case Else
                                     dDueDate = CDate(txtDocumentDate.Text)
                             End Select
@@ -501,7 +521,7 @@ Partial Public Class ARInvoiceForm
                                 Case "Posting Date"
                                     dDueDate = CDate(txtTransDate.Text)
                                 Case "System Date"
-                                    dDueDate = CDate(txtTransDate.Text)
+                                    dDueDate = Date.Today
                                 Case Else
                                     dDueDate = CDate(txtDocumentDate.Text)
                             End Select

@@ -360,7 +360,7 @@ Partial Public Class ARReserveInvoiceForm
                      "       IFNULL((select u_brand from item where itmcode = '" & SqlText(Trim(mItemcode)) & "'),''), " &
                      "       IFNULL((select s.U_SalesEmpCode from salesemp s join customer c on c.slpcode=s.sempcd where c.code = '" & SqlText(Trim(txtCustomerCode.Text)) & "'),'') " &
                     "   ) " &
-                    "   UNION " &
+                    "   UNION ALL " &
                      "   ( " &
                     "     SELECT  " &
                  "       '', " &
@@ -401,8 +401,7 @@ Partial Public Class ARReserveInvoiceForm
             ' One statement writes the header row tagged 'FG' plus one 'RM' row per
             ' bomrawmaterials row of BOMno. isSalesBom is never checked, so a plain item also gets
             ' an 'FG' row, with no RM rows when no component rows match its bomID. RM rows carry
-            ' zero tax, withholding and totals, so only the FG row holds money. UNION, not UNION
-            ' ALL, merges identical RM rows into one.
+            ' zero tax, withholding and totals, so only the FG row holds money.
             bsp.RunSQL(sqlStr, Session("dbName"))
         End If
 

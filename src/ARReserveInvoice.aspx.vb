@@ -543,13 +543,13 @@ Partial Public Class ARReserveInvoiceForm
 
                             Dim _nextDueDate As Date
 
-                            ' Posting Date and System Date both start from the transaction date on
-                            ' the form. Any other value starts from the document date.
+                            ' Posting Date starts from the transaction date on the form, System Date
+                            ' from today. Any other value starts from the document date.
                             Select Case Trim(dr("DueDateBasedOn"))
                                 Case "Posting Date"
                                     _nextDueDate = CDate(txtTransDate.Text)
                                 Case "System Date"
-                                    _nextDueDate = CDate(txtTransDate.Text)
+                                    _nextDueDate = Date.Today
                                 Case Else   'DocumentDate
                                     _nextDueDate = CDate(txtDocumentDate.Text)
                             End Select
@@ -650,7 +650,7 @@ Partial Public Class ARReserveInvoiceForm
                                 Case "Posting Date"
                                     _nextDueDate = CDate(txtTransDate.Text)
                                 Case "System Date"
-                                    _nextDueDate = CDate(txtTransDate.Text)
+                                    _nextDueDate = Date.Today
                                 Case Else   'DocumentDate
                                     _nextDueDate = CDate(txtDocumentDate.Text)
                             End Select

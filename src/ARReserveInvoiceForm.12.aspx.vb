@@ -78,9 +78,9 @@ Partial Public Class ARReserveInvoiceForm
               "       c.u_cost_center, " & _
               "       c.ECVatGroup, " & _
               "        ifnull((select rate from taxgroup where code=c.ECVatGroup) ,0) as taxrate, " & _
-              "       IFNULL((select s.U_SalesEmpCode from salesemp s join customer ct on ct.slpcode=s.sempcd where ct.code = '" & Replace(Trim(txtCustomerCode.Text), "'", "''") & "'),'') as U_SalesEmpCode, " & _
+              "       IFNULL((select s.U_SalesEmpCode from salesemp s join customer ct on ct.slpcode=s.sempcd where ct.code = '" & SqlText(Trim(txtCustomerCode.Text)) & "'),'') as U_SalesEmpCode, " & _
               "       'ALL' as u_brand " & _
-              "From customer c Where c.code = '" & Replace(r, "'", "''") & "'"
+              "From customer c Where c.code = '" & SqlText(r) & "'"
         dt = b.GetSQLQuery(sql, Session("dbName"))
 
         For Each dr In dt.Rows
@@ -363,7 +363,7 @@ Partial Public Class ARReserveInvoiceForm
                             Dim dtTax As New DataTable
                             'get taxcode
                             sql = "select  ifnull(t.name,'') as taxName," & _
-                                  "         ifnull((SELECT wTCode from customer where code='" & Replace(txtCustomerCode.Text, "'", "''") & "'),'') as wTCode, " & _
+                                  "         ifnull((SELECT wTCode from customer where code='" & SqlText(txtCustomerCode.Text) & "'),'') as wTCode, " & _
                                   "         ifnull(t.rate,'0') as rate From TaxGroup t where t.code = '" & Replace(Trim(cboTaxCode.SelectedValue), "'", "''") & "' "
                             dtTax = b.GetSQLQuery(sql, Session("dbName"))
 
@@ -417,7 +417,11 @@ Partial Public Class ARReserveInvoiceForm
                                 dtwTax = b.GetSQLQuery(sql, Session("dbName"))
                                 For Each drWTax In dtwTax.Rows
                                     If Trim(drWTax.Item("BaseType")) = "N" Then
-                                        WTaxRate = ((txtUprice.Text * txtQty.Text) - gvLocalTotal) * (CDbl(drWTax.Item("rate")) / 100)
+                                        If UCase(cboVatInc.SelectedValue) = "Y" Then
+                                            WTaxRate = ((txtUprice.Text * txtQty.Text) - gvLocalTotal - gvTaxAmount) * (CDbl(drWTax.Item("rate")) / 100)
+                                        Else
+                                            WTaxRate = ((txtUprice.Text * txtQty.Text) - gvLocalTotal) * (CDbl(drWTax.Item("rate")) / 100)
+                                        End If
                                     Else
                                         If UCase(cboVatInc.SelectedValue) = "Y" Then
                                             WTaxRate = ((((txtUprice.Text * txtQty.Text) - gvLocalTotal)) * (CDbl(drWTax.Item("rate")) / 100))
@@ -442,13 +446,13 @@ Partial Public Class ARReserveInvoiceForm
                             End If
                             gvLineTotalForeign = gvLineTotalLocal * txtExchangeRate.Text
                             sql = "Update invoicel set " & _
-                                  "  itemnm = '" & Replace(Trim(txtdescr.Text), "'", "''") & "', " & _
+                                  "  itemnm = '" & SqlText(Trim(txtdescr.Text)) & "', " & _
                                   "  unitprice = '" & CDbl(txtUprice.Text) & "', " & _
                                   "  currencyCode  = '" & gvlinecurrency & "', " & _
                                   "  exchangeRate = '" & CDbl(txtExchangeRate.Text) & "', " & _
                                   "  qty = '" & CDbl(txtQty.Text) & "', " & _
                                   "  wrhse = '" & Replace(cboWarehouse.SelectedValue, "'", "''") & "', " & _
-                                  "  UoMCode = '" & Replace(gvUoMCode, "'", "''") & "', " & _
+                                  "  UoMCode = '" & SqlText(gvUoMCode) & "', " & _
                                   "  discount = '" & CDbl(txtDiscount.Text) & "', " & _
                                   "  inventoryUOM = '" & Replace(gvInvUoM, "'", "''") & "', " & _
                                   fieldHead & _
@@ -461,11 +465,11 @@ Partial Public Class ARReserveInvoiceForm
                                   "  Wtax = '" & Replace(cboWtax.SelectedValue, "'", "''") & "', " & _
                                   "  WtaxAmount = '" & WTaxRate & "', " & _
                                   "  vatinc = '" & Replace(cboVatInc.SelectedValue, "'", "''") & "', " & _
-                                  "  ocrCode = '" & Trim(Replace(txtOcrCode.Text, "'", "''")) & "', " & _
-                                  "  ocrCode2 = '" & Trim(Replace(txtOcrCode2.Text, "'", "''")) & "', " & _
-                                  "  ocrCode3 = '" & Trim(Replace(txtOcrCode3.Text, "'", "''")) & "', " & _
-                                  "  ocrCode4 = '" & Trim(Replace(txtOcrCode4.Text, "'", "''")) & "', " & _
-                                  "  ocrCode5 = '" & Trim(Replace(txtOcrCode5.Text, "'", "''")) & "' " & _
+                                  "  ocrCode = '" & Trim(SqlText(txtOcrCode.Text)) & "', " & _
+                                  "  ocrCode2 = '" & Trim(SqlText(txtOcrCode2.Text)) & "', " & _
+                                  "  ocrCode3 = '" & Trim(SqlText(txtOcrCode3.Text)) & "', " & _
+                                  "  ocrCode4 = '" & Trim(SqlText(txtOcrCode4.Text)) & "', " & _
+                                  "  ocrCode5 = '" & Trim(SqlText(txtOcrCode5.Text)) & "' " & _
                                   "where invlID = '" & Replace(invID, "'", "''") & "' "
                             b.RunSQL(sql, Session("dbName"))
 
@@ -530,7 +534,7 @@ Partial Public Class ARReserveInvoiceForm
                             Dim dtTax As New DataTable
                             'get taxcode
                             sql = "select  ifnull(t.name,'') as taxName," & _
-                                  "         ifnull((SELECT wTCode from customer where code='" & Replace(txtCustomerCode.Text, "'", "''") & "'),'') as wTCode, " & _
+                                  "         ifnull((SELECT wTCode from customer where code='" & SqlText(txtCustomerCode.Text) & "'),'') as wTCode, " & _
                                   "         ifnull(t.rate,'0') as rate From TaxGroup t where t.code = '" & Replace(Trim(cboTaxCode.SelectedValue), "'", "''") & "' "
                             dtTax = b.GetSQLQuery(sql, Session("dbName"))
 
@@ -613,13 +617,13 @@ Partial Public Class ARReserveInvoiceForm
                             End If
                             gvLineTotalForeign = gvLineTotalLocal * txtExchangeRate.Text
                             sql = "Update invoicel set " & _
-                                  "  itemnm = '" & Replace(Trim(txtdescr.Text), "'", "''") & "', " & _
+                                  "  itemnm = '" & SqlText(Trim(txtdescr.Text)) & "', " & _
                                   "  unitprice = '" & CDbl(txtUprice.Text) & "', " & _
                                   "  currencyCode  = '" & gvlinecurrency & "', " & _
                                   "  exchangeRate = '" & CDbl(txtExchangeRate.Text) & "', " & _
                                   "  qty = '" & CDbl(txtQty.Text) & "', " & _
                                   "  wrhse = '" & Replace(cboWarehouse.SelectedValue, "'", "''") & "', " & _
-                                  "  UoMCode = '" & Replace(gvUoMCode, "'", "''") & "', " & _
+                                  "  UoMCode = '" & SqlText(gvUoMCode) & "', " & _
                                   "  discount = '" & CDbl(txtDiscount.Text) & "', " & _
                                   "  inventoryUOM = '" & Replace(gvInvUoM, "'", "''") & "', " & _
                                   "  ItemsPerUnit = '" & gvUOMQty & "', " & _
@@ -632,11 +636,11 @@ Partial Public Class ARReserveInvoiceForm
                                   "  Wtax = '" & Replace(cboWtax.SelectedValue, "'", "''") & "', " & _
                                   "  WtaxAmount = '" & WTaxRate & "', " & _
                                   "  vatinc = '" & Replace(cboVatInc.SelectedValue, "'", "''") & "', " & _
-                                  "  ocrCode = '" & Trim(Replace(txtOcrCode.Text, "'", "''")) & "', " & _
-                                  "  ocrCode2 = '" & Trim(Replace(txtOcrCode2.Text, "'", "''")) & "', " & _
-                                  "  ocrCode3 = '" & Trim(Replace(txtOcrCode3.Text, "'", "''")) & "', " & _
-                                  "  ocrCode4 = '" & Trim(Replace(txtOcrCode4.Text, "'", "''")) & "', " & _
-                                  "  ocrCode5 = '" & Trim(Replace(txtOcrCode5.Text, "'", "''")) & "' " & _
+                                  "  ocrCode = '" & Trim(SqlText(txtOcrCode.Text)) & "', " & _
+                                  "  ocrCode2 = '" & Trim(SqlText(txtOcrCode2.Text)) & "', " & _
+                                  "  ocrCode3 = '" & Trim(SqlText(txtOcrCode3.Text)) & "', " & _
+                                  "  ocrCode4 = '" & Trim(SqlText(txtOcrCode4.Text)) & "', " & _
+                                  "  ocrCode5 = '" & Trim(SqlText(txtOcrCode5.Text)) & "' " & _
                                   "where invlID = '" & Replace(invID, "'", "''") & "' "
                             b.RunSQL(sql, Session("dbName"))
 
@@ -1264,6 +1268,8 @@ Partial Public Class ARReserveInvoiceForm
                                 discAmnt = itmDiscAmount * (udisc2 / 100)
                             Case "NET"
                                 discAmnt = GrossPrice * (udisc2 / 100)
+                            Case Else
+                                discAmnt = 0
                         End Select
                         GrossPrice = GrossPrice - discAmnt
                         If Trim(bpgroup2) <> "" Then
@@ -1302,6 +1308,8 @@ Partial Public Class ARReserveInvoiceForm
                                 discAmnt = itmDiscAmount * (udisc3 / 100)
                             Case "NET"
                                 discAmnt = GrossPrice * (udisc3 / 100)
+                            Case Else
+                                discAmnt = 0
                         End Select
                         GrossPrice = GrossPrice - discAmnt
                         If Trim(bpgroup3) <> "" Then
@@ -1336,6 +1344,8 @@ Partial Public Class ARReserveInvoiceForm
                                 discAmnt = itmDiscAmount * (udisc4 / 100)
                             Case "NET"
                                 discAmnt = GrossPrice * (udisc4 / 100)
+                            Case Else
+                                discAmnt = 0
                         End Select
                         GrossPrice = GrossPrice - discAmnt
                         If Trim(bpgroup4) <> "" Then

@@ -67,8 +67,9 @@ Partial Public Class ARReserveInvoiceForm
                 cboTaxCode.DataValueField = "code"
                 cboTaxCode.DataBind()
                 Dim taxFind As String = CType(e.Row.FindControl("lblTaxCode"), Label).Text
-                ' The row's tax code must be empty or an active category 'O' code; otherwise
-                ' FindByValue returns Nothing.
+                ' A tax code that is not an active category 'O' code is added to the list, so
+                ' FindByValue finds it.
+                If cboTaxCode.Items.FindByValue(taxFind) Is Nothing Then cboTaxCode.Items.Add(New ListItem(taxFind, taxFind))
                 cboTaxCode.Items.FindByValue(taxFind).Selected = True
 
 
@@ -138,6 +139,7 @@ Partial Public Class ARReserveInvoiceForm
 
                 Dim lblWarehouseText As String = UCase(CType(e.Row.FindControl("lblWrhse"), Label).Text)
                 ' The label is upper-cased because the warehouse values are built with ucase.
+                If cboWhse.Items.FindByValue(lblWarehouseText) Is Nothing Then cboWhse.Items.Add(New ListItem(lblWarehouseText, lblWarehouseText))
                 cboWhse.Items.FindByValue(lblWarehouseText).Selected = True
 
 
@@ -149,6 +151,7 @@ Partial Public Class ARReserveInvoiceForm
                 cboTaxCode.DataValueField = "code"
                 cboTaxCode.DataBind()
                 Dim taxFind As String = CType(e.Row.FindControl("lblTaxCode"), Label).Text
+                If cboTaxCode.Items.FindByValue(taxFind) Is Nothing Then cboTaxCode.Items.Add(New ListItem(taxFind, taxFind))
                 cboTaxCode.Items.FindByValue(taxFind).Selected = True
 
                 cboVATIncGrp.Items.Clear()

@@ -303,7 +303,7 @@ Partial Public Class ARReserveInvoiceForm
                          "       p.qty, " & _
                          "       IFNULL(p.openQty, 0) as openQty, " & _
                          "       ifnull(p.UoMCode,'') as UoMCode, " & _
-                         "       format(ifnull(p.exchangeRate,0),2) as exchangeRate, " & _
+                         "       format(ifnull(p.exchangeRate,0),6) as exchangeRate, " & _
                          "       format(ifnull(p.unitPrice,0),2) as uprice, " & _
                          "       /*ifnull(p.bomID,'0')*/0 as bomID, " & _
                          "       ifnull(p.bomClass,'') as bomClass, " & _
@@ -341,7 +341,7 @@ Partial Public Class ARReserveInvoiceForm
                          "       p.qty, " & _
                          "       IFNULL(p.openQty, 0) as openQty, " & _
                          "       ifnull(p.UoMCode,'') as UoMCode, " & _
-                         "       format(ifnull(p.exchangeRate,0),2) as exchangeRate, " & _
+                         "       format(ifnull(p.exchangeRate,0),6) as exchangeRate, " & _
                          "       format(ifnull(p.unitPrice,0),2) as uprice, " & _
                          "       /*ifnull(p.bomID,'0')*/0 as bomID, " & _
                          "       ifnull(p.bomClass,'') as bomClass, " & _
@@ -394,9 +394,9 @@ Partial Public Class ARReserveInvoiceForm
         For Each row In dtTotal.Rows
             ' taxAmount is made 0 by ifnull in the totals query, so CDbl never gets a DBNull here.
             vTaxAmount = vTaxAmount + CDbl(row("taxAmount"))
-            ' Each row overwrites the rate, so the last line's rate is shown. The query has
-            ' already rounded it to two places with format().
-            txtExchangeRate.Text = FormatNumber(CDbl(row("exchangeRate")), 2)
+            ' Each row overwrites the rate, so the last line's rate is shown, with the six places
+            ' that the query's format() keeps.
+            txtExchangeRate.Text = FormatNumber(CDbl(row("exchangeRate")), 6)
             If row("vatinc") = "N" Then
                 ' lineTotal comes from MySQL format() as text with group separators, e.g.
                 ' "1,234.50"; CDbl parses it back.
@@ -407,9 +407,8 @@ Partial Public Class ARReserveInvoiceForm
         Next
 
         txtDocCurrency.Text = cboCurrency.SelectedValue
-        ' When any line was read, dt now holds the tax-group lookup, not the grid query. Either
-        ' way the document type locks once it has a row.
-        If dt.Rows.Count > 0 Then
+        ' The document type is locked whenever any line exists.
+        If dtTotal.Rows.Count > 0 Then
             cboDocType.Enabled = False
         End If
         txtTotalBeforeDiscount.Text = vTotalBeforeDiscount

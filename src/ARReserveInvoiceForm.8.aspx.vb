@@ -171,7 +171,7 @@ Partial Public Class ARReserveInvoiceForm
         Dim oDB As New BasePage
 
         sSQLCommand = "SELECT  ifnull(max(cast(right(DraftNo,6) as unsigned)),0) as MaxTrans" & _
-                                             " FROM invoiceh where brcode='" & Session("brcode") & "'"
+                                             " FROM invoiceh"
 
         oTable = oDB.GetSQLQuery(sSQLCommand, Session("dbName"))
 
@@ -459,7 +459,7 @@ Partial Public Class ARReserveInvoiceForm
         Dim custcode As String = HttpUtility.HtmlDecode(gvCustomerList.SelectedRow.Cells(0).Text)
         Dim custDesc As String = HttpUtility.HtmlDecode(gvCustomerList.SelectedRow.Cells(1).Text)
         Dim paymentTerms As String = HttpUtility.HtmlDecode(gvCustomerList.SelectedRow.Cells(2).Text)
-        Dim currencyCode As String = gvCustomerList.SelectedRow.Cells(3).Text
+        Dim currencyCode As String = HttpUtility.HtmlDecode(gvCustomerList.SelectedRow.Cells(3).Text).Trim()
 
         txtCustomerCode.Text = custcode
         txtCustomerName.Text = HttpUtility.HtmlDecode(custDesc)

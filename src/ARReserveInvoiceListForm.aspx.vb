@@ -90,6 +90,7 @@ Public Class ARReserveInvoiceListForm
     End Property
 
     Protected Sub OnSorting(sender As Object, e As GridViewSortEventArgs)
+        ViewState("SortExpression") = e.SortExpression
         PopulateList(e.SortExpression)
     End Sub
 
@@ -155,12 +156,12 @@ Public Class ARReserveInvoiceListForm
 
         ' Only the accounts listed here see every invoice of the branch. All other users see only
         ' invoices they added.
-        If Session("usercd") <> "manager" And Session("usercd") <> "asmith" And Session("usercd") <> "bjones" And Session("usercd") <> "cbrown" And Session("usercd") <> "dlee" And Session("usercd") <> "ewong" And Session("usercd") <> "fgarcia" Then
+        If Session("usercd") <> "manager" And Session("usercd") <> "asmith" And Session("usercd") <> "bjones" And Session("usercd") <> "cbrown" And Session("usercd") <> "dlee" And Session("usercd") <> "ewong" And Session("usercd") <> "fgarcia" And Session("usercd") <> "gmartin" And Session("usercd") <> "hnguyen" Then
             mSQL += "AND p.addedByUser = '" & Session("usercd") & "' "
         End If
-        ' For these two accounts, an OR is appended for rows added by either of them.
+        ' These two accounts see the rows added by either of them.
         If Session("usercd") = "gmartin" Or Session("usercd") = "hnguyen" Then
-            mSQL += "OR p.addedByUser = 'gmartin' OR p.addedByUser = 'hnguyen' "
+            mSQL += "AND (p.addedByUser = 'gmartin' OR p.addedByUser = 'hnguyen') "
         End If
         mSQL += mCondition + "   " +
                     "and p.`invType` = 'A/R Reserve Invoice' " +
@@ -214,11 +215,15 @@ Public Class ARReserveInvoiceListForm
     Protected Sub OnPageIndexChanging(sender As Object, e As GridViewPageEventArgs)
         gvList.PageIndex = e.NewPageIndex
         Session("pagesession") = e.NewPageIndex
-        ' PopulateList is called without a sort expression here, so paging rebinds in the query's
-        ' date order.
-        PopulateList()
+        Dim mSortExpression As String = TryCast(ViewState("SortExpression"), String)
+        If mSortExpression IsNot Nothing Then
+            ' PopulateList flips the direction, so flip it first to keep the current one.
+            SortDirection = If(SortDirection = "ASC", "DESC", "ASC")
+        End If
+        PopulateList(mSortExpression)
     End Sub
     Protected Sub btnSearch_Click(sender As Object, e As EventArgs) Handles btnSearch.Click
+        Session("pagesession") = 0
         PopulateList()
     End Sub
 

@@ -169,7 +169,7 @@ Partial Public Class APReserveinvoiceForm
         " where vendorcode = '" & Replace(Replace(txtCustomerCode.Text, "\", "\\"), "'", "''") & "' " &
         "   and `status` = 'Open' " &
         "   and transNo like '%" & Replace(Replace(Trim(mTransNo), "\", "\\"), "'", "''") & "%' " &
-        "Order by transDate desc, transNo desc"
+        "Order by purchaseOrderh.transDate desc, transNo desc"
 
         dt = dm.GetSQLQuery(sql, Session("dbName"))
 

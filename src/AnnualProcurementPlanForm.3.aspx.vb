@@ -403,9 +403,9 @@ Partial Public Class AnnualProcurementPlanForm
         Dim mysql As String = ""
         Dim newTransNo As Long = 0
         Dim AProcurement As New BasePage
-        ' The maximum is taken per branch, but the draft number itself carries no branch code.
+        ' The maximum is taken over all branches, as the draft number carries no branch code.
         ' Example: a highest value of 7 returns "DRAFT-PPMP-000008".
-        mysql = "SELECT  ifnull(max(cast(right(DraftNo,6) as unsigned)),0) as MaxTrans FROM AProcurementh where brcode='" & Session("brcode") & "'"
+        mysql = "SELECT  ifnull(max(cast(right(DraftNo,6) as unsigned)),0) as MaxTrans FROM AProcurementh"
 
         tbl = AProcurement.GetSQLQuery(mysql, Session("dbName"))
         For Each dr In tbl.Rows

@@ -41,7 +41,7 @@ Partial Class DeliveryForm
                 "From Customer c " &
                 "Left Join TaxGroup T on c.ECVatGroup = T.code " &
                 "Left Join pricelist P on c.listnum=P.listnum " &
-                "where c.code = '" & Replace(Trim(txtCustomerCode.Text), "'", "''") & "' "
+                "where c.code = '" & SqlText(Trim(txtCustomerCode.Text)) & "' "
 
         mVatGroup = bp.GetSQLQuery(vSQL, Session("dbName"))
         For Each drVatGroup As Object In mVatGroup.Rows
@@ -75,7 +75,7 @@ Partial Class DeliveryForm
                   "       ifnull(i.WarrntTmpl,'') as WarrntTmpl" &
                   " FROM ITEM i " &
                   " LEFT JOIN prclst p on i.itmcode=p.itemcode and p.listname='" & SqlText(pricelist) & "' and p.brcode='" & SqlText(Session("brcode")) & "' " &
-                  "Where i.itmcode = '" & Replace(mItemcode, "'", "''") & "' and i.isactive=1 "
+                  "Where i.itmcode = '" & SqlText(mItemcode) & "' and i.isactive=1 "
             mPrice = bp.GetSQLQuery(vSQL, Session("dbName"))
 
             For Each drPrice As Object In mPrice.Rows
@@ -181,8 +181,8 @@ Partial Class DeliveryForm
                     mOCRCODE = drOcr("queryString")
                 Next drOcr
 
-                mOCRCODE = Replace(mOCRCODE, "@customerCode", Trim(Replace(txtCustomerCode.Text, "'", "''")))
-                mOCRCODE = Replace(mOCRCODE, "@itemCode", Trim(Replace(mItemcode, "'", "''")))
+                mOCRCODE = Replace(mOCRCODE, "@customerCode", Trim(SqlText(txtCustomerCode.Text)))
+                mOCRCODE = Replace(mOCRCODE, "@itemCode", Trim(SqlText(mItemcode)))
                 mOCRCODE = Replace(mOCRCODE, "@usercd", Trim(Replace(Session("usercd"), "'", "''")))
             Else
                 mOCRCODE = "''"
@@ -201,8 +201,8 @@ Partial Class DeliveryForm
                     mOCRCODE2 = drOcr2("queryString")
                 Next drOcr2
 
-                mOCRCODE2 = Replace(mOCRCODE2, "@customerCode", Trim(Replace(txtCustomerCode.Text, "'", "''")))
-                mOCRCODE2 = Replace(mOCRCODE2, "@itemCode", Trim(Replace(mItemcode, "'", "''")))
+                mOCRCODE2 = Replace(mOCRCODE2, "@customerCode", Trim(SqlText(txtCustomerCode.Text)))
+                mOCRCODE2 = Replace(mOCRCODE2, "@itemCode", Trim(SqlText(mItemcode)))
                 mOCRCODE2 = Replace(mOCRCODE2, "@usercd", Trim(Replace(Session("usercd"), "'", "''")))
             Else
                 mOCRCODE2 = "''"
@@ -221,8 +221,8 @@ Partial Class DeliveryForm
                     mOCRCODE3 = drOcr3("queryString")
                 Next drOcr3
 
-                mOCRCODE3 = Replace(mOCRCODE3, "@customerCode", Trim(Replace(txtCustomerCode.Text, "'", "''")))
-                mOCRCODE3 = Replace(mOCRCODE3, "@itemCode", Trim(Replace(mItemcode, "'", "''")))
+                mOCRCODE3 = Replace(mOCRCODE3, "@customerCode", Trim(SqlText(txtCustomerCode.Text)))
+                mOCRCODE3 = Replace(mOCRCODE3, "@itemCode", Trim(SqlText(mItemcode)))
                 mOCRCODE3 = Replace(mOCRCODE3, "@usercd", Trim(Replace(Session("usercd"), "'", "''")))
             Else
                 mOCRCODE3 = "''"
@@ -241,8 +241,8 @@ Partial Class DeliveryForm
                     mOCRCODE4 = drOcr4("queryString")
                 Next drOcr4
 
-                mOCRCODE4 = Replace(mOCRCODE4, "@customerCode", Trim(Replace(txtCustomerCode.Text, "'", "''")))
-                mOCRCODE4 = Replace(mOCRCODE4, "@itemCode", Trim(Replace(mItemcode, "'", "''")))
+                mOCRCODE4 = Replace(mOCRCODE4, "@customerCode", Trim(SqlText(txtCustomerCode.Text)))
+                mOCRCODE4 = Replace(mOCRCODE4, "@itemCode", Trim(SqlText(mItemcode)))
                 mOCRCODE4 = Replace(mOCRCODE4, "@usercd", Trim(Replace(Session("usercd"), "'", "''")))
             Else
                 mOCRCODE4 = "''"
@@ -261,8 +261,8 @@ Partial Class DeliveryForm
                     mOCRCODE5 = drOcr5("queryString")
                 Next drOcr5
 
-                mOCRCODE5 = Replace(mOCRCODE5, "@customerCode", Trim(Replace(txtCustomerCode.Text, "'", "''")))
-                mOCRCODE5 = Replace(mOCRCODE5, "@itemCode", Trim(Replace(mItemcode, "'", "''")))
+                mOCRCODE5 = Replace(mOCRCODE5, "@customerCode", Trim(SqlText(txtCustomerCode.Text)))
+                mOCRCODE5 = Replace(mOCRCODE5, "@itemCode", Trim(SqlText(mItemcode)))
                 mOCRCODE5 = Replace(mOCRCODE5, "@usercd", Trim(Replace(Session("usercd"), "'", "''")))
             Else
                 mOCRCODE5 = "''"
@@ -305,9 +305,9 @@ Partial Class DeliveryForm
                    " '" & Replace(Trim(txtTransNo.Text), "'", "''") & "', " &
                    " '" & SqlText(Session("brcode")) & "', " &
                    " '" & SqlText(Session("usercd")) & "', " &
-                   " '" & Replace(Trim(mItemcode), "'", "''") & "', " &
-                   " '" & Replace(Trim(mItemcode), "'", "''") & "', " &
-                   " '" & Replace(Trim(itmname), "'", "''") & "', " &
+                   " '" & SqlText(Trim(mItemcode)) & "', " &
+                   " '" & SqlText(Trim(mItemcode)) & "', " &
+                   " '" & SqlText(Trim(itmname)) & "', " &
                    " '" & unitPrice & "', " &
                    " '" & SqlText(curr) & "', " &
                    " '" & CDbl(txtExchangeRate.Text) & "', " &
@@ -409,8 +409,8 @@ Partial Class DeliveryForm
                     mOCRCODE = drOcr("queryString")
                 Next drOcr
 
-                mOCRCODE = Replace(mOCRCODE, "@customerCode", Trim(Replace(txtCustomerCode.Text, "'", "''")))
-                mOCRCODE = Replace(mOCRCODE, "@itemCode", Trim(Replace(mItemcode, "'", "''")))
+                mOCRCODE = Replace(mOCRCODE, "@customerCode", Trim(SqlText(txtCustomerCode.Text)))
+                mOCRCODE = Replace(mOCRCODE, "@itemCode", Trim(SqlText(mItemcode)))
                 mOCRCODE = Replace(mOCRCODE, "@usercd", Trim(Replace(Session("usercd"), "'", "''")))
             Else
                 mOCRCODE = "''"
@@ -429,8 +429,8 @@ Partial Class DeliveryForm
                     mOCRCODE2 = drOcr2("queryString")
                 Next drOcr2
 
-                mOCRCODE2 = Replace(mOCRCODE2, "@customerCode", Trim(Replace(txtCustomerCode.Text, "'", "''")))
-                mOCRCODE2 = Replace(mOCRCODE2, "@itemCode", Trim(Replace(mItemcode, "'", "''")))
+                mOCRCODE2 = Replace(mOCRCODE2, "@customerCode", Trim(SqlText(txtCustomerCode.Text)))
+                mOCRCODE2 = Replace(mOCRCODE2, "@itemCode", Trim(SqlText(mItemcode)))
                 mOCRCODE2 = Replace(mOCRCODE2, "@usercd", Trim(Replace(Session("usercd"), "'", "''")))
             Else
                 mOCRCODE2 = "''"
@@ -449,8 +449,8 @@ Partial Class DeliveryForm
                     mOCRCODE3 = drOcr3("queryString")
                 Next drOcr3
 
-                mOCRCODE3 = Replace(mOCRCODE3, "@customerCode", Trim(Replace(txtCustomerCode.Text, "'", "''")))
-                mOCRCODE3 = Replace(mOCRCODE3, "@itemCode", Trim(Replace(mItemcode, "'", "''")))
+                mOCRCODE3 = Replace(mOCRCODE3, "@customerCode", Trim(SqlText(txtCustomerCode.Text)))
+                mOCRCODE3 = Replace(mOCRCODE3, "@itemCode", Trim(SqlText(mItemcode)))
                 mOCRCODE3 = Replace(mOCRCODE3, "@usercd", Trim(Replace(Session("usercd"), "'", "''")))
             Else
                 mOCRCODE3 = "''"
@@ -469,8 +469,8 @@ Partial Class DeliveryForm
                     mOCRCODE4 = drOcr4("queryString")
                 Next drOcr4
 
-                mOCRCODE4 = Replace(mOCRCODE4, "@customerCode", Trim(Replace(txtCustomerCode.Text, "'", "''")))
-                mOCRCODE4 = Replace(mOCRCODE4, "@itemCode", Trim(Replace(mItemcode, "'", "''")))
+                mOCRCODE4 = Replace(mOCRCODE4, "@customerCode", Trim(SqlText(txtCustomerCode.Text)))
+                mOCRCODE4 = Replace(mOCRCODE4, "@itemCode", Trim(SqlText(mItemcode)))
                 mOCRCODE4 = Replace(mOCRCODE4, "@usercd", Trim(Replace(Session("usercd"), "'", "''")))
             Else
                 mOCRCODE4 = "''"
@@ -489,8 +489,8 @@ Partial Class DeliveryForm
                     mOCRCODE5 = drOcr5("queryString")
                 Next drOcr5
 
-                mOCRCODE5 = Replace(mOCRCODE5, "@customerCode", Trim(Replace(txtCustomerCode.Text, "'", "''")))
-                mOCRCODE5 = Replace(mOCRCODE5, "@itemCode", Trim(Replace(mItemcode, "'", "''")))
+                mOCRCODE5 = Replace(mOCRCODE5, "@customerCode", Trim(SqlText(txtCustomerCode.Text)))
+                mOCRCODE5 = Replace(mOCRCODE5, "@itemCode", Trim(SqlText(mItemcode)))
                 mOCRCODE5 = Replace(mOCRCODE5, "@usercd", Trim(Replace(Session("usercd"), "'", "''")))
             Else
                 mOCRCODE5 = "''"
@@ -571,9 +571,9 @@ Partial Class DeliveryForm
                    "            '' as transno, " &
                    "           '" & SqlText(Session("brcode")) & "' as brcode, " &
                    "           '" & SqlText(Session("usercd")) & "' as usercd, " &
-                   "           '" & Replace(Trim(mItemcode), "'", "''") & "' as serno, " &
-                   "           '" & Replace(Trim(mItemcode), "'", "''") & "' as itemcd, " &
-                   "           '" & Replace(Trim(itmname), "'", "''") & "' as itemnm, " &
+                   "           '" & SqlText(Trim(mItemcode)) & "' as serno, " &
+                   "           '" & SqlText(Trim(mItemcode)) & "' as itemcd, " &
+                   "           '" & SqlText(Trim(itmname)) & "' as itemnm, " &
                    "           '" & unitPrice & "' as unitprice, " &
                    "           '" & SqlText(curr) & "' as currencyCode, " &
                    "           '" & CDbl(txtExchangeRate.Text) & "' as exchangeRate, " &
@@ -602,7 +602,7 @@ Partial Class DeliveryForm
                    "           IFNULL((" & mOCRCODE5 & "),'') as ocrCode5, " &
                    "           0 as orderno " &
                    "       ) " &
-                   "       UNION " &
+                   "       UNION ALL " &
                    "       ( " &
                    "         SELECT  " &
                    "           '' as transno, " &

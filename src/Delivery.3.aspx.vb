@@ -11,8 +11,8 @@ Partial Public Class DeliveryForm
 #End If
 
     Protected Sub OnSelectedItemIndexChanged(sender As Object, e As EventArgs) Handles gvItemList.SelectedIndexChanged
-        Dim itemCode As String = gvItemList.SelectedRow.Cells(0).Text
-        Dim itemDesc As String = gvItemList.SelectedRow.Cells(1).Text
+        Dim itemCode As String = HttpUtility.HtmlDecode(gvItemList.SelectedRow.Cells(0).Text)
+        Dim itemDesc As String = HttpUtility.HtmlDecode(gvItemList.SelectedRow.Cells(1).Text)
 
         txtItemCode.Text = itemCode
         txtDescription.Text = itemDesc

@@ -169,17 +169,17 @@ Partial Public Class DeliveryForm
 
         lblTotalSelected.Text = FormatNumber(totalSelected, 6)
 
-        ' The total must equal the required qty exactly. Zero, over-selection and
-        ' under-selection each get their own message.
+        ' The total, rounded to the 6 decimals shown, must equal the required qty. Zero,
+        ' over-selection and under-selection each get their own message.
         If totalSelected = 0 Then
             lblSerialPopStat.Text = "No selected qty! Kindly select and input a qty."
             ScriptManager.RegisterClientScriptBlock(Page, GetType(Page), "SerialPopup", "ShowSerialPop();", True)
             Exit Sub
-        ElseIf totalSelected > CDbl(Me.txtItemQtyPop.Text) Then
+        ElseIf Math.Round(totalSelected, 6) > Math.Round(CDbl(Me.txtItemQtyPop.Text), 6) Then
             lblSerialPopStat.Text = "Over Selected! The total selected qty is greater than the qty required."
             ScriptManager.RegisterClientScriptBlock(Page, GetType(Page), "SerialPopup", "ShowSerialPop();", True)
             Exit Sub
-        ElseIf totalSelected <> CDbl(Me.txtItemQtyPop.Text) Then
+        ElseIf Math.Round(totalSelected, 6) <> Math.Round(CDbl(Me.txtItemQtyPop.Text), 6) Then
             lblSerialPopStat.Text = "Selected Qty not Equal to the qty required!"
             ScriptManager.RegisterClientScriptBlock(Page, GetType(Page), "SerialPopup", "ShowSerialPop();", True)
             Exit Sub
@@ -219,8 +219,8 @@ Partial Public Class DeliveryForm
                     remQty = gv.Cells(3).Text
                     Dim qty As String = TryCast(gv.Cells(4).FindControl("txtSelected"), TextBox).Text
 
-                    ' The stored remaining qty is what is left after this pick, in the grid's
-                    ' selling units, e.g. 8.333333 - 2 = 6.333333.
+                    ' The remaining qty is what is left after this pick, worked out in the grid's
+                    ' selling units and stored, like qty, in inventory units.
                     remQty = remQty - qty
 
                     sQuery = "Insert Into serialtrans ( " & _
@@ -243,7 +243,7 @@ Partial Public Class DeliveryForm
                              "    '" & EscapeSqlText(Trim(serialNo)) & "', " & _
                              "    '" & (qty * Me.txtItemsPerUnitPop.Text) & "', " & _
                              "    '" & EscapeSqlText(Me.txtItemLineID.Text) & "', " & _
-                             "    '" & CDbl(remQty) & "', " & _
+                             "    '" & CDbl(remQty) * CDbl(Me.txtItemsPerUnitPop.Text) & "', " & _
                              IIf(IsNothing(expirationDate) = False, "'" & Format(expirationDate, "yyyy-MM-dd") & "'", "null") & ", " & _
                              "    '1', " & _
                              "    '" & EscapeSqlText(Trim(Session("usercd"))) & "', " & _

@@ -40,9 +40,14 @@ Partial Public Class DeliveryForm
         Dim oBase As New BasePage
         Dim dttable As New DataTable
 
-        SQL = "Select * from deliveryl where transno=''        and brcode='" & Session("brcode") & "' " &
-              "       and usercd='" & Session("usercd") & "' " &
-              "       and itemcd='" & Replace(Trim(txtItemCode.Text), "'", "''") & "' "
+        If Trim(Session("transNo")) = "" Then
+            SQL = "Select * from deliveryl where transno=''        and brcode='" & Session("brcode") & "' " &
+                  "       and usercd='" & Session("usercd") & "' " &
+                  "       and itemcd='" & SqlText(Trim(txtItemCode.Text)) & "' "
+        Else
+            SQL = "Select * from deliveryl where transno='" & Trim(Session("transNo")) & "'" &
+                  "       and itemcd='" & SqlText(Trim(txtItemCode.Text)) & "' "
+        End If
         dttable = oBase.GetSQLQuery(SQL, Session("dbName"))
 
         If dttable.Rows.Count = 0 Then
@@ -63,10 +68,10 @@ Partial Public Class DeliveryForm
                   " '', " &
                   " '" & Session("brcode") & "', " &
                   " '" & Session("usercd") & "', " &
-                  " '" & Replace(Trim(txtItemCode.Text), "'", "''") & "', " &
-                  " '" & Replace(Trim(txtItemCode.Text), "'", "''") & "', " &
-                  " '" & Replace(Trim(txtDescription.Text), "'", "''") & "', " &
-                  " '" & Replace(Trim(txtUoM.Text), "'", "''") & "', " &
+                  " '" & SqlText(Trim(txtItemCode.Text)) & "', " &
+                  " '" & SqlText(Trim(txtItemCode.Text)) & "', " &
+                  " '" & SqlText(Trim(txtDescription.Text)) & "', " &
+                  " '" & SqlText(Trim(txtUoM.Text)) & "', " &
                   " '" & CDbl(txtPrice.Text) & "', " &
                   " '" & CDbl(txtQty.Text) & "', " &
                   " '', " &
@@ -79,12 +84,12 @@ Partial Public Class DeliveryForm
                 SQL = "Update deliveryl Set " &
                   "   unitprice = '" & CDbl(txtPrice.Text) & "', " &
                   "   qty = '" & CDbl(txtQty.Text) & "' " &
-                  " Where transno = ''        and itemcd = '" & Replace(Trim(txtItemCode.Text), "'", "''") & "'        and usercd = '" & Session("usercd") & "' "
+                  " Where transno = ''        and itemcd = '" & SqlText(Trim(txtItemCode.Text)) & "'        and usercd = '" & Session("usercd") & "' "
             Else
                 SQL = "Update deliveryl Set " &
                   "   unitprice = '" & CDbl(txtPrice.Text) & "', " &
                   "   qty = '" & CDbl(txtQty.Text) & "' " &
-                  " Where transno = '" & Trim(Session("transNo")) & "'        and itemcd = '" & Replace(Trim(txtItemCode.Text), "'", "''") & "' "
+                  " Where transno = '" & Trim(Session("transNo")) & "'        and itemcd = '" & SqlText(Trim(txtItemCode.Text)) & "' "
             End If
 
             oBase.RunSQL(SQL, Session("dbName"))
@@ -156,10 +161,10 @@ Partial Public Class DeliveryForm
         Dim strResult() As String = (TryCast(sender, LinkButton)).CommandArgument.ToString().Split(";")
 
         txtItemCode.Text = strResult(0)
-        txtDescription.Text = strResult(1)
-        txtQty.Text = FormatNumber(CDbl(strResult(2)), 6)
-        txtPrice.Text = FormatNumber(CDbl(strResult(3)), 2)
-        txtUoM.Text = strResult(4)
+        txtDescription.Text = String.Join(";", strResult, 1, strResult.Length - 4)
+        txtQty.Text = FormatNumber(CDbl(strResult(strResult.Length - 3)), 6)
+        txtPrice.Text = FormatNumber(CDbl(strResult(strResult.Length - 2)), 2)
+        txtUoM.Text = strResult(strResult.Length - 1)
 
         ScriptManager.RegisterClientScriptBlock(Page, GetType(Page), "ShowEditPop", "ShowEditPop();", True)
     End Sub

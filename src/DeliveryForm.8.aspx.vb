@@ -11,12 +11,12 @@ Partial Public Class DeliveryForm
     Inherits System.Web.UI.Page
 
     Protected Sub OnSelectedCustomerIndexChanged(ByVal sender As Object, ByVal e As EventArgs) Handles gvCustomerList.SelectedIndexChanged
-        ' GridView cell text is HTML-encoded, so names and codes are decoded before use. The
-        ' currency cell is used as it stands.
+        ' GridView cell text is HTML-encoded, so names, codes and the currency are decoded before
+        ' use.
         Dim mCustomerCode As String = System.Web.HttpUtility.HtmlDecode(gvCustomerList.SelectedRow.Cells(0).Text)
         Dim mCustomerName As String = System.Web.HttpUtility.HtmlDecode(gvCustomerList.SelectedRow.Cells(1).Text)
         Dim sPaymentTerms As String = System.Web.HttpUtility.HtmlDecode(gvCustomerList.SelectedRow.Cells(2).Text)
-        Dim mCurrency As String = gvCustomerList.SelectedRow.Cells(3).Text
+        Dim mCurrency As String = System.Web.HttpUtility.HtmlDecode(gvCustomerList.SelectedRow.Cells(3).Text).Trim()
         txtCustomerCode.Text = mCustomerCode
         txtCustomerName.Text = System.Web.HttpUtility.HtmlDecode(mCustomerName)
         cboPaymentTerms.SelectedValue = sPaymentTerms
@@ -150,7 +150,7 @@ Partial Public Class DeliveryForm
                 "   and transNo like '%" & SqlText(Trim(mTransNo)) & "%' " & _
                 "   and `status` = 'Open' " & _
                 "   and `docType` = 'Item' " & _
-                "Order by transDate desc, transNo desc"
+                "Order by salesorderh.transDate desc, transNo desc"
         xTable = bp.GetSQLQuery(sSQL, Session("dbName"))
         gvCopyFrom.DataSource = xTable
         gvCopyFrom.DataBind()
@@ -169,7 +169,7 @@ Partial Public Class DeliveryForm
                 "   and `status` = 'Paid' " & _
                 "   and `invType` = 'A/R Reserve Invoice'  " & _
                 " and transNo like '%" & SqlText(Trim(mTransNo)) & "%' " & _
-                "Order by transDate desc, transNo desc"
+                "Order by invoiceh.transDate desc, transNo desc"
         xTable = bp.GetSQLQuery(sSQL, Session("dbName"))
         gvCopyFromAR.DataSource = xTable
         gvCopyFromAR.DataBind()

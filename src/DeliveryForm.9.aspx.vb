@@ -242,7 +242,7 @@ Partial Public Class DeliveryForm
                     Select Case oDataRow2("validationType")
                         Case "N"
                             Dim txtName As TextBox = TryCast(pnlUDF.FindControl("txtU_" & oDataRow2("aliasID")), TextBox)
-                            txtName.Text = DisplayPrice(CDbl(oDataRow("U_" & oDataRow2("aliasID"))))
+                            txtName.Text = If(Trim(Convert.ToString(oDataRow("U_" & oDataRow2("aliasID")))) = "", "", DisplayPrice(CDbl(oDataRow("U_" & oDataRow2("aliasID")))))
                         Case "V"
                             Dim cboName As DropDownList = TryCast(pnlUDF.FindControl("cboU_" & oDataRow2("aliasID")), DropDownList)
                             cboName.SelectedValue = oDataRow("U_" & oDataRow2("aliasID"))

@@ -132,6 +132,7 @@ Partial Public Class DeliveryListForm
     End Property
 
     Protected Sub OnSorting(sender As Object, e As GridViewSortEventArgs)
+        ViewState("SortExpression") = e.SortExpression
         PopulateList(e.SortExpression)
     End Sub
 
@@ -233,10 +234,16 @@ Partial Public Class DeliveryListForm
     Protected Sub OnPageIndexChanging(ByVal sender As Object, ByVal e As System.Web.UI.WebControls.GridViewPageEventArgs)
         gvList.PageIndex = e.NewPageIndex
         Session("pagesession") = e.NewPageIndex
-        PopulateList()
+        Dim mSortExpression As String = TryCast(ViewState("SortExpression"), String)
+        If mSortExpression IsNot Nothing Then
+            ' PopulateList flips the direction, so flip it first to keep the current one.
+            SortDirection = If(SortDirection = "ASC", "DESC", "ASC")
+        End If
+        PopulateList(mSortExpression)
     End Sub
 
     Protected Sub btnSearch_Click(sender As Object, e As EventArgs) Handles btnSearch.Click
+        Session("pagesession") = 0
         PopulateList()
     End Sub
 End Class

@@ -941,7 +941,7 @@ Public Class DispatchForm
         Dim newTransNo As Long = 0
         Dim bp As New BasePage
 
-        sSQL = "SELECT  ifnull(max(cast(right(DraftNo,6) as unsigned)),0) as MaxTrans FROM dispatchh where brcode='" & Session("brcode") & "'"
+        sSQL = "SELECT  ifnull(max(cast(right(DraftNo,6) as unsigned)),0) as MaxTrans FROM dispatchh"
 
         dt = bp.GetSQLQuery(sSQL, Session("dbName"))
 

@@ -170,6 +170,7 @@ Public Class DispatchListForm
         PopulateList()
     End Sub
     Protected Sub btnSearch_Click(sender As Object, e As EventArgs) Handles btnSearch.Click
+        Session("pagesession") = 0
         PopulateList()
     End Sub
 

@@ -180,17 +180,18 @@ Partial Public Class GoodsIssueForm
         Next
         lblTotalSelected.Text = FormatNumber(totSelected, 6)
 
-        ' The total must equal the required qty exactly. For example, 2.5 + 2.5 passes for 5, and
-        ' 4 is refused.
+        ' The total must equal the required qty. For example, 2.5 + 2.5 passes for 5, and 4 is
+        ' refused. Both sides are rounded to the 6 decimals shown before they are compared.
+        totSelected = Math.Round(totSelected, 6)
         If totSelected = 0 Then
             lblSerialPopStat.Text = "No selected qty! Kindly select and input a qty."
             ScriptManager.RegisterClientScriptBlock(Me.Page, GetType(Page), "SerialPopup", "ShowSerialPop();", True)
             Exit Sub
-        ElseIf totSelected > CDbl(txtItemQtyPop.Text) Then
+        ElseIf totSelected > Math.Round(CDbl(txtItemQtyPop.Text), 6) Then
             lblSerialPopStat.Text = "Over Selected! The total selected qty is greater than the qty required."
             ScriptManager.RegisterClientScriptBlock(Me.Page, GetType(Page), "SerialPopup", "ShowSerialPop();", True)
             Exit Sub
-        ElseIf totSelected <> CDbl(txtItemQtyPop.Text) Then
+        ElseIf totSelected <> Math.Round(CDbl(txtItemQtyPop.Text), 6) Then
             lblSerialPopStat.Text = "Selected Qty not Equal to the qty required!"
             ScriptManager.RegisterClientScriptBlock(Me.Page, GetType(Page), "SerialPopup", "ShowSerialPop();", True)
             Exit Sub

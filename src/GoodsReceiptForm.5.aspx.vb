@@ -32,7 +32,7 @@ Partial Public Class GoodsReceiptForm
         Dim sSQLstring As String = ""
         Dim lastNumber As Long = 0
         Dim objBase As New BasePage
-        sSQLstring = "SELECT  ifnull(max(cast(right(DraftNo,6) as unsigned)),0) as MaxTrans FROM greceipth where brcode='" & Session("brcode") & "'"
+        sSQLstring = "SELECT  ifnull(max(cast(right(DraftNo,6) as unsigned)),0) as MaxTrans FROM greceipth"
         dt = objBase.GetSQLQuery(sSQLstring, Session("dbName"))
         For Each dr In dt.Rows
             lastNumber = dr("MaxTrans")

@@ -25,7 +25,7 @@ Partial Public Class GoodsReceiptPurchaseOrderForm
                     "where vendorCode = '" & Replace(Replace(txtVendorCode.Text, "\", "\\"), "'", "''") & "' " & _
                     "   and `status` = 'Open' " & _
                     "   and transNo like '%" & Replace(Replace(Trim(mTransNo), "\", "\\"), "'", "''") & "%' " & _
-                    "Order by transDate desc, transNo desc"
+                    "Order by purchaseorderh.transDate desc, transNo desc"
                 data = vBasePage.GetSQLQuery(sql, Session("dbName"))
             Case "A/P RESERVE INVOICE"
                 If Session("Q_GRPOPaidOnly") = "Y" Then
@@ -38,7 +38,7 @@ Partial Public Class GoodsReceiptPurchaseOrderForm
                        "where vendorCode = '" & Replace(Replace(txtVendorCode.Text, "\", "\\"), "'", "''") & "' " & _
                        "   and (`status` = 'Paid' and amountbalance = 0) " & _
                        "   and transNo like '%" & Replace(Replace(Trim(mTransNo), "\", "\\"), "'", "''") & "%' " & _
-                       "Order by transDate desc, transNo desc"
+                       "Order by apinvoiceh.transDate desc, transNo desc"
                 Else
                     sql = "select transNo, " & _
                          "       date_format(transdate,'%m/%d/%Y') as transdate, " & _
@@ -49,7 +49,7 @@ Partial Public Class GoodsReceiptPurchaseOrderForm
                          "where vendorCode = '" & Replace(Replace(txtVendorCode.Text, "\", "\\"), "'", "''") & "' " & _
                          "   and (`status` = 'Open') " & _
                          "   and transNo like '%" & Replace(Replace(Trim(mTransNo), "\", "\\"), "'", "''") & "%' " & _
-                         "Order by transDate desc, transNo desc"
+                         "Order by apinvoiceh.transDate desc, transNo desc"
                 End If
                 data = vBasePage.GetSQLQuery(sql, Session("dbName"))
         End Select

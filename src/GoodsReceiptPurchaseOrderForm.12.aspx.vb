@@ -467,8 +467,8 @@ Partial Class GoodsReceiptPurchaseOrderForm
             ' bomClass 'FG', carrying the price, tax and totals. The second SELECT adds one 'RM'
             ' row per bomrawmaterials row under bomID, with zero price, tax and totals, qty of 1.0
             ' times b.qty and ItemsPerUnit 1. For example, a component with b.qty 3 gets qty 3.
-            ' UNION drops rows that are fully identical, so two component rows with the same item,
-            ' UoM and qty become one line.
+            ' UNION ALL keeps fully identical rows, so two component rows with the same item, UoM
+            ' and qty stay two lines.
             strSQL = "Insert Into grpol ( transno, " & _
                                          " brcode, " & _
                                          " usercd, " & _
@@ -531,7 +531,7 @@ Partial Class GoodsReceiptPurchaseOrderForm
                                          "       IFNULL((" & ocr4chk & "),''), " & _
                                          "       IFNULL((" & ocr5chk & "),'') " & _
                                          "   ) " & _
-                                         "   UNION " & _
+                                         "   UNION ALL " & _
                                          "   ( " & _
                                          "     SELECT  " & _
                                          "       '" & SqlText(Session("grpotransNo")) & "', " & _

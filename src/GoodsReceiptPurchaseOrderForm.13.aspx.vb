@@ -87,6 +87,9 @@ Partial Class GoodsReceiptPurchaseOrderForm
         Catch ex As Exception
             ShowPopupMessage("Error:" & Replace(ex.Message, "'", "") & "", "Not Saved!")
 
+        Finally
+            myTrans.Dispose()
+            myConnection.Close()
         End Try
 
         ScriptManager.RegisterClientScriptBlock(Page, GetType(Page), "Pop", "HideclickUpload();", True)

@@ -79,7 +79,7 @@ Partial Public Class GoodsReceiptPurchaseOrderForm
 
         Else
             Dim a As Integer
-            a = CInt(txtItemQtyPop.Text) * txtItemsPerUnitPop.Text
+            a = CInt(CDbl(txtItemQtyPop.Text) * CDbl(txtItemsPerUnitPop.Text))
 
             For i As Integer = 1 To a
                 serialNo = txtString.Text & numberStart.ToString().PadLeft(numberLenght, "0"c)

@@ -80,7 +80,7 @@ Partial Public Class GoodsReceiptPurchaseOrderForm
         Dim Base As New BasePage
         mSQL = "SELECT " & _
                       " ifnull(max(cast(right(DraftNo,6) as unsigned)),0) as MaxTrans " & _
-                      "FROM grpoh where brcode='" & Session("brcode") & "'"
+                      "FROM grpoh"
         dt = Base.GetSQLQuery(mSQL, Session("dbName"))
         For Each dr In dt.Rows
             mTransNo = dr("MaxTrans")

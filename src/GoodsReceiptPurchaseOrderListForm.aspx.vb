@@ -234,6 +234,7 @@ Public Class GoodsReceiptPurchaseOrderListForm
     '   SEARCH BUTTON
     '   LAST UPDATE: Apr 09, 2013
     Protected Sub btnSearch_Click(sender As Object, e As EventArgs) Handles btnSearch.Click
+        Session("pagesession") = 0
         PopulateList()
     End Sub
 

@@ -401,9 +401,9 @@ Partial Public Class GoodsReturnForm
                                     "                   When 0 then 'Closed' " &
                                     "                   Else 'Open' " &
                                     "              End), " &
-                                    "   dtClosed = now(), " &
-                                    "   closedByuser = @usercd, " &
-                                    "   closedFromModule = 'Goods Return' " &
+                                    "   dtClosed = if(`status` = 'Closed', now(), dtClosed), " &
+                                    "   closedByuser = if(`status` = 'Closed', @usercd, closedByuser), " &
+                                    "   closedFromModule = if(`status` = 'Closed', 'Goods Return', closedFromModule) " &
                                     " where transNo =@basedTransNo " &
                                     "   and `status` <> 'Closed' "
                                 ' The receipt header is recomputed from all of its lines. A header

@@ -278,7 +278,7 @@ Partial Public Class GoodsReturnForm
                   "From grpoh " & _
                   " where vendorCode = '" & Replace(Replace(txtVendorCode.Text, "\", "\\"), "'", "''") & "'" & _
                   "    and `status` = 'Open'" & _
-                  "    and transNo like '%" & Replace(Replace(Trim(mTransNo), "\", "\\"), "'", "''") & "%' Order by transDate desc, transNo desc"
+                  "    and transNo like '%" & Replace(Replace(Trim(mTransNo), "\", "\\"), "'", "''") & "%' Order by grpoh.transDate desc, transNo desc"
         dt = oData.GetSQLQuery(sSQLCmd, Session("dbName"))
         gvCopyFrom.DataSource = dt
         gvCopyFrom.DataBind()

@@ -41,17 +41,18 @@ Partial Public Class GoodsReturnForm
         Next
 
         lblTotalSelected.Text = FormatNumber(totalSelectedQty, 6)
+        totalSelectedQty = Math.Round(totalSelectedQty, 6)
 
         If totalSelectedQty = 0 Then
             lblSerialPopStat.Text = "No selected qty! Kindly select and input a qty."
             ScriptManager.RegisterClientScriptBlock(Page, GetType(Page), "SerialPopup", "ShowSerialPop();", True)
             Exit Sub
         Else
-            If totalSelectedQty > CDbl(txtItemQtyPop.Text) Then
+            If totalSelectedQty > Math.Round(CDbl(txtItemQtyPop.Text), 6) Then
                 lblSerialPopStat.Text = "Over Selected! The total selected qty is greater than the qty required."
                 ScriptManager.RegisterClientScriptBlock(Page, GetType(Page), "SerialPopup", "ShowSerialPop();", True)
                 Exit Sub
-            ElseIf totalSelectedQty <> CDbl(txtItemQtyPop.Text) Then
+            ElseIf totalSelectedQty <> Math.Round(CDbl(txtItemQtyPop.Text), 6) Then
                 lblSerialPopStat.Text = "Selected Qty not Equal to the qty required!"
                 ScriptManager.RegisterClientScriptBlock(Page, GetType(Page), "SerialPopup", "ShowSerialPop();", True)
                 Exit Sub
@@ -233,7 +234,7 @@ Partial Public Class GoodsReturnForm
                  "Left Join prclst p on i.itmcode=p.itemcode and listname = 'Regular Purchase Price' " +
                  "where i.isActive = 1 " +
                  "   and ( (i.purchaseItem = 1 and i.itemType = 'Items') ) " +
-                 "   and  i.itmcode='" & SqlText(Trim(mSelecteditemCode)) & "' "
+                 "   and  i.itmcode='" & SqlText(Trim(HttpUtility.HtmlDecode(mSelecteditemCode))) & "' "
 
         tmpTable = tmpClass.GetSQLQuery(tmpSQL, Session("dbName"))
 

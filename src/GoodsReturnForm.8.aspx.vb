@@ -192,6 +192,9 @@ Partial Public Class GoodsReturnForm
             End If
         Catch ex As Exception
             ShowPopupMessage("Error:" & Replace(ex.Message, "'", ""), "Not Saved!")
+        Finally
+            MytransactionScope.Dispose()
+            conn.Close()
         End Try
 
         ScriptManager.RegisterClientScriptBlock(Me.Page, GetType(Page), "Pop", "HideclickUpload();", True)

@@ -1432,7 +1432,7 @@ Public Class ICO
         Dim lNewTransNo As Long = 0
         Dim objWSDL As New BasePage
         qrynew = " Select IFNULL(max(cast(Right(draftNo, 6) As unsigned)), 0) As MaxtransNo  " _
-                       & "from icol WHERE brcode = '" & Session("brcode") & "'"
+                       & "from icol"
         dt = objWSDL.GetSQLQuery(qrynew, Session("dbName"))
         For Each row In dt.Rows
             lNewTransNo = row("MaxtransNo")

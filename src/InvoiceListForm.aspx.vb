@@ -121,6 +121,7 @@ Public Class InvoiceListForm
     End Property
 
     Protected Sub OnSorting(ByVal sender As Object, ByVal e As GridViewSortEventArgs)
+        ViewState("SortExpression") = e.SortExpression
         PopulateList(e.SortExpression)
     End Sub
 
@@ -247,10 +248,16 @@ Public Class InvoiceListForm
     Protected Sub OnPageIndexChanging(sender As Object, e As GridViewPageEventArgs)
         gvList.PageIndex = e.NewPageIndex
         Session("pagesession") = e.NewPageIndex
-        PopulateList()
+        Dim mSortExpression As String = TryCast(ViewState("SortExpression"), String)
+        If mSortExpression IsNot Nothing Then
+            ' PopulateList flips the direction, so flip it first to keep the current one.
+            SortDirection = IIf(SortDirection = "ASC", "DESC", "ASC")
+        End If
+        PopulateList(mSortExpression)
     End Sub
 
     Protected Sub btnSearch_Click(ByVal sender As Object, ByVal e As EventArgs) Handles btnSearch.Click
+        Session("pagesession") = 0
         PopulateList()
     End Sub
 

@@ -131,6 +131,7 @@ Public Class ItemListForm
 #End Region
 
     Protected Sub btnSearch_Click(sender As Object, e As EventArgs) Handles btnSearch.Click
+        Session("pagesession") = 0
         Call PopulateList()
     End Sub
 

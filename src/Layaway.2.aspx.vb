@@ -74,8 +74,8 @@ Partial Class LayawayForm
             "       c.u_cost_center, " & _
             "       c.ECVatGroup,  " & _
             "       ifnull((select rate from taxgroup where code=c.ECVatGroup) ,0) as taxrate, " & _
-            "       IFNULL((select s.U_SalesEmpCode from salesemp s join customer ct on ct.slpcode=s.sempcd where ct.code = '" & Replace(Trim(txtCustomerCode.Text), "'", "''") & "'),'') as U_SalesEmpCode, " & _
-            "       'ALL' as u_brand From customer c Where c.code = '" & Replace(_custCode, "'", "''") & "'"
+            "       IFNULL((select s.U_SalesEmpCode from salesemp s join customer ct on ct.slpcode=s.sempcd where ct.code = '" & SqlText(Trim(txtCustomerCode.Text)) & "'),'') as U_SalesEmpCode, " & _
+            "       'ALL' as u_brand From customer c Where c.code = '" & SqlText(_custCode) & "'"
 
         _tblDisc = bp.GetSQLQuery(sSQL, Session("dbName"))
 
@@ -326,165 +326,7 @@ Partial Class LayawayForm
                             Dim _wtaxAmt As Double = 0
                             Dim tbltax As New DataTable
                             sSQL = "select  ifnull(t.name,'') as taxName, " & _
-                                "         ifnull((SELECT wTCode from customer where code='" & Replace(txtCustomerCode.Text, "'", "''") & "'),'') as wTCode, " & _
-                                "         ifnull(t.rate,'0') as rate From TaxGroup t where t.code = '" & Replace(Trim(_taxCode.SelectedValue), "'", "''") & "' "
-                            tbltax = bp.GetSQLQuery(sSQL, Session("dbName"))
-                            For Each tbltaxrw As DataRow In tbltax.Rows
-                                _taxCodeStr = _taxCode.SelectedValue
-                                _taxRate = tbltaxrw("rate")
-                                _wtaxCode = tbltaxrw("wTCode")
-                            Next
-                            If Trim(_taxCodeStr) = "" Then
-                                _taxOption = "E"
-                            Else
-                                _taxOption = "L"
-                            End If
-                            If cboDocType.SelectedValue = "Service" Then ''for service invoices
-                                _uomCode = ""
-                                _invuomCode = ""
-                                _invqTY = 1
-                            Else
-                                If _uCOdelbl.Text = "-1" Then
-                                    _uomCode = Trim(_uCOdetxt.Text)
-                                Else
-                                    Dim _UoMarr As String() = _uCOde.SelectedValue.Split("<")
-                                    _uomCode = _UoMarr(0)
-                                End If
-                                _invuomCode = _invtryUoM.Text
-                                _invqTY = CDbl(_ItemsPerUnittxt.Text)
-                            End If
-                            _salchrg = CDbl(_itemPrice.Text) * CDbl(_itemQty.Text) * (CDbl(_disc.Text) / 100)
-                            If _taxRate > 0 And _taxOption = "L" Then
-                                If UCase(_vatable.SelectedValue) = "Y" Then
-                                    _taxValue = (CDbl(_itemPrice.Text) * CDbl(_itemQty.Text)) - _salchrg - (((CDbl(_itemPrice.Text) * CDbl(_itemQty.Text)) - _salchrg) / (1 + (_taxRate / 100)))
-                                Else
-                                    _taxValue = ((CDbl(_itemPrice.Text) * CDbl(_itemQty.Text)) - _salchrg) * (_taxRate / 100)
-                                End If
-                            Else
-                                _taxValue = 0
-                            End If
-
-                            If _WtaxGrup.SelectedValue = "Y" Then
-                                Dim tbl = New DataTable
-                                sSQL = "Select Rate, " & _
-                                    "       category, " & _
-                                    "       BaseType " & _
-                                    "FRom withholdingtax Where wtcode = '" & Replace(_wtaxCode, "'", "''") & "' " & _
-                                    "   and effecDate < now() Order by effecdate desc Limit 1"
-                                tbl = bp.GetSQLQuery(sSQL, Session("dbName"))
-                                For Each r As DataRow In tbl.Rows
-                                    If Trim(r("BaseType")) = "N" Then
-                                        _wtaxAmt = ((CDbl(_itemPrice.Text) * CDbl(_itemQty.Text)) - _salchrg) * (CDbl(r("rate")) / 100)
-                                    Else
-                                        If UCase(_vatable.SelectedValue) = "Y" Then
-                                            _wtaxAmt = ((CDbl(_itemPrice.Text) * CDbl(_itemQty.Text)) - _salchrg) * (CDbl(r("rate")) / 100)
-                                        Else
-                                            _wtaxAmt = ((CDbl(_itemPrice.Text) * CDbl(_itemQty.Text)) - _salchrg + _taxValue) * (CDbl(r("rate")) / 100)
-                                        End If
-                                    End If
-                                    If Trim(r("category")) = "I" Then
-                                        _wtaxAmt = _wtaxAmt
-                                    Else
-                                        _wtaxAmt = _wtaxAmt
-                                    End If
-                                Next
-                            Else
-                                _wtaxAmt = 0
-                            End If
-
-                            If UCase(_vatable.SelectedValue) = "Y" Then
-                                _lineTotal = (CDbl(_itemPrice.Text) * CDbl(_itemQty.Text)) - _salchrg
-                            Else
-                                _lineTotal = (CDbl(_itemPrice.Text) * CDbl(_itemQty.Text)) - _salchrg + _taxValue
-                            End If
-                            _lineTotalFC = _lineTotal * CDbl(txtExchangeRate.Text)
-
-                            sSQL = "Update invoicel set  " & _
-                               " itemnm = '" & Replace(Trim(_itemname.Text), "'", "''") & "', " & _
-                               "   unitprice = '" & CDbl(_itemPrice.Text) & "', " & _
-                               "   currencyCode  = '" & _currCode & "', " & _
-                               "   exchangeRate = '" & CDbl(txtExchangeRate.Text) & "', " & _
-                               "   qty = '" & CDbl(_itemQty.Text) & "', " & _
-                               "   wrhse = '" & Replace(_wrhse.SelectedValue, "'", "''") & "', " & _
-                               "    UoMCode = '" & Replace(_uomCode, "'", "''") & "', " & _
-                               "   discount = '" & CDbl(_disc.Text) & "', " & _
-                               "   inventoryUOM = '" & Replace(_invuomCode, "'", "''") & "', " & _
-                               ucfsql & _
-                               "   ItemsPerUnit = '" & _invqTY & "', " & _
-                               "   taxCode = '" & Replace(_taxCodeStr, "'", "''") & "', " & _
-                               "   taxAmount = '" & _taxValue & "', " & _
-                               "   lineTotalLocal = '" & _lineTotal & "', " & _
-                               "   lineCurrency = '" & Replace(cboCurrency.SelectedValue, "'", "''") & "', " & _
-                               "   lineTotalForeign = '" & _lineTotalFC & "', " & _
-                               "   Wtax = '" & Replace(_WtaxGrup.SelectedValue, "'", "''") & "', " & _
-                               "   WtaxAmount = '" & _wtaxAmt & "', " & _
-                               "   vatinc = '" & Replace(_vatable.SelectedValue, "'", "''") & "', " & _
-                               "   ocrCode = '" & Trim(Replace(_ocrcode.Text, "'", "''")) & "', " & _
-                               "  ocrCode2 = '" & Trim(Replace(_ocrcode2.Text, "'", "''")) & "', " & _
-                               "  ocrCode3 = '" & Trim(Replace(_ocrcode3.Text, "'", "''")) & "', " & _
-                               "  ocrCode4 = '" & Trim(Replace(_ocrcode4.Text, "'", "''")) & "', " & _
-                               "  ocrCode5 = '" & Trim(Replace(_ocrcode5.Text, "'", "''")) & "' " & _
-                               "where invlID = '" & Replace(uid, "'", "''") & "' "
-                            bp.RunSQL(sSQL, Session("dbName"))
-
-                            sSQL = "Update invoicel ln" & _
-                                " JOIN bomrawmaterials b on b.bomID = ln.bomID and ln.itemcd= b.itemcode " & _
-                                " set   ln.qty = (" & CDbl(_itemQty.Text) & " * b.qty) " & _
-                                "where ln.transno='' " & _
-                                "       and ln.brcode='" & Session("brcode") & "' " & _
-                                "       and ln.usercd='" & Session("usercd") & "' " & _
-                                "       and ln.bomID='" & Replace(_itembomID.Text, "'", "''") & "' " & _
-                                "       and ln.bomClass='RM' "
-                            bp.RunSQL(sSQL, Session("dbName"))
-
-                        End If
-                    Else
-                        If _itemQty.Text <> _itemQtylbl.Text Or _itemPrice.Text <> _itemPricelbl.Text Or _disc.Text <> _disclbl.Text Or _taxCode.SelectedValue <> _taxCodelbl.Text Or _wrhse.SelectedValue <> _wrhselbl.Text Or _uCOde.SelectedValue <> _uCOdelbl.Text Or _ocrcode.Text <> _ocrcodelbl.Text Or _ocrcode2.Text <> _ocrcodelbl2.Text Or _ocrcode3.Text <> _ocrcodelbl3.Text Or _ocrcode4.Text <> _ocrcodelbl4.Text Or _ocrcode5.Text <> _ocrcodelbl5.Text Or Trim(_itemname.Text) <> Trim(_itemnamelbl.Text) Or CDbl(_itemQty.Text) > 0 Then
-                            If IsNumeric(_itemQty.Text) = False Then
-                                ShowPopupMessage("You have entered an invalid quantity for item code " & Replace(_Itemcd, "'", ""), "Invalid quantity")
-                                Exit Sub
-                            End If
-                            If IsNumeric(_ItemsPerUnittxt.Text) = False Then
-                                ShowPopupMessage("You have entered an invalid Items per Unit for item code " & Replace(_Itemcd, "'", ""), "Invalid Items per Unit")
-                                Exit Sub
-                            End If
-                            If IsNumeric(_itemPrice.Text) = False Then
-                                ShowPopupMessage("You have entered an invalid Unit Price for item code " & Replace(_Itemcd, "'", ""), "Invalid unit price")
-                                Exit Sub
-                            End If
-                            If IsNumeric(_disc.Text) = False Then
-                                ShowPopupMessage("You have entered an invalid Discount % for item code " & Replace(_Itemcd, "'", ""), "Invalid Discount %")
-                                Exit Sub
-                            End If
-
-                            Dim vExchangeRate As Double = 0
-                            If cboCurrency.SelectedValue = "PHP" Then
-                                vExchangeRate = CDbl(_itemPrice.Text)
-                            Else
-                                If IsNumeric(txtExchangeRate.Text) = False Then
-                                    txtExchangeRate.Text = "1"
-                                End If
-                                If CDbl(txtExchangeRate.Text) = 0 Then
-                                    txtExchangeRate.Text = "1"
-                                End If
-                                vExchangeRate = CDbl(_itemPrice.Text) * CDbl(txtExchangeRate.Text)
-                            End If
-                            Dim _invqTY As Double = 1
-                            Dim _uomCode As String = ""
-                            Dim _invuomCode As String = ""
-                            Dim _salchrg As Double = 0
-                            Dim _taxCodeStr As String = ""
-                            Dim _taxOption As String = ""
-                            Dim _taxRate As Double = 0
-                            Dim _taxValue As Double = 0
-                            Dim _currCode As String = "PHP"
-                            Dim _lineTotal As Double = 0
-                            Dim _lineTotalFC As Double = 0
-                            Dim _wtaxCode As String = ""
-                            Dim _wtaxAmt As Double = 0
-                            Dim tbltax As New DataTable
-                            sSQL = "select  ifnull(t.name,'') as taxName, " & _
-                                "         ifnull((SELECT wTCode from customer where code='" & Replace(txtCustomerCode.Text, "'", "''") & "'),'') as wTCode, " & _
+                                "         ifnull((SELECT wTCode from customer where code='" & SqlText(txtCustomerCode.Text) & "'),'') as wTCode, " & _
                                 "         ifnull(t.rate,'0') as rate From TaxGroup t where t.code = '" & Replace(Trim(_taxCode.SelectedValue), "'", "''") & "' "
                             tbltax = bp.GetSQLQuery(sSQL, Session("dbName"))
                             For Each tbltaxrw As DataRow In tbltax.Rows
@@ -562,13 +404,175 @@ Partial Class LayawayForm
                             _lineTotalFC = _lineTotal * CDbl(txtExchangeRate.Text)
 
                             sSQL = "Update invoicel set  " & _
-                               " itemnm = '" & Replace(Trim(_itemname.Text), "'", "''") & "', " & _
+                               " itemnm = '" & SqlText(Trim(_itemname.Text)) & "', " & _
                                "   unitprice = '" & CDbl(_itemPrice.Text) & "', " & _
                                "   currencyCode  = '" & _currCode & "', " & _
                                "   exchangeRate = '" & CDbl(txtExchangeRate.Text) & "', " & _
                                "   qty = '" & CDbl(_itemQty.Text) & "', " & _
                                "   wrhse = '" & Replace(_wrhse.SelectedValue, "'", "''") & "', " & _
-                               "    UoMCode = '" & Replace(_uomCode, "'", "''") & "', " & _
+                               "    UoMCode = '" & SqlText(_uomCode) & "', " & _
+                               "   discount = '" & CDbl(_disc.Text) & "', " & _
+                               "   inventoryUOM = '" & Replace(_invuomCode, "'", "''") & "', " & _
+                               ucfsql & _
+                               "   ItemsPerUnit = '" & _invqTY & "', " & _
+                               "   taxCode = '" & Replace(_taxCodeStr, "'", "''") & "', " & _
+                               "   taxAmount = '" & _taxValue & "', " & _
+                               "   lineTotalLocal = '" & _lineTotal & "', " & _
+                               "   lineCurrency = '" & Replace(cboCurrency.SelectedValue, "'", "''") & "', " & _
+                               "   lineTotalForeign = '" & _lineTotalFC & "', " & _
+                               "   Wtax = '" & Replace(_WtaxGrup.SelectedValue, "'", "''") & "', " & _
+                               "   WtaxAmount = '" & _wtaxAmt & "', " & _
+                               "   vatinc = '" & Replace(_vatable.SelectedValue, "'", "''") & "', " & _
+                               "   ocrCode = '" & Trim(SqlText(_ocrcode.Text)) & "', " & _
+                               "  ocrCode2 = '" & Trim(SqlText(_ocrcode2.Text)) & "', " & _
+                               "  ocrCode3 = '" & Trim(SqlText(_ocrcode3.Text)) & "', " & _
+                               "  ocrCode4 = '" & Trim(SqlText(_ocrcode4.Text)) & "', " & _
+                               "  ocrCode5 = '" & Trim(SqlText(_ocrcode5.Text)) & "' " & _
+                               "where invlID = '" & Replace(uid, "'", "''") & "' "
+                            bp.RunSQL(sSQL, Session("dbName"))
+
+                            sSQL = "Update invoicel ln" & _
+                                " JOIN bomrawmaterials b on b.bomID = ln.bomID and ln.itemcd= b.itemcode " & _
+                                " set   ln.qty = (" & CDbl(_itemQty.Text) & " * b.qty) " & _
+                                "where ln.transno='' " & _
+                                "       and ln.brcode='" & Session("brcode") & "' " & _
+                                "       and ln.usercd='" & Session("usercd") & "' " & _
+                                "       and ln.bomID='" & Replace(_itembomID.Text, "'", "''") & "' " & _
+                                "       and ln.bomClass='RM' "
+                            bp.RunSQL(sSQL, Session("dbName"))
+
+                        End If
+                    Else
+                        If _itemQty.Text <> _itemQtylbl.Text Or _itemPrice.Text <> _itemPricelbl.Text Or _disc.Text <> _disclbl.Text Or _taxCode.SelectedValue <> _taxCodelbl.Text Or _wrhse.SelectedValue <> _wrhselbl.Text Or _uCOde.SelectedValue <> _uCOdelbl.Text Or _ocrcode.Text <> _ocrcodelbl.Text Or _ocrcode2.Text <> _ocrcodelbl2.Text Or _ocrcode3.Text <> _ocrcodelbl3.Text Or _ocrcode4.Text <> _ocrcodelbl4.Text Or _ocrcode5.Text <> _ocrcodelbl5.Text Or Trim(_itemname.Text) <> Trim(_itemnamelbl.Text) Or CDbl(_itemQty.Text) > 0 Then
+                            If IsNumeric(_itemQty.Text) = False Then
+                                ShowPopupMessage("You have entered an invalid quantity for item code " & Replace(_Itemcd, "'", ""), "Invalid quantity")
+                                Exit Sub
+                            End If
+                            If IsNumeric(_ItemsPerUnittxt.Text) = False Then
+                                ShowPopupMessage("You have entered an invalid Items per Unit for item code " & Replace(_Itemcd, "'", ""), "Invalid Items per Unit")
+                                Exit Sub
+                            End If
+                            If IsNumeric(_itemPrice.Text) = False Then
+                                ShowPopupMessage("You have entered an invalid Unit Price for item code " & Replace(_Itemcd, "'", ""), "Invalid unit price")
+                                Exit Sub
+                            End If
+                            If IsNumeric(_disc.Text) = False Then
+                                ShowPopupMessage("You have entered an invalid Discount % for item code " & Replace(_Itemcd, "'", ""), "Invalid Discount %")
+                                Exit Sub
+                            End If
+
+                            Dim vExchangeRate As Double = 0
+                            If cboCurrency.SelectedValue = "PHP" Then
+                                vExchangeRate = CDbl(_itemPrice.Text)
+                            Else
+                                If IsNumeric(txtExchangeRate.Text) = False Then
+                                    txtExchangeRate.Text = "1"
+                                End If
+                                If CDbl(txtExchangeRate.Text) = 0 Then
+                                    txtExchangeRate.Text = "1"
+                                End If
+                                vExchangeRate = CDbl(_itemPrice.Text) * CDbl(txtExchangeRate.Text)
+                            End If
+                            Dim _invqTY As Double = 1
+                            Dim _uomCode As String = ""
+                            Dim _invuomCode As String = ""
+                            Dim _salchrg As Double = 0
+                            Dim _taxCodeStr As String = ""
+                            Dim _taxOption As String = ""
+                            Dim _taxRate As Double = 0
+                            Dim _taxValue As Double = 0
+                            Dim _currCode As String = "PHP"
+                            Dim _lineTotal As Double = 0
+                            Dim _lineTotalFC As Double = 0
+                            Dim _wtaxCode As String = ""
+                            Dim _wtaxAmt As Double = 0
+                            Dim tbltax As New DataTable
+                            sSQL = "select  ifnull(t.name,'') as taxName, " & _
+                                "         ifnull((SELECT wTCode from customer where code='" & SqlText(txtCustomerCode.Text) & "'),'') as wTCode, " & _
+                                "         ifnull(t.rate,'0') as rate From TaxGroup t where t.code = '" & Replace(Trim(_taxCode.SelectedValue), "'", "''") & "' "
+                            tbltax = bp.GetSQLQuery(sSQL, Session("dbName"))
+                            For Each tbltaxrw As DataRow In tbltax.Rows
+                                _taxCodeStr = _taxCode.SelectedValue
+                                _taxRate = tbltaxrw("rate")
+                                _wtaxCode = tbltaxrw("wTCode")
+                            Next
+                            If Trim(_taxCodeStr) = "" Then
+                                _taxOption = "E"
+                            Else
+                                _taxOption = "L"
+                            End If
+                            If cboDocType.SelectedValue = "Service" Then ''for service invoices
+                                _uomCode = ""
+                                _invuomCode = ""
+                                _invqTY = 1
+                            Else
+                                If _uCOdelbl.Text = "-1" Then
+                                    _uomCode = Trim(_uCOdetxt.Text)
+                                Else
+                                    Dim _UoMarr As String() = _uCOde.SelectedValue.Split("<")
+                                    _uomCode = _UoMarr(0)
+                                End If
+                                _invuomCode = _invtryUoM.Text
+                                _invqTY = CDbl(_ItemsPerUnittxt.Text)
+                            End If
+                            _salchrg = CDbl(_itemPrice.Text) * CDbl(_itemQty.Text) * (CDbl(_disc.Text) / 100)
+                            If _taxRate > 0 And _taxOption = "L" Then
+                                If UCase(_vatable.SelectedValue) = "Y" Then
+                                    _taxValue = (CDbl(_itemPrice.Text) * CDbl(_itemQty.Text)) - _salchrg - (((CDbl(_itemPrice.Text) * CDbl(_itemQty.Text)) - _salchrg) / (1 + (_taxRate / 100)))
+                                Else
+                                    _taxValue = ((CDbl(_itemPrice.Text) * CDbl(_itemQty.Text)) - _salchrg) * (_taxRate / 100)
+                                End If
+                            Else
+                                _taxValue = 0
+                            End If
+
+                            If _WtaxGrup.SelectedValue = "Y" Then
+                                Dim tbl = New DataTable
+                                sSQL = "Select Rate, " & _
+                                    "       category, " & _
+                                    "       BaseType " & _
+                                    "FRom withholdingtax Where wtcode = '" & Replace(_wtaxCode, "'", "''") & "' " & _
+                                    "   and effecDate < now() Order by effecdate desc Limit 1"
+                                tbl = bp.GetSQLQuery(sSQL, Session("dbName"))
+                                For Each r As DataRow In tbl.Rows
+                                    If Trim(r("BaseType")) = "N" Then
+                                        If UCase(_vatable.SelectedValue) = "Y" Then
+                                            _wtaxAmt = ((CDbl(_itemPrice.Text) * CDbl(_itemQty.Text)) - _salchrg - _taxValue) * (CDbl(r("rate")) / 100)
+                                        Else
+                                            _wtaxAmt = ((CDbl(_itemPrice.Text) * CDbl(_itemQty.Text)) - _salchrg) * (CDbl(r("rate")) / 100)
+                                        End If
+                                    Else
+                                        If UCase(_vatable.SelectedValue) = "Y" Then
+                                            _wtaxAmt = ((CDbl(_itemPrice.Text) * CDbl(_itemQty.Text)) - _salchrg) * (CDbl(r("rate")) / 100)
+                                        Else
+                                            _wtaxAmt = ((CDbl(_itemPrice.Text) * CDbl(_itemQty.Text)) - _salchrg + _taxValue) * (CDbl(r("rate")) / 100)
+                                        End If
+                                    End If
+                                    If Trim(r("category")) = "I" Then
+                                        _wtaxAmt = _wtaxAmt
+                                    Else
+                                        _wtaxAmt = _wtaxAmt
+                                    End If
+                                Next
+                            Else
+                                _wtaxAmt = 0
+                            End If
+
+                            If UCase(_vatable.SelectedValue) = "Y" Then
+                                _lineTotal = (CDbl(_itemPrice.Text) * CDbl(_itemQty.Text)) - _salchrg
+                            Else
+                                _lineTotal = (CDbl(_itemPrice.Text) * CDbl(_itemQty.Text)) - _salchrg + _taxValue
+                            End If
+                            _lineTotalFC = _lineTotal * CDbl(txtExchangeRate.Text)
+
+                            sSQL = "Update invoicel set  " & _
+                               " itemnm = '" & SqlText(Trim(_itemname.Text)) & "', " & _
+                               "   unitprice = '" & CDbl(_itemPrice.Text) & "', " & _
+                               "   currencyCode  = '" & _currCode & "', " & _
+                               "   exchangeRate = '" & CDbl(txtExchangeRate.Text) & "', " & _
+                               "   qty = '" & CDbl(_itemQty.Text) & "', " & _
+                               "   wrhse = '" & Replace(_wrhse.SelectedValue, "'", "''") & "', " & _
+                               "    UoMCode = '" & SqlText(_uomCode) & "', " & _
                                "   discount = '" & CDbl(_disc.Text) & "', " & _
                                "   inventoryUOM = '" & Replace(_invuomCode, "'", "''") & "', " & _
                                "   ItemsPerUnit = '" & _invqTY & "', " & _
@@ -581,11 +585,11 @@ Partial Class LayawayForm
                                "   Wtax = '" & Replace(_WtaxGrup.SelectedValue, "'", "''") & "', " & _
                                "   WtaxAmount = '" & _wtaxAmt & "', " & _
                                "   vatinc = '" & Replace(_vatable.SelectedValue, "'", "''") & "', " & _
-                               "   ocrCode = '" & Trim(Replace(_ocrcode.Text, "'", "''")) & "', " & _
-                               "  ocrCode2 = '" & Trim(Replace(_ocrcode2.Text, "'", "''")) & "', " & _
-                               "  ocrCode3 = '" & Trim(Replace(_ocrcode3.Text, "'", "''")) & "', " & _
-                               "  ocrCode4 = '" & Trim(Replace(_ocrcode4.Text, "'", "''")) & "', " & _
-                               "  ocrCode5 = '" & Trim(Replace(_ocrcode5.Text, "'", "''")) & "' " & _
+                               "   ocrCode = '" & Trim(SqlText(_ocrcode.Text)) & "', " & _
+                               "  ocrCode2 = '" & Trim(SqlText(_ocrcode2.Text)) & "', " & _
+                               "  ocrCode3 = '" & Trim(SqlText(_ocrcode3.Text)) & "', " & _
+                               "  ocrCode4 = '" & Trim(SqlText(_ocrcode4.Text)) & "', " & _
+                               "  ocrCode5 = '" & Trim(SqlText(_ocrcode5.Text)) & "' " & _
                                "where invlID = '" & Replace(uid, "'", "''") & "' "
                             bp.RunSQL(sSQL, Session("dbName"))
                         End If

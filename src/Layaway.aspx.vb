@@ -68,8 +68,9 @@ Partial Public Class LayawayForm
 
                 Dim wTax As String = CType(e.Row.FindControl("lblTaxCode"), Label).Text
 
-                ' FindByValue returns Nothing when the code is not listed, so lblTaxCode must hold
-                ' an active category 'O' tax code or be empty.
+                ' FindByValue returns Nothing when the code is not listed, so a code in lblTaxCode
+                ' that is not an active category 'O' tax code is added first.
+                If ddlTaxCode.Items.FindByValue(wTax) Is Nothing Then ddlTaxCode.Items.Add(New ListItem(wTax, wTax))
                 ddlTaxCode.Items.FindByValue(wTax).Selected = True
 
                 ddlWtax.Items.Clear()
@@ -157,8 +158,9 @@ Partial Public Class LayawayForm
 
                 Dim wRHSE As String = UCase(CType(e.Row.FindControl("lblWrhse"), Label).Text)
 
-                ' The saved warehouse must be an active, listed code. Otherwise FindByValue
-                ' returns Nothing.
+                ' A saved warehouse that is not an active, listed code is added, as FindByValue
+                ' would return Nothing.
+                If ddlWarehouse.Items.FindByValue(wRHSE) Is Nothing Then ddlWarehouse.Items.Add(New ListItem(wRHSE, wRHSE))
                 ddlWarehouse.Items.FindByValue(wRHSE).Selected = True
 
                 Dim tblwarehouse As New DataTable
@@ -172,6 +174,7 @@ Partial Public Class LayawayForm
 
                 Dim wTax As String = CType(e.Row.FindControl("lblTaxCode"), Label).Text
 
+                If ddlTaxCode.Items.FindByValue(wTax) Is Nothing Then ddlTaxCode.Items.Add(New ListItem(wTax, wTax))
                 ddlTaxCode.Items.FindByValue(wTax).Selected = True
 
                 ddlWtax.Items.Clear()

@@ -46,7 +46,7 @@ Partial Public Class LayawayForm
             "From Customer c " & _
             "Left Join TaxGroup T on c.ECVatGroup = T.code " & _
             "Left Join pricelist P on c.listnum=P.listnum " & _
-            "where c.code = '" & Replace(Trim(txtCustomerCode.Text), "'", "''") & "' "
+            "where c.code = '" & MySqlHelper.EscapeString(Trim(txtCustomerCode.Text)) & "' "
 
         ntable = d.GetSQLQuery(tmpSQL, Session("dbName"))
         For Each row In ntable.Rows
@@ -85,7 +85,7 @@ Partial Public Class LayawayForm
                      "       ifnull(i.bomID,0) as bomID " & _
                      "FROM ITEM i " & _
                      "LEFT JOIN prclst p on i.itmcode=p.itemcode and p.listname='" & mListname & "' and p.brcode='" & Session("brcode") & "' " & _
-                     "Where i.itmcode = '" & Replace(mItemcode, "'", "''") & "'"
+                     "Where i.itmcode = '" & MySqlHelper.EscapeString(mItemcode) & "'"
 
             tmptable = d.GetSQLQuery(tmpSQL, Session("dbName"))
             For Each row In tmptable.Rows
@@ -205,8 +205,8 @@ Partial Public Class LayawayForm
                     " '', " & _
                     " '" & Session("brcode") & "', " & _
                     " '" & Session("usercd") & "', " & _
-                    " '" & Replace(Trim(mItemcode), "'", "''") & "', " & _
-                    " '" & Replace(Trim(mItemcode), "'", "''") & "', " & _
+                    " '" & MySqlHelper.EscapeString(Trim(mItemcode)) & "', " & _
+                    " '" & MySqlHelper.EscapeString(Trim(mItemcode)) & "', " & _
                     " '" & Replace(Trim(mItemDesc), "'", "''") & "', " & _
                     " '" & mGrossAmount & "', " & _
                     " '" & mCurrencyCode & "', " & _
@@ -227,9 +227,9 @@ Partial Public Class LayawayForm
                     " '" & mWtaxamount & "', " & _
                     " '" & mVatInc & "', " & _
                     " now(), " & _
-                    " IFNULL((select u_cost_center from customer where code = '" & Replace(Trim(txtCustomerCode.Text), "'", "''") & "'),''), " & _
+                    " IFNULL((select u_cost_center from customer where code = '" & MySqlHelper.EscapeString(Trim(txtCustomerCode.Text)) & "'),''), " & _
                     " '', " & _
-                    " IFNULL((select s.U_SalesEmpCode from salesemp s join customer c on c.slpcode=s.sempcd where c.code = '" & Replace(Trim(txtCustomerCode.Text), "'", "''") & "'),'') " & _
+                    " IFNULL((select s.U_SalesEmpCode from salesemp s join customer c on c.slpcode=s.sempcd where c.code = '" & MySqlHelper.EscapeString(Trim(txtCustomerCode.Text)) & "'),'') " & _
                     " ) "
 
             d.RunSQL(tmpSQL, Session("dbName"))
@@ -321,8 +321,8 @@ Partial Public Class LayawayForm
                        "       '', " & _
                        "       '" & Session("brcode") & "', " & _
                        "       '" & Session("usercd") & "', " & _
-                       "       '" & Replace(Trim(mItemcode), "'", "''") & "', " & _
-                       "       '" & Replace(Trim(mItemcode), "'", "''") & "', " & _
+                       "       '" & MySqlHelper.EscapeString(Trim(mItemcode)) & "', " & _
+                       "       '" & MySqlHelper.EscapeString(Trim(mItemcode)) & "', " & _
                        "       '" & Replace(Trim(mItemDesc), "'", "''") & "', " & _
                        "       '" & mGrossAmount & "', " & _
                        "       '" & mCurrencyCode & "', " & _
@@ -345,11 +345,11 @@ Partial Public Class LayawayForm
                        "       '" & IIf(mWtaxcode = "", "N", "Y") & "', " & _
                        "       '" & mWtaxamount & "', " & _
                        "       '" & mVatInc & "', " & _
-                       "       IFNULL((select u_cost_center from customer where code = '" & Replace(Trim(txtCustomerCode.Text), "'", "''") & "'),''), " & _
-                       "       IFNULL((select u_brand from item where itmcode = '" & Replace(Trim(mItemcode), "'", "''") & "'),''), " & _
-                       "       IFNULL((select s.U_SalesEmpCode from salesemp s join customer c on c.slpcode=s.sempcd where c.code = '" & Replace(Trim(txtCustomerCode.Text), "'", "''") & "'),'') " & _
+                       "       IFNULL((select u_cost_center from customer where code = '" & MySqlHelper.EscapeString(Trim(txtCustomerCode.Text)) & "'),''), " & _
+                       "       IFNULL((select u_brand from item where itmcode = '" & MySqlHelper.EscapeString(Trim(mItemcode)) & "'),''), " & _
+                       "       IFNULL((select s.U_SalesEmpCode from salesemp s join customer c on c.slpcode=s.sempcd where c.code = '" & MySqlHelper.EscapeString(Trim(txtCustomerCode.Text)) & "'),'') " & _
                        "   ) " & _
-                       "   UNION " & _
+                       "   UNION ALL " & _
                        "   ( " & _
                        "     SELECT  " & _
                        "       '', " & _
@@ -379,9 +379,9 @@ Partial Public Class LayawayForm
                        "       'N', " & _
                        "       '0', " & _
                        "       'N', " & _
-                       "       IFNULL((select u_cost_center from customer where code = '" & Replace(Trim(txtCustomerCode.Text), "'", "''") & "'),''), " & _
+                       "       IFNULL((select u_cost_center from customer where code = '" & MySqlHelper.EscapeString(Trim(txtCustomerCode.Text)) & "'),''), " & _
                        "       IFNULL(i.u_brand,'0'), " & _
-                       "       IFNULL((select s.U_SalesEmpCode from salesemp s join customer c on c.slpcode=s.sempcd where c.code = '" & Replace(Trim(txtCustomerCode.Text), "'", "''") & "'),'') " & _
+                       "       IFNULL((select s.U_SalesEmpCode from salesemp s join customer c on c.slpcode=s.sempcd where c.code = '" & MySqlHelper.EscapeString(Trim(txtCustomerCode.Text)) & "'),'') " & _
                        "     FROM bomrawmaterials b  " & _
                        "     LEFT JOIN Item i on i.itmcode=b.itemcode  " & _
                        "     Where b.bomID = '" & mBomID & "'   " & _

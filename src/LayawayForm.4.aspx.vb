@@ -180,7 +180,7 @@ Partial Public Class LayawayForm
             Me.txtCustomerRefNo.Text = dr("customerRefNo")
             txtTotalBeforeDiscount.Text = FormatNumber(CDbl(dr("totalBeforeDiscount")), 2)
             txtDiscount.Text = FormatNumber(CDbl(dr("discount")), 2)
-            txtFreight.Text = 0
+            txtFreight.Text = FormatNumber(If(IsDBNull(dr("freight")), 0, CDbl(dr("freight"))), 2)
             txtTax.Text = dr("tax")
             txtWtaxAmount.Text = dr("wtaxamount")
             txtDownPayment.Text = FormatNumber(CDbl(dr("downpayment")), 2)

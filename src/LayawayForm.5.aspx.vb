@@ -407,7 +407,7 @@ Partial Public Class LayawayForm
                     For Each dr1 As DataRow In dtPTerm.Rows
                         ' Terms with more than one installment get one schedule row per
                         ' installment. Anything else, including 0, gets a single row. "Posting
-                        ' Date" and "System Date" both start from the transaction date; every
+                        ' Date" starts from the transaction date, "System Date" from today; every
                         ' other basis starts from the document date. StartMonths and then
                         ' StartDays are added only when positive.
                         If dr1.Item("NoOfInstallments") > 1 Then
@@ -417,7 +417,7 @@ Partial Public Class LayawayForm
                                 Case "Posting Date"
                                     dateSched = CDate(txtTransDate.Text)
                                 Case "System Date"
-                                    dateSched = CDate(txtTransDate.Text)
+                                    dateSched = Date.Today
                                 Case Else
                                     dateSched = CDate(txtDocumentDate.Text)
                             End Select
@@ -509,7 +509,7 @@ Partial Public Class LayawayForm
                                 Case "Posting Date"
                                     dateSched = CDate(txtTransDate.Text)
                                 Case "System Date"
-                                    dateSched = CDate(txtTransDate.Text)
+                                    dateSched = Date.Today
                                 Case Else
                                     dateSched = CDate(txtDocumentDate.Text)
                             End Select

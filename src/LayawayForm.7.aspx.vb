@@ -182,9 +182,9 @@ Partial Public Class LayawayForm
         Dim transNo As Long = 0
 
         Dim oSQL As New BasePage
-        ' Drafts are counted per branch, but the draft number carries no branch code; a highest
-        ' draft of 7 gives "DRAFT-LA-000008".
-        strSQL = "SELECT  ifnull(max(cast(right(DraftNo,6) as unsigned)),0) as MaxTrans FROM invoiceh where brcode='" & EscapeSqlValue(Session("brcode")) & "'"
+        ' The draft number carries no branch code, so drafts are counted across all branches; a
+        ' highest draft of 7 gives "DRAFT-LA-000008".
+        strSQL = "SELECT  ifnull(max(cast(right(DraftNo,6) as unsigned)),0) as MaxTrans FROM invoiceh"
         dt = oSQL.GetSQLQuery(strSQL, Session("dbName"))
         For Each row As Object In dt.Rows
             transNo = row("MaxTrans")

@@ -70,10 +70,10 @@ Partial Public Class LayawayForm
 
         sSQL = "select transNo,        ifnull(customerRefNo, '') as refno, " _
             & "       date_format(transdate,'%m/%d/%Y') as transdate, " _
-            & "       '" & Replace(txtCustomerName.Text, "'", "''") & "' as customername From salesorderh " _
-            & " where customercode = '" & Replace(txtCustomerCode.Text, "'", "''") & "' " _
+            & "       '" & SqlText(txtCustomerName.Text) & "' as customername From salesorderh " _
+            & " where customercode = '" & SqlText(txtCustomerCode.Text) & "' " _
             & "   and `status` = 'Open' " _
-            & "   and transNo like '%" & Replace(Trim(mTransNo), "'", "''") & "%' Order by transDate desc, transNo desc"
+            & "   and transNo like '%" & SqlText(Trim(mTransNo)) & "%' Order by salesorderh.transDate desc, transNo desc"
 
         rs = myBasePage.GetSQLQuery(sSQL, Session("dbName"))
         gvCopyFrom.DataSource = rs

@@ -140,7 +140,7 @@ Partial Public Class LayawayForm
 
     ''' <summary>
     ''' Checks run in this order: each ticked row must be numeric and not above its remaining qty,
-    ''' then the total must be nonzero and exactly equal the required qty. For example, with 5
+    ''' then the total must be nonzero and equal the required qty at 6 decimals. For example, with 5
     ''' required, picks of 2 and 3 pass, while 2 and 2 give "not equal". Each failure re-registers
     ''' ShowSerialPop because the postback closes the popup.
     ''' </summary>
@@ -171,16 +171,17 @@ Partial Public Class LayawayForm
             End If
         Next
         lblTotalSelected.Text = FormatNumber(mTotalSelected, 6)
+        mTotalSelected = Math.Round(mTotalSelected, 6)
         If mTotalSelected = 0 Then
             lblSerialPopStat.Text = "No selected qty! Kindly select and input a qty."
             ScriptManager.RegisterClientScriptBlock(Page, GetType(Page), "SerialPopup", "ShowSerialPop();", True)
             Exit Sub
         Else
-            If mTotalSelected > CDbl(txtItemQtyPop.Text) Then
+            If mTotalSelected > Math.Round(CDbl(txtItemQtyPop.Text), 6) Then
                 lblSerialPopStat.Text = "Over Selected! The total selected qty is greater than the qty required."
                 ScriptManager.RegisterClientScriptBlock(Page, GetType(Page), "SerialPopup", "ShowSerialPop();", True)
                 Exit Sub
-            ElseIf mTotalSelected <> CDbl(txtItemQtyPop.Text) Then
+            ElseIf mTotalSelected <> Math.Round(CDbl(txtItemQtyPop.Text), 6) Then
                 lblSerialPopStat.Text = "Selected Qty not Equal to the qty required!"
                 ScriptManager.RegisterClientScriptBlock(Page, GetType(Page), "SerialPopup", "ShowSerialPop();", True)
                 Exit Sub

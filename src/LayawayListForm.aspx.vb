@@ -107,6 +107,7 @@ Public Class LayawayListForm
     End Property
 
     Protected Sub OnSorting(sender As Object, e As GridViewSortEventArgs)
+        ViewState("SortExpression") = e.SortExpression
         PopulateList(e.SortExpression)
     End Sub
 
@@ -209,9 +210,12 @@ Public Class LayawayListForm
 
     Protected Sub OnPageIndexChanging(sender As Object, e As GridViewPageEventArgs)
         gvList.PageIndex = e.NewPageIndex
-        ' Paging rebinds without a sort expression. The rows go back to the query's newest-first
-        ' order, and any column sort is not carried to the next page.
-        PopulateList()
+        Dim mSortExpression As String = TryCast(ViewState("SortExpression"), String)
+        If mSortExpression IsNot Nothing Then
+            ' PopulateList flips the direction, so flip it first to keep the current one.
+            SortDirection = IIf(SortDirection = "ASC", "DESC", "ASC")
+        End If
+        PopulateList(mSortExpression)
     End Sub
     Protected Sub btnSearch_Click(sender As Object, e As EventArgs) Handles btnSearch.Click
         PopulateList()

@@ -254,15 +254,15 @@ Partial Public Class PurchaseQuotationForm
         Dim x As New BasePage
 
         ' CommandArgument is read as code;desc;qty;price;uom. A semicolon inside the description
-        ' would shift the later fields.
+        ' is kept by reading the last three fields from the end.
         Dim data As String() = (TryCast(sender, LinkButton)).CommandArgument.ToString().Split(";"c)
         txtItemCode.Text = data(0)
-        txtDescription.Text = data(1)
+        txtDescription.Text = String.Join(";", data, 1, data.Length - 4)
         ' Qty shows 6 decimals and price 2, with grouping from the current culture, e.g. 1234.5
         ' gives "1,234.500000".
-        txtQty.Text = FormatNumber(CDbl(data(2)), 6)
-        txtPrice.Text = FormatNumber(CDbl(data(3)), 2)
-        txtUoM.Text = data(4)
+        txtQty.Text = FormatNumber(CDbl(data(data.Length - 3)), 6)
+        txtPrice.Text = FormatNumber(CDbl(data(data.Length - 2)), 2)
+        txtUoM.Text = data(data.Length - 1)
 
         ScriptManager.RegisterClientScriptBlock(
             Me.Page,

@@ -138,18 +138,16 @@ Partial Public Class NewReturnForm
                   " '" & SqlText(r.Item("ocrCode4")) & "', " & _
                   " '" & SqlText(r.Item("ocrCode5")) & "' " & _
                   " ) "
-            oBase.RunSQL(Str, Session("dbName"))
+            Dim insertQuery As String = Str
 
          'detail serialtrans
          Dim intLID As Double = 0
 
          'get new LID
          Dim dtLID As New DataTable
-         ' The new return line's id is taken as the highest dellID this user has in returnl. It
-         ' has to be read straight after the insert above, before any other returnl insert by the
-         ' same user, or the serials attach to the wrong line.
-         Str = "Select max(dellID) as dellID From returnl " & _
-               "Where usercd = '" & Session("usercd") & "' "
+         ' The new return line's id is read with LAST_INSERT_ID() in the same batch as the insert,
+         ' so it comes from the same connection. The serials below are tied to it.
+         Str = insertQuery & "; Select LAST_INSERT_ID() as dellID"
          dtLID = oBase.GetSQLQuery(Str, Session("dbName"))
          For Each r2 As DataRow In dtLID.Rows
             intLID = r2.Item("dellID")

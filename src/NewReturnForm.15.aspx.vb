@@ -587,7 +587,7 @@ Partial Public Class NewReturnForm
                     "       IFNULL((" & ocr4 & "),''), " & _
                     "       IFNULL((" & ocr5 & "),'') " & _
                     "   ) " & _
-                    "   UNION " & _
+                    "   UNION ALL " & _
                     "   ( " & _
                     "     SELECT  " & _
                     "       '" & EscapeSql(Session("transNo")) & "', " & _
@@ -627,9 +627,8 @@ Partial Public Class NewReturnForm
 
             ' The first SELECT is the FG line, with the item code as serno. The second adds one RM
             ' line per component, with quantity 1 × b.qty, the component's own unitprice, and zero
-            ' tax, discount and totals. UNION drops exact duplicate rows, so two identical
-            ' component rows are inserted once. For a component missing from Item, the i columns
-            ' come back NULL.
+            ' tax, discount and totals. UNION ALL keeps two identical component rows as two
+            ' lines. For a component missing from Item, the i columns come back NULL.
             Call ogmitem.RunSQL(mSQL, Session("dbName"))
         End If
 

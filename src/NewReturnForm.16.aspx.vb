@@ -259,7 +259,7 @@ Partial Class NewReturnForm
             lblWhse = TryCast(gvList.SelectedRow.Cells(2).FindControl("lblWrhse"), Label)
 
 
-            For x = 1 To CInt(CInt(txtItemQtyPop.Text) * CDbl(txtItemsPerUnitPop.Text))
+            For x = 1 To CInt(CDbl(txtItemQtyPop.Text) * CDbl(txtItemsPerUnitPop.Text))
                 txtCustom = txtString.Text & i.ToString.PadLeft(sLen, "0")
                 sSQL = "Insert Into serialtrans ( " & _
                                       "   fromModule, " & _

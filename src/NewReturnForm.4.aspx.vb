@@ -213,7 +213,7 @@ Partial Public Class NewReturnForm
                         Case "N"
                             Dim txt As TextBox = TryCast(pnlUDF.FindControl("txtU_" & Row2.Item("aliasID")), TextBox)
                             ' Numeric fields shown in a text box go through DisplayPrice.
-                            txt.Text = DisplayPrice(CDbl(Row.Item("U_" & Row2.Item("aliasID"))))
+                            txt.Text = If(Trim(Convert.ToString(Row.Item("U_" & Row2.Item("aliasID")))) = "", "", DisplayPrice(CDbl(Row.Item("U_" & Row2.Item("aliasID")))))
                         Case "V"
                             Dim cbo As DropDownList = TryCast(pnlUDF.FindControl("cboU_" & Row2.Item("aliasID")), DropDownList)
                             cbo.SelectedValue = Row.Item("U_" & Row2.Item("aliasID"))

@@ -35,7 +35,7 @@ Partial Class NewReturnForm
         Dim numDocNo As Long = 0
         Dim ven As New BasePage
 
-        strSQL = "SELECT  ifnull(max(cast(right(DraftNo,6) as unsigned)),0) as MaxTrans FROM returnh where brcode='" & Session("brcode") & "'"
+        strSQL = "SELECT  ifnull(max(cast(right(DraftNo,6) as unsigned)),0) as MaxTrans FROM returnh"
 
         dt = ven.GetSQLQuery(strSQL, Session("dbName"))
 
@@ -331,7 +331,7 @@ Partial Class NewReturnForm
         Dim CustomerCode As String = HttpUtility.HtmlDecode(gvCustomerList.SelectedRow.Cells(0).Text)
         Dim CustomerName As String = HttpUtility.HtmlDecode(gvCustomerList.SelectedRow.Cells(1).Text)
         Dim paymentTerms As String = HttpUtility.HtmlDecode(gvCustomerList.SelectedRow.Cells(2).Text)
-        Dim currencyCode As String = gvCustomerList.SelectedRow.Cells(3).Text
+        Dim currencyCode As String = HttpUtility.HtmlDecode(gvCustomerList.SelectedRow.Cells(3).Text).Trim()
 
         txtCustomerCode.Text = CustomerCode
         txtCustomerName.Text = HttpUtility.HtmlDecode(CustomerName)

@@ -18,7 +18,7 @@ Partial Public Class NewReturnForm
               "From deliveryh  where customerCode = '" & SqlText(Me.txtCustomerCode.Text) & "' " & _
               "   and `status` = 'Open' " & _
               "   and transNo like '%" & SqlText(Trim(mTransNo)) & "%'" & _
-              " Order by transDate desc, transNo desc"
+              " Order by deliveryh.transDate desc, transNo desc"
 
         ds = basepage.GetSQLQuery(sql, Session("dbName"))
         Me.gvCopyFrom.DataSource = ds

@@ -255,6 +255,7 @@ Public Class NewReturnListForm
     End Sub
 
     Protected Sub btnSearch_Click(ByVal sender As Object, ByVal e As EventArgs) Handles btnSearch.Click
+        Session("pagesession") = 0
         Call PopulateList()
     End Sub
 

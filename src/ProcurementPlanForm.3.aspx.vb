@@ -385,7 +385,7 @@ Partial Public Class ProcurementPlanForm
         Dim dWHTrans As Long = 0
         Dim dclass As New BasePage
 
-        strSQL = "SELECT  ifnull(max(cast(right(DraftNo,6) as unsigned)),0) as MaxTrans FROM Procurementh where brcode='" & Session("brcode") & "'"
+        strSQL = "SELECT  ifnull(max(cast(right(DraftNo,6) as unsigned)),0) as MaxTrans FROM Procurementh"
 
         dtResult = dclass.GetSQLQuery(strSQL, Session("dbName"))
         For Each row In dtResult.Rows

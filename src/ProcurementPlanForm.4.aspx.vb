@@ -102,12 +102,12 @@ Partial Public Class ProcurementPlanForm
         ' currency, whatever the query's column order.
         Dim VendorCode As String = gvCustomerList.SelectedRow.Cells(0).Text
         Dim VendorName As String = gvCustomerList.SelectedRow.Cells(1).Text
-        Dim PaymentTerms As String = gvCustomerList.SelectedRow.Cells(2).Text
-        Dim CurrencyCode As String = gvCustomerList.SelectedRow.Cells(3).Text
+        Dim PaymentTerms As String = HttpUtility.HtmlDecode(gvCustomerList.SelectedRow.Cells(2).Text).Trim()
+        Dim CurrencyCode As String = HttpUtility.HtmlDecode(gvCustomerList.SelectedRow.Cells(3).Text).Trim()
 
         txtVendorCode.Text = VendorCode
-        ' GridView cells hold HTML-encoded text, so the name is decoded before it is shown. The
-        ' other cells are used as they are.
+        ' GridView cells hold HTML-encoded text, so the name is decoded before it is shown, as are
+        ' the payment terms and currency above. The code is used as it is.
         txtVendorName.Text = HttpUtility.HtmlDecode(VendorName)
         ' These values must exist among the list items, or the assignment throws.
         cboPaymentTerms.SelectedValue = PaymentTerms

@@ -1124,8 +1124,8 @@ Public Class ProductionOrderForm
     End Sub
 
     Protected Sub OnSelectedItemIndexChanged(ByVal sender As Object, ByVal e As EventArgs) Handles gvItemList.SelectedIndexChanged
-        Dim itemCode As String = gvItemList.SelectedRow.Cells(0).Text
-        Dim itemName As String = gvItemList.SelectedRow.Cells(1).Text
+        Dim itemCode As String = HttpUtility.HtmlDecode(gvItemList.SelectedRow.Cells(0).Text)
+        Dim itemName As String = HttpUtility.HtmlDecode(gvItemList.SelectedRow.Cells(1).Text)
         Me.txtItemCode.Text = itemCode
         Me.txtDescription.Text = itemName
 

@@ -406,13 +406,13 @@ Partial Class PurchaseOrderForm
                         ltForeign = lineTotal * CDbl(txtExchangeRate.Text)
 
                         sLineUpdate = "Update purchaseorderl set " & sUserDefineField & " " & _
-                           "  itemnm = '" & Replace(Trim(txtDescription.Text), "'", "''") & "', " & _
+                           "  itemnm = '" & SqlText(Trim(txtDescription.Text)) & "', " & _
                            "   unitprice = '" & CDbl(txtUnitPrice.Text) & "', " & _
                            "   currencyCode  = '" & lineCurr & "', " & _
                            "   exchangeRate = '" & CDbl(txtExchangeRate.Text) & "', " & _
                            "   qty = '" & CDbl(txtItemQty.Text) & "', " & _
                            "   wrhse = '" & Replace(gvWarehouse.SelectedValue, "'", "''") & "', " & _
-                           "    UoMCode = '" & Replace(UoMCode, "'", "''") & "', " & _
+                           "    UoMCode = '" & SqlText(UoMCode) & "', " & _
                            "   discount = '" & CDbl(txtGvDiscount.Text) & "', " & _
                            "   discountamount = '" & CDbl(txtGvDiscountAmount.Text) & "', " & _
                            "   inventoryUOM = '" & Replace(InvntryUoM, "'", "''") & "', " & _
@@ -423,12 +423,12 @@ Partial Class PurchaseOrderForm
                            "   lineCurrency = '" & Replace(cboCurrency.SelectedValue, "'", "''") & "', " & _
                            "   lineTotalForeign = '" & ltForeign & "', " & _
                            "   vatinc = '" & Replace(gvVatInc.SelectedValue, "'", "''") & "', " & _
-                           "   ocrCode = '" & Trim(Replace(oTxtOcrCode.Text, "'", "''")) & "', " & _
-                           "  ocrCode2 = '" & Trim(Replace(oTxtOcrCode2.Text, "'", "''")) & "', " & _
-                           "  ocrCode3 = '" & Trim(Replace(oTxtOcrCode3.Text, "'", "''")) & "', " & _
-                           "  ocrCode4 = '" & Trim(Replace(oTxtOcrCode4.Text, "'", "''")) & "', " & _
-                           "  ocrCode5 = '" & Trim(Replace(oTxtOcrCode5.Text, "'", "''")) & "', " & _
-                           "  WarrntTmpl = '" & Trim(Replace(txtWarranty.Text, "'", "''")) & "'" & _
+                           "   ocrCode = '" & SqlText(Trim(oTxtOcrCode.Text)) & "', " & _
+                           "  ocrCode2 = '" & SqlText(Trim(oTxtOcrCode2.Text)) & "', " & _
+                           "  ocrCode3 = '" & SqlText(Trim(oTxtOcrCode3.Text)) & "', " & _
+                           "  ocrCode4 = '" & SqlText(Trim(oTxtOcrCode4.Text)) & "', " & _
+                           "  ocrCode5 = '" & SqlText(Trim(oTxtOcrCode5.Text)) & "', " & _
+                           "  WarrntTmpl = '" & SqlText(Trim(txtWarranty.Text)) & "'" & _
                            "where polID = '" & Replace(polid, "'", "''") & "' "
 
                         oBase.RunSQL(sLineUpdate, Session("dbName"))
@@ -602,13 +602,13 @@ Partial Class PurchaseOrderForm
                         ltForeign = lineTotal * CDbl(txtExchangeRate.Text)
 
                         sLineUpdate = "Update purchaseOrderl set " & sUserDefineField & " " & _
-                           "  itemnm = '" & Replace(Trim(txtDescription.Text), "'", "''") & "', " & _
+                           "  itemnm = '" & SqlText(Trim(txtDescription.Text)) & "', " & _
                            "   unitprice = '" & CDbl(txtUnitPrice.Text) & "', " & _
                            "   currencyCode  = '" & lineCurr & "', " & _
                            "   exchangeRate = '" & CDbl(txtExchangeRate.Text) & "', " & _
                            "   qty = '" & CDbl(txtItemQty.Text) & "', " & _
                            "   wrhse = '" & Replace(gvWarehouse.SelectedValue, "'", "''") & "', " & _
-                           "    UoMCode = '" & Replace(UoMCode, "'", "''") & "', " & _
+                           "    UoMCode = '" & SqlText(UoMCode) & "', " & _
                            "   discount = '" & CDbl(txtGvDiscount.Text) & "', " & _
                            "   discountamount = '" & CDbl(txtGvDiscountAmount.Text) & "', " & _
                            "   inventoryUOM = '" & Replace(InvntryUoM, "'", "''") & "', " & _
@@ -619,12 +619,12 @@ Partial Class PurchaseOrderForm
                            "   lineCurrency = '" & Replace(cboCurrency.SelectedValue, "'", "''") & "', " & _
                            "   lineTotalForeign = '" & ltForeign & "', " & _
                            "   vatinc = '" & Replace(gvVatInc.SelectedValue, "'", "''") & "', " & _
-                           "   ocrCode = '" & Trim(Replace(oTxtOcrCode.Text, "'", "''")) & "', " & _
-                           "  ocrCode2 = '" & Trim(Replace(oTxtOcrCode2.Text, "'", "''")) & "', " & _
-                           "  ocrCode3 = '" & Trim(Replace(oTxtOcrCode3.Text, "'", "''")) & "', " & _
-                           "  ocrCode4 = '" & Trim(Replace(oTxtOcrCode4.Text, "'", "''")) & "', " & _
-                           "  ocrCode5 = '" & Trim(Replace(oTxtOcrCode5.Text, "'", "''")) & "', " & _
-                           "  WarrntTmpl = '" & Trim(Replace(txtWarranty.Text, "'", "''")) & "'" & _
+                           "   ocrCode = '" & SqlText(Trim(oTxtOcrCode.Text)) & "', " & _
+                           "  ocrCode2 = '" & SqlText(Trim(oTxtOcrCode2.Text)) & "', " & _
+                           "  ocrCode3 = '" & SqlText(Trim(oTxtOcrCode3.Text)) & "', " & _
+                           "  ocrCode4 = '" & SqlText(Trim(oTxtOcrCode4.Text)) & "', " & _
+                           "  ocrCode5 = '" & SqlText(Trim(oTxtOcrCode5.Text)) & "', " & _
+                           "  WarrntTmpl = '" & SqlText(Trim(txtWarranty.Text)) & "'" & _
                            "where polID = '" & Replace(polid, "'", "''") & "' "
 
                         oBase.RunSQL(sLineUpdate, Session("dbName"))

@@ -55,7 +55,7 @@ Partial Public Class PurchaseOrderForm
                  "From Vendor c " &
                  "Left Join TaxGroup T on c.ECVatGroup = T.code " &
                  "Left Join pricelist P on c.listnum=P.listnum " &
-                 "where c.code = '" & Replace(Trim(txtVendorCode.Text), "'", "''") & "' "
+                 "where c.code = '" & SqlText(Trim(txtVendorCode.Text)) & "' "
 
         dtVat = BP.GetSQLQuery(strSQL, Session("dbName"))
         For Each row As DataRow In dtVat.Rows
@@ -89,8 +89,8 @@ Partial Public Class PurchaseOrderForm
                      "       ifnull(i.bomID,0) as bomID, " &
                      "       ifnull(i.WarrntTmpl,'') as WarrntTmpl " &
                      "FROM ITEM i " &
-                     "LEFT JOIN prclst p on i.itmcode=p.itemcode and p.listname='" & Replace(listname, "'", "''") & "' and p.brcode='" & Session("brcode") & "' " &
-                     "Where i.itmcode = '" & Replace(mItemcode, "'", "''") & "' and i.isactive=1 "
+                     "LEFT JOIN prclst p on i.itmcode=p.itemcode and p.listname='" & SqlText(listname) & "' and p.brcode='" & Session("brcode") & "' " &
+                     "Where i.itmcode = '" & SqlText(mItemcode) & "' and i.isactive=1 "
 
             dt = BP.GetSQLQuery(strSQL, Session("dbName"))
 
@@ -193,8 +193,8 @@ Partial Public Class PurchaseOrderForm
                     ocrCode1Value = row.Item("queryString")
                 Next
 
-                ocrCode1Value = Replace(ocrCode1Value, "@vendorCode", Trim(Replace(txtVendorCode.Text, "'", "''")))
-                ocrCode1Value = Replace(ocrCode1Value, "@itemCode", Trim(Replace(mItemcode, "'", "''")))
+                ocrCode1Value = Replace(ocrCode1Value, "@vendorCode", SqlText(Trim(txtVendorCode.Text)))
+                ocrCode1Value = Replace(ocrCode1Value, "@itemCode", SqlText(Trim(mItemcode)))
                 ocrCode1Value = Replace(ocrCode1Value, "@usercd", Trim(Replace(Session("usercd"), "'", "''")))
 
             Else
@@ -213,8 +213,8 @@ Partial Public Class PurchaseOrderForm
                     ocrCode2Value = row.Item("queryString")
                 Next
 
-                ocrCode2Value = Replace(ocrCode2Value, "@vendorCode", Trim(Replace(txtVendorCode.Text, "'", "''")))
-                ocrCode2Value = Replace(ocrCode2Value, "@itemCode", Trim(Replace(mItemcode, "'", "''")))
+                ocrCode2Value = Replace(ocrCode2Value, "@vendorCode", SqlText(Trim(txtVendorCode.Text)))
+                ocrCode2Value = Replace(ocrCode2Value, "@itemCode", SqlText(Trim(mItemcode)))
                 ocrCode2Value = Replace(ocrCode2Value, "@usercd", Trim(Replace(Session("usercd"), "'", "''")))
 
             Else
@@ -233,8 +233,8 @@ Partial Public Class PurchaseOrderForm
                     ocrCode3Value = row.Item("queryString")
                 Next
 
-                ocrCode3Value = Replace(ocrCode3Value, "@vendorCode", Trim(Replace(txtVendorCode.Text, "'", "''")))
-                ocrCode3Value = Replace(ocrCode3Value, "@itemCode", Trim(Replace(mItemcode, "'", "''")))
+                ocrCode3Value = Replace(ocrCode3Value, "@vendorCode", SqlText(Trim(txtVendorCode.Text)))
+                ocrCode3Value = Replace(ocrCode3Value, "@itemCode", SqlText(Trim(mItemcode)))
                 ocrCode3Value = Replace(ocrCode3Value, "@usercd", Trim(Replace(Session("usercd"), "'", "''")))
 
             Else
@@ -253,8 +253,8 @@ Partial Public Class PurchaseOrderForm
                     ocrCode4Value = row.Item("queryString")
                 Next
 
-                ocrCode4Value = Replace(ocrCode4Value, "@vendorCode", Trim(Replace(txtVendorCode.Text, "'", "''")))
-                ocrCode4Value = Replace(ocrCode4Value, "@itemCode", Trim(Replace(mItemcode, "'", "''")))
+                ocrCode4Value = Replace(ocrCode4Value, "@vendorCode", SqlText(Trim(txtVendorCode.Text)))
+                ocrCode4Value = Replace(ocrCode4Value, "@itemCode", SqlText(Trim(mItemcode)))
                 ocrCode4Value = Replace(ocrCode4Value, "@usercd", Trim(Replace(Session("usercd"), "'", "''")))
             Else
                 ocrCode4Value = "''"
@@ -272,8 +272,8 @@ Partial Public Class PurchaseOrderForm
                     ocrCode5Value = row.Item("queryString")
                 Next
 
-                ocrCode5Value = Replace(ocrCode5Value, "@vendorCode", Trim(Replace(txtVendorCode.Text, "'", "''")))
-                ocrCode5Value = Replace(ocrCode5Value, "@itemCode", Trim(Replace(mItemcode, "'", "''")))
+                ocrCode5Value = Replace(ocrCode5Value, "@vendorCode", SqlText(Trim(txtVendorCode.Text)))
+                ocrCode5Value = Replace(ocrCode5Value, "@itemCode", SqlText(Trim(mItemcode)))
                 ocrCode5Value = Replace(ocrCode5Value, "@usercd", Trim(Replace(Session("usercd"), "'", "''")))
             Else
                 ocrCode5Value = "''"
@@ -314,8 +314,8 @@ Partial Public Class PurchaseOrderForm
                                                 "(  '" & Replace(Trim(txtTransNo.Text), "'", "''") & "', " &
                                                 " '" & Session("brcode") & "', " &
                                                 " '" & Session("usercd") & "', " &
-                                                " '" & Replace(Trim(mItemcode), "'", "''") & "', " &
-                                                " '" & Replace(Trim(mItemcode), "'", "''") & "', " &
+                                                " '" & SqlText(Trim(mItemcode)) & "', " &
+                                                " '" & SqlText(Trim(mItemcode)) & "', " &
                                                 " '" & Replace(Trim(itemName), "'", "''") & "', " &
                                                 " '" & itemPrice & "', " &
                                                 " '" & currencyCode & "', " &
@@ -417,8 +417,8 @@ Partial Public Class PurchaseOrderForm
                     ocrCode1Value = row.Item("queryString")
                 Next
 
-                ocrCode1Value = Replace(ocrCode1Value, "@vendorCode", Trim(Replace(txtVendorCode.Text, "'", "''")))
-                ocrCode1Value = Replace(ocrCode1Value, "@itemCode", Trim(Replace(mItemcode, "'", "''")))
+                ocrCode1Value = Replace(ocrCode1Value, "@vendorCode", SqlText(Trim(txtVendorCode.Text)))
+                ocrCode1Value = Replace(ocrCode1Value, "@itemCode", SqlText(Trim(mItemcode)))
                 ocrCode1Value = Replace(ocrCode1Value, "@usercd", Trim(Replace(Session("usercd"), "'", "''")))
 
             Else
@@ -437,8 +437,8 @@ Partial Public Class PurchaseOrderForm
                     ocrCode2Value = row.Item("queryString")
                 Next
 
-                ocrCode2Value = Replace(ocrCode2Value, "@vendorCode", Trim(Replace(txtVendorCode.Text, "'", "''")))
-                ocrCode2Value = Replace(ocrCode2Value, "@itemCode", Trim(Replace(mItemcode, "'", "''")))
+                ocrCode2Value = Replace(ocrCode2Value, "@vendorCode", SqlText(Trim(txtVendorCode.Text)))
+                ocrCode2Value = Replace(ocrCode2Value, "@itemCode", SqlText(Trim(mItemcode)))
                 ocrCode2Value = Replace(ocrCode2Value, "@usercd", Trim(Replace(Session("usercd"), "'", "''")))
 
             Else
@@ -457,8 +457,8 @@ Partial Public Class PurchaseOrderForm
                     ocrCode3Value = row.Item("queryString")
                 Next
 
-                ocrCode3Value = Replace(ocrCode3Value, "@vendorCode", Trim(Replace(txtVendorCode.Text, "'", "''")))
-                ocrCode3Value = Replace(ocrCode3Value, "@itemCode", Trim(Replace(mItemcode, "'", "''")))
+                ocrCode3Value = Replace(ocrCode3Value, "@vendorCode", SqlText(Trim(txtVendorCode.Text)))
+                ocrCode3Value = Replace(ocrCode3Value, "@itemCode", SqlText(Trim(mItemcode)))
                 ocrCode3Value = Replace(ocrCode3Value, "@usercd", Trim(Replace(Session("usercd"), "'", "''")))
 
             Else
@@ -477,8 +477,8 @@ Partial Public Class PurchaseOrderForm
                     ocrCode4Value = row.Item("queryString")
                 Next
 
-                ocrCode4Value = Replace(ocrCode4Value, "@vendorCode", Trim(Replace(txtVendorCode.Text, "'", "''")))
-                ocrCode4Value = Replace(ocrCode4Value, "@itemCode", Trim(Replace(mItemcode, "'", "''")))
+                ocrCode4Value = Replace(ocrCode4Value, "@vendorCode", SqlText(Trim(txtVendorCode.Text)))
+                ocrCode4Value = Replace(ocrCode4Value, "@itemCode", SqlText(Trim(mItemcode)))
                 ocrCode4Value = Replace(ocrCode4Value, "@usercd", Trim(Replace(Session("usercd"), "'", "''")))
             Else
                 ocrCode4Value = "''"
@@ -496,8 +496,8 @@ Partial Public Class PurchaseOrderForm
                     ocrCode5Value = row.Item("queryString")
                 Next
 
-                ocrCode5Value = Replace(ocrCode5Value, "@vendorCode", Trim(Replace(txtVendorCode.Text, "'", "''")))
-                ocrCode5Value = Replace(ocrCode5Value, "@itemCode", Trim(Replace(mItemcode, "'", "''")))
+                ocrCode5Value = Replace(ocrCode5Value, "@vendorCode", SqlText(Trim(txtVendorCode.Text)))
+                ocrCode5Value = Replace(ocrCode5Value, "@itemCode", SqlText(Trim(mItemcode)))
                 ocrCode5Value = Replace(ocrCode5Value, "@usercd", Trim(Replace(Session("usercd"), "'", "''")))
             Else
                 ocrCode5Value = "''"
@@ -577,8 +577,8 @@ Partial Public Class PurchaseOrderForm
                      "            '" & Replace(Trim(txtTransNo.Text), "'", "''") & "' as transno, " &
                      "           '" & Session("brcode") & "' as brcode, " &
                      "           '" & Session("usercd") & "' as usercd, " &
-                     "           '" & Replace(Trim(mItemcode), "'", "''") & "' as serno, " &
-                     "           '" & Replace(Trim(mItemcode), "'", "''") & "' as itemcd, " &
+                     "           '" & SqlText(Trim(mItemcode)) & "' as serno, " &
+                     "           '" & SqlText(Trim(mItemcode)) & "' as itemcd, " &
                      "           '" & Replace(Trim(itemName), "'", "''") & "' as itemnm, " &
                      "           '" & itemPrice & "' as unitprice, " &
                      "           '" & currencyCode & "' as currencyCode, " &
@@ -608,7 +608,7 @@ Partial Public Class PurchaseOrderForm
                      "           IFNULL((" & ocrCode5Value & "),'') as ocrCode5, " &
                      "           0 as orderno " &
                      "       ) " &
-                     "       UNION " &
+                     "       UNION ALL " &
                      "       ( " &
                      "         SELECT  " &
                      "           '" & Replace(Trim(txtTransNo.Text), "'", "''") & "' as transno, " &

@@ -150,6 +150,9 @@ Partial Public Class PurchaseOrderForm
             End If
         Catch ex As Exception
             ShowPopupMessage("Error:" & Replace(ex.Message, "'", ""), "Not Saved!")
+        Finally
+            sqlTrans.Dispose()
+            sqlConn.Close()
         End Try
         ScriptManager.RegisterClientScriptBlock(Page, GetType(Page), "Pop", "HideclickUpload();", True)
 

@@ -81,8 +81,9 @@ Partial Public Class PurchaseOrderForm
                 cboTaxCode.DataBind()
 
                 Dim mTaxCode As String = CType(e.Row.FindControl("lblTaxCode"), Label).Text
-                ' FindByValue returns Nothing when the stored tax code is not in the list, so this
-                ' line throws for an inactive or unknown code.
+                ' FindByValue returns Nothing when the stored tax code is not in the list, so an
+                ' inactive or unknown code is added to it.
+                If cboTaxCode.Items.FindByValue(mTaxCode) Is Nothing Then cboTaxCode.Items.Add(New ListItem(mTaxCode, mTaxCode))
                 cboTaxCode.Items.FindByValue(mTaxCode).Selected = True
 
                 cboVATInc.Items.Clear()
@@ -147,6 +148,7 @@ Partial Public Class PurchaseOrderForm
                 ' The list values are uppercased in SQL, so the stored code is uppercased to
                 ' match.
                 Dim mWrhse As String = UCase(CType(e.Row.FindControl("lblWrhse"), Label).Text)
+                If cboWarehouse.Items.FindByValue(mWrhse) Is Nothing Then cboWarehouse.Items.Add(New ListItem(mWrhse, mWrhse))
                 cboWarehouse.SelectedValue = mWrhse
 
                 cboVATInc.Items.Clear()
@@ -164,8 +166,9 @@ Partial Public Class PurchaseOrderForm
                 cboTaxCode.DataBind()
 
                 Dim mTaxCode As String = CType(e.Row.FindControl("lblTaxCode"), Label).Text
-                ' SelectedValue throws when the value is absent from a filled list, so the stored
-                ' tax code must be an active input tax group or blank.
+                ' SelectedValue throws when the value is absent from a filled list, so a stored
+                ' tax code that is not an active input tax group is added to it.
+                If cboTaxCode.Items.FindByValue(mTaxCode) Is Nothing Then cboTaxCode.Items.Add(New ListItem(mTaxCode, mTaxCode))
                 cboTaxCode.SelectedValue = mTaxCode
 
                 ' A "-1" in lblUOM switches the row to a free-text UoM with an editable

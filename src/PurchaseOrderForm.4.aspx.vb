@@ -410,7 +410,7 @@ Partial Public Class PurchaseOrderForm
                      "       p.qty, " & _
                      "       IFNULL(p.openQty, p.qty) as openQty, " & _
                      "       ifnull(p.UoMCode,'') as UoMCode, " & _
-                     "       format(ifnull(p.exchangeRate,0),2) as exchangeRate, " & _
+                     "       format(ifnull(p.exchangeRate,0),6) as exchangeRate, " & _
                      "       format(ifnull(p.unitPrice,0),2) as uprice, " & _
                      "       ifnull(p.bomID,'0') as bomID, " & _
                      "       ifnull(p.bomClass,'') as bomClass, " & _
@@ -442,7 +442,7 @@ Partial Public Class PurchaseOrderForm
                      "       p.qty, " & _
                      "       ifnull(p.openQty, p.qty) as openQty, " & _
                      "       ifnull(p.UoMCode,'') as UoMCode, " & _
-                     "       format(ifnull(p.exchangeRate,0),2) as exchangeRate, " & _
+                     "       format(ifnull(p.exchangeRate,0),6) as exchangeRate, " & _
                      "       format(ifnull(p.unitPrice,0),2) as uprice, " & _
                      "       ifnull(p.bomID,'0') as bomID, " & _
                      "       ifnull(p.bomClass,'') as bomClass, " & _
@@ -481,7 +481,7 @@ Partial Public Class PurchaseOrderForm
             taxTotal = taxTotal + CDbl(row("taxAmount"))
             ' The totals query is ordered newest first, so the value left here comes from the
             ' earliest-added line. With no lines the box keeps its previous text.
-            txtExchangeRate.Text = FormatNumber(CDbl(row("exchangeRate")), 2)
+            txtExchangeRate.Text = FormatNumber(CDbl(row("exchangeRate")), 6)
 
             ' On VAT-inclusive lines the stored line total already contains tax, so the tax is
             ' taken out to get the net. For example, 1,120.00 with 120.00 tax adds 1,000.00. A

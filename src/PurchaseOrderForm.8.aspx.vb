@@ -186,8 +186,7 @@ Partial Public Class PurchaseOrderForm
 
         'get the latest counter for drafts
         strQuery = "SELECT  ifnull(max(cast(right(DraftNo,6) as unsigned)),0) as MaxTrans" _
-                 & " FROM purchaseorderh" _
-                 & " where brcode='" & Session("brcode") & "'"
+                 & " FROM purchaseorderh"
         dtb = bs.GetSQLQuery(strQuery, Session("dbName"))
 
         For Each dtbrow In dtb.Rows
@@ -450,8 +449,8 @@ Partial Public Class PurchaseOrderForm
         'Retrieve the row based on the selected row of the GridView
         Dim customerCode As String = HttpUtility.HtmlDecode(gvCustomerList.SelectedRow.Cells(0).Text)
         Dim customerName As String = HttpUtility.HtmlDecode(gvCustomerList.SelectedRow.Cells(1).Text)
-        Dim paymentTerms As String = gvCustomerList.SelectedRow.Cells(2).Text
-        Dim curCode As String = gvCustomerList.SelectedRow.Cells(3).Text
+        Dim paymentTerms As String = HttpUtility.HtmlDecode(gvCustomerList.SelectedRow.Cells(2).Text).Trim()
+        Dim curCode As String = HttpUtility.HtmlDecode(gvCustomerList.SelectedRow.Cells(3).Text).Trim()
         txtVendorCode.Text = HttpUtility.HtmlDecode(customerCode)
         txtVendorName.Text = HttpUtility.HtmlDecode(customerName)
         cboPaymentTerms.SelectedValue = paymentTerms

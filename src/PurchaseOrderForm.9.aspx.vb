@@ -88,7 +88,7 @@ Partial Public Class PurchaseOrderForm
                 "where vendorCode = '" & MySqlHelper.EscapeString(txtVendorCode.Text) & "'  " & _
                 "  and `status` = 'Open' " & _
                 "   and transNo like '%" & MySqlHelper.EscapeString(Trim(mTransNo)) & "%' " & _
-                "Order by transDate desc, transNo desc"
+                "Order by purchasequotationh.transDate desc, transNo desc"
         rst = clsBase.GetSQLQuery(oCommand, Session("dbName"))
 
         gvCopyFrom.DataSource = rst

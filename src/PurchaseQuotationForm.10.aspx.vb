@@ -272,6 +272,9 @@ Partial Class PurchaseQuotationForm
             End If
         Catch ex As Exception
             ShowPopupMessage("Error:" & Replace(ex.Message, "'", ""), "Not Saved!")
+        Finally
+            trans.Dispose()
+            con.Close()
         End Try
 
         ScriptManager.RegisterClientScriptBlock(Page, GetType(Page), "Pop", "HideclickUpload();", True)

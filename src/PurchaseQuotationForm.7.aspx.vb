@@ -205,8 +205,8 @@ Partial Public Class PurchaseQuotationForm
             For Each dr In dtSQLResult_line.Rows
                 ' The first SELECT builds the FG line, which carries all of the pricing and tax
                 ' totals. The second SELECT adds one RM line per BOM component: qty is the ordered
-                ' qty times b.qty, and discount, tax and totals are zero. UNION drops identical
-                ' rows, so duplicate components collapse into one line. When the BOM has no
+                ' qty times b.qty, and discount, tax and totals are zero. UNION ALL keeps
+                ' identical rows, so duplicate components stay separate lines. When the BOM has no
                 ' components, only the FG line is written. A component missing from Item still
                 ' produces a row, but the columns taken from i are NULL.
                 strSQL = "Insert Into PurchaseQuotationl (" &
@@ -262,7 +262,7 @@ Partial Public Class PurchaseQuotationForm
                                     "       '" & SqlLiteral(cboCurrency.SelectedValue) & "', " &
                                     "       '" & line_totalForeign & "' " &
                                     "   ) " &
-                                    "   UNION " &
+                                    "   UNION ALL " &
                                     "   ( " &
                                     "     SELECT  " &
                                     "       '', " &

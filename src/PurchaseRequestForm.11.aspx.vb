@@ -121,6 +121,9 @@ Partial Public Class PurchaseRequestForm
 
         Catch ex As Exception
             ShowPopupMessage("Error:" + Replace(ex.Message, "'", ""), "Not Saved!")
+        Finally
+            Traanssaction.Dispose()
+            cn.Close()
         End Try
         ScriptManager.RegisterClientScriptBlock(Page, GetType(Page), "Pop", "HideclickUpload();", True)
     End Sub

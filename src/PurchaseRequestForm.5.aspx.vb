@@ -103,7 +103,7 @@ Partial Public Class PurchaseRequestForm
                     Select Case Row1("validationType")
                         Case "N"
                             Dim txtUDF1 As TextBox = TryCast(pnlUDF.FindControl("txtU_" & Row1("aliasID")), TextBox)
-                            txtUDF1.Text = DisplayPrice(CDbl(Row("U_" & Row1("aliasID"))))
+                            txtUDF1.Text = If(Trim(Convert.ToString(Row("U_" & Row1("aliasID")))) = "", "", DisplayPrice(CDbl(Row("U_" & Row1("aliasID")))))
                         Case "V"
                             Dim cboUDF1 As DropDownList = TryCast(pnlUDF.FindControl("cboU_" & Row1("aliasID")), DropDownList)
                             cboUDF1.SelectedValue = Row("U_" & Row1("aliasID"))

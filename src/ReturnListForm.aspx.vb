@@ -96,7 +96,7 @@ Public Class ReturnListForm
                     "       format(ifnull(totalAmountRefund,0),2) as docttl " & _
                     "From refndh Where brcode='" & Session("brcode") & "' " & _
                     "      and `status`='Posted' " & _
-                    "Order by transDate desc, TransNo desc"
+                    "Order by refndh.transDate desc, TransNo desc"
 
         dtList = [myBase].GetSQLQuery(mSQLQuery, Session("dbName"))
 

@@ -244,7 +244,7 @@ Where p.transno='" & SqlText(Trim(_transNox)) & "'"
                     Select Case dRow("validationType")
                         Case "N"
                             Dim _txtU As TextBox = pnlUDF.FindControl("txtU_" & dRow("aliasID"))
-                            _txtU.Text = DisplayPrice(CDbl(dr("U_" & dRow("aliasID"))))
+                            _txtU.Text = If(Trim(Convert.ToString(dr("U_" & dRow("aliasID")))) = "", "", DisplayPrice(CDbl(dr("U_" & dRow("aliasID")))))
                         Case "V"
                             Dim _cboU As DropDownList = pnlUDF.FindControl("cboU_" & dRow("aliasID"))
                             _cboU.SelectedValue = dr("U_" & dRow("aliasID"))

@@ -482,8 +482,8 @@ Partial Public Class SalesOrderForm
 
             ' The header line and its components go in one INSERT ... SELECT over a UNION. Both
             ' halves must list the same columns in the same order. The extra orderno column is
-            ' only used for sorting and is not inserted. UNION drops rows that are identical in
-            ' every column, so two identical component rows from bomrawmaterials become one line.
+            ' only used for sorting and is not inserted. UNION ALL keeps component rows that are
+            ' identical in every column.
             sqlStr = "Insert Into salesOrderl ( " & _
                                            "transno, " & _
                                            " brcode, " & _
@@ -589,7 +589,7 @@ Partial Public Class SalesOrderForm
                                              "           IFNULL((" & ocrCode5 & "),'') as ocrCode5, " & _
                                              "           0 as orderno " & _
                                              "       ) " & _
-                                             "       UNION " & _
+                                             "       UNION ALL " & _
                                              "       ( " & _
                                              "         SELECT  " & _
                                              "           '" & SqlText(Trim(txtTransNo.Text)) & "' as transno, " & _

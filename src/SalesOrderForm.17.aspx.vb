@@ -46,7 +46,7 @@ Partial Public Class SalesOrderForm : Inherits System.Web.UI.Page
 
 
     Protected Sub OnSelectedWarrantyIndexChanged(ByVal sender As Object, ByVal e As EventArgs) Handles gvWarranty.SelectedIndexChanged
-        Dim code As String = gvWarranty.SelectedRow.Cells(0).Text
+        Dim code As String = HttpUtility.HtmlDecode(gvWarranty.SelectedRow.Cells(0).Text)
 
         Dim row As GridViewRow = gvList.Rows(txtRow.Text)
         Dim txtWarranty As TextBox = TryCast(row.Cells(0).FindControl("txtWarranty"), TextBox)

@@ -113,7 +113,7 @@ Partial Public Class SalesOrderForm
                 & " '" & EscapeSqlText(Session("usercd")) & "', " _
                 & " '" & EscapeSqlText(Trim(r("itemcd"))) & "', " _
                 & " '" & EscapeSqlText(Trim(r("itemcd"))) & "', " _
-                & " '" & EscapeSqlText(Trim(r("itemnm"))) & "', " _
+                & " '" & EscapeSqlText(Trim("" & r("itemnm"))) & "', " _
                 & " '" & CDbl(r("unitprice")) & "', " _
                 & " '" & EscapeSqlText(r("currencyCode")) & "', " _
                 & " '" & CDbl(r("exchangeRate")) & "', " _

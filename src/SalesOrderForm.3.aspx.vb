@@ -76,8 +76,8 @@ Partial Public Class SalesOrderForm
                 TaxCode.DataBind()
 
                 Dim taxcd As String = CType(e.Row.FindControl("lblTaxCode"), Label).Text
-                ' The saved tax code must be among the listed codes, or FindByValue returns
-                ' Nothing and this line throws.
+                ' A saved tax code that is no longer listed is added, so FindByValue finds it.
+                If TaxCode.Items.FindByValue(taxcd.ToString) Is Nothing Then TaxCode.Items.Add(New ListItem(taxcd, taxcd))
                 TaxCode.Items.FindByValue(taxcd.ToString).Selected = True
                 'TaxCode
 

@@ -293,7 +293,7 @@ Partial Public Class SalesOrderForm
                    "       p.qty, " & _
                    "       p.openqty as openQty, " & _
                    "       ifnull(p.UoMCode,'') as UoMCode, " & _
-                   "       format(ifnull(p.exchangeRate,0),2) as exchangeRate, " & _
+                   "       format(ifnull(p.exchangeRate,0),6) as exchangeRate, " & _
                    "       format(ifnull(p.unitPrice,0),2) as uprice, " & _
                    "       ifnull(p.bomID,'0') as bomID, " & _
                    "       ifnull(p.bomClass,'') as bomClass, " & _
@@ -330,7 +330,7 @@ Partial Public Class SalesOrderForm
                  "       p.qty, " & _
                  "       ifnull(p.openQty,0) as openQty, " & _
                  "       ifnull(p.UoMCode,'') as UoMCode, " & _
-                 "       format(ifnull(p.exchangeRate,0),2) as exchangeRate, " & _
+                 "       format(ifnull(p.exchangeRate,0),6) as exchangeRate, " & _
                  "       format(ifnull(p.unitPrice,0),2) as uprice, " & _
                  "       ifnull(p.bomID,'0') as bomID, " & _
                  "       ifnull(p.bomClass,'') as bomClass, " & _

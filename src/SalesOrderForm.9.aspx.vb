@@ -186,7 +186,7 @@ Partial Public Class SalesOrderForm
 
         Dim oData As New BasePage
         SQL = "SELECT  ifnull(max(cast(right(DraftNo,6) as unsigned)),0) as MaxTrans" & _
-              " FROM salesorderh where brcode='" & EscapeSql(Session("brcode")) & "'"
+              " FROM salesorderh"
 
         dataTable = oData.GetSQLQuery(SQL, Session("dbName"))
 

@@ -112,6 +112,7 @@ Public Class SalesOrderListForm
         End Set
     End Property
     Protected Sub OnSorting(sender As Object, e As GridViewSortEventArgs)
+        ViewState("SortExpression") = e.SortExpression
         PopulateList(e.SortExpression)
     End Sub
     Public Sub PopulateList(Optional ByVal sortExpression As String = Nothing)
@@ -232,13 +233,18 @@ Public Class SalesOrderListForm
         'reloads the datagrid on paging
 
         gvList.PageIndex = e.NewPageIndex
-        ' Stored before PopulateList, which reads the index from session. Paging rebinds without a
-        ' sort expression, so the rows return to dtadded order.
+        ' Stored before PopulateList, which reads the index from session.
         Session("pagesession") = e.NewPageIndex
-        PopulateList()
+        Dim mSortExpression As String = TryCast(ViewState("SortExpression"), String)
+        If mSortExpression IsNot Nothing Then
+            ' PopulateList flips the direction, so flip it first to keep the current one.
+            SortDirection = IIf(SortDirection = "ASC", "DESC", "ASC")
+        End If
+        PopulateList(mSortExpression)
     End Sub
 
     Protected Sub btnSearch_Click(sender As Object, e As EventArgs) Handles btnSearch.Click
+        Session("pagesession") = 0
         PopulateList()
     End Sub
 

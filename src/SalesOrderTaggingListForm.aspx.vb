@@ -146,8 +146,7 @@ Partial Public Class SalesOrderTaggingListForm
         Dim SearchString As String = ""
 
         If Trim(txtSearch.Text) <> "" Then
-            ' Restores the page kept by OnPageIndexChanging, so a search can land on a page that
-            ' the filtered result no longer has.
+            ' Restores the page kept by OnPageIndexChanging; a new search resets it to the first.
             gvList.PageIndex = CInt(Session("pagesession"))
 
             If Session("Searchcode") <> "" Then
@@ -427,6 +426,7 @@ Partial Public Class SalesOrderTaggingListForm
     End Sub
 
     Protected Sub btnSearch_Click(sender As Object, e As EventArgs) Handles btnSearch.Click
+        Session("pagesession") = 0
         Call PopulateList()
     End Sub
 

@@ -76,10 +76,10 @@ Partial Public Class SalesQuotationForm
                    "       c.u_cost_center, " & _
                    "       c.ECVatGroup, " & _
                    "        ifnull((select rate from taxgroup where code=c.ECVatGroup) ,0) as taxrate, " & _
-                   "       IFNULL((select s.U_SalesEmpCode from salesemp s join customer ct on ct.slpcode=s.sempcd where ct.code = '" & Replace(Trim(txtCustomerCode.Text), "'", "''") & "'),'') as U_SalesEmpCode, " & _
+                   "       IFNULL((select s.U_SalesEmpCode from salesemp s join customer ct on ct.slpcode=s.sempcd where ct.code = '" & EscapeSqlText(Trim(txtCustomerCode.Text)) & "'),'') as U_SalesEmpCode, " & _
                    "       'ALL' as u_brand " & _
                    "From customer c " & _
-                   "Where c.code = '" & Replace(Customer, "'", "''") & "'"
+                   "Where c.code = '" & EscapeSqlText(Customer) & "'"
         dtItem = PC.GetSQLQuery(sqlString, Session("dbName"))
 
         For Each dtRow In dtItem.Rows
@@ -476,13 +476,13 @@ Partial Public Class SalesQuotationForm
 
                             sqlString = "Update salesquotationl " & _
             "set " & _
-            "  itemnm = '" & Replace(Trim(txtDescription.Text), "'", "''") & "', " & _
+            "  itemnm = '" & EscapeSqlText(Trim(txtDescription.Text)) & "', " & _
             "   unitprice = '" & (CDbl(txtUnitPrice.Text)) & "', " & _
             "   currencyCode  = '" & LineCurrency & "', " & _
             "   exchangeRate = '" & CDbl(txtExchangeRate.Text) & "', " & _
             "   qty = '" & (CDbl(txtQty.Text)) & "', " & _
             "   wrhse = '" & cboGvWarehouse.SelectedValue & "', " & _
-            "    UoMCode = '" & Replace(uomcd, "'", "''") & "', " & _
+            "    UoMCode = '" & EscapeSqlText(uomcd) & "', " & _
             "   discount = '" & (CDbl(txtDiscount.Text)) & "', " & _
             "   discountamount = '" & (CDbl(txtDiscountAmount.Text)) & "', " & customField & _
             "   inventoryUOM = '" & InventoryUOM & "', " & _
@@ -493,13 +493,13 @@ Partial Public Class SalesQuotationForm
             "   lineCurrency = '" & cboCurrency.SelectedValue & "', " & _
             "   lineTotalForeign = '" & lineTotalForeign & "', " & _
             "   vatinc = '" & cboVATInc.SelectedValue & "', " & _
-            "   ocrCode = '" & Trim(Replace(txtOcrCode.Text, "'", "''")) & "', " & _
-            "  ocrCode2 = '" & Trim(Replace(txtOcrCode2.Text, "'", "''")) & "', " & _
-            "  ocrCode3 = '" & Trim(Replace(txtOcrCode3.Text, "'", "''")) & "', " & _
-            "  ocrCode4 = '" & Trim(Replace(txtOcrCode4.Text, "'", "''")) & "', " & _
-            " ocrCode5 = '" & Trim(Replace(txtOcrCode5.Text, "'", "''")) & "', " & _
+            "   ocrCode = '" & Trim(EscapeSqlText(txtOcrCode.Text)) & "', " & _
+            "  ocrCode2 = '" & Trim(EscapeSqlText(txtOcrCode2.Text)) & "', " & _
+            "  ocrCode3 = '" & Trim(EscapeSqlText(txtOcrCode3.Text)) & "', " & _
+            "  ocrCode4 = '" & Trim(EscapeSqlText(txtOcrCode4.Text)) & "', " & _
+            " ocrCode5 = '" & Trim(EscapeSqlText(txtOcrCode5.Text)) & "', " & _
             "   isFreeItem = '" & cboGvFreeItem.SelectedValue & "', " & _
-            "  WarrntTmpl = '" & Trim(Replace(txtWarranty.Text, "'", "''")) & "'" & _
+            "  WarrntTmpl = '" & Trim(EscapeSqlText(txtWarranty.Text)) & "'" & _
             "where sqlid = '" & SolId & "' "
                             PC.RunSQL(sqlString, Session("dbName"))
                             'Update Raw Materials
@@ -654,13 +654,13 @@ Partial Public Class SalesQuotationForm
                             'update row
                             sqlString = "Update salesquotationl " & _
          "set " & _
-         "  itemnm = '" & Replace(Trim(txtDescription.Text), "'", "''") & "', " & _
+         "  itemnm = '" & EscapeSqlText(Trim(txtDescription.Text)) & "', " & _
          "   unitprice = '" & (CDbl(txtUnitPrice.Text)) & "', " & _
          "   currencyCode  = '" & LineCurrency & "', " & _
          "   exchangeRate = '" & CDbl(txtExchangeRate.Text) & "', " & _
          "   qty = '" & (CDbl(txtQty.Text)) & "', " & _
          "   wrhse = '" & cboGvWarehouse.SelectedValue & "', " & _
-         "    UoMCode = '" & Replace(uomcd, "'", "''") & "', " & _
+         "    UoMCode = '" & EscapeSqlText(uomcd) & "', " & _
          "   discount = '" & (CDbl(txtDiscount.Text)) & "', " & _
          "   discountamount = '" & (CDbl(txtDiscountAmount.Text)) & "', " & _
          "   inventoryUOM = '" & InventoryUOM & "', " & _
@@ -671,13 +671,13 @@ Partial Public Class SalesQuotationForm
          "   lineCurrency = '" & cboCurrency.SelectedValue & "', " & _
          "   lineTotalForeign = '" & lineTotalForeign & "', " & _
          "   vatinc = '" & cboVATInc.SelectedValue & "', " & _
-         "   ocrCode = '" & Trim(Replace(txtOcrCode.Text, "'", "''")) & "', " & _
-         "  ocrCode2 = '" & Trim(Replace(txtOcrCode2.Text, "'", "''")) & "', " & _
-         "  ocrCode3 = '" & Trim(Replace(txtOcrCode3.Text, "'", "''")) & "', " & _
-         "  ocrCode4 = '" & Trim(Replace(txtOcrCode4.Text, "'", "''")) & "', " & _
-         "  ocrCode5 = '" & Trim(Replace(txtOcrCode5.Text, "'", "''")) & "', " & _
+         "   ocrCode = '" & Trim(EscapeSqlText(txtOcrCode.Text)) & "', " & _
+         "  ocrCode2 = '" & Trim(EscapeSqlText(txtOcrCode2.Text)) & "', " & _
+         "  ocrCode3 = '" & Trim(EscapeSqlText(txtOcrCode3.Text)) & "', " & _
+         "  ocrCode4 = '" & Trim(EscapeSqlText(txtOcrCode4.Text)) & "', " & _
+         "  ocrCode5 = '" & Trim(EscapeSqlText(txtOcrCode5.Text)) & "', " & _
          "  isFreeItem = '" & cboGvFreeItem.SelectedValue & "', " & _
-         "  WarrntTmpl = '" & Trim(Replace(txtWarranty.Text, "'", "''")) & "'" & _
+         "  WarrntTmpl = '" & Trim(EscapeSqlText(txtWarranty.Text)) & "'" & _
          "where sqlid = '" & SolId & "' "
                             PC.RunSQL(sqlString, Session("dbName"))
 

@@ -413,7 +413,7 @@ Partial Public Class SalesQuotationForm
     Protected Sub OnSelectedWarrantyIndexChanged(ByVal sender As Object, ByVal e As EventArgs) Handles gvWarranty.SelectedIndexChanged
         ' The warranty name is taken from the first cell of the picked row, so the template name
         ' must stay the grid's first column.
-        Dim mValue As String = gvWarranty.SelectedRow.Cells(0).Text
+        Dim mValue As String = HttpUtility.HtmlDecode(gvWarranty.SelectedRow.Cells(0).Text)
 
         ' txtRow must hold the index of a gvList row. Non-numeric text makes CInt throw, and an
         ' out-of-range index makes Rows throw.

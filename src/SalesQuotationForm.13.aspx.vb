@@ -61,7 +61,7 @@ Partial Public Class SalesQuotationForm
                 " From Customer c" &
                 " Left Join TaxGroup T on c.ECVatGroup = T.code" &
                 " Left Join pricelist P on c.listnum=P.listnum" &
-                " where c.code = '" & VB.Replace(VB.Trim(txtCustomerCode.Text), "'", "''") & "' "
+                " where c.code = '" & EscapeSqlText(VB.Trim(txtCustomerCode.Text)) & "' "
 
         myTable = bp.GetSQLQuery(mySQL, Session("dbName"))
 
@@ -635,7 +635,7 @@ Partial Public Class SalesQuotationForm
                         "           IFNULL((" & mDim5OCR & "),'') as ocrCode5, " &
                         "           0 as orderno " &
                         "       ) " &
-                        "       UNION " &
+                        "       UNION ALL " &
                         "       ( " &
                         "         SELECT  " &
                         "           '" & VB.Replace(VB.Trim(txtTransNo.Text), "'", "''") & "' as transno, " &

@@ -65,8 +65,8 @@ Partial Public Class SalesQuotationForm
                 Dim lbltax As Label = CType(e.Row.FindControl("lblTaxCode"), Label)
                 Dim taxC As String = lbltax.Text
 
-                ' lblTaxCode must be blank or an active tax code in the list, or FindByValue gives
-                ' Nothing.
+                ' A saved tax code that is no longer listed is added, so FindByValue finds it.
+                If dblGvTax.Items.FindByValue(taxC) Is Nothing Then dblGvTax.Items.Add(New ListItem(taxC, taxC))
                 dblGvTax.Items.FindByValue(taxC).Selected = True
 
                 dblGvVatInc.Items.Clear()

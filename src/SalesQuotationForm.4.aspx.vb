@@ -400,7 +400,7 @@ Partial Public Class SalesQuotationForm
                   "       p.qty, " &
                   "       p.qty as openQty, " &
                   "       ifnull(p.UoMCode,'') as UoMCode, " &
-                  "       format(ifnull(p.exchangeRate,0),2) as exchangeRate, " &
+                  "       format(ifnull(p.exchangeRate,0),6) as exchangeRate, " &
                   "       format(ifnull(p.unitPrice,0),2) as uprice, " &
                   "       /*ifnull(p.bomID,'0')*/0 as bomID, " &
                   "       ifnull(p.bomClass,'') as bomClass, " &
@@ -439,7 +439,7 @@ Partial Public Class SalesQuotationForm
                   "       p.qty, " &
                   "       ifnull(p.openQty,0) as openQty, " &
                   "       ifnull(p.UoMCode,'') as UoMCode, " &
-                  "       format(ifnull(p.exchangeRate,0),2) as exchangeRate, " &
+                  "       format(ifnull(p.exchangeRate,0),6) as exchangeRate, " &
                   "       format(ifnull(p.unitPrice,0),2) as uprice, " &
                   "       /*ifnull(p.bomID,'0')*/0 as bomID, " &
                   "       ifnull(p.bomClass,'') as bomClass, " &
@@ -505,7 +505,7 @@ Partial Public Class SalesQuotationForm
 
         txtDocCurrency.Text = cboCurrency.SelectedValue
 
-        If dt.Rows.Count > 0 Then
+        If dtTaxBased.Rows.Count > 0 Then
             cboDocType.Enabled = False
             btnCopyFrom.Enabled = False
         End If

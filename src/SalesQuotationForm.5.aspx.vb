@@ -184,7 +184,7 @@ Partial Public Class SalesQuotationForm
                     Select Case rUDF("validationType")
                         Case "N"
                             Dim txtUDF As TextBox = TryCast(pnlUDF.FindControl("txtU_" & rUDF("aliasID")), TextBox)
-                            txtUDF.Text = DisplayPrice(CDbl(r("U_" & rUDF("aliasID"))))
+                            txtUDF.Text = If(Trim(Convert.ToString(r("U_" & rUDF("aliasID")))) = "", "", DisplayPrice(CDbl(r("U_" & rUDF("aliasID")))))
 
                         Case "V"
                             Dim cbovalid As DropDownList = TryCast(pnlUDF.FindControl("cboU_" & rUDF("aliasID")), DropDownList)

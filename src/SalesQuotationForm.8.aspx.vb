@@ -159,7 +159,7 @@ Partial Class SalesQuotationForm
 
         Dim dbConnect As New BasePage
 
-        strSQL = "SELECT  ifnull(max(cast(right(DraftNo,6) as unsigned)),0) as MaxTrans FROM salesquotationh where brcode='" & Session("brcode") & "'"
+        strSQL = "SELECT  ifnull(max(cast(right(DraftNo,6) as unsigned)),0) as MaxTrans FROM salesquotationh"
         dtSource = dbConnect.GetSQLQuery(strSQL, Session("dbName"))
         For Each orow In dtSource.Rows
             maxTransNo = orow("MaxTrans")
@@ -401,7 +401,7 @@ Partial Class SalesQuotationForm
         Dim customerCode As String = HttpUtility.HtmlDecode(gvCustomerList.SelectedRow.Cells(0).Text)
         Dim customerName As String = HttpUtility.HtmlDecode(gvCustomerList.SelectedRow.Cells(1).Text)
         Dim paymentTerms As String = HttpUtility.HtmlDecode(gvCustomerList.SelectedRow.Cells(2).Text)
-        Dim currencyCode As String = gvCustomerList.SelectedRow.Cells(3).Text
+        Dim currencyCode As String = HttpUtility.HtmlDecode(gvCustomerList.SelectedRow.Cells(3).Text).Trim()
 
         txtCustomerCode.Text = customerCode
         txtCustomerName.Text = HttpUtility.HtmlDecode(customerName)

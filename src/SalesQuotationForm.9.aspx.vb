@@ -12,12 +12,12 @@ Partial Public Class SalesQuotationForm
 
         strSQL = "select transNo, " & _
                     "       date_format(transdate,'%m/%d/%Y') as transdate, " & _
-                    "       '" & Replace(txtCustomerName.Text, "'", "''") & "' as customerName" & _
+                    "       '" & EscapeSqlText(txtCustomerName.Text) & "' as customerName" & _
                     " From salesquotationh " & _
-                    " where customerCode = '" & Replace(txtCustomerCode.Text, "'", "''") & "' " & _
+                    " where customerCode = '" & EscapeSqlText(txtCustomerCode.Text) & "' " & _
                     "   and `status` = 'Open'" & _
-                    "   and transNo like '%" & Replace(Trim(mTransNo), "'", "''") & "%'" & _
-                    " Order by transDate desc, transNo desc"
+                    "   and transNo like '%" & EscapeSqlText(Trim(mTransNo)) & "%'" & _
+                    " Order by salesquotationh.transDate desc, transNo desc"
 
         tmpDataTable = oBase.GetSQLQuery(strSQL, Session("dbName"))
 
@@ -154,17 +154,17 @@ Partial Public Class SalesQuotationForm
                          " where Postable = 'Y' " & _
                          "    and validFor = 'N' " & _
                          "    /*and (acctCode like '4%' or acctCode like '5%' or acctCode like '6%' or acctCode like '7%' or acctCode like '8%')*/ " & _
-                         "    and (acctCode like '%" & Trim(Replace(txtSearchItem.Text, "'", "''")) & "%' " & _
-                         "        or acctName like '%" & Trim(Replace(txtSearchItem.Text, "'", "''")) & "%')" & _
+                         "    and (acctCode like '%" & Trim(EscapeSqlText(txtSearchItem.Text)) & "%' " & _
+                         "        or acctName like '%" & Trim(EscapeSqlText(txtSearchItem.Text)) & "%')" & _
                          " Order by acctCode Limit 20 "
             Case Else
                 Dim filter As String = ""
                 strSQL = "select itmnme, " & _
                          "       itmcode" & _
                          " From Item i Left Join manufacturer mf on i.firmcode = mf.code" & _
-                         " where (itmnme like '%" & Trim(Replace(txtSearchItem.Text, "'", "''")) & "%' " & _
-                         "   or mf.description like '%" & Trim(Replace(txtSearchItem.Text, "'", "''")) & "%' " & _
-                         "        or itmcode = '" & Trim(Replace(txtSearchItem.Text, "'", "''")) & "') " & _
+                         " where (itmnme like '%" & Trim(EscapeSqlText(txtSearchItem.Text)) & "%' " & _
+                         "   or mf.description like '%" & Trim(EscapeSqlText(txtSearchItem.Text)) & "%' " & _
+                         "        or itmcode = '" & Trim(EscapeSqlText(txtSearchItem.Text)) & "') " & _
                          "    and ( (i.salesItem = 1) ) and i.isActive = 1 " & filter & _
                          "Order by itmnme Limit 20 "
         End Select
@@ -179,7 +179,7 @@ Partial Public Class SalesQuotationForm
 
 
     Protected Sub OnSelectedItemIndexChanged(ByVal sender As Object, ByVal e As EventArgs) Handles gvItemList.SelectedIndexChanged
-        Dim tmpCode As String = gvItemList.SelectedRow.Cells(0).Text
+        Dim tmpCode As String = HttpUtility.HtmlDecode(gvItemList.SelectedRow.Cells(0).Text)
         Dim tmpDescription As String = gvItemList.SelectedRow.Cells(1).Text
         txtItemCode.Text = tmpCode
         txtDescription.Text = tmpDescription

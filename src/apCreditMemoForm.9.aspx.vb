@@ -14,7 +14,7 @@ Partial Public Class APCreditMemoForm
         Dim X As New BasePage
 
         mSQL = "SELECT  ifnull(max(cast(right(DraftNo,6) as unsigned)),0) as MaxTrans " & _
-               "FROM apcreditmemoh where brcode='" & Session("brcode") & "'"
+               "FROM apcreditmemoh"
         mTable = X.GetSQLQuery(mSQL, Session("dbName"))
 
         For Each r As Object In mTable.Rows
@@ -307,7 +307,7 @@ Partial Public Class APCreditMemoForm
         Dim VendCode As String = HttpUtility.HtmlDecode(gvVendorList.SelectedRow.Cells(0).Text)
         Dim VendName As String = HttpUtility.HtmlDecode(gvVendorList.SelectedRow.Cells(1).Text)
         Dim PayTerms As String = HttpUtility.HtmlDecode(gvVendorList.SelectedRow.Cells(2).Text)
-        Dim cCode As String = gvVendorList.SelectedRow.Cells(3).Text
+        Dim cCode As String = HttpUtility.HtmlDecode(gvVendorList.SelectedRow.Cells(3).Text).Trim()
 
         txtVendorCode.Text = VendCode
         txtVendorName.Text = HttpUtility.HtmlDecode(VendName)
@@ -428,7 +428,7 @@ Partial Public Class APCreditMemoForm
                " where vendorcode = '" & Replace(txtVendorCode.Text, "'", "''") & "' " & _
                "   and `status` = 'Open' " & _
                "   and transNo like '%" & MySqlHelper.EscapeString(Trim(mTransNo)) & "%' " & _
-               "Order by transDate desc, transNo desc"
+               "Order by apinvoiceh.transDate desc, transNo desc"
         mTable = X.GetSQLQuery(mSQL, Session("dbName"))
 
         gvCopyFrom.DataSource = mTable
@@ -448,7 +448,7 @@ Partial Public Class APCreditMemoForm
                " where vendorcode = '" & Replace(txtVendorCode.Text, "'", "''") & "' " & _
                "   and `status` = 'Open' " & _
                "   and transNo like '%" & MySqlHelper.EscapeString(Trim(mTransNo)) & "%' " & _
-               "Order by transDate desc, transNo desc"
+               "Order by goodsreturnh.transDate desc, transNo desc"
 
         mTable = X.GetSQLQuery(mSQL, Session("dbName"))
 

@@ -137,6 +137,7 @@ Public Class APReserveinvoiceListForm
         PopulateList()
     End Sub
     Protected Sub btnSearch_Click(sender As Object, e As EventArgs) Handles btnSearch.Click
+        Session("pagesession") = 0
         PopulateList()
     End Sub
 End Class

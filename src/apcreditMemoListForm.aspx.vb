@@ -110,6 +110,7 @@ Public Class APCreditMemoListForm
     End Property
 
     Protected Sub OnSorting(sender As Object, e As GridViewSortEventArgs)
+        ViewState("SortExpression") = e.SortExpression
         PopulateList(e.SortExpression)
     End Sub
 
@@ -176,6 +177,11 @@ Public Class APCreditMemoListForm
             Me.SortDirection = IIf(Me.SortDirection = "ASC", "DESC", "ASC")
             dv.Sort = sortExpression & " " & Me.SortDirection
             gvList.DataSource = dv
+        ElseIf ViewState("SortExpression") IsNot Nothing Then
+            ' Keeps the last chosen sort without flipping its direction.
+            Dim dv As DataView = dt.AsDataView()
+            dv.Sort = Convert.ToString(ViewState("SortExpression")) & " " & Me.SortDirection
+            gvList.DataSource = dv
         Else
             gvList.DataSource = dt
         End If
@@ -217,6 +223,7 @@ Public Class APCreditMemoListForm
     End Sub
 
     Protected Sub btnSearch_Click(sender As Object, e As EventArgs) Handles btnSearch.Click
+        Session("pagesession") = 0
         PopulateList()
     End Sub
 End Class

@@ -135,16 +135,17 @@ Partial Public Class APCreditMemoForm
         Next
 
         lblTotalSelected.Text = FormatNumber(lvTotalSelected, 6)
+        lvTotalSelected = Round(lvTotalSelected, 6)
 
         If lvTotalSelected = 0 Then
             lblSerialPopStat.Text = "No selected qty! Kindly select and input a qty."
             ScriptManager.RegisterClientScriptBlock(Page, GetType(Page), "SerialPopup", "ShowSerialPop();", True)
         Else
-            If lvTotalSelected > CDbl(Me.txtItemQtyPop.Text) Then
+            If lvTotalSelected > Round(CDbl(Me.txtItemQtyPop.Text), 6) Then
                 lblSerialPopStat.Text = "Over Selected! The total selected qty is greater than the qty required."
                 ScriptManager.RegisterClientScriptBlock(Page, GetType(Page), "SerialPopup", "ShowSerialPop();", True)
             Else
-                If lvTotalSelected <> CDbl(Me.txtItemQtyPop.Text) Then
+                If lvTotalSelected <> Round(CDbl(Me.txtItemQtyPop.Text), 6) Then
                     lblSerialPopStat.Text = "Selected Qty not Equal to the qty required!"
                     ScriptManager.RegisterClientScriptBlock(Page, GetType(Page), "SerialPopup", "ShowSerialPop();", True)
                 Else

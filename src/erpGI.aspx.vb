@@ -201,7 +201,7 @@ Partial Public Class GoodsIssueForm
         Dim bp As New BasePage
 
         sSQL = "SELECT  ifnull(max(cast(right(DraftNo,6) as unsigned)),0) as MaxTrans " & _
-               "FROM gissueh where brcode='" & Session("brcode") & "'"
+               "FROM gissueh"
 
         dt = bp.GetSQLQuery(sSQL, Session("dbName"))
         For Each drow As DataRow In dt.Rows

@@ -186,7 +186,7 @@ Partial Public Class PurchaseRequestForm
               "From aprocurementh " & _
               " where `status` = 'Approved'" & _
               "    and transNo like '%" & MySqlHelper.EscapeString(Trim(mTransNo)) & "%' " & _
-              "Order by transDate desc, transNo desc"
+              "Order by aprocurementh.transDate desc, transNo desc"
 
         dt = objLogin.GetSQLQuery(strSQL, Session("dbName"))
 

@@ -92,9 +92,9 @@ Partial Class SalesOrderForm
                  "       c.u_cost_center," & _
                  "       c.ECVatGroup, " & _
                  "       ifnull((select rate from taxgroup where code=c.ECVatGroup) ,0) as taxrate," & _
-                 "       IFNULL((select s.U_SalesEmpCode from salesemp s join customer ct on ct.slpcode=s.sempcd where ct.code = '" & Replace(Trim(txtCustomerCode.Text), "'", "''") & "' AND ct.isActive = '1'),'') as U_SalesEmpCode," & _
+                 "       IFNULL((select s.U_SalesEmpCode from salesemp s join customer ct on ct.slpcode=s.sempcd where ct.code = '" & SqlText(Trim(txtCustomerCode.Text)) & "' AND ct.isActive = '1'),'') as U_SalesEmpCode," & _
                  "       'ALL' as u_brand " & _
-                 "From customer c Where c.code = '" & Replace(lCardCode, "'", "''") & "'"
+                 "From customer c Where c.code = '" & SqlText(lCardCode) & "'"
 
         ' When no customer matches, no row comes back. Every group name then stays empty and every
         ' rate stays 0, so no discount line is deleted or created.
@@ -605,14 +605,14 @@ Partial Class SalesOrderForm
                             ' in the current culture's format, so that culture must use '.' as the
                             ' decimal separator for MySQL to read them.
                             strSQL = "Update SalesOrderl set " & _
-                                      "  itemnm = '" & Replace(Trim(txtDescription.Text), "'", "''") & "', " & _
+                                      "  itemnm = '" & SqlText(Trim(txtDescription.Text)) & "', " & _
                                       "  unitprice = '" & CDbl(txtUnitPrice.Text) & "', " & _
                                       "  currencyCode  = '" & Replace(cboCurrency.SelectedValue, "'", "''") & "', " & _
                                       "  exchangeRate = '" & CDbl(txtExchangeRate.Text) & "', " & _
                                       "  qty = '" & CDbl(txtQty.Text) & "', " & _
                                       "  openqty = '" & CDbl(txtQty.Text) & "', " & _
                                       "  wrhse = '" & Replace(cboWrhse.SelectedValue, "'", "''") & "', " & _
-                                      "   UoMCode = '" & Replace(lUom, "'", "''") & "', " & _
+                                      "   UoMCode = '" & SqlText(lUom) & "', " & _
                                       "  discount = '" & CDbl(txtDisc.Text) & "', " & _
                                       "  discountamount = '" & CDbl(txtDiscAmount.Text) & "', " & _
                                       "  inventoryUOM = '" & Replace(lInventoryUom, "'", "''") & "', " & _
@@ -624,12 +624,12 @@ Partial Class SalesOrderForm
                                       "  lineTotalForeign = '" & lLocalTotal & "', " & _
                                       "  vatinc = '" & Replace(cboVATInc.SelectedValue, "'", "''") & "', " & _
                                       "" & strUDF & "" & _
-                                      "  ocrCode = '" & Trim(Replace(txtOcrCode.Text, "'", "''")) & "', " & _
-                                      "  ocrCode2 = '" & Trim(Replace(txtOcrCode2.Text, "'", "''")) & "', " & _
-                                      "  ocrCode3 = '" & Trim(Replace(txtOcrCode3.Text, "'", "''")) & "', " & _
-                                      "  ocrCode4 = '" & Trim(Replace(txtOcrCode4.Text, "'", "''")) & "', " & _
-                                      "  ocrCode5 = '" & Trim(Replace(txtOcrCode5.Text, "'", "''")) & "', " & _
-                                      "  WarrntTmpl = '" & Trim(Replace(txtWarranty.Text, "'", "''")) & "'" & _
+                                      "  ocrCode = '" & Trim(SqlText(txtOcrCode.Text)) & "', " & _
+                                      "  ocrCode2 = '" & Trim(SqlText(txtOcrCode2.Text)) & "', " & _
+                                      "  ocrCode3 = '" & Trim(SqlText(txtOcrCode3.Text)) & "', " & _
+                                      "  ocrCode4 = '" & Trim(SqlText(txtOcrCode4.Text)) & "', " & _
+                                      "  ocrCode5 = '" & Trim(SqlText(txtOcrCode5.Text)) & "', " & _
+                                      "  WarrntTmpl = '" & Trim(SqlText(txtWarranty.Text)) & "'" & _
                                       "where solID = '" & Replace(dim_id, "'", "''") & "' "
                             objDB.RunSQL(strSQL, Session.Item("dbName"))
 
@@ -803,14 +803,14 @@ Partial Class SalesOrderForm
                             ' Same update as for finished-good rows, without the raw-material
                             ' rescale that follows there.
                             strSQL = "Update SalesOrderl set " & _
-                                      "  itemnm = '" & Replace(Trim(txtDescription.Text), "'", "''") & "', " & _
+                                      "  itemnm = '" & SqlText(Trim(txtDescription.Text)) & "', " & _
                                       "  unitprice = '" & CDbl(txtUnitPrice.Text) & "', " & _
                                       "  currencyCode  = '" & Replace(cboCurrency.SelectedValue, "'", "''") & "', " & _
                                       "  exchangeRate = '" & CDbl(txtExchangeRate.Text) & "', " & _
                                       "  qty = '" & CDbl(txtQty.Text) & "', " & _
                                       "  openqty = '" & CDbl(txtQty.Text) & "', " & _
                                       "  wrhse = '" & Replace(cboWrhse.SelectedValue, "'", "''") & "', " & _
-                                      "   UoMCode = '" & Replace(lUom, "'", "''") & "', " & _
+                                      "   UoMCode = '" & SqlText(lUom) & "', " & _
                                       "  discount = '" & CDbl(txtDisc.Text) & "', " & _
                                       "  discountamount = '" & CDbl(txtDiscAmount.Text) & "', " & _
                                       "  inventoryUOM = '" & Replace(lInventoryUom, "'", "''") & "', " & _
@@ -822,12 +822,12 @@ Partial Class SalesOrderForm
                                       "  lineTotalForeign = '" & lLocalTotal & "', " & _
                                       "  vatinc = '" & Replace(cboVATInc.SelectedValue, "'", "''") & "', " & _
                                       "" & strUDF & "" & _
-                                      "  ocrCode = '" & Trim(Replace(txtOcrCode.Text, "'", "''")) & "', " & _
-                                      "  ocrCode2 = '" & Trim(Replace(txtOcrCode2.Text, "'", "''")) & "', " & _
-                                      "  ocrCode3 = '" & Trim(Replace(txtOcrCode3.Text, "'", "''")) & "', " & _
-                                      "  ocrCode4 = '" & Trim(Replace(txtOcrCode4.Text, "'", "''")) & "', " & _
-                                      "  ocrCode5 = '" & Trim(Replace(txtOcrCode5.Text, "'", "''")) & "', " & _
-                                      "  WarrntTmpl = '" & Trim(Replace(txtWarranty.Text, "'", "''")) & "'" & _
+                                      "  ocrCode = '" & Trim(SqlText(txtOcrCode.Text)) & "', " & _
+                                      "  ocrCode2 = '" & Trim(SqlText(txtOcrCode2.Text)) & "', " & _
+                                      "  ocrCode3 = '" & Trim(SqlText(txtOcrCode3.Text)) & "', " & _
+                                      "  ocrCode4 = '" & Trim(SqlText(txtOcrCode4.Text)) & "', " & _
+                                      "  ocrCode5 = '" & Trim(SqlText(txtOcrCode5.Text)) & "', " & _
+                                      "  WarrntTmpl = '" & Trim(SqlText(txtWarranty.Text)) & "'" & _
                                       "where solID = '" & Replace(dim_id, "'", "''") & "' "
                             objDB.RunSQL(strSQL, Session.Item("dbName"))
                         End If
