@@ -213,6 +213,26 @@ Public Class ReceivablesTests
     End Sub
 
     <Fact>
+    Public Sub ARInvoice_DraftEditedWithANewLineKeepsTheLine()
+        Dim f As New Fixture
+        Dim b = NewUserBrowser()
+        NewDocument(b, "Sales/InvoiceListForm.aspx", f)
+        For Each item In {f.ItemA, f.ItemB}
+            b.Click("btnSearchItem", Fields("txtSearchItem", item, "cboWarehouse", "WHSEMAIN"))
+            b.Click("btnSelect", Fields(GridFields(b, "gvItemList", "chkRow")(0), "on"))
+            b.Click("btnApplyChanges", LineFields(b, "txtItemQty"))
+            b.Click("btnSaveAsDraft", Fields("cbosalesPerson", f.Seller, "cboShipTo", "Ship " & f.Suffix, "cboBillTo", "Bill " & f.Suffix, "txtCustomerRefNo", "CR" & f.Suffix))
+            Assert.Contains("Record Successfully " & If(item = f.ItemA, "Saved!", "Updated!"), Alerts(b))
+            If item = f.ItemA Then
+                OpenFromList(b, "Sales/InvoiceListForm.aspx", CStr(Header("invoiceh", f.Customer, "draftNo")))
+                b.Click("btnEdit")
+            End If
+        Next
+        Dim draftNo = CStr(Header("invoiceh", f.Customer, "draftNo"))
+        Assert.Equal(2L, CLng(Db.Scalar("select count(*) from invoicel where transno = @p0", draftNo)))
+    End Sub
+
+    <Fact>
     Public Sub ARInvoice_CopiedFromSalesOrderWithDownPaymentClosesBoth()
         Dim f As New Fixture
         Dim order = f.SalesDocument("salesorderh", "salesorderl", "SO")
@@ -479,13 +499,41 @@ Public Class ReceivablesTests
         OpenFromList(b, "Sales/ARDownpaymentinvoicelistForm.aspx", transNo)
         Assert.Contains("PrintReportForm.aspx?m=16&amp;l=", b.Html.Replace("&l=", "&amp;l="))
     End Sub
+
+    <Fact>
+    Public Sub ARDownpaymentInvoice_DraftEditedWithANewLineKeepsTheEdit()
+        Dim f As New Fixture
+        Dim b = NewUserBrowser()
+        NewDocument(b, "Sales/ARDownpaymentinvoicelistForm.aspx", f)
+        For Each item In {f.ItemA, f.ItemB}
+            b.Click("btnSearchItem", Fields("txtSearchItem", item))
+            b.PostBack("gvItemList", "Select$0")
+            b.Click("btnSaveEdit", Fields("txtQty", "1"))
+            b.Click("btnApplyChanges", LineFields(b, "txtItemQty"))
+            b.Click("btnApplyDP", Fields("txtDownPaymentPercent", "50"))
+            b.Click("btnSaveAsDraft", Fields("txtDeliveryDate", TodayText(), "cboShipTo", "Ship " & f.Suffix, "txtRemarks", "Saved with " & item))
+            Assert.Contains("Record Successfully " & If(item = f.ItemA, "Saved!", "Updated!"), Alerts(b))
+            If item = f.ItemA Then
+                OpenFromList(b, "Sales/ARDownpaymentinvoicelistForm.aspx", CStr(Header("ardownpaymentinvoiceh", f.Customer, "draftNo")))
+                b.Click("btnEdit")
+            End If
+        Next
+        Dim draftNo = CStr(Header("ardownpaymentinvoiceh", f.Customer, "draftNo"))
+        Assert.Equal("Saved with " & f.ItemB, CStr(Header("ardownpaymentinvoiceh", f.Customer, "remarks")))
+        Assert.Equal(2L, CLng(Db.Scalar("select count(*) from ardownpaymentinvoicel where transno = @p0", draftNo)))
+    End Sub
 #End Region
 
 #Region "A/R credit memo and sales return"
-    <Fact>
-    Public Sub ARCreditMemo_CopiedFromInvoiceClosesItAndRestocks()
+    ''' <summary>The memo (350) settles the invoice whole, or, once 150 of it is paid, its balance of 200;
+    ''' either way the invoice ends fully paid.</summary>
+    <Theory>
+    <InlineData(0)>
+    <InlineData(150)>
+    Public Sub ARCreditMemo_CopiedFromInvoiceClosesItAndRestocks(paid As Integer)
         Dim f As New Fixture
         Dim invoice = f.SalesDocument("invoiceh", "invoicel", "IV", ", serNo")
+        Db.Execute("update invoiceh set amountPaid = @p1, amountBalance = 350 - @p1 where transNo = @p0", invoice, paid)
         Dim b = NewUserBrowser()
         NewDocument(b, "Sales/ARCreditMemoListForm.aspx", f)
         b.Click("btnCopyFrom")
@@ -499,6 +547,7 @@ Public Class ReceivablesTests
         Assert.StartsWith("ARCM-000-", transNo)
         Assert.Equal(350D, CDec(Header("arcreditmemoh", f.Customer, "totalPaymentDue")))
         Assert.Equal("Closed", CStr(Db.Scalar("select status from invoiceh where transNo = @p0", invoice)))
+        Assert.Equal(350D, CDec(Db.Scalar("select amountPaid from invoiceh where transNo = @p0", invoice)))
         Assert.Equal(102.0, f.Stock(f.ItemA))
         Assert.Equal(103.0, f.Stock(f.ItemB))
         OpenFromList(b, "Sales/ARCreditMemoListForm.aspx", transNo)
