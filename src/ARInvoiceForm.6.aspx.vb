@@ -65,7 +65,7 @@ Partial Public Class ARInvoiceForm
                 sql = "select p.serNo, " & _
                       "       p.itemcd, " & _
                       "       ifnull((select acctName from OACT where acctCode=p.itemcd),'') as name, " & _
-                      "       i.itmnme as itemnm, " & _
+                      "       ifnull(p.itemnm,'') as itemnm, " & _
                       "       IFNULL(p.qty, 1) AS qty," & _
                       "       IFNULL(p.openQty, 1) AS openQty," & _
                       "       ifnull(p.UoMCode,'') as UoMCode," & _
@@ -73,6 +73,7 @@ Partial Public Class ARInvoiceForm
                       "       0 as itmsgrpcod, " & _
                       "       format(ifnull(p.exchangeRate,0),2) as exchangeRate, " & _
                       "       format(ifnull(p.unitPrice,0),2) as uprice, " & custom & _
+                      "       0 as bomID," & _
                       "      ifnull(p.bomClass,'') as bomClass," & _
                       "      ifnull(p.wTax,'N') as wTax," & _
                       "      ifnull(p.vatinc,'N') as vatinc," & _
@@ -96,7 +97,7 @@ Partial Public Class ARInvoiceForm
                       "      ifnull(ocrCode5,'') as ocrCode5," & _
                       "      ifnull(U_ADetail,'') as U_ADetail," & _
                       "      ifnull(p.WarrntTmpl,'') as WarrntTmpl " & _
-                      "From invoicel p join item i on p.itemcd=i.itmcode" & _
+                      "From invoicel p left join item i on p.itemcd=i.itmcode" & _
                       " where p.transno='" & Session("transNo") & "' " & _
                       "       /*and ( " & _
                       "                (ifnull(p.bomID,'0') = 0) " & _
