@@ -36,6 +36,7 @@ Partial Public Class ARReserveInvoiceForm
         ' Under InnoDB, Serializable turns the plain SELECTs into shared-lock reads that are held
         ' until commit or rollback.
         mySQLTransaction = mySQLConnection.BeginTransaction(IsolationLevel.Serializable)
+        Try
 
         With mySQLCommand
             .Connection = mySQLConnection
@@ -294,16 +295,18 @@ Partial Public Class ARReserveInvoiceForm
                         Dim dtUDF As New DataTable
                         mySQLCommand.Parameters.Clear()
                         dtUDF = CustomFields(g_TableName)
-                        ' Every custom-field row adds its column name to updUDF, but a value is
-                        ' added to updUDFValues only for the A or N dataTypes with an N or V
-                        ' validationType. Both lists are spliced into matching positions of the
+                        ' Only rows of the A or N dataTypes with an N or V validationType add a
+                        ' column name to updUDF and a value to updUDFValues; other rows are
+                        ' skipped. Both lists are spliced into matching positions of the
                         ' insert, so each row must add exactly one entry to each. Otherwise the
                         ' column and value counts differ and the insert fails into the Catch.
                         For Each dr As DataRow In dtUDF.Rows
-                            If Trim(updUDF) = "" Then
-                                updUDF = "U_" & dr("aliasID") & ","
-                            Else
-                                updUDF = updUDF & "U_" & dr("aliasID") & ","
+                            If (dr("dataType") = "A" OrElse dr("dataType") = "N") AndAlso (dr("validationType") = "N" OrElse dr("validationType") = "V") Then
+                                If Trim(updUDF) = "" Then
+                                    updUDF = "U_" & dr("aliasID") & ","
+                                Else
+                                    updUDF = updUDF & "U_" & dr("aliasID") & ","
+                                End If
                             End If
 
                             If dr("dataType") = "A" Then
@@ -882,6 +885,10 @@ Partial Public Class ARReserveInvoiceForm
 
             End If
         Loop
+        Finally
+            ' Closing a connection with an open transaction rolls it back and releases its locks.
+            mySQLConnection.Close()
+        End Try
 
     End Sub
 End Class
