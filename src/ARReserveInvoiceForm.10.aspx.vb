@@ -91,13 +91,13 @@ Partial Public Class ARReserveInvoiceForm
         Dim linediscount As Double = 0.0
         For Each objrow In dtDetl.Rows
             If CDbl(objrow("discountamount")) > 0 Then
-                linediscount = linediscount + CDbl(objrow("discountamount"))
+                linediscount = linediscount + CDbl(objrow("discountamount")) * CDbl(objrow("qty"))
             Else
                 If CDbl(objrow("discount")) > 0 Then
-                    ' Only the unit price is discounted here, not price times quantity. With
-                    ' unitprice 200 and discount 10, this adds 20 whatever the qty. A positive
+                    ' The discount is taken on price times quantity. With unitprice 200, qty 3
+                    ' and discount 10, this adds 60. A positive (unit)
                     ' discountamount takes precedence over the percentage.
-                    linediscount = linediscount + ((objrow("unitprice") * CDbl(objrow("discount"))) / 100)
+                    linediscount = linediscount + ((objrow("unitprice") * CDbl(objrow("qty")) * CDbl(objrow("discount"))) / 100)
                 End If
             End If
 
