@@ -72,7 +72,7 @@ Partial Public Class ARReserveInvoiceForm
                         "                  and serialNo = O.serialNo " & _
                         "                  and addedByUser = '" & Session("usercd") & "' " & _
                         "                  and isActive = '1' " & _
-                        "                  and fromModule = 'DEL' " & _
+                        "                  and fromModule = 'ARI' " & _
                         "                  and transNo = '' " & _
                         "              ), 0) as qty " & _
                         "From OSRI O " & _
@@ -159,7 +159,7 @@ Partial Public Class ARReserveInvoiceForm
                     Dim lremQty As String = Row.Cells(3).Text
                     Dim lSelectedQty As String = CType(Row.Cells(4).FindControl("txtSelected"), TextBox).Text
 
-                    If Not IsNumeric(lSelectedQty) Then
+                    If Not IsNumeric(lSelectedQty) OrElse CDbl(lSelectedQty) < 0 Then
                         lblSerialPopStat.Text = "Please enter a valid numeric value in the selected qty of serial/batch no " & lserialNo
                         ' Each rejection re-opens the serial popup through client script, because
                         ' the postback closes it and the message would otherwise go unseen.
@@ -179,6 +179,7 @@ Partial Public Class ARReserveInvoiceForm
 
         Next
 
+        lSumSelected = Round(lSumSelected, 6)
         lblTotalSelected.Text = FormatNumber(lSumSelected, 6)
 
         If lSumSelected = 0 Then
@@ -397,6 +398,10 @@ Partial Public Class ARReserveInvoiceForm
                 ViewData()
                 btnClose.Visible = False
             Else
+                trans.Rollback()
+                adapter.Dispose()
+                cmd.Dispose()
+                conn.Close()
                 ShowPopupMessage("You are not authorized to cancel this document.", "Authorization Error")
             End If
 
