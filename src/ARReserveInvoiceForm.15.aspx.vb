@@ -104,14 +104,14 @@ Partial Public Class ARReserveInvoiceForm
                      "       format(d.remainingDP, 2) as dpAmount," & _
                      "       format(ifNull(a.appliedDP, d.totalPaymentDue), 2) as appliedDP from ardownpaymentinvoiceh d" & _
                      " Left Join invoiceDP a on d.transNo=a.dpTransNo and a.invTransNo='" & Session("transNo") & "' and a.addedByuser='" & Session("usercd") & "' " & _
-                     "where customercode='" & Trim(Replace(txtCustomerCode.Text, "'", "''")) & "' " & _
+                     "where customercode='" & MySqlHelper.EscapeString(Trim(txtCustomerCode.Text)) & "' " & _
                      "   and ifnull(remainingDP,0) > 0 "
         Else
             strSQL = "select d.transNo," & _
                      "       format(d.remainingDP, 2) as dpAmount," & _
                      "       format(ifNull(a.appliedDP, d.totalPaymentDue), 2) as appliedDP from ardownpaymentinvoiceh d" & _
                      " Left Join invoiceDP a on d.transNo=a.dpTransNo and a.invTransNo='' and a.addedByuser='" & Session("usercd") & "' " & _
-                     "where customercode='" & Trim(Replace(txtCustomerCode.Text, "'", "''")) & "' " & _
+                     "where customercode='" & MySqlHelper.EscapeString(Trim(txtCustomerCode.Text)) & "' " & _
                      "   and ifnull(remainingDP,0) > 0 "
         End If
 
@@ -186,6 +186,22 @@ Partial Public Class ARReserveInvoiceForm
         Dim remainingDP As String
         Dim txtDpAmount As TextBox
         Dim raDpMount As Label
+
+        For Each row In gridDP.Rows
+            chkRowDP = DirectCast(row.FindControl("chkDPRow"), CheckBox)
+            txtDpAmount = DirectCast(row.FindControl("txtDPPrice"), TextBox)
+            If chkRowDP.Checked = True Then
+                If Not IsNumeric(txtDpAmount.Text) Then
+                    ScriptManager.RegisterClientScriptBlock(Page, GetType(Page), "Popup", "HideDownPaymentPop();AlertMessage('Please enter a valid Amount','Invalid entry')", True)
+                    Exit Sub
+                End If
+
+                If CDbl(row.Cells(2).Text) < txtDpAmount.Text Then
+                    ScriptManager.RegisterClientScriptBlock(Page, GetType(Page), "Popup", "HideDownPaymentPop();AlertMessage('Please enter an amount not greater than the DP amount','Invalid entry')", True)
+                    Exit Sub
+                End If
+            End If
+        Next
 
         For Each row In gridDP.Rows
 
