@@ -31,9 +31,9 @@ Partial Public Class ARReserveInvoiceForm
             ' that follows succeeds. A failed insert is reported and is not retried with a new
             ' number.
             Do While isExist = True
-                ' Uniqueness is checked against salesorderh, not invoiceh. Single quotes are
+                ' Uniqueness is checked against invoiceh. Single quotes are
                 ' doubled so the number can sit inside the quoted literal.
-                ostring = "Select * From salesorderh where draftNo = '" & Replace(Trim(txtTransNo.Text), "'", "''") & "'"
+                ostring = "Select * From invoiceh where draftNo = '" & Replace(Trim(txtTransNo.Text), "'", "''") & "'"
                 otransNo = ogdb.GetSQLQuery(ostring, Session("dbName"))
                 If (otransNo.Rows.Count > 0) Then
                     isExist = True
@@ -78,11 +78,7 @@ Partial Public Class ARReserveInvoiceForm
                             ' supplies aliasID, dataType, validationType and descr.
                             oCustomHeaderTable = CustomFields(g_TableName)
                             For Each oHeaderRow In oCustomHeaderTable.Rows
-                                If Trim(strCustom1) = "" Then
-                                    strCustom1 = "U_" & oHeaderRow("aliasID") & ","
-                                Else
-                                    strCustom1 = strCustom1 & "U_" & oHeaderRow("aliasID") & ","
-                                End If
+                                Dim strPrevCustom2 As String = strCustom2
                                 ' Only data types A (text) and N (numeric) are written. Validation
                                 ' type N reads a txtU_<aliasID> text box and V reads a
                                 ' cboU_<aliasID> drop-down. Any other combination is left out of
@@ -144,6 +140,13 @@ Partial Public Class ARReserveInvoiceForm
                                                 ShowPopupMessage("Please enter a valid numeric value for " & Replace(oHeaderRow("descr"), "'", ""), "Invalid entry")
                                             End If
                                     End Select
+                                End If
+                                If strCustom2 <> strPrevCustom2 Then
+                                    If Trim(strCustom1) = "" Then
+                                        strCustom1 = "U_" & oHeaderRow("aliasID") & ","
+                                    Else
+                                        strCustom1 = strCustom1 & "U_" & oHeaderRow("aliasID") & ","
+                                    End If
                                 End If
                             Next
 
