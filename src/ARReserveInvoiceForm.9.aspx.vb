@@ -24,19 +24,19 @@ Partial Public Class ARReserveInvoiceForm
                         txtDeliveryDate.Text = Format(DateAdd(DateInterval.Month, (CDbl(r("StartMonths"))), CDate(txtDocumentDate.Text)), "MM/dd/yyyy")
 
                     If CDbl(r("StartDays")) > 0 Then _
-                        txtDeliveryDate.Text = Format(DateAdd(DateInterval.Day, (CDbl(r("StartDays"))), CDate(txtDocumentDate.Text)), "MM/dd/yyyy")
+                        txtDeliveryDate.Text = Format(DateAdd(DateInterval.Day, (CDbl(r("StartDays"))), DateAdd(DateInterval.Month, Math.Max(CDbl(r("StartMonths")), 0), CDate(txtDocumentDate.Text))), "MM/dd/yyyy")
                 Case "Posting Date"
                     If CDbl(r("StartMonths")) > 0 Then _
                         txtDeliveryDate.Text = Format(DateAdd(DateInterval.Month, (CDbl(r("StartMonths"))), CDate(txtTransDate.Text)), "MM/dd/yyyy")
 
                     If CDbl(r("StartDays")) > 0 Then _
-                        txtDeliveryDate.Text = Format(DateAdd(DateInterval.Day, (CDbl(r("StartDays"))), CDate(txtTransDate.Text)), "MM/dd/yyyy")
+                        txtDeliveryDate.Text = Format(DateAdd(DateInterval.Day, (CDbl(r("StartDays"))), DateAdd(DateInterval.Month, Math.Max(CDbl(r("StartMonths")), 0), CDate(txtTransDate.Text))), "MM/dd/yyyy")
                 Case "System Date"
                     If CDbl(r("StartMonths")) > 0 Then _
                         txtDeliveryDate.Text = Format(DateAdd(DateInterval.Month, (CDbl(r("StartMonths"))), Now), "MM/dd/yyyy")
 
                     If CDbl(r("StartDays")) > 0 Then _
-                        txtDeliveryDate.Text = Format(DateAdd(DateInterval.Day, (CDbl(r("StartDays"))), Now), "MM/dd/yyyy")
+                        txtDeliveryDate.Text = Format(DateAdd(DateInterval.Day, (CDbl(r("StartDays"))), DateAdd(DateInterval.Month, Math.Max(CDbl(r("StartMonths")), 0), Now)), "MM/dd/yyyy")
             End Select
             Exit For
         Next
