@@ -58,7 +58,7 @@ Partial Public Class APReserveinvoiceForm
     Protected Sub OnSelectedCustomerIndexChanged(sender As Object, e As EventArgs) Handles gvCustomerList.SelectedIndexChanged
         Dim sCustomerCode As String = gvCustomerList.SelectedRow.Cells(0).Text
         Dim sCustomerName As String = gvCustomerList.SelectedRow.Cells(1).Text
-        Dim sPaymentTerms As String = gvCustomerList.SelectedRow.Cells(2).Text
+        Dim sPaymentTerms As String = HttpUtility.HtmlDecode(gvCustomerList.SelectedRow.Cells(2).Text).Trim()
 
         ' Setting SelectedValue needs a value that exists in the terms list. It is set before
         ' PopulateDates so the list and the due date agree.
@@ -112,28 +112,28 @@ Partial Public Class APReserveinvoiceForm
         For Each dr In dt.Rows
             Select Case dr("DueDateBasedOn")
                 Case "Document Date"
-                    ' When both StartMonths and StartDays are above zero, the day offset replaces
-                    ' the month result instead of adding to it. For example, document date
-                    ' 01/15/2024 with 1 month and 30 days gives 02/14/2024, not 03/15/2024.
+                    ' When both StartMonths and StartDays are above zero, the day offset is added
+                    ' to the month result. For example, document date 01/15/2024 with 1 month
+                    ' and 30 days gives 03/16/2024.
                     If CDbl(dr("StartMonths")) > 0 Then
                         txtDeliveryDate.Text = Format(DateAdd(DateInterval.Month, dr("StartMonths"), CDate(txtDocumentDate.Text)), "MM/dd/yyyy")
                     End If
                     If CDbl(dr("StartDays")) > 0 Then
-                        txtDeliveryDate.Text = Format(DateAdd(DateInterval.Day, dr("StartDays"), CDate(txtDocumentDate.Text)), "MM/dd/yyyy")
+                        txtDeliveryDate.Text = Format(DateAdd(DateInterval.Day, dr("StartDays"), DateAdd(DateInterval.Month, Math.Max(CDbl(dr("StartMonths")), 0), CDate(txtDocumentDate.Text))), "MM/dd/yyyy")
                     End If
                 Case "Posting Date"
                     If CDbl(dr("StartMonths")) > 0 Then
                         txtDeliveryDate.Text = Format(DateAdd(DateInterval.Month, dr("StartMonths"), CDate(txtTransDate.Text)), "MM/dd/yyyy")
                     End If
                     If CDbl(dr("StartDays")) > 0 Then
-                        txtDeliveryDate.Text = Format(DateAdd(DateInterval.Day, dr("StartDays"), CDate(txtTransDate.Text)), "MM/dd/yyyy")
+                        txtDeliveryDate.Text = Format(DateAdd(DateInterval.Day, dr("StartDays"), DateAdd(DateInterval.Month, Math.Max(CDbl(dr("StartMonths")), 0), CDate(txtTransDate.Text))), "MM/dd/yyyy")
                     End If
                 Case "System Date"
                     If CDbl(dr("StartMonths")) > 0 Then
                         txtDeliveryDate.Text = Format(DateAdd(DateInterval.Month, dr("StartMonths"), Now), "MM/dd/yyyy")
                     End If
                     If CDbl(dr("StartDays")) > 0 Then
-                        txtDeliveryDate.Text = Format(DateAdd(DateInterval.Day, dr("StartDays"), Now), "MM/dd/yyyy")
+                        txtDeliveryDate.Text = Format(DateAdd(DateInterval.Day, dr("StartDays"), DateAdd(DateInterval.Month, Math.Max(CDbl(dr("StartMonths")), 0), Now)), "MM/dd/yyyy")
                     End If
             End Select
 
