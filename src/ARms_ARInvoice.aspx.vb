@@ -311,6 +311,7 @@ Partial Class ARInvoiceForm
 
                     ' A non-numeric quantity becomes 0 first so CDbl below cannot throw.
                     If Not IsNumeric(mtxtItemQty.Text) Then mtxtItemQty.Text = 0
+                    If Not IsNumeric(mtxtItemsPerUnit.Text) Then mtxtItemsPerUnit.Text = 0
                     ' The format keeps thousands separators and up to six decimals without
                     ' trailing zeros, e.g. 1234.5 -> "1,234.5", 0.1234567 -> "0.123457", 0 -> "0".
                     mtxtItemsPerUnit.Text = String.Format("{0:###,##0.######}", CDbl(mtxtItemsPerUnit.Text))
