@@ -96,7 +96,7 @@ Partial Public Class AnnualProcurementPlanForm
         ' query. Reordering the grid columns breaks this mapping.
         strCustomerCode = gvCustomerList.SelectedRow.Cells(0).Text
         strCustomerName = gvCustomerList.SelectedRow.Cells(1).Text
-        strPaymentTerms = gvCustomerList.SelectedRow.Cells(2).Text
+        strPaymentTerms = HttpUtility.HtmlDecode(gvCustomerList.SelectedRow.Cells(2).Text).Trim()
         strCurrencyCode = gvCustomerList.SelectedRow.Cells(3).Text
         txtVendorCode.Text = strCustomerCode
         ' Grid cell text arrives HTML-encoded, so the name is decoded before it is shown for
