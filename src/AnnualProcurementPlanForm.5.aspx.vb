@@ -64,6 +64,13 @@ Partial Public Class AnnualProcurementPlanForm
 
                     Dim gvRawmaterials As GridView = TryCast(row.Cells(0).FindControl("gvRawmaterials"), GridView)
 
+                    For Each row2 As GridViewRow In gvRawmaterials.Rows
+                        If row2.RowType = DataControlRowType.DataRow AndAlso Not IsNumeric(CType(row2.Cells(5).FindControl("txtRMUnitPrice"), TextBox).Text) Then
+                            ShowPopupMessage("You have entered an invalid Unit Price for item code " & Replace(row2.Cells(0).Text, "'", ""), "Invalid unit price")
+                            Exit Sub
+                        End If
+                    Next
+
                     '' update fg
                     For Each row2 As GridViewRow In gvRawmaterials.Rows
                         If row2.RowType = DataControlRowType.DataRow Then
