@@ -220,8 +220,8 @@ Partial Public Class AnnualProcurementPlanForm
         Dim mQuery As String = ""
 
         ' basedFrom stores the source lineID. The NOT IN check skips any request line already
-        ' copied by any user into any plan, so repeat clicks add nothing. If any aProcurementl row
-        ' has a NULL basedFrom, NOT IN matches no rows and nothing is copied.
+        ' copied by any user into any plan, so repeat clicks add nothing. aProcurementl rows with a
+        ' NULL basedFrom are left out of the subquery, so they do not stop the copy.
         mQuery = "Insert Into aProcurementl ( " & _
         "                               transno, " & _
         "                               brcode, " & _
@@ -276,7 +276,7 @@ Partial Public Class AnnualProcurementPlanForm
         "Where h.budgetYear = '" & SqlEscape(cboBudgetYear.SelectedValue) & "' " & _
         "   and h.`status` = 'Approved' " & _
         "   and l.lineID not in (Select  basedFrom " & _
-        "                       from aProcurementl)  "
+        "                       from aProcurementl where basedFrom is not null)  "
 
         ' SaveSession runs before the redirect because Response.Redirect ends the request.
         ' Redirecting to the same URL turns the page into a fresh GET, so a browser refresh does
