@@ -143,10 +143,10 @@ Public Class AuditTrailPerSerialForm
                 Dim tc5 As New TableCell
 
                 ' These cells must follow the header order: type, branch, number, user, date.
-                tc1.Text = R("TransType")
-                tc2.Text = R("Branch")
-                tc3.Text = R("TransNo")
-                tc4.Text = R("ByUser")
+                tc1.Text = Server.HtmlEncode(Convert.ToString(R("TransType")))
+                tc2.Text = Server.HtmlEncode(Convert.ToString(R("Branch")))
+                tc3.Text = Server.HtmlEncode(Convert.ToString(R("TransNo")))
+                tc4.Text = Server.HtmlEncode(Convert.ToString(R("ByUser")))
                 tc5.Text = R("DateAdded")
 
                 tr.Cells.Add(tc1)
