@@ -212,7 +212,8 @@ Public Class BillOfMaterialsForm
                     "       ifnull(i.UnitPrice,0) as UnitPrice " &
                     "From bomrawmaterials b Left Join Item I on b.itemCode = i.itmcode " &
                     "Left Join Warehouse w on b.warehouse = w.warehousecode " &
-                    "where b.bomID='" & SqlLiteral(cboBoMName.SelectedValue) & "'  Order by b.dtAdded "
+                    "where b.bomID='" & SqlLiteral(cboBoMName.SelectedValue) & "' " &
+                    "   and (b.bomID <> '0' or b.addedByUser = '" & Session("usercd") & "')  Order by b.dtAdded "
         dt = basePage.GetSQLQuery(strSQL, Session("dbName"))
         gvList.DataSource = dt
         gvList.DataBind()
@@ -592,6 +593,7 @@ Public Class BillOfMaterialsForm
             strSQL = "Delete From bomrawmaterials " &
                         "Where bomID = '" & SqlLiteral(cboBoMName.SelectedValue) & "' " &
                         "   and isActive = 1 " &
+                        "   and addedByUser = '" & Session("usercd") & "' " &
                         "   and itemcode = '" & Trim(SqlLiteral(rawID)) & "' "
             basePage.RunSQL(strSQL, Session("dbName"))
         Else
@@ -796,8 +798,8 @@ Public Class BillOfMaterialsForm
             Else
                 Dim dtwrhse As New DataTable
 
-                strSQL = "(select '' as warehousecode, '' as warehousename) UNION " &
-                    "(select warehouseCode, warehouseName from warehouse where isactive=1 and (not warehousename like '%variance%' ) Order by isMain desc, warehouseName) "
+                strSQL = "select warehousecode, warehousename from ((select '' as warehousecode, '' as warehousename, 0 as grp, 0 as isMain) UNION " &
+                    "(select warehouseCode, warehouseName, 1, isMain from warehouse where isactive=1 and (not warehousename like '%variance%' ))) t Order by grp, isMain desc, warehousename "
                 dtwrhse = basePage.GetSQLQuery(strSQL, Session("dbName"))
                 ddlWarehouse.DataSource = dtwrhse
                 ddlWarehouse.DataTextField = "warehouseName"
@@ -805,7 +807,12 @@ Public Class BillOfMaterialsForm
                 ddlWarehouse.DataBind()
 
                 Dim estrWhrse As String = CType(e.Row.FindControl("lblWrhse"), Label).Text
-                ddlWarehouse.Items.FindByValue(estrWhrse).Selected = True
+                Dim wItem As ListItem = ddlWarehouse.Items.FindByValue(estrWhrse)
+                If wItem Is Nothing Then
+                    wItem = New ListItem(estrWhrse, estrWhrse)
+                    ddlWarehouse.Items.Add(wItem)
+                End If
+                wItem.Selected = True
 
                 Dim dtIssueMethod As New DataTable
 
