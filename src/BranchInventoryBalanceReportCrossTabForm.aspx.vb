@@ -79,7 +79,7 @@ Partial Class BranchInventoryBalanceReportCrossTabForm
                      "       and brnme <> 'In-Transit'" &
                      "       and brnme not like '%VARIANCE'" &
                      "       and brnme not like '%Repair'" &
-                     "Order by brnme) "
+                     ") Order by case when brCode='999' then 0 else 1 end, brnme "
             cboBranch.Enabled = True
         Else
             sqlStr = "select brCode,brnme from branch " &
@@ -131,14 +131,14 @@ Partial Class BranchInventoryBalanceReportCrossTabForm
             "Order by brnme "
         tblBranch = clsBasePage.GetSQLQuery(sqlStr, Session("dbName"))
         For Each b In tblBranch.Rows
-            tblHeader.Columns.Add(Replace(b("brnme"), "'", ""), GetType(System.String))
+            tblHeader.Columns.Add(CStr(b("brnme")), GetType(System.String))
         Next
         tblHeader.Columns.Add("TOTAL", GetType(System.String))
 
 
         tblPivot.Columns.Add("ITEM", GetType(System.String))
         For Each b In tblBranch.Rows
-            tblPivot.Columns.Add(Replace(b("brnme"), "'", ""), GetType(System.String))
+            tblPivot.Columns.Add(CStr(b("brnme")), GetType(System.String))
         Next
         tblPivot.Columns.Add("TOTAL", GetType(System.String))
 
