@@ -73,7 +73,7 @@ Partial Public Class BranchInventoryBalanceWithAmountReportCrossTabForm
                      "       and brnme <> 'In-Transit'" & _
                      "       and brnme not like '%VARIANCE'" & _
                      "       and brnme not like '%Repair'" & _
-                     "Order by brnme) "
+                     ") Order by case when brCode='999' then 0 else 1 end, brnme "
             cboBranch.Enabled = True
         Else
             strsql = "select brCode,brnme from branch where brCode = '" & SqlText(Session("brcode")) & "' " & _
@@ -118,7 +118,7 @@ Partial Public Class BranchInventoryBalanceWithAmountReportCrossTabForm
 
         'output grid1
         For Each dr As DataRow In oDTBranch.Rows
-            oDTMain.Columns.Add(Replace(dr("brnme"), "'", ""), GetType(System.String))
+            oDTMain.Columns.Add(CStr(dr("brnme")), GetType(System.String))
         Next
         oDTMain.Columns.Add("TOTAL", GetType(System.String))
 
@@ -126,8 +126,8 @@ Partial Public Class BranchInventoryBalanceWithAmountReportCrossTabForm
         oDTTrxn.Columns.Add("ITEM", GetType(System.String))
 
         For Each dr As DataRow In oDTBranch.Rows
-            oDTTrxn.Columns.Add(Replace(dr("brnme"), "'", ""), GetType(System.String))
-            oDTTrxn.Columns.Add(Replace(dr("brnme"), "'", "") & "2", GetType(System.String))
+            oDTTrxn.Columns.Add(CStr(dr("brnme")), GetType(System.String))
+            oDTTrxn.Columns.Add(CStr(dr("brnme")) & "2", GetType(System.String))
         Next
         oDTTrxn.Columns.Add("TOTAL", GetType(System.String))
         oDTTrxn.Columns.Add("TOTAL2", GetType(System.String))
