@@ -54,7 +54,7 @@ Public Class CheckTransactionReportForm
                     & "       and brnme <> 'In-Transit'" _
                     & "       and brnme not like '%VARIANCE'" _
                     & "       and brnme not like '%Repair'" _
-                    & "Order by brnme) "
+                    & ") Order by case when brCode='999' then 0 else 1 end, brnme "
             cboBranch.Enabled = True
         Else
             strSQLQuery = "select brCode,brnme from branch where brCode = '" & Session("brcode") & "' " _
@@ -82,6 +82,9 @@ Public Class CheckTransactionReportForm
         Else
             brcde = "   and d.brcode='" & Session("brcode") & "'"
         End If
+
+        If Not IsDate(txtStartDate.Text) Then txtStartDate.Text = Format(Now(), "MM/dd/yyyy")
+        If Not IsDate(txtEndDate.Text) Then txtEndDate.Text = Format(Now(), "MM/dd/yyyy")
 
         strSQLQuery = "select d.isbank, " _
                 & "       date_format(d.dtCheck, '%m/%d/%Y') as dtCheck, " _
