@@ -127,7 +127,7 @@ Public Class ChequeCancellForm
                             & "       format(s.amountBalance,2) as amountBalance, " _
                             & "        format(s.totalPayment,2) as totalPayment " _
                             & " From incomingpaymentschedule s " _
-                            & "where s.transno='" & Session("transNo") & "' " _
+                            & "where s.transno='" & MySqlHelper.EscapeString(CStr(Session("transNo"))) & "' " _
                             & "Order by s.invTransNo, s.invSched "
         End If
 
@@ -189,6 +189,12 @@ Public Class ChequeCancellForm
                         comm.Parameters.AddWithValue("@amount", CDbl(Session("amount")))
                         comm.Parameters.AddWithValue("@paymentTransNo", Trim(Session("paymentTransNo")))
 
+                        comm.CommandText = "Select count(*) From depositl Where accountNo = @accountNo and chequeNo = @chequeNo and ifnull(stat,0) = 0"
+                        comm.CommandType = CommandType.Text
+                        If CInt(comm.ExecuteScalar()) = 0 Then
+                            Throw New Exception("Cheque is already cancelled.")
+                        End If
+
                         sql = "Update depositl " _
                             & "SET    stat = 1 " _
                             & " Where accountNo = @accountNo " _
@@ -213,19 +219,18 @@ Public Class ChequeCancellForm
                         comm.ExecuteNonQuery()
 
 
-                        sql = "Update invoiceh i Left Join incomingpaymentschedule s on i.transNo = s.invTransNo " _
-                              & "SET    i.amountpaid = i.amountpaid -  @amount," _
-                              & "    i.amountBalance = i.amountBalance +  @amount," _
-                              & "    `status` = 'Open' " _
-                              & "Where s.transNo = @paymentTransNo "
+                        sql = "Update invoiceh i Join (select invTransNo, sum(totalPayment) as paid From incomingpaymentschedule Where transNo = @paymentTransNo group by invTransNo) s on i.transNo = s.invTransNo " _
+                              & "SET    i.amountpaid = i.amountpaid -  least(s.paid, @amount)," _
+                              & "    i.amountBalance = i.amountBalance +  least(s.paid, @amount)," _
+                              & "    `status` = 'Open' "
                         comm.CommandText = sql
                         comm.CommandType = CommandType.Text
                         comm.ExecuteNonQuery()
 
 
                         sql = "Update invoiceschedule i Left Join incomingpaymentschedule s on i.transNo = s.invTransNo and s.invSched = i.sched " _
-                              & "SET    i.amountpaid = i.amountpaid -  @amount," _
-                              & "    i.amountBalance = i.amountBalance +  @amount " _
+                              & "SET    i.amountpaid = i.amountpaid -  least(s.totalPayment, @amount)," _
+                              & "    i.amountBalance = i.amountBalance +  least(s.totalPayment, @amount) " _
                               & "Where s.transNo = @paymentTransNo "
                         comm.CommandText = sql
                         comm.CommandType = CommandType.Text
