@@ -129,7 +129,7 @@ Partial Public Class CollectionAssignmentForm
     End Sub
 
     Protected Sub btnCancel_Click(sender As Object, e As EventArgs) Handles btnCancel.Click
-        Session("code") = ""
+        Session("bCode") = ""
         btnEdit.Visible = False
         btnSave.Visible = False
         btnAddNew.Visible = True
@@ -225,7 +225,7 @@ Partial Public Class CollectionAssignmentForm
             Return False
         End If
 
-        If Trim(txtAssignedDate.Text) = "" Then
+        If Trim(txtAssignedDate.Text) = "" OrElse Not IsDate(txtAssignedDate.Text) Then
             ShowPopupMessage("Please enter date assigned", "No date assigned")
             txtAssignedDate.Focus()
             Return False
@@ -252,6 +252,12 @@ Partial Public Class CollectionAssignmentForm
     ''' </summary>
     Private Function SqlLiteral(ByVal value As String) As String
         Return MySql.Data.MySqlClient.MySqlHelper.EscapeString(If(value, ""))
+    End Function
+
+    Private Function CellText(ByVal cell As TableCell) As String
+        Dim text As String = System.Web.HttpUtility.HtmlDecode(cell.Text)
+        If text = ChrW(160) Then Return ""
+        Return text
     End Function
 
     ''' <summary>
@@ -325,11 +331,12 @@ Partial Public Class CollectionAssignmentForm
         ' Grid cells hold HTML-encoded text, so it is decoded before it goes into the text boxes.
         Dim code As String = System.Web.HttpUtility.HtmlDecode(gvCustomerList.SelectedRow.Cells(0).Text)
         Dim name As String = System.Web.HttpUtility.HtmlDecode(gvCustomerList.SelectedRow.Cells(1).Text)
-        Dim address As String = System.Web.HttpUtility.HtmlDecode(gvCustomerList.SelectedRow.Cells(2).Text)
+        Dim address As String = CellText(gvCustomerList.SelectedRow.Cells(2))
         Dim terms As String = gvCustomerList.SelectedRow.Cells(3).Text
 
         txtCode.Text = code
         txtName.Text = System.Web.HttpUtility.HtmlDecode(name)
+        txtAddress.Text = address
 
         ScriptManager.RegisterClientScriptBlock(Page, GetType(Page), "Pop", "HideSearchCustomer();", True)
     End Sub
@@ -406,10 +413,10 @@ Partial Public Class CollectionAssignmentForm
 
         Session("bCode") = mCode
 
-        txtCode.Text = gvList.SelectedRow.Cells(2).Text
-        txtName.Text = gvList.SelectedRow.Cells(3).Text
-        txtAddress.Text = gvList.SelectedRow.Cells(4).Text
-        txtAssignedDate.Text = gvList.SelectedRow.Cells(5).Text
+        txtCode.Text = CellText(gvList.SelectedRow.Cells(2))
+        txtName.Text = CellText(gvList.SelectedRow.Cells(3))
+        txtAddress.Text = CellText(gvList.SelectedRow.Cells(4))
+        txtAssignedDate.Text = CellText(gvList.SelectedRow.Cells(5))
         cboUsers.SelectedValue = gvList.SelectedRow.Cells(6).Text
         Dim status As String = gvList.SelectedRow.Cells(7).Text
         ' These labels must stay the same as the CASE text in PopulateList.
