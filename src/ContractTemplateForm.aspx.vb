@@ -591,6 +591,7 @@ Public Class ContractTemplateForm
         ' After the statement runs, the form goes back to read-only view mode with Add and Edit
         ' offered.
         vb.RunSQL(sSQL, Session("dbName"))
+        Session("TmpltName") = Trim(txtName.Text)
         ShowPopupMessage("Record Successfully Saved!", "Saved!")
         EnableFields(False)
         btnEdit.Visible = True
