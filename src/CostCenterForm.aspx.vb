@@ -138,8 +138,11 @@ Public Class CostCenterForm
             txtName.Text = dr.Item("prcName")
             txtSortCode.Text = dr.Item("grpCode")
             ' Setting Text selects the list item whose value matches, so the stored code must be
-            ' among the items loaded on the first request.
+            ' among the list items; a stored type missing from the active list is added to it.
             cboDimension.Text = dr.Item("dimCode")
+            If cboCostCenterType.Items.FindByValue(dr.Item("ccTypeCode").ToString()) Is Nothing Then
+                cboCostCenterType.Items.Add(New System.Web.UI.WebControls.ListItem(dr.Item("ccTypeCode").ToString(), dr.Item("ccTypeCode").ToString()))
+            End If
             cboCostCenterType.Text = dr.Item("ccTypeCode")
             If IsDate(dr.Item("validfrom")) = True Then
                 txtValidFrom.Text = Format(CType(dr.Item("validfrom"), DateTime), "MM/dd/yyyy")
