@@ -53,7 +53,7 @@ Public Class CostCenterListForm
                     " AND (c.prcCode LIKE '%" & searchText & "%' " &
                     "     OR c.prcName LIKE '%" & searchText & "%' " &
                     "     OR c.ccTypeCode LIKE '%" & searchText & "%' " &
-                    "     OR c.DimDesc LIKE '%" & searchText & "%') "
+                    "     OR d.DimDesc LIKE '%" & searchText & "%') "
 
         dtbl = bp.GetSQLQuery(sqlstring, Session("dbName"))
         gvList.DataSource = dtbl
