@@ -236,8 +236,8 @@ Public Class CustomerAddressForm
                         Exit Sub
                     End If
                 End If
-                ' The row is found by the pre-edit address held in the session, which is replaced
-                ' only after this save succeeds.
+                ' The row is found by the pre-edit address and type held in the session, which are
+                ' replaced only after this save succeeds.
                 mySQL = "Update customeraddress set" & _
                 "    address        = '" & SqlText(Trim(txtAddress.Text)) & "', " & _
                 "   street    = '" & SqlText(Trim(txtStreet.Text)) & "', " & _
@@ -247,7 +247,7 @@ Public Class CustomerAddressForm
                 "   country    = '" & SqlText(Trim(txtCountry.Text)) & "', " & _
                 "   state        = '" & SqlText(Trim(txtState.Text)) & "', " & _
                 "   adrestype        = '" & SqlText(Trim(cboAdresType.SelectedValue)) & "'" & _
-                "Where address= '" & SqlText(Session("address")) & "' and cardcode = '" & SqlText(Session("code")) & "' ;"
+                "Where address= '" & SqlText(Session("address")) & "' and cardcode = '" & SqlText(Session("code")) & "' and adrestype = '" & SqlText(Session("adrestype")) & "' ;"
             End If
 
             mCommon.RunSQL(mySQL, Session("dbName"))
@@ -289,9 +289,10 @@ Public Class CustomerAddressForm
 
             Try
                 ShowPopupMessage("Record Successfully Updated!", "Saved!")
-                ' Keeps the session key in step with the saved name so ViewData and later saves
-                ' find the row.
-                Session("address") = txtAddress.Text
+                ' Keeps the session key in step with the saved name and type so ViewData and later
+                ' saves find the row.
+                Session("address") = Trim(txtAddress.Text)
+                Session("adrestype") = cboAdresType.SelectedValue
                 EnableFields(False)
                 ViewData()
                 btnEdit.Visible = True
@@ -359,7 +360,7 @@ Public Class CustomerAddressForm
 
         ' Deletes by the address text and customer code, so rows of every type with that address
         ' are removed.
-        mySQL = "delete from customeraddress where address  ='" & SqlText(txtAddress.Text) & "' and cardcode ='" & SqlText(Session("code")) & "'"
+        mySQL = "delete from customeraddress where address  ='" & SqlText(Session("address")) & "' and cardcode ='" & SqlText(Session("code")) & "'"
         mCommon.RunSQL(mySQL, Session("dbName"))
         Response.Redirect("CustomerAddressListForm.aspx")
     End Sub
@@ -446,15 +447,19 @@ Public Class CustomerAddressForm
         Dim mDs As New DataTable
         Dim mData As New BasePage
         Dim mySQL As String = ""
-        ' The city code is resolved from the city name inside the query.
-        mySQL = "select concat(zipcode,' ','-',' ',name) as name,zipid,zipcode from ZIP where cityCode = (select citycode from city where cityName = '" & SqlText(txtCity.Text) & "') ORDER BY zipcode ASC"
+        ' The city codes are resolved from the city name inside the query.
+        mySQL = "select concat(zipcode,' ','-',' ',name) as name,zipid,zipcode from ZIP where cityCode IN (select citycode from city where cityName = '" & SqlText(txtCity.Text) & "') ORDER BY zipcode ASC"
         mDs = mData.GetSQLQuery(mySQL, Session("dbName"))
+        Dim mStoredZip As String = txtZipcode.Text
         cboZipcode.Items.Clear()
         txtZipcode.Text = ""
         For Each r In mDs.Rows
             cboZipcode.Items.Add(New ListItem(r("name"), r("zipcode")))
         Next
 
+        If cboZipcode.Items.FindByValue(mStoredZip) IsNot Nothing Then
+            cboZipcode.SelectedValue = mStoredZip
+        End If
         txtZipcode.Text = cboZipcode.SelectedValue
         If mDs.Rows.Count >= 1 Then
             txtZipcode.Enabled = False
