@@ -46,6 +46,8 @@ Partial Class CustomerForm
                 txtMiddleName.Text = txtMiddleName.Text.ToUpper
                 txtLastName.Text = txtLastName.Text.ToUpper
                 txtName.Text = Trim(txtFirstName.Text) & " " & Trim(txtMiddleName.Text) & " " & Trim(txtLastName.Text)
+                txtName.BackColor = Drawing.Color.White
+                txtName.ForeColor = Drawing.Color.Black
             Else
 
                 txtName.BackColor = Drawing.Color.Red
