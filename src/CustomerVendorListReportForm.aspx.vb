@@ -22,6 +22,7 @@ Public Class CustomerVendorListReportForm
         Dim cvlr As New CustomerVendorListReport
         ' The database name is lowercased before the connection lookup.
         conn = SubBasePage.GetConnection(LCase(Session("dbName")))
+        Try
         conn.Open()
         cmd.Connection = conn
         cmd.CommandText = "CustomerVendorList"
@@ -39,7 +40,7 @@ Public Class CustomerVendorListReportForm
         Dim moDiskOpts As New CrystalDecisions.Shared.DiskFileDestinationOptions()
         Dim moPDFOpts As New PdfRtfWordFormatOptions
         ' User code followed by a 14-digit timestamp to the second.
-        Dim vcFileName As String = Session("usercd") & Format(Now, "yyyyMMddhhmmss")
+        Dim vcFileName As String = Session("usercd") & Format(Now, "yyyyMMddHHmmss")
         moDiskOpts.DiskFileName = Server.MapPath("~/Uploads/" & vcFileName & ".pdf")
         With cvlr.ExportOptions
             .ExportDestinationType = ExportDestinationType.DiskFile
@@ -48,12 +49,15 @@ Public Class CustomerVendorListReportForm
             .FormatOptions = moPDFOpts
         End With
         cvlr.Export()
-        ' Closed and disposed before the redirect below, since the redirect ends the response and
-        ' skips anything after it.
-        cvlr.Close()
-        cvlr.Dispose()
         ' Handed to DisplayPrintForm.aspx through the session as an app-relative path.
         Session("pagePrint") = "~/Uploads/" & vcFileName & ".pdf"
+        ' Closed and disposed before the redirect below, since the redirect ends the response and
+        ' skips anything after it.
+        Finally
+            conn.Close()
+            cvlr.Close()
+            cvlr.Dispose()
+        End Try
         Response.Redirect("DisplayPrintForm.aspx")
     End Sub
 
