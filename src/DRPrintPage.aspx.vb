@@ -162,7 +162,7 @@ Public Class DRPrintPage
             lblTransOutTo.Text = Server.HtmlEncode(dr("tobrnnm"))
             lblTransOutBox.Text = Server.HtmlEncode(dr("nobox"))
             lblTransOutTotal.Text = Server.HtmlEncode(dr("ttlqty"))
-            lblTransOutRemarks.Text = Server.HtmlEncode(dr("remarks"))
+            lblTransOutRemarks.Text = Server.HtmlEncode(dr("remarks") & "")
             ' Only the first header row is used. With no rows, the labels keep their previous
             ' text.
             Exit For
