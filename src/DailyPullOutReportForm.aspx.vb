@@ -82,7 +82,7 @@ Public Class DailyPullOutReportForm
                    & "       and brnme <> 'In-Transit'" _
                    & "       and brnme not like '%VARIANCE'" _
                    & "       and brnme not like '%Repair'" _
-                   & "Order by brnme) "
+                   & ") Order by case when brCode='000' then 0 else 1 end, brnme "
             cboBranch.Enabled = True
         Else
             strSQL = "select brCode,brnme from branch where brCode = '" & Session("brcode") & "' " _
@@ -113,6 +113,17 @@ Public Class DailyPullOutReportForm
             ' Non-head-office users are always limited to their own branch, whatever the dropdown
             ' holds.
             strCriteria = "   and t.brcode='" & Session("brcode") & "'"
+        End If
+
+        If Not IsDate(txtStartDate.Text) OrElse Not IsDate(txtEndDate.Text) Then
+            Dim errRow As New TableRow
+            Dim errCell As New TableCell
+            errCell.Font.Bold = True
+            errCell.ColumnSpan = 4
+            errCell.Text = "Invalid date"
+            errRow.Cells.Add(errCell)
+            tblReport.Rows.Add(errRow)
+            Exit Sub
         End If
 
         strSQL = "select t.transno, " _
