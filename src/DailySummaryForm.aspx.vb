@@ -18,6 +18,13 @@ Public Class DailySummaryForm
 
 
     End Sub
+    Protected Sub Page_Unload(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Unload
+        Dim rpt As ReportDocument = TryCast(CrystalReportViewer1.ReportSource, ReportDocument)
+        If rpt IsNot Nothing Then
+            rpt.Close()
+            rpt.Dispose()
+        End If
+    End Sub
     Private Sub PopulateBranch()
         Dim dtBranch As New DataTable
         Dim ObjBase As New BasePage
@@ -50,6 +57,7 @@ Public Class DailySummaryForm
         Dim dateTo As String = Date.Parse(txtTo.Text).ToString("yyyy/MM/dd")
         Dim path As String = "~/Reports/Sales/" & GetPath(type)
 
+        Try
         If type <> "FinancialTemp" Then
             Dim report As New ReportDocument
             report.Load(Server.MapPath(path))
@@ -76,7 +84,7 @@ Public Class DailySummaryForm
             'Export as PDF
             Dim DiskOpts As New DiskFileDestinationOptions
             Dim PdfOptions As New PdfRtfWordFormatOptions
-            Dim filename As String = Session("usercd") & Format(Now, "yyyyMMddhhmmss")
+            Dim filename As String = Session("usercd") & Format(Now, "yyyyMMddHHmmss")
 
             DiskOpts.DiskFileName = Server.MapPath("~/Uploads/" & filename & ".pdf")
             With report.ExportOptions
@@ -86,8 +94,6 @@ Public Class DailySummaryForm
                 .FormatOptions = PdfOptions
             End With
             report.Export()
-            report.Close()
-            report.Dispose()
 
 
             Session("pagePrint") = "~/Uploads/" & filename & ".pdf"
@@ -144,7 +150,7 @@ Public Class DailySummaryForm
             'Export as PDF
             Dim DiskOpts As New DiskFileDestinationOptions
             Dim PdfOptions As New PdfRtfWordFormatOptions
-            Dim filename As String = Session("usercd") & Format(Now, "yyyyMMddhhmmss")
+            Dim filename As String = Session("usercd") & Format(Now, "yyyyMMddHHmmss")
 
             DiskOpts.DiskFileName = Server.MapPath("~/Uploads/" & filename & ".pdf")
             With report.ExportOptions
@@ -154,11 +160,12 @@ Public Class DailySummaryForm
                 .FormatOptions = PdfOptions
             End With
             report.Export()
-            report.Close()
-            report.Dispose()
             Session("pagePrint") = "~/Uploads/" & filename & ".pdf"
             ScriptManager.RegisterClientScriptBlock(Page, GetType(Page), "Popup", "window.open('../Reports/DisplayPrintForm.aspx','_blank')", True)
         End If
+        Finally
+            Con.Dispose()
+        End Try
 
     End Sub
     Public Function GetPath(ByVal SPName As String) As String
