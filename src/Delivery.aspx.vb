@@ -30,6 +30,7 @@ Partial Public Class DeliveryForm
 
         objConnection.Open()
 
+        Try
         MyTrans = objConnection.BeginTransaction(IsolationLevel.Serializable)
 
         With cmd
@@ -158,6 +159,7 @@ Partial Public Class DeliveryForm
                                             End If
                                         Else
                                             ShowPopupMessage("Please enter a valid numeric value for " & Replace(drow("descr"), "'", ""), "Invalid entry")
+                                            Exit Sub
                                         End If
 
                                     Case "V"
@@ -171,6 +173,7 @@ Partial Public Class DeliveryForm
                                             End If
                                         Else
                                             ShowPopupMessage("Please enter a valid numeric value for " & Replace(drow("descr"), "'", ""), "Invalid entry")
+                                            Exit Sub
                                         End If
                                 End Select
                             End If
@@ -180,18 +183,18 @@ Partial Public Class DeliveryForm
                                 "   transNo = '" & transNo & "', " &
                                 "   brcode = '" & Session("brcode") & "', " &
                                 "   `status` = 'Open', " &
-                                "   drNo = '" & Trim(Replace(txtDRNo.Text, "'", "''")) & "', " &
+                                "   drNo = '" & Trim(Replace(Replace(txtDRNo.Text, "\", "\\"), "'", "''")) & "', " &
                                 "   transDate = '" & Format(CDate(txtTransDate.Text), "yyyy-MM-dd") & "', " &
                                 "   deliveryDate = '" & Format(CDate(txtDeliveryDate.Text), "yyyy-MM-dd") & "', " &
                                 "   documentDate = '" & Format(CDate(txtDocumentDate.Text), "yyyy-MM-dd") & "', " &
-                                "   customercode = '" & Replace(Trim(txtCustomerCode.Text), "'", "''") & "', " &
+                                "   customercode = '" & Replace(Replace(Trim(txtCustomerCode.Text), "\", "\\"), "'", "''") & "', " &
                                 "   doctype = '" & Replace(cboDocType.SelectedValue, "'", "''") & "', " &
                                 "   paymentTerms = '" & Replace(cboPaymentTerms.SelectedValue, "'", "''") & "', " &
                                 "   currencyCode = '" & Replace(cboCurrency.SelectedValue, "'", "''") & "', " &
                                 "   exchangerate = '" & CDbl(txtExchangeRate.Text) & "', " &
                                 customValues &
-                                "   customerRefNo = '" & Replace(Trim(txtCustomerRefNo.Text), "'", "''") & "', " &
-                                "   remarks = '" & Replace(Trim(txtRemarks.Text), "'", "''") & "', " &
+                                "   customerRefNo = '" & Replace(Replace(Trim(txtCustomerRefNo.Text), "\", "\\"), "'", "''") & "', " &
+                                "   remarks = '" & Replace(Replace(Trim(txtRemarks.Text), "\", "\\"), "'", "''") & "', " &
                                 "   totalBeforeDiscount = '" & CDbl(txtTotalPaymentDue.Text) & "', " &
                                 "   discount = '" & CDbl(txtDiscount.Text) & "', " &
                                 "   freight = '" & CDbl(txtFreight.Text) & "', " &
@@ -385,17 +388,17 @@ Partial Public Class DeliveryForm
                                 " '" & Trim(transNo) & "', " & _
                                 " '" & Session("brcode") & "', " & _
                                 " 'Open', " & _
-                                " '" & Replace(Trim(txtDRNo.Text), "'", "''") & "', " & _
+                                " '" & Replace(Replace(Trim(txtDRNo.Text), "\", "\\"), "'", "''") & "', " & _
                                 " '" & Format(CDate(txtTransDate.Text), "yyyy-MM-dd") & "', " & _
                                 " '" & Format(CDate(txtDeliveryDate.Text), "yyyy-MM-dd") & "', " & _
                                 " '" & Format(CDate(txtDocumentDate.Text), "yyyy-MM-dd") & "', " & _
-                                " '" & Replace(Trim(txtCustomerCode.Text), "'", "''") & "', " & _
+                                " '" & Replace(Replace(Trim(txtCustomerCode.Text), "\", "\\"), "'", "''") & "', " & _
                                 " '" & Replace(Me.cboPaymentTerms.SelectedValue, "'", "''") & "', " & _
                                 " '" & Replace(Me.cboCurrency.SelectedValue, "'", "''") & "', " & _
                                 " '" & CDbl(txtExchangeRate.Text) & "', " & _
                                 " '" & Replace(cboDocType.SelectedValue, "'", "''") & "', " & _
-                                " '" & Replace(Trim(txtCustomerRefNo.Text), "'", "''") & "', " & _
-                                " '" & Replace(Trim(txtRemarks.Text), "'", "''") & "', " & _
+                                " '" & Replace(Replace(Trim(txtCustomerRefNo.Text), "\", "\\"), "'", "''") & "', " & _
+                                " '" & Replace(Replace(Trim(txtRemarks.Text), "\", "\\"), "'", "''") & "', " & _
                                 " '" & CDbl(txtTotalPaymentDue.Text) & "', " & _
                                 " '" & CDbl(Me.txtDiscount.Text) & "', " & _
                                 " '" & CDbl(Me.txtFreight.Text) & "', " & _
@@ -518,6 +521,7 @@ Partial Public Class DeliveryForm
                                 "        ifnull(i.itmnme,'') as itemname, " & _
                                 "        ifnull(t.unitPrice,'0') as unitPrice, " & _
                                 "        ifnull(t.itemsperunit,'1') as itemsperunit, " & _
+                                "        ifnull(i.invntItem,'0') as invntItem, " & _
                                 "        t.itemcd " & _
                                 " From deliveryl t " & _
                                 " Left outer Join Item i on t.itemcd=i.itmcode " & _
@@ -562,7 +566,7 @@ Partial Public Class DeliveryForm
                             myCmd.Fill(dsHandQty)
                             dtHandQty = dsHandQty.Tables(0)
 
-                            If dtHandQty.Rows.Count = 0 Then
+                            If dtHandQty.Rows.Count = 0 OrElse (CDbl(dsrow("invntItem")) = 1 AndAlso CDbl(dtHandQty.Rows(0)(1)) < CDbl(dsrow("qty")) * servQty) Then
                                 ShowPopupMessage("Posting will create a negative quantity for item " & Replace(dsrow("itemname"), "'", "") & " on warehouse.", "Posting not valid.")
                                 MyTrans.Rollback()
                                 MyCmd.Dispose()
@@ -1048,7 +1052,7 @@ Partial Public Class DeliveryForm
                     ShowPopupMessage("Record Successfully Saved!", "Saved!")
 
                 Catch ex As Exception
-                    MyTrans.Rollback()
+                    If objConnection.State = ConnectionState.Open Then MyTrans.Rollback()
                     MyCmd.Dispose()
                     cmd.Dispose()
                     objConnection.Close()
@@ -1059,6 +1063,13 @@ Partial Public Class DeliveryForm
             End If
 
         End While
+
+        Finally
+            If objConnection.State = ConnectionState.Open Then
+                If MyTrans IsNot Nothing Then MyTrans.Rollback()
+                objConnection.Close()
+            End If
+        End Try
 
     End Sub
 
