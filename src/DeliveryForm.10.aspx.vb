@@ -253,9 +253,8 @@ Partial Public Class DeliveryForm
         Dim strItemName As String = newValues(1)
         Dim Qty As String = newValues(2)
         Dim isManageBySerial As String = newValues(3)
-        ' The line id comes from the selected gvList row, not from the row whose link was clicked.
-        ' With no row selected, SelectedRow is Nothing.
-        Dim lnid As Label = TryCast(gvList.SelectedRow.Cells(0).FindControl("lbllineID"), Label)
+        ' The line id comes from the gvList row whose link was clicked.
+        Dim lnid As Label = TryCast(DirectCast(TryCast(sender, LinkButton).NamingContainer, GridViewRow).Cells(0).FindControl("lbllineID"), Label)
         Dim strlineID As String = lnid.Text
         ' Unlike the grid handler, this comparison is case-sensitive.
         If isManageBySerial = "NONE" Then
