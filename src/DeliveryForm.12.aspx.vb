@@ -357,8 +357,8 @@ Inherits System.Web.UI.Page
                         Next
 
                         ' Warehouse access is checked only when both the Q_ and U_ filter flags
-                        ' are "Y". The check uses the warehouse stored on the line, not the one
-                        ' selected in the grid. A matching control line for the item's group, or
+                        ' are "Y". The check uses the warehouse selected in the grid, not the one
+                        ' stored on the line. A matching control line for the item's group, or
                         ' for group code '165', under an active header for this user grants
                         ' access.
                         If Session("Q_FilterWHSE") = "Y" And Session("U_FilterWHSE") = "Y" Then
@@ -367,7 +367,7 @@ Inherits System.Web.UI.Page
                                   "Left Join warehousecontrolh h on l.code=h.code  " & _
                                   "Where h.isActive = 1  " & _
                                   " and h.username = '" & EscapeSqlValue(Session("usernm")) & "'  " & _
-                                  " and l.whsecode = '" & EscapeSqlValue(warehouse) & "' " & _
+                                  " and l.whsecode = '" & EscapeSqlValue(cboGvWarehouse.SelectedValue) & "' " & _
                                   "  and (l.itemGroupCode = '" & EscapeSqlValue(itemGroupCode) & "' " & _
                                   " or l.itemGroupCode = '165') "
                             _dt = poLog.GetSQLQuery(sql, Session("dbName"))
