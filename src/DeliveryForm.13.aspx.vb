@@ -313,8 +313,11 @@ Partial Public Class DeliveryForm
                     End Select
                 Next
                 ' The stored code is upper-cased to match the upper-cased list. A code that is not
-                ' among the bound items raises an exception when assigned.
+                ' among the bound items is added to the list so the line keeps its warehouse.
                 Dim sWrhse As String = UCase(CType(e.Row.FindControl("lblWrhse"), Label).Text)
+                If cboWarehouse.Items.FindByValue(sWrhse) Is Nothing Then
+                    cboWarehouse.Items.Add(New ListItem(sWrhse, sWrhse))
+                End If
                 cboWarehouse.SelectedValue = sWrhse
             End If
         ElseIf e.Row.RowType = DataControlRowType.Header Then
