@@ -136,8 +136,10 @@ Partial Public Class DeliveryForm
         Next
 
         ' An empty default selects the placeholder; a default code missing from the active
-        ' currencies is not in the list, and DropDownList throws when SelectedValue names no item.
-        cboCurrency.SelectedValue = mcurrencyCode
+        ' currencies is not in the list, so the placeholder stays selected.
+        If Not IsNothing(cboCurrency.Items.FindByValue(mcurrencyCode)) Then
+            cboCurrency.SelectedValue = mcurrencyCode
+        End If
     End Sub
     Public Sub PopulateSalesPerson()
         Dim dt As New DataTable
