@@ -103,8 +103,8 @@ Partial Public Class DeliveryForm
        "Left Join SalesOrderl p on p.transNo=l.transNo And p.solID=l.lineID " &
        "Left Join Item i on i.itmcode = l.itemcode " &
        "Where l.pickedqty > 0  " &
-       "  AND l.parentID = '" & SqlText(dt(0)("pickID")) & "' " &
-       "   And l.transNo = '" & SqlText(dt(0)("basedTransNo")) & "' "
+       "  AND l.parentID = '" & SqlText(dt.Rows(0)("pickID")) & "' " &
+       "   And l.transNo = '" & SqlText(dt.Rows(0)("basedTransNo")) & "' "
 
                         Dim dtBased As New DataTable
                         dtBased = bp.GetSQLQuery(SQL, Session("dbName"))
@@ -136,7 +136,8 @@ Partial Public Class DeliveryForm
                             SQL = "Update salesorderl set  " &
                                   "  pickedQty = (case when (pickedQty - " & CDbl(row("pickedqty")) & ") < 0 then 0 else (pickedQty - " & CDbl(row("pickedqty")) & ") end)  " &
                                  " where itemcd='" & SqlText(Trim(row("itemcd"))) & "' " &
-                                 "   and transNo ='" & SqlText(Trim(row("transNo"))) & "'"
+                                 "   and transNo ='" & SqlText(Trim(row("transNo"))) & "' " &
+                                 "   and solID ='" & SqlText(row("basedlineID")) & "'"
                             bp.RunSQL(SQL, Session("dbName"))
                             '******************************************************************************************
 
@@ -184,8 +185,8 @@ Partial Public Class DeliveryForm
        "Left Join invoicel p on p.transNo=l.transNo And p.invlID=l.lineID " &
        "Left Join Item i on i.itmcode = l.itemcode " &
        "Where l.pickedqty > 0  " &
-       "  AND l.parentID = '" & SqlText(dt(0)("pickID")) & "' " &
-       "   And l.transNo = '" & SqlText(dt(0)("basedTransNo")) & "' "
+       "  AND l.parentID = '" & SqlText(dt.Rows(0)("pickID")) & "' " &
+       "   And l.transNo = '" & SqlText(dt.Rows(0)("basedTransNo")) & "' "
 
                         Dim dtBased As New DataTable
                         dtBased = bp.GetSQLQuery(SQL, Session("dbName"))
@@ -215,7 +216,8 @@ Partial Public Class DeliveryForm
                             SQL = "Update invoicel set  " &
                                   "  pickedQty = (case when (pickedQty - " & CDbl(row("pickedqty")) & ") < 0 then 0 else (pickedQty - " & CDbl(row("pickedqty")) & ") end)  " &
                                  " where itemcd='" & SqlText(Trim(row("itemcd"))) & "' " &
-                                 "   and transNo ='" & SqlText(Trim(row("transNo"))) & "'"
+                                 "   and transNo ='" & SqlText(Trim(row("transNo"))) & "' " &
+                                 "   and invlID ='" & SqlText(row("basedlineID")) & "'"
                             bp.RunSQL(SQL, Session("dbName"))
                             '******************************************************************************************
 
@@ -393,7 +395,7 @@ Partial Public Class DeliveryForm
             btnEdit.Visible = True
 
 
-            If lblStatus.Text = "Close" Then
+            If lblStatus.Text = "Closed" Then
                 btnClose.Visible = False
             End If
 
