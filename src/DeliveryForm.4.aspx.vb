@@ -71,7 +71,7 @@ Partial Public Class DeliveryForm
                     "       p.inventoryUoM, " & _
                     "       ifnull(p.ItemsPerUnit,1) as ItemsPerUnit, " & _
                     "       p.taxCode, " & _
-                    "       p.taxAmount, " & _
+                    "       ifnull(p.taxAmount,0 ) as taxAmount, " & _
                     "       format((ifnull((case p.lineCurrency when 'PHP' then p.lineTotalLocal  else p.lineTotalForeign end),0)),6) as lineTotal, " & _
                     "       Ifnull(i.manageItemBy,'None') as manageItemBy, " & _
                     "       (Case Ifnull(i.manageItemBy,'None') " & _
@@ -126,7 +126,7 @@ Partial Public Class DeliveryForm
                     "       p.inventoryUoM, " & tsql & _
                     "       ifnull(p.ItemsPerUnit,1) as ItemsPerUnit, " & _
                     "       p.taxCode, " & _
-                    "       p.taxAmount, " & _
+                    "       ifnull(p.taxAmount,0 ) as taxAmount, " & _
                     "       format((ifnull((case p.lineCurrency when 'PHP' then p.lineTotalLocal  else p.lineTotalForeign end),0)),6) as lineTotal, " & _
                     "       Ifnull(i.manageItemBy,'None') as manageItemBy, " & _
                     "       (Case Ifnull(i.manageItemBy,'None') " & _
