@@ -172,7 +172,7 @@ Partial Public Class DeliveryListForm
                 " From Deliveryh p" & _
                 " Left Join customer C on p.customercode = C.code" & _
                 " Where p.brcode='" & Session("brcode") & "'" & _
-                "AND c.isActive = '1' " & _
+                "AND (c.code is null or c.isActive = '1') " & _
                 "   and ( " & _
                 "           (p.`status` = 'Open') " & _
                 "           /*    or " & _
