@@ -23,6 +23,8 @@ Public Class DeliveryReport
         Dim crSection As Section
         Dim crSubreportObject As SubreportObject
         Con = ObjBase.GetConnection(LCase(Session("dbName")))
+        Dim filename As String = Session("usercd") & Format(Now, "yyyyMMddHHmmss")
+        Try
         Con.Open()
 
         cmd.Connection = Con
@@ -43,7 +45,6 @@ Public Class DeliveryReport
         'Export as PDF
         Dim DiskOpts As New DiskFileDestinationOptions
         Dim PdfOptions As New PdfRtfWordFormatOptions
-        Dim filename As String = Session("usercd") & Format(Now, "yyyyMMddhhmmss")
 
         DiskOpts.DiskFileName = Server.MapPath("~/Uploads/" & filename & ".pdf")
         With report.ExportOptions
@@ -53,8 +54,12 @@ Public Class DeliveryReport
             .FormatOptions = PdfOptions
         End With
         report.Export()
-        report.Close()
-        report.Dispose()
+        Finally
+            Con.Close()
+            Con.Dispose()
+            report.Close()
+            report.Dispose()
+        End Try
 
 
         Session("pagePrint") = "~/Uploads/" & filename & ".pdf"
