@@ -77,7 +77,7 @@ Public Class DeliveyReceiptReportForm
             sql = "(select '999' as brCode, 'All Branches' as brnme) " &
                     "Union ( select brCode,brnme from branch where brCode<>'" & MySqlHelper.EscapeString(CStr(Session("brcode")) & "") & "' " &
                     "       and brnme <> 'In-Transit'" &
-                    "Order by brnme) "
+                    ") Order by case when brCode='999' then 0 else 1 end, brnme "
             cboBranch.Enabled = True
         Else
             sql = "select brCode,brnme from branch where brCode = '" & MySqlHelper.EscapeString(CStr(Session("brcode")) & "") & "' " &
@@ -110,6 +110,9 @@ Public Class DeliveyReceiptReportForm
         Else
             crit = "   and t.tobrncd='" & MySqlHelper.EscapeString(CStr(Session("brcode")) & "") & "'"
         End If
+
+        If Not IsDate(txtStartDate.Text) Then txtStartDate.Text = VB.Format(Now, "MM/dd/yyyy")
+        If Not IsDate(txtEndDate.Text) Then txtEndDate.Text = VB.Format(Now, "MM/dd/yyyy")
 
         ' The end date gets 23:59:59 so rows stamped later on the last day still match; with both
         ' dates on the same day, that whole day is covered.
