@@ -93,7 +93,9 @@ Public Class DepartmentForm
         Dim tblCustomfield As New DataTable
         tblCustomfield = CustomFields(g_TableName)
         For Each row In tblCustomfield.Rows
-            If Trim(Querystring) = Nothing Then
+            If row("dataType") = "D" Then
+                Querystring = Querystring & "ifnull(CAST(U_" & row("aliasID") & " as date),'') as U_" & row("aliasID") & ","
+            ElseIf Trim(Querystring) = Nothing Then
                 Querystring = "ifnull(U_" & row("aliasID") & ",'') as U_" & row("aliasID") & ","
             Else
                 Querystring = Querystring & "ifnull(U_" & row("aliasID") & ",'') as U_" & row("aliasID") & ","
@@ -114,7 +116,7 @@ Public Class DepartmentForm
                     Querystring = Querystring & "ifnull(U_" & rowUDF("aliasID") & ",'') as U_" & rowUDF("aliasID") & ","
                 End If
 
-                If rowUDF("dataType") = "A" Then
+                If rowUDF("dataType") = "A" OrElse rowUDF("dataType") = "T" OrElse rowUDF("dataType") = "D" Then
                     Select Case rowUDF("validationType")
                         Case "N"
                             Dim txtNewBox As TextBox = TryCast(pnlUDF.FindControl("txtU_" & rowUDF("aliasID")), TextBox)
@@ -127,7 +129,7 @@ Public Class DepartmentForm
                     Select Case rowUDF("validationType")
                         Case "N"
                             Dim txtNewBox As TextBox = TryCast(pnlUDF.FindControl("txtU_" & rowUDF("aliasID")), TextBox)
-                            txtNewBox.Text = DisplayPrice(row("U_" & rowUDF("aliasID")))
+                            txtNewBox.Text = If(IsNumeric(row("U_" & rowUDF("aliasID"))), DisplayPrice(row("U_" & rowUDF("aliasID"))), "")
                         Case "V"
                             Dim cboNewBox As DropDownList = TryCast(pnlUDF.FindControl("cboU_" & rowUDF("aliasID")), DropDownList)
                             cboNewBox.SelectedValue = row("U_" & rowUDF("aliasID"))
@@ -216,7 +218,7 @@ Public Class DepartmentForm
                 Else
                     strUDF = strUDF & "U_" & row("aliasID") & ","
                 End If
-                If row("dataType") = "A" Then
+                If row("dataType") = "A" OrElse row("dataType") = "T" OrElse row("dataType") = "D" Then
                     Select Case row("validationType")
                         Case "N"
                             Dim txtNewBox As TextBox = TryCast(pnlUDF.FindControl("txtU_" & row("aliasID")), TextBox)
@@ -291,7 +293,7 @@ Public Class DepartmentForm
             tblCustomfield = CustomFields(g_TableName)
             For Each row In tblCustomfield.Rows
 
-                If row("dataType") = "A" Then
+                If row("dataType") = "A" OrElse row("dataType") = "T" OrElse row("dataType") = "D" Then
                     Select Case row("validationType")
                         Case "N"
                             Dim txtNewBox As TextBox = TryCast(pnlUDF.FindControl("txtU_" & row("aliasID")), TextBox)
