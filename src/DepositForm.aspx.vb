@@ -344,11 +344,11 @@ Public Class DepositForm
 
                         If cb.Checked Then
                             Dim dtCheck As String = grow.Cells(1).Text()
-                            Dim customer As String = grow.Cells(2).Text()
-                            Dim bankname As String = grow.Cells(3).Text()
-                            Dim branch As String = grow.Cells(4).Text()
-                            Dim accountNo As String = grow.Cells(5).Text()
-                            Dim chequeNo As String = grow.Cells(6).Text()
+                            Dim customer As String = System.Web.HttpUtility.HtmlDecode(grow.Cells(2).Text()).Trim()
+                            Dim bankname As String = System.Web.HttpUtility.HtmlDecode(grow.Cells(3).Text()).Trim()
+                            Dim branch As String = System.Web.HttpUtility.HtmlDecode(grow.Cells(4).Text()).Trim()
+                            Dim accountNo As String = System.Web.HttpUtility.HtmlDecode(grow.Cells(5).Text()).Trim()
+                            Dim chequeNo As String = System.Web.HttpUtility.HtmlDecode(grow.Cells(6).Text()).Trim()
                             Dim payamnt As String = grow.Cells(7).Text()
 
                             mySQL = "Insert Into depositl (" _
