@@ -95,8 +95,8 @@ Partial Public Class DiscountReportForm
             "       and brnme <> 'In - Transit'" +
             "       and brnme <> 'In-Transit'" +
             "       and brnme not like '%VARIANCE'" +
-            "       and brnme not like '%Repair'" +
-            "Order by brnme) "
+            "       and brnme not like '%Repair') " +
+            "Order by case when brCode='999' then 0 else 1 end, brnme "
 
             cboBranch.Enabled = True
         Else
@@ -120,6 +120,9 @@ Partial Public Class DiscountReportForm
         Dim clsBase As New BasePage
         Dim strSQL As String = ""
         Dim filterBrcode As String = ""
+
+        If Not IsDate(txtStartDate.Text) Then txtStartDate.Text = Format(Now(), "MM/dd/yyyy")
+        If Not IsDate(txtEndDate.Text) Then txtEndDate.Text = Format(Now(), "MM/dd/yyyy")
 
         If Session("brcode") = "000" Then
             ' If the branch list is empty, SelectedValue is "", and filtering on an empty code
