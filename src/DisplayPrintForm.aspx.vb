@@ -8,7 +8,7 @@ Public Class DisplayPrintForm
 
     Protected ReadOnly Property PdfFileToDisplay() As String
         Get
-            Dim param As Object = ViewState("OrderId")
+            Dim param As Object = ViewState("PdfFileToDisplay")
             ' Falls back to the request value and throws when neither source has one.
             If param Is Nothing Then param = Request("PdfFileToDisplay")
 
