@@ -603,7 +603,8 @@ Public Class ExchangeForm
 
                         strSql = "Update exchl set " _
                             & "   transno='" & MySqlHelper.EscapeString(Trim(txtTransNo.Text)) & "' where transno='' " _
-                            & "       and brcode='" & Session("brcode") & "'"
+                            & "       and brcode='" & Session("brcode") & "'" _
+                            & "       and usercd='" & Session("usercd") & "'"
 
                         cmd.CommandText = strSql
                         cmd.CommandType = CommandType.Text
@@ -611,7 +612,8 @@ Public Class ExchangeForm
 
                         strSql = "Update einpay1 set " _
                             & "   transno='" & MySqlHelper.EscapeString(Trim(txtTransNo.Text)) & "' where transno='' " _
-                            & "       and brcode='" & Session("brcode") & "'"
+                            & "       and brcode='" & Session("brcode") & "'" _
+                            & "       and usercd='" & Session("usercd") & "'"
 
                         cmd.CommandText = strSql
                         cmd.CommandType = CommandType.Text
@@ -635,6 +637,8 @@ Public Class ExchangeForm
                         cmd.Dispose()
                         con.Close()
 
+                        ShowPopupMessage("Record was not saved. Please check the details and try again.", "Not Saved!", PopupMessageType.Error)
+                        Return
                     End Try
                 End If
             End While
@@ -913,6 +917,7 @@ Public Class ExchangeForm
 
         strsql = "Select * from exchl where transno='' " _
                 & "       and brcode='" & Session("brcode") & "' " _
+                & "       and usercd='" & Session("usercd") & "' " _
                 & "       and itemcd='" & MySqlHelper.EscapeString(Trim(txtSerialNo.Text)) & "' "
         dt_chk = dbc.GetSQLQuery(strsql, Session("dbName"))
 
