@@ -84,7 +84,7 @@ Public Class ExchangeReportForm
                       "       and brnme <> 'In-Transit'" &
                       "       and brnme not like '%VARIANCE'" &
                       "       and brnme not like '%Repair'" &
-                      "Order by brnme) "
+                      ") Order by case when brCode='999' then 0 else 1 end, brnme "
 
             cboBranch.Enabled = True
         Else
@@ -123,6 +123,9 @@ Public Class ExchangeReportForm
             brX = "   and d.brcode='" & Session("brcode") & "'"
         End If
 
+
+        If Not IsDate(txtStartDate.Text) Then txtStartDate.Text = Format(Now(), "MM/dd/yyyy")
+        If Not IsDate(txtEndDate.Text) Then txtEndDate.Text = Format(Now(), "MM/dd/yyyy")
 
         mySQL = "select d.transNo, " &
      "       date_format(d.transDate, '%m/%d/%Y') as transdate, " &
