@@ -110,10 +110,10 @@ Public Class ForProcurementForm
             criteria += "and mh.itmgroup = '" & EscapeSqlValue(itemgroup) & "' "
         End If
 
-        ' The checks above guarantee the To date is also set here. Both are compared with dtAdded
-        ' formatted as mm/dd/yyyy text.
+        ' The checks above guarantee the To date is also set here. Both are read as mm/dd/yyyy
+        ' and compared with the date part of dtAdded.
         If dbfromdate <> "" Then
-            criteria += "and DATE_FORMAT(mh.dtAdded, '%m/%d/%Y') BETWEEN '" & EscapeSqlValue(dbfromdate) & "' and  '" & EscapeSqlValue(dbtodate) & "'"
+            criteria += "and DATE(mh.dtAdded) BETWEEN STR_TO_DATE('" & EscapeSqlValue(dbfromdate) & "', '%m/%d/%Y') and  STR_TO_DATE('" & EscapeSqlValue(dbtodate) & "', '%m/%d/%Y') "
         End If
 
         ' This closes the derived table tbl, so every mh filter must be appended before this line.
