@@ -18,6 +18,7 @@ Public Class ForProcurementReportForm
         Dim da As New MySqlDataAdapter
         Dim ds As New DataSet
         Dim report As New ForProcurementReport
+        Try
 
 
         dt = ObjBase.GetSQLQuery(Session("query"), Session("dbName"))
@@ -32,7 +33,7 @@ Public Class ForProcurementReportForm
         'Export as PDF
         Dim DiskOpts As New DiskFileDestinationOptions
         Dim PdfOptions As New PdfRtfWordFormatOptions
-        Dim filename As String = Session("usercd") & Format(Now, "yyyyMMddhhmmss")
+        Dim filename As String = Session("usercd") & Format(Now, "yyyyMMddHHmmss")
 
         DiskOpts.DiskFileName = Server.MapPath("~/Uploads/" & filename & ".pdf")
         With report.ExportOptions
@@ -42,10 +43,12 @@ Public Class ForProcurementReportForm
             .FormatOptions = PdfOptions
         End With
         report.Export()
-        report.Close()
-        report.Dispose()
 
         Session("pagePrint") = "~/Uploads/" & filename & ".pdf"
+        Finally
+            report.Close()
+            report.Dispose()
+        End Try
         Response.Redirect("DisplayPrintForm.aspx")
 
     End Sub
