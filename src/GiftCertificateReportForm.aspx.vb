@@ -85,7 +85,7 @@ Public Class GiftCertificateReportForm
             & "       and brnme <> 'In-Transit'" _
             & "       and brnme not like '%VARIANCE'" _
             & "       and brnme not like '%Repair'" _
-            & "Order by brnme) "
+            & ") Order by case when brCode='999' then 0 else 1 end, brnme "
 
             cboBranch.Enabled = True
         Else
@@ -105,6 +105,9 @@ Public Class GiftCertificateReportForm
         Dim bp As New BasePage
         Dim strSQL As String = ""
         Dim strbranch As String = ""
+
+        If Not IsDate(txtStartDate.Text) Then txtStartDate.Text = Format(Now(), "MM/dd/yyyy")
+        If Not IsDate(txtEndDate.Text) Then txtEndDate.Text = Format(Now(), "MM/dd/yyyy")
 
         ' Code 999 adds no branch filter. Outside head office the session branch is always used,
         ' whatever the dropdown holds.
