@@ -103,6 +103,7 @@ Partial Public Class GoodsIssueForm
     ''' the columns breaks it.
     ''' </summary>
     Protected Sub btnSearch_Click(sender As Object, e As System.EventArgs) Handles btnSearch.Click
+        If gvList.SelectedRow Is Nothing Then Exit Sub
         Dim objectName As String = gvList.SelectedRow.Cells(1).Text
         Dim batch_control As String = UCase(gvList.SelectedRow.Cells(9).Text)
         Dim LineID As Label = TryCast(gvList.SelectedRow.Cells(0).FindControl("lblLineID"), Label)
