@@ -92,11 +92,11 @@ Partial Public Class GoodsIssueForm
             ' Apostrophes are stripped from the user name. dtAdded comes back as '' when null, so
             ' IsDate decides whether a date is shown.
             lblStatus.Attributes("data-content") = "Added By: " & Replace(dr("addedByUser"), "'", "") & _
-                "</br>Date Added: " & IIf(IsDate(dr("dtAdded")), Format(CDate(dr("dtAdded")), "dd MMM yyyy, ddd hh:mm"), "")
+                "</br>Date Added: " & IIf(IsDate(dr("dtAdded")), Format(CDate(dr("dtAdded")), "dd MMM yyyy, ddd hh:mm tt"), "")
             lblApprovalStatus.Text = dr("approvalStat")
             lblAddedByUser.Text = dr("addedByuser")
-            txtRemarks.Text = dr("remarks")
-            txtDocReference.Text = dr("docReference")
+            txtRemarks.Text = dr("remarks").ToString()
+            txtDocReference.Text = dr("docReference").ToString()
             cboFromWarehouse.SelectedValue = dr("fromwarehouse")
             ' documentDate has no ifnull in the query, so it can be DBNull. In that case the text
             ' box keeps whatever it already held.
