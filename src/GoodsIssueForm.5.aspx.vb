@@ -117,6 +117,7 @@ Partial Class GoodsIssueForm
                     .Connection = cnSO
                     .Transaction = SQLTrans
                 End With
+                Dim committed As Boolean = False
 
                 Try
                     ' The same warehouse is bound twice. @fromWarehouse is used for the header and
@@ -345,10 +346,14 @@ Partial Class GoodsIssueForm
                     cmd.Parameters.AddWithValue("@serialEndQty", 0.0)
 
                     For Each rw In dtInv.Rows
-                        ' onhand comes from the select that ran before any line was applied. Two
-                        ' lines of the same item therefore record the same beginQty. For example,
-                        ' onhand 10 and qty 3 give beginQty 10 and endQty 7.
+                        ' onhand comes from the select that ran before any line was applied, less
+                        ' the qty of earlier lines of the same item. For example, onhand 10 and
+                        ' qty 3 give beginQty 10 and endQty 7.
                         onhnd = CDbl(rw("onhand"))
+                        For Each rwPrev In dtInv.Rows
+                            If rwPrev Is rw Then Exit For
+                            If Trim(rwPrev("itemcode")) = Trim(rw("itemcode")) Then onhnd = onhnd - CDbl(rwPrev("qty"))
+                        Next
                         cmd.Parameters("@itemCode").Value = Trim(rw("itemcode"))
                         cmd.Parameters("@itemName").Value = Trim(rw("itemname"))
                         cmd.Parameters("@lineID").Value = rw("troutln")
@@ -563,6 +568,7 @@ Partial Class GoodsIssueForm
                     ' Form and session state change only after the commit. On rollback the form
                     ' stays editable, so the user can post again.
                     SQLTrans.Commit()
+                    committed = True
                     da.Dispose()
                     cmd.Dispose()
                     cnSO.Close()
@@ -604,15 +610,16 @@ Partial Class GoodsIssueForm
                     ShowPopupMessage("Record Successfully Saved!", "Saved!")
 
                 Catch ex As Exception
-                    ' Rollback reverses the header, line, serial and stock writes. Session("stat")
-                    ' and Session("transNo") stay as they were, so a retry follows the same path.
-                    SQLTrans.Rollback()
+                    ' Before the commit, rollback reverses the header, line, serial and stock writes.
+                    ' Session("stat") and Session("transNo") then stay as they were, so a retry
+                    ' follows the same path.
+                    If Not committed Then SQLTrans.Rollback()
                     da.Dispose()
                     cmd.Dispose()
                     cnSO.Close()
                     ' Apostrophes are removed from the error text before it reaches the popup, the
                     ' same way the field descriptions are handled.
-                    ShowPopupMessage("Error:" & Replace(ex.Message, "'", ""), "Not Saved!")
+                    ShowPopupMessage("Error:" & Replace(ex.Message, "'", ""), IIf(committed, "Saved!", "Not Saved!"))
                     Exit Sub
                 End Try
             End If
