@@ -3,11 +3,14 @@ Imports Newtonsoft.Json
 Partial Public Class GoodsIssueForm
     Inherits System.Web.UI.Page
 
+    Private draftSaveFailed As Boolean = False
+
     Public Sub SaveDraftDocument()
         Dim callPrevious As New BasePage
         Dim strSQL As String = ""
         Dim dt As New DataTable
         Dim IsExist As Boolean = True
+        draftSaveFailed = False
 
         ' An empty session transNo means this draft has never been saved, so a header is inserted.
         ' Otherwise the existing header is updated by its draft number.
@@ -177,6 +180,7 @@ Partial Public Class GoodsIssueForm
 
                     Catch ex As Exception
                         'Error in inserting or updating data
+                        draftSaveFailed = True
                         mySQLTrans.Rollback()
                         mySQLDataAdapter.Dispose()
                         mySQLCommand.Dispose()
@@ -316,6 +320,7 @@ Partial Public Class GoodsIssueForm
 
             Catch ex As Exception
                 'Error in inserting or updating data
+                draftSaveFailed = True
                 mySQLTrans.Rollback()
                 mySQLDataAdapter.Dispose()
                 mySQLCommand.Dispose()
@@ -355,17 +360,16 @@ Partial Public Class GoodsIssueForm
 
     Protected Sub btnForApproval_Click(sender As Object, e As EventArgs) Handles btnForApproval.Click
         Dim docNum As String = ""
-        If Session("stat") <> "Draft" Then
-            docNum = GenerateNewDraftNo()
-        Else
-            docNum = txtTransNo.Text
-        End If
         ' The approval popup is hidden before the save, so it closes whether or not the save
         ' succeeds.
         System.Web.UI.ScriptManager.RegisterClientScriptBlock(Page, GetType(Page), "Popup", "HideForApproval();", True)
         ' The draft is saved first so the notification refers to a stored document. A failed save
-        ' shows its own popup and does not stop the notification below.
+        ' shows its own popup and stops the notification below.
         SaveDraftDocument()
+        If draftSaveFailed Then
+            Exit Sub
+        End If
+        docNum = txtTransNo.Text
         ' A non-zero result from SendNotification is treated as failure. In that case the approval
         ' status and the Edit button are left as they were.
         If QUserAccess.SendNotification(Session("usercd"),
