@@ -7,12 +7,15 @@ Imports System.Drawing
 Partial Public Class GoodsReceiptForm
     Inherits System.Web.UI.Page
 
+    Private draftSaved As Boolean
+
 #Region "Draft"
     Sub SaveDraftDocument()
         Dim bp As New BasePage
         Dim QueryString As String = ""
         Dim QSearch As New DataTable
         Dim chkDN As Boolean = True
+        draftSaved = False
 
         If Session("transNo") = "" Then 'add mode
             txtTransNo.Text = GenerateNewDraftNo()
@@ -103,6 +106,7 @@ Partial Public Class GoodsReceiptForm
                         sqlAdp.Dispose()
                         sqlComm.Dispose()
                         mysqlconn.Close()
+                        draftSaved = True
 
                         Session("transNo") = txtTransNo.Text
                         EnableFields(False)
@@ -176,7 +180,6 @@ Partial Public Class GoodsReceiptForm
                                 "   docReference = @docReference, " & _
                                 "   remarks = @remarks, " & _
                                 "   dtlastModified = now(), " & _
-                                "   addedByuser = '" & Session("usercd") & "', " & _
                                 "   ttlqty = '" & CDbl(lblTotalQty.Text) & "' " & _
                                 "Where draftNo = '" & Session("transNo") & "' "
                 sqlComm.CommandText = QueryString
@@ -189,8 +192,7 @@ Partial Public Class GoodsReceiptForm
                 sqlComm.Parameters.Clear()
 
                 QueryString = "Update greceiptl set " & _
-                                "   transno='" & Trim(txtTransNo.Text) & "', " & _
-                                "   lnstatus='POSTED'" & _
+                                "   transno='" & Trim(txtTransNo.Text) & "' " & _
                                 " where transno=''" & _
                                 "        and lnstatus=''" & _
                                 "        and brcode='" & Session("brcode") & "'" & _
@@ -214,6 +216,7 @@ Partial Public Class GoodsReceiptForm
                 sqlAdp.Dispose()
                 sqlComm.Dispose()
                 mysqlconn.Close()
+                draftSaved = True
 
                 EnableFields(False)
                 txtTransNo.Enabled = False
@@ -282,13 +285,12 @@ Partial Public Class GoodsReceiptForm
 
     Protected Sub btnForApproval_Click(sender As Object, e As EventArgs) Handles btnForApproval.Click
         Dim txt As String = ""
-        If Session("stat") <> "Draft" Then
-            txt = GenerateNewDraftNo()
-        Else
-            txt = txtTransNo.Text
-        End If
         ScriptManager.RegisterClientScriptBlock(Page, GetType(Page), "Popup", "HideForApproval();", True)
         SaveDraftDocument()
+        If Not draftSaved Then
+            Exit Sub
+        End If
+        txt = txtTransNo.Text
         If QUserAccess.SendNotification(Session("usercd"), UserAccess.QObjModules.modGoodsReceipt, txt, txtApprovalRemarks.Text, Session("dbName")) <> 0 Then
             ShowPopupMessage("Sending of Approval failed.", "An issue occurred.")
         Else
