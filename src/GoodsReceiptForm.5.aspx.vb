@@ -295,7 +295,7 @@ Partial Public Class GoodsReceiptForm
     End Sub
     Protected Sub OnPageIndexChanging(sender As Object, e As GridViewPageEventArgs)
         gvItemList.PageIndex = e.NewPageIndex
-        PopulateSearchItem(Trim(txtSearchItem.Text))
+        btnSearchItem_Click(sender, e)
         ScriptManager.RegisterClientScriptBlock(Me.Page, GetType(Page), "Pop", "ShowSearchItem();", True)
     End Sub
     Sub PopulateSerial(ByVal mTransNo As String, ByVal mItemCode As String, ByVal lineID As String)
@@ -376,7 +376,21 @@ Partial Public Class GoodsReceiptForm
             Exit Sub
         End If
 
-        If CDbl(txtQtyPop.Text) > CDbl(txtItemQtyPop.Text) Then
+        sSQLstring = "select ifnull(sum(qty),0) as totalQty From serialtrans " &
+                    " where LID = @lid " &
+                    "   and isActive = '1' " &
+                    "   and fromModule = 'GR'"
+        Dim cmdTaken As New MySql.Data.MySqlClient.MySqlCommand(sSQLstring, objBase.GetConnection(Session("dbName")))
+        cmdTaken.Parameters.AddWithValue("@lid", txtItemGRPOLID.Text)
+        dt = New DataTable
+        Dim adpTaken As New MySql.Data.MySqlClient.MySqlDataAdapter(cmdTaken)
+        adpTaken.Fill(dt)
+        Dim dQtyTaken As Double = 0
+        If dt.Rows.Count > 0 Then
+            dQtyTaken = CDbl(dt.Rows(0)("totalQty"))
+        End If
+
+        If Math.Round(CDbl(txtQtyPop.Text) + dQtyTaken, 6) > Math.Round(CDbl(txtItemQtyPop.Text), 6) Then
             lblSerialPopStat.Text = "Adding Failed! The qty for this batch must not be greater than the qty indicated for the item."
             ScriptManager.RegisterClientScriptBlock(Me.Page, GetType(Page), "SerialPopup", "ShowSerialPop();", True)
             Exit Sub
@@ -391,7 +405,7 @@ Partial Public Class GoodsReceiptForm
         Else
             lblSerialPopStat.Text = ""
         End If
-        sSQLstring = "select serialno from serialTrans where serialno='" & Replace(Trim(txtSerialNoPop.Text), "'", "''") & "' AND transNo = '' "
+        sSQLstring = "select serialno from serialTrans where serialno='" & Replace(Trim(txtSerialNoPop.Text), "'", "''") & "' AND isActive = '1' AND transNo = '" & Replace(Trim(Session("transNo")), "'", "''") & "' "
 
         dt = objBase.GetSQLQuery(sSQLstring, Session("dbname"))
         If dt.Rows.Count > 0 Then
