@@ -312,8 +312,8 @@ Partial Public Class GoodsReceiptPurchaseOrderForm
                         "       and ifnull(p.bomClass,'')='RM' " & _
                         "Order by grpolID "
             Else
-                ' A saved receipt is filtered only by transaction number, with no bomID or
-                ' bomClass condition, and serials from any user are counted.
+                ' A saved receipt is filtered by transaction number and by the same bomID and
+                ' bomClass conditions, and serials from any user are counted.
                 mSQLQuery = "select p.serNo, " & _
                         "       p.itemcd, " & _
                         "       p.itemnm, " & _
@@ -341,6 +341,8 @@ Partial Public Class GoodsReceiptPurchaseOrderForm
                         " From grpol p" & _
                         " Left Join Item I on p.itemcd = I.itmcode " & _
                         "where p.transno='" & SqlText(Session("grpotransNo")) & "' " & _
+                        "       and ifnull(p.bomID,'0') = '" & SqlText(ID) & "' " & _
+                        "       and ifnull(p.bomClass,'')='RM' " & _
                         "Order by grpolID "
             End If
             mTable = m.GetSQLQuery(mSQLQuery, Session("dbName"))
