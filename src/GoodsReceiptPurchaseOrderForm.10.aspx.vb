@@ -78,10 +78,10 @@ Partial Public Class GoodsReceiptPurchaseOrderForm
         Dim str() As String = (TryCast(sender, LinkButton)).CommandArgument.ToString.Split(";"c)
 
         Dim mItemCode As String = str(0)
-        Dim mDescription As String = str(1)
-        Dim mQty As String = str(2)
-        Dim mItemType As String = str(3)
-        Dim mLID As String = str(4)
+        Dim mDescription As String = String.Join(";", str, 1, str.Length - 4)
+        Dim mQty As String = str(str.Length - 3)
+        Dim mItemType As String = str(str.Length - 2)
+        Dim mLID As String = str(str.Length - 1)
 
         If mItemType = "NONE" Then
             ShowPopupMessage("There is no serial/batch for this item.", "Not Manage by Serial / Batch")
@@ -92,6 +92,9 @@ Partial Public Class GoodsReceiptPurchaseOrderForm
         txtItemNamePop.Text = HttpUtility.HtmlDecode(mDescription)
         txtItemQtyPop.Text = mQty
         txtItemGRPOLID.Text = mLID
+
+        ' The link sits in the raw-material grid, whose lines are stored with ItemsPerUnit 1.
+        txtItemsPerUnitPop.Text = "1"
 
         If UCase(mItemType) = "SERIAL" Then
             txtQtyPop.Text = "1"
@@ -213,7 +216,13 @@ Partial Public Class GoodsReceiptPurchaseOrderForm
 
         Dim mSQL As String = ""
         mSQL = "select serialno from osri " &
-               "where serialno='" & SqlText(Trim(txtSerialNoPop.Text)) & "' and status=0 "
+               "where serialno='" & SqlText(Trim(txtSerialNoPop.Text)) & "' and status=0 " &
+               "union select serialno from serialtrans " &
+               "where serialno='" & SqlText(Trim(txtSerialNoPop.Text)) & "' " &
+               "  and itemCode='" & SqlText(Trim(txtItemCodePop.Text)) & "' " &
+               "  and fromModule='GRPO' and isActive='1' " &
+               "  and transNo='" & Trim(CStr(Session("grpotransNo"))) & "' " &
+               "  and (transNo<>'' or addedByUser='" & SqlText(Trim(Session("usercd"))) & "') "
         tbl = clsBase.GetSQLQuery(mSQL, CStr(Session("dbname")))
 
         If tbl.Rows.Count > 0 Then
@@ -354,7 +363,7 @@ Partial Public Class GoodsReceiptPurchaseOrderForm
                " Left Join prclst p on i.itmcode=p.itemcode and listname = 'Regular Purchase Price'" &
                " where i.isActive = 1 " &
                "   and ( (i.purchaseItem = 1 and i.itemType = 'Items') ) " &
-               "   and  i.itmcode='" & SqlText(Trim(mItemCode)) & "' "
+               "   and  i.itmcode='" & SqlText(Trim(txtItemCode.Text)) & "' "
 
         tbl = clsBase.GetSQLQuery(mSQL, CStr(Session("dbName")))
 
