@@ -11,7 +11,7 @@ Partial Public Class GoodsReceiptPurchaseOrderForm
         Dim x As New BasePage
         For Each row As GridViewRow In gvList.Rows
             If row.RowType = DataControlRowType.DataRow Then
-                Dim lItmCode As String = row.Cells(1).Text
+                Dim lItmCode As String = HttpUtility.HtmlDecode(row.Cells(1).Text)
                 Dim lItemQty As TextBox = TryCast(row.Cells(0).FindControl("txtItemQty"), TextBox)
                 Dim lCurrentQty As Label = TryCast(row.Cells(0).FindControl("lblItemQty"), Label)
                 Dim lBomClass As Label = TryCast(row.Cells(0).FindControl("lblBomClass"), Label)
@@ -123,6 +123,7 @@ Partial Public Class GoodsReceiptPurchaseOrderForm
                             End If
                             ' The stored discount is a percentage and becomes an amount here, e.g.
                             ' 100 × 12 per unit × 2 qty = 2400 gross, and 10% of that is 240.
+                            Dim lineDiscountPct As Double = oDiscount
                             oDiscount = (unitPrice * ItemsPerUnit * CDbl(lItemQty.Text) * (oDiscount / 100))
                             If taxRate > 0 And taxType = "L" Then
                                 ' Tax is charged after the discount, e.g. (2400 − 240) × 12% =
@@ -136,16 +137,14 @@ Partial Public Class GoodsReceiptPurchaseOrderForm
                             ' times a rate of 56 gives 135475.2 local.
                             lineTotalForeign = (unitPrice * ItemsPerUnit * CDbl(lItemQty.Text)) - oDiscount + taxAmount
                             lineTotalLocal = lineTotalForeign * exchangeRate
-                            ' The discount column takes the txtDiscount value, not the line's
-                            ' percentage used above. CDbl throws if that box is blank or not
-                            ' numeric.
+                            ' The discount column keeps the line's percentage used above.
                             sql = "Update grpol set   " _
                                             & "unitprice = '" & unitPrice & "', " _
                                             & "   currencyCode  = '" & EscapeSqlValue(currencyCode) & "', " _
                                             & "   exchangeRate = '" & exchangeRate & "', " _
                                             & "   qty = '" & CDbl(lItemQty.Text) & "', " _
                                             & "   UoMCode = '" & EscapeSqlValue(UoMCode) & "', " _
-                                            & "   discount = '" & CDbl(txtDiscount.Text) & "', " _
+                                            & "   discount = '" & lineDiscountPct & "', " _
                                             & "   inventoryUOM = '" & EscapeSqlValue(inventoryUOM) & "', " _
                                             & "   ItemsPerUnit = '" & ItemsPerUnit & "', " _
                                             & "   taxCode = '" & EscapeSqlValue(ItmTaxCode) & "', " _
