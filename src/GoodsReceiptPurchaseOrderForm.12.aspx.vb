@@ -98,9 +98,9 @@ Partial Class GoodsReceiptPurchaseOrderForm
             lineTotalLocal = UnitPriceLocal * numinbuy
         Next
 
-        ' The rate is reset to 1 on every call. Every conversion below multiplies by the value
+        ' The rate is reset to 1 for a PHP vendor. Every conversion below multiplies by the value
         ' held in this box from this point.
-        txtExchangeRate.Text = "1"
+        If cboCurrency.SelectedValue = "PHP" Then txtExchangeRate.Text = "1"
 
         ' The selection here is the vendor currency set above. For a non-PHP vendor,
         ' lineTotalLocal is multiplied by the exchange rate.
@@ -300,7 +300,7 @@ Partial Class GoodsReceiptPurchaseOrderForm
                                          " '" & SqlText(Session("brcode")) & "', " & _
                                          " '" & SqlText(Session("usercd")) & "', " & _
                                          " '" & gvList.Rows.Count + 1 & "', " & _
-                                         " '" & gvList.Rows.Count + 1 & "', " & _
+                                         " '" & SqlText(Trim(mItemcode)) & "', " & _
                                          " '" & SqlText(Trim(itmnme)) & "', " & _
                                                  " '" & lineTotalLocal & "', " & _
                                                  " '" & SqlText(CurrencyCode) & "', " & _
