@@ -50,6 +50,11 @@ Partial Class GoodsReceiptPurchaseOrderForm
         Try
 
             If FileUploadAttatchement.HasFile = True Then
+                Dim uploadName As String = System.IO.Path.GetFileName(FileUploadAttatchement.FileName).TrimEnd("."c, " "c)
+                Dim blockedExtensions() As String = {".aspx", ".asp", ".ashx", ".asmx", ".ascx", ".asax", ".axd", ".svc", ".soap", ".rem", ".xamlx", ".config", ".master", ".cshtml", ".vbhtml", ".shtml", ".shtm", ".stm", ".cer", ".cs", ".vb", ".dll", ".exe", ".bat", ".cmd", ".php", ".jsp"}
+                If uploadName.Contains(":") OrElse Array.IndexOf(blockedExtensions, System.IO.Path.GetExtension(uploadName).ToLowerInvariant()) >= 0 Then
+                    Throw New InvalidOperationException("File type not allowed.")
+                End If
                 Dim pathCreation As String = Server.MapPath("~/Uploads/" & brCode & "/GRPO/" & transNo & "/")
                 Dim moduleRoot As String = System.IO.Path.GetFullPath(Server.MapPath("~/Uploads/" & brCode & "/GRPO/"))
                 If Not moduleRoot.EndsWith(System.IO.Path.DirectorySeparatorChar.ToString()) Then
