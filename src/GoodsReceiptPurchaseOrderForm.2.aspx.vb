@@ -164,9 +164,10 @@ Partial Public Class GoodsReceiptPurchaseOrderForm
         For Each r In dt.Rows
             cboCurrency.Items.Add(New ListItem(r("currencyCode"), r("currencyCode")))
         Next
-        ' The default currency must be one of the active codes added above. DropDownList raises
+        ' The default currency is selected only when it is one of the active codes added above;
+        ' otherwise the placeholder stays selected. DropDownList raises
         ' ArgumentOutOfRangeException when SelectedValue matches no item.
-        cboCurrency.SelectedValue = defCur
+        If Not IsNothing(cboCurrency.Items.FindByValue(defCur)) Then cboCurrency.SelectedValue = defCur
     End Sub
 
     Sub PopulatePayentTerms()
