@@ -374,7 +374,7 @@ Partial Public Class GoodsReceiptPurchaseOrderForm
                     & "       ifnull(p.UoMCode,'') as UoMCode, " _
                     & "       format(ifnull(p.unitPrice ,0), 2) as rmuprice, " _
                     & "       format((ifnull(p.unitPrice,0) * p.qty), 2) as totalPrice, " _
-                    & " 	     ifnull(i.manageItemBy,'') as manageItemBy, " _
+                    & " 	     ifnull(i.manageItemBy,'None') as manageItemBy, " _
                     & " 	     Ifnull(i.manageItemBy,'None') as manageItemBy, " _
                     & "       (Case Ifnull(i.manageItemBy,'None') " _
                     & "           When 'None' then 0 " _
