@@ -144,7 +144,7 @@ Partial Public Class GoodsReceiptPurchaseOrderForm
             ' Single quotes are stripped from the user name. An unparseable dtAdded leaves the
             ' date part empty instead of failing.
             lblStatus.Attributes("data-content") = "Added By: " & Replace(r("addedByUser"), "'", "") & "</br>" & _
-                                                   "Date Added: " & IIf(IsDate(r("dtAdded")), Format(CDate(r("dtAdded")), "dd MMM yyyy, ddd hh:mm"), "")
+                                                   "Date Added: " & If(IsDate(r("dtAdded")), Format(CDate(r("dtAdded")), "dd MMM yyyy, ddd hh:mm"), "")
 
             txtRemarks.Text = r("remarks")
             txtDeliveryDate.Text = Format(CDate(r("deliveryDate")), "MM/dd/yyyy")
@@ -158,7 +158,7 @@ Partial Public Class GoodsReceiptPurchaseOrderForm
             txtTotalBeforeDiscount.Text = FormatNumber(CDbl(r("totalBeforeDiscount")), 2)
             txtDiscount.Text = FormatNumber(CDbl(r("discount")), 2)
             txtFreight.Text = FormatNumber(CDbl(r("freight")), 2)
-            txtTax.Text = r("tax")
+            txtTax.Text = FormatNumber(CDbl(r("tax")), 2)
             txtTotalPaymentDue.Text = FormatNumber(CDbl(r("totalPaymentDue")), 2)
             txtBuyer.Text = r("buyer")
             txtPurchaseRequisition.Text = r("PurchaseRequisition")
