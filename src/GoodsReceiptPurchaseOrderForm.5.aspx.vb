@@ -38,6 +38,7 @@ Partial Class GoodsReceiptPurchaseOrderForm
             .Connection = mySqlConn
             .Transaction = mySqlTrans
         End With
+        Try
         If Session("stat") = "Draft" Then
             ' A draft gets a fresh number before the uniqueness check below.
             transNo = New Utilities().GenerateNumber("GRPO", Session("brcode"), "grpoh", Session("dbname"), Session("usercd"), False)
@@ -709,6 +710,13 @@ Partial Class GoodsReceiptPurchaseOrderForm
                 End Try
             End If
         Loop
+        Catch
+            If mySqlConn.State = ConnectionState.Open Then
+                mySqlTrans.Rollback()
+                mySqlConn.Close()
+            End If
+            Throw
+        End Try
     End Sub
 #End Region
 
