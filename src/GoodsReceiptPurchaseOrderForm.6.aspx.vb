@@ -335,13 +335,37 @@ Partial Public Class GoodsReceiptPurchaseOrderForm
                 End With
 
                 Query = "Update grpol set " &
-                        "   transno='" & Trim(txtTransNo.Text) & "', " &
+                        "   transno=@transno, " &
                         "   openqty=qty, " &
                         "   lnstatus='POSTED' " &
                         "where transno='' " &
                         "       and lnstatus='' " &
-                        "       and brcode='" & Session("brcode") & "'" &
-                        "       and usercd='" & Session("usercd") & "'"
+                        "       and brcode=@brcode" &
+                        "       and usercd=@usercd"
+                With command
+                    .CommandText = Query
+                    .CommandType = CommandType.Text
+                    .Parameters.Clear()
+                    .Parameters.AddWithValue("@transno", Trim(CStr(Session("grpotransNo"))))
+                    .Parameters.AddWithValue("@brcode", CStr(Session("brcode")))
+                    .Parameters.AddWithValue("@usercd", CStr(Session("usercd")))
+                    .ExecuteNonQuery()
+                End With
+
+                Query = "Update serialtrans set " &
+                        "   transno=@transno " &
+                        "where transno='' " &
+                        "        and fromModule = 'GRPO' " &
+                        "       and isActive = '1' " &
+                        "       and addedByUser=@usercd"
+                With command
+                    .CommandText = Query
+                    .CommandType = CommandType.Text
+                    .Parameters.Clear()
+                    .Parameters.AddWithValue("@transno", Trim(CStr(Session("grpotransNo"))))
+                    .Parameters.AddWithValue("@usercd", CStr(Session("usercd")))
+                    .ExecuteNonQuery()
+                End With
 
                 MainTrans.Commit()
 
