@@ -277,7 +277,7 @@ Partial Public Class GoodsReceiptPurchaseOrderForm
     Protected Sub OnSelectedCustomerIndexChanged(sender As Object, e As EventArgs) Handles gvCustomerList.SelectedIndexChanged
         Dim code = gvCustomerList.SelectedRow.Cells(0).Text
         Dim customerName = gvCustomerList.SelectedRow.Cells(1).Text
-        Dim paymentTerms = gvCustomerList.SelectedRow.Cells(2).Text
+        Dim paymentTerms = HttpUtility.HtmlDecode(gvCustomerList.SelectedRow.Cells(2).Text).Trim()
 
         txtVendorCode.Text = HttpUtility.HtmlDecode(code)
         txtVendorName.Text = HttpUtility.HtmlDecode(customerName)
@@ -285,7 +285,7 @@ Partial Public Class GoodsReceiptPurchaseOrderForm
 
         Call PopulateDates(paymentTerms)
 
-        If Trim(code) <> "" Then
+        If HttpUtility.HtmlDecode(code).Trim() <> "" Then
             btnCopyFrom.Enabled = True
             btnCopyFromAPReserve.Enabled = True
         Else
@@ -320,21 +320,21 @@ Partial Public Class GoodsReceiptPurchaseOrderForm
                         txtDeliveryDate.Text = Format(DateAdd(DateInterval.Month, dr("StartMonths"), CDate(txtDocumentDate.Text)), "MM/dd/yyyy")
                     End If
                     If dr("StartDays") > 0 Then
-                        txtDeliveryDate.Text = Format(DateAdd(DateInterval.Day, dr("StartDays"), CDate(txtDocumentDate.Text)), "MM/dd/yyyy")
+                        txtDeliveryDate.Text = Format(DateAdd(DateInterval.Day, dr("StartDays"), If(dr("StartMonths") > 0, CDate(txtDeliveryDate.Text), CDate(txtDocumentDate.Text))), "MM/dd/yyyy")
                     End If
                 Case "Posting Date"
                     If dr("StartMonths") > 0 Then
                         txtDeliveryDate.Text = Format(DateAdd(DateInterval.Month, dr("StartMonths"), CDate(txtTransDate.Text)), "MM/dd/yyyy")
                     End If
                     If dr("StartDays") > 0 Then
-                        txtDeliveryDate.Text = Format(DateAdd(DateInterval.Day, dr("StartDays"), CDate(txtTransDate.Text)), "MM/dd/yyyy")
+                        txtDeliveryDate.Text = Format(DateAdd(DateInterval.Day, dr("StartDays"), If(dr("StartMonths") > 0, CDate(txtDeliveryDate.Text), CDate(txtTransDate.Text))), "MM/dd/yyyy")
                     End If
                 Case "System Date"
                     If dr("StartMonths") > 0 Then
                         txtDeliveryDate.Text = Format(DateAdd(DateInterval.Month, dr("StartMonths"), Now), "MM/dd/yyyy")
                     End If
                     If dr("StartDays") > 0 Then
-                        txtDeliveryDate.Text = Format(DateAdd(DateInterval.Day, dr("StartDays"), Now), "MM/dd/yyyy")
+                        txtDeliveryDate.Text = Format(DateAdd(DateInterval.Day, dr("StartDays"), If(dr("StartMonths") > 0, CDate(txtDeliveryDate.Text), Now)), "MM/dd/yyyy")
                     End If
             End Select
             Exit For
