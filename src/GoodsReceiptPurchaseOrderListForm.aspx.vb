@@ -118,6 +118,7 @@ Public Class GoodsReceiptPurchaseOrderListForm
     End Property
 
     Protected Sub OnSorting(sender As Object, e As GridViewSortEventArgs)
+        ViewState("SortExpression") = e.SortExpression
         Call PopulateList(e.SortExpression)
     End Sub
 
@@ -179,6 +180,10 @@ Public Class GoodsReceiptPurchaseOrderListForm
             Dim dv As DataView = dt.AsDataView()
             SortDirection = IIf(SortDirection = "ASC", "DESC", "ASC")
             dv.Sort = sortExpression & " " & SortDirection
+            gvList.DataSource = dv
+        ElseIf ViewState("SortExpression") IsNot Nothing Then
+            Dim dv As DataView = dt.AsDataView()
+            dv.Sort = Convert.ToString(ViewState("SortExpression")) & " " & SortDirection
             gvList.DataSource = dv
         Else
             gvList.DataSource = dt
