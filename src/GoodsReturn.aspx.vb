@@ -78,6 +78,7 @@ Partial Public Class GoodsReturnForm
                     txtTransNo.Text = "GRET-" & Session("brcode") & "-" & (i + 1).ToString().PadLeft(6, "0")
                 Else
                     getValidLoop = False
+                    Dim isCommitted As Boolean = False
                     Try
 
 
@@ -609,6 +610,7 @@ Partial Public Class GoodsReturnForm
                         ' The commit is reached only after every line, stock change and
                         ' serial/batch deduction has run without error or abort.
                         cmdTrans.Commit()
+                        isCommitted = True
 
                         da.Dispose()
                         cmd.Dispose()
@@ -642,12 +644,15 @@ Partial Public Class GoodsReturnForm
                         ShowPopupMessage("Record Successfully Saved!", "Saved!")
                     Catch ex As Exception
                         ' Any exception in the post rolls back the header, the lines, the stock,
-                        ' the receipt updates and the movements together.
-                        cmdTrans.Rollback()
+                        ' the receipt updates and the movements together. Once committed, the
+                        ' record is kept and reported as saved.
+                        If Not isCommitted Then
+                            cmdTrans.Rollback()
+                        End If
                         da.Dispose()
                         cmd.Dispose()
                         cnn.Close()
-                        ShowPopupMessage(Replace(ex.Message, "'", ""), "Not Saved!")
+                        ShowPopupMessage(Replace(ex.Message, "'", ""), IIf(isCommitted, "Saved!", "Not Saved!"))
                     End Try
                 End If
             Loop
