@@ -247,7 +247,7 @@ Partial Public Class GoodsReturnForm
             EnableDisableGvList(False)
             lnkSearchCustomer.Style("display") = "none"
 
-            If lblStatus.Text = "Close" Then
+            If lblStatus.Text = "Closed" Then
                 btnClose.Visible = False
             End If
         End If
