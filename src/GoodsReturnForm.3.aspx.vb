@@ -78,7 +78,7 @@ Partial Public Class GoodsReturnForm
                   "       ifnull(p.UoMCode,'') as UoMCode," & _
                   "       format(ifnull(p.unitPrice ,0), 6) as rmuprice," & _
                   "       format((ifnull(p.unitPrice,0) * p.qty), 6) as totalPrice, " & _
-                  "        ifnull(i.manageItemBy,'') as manageItemBy," & _
+                  "        ifnull(i.manageItemBy,'None') as manageItemBy," & _
                   "        Ifnull(i.manageItemBy,'None') as manageItemBy," & _
                   "       (Case Ifnull(i.manageItemBy,'None') " & _
                   "           When 'None' then 0 " & _
@@ -194,7 +194,7 @@ Partial Public Class GoodsReturnForm
                     "   brcode," & _
                     "   status," & _
                     "   transDate," & _
-                    "   remarks," & _
+                    "   ifnull(remarks,'') as remarks," & _
                     "   deliveryDate," & _
                     "   documentDate," & _
                     "   vendorcode," & _
@@ -206,12 +206,12 @@ Partial Public Class GoodsReturnForm
                     "   ifnull(receivingSlip,'') as receivingSlip," & _
                     "   ifnull(p.paymentTerms,'') as paymentTerms," & _
                     "   vendorContactPerson," & _
-                    "   vendorRefNo," & _
+                    "   ifnull(vendorRefNo,'') as vendorRefNo," & _
                     "   totalBeforeDiscount," & _
                     "   discount," & _
                     "   freight," & _
                     "   tax," & _
-                    "   buyer," & _
+                    "   ifnull(buyer,'') as buyer," & _
                     "   totalPaymentDue" & _
                     " From goodsreturnh p" & _
                     " Left Join vendor V on p.vendorcode = V.code" & _
