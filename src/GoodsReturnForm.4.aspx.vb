@@ -196,7 +196,7 @@ Partial Public Class GoodsReturnForm
                "        i.firmname " & _
                "FROM osri o " & _
                "Left Join item i on i.itmcode=o.itemcode " & _
-               "where o.itemcode='" & MySqlHelper.EscapeString(Trim(serialNo)) & "' "
+               "where o.serialNo='" & MySqlHelper.EscapeString(Trim(serialNo)) & "' "
 
         mTable = mFunction.GetSQLQuery(mSQL, Session("dbName"))
 
