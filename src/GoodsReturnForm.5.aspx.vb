@@ -28,7 +28,7 @@ Partial Public Class GoodsReturnForm
 
         oData.RunSQL(sSQLCmd, Session("dbName"))
 
-        sSQLCmd = "Delete From serialtrans Where itemcode='" & Replace(Replace(Trim(sValue), "\", "\\"), "'", "''") & "' " &
+        sSQLCmd = "Delete From serialtrans Where LID='" & Replace(Replace(Trim(sValue), "\", "\\"), "'", "''") & "' " &
                   "      and fromModule='GRT'" &
                   "      and transno='" & Replace(Replace(CStr(Session("transNo")), "\", "\\"), "'", "''") & "'" &
                   "      and addedByUser = '" & Replace(Replace(CStr(Session("usercd")), "\", "\\"), "'", "''") & "' "
