@@ -84,7 +84,10 @@ Public Class GoodsReturnListForm
         Dim cri As String = ""
 
         ' Restores the page the user was on before opening a return for editing.
-        gvList.PageIndex = Session("pagesession")
+        If Session("pagesession") IsNot Nothing Then
+            gvList.PageIndex = Session("pagesession")
+            Session("pagesession") = Nothing
+        End If
 
         ' Restores the saved search text once, then clears it so later visits start unfiltered.
         If Session("Searchcode") <> "" Then
