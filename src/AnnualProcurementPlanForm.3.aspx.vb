@@ -500,9 +500,8 @@ Partial Public Class AnnualProcurementPlanForm
         btnClose.Visible = False
         btnAddNew.Visible = False
         btnEdit.Visible = False
-        ' This text is set while the button is hidden; btnEdit_Click relabels btnSaveAsDraft
-        ' instead.
-        btnEdit.Text = "Save as Draft"
+        ' This restores the label that btnEdit_Click changes to "Save".
+        btnSaveAsDraft.Text = "Save as Draft"
         lnkSearchCustomer.Style("display") = "inline"
 
         btnApplyChanges.Enabled = True
