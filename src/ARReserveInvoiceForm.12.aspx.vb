@@ -103,11 +103,14 @@ Partial Public Class ARReserveInvoiceForm
             ocrForItem = dr.Item("u_cost_center")
             ocrForItem2 = dr.Item("U_SalesEmpCode")
             ocrForItem3 = dr.Item("u_brand")
+            ocrForItem4 = dr.Item("ECVatGroup").ToString
+            taxRate = CDbl(dr.Item("taxrate"))
+            If Trim(ocrForItem4) <> "" Then taxCode = "L"
             Exit For
         Next
 
         If Trim(bpgroup1) <> "" Then
-            sql = "Delete from invoicel Where transNo=''" & _
+            sql = "Delete from invoicel Where transNo='" & Session("transNo") & "'" & _
                      "       and brCode = '" & Session("brcode") & "'" & _
                      "       and usercd = '" & Session("usercd") & "'" & _
                      "       and itemcd = (select itmcode from item where itmnme = '" & Replace(bpgroup1, "'", "''") & "' order by dtadded limit 1) "
@@ -115,7 +118,7 @@ Partial Public Class ARReserveInvoiceForm
         End If
 
         If Trim(bpgroup2) <> "" Then
-            sql = "Delete from invoicel Where transNo=''" & _
+            sql = "Delete from invoicel Where transNo='" & Session("transNo") & "'" & _
                      "       and brCode = '" & Session("brcode") & "'" & _
                      "       and usercd = '" & Session("usercd") & "'" & _
                      "       and itemcd = (select itmcode from item where itmnme = '" & Replace(bpgroup2, "'", "''") & "' order by dtadded limit 1) "
@@ -123,7 +126,7 @@ Partial Public Class ARReserveInvoiceForm
         End If
 
         If Trim(bpgroup3) <> "" Then
-            sql = "Delete from invoicel Where transNo=''" & _
+            sql = "Delete from invoicel Where transNo='" & Session("transNo") & "'" & _
                      "       and brCode = '" & Session("brcode") & "'" & _
                      "       and usercd = '" & Session("usercd") & "'" & _
                      "       and itemcd = (select itmcode from item where itmnme = '" & Replace(bpgroup3, "'", "''") & "' order by dtadded limit 1) "
@@ -131,7 +134,7 @@ Partial Public Class ARReserveInvoiceForm
         End If
 
         If Trim(bpgroup4) <> "" Then
-            sql = "Delete from invoicel Where transNo=''" & _
+            sql = "Delete from invoicel Where transNo='" & Session("transNo") & "'" & _
                      "       and brCode = '" & Session("brcode") & "'" & _
                      "       and usercd = '" & Session("usercd") & "'" & _
                      "       and itemcd = (select itmcode from item where itmnme = '" & Replace(bpgroup4, "'", "''") & "' order by dtadded limit 1) "
@@ -139,7 +142,7 @@ Partial Public Class ARReserveInvoiceForm
         End If
 
         If Trim(bpgroup5) <> "" Then
-            sql = "Delete from invoicel Where transNo=''" & _
+            sql = "Delete from invoicel Where transNo='" & Session("transNo") & "'" & _
                      "       and brCode = '" & Session("brcode") & "'" & _
                      "       and usercd = '" & Session("usercd") & "'" & _
                      "       and itemcd = (select itmcode from item where itmnme = '" & Replace(bpgroup5, "'", "''") & "' order by dtadded limit 1) "
@@ -147,7 +150,7 @@ Partial Public Class ARReserveInvoiceForm
         End If
 
         If Trim(bpgroup6) <> "" Then
-            sql = "Delete from invoicel Where transNo=''" & _
+            sql = "Delete from invoicel Where transNo='" & Session("transNo") & "'" & _
                      "       and brCode = '" & Session("brcode") & "'" & _
                      "       and usercd = '" & Session("usercd") & "'" & _
                      "       and itemcd = (select itmcode from item where itmnme = '" & Replace(bpgroup6, "'", "''") & "' order by dtadded limit 1) "
@@ -155,7 +158,7 @@ Partial Public Class ARReserveInvoiceForm
         End If
 
         If Trim(bpgroup7) <> "" Then
-            sql = "Delete from invoicel Where transNo=''" & _
+            sql = "Delete from invoicel Where transNo='" & Session("transNo") & "'" & _
                      "       and brCode = '" & Session("brcode") & "'" & _
                      "       and usercd = '" & Session("usercd") & "'" & _
                      "       and itemcd = (select itmcode from item where itmnme = '" & Replace(bpgroup7, "'", "''") & "' order by dtadded limit 1) "
@@ -163,7 +166,7 @@ Partial Public Class ARReserveInvoiceForm
         End If
 
         If Trim(bpgroup8) <> "" Then
-            sql = "Delete from invoicel Where transNo=''" & _
+            sql = "Delete from invoicel Where transNo='" & Session("transNo") & "'" & _
                      "       and brCode = '" & Session("brcode") & "'" & _
                      "       and usercd = '" & Session("usercd") & "'" & _
                      "       and itemcd = (select itmcode from item where itmnme = '" & Replace(bpgroup8, "'", "''") & "' order by dtadded limit 1) "
@@ -199,16 +202,21 @@ Partial Public Class ARReserveInvoiceForm
                 Dim lblDiscountAmount As Label = TryCast(gvrow.Cells(0).FindControl("lblDiscountAmount"), Label)
 
                 'compute unit price and discunt conversion
-                If txtDiscount.Text > 0 Then
-                    If txtDiscAmount.Text = 0 Then
+                If IsNumeric(txtDiscount.Text) And IsNumeric(txtDiscAmount.Text) And IsNumeric(txtUprice.Text) Then
+                    If CDbl(txtDiscount.Text) <> CDbl(lblDiscount.Text) Then
+                        ' A changed discount percent sets the amount.
                         txtDiscAmount.Text = txtUprice.Text * (txtDiscount.Text / 100)
+                    ElseIf txtDiscount.Text > 0 Then
+                        If txtDiscAmount.Text = 0 Then
+                            txtDiscAmount.Text = txtUprice.Text * (txtDiscount.Text / 100)
+                        Else
+                            txtDiscount.Text = txtDiscAmount.Text / txtUprice.Text * 100
+                        End If
                     Else
-                        txtDiscount.Text = txtDiscAmount.Text / txtUprice.Text * 100
-                    End If
-                Else
-                    If txtDiscAmount.Text > 0 Then
-                        'compute discount percent
-                        txtDiscount.Text = txtDiscAmount.Text / txtUprice.Text * 100
+                        If txtDiscAmount.Text > 0 Then
+                            'compute discount percent
+                            txtDiscount.Text = txtDiscAmount.Text / txtUprice.Text * 100
+                        End If
                     End If
                 End If
                 Dim lblFgGroup As Label = TryCast(gvrow.Cells(15).FindControl("lblItemGroup"), Label)
@@ -269,6 +277,7 @@ Partial Public Class ARReserveInvoiceForm
                                     End If
                                 Else
                                     ShowPopupMessage("Please enter a valid numeric value for " & Replace(drField.Item("descr"), "'", ""), "Invalid entry")
+                                    Exit Sub
                                 End If
                             Case "V"
                                 Dim cboField As DropDownList = TryCast(gvrow.Cells(0).FindControl("cboU_" & drField.Item("aliasID")), DropDownList)
@@ -280,6 +289,7 @@ Partial Public Class ARReserveInvoiceForm
                                     End If
                                 Else
                                     ShowPopupMessage("Please enter a valid numeric value for " & Replace(drField.Item("descr"), "'", ""), "Invalid entry")
+                                    Exit Sub
                                 End If
                         End Select
                     End If
@@ -454,6 +464,7 @@ Partial Public Class ARReserveInvoiceForm
                                   "  wrhse = '" & Replace(cboWarehouse.SelectedValue, "'", "''") & "', " & _
                                   "  UoMCode = '" & SqlText(gvUoMCode) & "', " & _
                                   "  discount = '" & CDbl(txtDiscount.Text) & "', " & _
+                                  "  discountamount = '" & CDbl(txtDiscAmount.Text) & "', " & _
                                   "  inventoryUOM = '" & Replace(gvInvUoM, "'", "''") & "', " & _
                                   fieldHead & _
                                   "  ItemsPerUnit = '" & gvUOMQty & "', " & _
@@ -625,6 +636,7 @@ Partial Public Class ARReserveInvoiceForm
                                   "  wrhse = '" & Replace(cboWarehouse.SelectedValue, "'", "''") & "', " & _
                                   "  UoMCode = '" & SqlText(gvUoMCode) & "', " & _
                                   "  discount = '" & CDbl(txtDiscount.Text) & "', " & _
+                                  "  discountamount = '" & CDbl(txtDiscAmount.Text) & "', " & _
                                   "  inventoryUOM = '" & Replace(gvInvUoM, "'", "''") & "', " & _
                                   "  ItemsPerUnit = '" & gvUOMQty & "', " & _
                                   "  taxCode = '" & Replace(gvTaxType, "'", "''") & "', " & _
@@ -773,7 +785,7 @@ Partial Public Class ARReserveInvoiceForm
                                   " ocrCode3, " & _
                                   " taxCode, taxAmount " & _
                                   " ) " & _
-                                  "   SELECT         '', " & _
+                                  "   SELECT         '" & Session("transNo") & "', " & _
                                   "        '" & Session("brcode") & "', " & _
                                   "       '" & Session("usercd") & "', " & _
                                   "       itmcode, " & _
@@ -830,7 +842,7 @@ Partial Public Class ARReserveInvoiceForm
                                   " ocrCode3, " & _
                                   " taxCode, taxAmount " & _
                                   " ) " & _
-                                  "   SELECT         '', " & _
+                                  "   SELECT         '" & Session("transNo") & "', " & _
                                   "        '" & Session("brcode") & "', " & _
                                   "       '" & Session("usercd") & "', " & _
                                   "       itmcode, " & _
@@ -887,7 +899,7 @@ Partial Public Class ARReserveInvoiceForm
                                   " ocrCode3, " & _
                                   " taxCode, taxAmount " & _
                                   " ) " & _
-                                  "   SELECT         '', " & _
+                                  "   SELECT         '" & Session("transNo") & "', " & _
                                   "        '" & Session("brcode") & "', " & _
                                   "       '" & Session("usercd") & "', " & _
                                   "       itmcode, " & _
@@ -944,7 +956,7 @@ Partial Public Class ARReserveInvoiceForm
                                   " ocrCode3, " & _
                                   " taxCode, taxAmount " & _
                                   " ) " & _
-                                  "   SELECT         '', " & _
+                                  "   SELECT         '" & Session("transNo") & "', " & _
                                   "        '" & Session("brcode") & "', " & _
                                   "       '" & Session("usercd") & "', " & _
                                   "       itmcode, " & _
@@ -1001,7 +1013,7 @@ Partial Public Class ARReserveInvoiceForm
                                   " ocrCode3, " & _
                                   " taxCode, taxAmount " & _
                                   " ) " & _
-                                  "   SELECT         '', " & _
+                                  "   SELECT         '" & Session("transNo") & "', " & _
                                   "        '" & Session("brcode") & "', " & _
                                   "       '" & Session("usercd") & "', " & _
                                   "       itmcode, " & _
@@ -1058,7 +1070,7 @@ Partial Public Class ARReserveInvoiceForm
                                   " ocrCode3, " & _
                                   " taxCode, taxAmount " & _
                                   " ) " & _
-                                  "   SELECT         '', " & _
+                                  "   SELECT         '" & Session("transNo") & "', " & _
                                   "        '" & Session("brcode") & "', " & _
                                   "       '" & Session("usercd") & "', " & _
                                   "       itmcode, " & _
@@ -1115,7 +1127,7 @@ Partial Public Class ARReserveInvoiceForm
                                   " ocrCode3, " & _
                                   " taxCode, taxAmount " & _
                                   " ) " & _
-                                  "   SELECT         '', " & _
+                                  "   SELECT         '" & Session("transNo") & "', " & _
                                   "        '" & Session("brcode") & "', " & _
                                   "       '" & Session("usercd") & "', " & _
                                   "       itmcode, " & _
@@ -1172,7 +1184,7 @@ Partial Public Class ARReserveInvoiceForm
                                   " ocrCode3, " & _
                                   " taxCode, taxAmount " & _
                                   " ) " & _
-                                  "   SELECT         '', " & _
+                                  "   SELECT         '" & Session("transNo") & "', " & _
                                   "        '" & Session("brcode") & "', " & _
                                   "       '" & Session("usercd") & "', " & _
                                   "       itmcode, " & _
@@ -1396,7 +1408,7 @@ Partial Public Class ARReserveInvoiceForm
                       " ocrCode3, " & _
                       " taxCode, taxAmount " & _
                       " ) " & _
-                      "   SELECT         '', " & _
+                      "   SELECT         '" & Session("transNo") & "', " & _
                       "        '" & Session("brcode") & "', " & _
                       "       '" & Session("usercd") & "', " & _
                       "       itmcode, " & _
@@ -1453,7 +1465,7 @@ Partial Public Class ARReserveInvoiceForm
                       " ocrCode3, " & _
                       " taxCode, taxAmount " & _
                       " ) " & _
-                      "   SELECT         '', " & _
+                      "   SELECT         '" & Session("transNo") & "', " & _
                       "        '" & Session("brcode") & "', " & _
                       "       '" & Session("usercd") & "', " & _
                       "       itmcode, " & _
@@ -1510,7 +1522,7 @@ Partial Public Class ARReserveInvoiceForm
                       " ocrCode3, " & _
                       " taxCode, taxAmount " & _
                       " ) " & _
-                      "   SELECT         '', " & _
+                      "   SELECT         '" & Session("transNo") & "', " & _
                       "        '" & Session("brcode") & "', " & _
                       "       '" & Session("usercd") & "', " & _
                       "       itmcode, " & _
@@ -1567,7 +1579,7 @@ Partial Public Class ARReserveInvoiceForm
                       " ocrCode3, " & _
                       " taxCode, taxAmount " & _
                       " ) " & _
-                      "   SELECT         '', " & _
+                      "   SELECT         '" & Session("transNo") & "', " & _
                       "        '" & Session("brcode") & "', " & _
                       "       '" & Session("usercd") & "', " & _
                       "       itmcode, " & _
@@ -1624,7 +1636,7 @@ Partial Public Class ARReserveInvoiceForm
                       " ocrCode3, " & _
                       " taxCode, taxAmount " & _
                       " ) " & _
-                      "   SELECT         '', " & _
+                      "   SELECT         '" & Session("transNo") & "', " & _
                       "        '" & Session("brcode") & "', " & _
                       "       '" & Session("usercd") & "', " & _
                       "       itmcode, " & _
@@ -1681,7 +1693,7 @@ Partial Public Class ARReserveInvoiceForm
                       " ocrCode3, " & _
                       " taxCode, taxAmount " & _
                       " ) " & _
-                      "   SELECT         '', " & _
+                      "   SELECT         '" & Session("transNo") & "', " & _
                       "        '" & Session("brcode") & "', " & _
                       "       '" & Session("usercd") & "', " & _
                       "       itmcode, " & _
@@ -1738,7 +1750,7 @@ Partial Public Class ARReserveInvoiceForm
                       " ocrCode3, " & _
                       " taxCode, taxAmount " & _
                       " ) " & _
-                      "   SELECT         '', " & _
+                      "   SELECT         '" & Session("transNo") & "', " & _
                       "        '" & Session("brcode") & "', " & _
                       "       '" & Session("usercd") & "', " & _
                       "       itmcode, " & _
@@ -1795,7 +1807,7 @@ Partial Public Class ARReserveInvoiceForm
                       " ocrCode3, " & _
                       " taxCode, taxAmount " & _
                       " ) " & _
-                      "   SELECT         '', " & _
+                      "   SELECT         '" & Session("transNo") & "', " & _
                       "        '" & Session("brcode") & "', " & _
                       "       '" & Session("usercd") & "', " & _
                       "       itmcode, " & _
