@@ -392,8 +392,10 @@ Partial Public Class ARReserveInvoiceForm
         Dim vTaxAmount As Double = 0
         Dim vWtaxAmount As Double = 0
         For Each row In dtTotal.Rows
-            ' taxAmount is made 0 by ifnull in the totals query, so CDbl never gets a DBNull here.
+            ' taxAmount and wtaxAmount are made 0 by ifnull in the totals query, so CDbl never gets
+            ' a DBNull here.
             vTaxAmount = vTaxAmount + CDbl(row("taxAmount"))
+            vWtaxAmount = vWtaxAmount + CDbl(row("wtaxAmount"))
             ' Each row overwrites the rate, so the last line's rate is shown, with the six places
             ' that the query's format() keeps.
             txtExchangeRate.Text = FormatNumber(CDbl(row("exchangeRate")), 6)
