@@ -32,6 +32,7 @@ Partial Public Class APReserveinvoiceForm
             ' and update below run as one isolated unit. All of them share this transaction
             ' through objcmd.
             transaction = conn.BeginTransaction(IsolationLevel.Serializable)
+            Try
             With objcmd
                 .Connection = conn
                 .Transaction = transaction
@@ -86,8 +87,9 @@ Partial Public Class APReserveinvoiceForm
                         Dim v_StrQuery As String = ""
                         Dim v_StrQuery2 As String = ""
                         Dim dtUDF As DataTable = New DataTable
-                        ' Each custom field adds a U_<aliasID> column and, in the same order,
-                        ' its @U_ placeholder. This keeps the column and value lists aligned.
+                        ' Each custom field of type A or N, validated N or V, adds a U_<aliasID>
+                        ' column and, in the same order, its @U_ placeholder. This keeps the
+                        ' column and value lists aligned.
                         ' Both fragments end with a comma because they are spliced between
                         ' fixed columns of the insert.
                         dtUDF = CustomFields(g_TableName)
@@ -99,10 +101,12 @@ Partial Public Class APReserveinvoiceForm
 
                         'to determine cols used in udf & add to insert statement
                         For Each row In dtUDF.Rows
-                            If Trim(v_StrQuery) = "" Then
-                                v_StrQuery = "U_" & row("aliasID") & ","
-                            Else
-                                v_StrQuery = v_StrQuery & "U_" & row("aliasID") & ","
+                            If (row("dataType") = "A" OrElse row("dataType") = "N") AndAlso (row("validationType") = "N" OrElse row("validationType") = "V") Then
+                                If Trim(v_StrQuery) = "" Then
+                                    v_StrQuery = "U_" & row("aliasID") & ","
+                                Else
+                                    v_StrQuery = v_StrQuery & "U_" & row("aliasID") & ","
+                                End If
                             End If
                             ' dataType "A" stores the trimmed text, while dataType "N" stores
                             ' the value converted with CDbl. validationType "N" reads the
@@ -647,6 +651,10 @@ Partial Public Class APReserveinvoiceForm
                     End Try
                 End If
             Loop
+            Finally
+                ' Closing a connection with an open transaction rolls it back and releases its locks.
+                conn.Close()
+            End Try
         End If
     End Sub
 End Class

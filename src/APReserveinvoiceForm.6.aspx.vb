@@ -279,7 +279,7 @@ Partial Public Class APReserveinvoiceForm
                         "                   and serialNo = O.serialNo" &
                         "                   and addedByUser = '" & SqlText(Session("usercd")) & "' " &
                         "                  and isActive = '1' " &
-                        "                  and fromModule = 'DEL' " &
+                        "                  and fromModule = 'APRI' " &
                         "                  and transNo = '' " &
                         "              ), 0) as qty " &
                         "From OSRI O " &

@@ -29,7 +29,7 @@ Partial Public Class APReserveinvoiceForm
                     Dim serialNoPop As String = row.Cells(1).Text
                     Dim remainingQtyPop As String = row.Cells(3).Text
                     Dim selectedQtyPop As String = TryCast(row.Cells(4).FindControl("txtSelected"), System.Web.UI.WebControls.TextBox).Text
-                    If Not IsNumeric(selectedQtyPop) Then
+                    If Not IsNumeric(selectedQtyPop) OrElse CDbl(selectedQtyPop) < 0 Then
                         lblSerialPopStat.Text = "Please enter a valid numeric value in the selected qty of serial/batch no " & serialNoPop
                         ScriptManager.RegisterClientScriptBlock(Page, GetType(Page), "SerialPopup", "ShowSerialPop();", True)
                         Exit Sub

@@ -34,6 +34,7 @@ Partial Public Class SalesOrderForm
         ' Serializable is the strictest isolation level. The max-number read, the existence check
         ' and the header write all run inside this one transaction.
         trans = sqlConnection1.BeginTransaction(IsolationLevel.Serializable)
+        Try
         With cmd
             .Connection = sqlConnection1
             .Transaction = trans
@@ -355,12 +356,15 @@ Partial Public Class SalesOrderForm
                         ' position.
                         dtUDF = CustomFields(g_TableName)
                         For Each drUDF As DataRow In dtUDF.Rows
-                            If Trim(insertUDF) = "" Then
-                                ' Column names get a trailing comma, because dtAdded follows them
-                                ' in the column list.
-                                insertUDF = "U_" & drUDF.Item("aliasID") & ","
-                            Else
-                                insertUDF += "U_" & drUDF.Item("aliasID") & ","
+                            ' Only the types handled below (D, or A or N validated N or V) get a column.
+                            If drUDF.Item("dataType") = "D" OrElse ((drUDF.Item("dataType") = "A" OrElse drUDF.Item("dataType") = "N") AndAlso (drUDF.Item("validationType") = "N" OrElse drUDF.Item("validationType") = "V")) Then
+                                If Trim(insertUDF) = "" Then
+                                    ' Column names get a trailing comma, because dtAdded follows them
+                                    ' in the column list.
+                                    insertUDF = "U_" & drUDF.Item("aliasID") & ","
+                                Else
+                                    insertUDF += "U_" & drUDF.Item("aliasID") & ","
+                                End If
                             End If
                             If drUDF.Item("dataType") = "A" Then
                                 Select Case drUDF.Item("validationType")
@@ -826,6 +830,10 @@ Partial Public Class SalesOrderForm
             End If
 
         End While
+        Finally
+            ' Closing a connection with an open transaction rolls it back and releases its locks.
+            sqlConnection1.Close()
+        End Try
 
     End Sub
 

@@ -73,17 +73,12 @@ Partial Class SalesOrderForm
                         Dim dtUdfs As New DataTable
                         dtUdfs = CustomFields(g_TableName)
 
-                        ' Every UDF row appends one column name ("U_" & aliasID & ","), so
-                        ' udfValues has to gain exactly one value per row, in the same order, for
-                        ' the column and value lists to line up. Both lists end with a comma
-                        ' because they are spliced in just before totalPaymentDue.
+                        ' A UDF row appends its column name ("U_" & aliasID & ",") only when it
+                        ' added a value to udfValues, so the column and value lists line up in
+                        ' the same order. Both lists end with a comma because they are spliced
+                        ' in just before totalPaymentDue.
                         For Each dr In dtUdfs.Rows
-
-                            If Trim(udfField) = "" Then
-                                udfField = "U_" & dr("aliasID") & ","
-                            Else
-                                udfField = udfField & "U_" & dr("aliasID") & ","
-                            End If
+                            Dim udfValuesBefore As String = udfValues
 
                             ' validate data if numeric and text based on defined UDF
                             If dr("dataType") = "A" Then
@@ -152,6 +147,13 @@ Partial Class SalesOrderForm
                                 Else
                                     udfValues = udfValues & "@U_" & dr("aliasID") & ","
                                     DMS_cmd.Parameters.AddWithValue("@U_" & dr("aliasID"), Trim(txtU.Text))
+                                End If
+                            End If
+                            If udfValues <> udfValuesBefore Then
+                                If Trim(udfField) = "" Then
+                                    udfField = "U_" & dr("aliasID") & ","
+                                Else
+                                    udfField = udfField & "U_" & dr("aliasID") & ","
                                 End If
                             End If
                         Next

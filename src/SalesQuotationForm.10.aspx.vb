@@ -229,16 +229,21 @@ Partial Public Class SalesQuotationForm
                 Dim txtDiscountAmount As TextBox = TryCast(Row.Cells(0).FindControl("txtDiscountAmount"), TextBox)
                 Dim lblDiscountAmount As Label = TryCast(Row.Cells(0).FindControl("lblDiscountAmount"), Label)
 
-                If CDbl(txtDiscount.Text) > 0 Then
-                    If CDbl(txtDiscountAmount.Text) = 0 Then
+                If IsNumeric(txtDiscount.Text) And IsNumeric(txtDiscountAmount.Text) And IsNumeric(txtUnitPrice.Text) Then
+                    If CDbl(txtDiscount.Text) <> CDbl(lblDiscount.Text) Then
+                        ' A changed discount percent sets the amount.
                         txtDiscountAmount.Text = CDbl(txtUnitPrice.Text) * (CDbl(txtDiscount.Text) / 100)
-                    Else
+                    ElseIf CDbl(txtDiscount.Text) > 0 Then
+                        If CDbl(txtDiscountAmount.Text) = 0 Then
+                            txtDiscountAmount.Text = CDbl(txtUnitPrice.Text) * (CDbl(txtDiscount.Text) / 100)
+                        Else
 
-                        txtDiscount.Text = (CDbl(txtDiscountAmount.Text) / CDbl(txtUnitPrice.Text)) * 100
-                    End If
-                Else
-                    If CDbl(txtDiscountAmount.Text) > 0 Then
-                        txtDiscount.Text = (CDbl(txtDiscountAmount.Text) / CDbl(txtUnitPrice.Text)) * 100
+                            txtDiscount.Text = (CDbl(txtDiscountAmount.Text) / CDbl(txtUnitPrice.Text)) * 100
+                        End If
+                    Else
+                        If CDbl(txtDiscountAmount.Text) > 0 Then
+                            txtDiscount.Text = (CDbl(txtDiscountAmount.Text) / CDbl(txtUnitPrice.Text)) * 100
+                        End If
                     End If
                 End If
 

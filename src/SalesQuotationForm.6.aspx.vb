@@ -26,7 +26,7 @@ Partial Public Class SalesQuotationForm
         Dim maxNo As Long = 0
 
         ' The database is chosen per session from dbName. The connection is opened here and closed
-        ' only in the success or failure branch of the save.
+        ' in the success or failure branch of the save, and in the Finally below in any case.
         conn = bp.GetConnection(Session("dbName"))
 
         conn.Open()
@@ -34,6 +34,7 @@ Partial Public Class SalesQuotationForm
         ' write and the line update in one transaction. A failure anywhere rolls back all of them
         ' together.
         trans = conn.BeginTransaction(IsolationLevel.Serializable)
+        Try
 
         With comm
             .Connection = conn
@@ -381,13 +382,16 @@ Partial Public Class SalesQuotationForm
 
                         comm.Parameters.Clear()
 
-                        ' Every field's column is added to strFields before its type is checked. A
-                        ' value for each one must therefore also reach strValues.
+                        ' Only the types handled below (D, or A or N validated N or V) get a
+                        ' column in strFields. A value for each one must therefore also reach
+                        ' strValues.
                         For Each drCF As DataRow In dtCF.Rows
-                            If Trim(strFields) = "" Then
-                                strFields = "U_" & drCF("aliasID") & ","
-                            Else
-                                strFields = strFields & "U_" & drCF("aliasID") & ","
+                            If drCF("dataType") = "D" OrElse ((drCF("dataType") = "A" OrElse drCF("dataType") = "N") AndAlso (drCF("validationType") = "N" OrElse drCF("validationType") = "V")) Then
+                                If Trim(strFields) = "" Then
+                                    strFields = "U_" & drCF("aliasID") & ","
+                                Else
+                                    strFields = strFields & "U_" & drCF("aliasID") & ","
+                                End If
                             End If
 
                             If drCF("dataType") = "A" Then
@@ -649,6 +653,10 @@ Partial Public Class SalesQuotationForm
             End If
 
         Loop
+        Finally
+            ' Closing a connection with an open transaction rolls it back and releases its locks.
+            conn.Close()
+        End Try
 
         txtTransNo.Text = Request.QueryString("id")
 

@@ -57,17 +57,13 @@ Partial Class SalesQuotationForm
                         Dim Values As String = ""
                         Dim TableUDF As New DataTable
                         TableUDF = CustomFields(g_TableName)
-                        ' Each custom-field row always adds a U_<aliasID> column here, and the
-                        ' branches below add the matching entry to Values. The INSERT pairs the
-                        ' two lists by position, so their order and count must agree. For example,
-                        ' a text field X and an empty date field Y give Columns "U_X,U_Y," and
-                        ' Values "@U_X, null,".
+                        ' A custom-field row adds its U_<aliasID> column after the branches
+                        ' below, only when they added the matching entry to Values. The INSERT
+                        ' pairs the two lists by position, so their order and count must agree.
+                        ' For example, a text field X and an empty date field Y give Columns
+                        ' "U_X,U_Y," and Values "@U_X, null,".
                         For Each row In TableUDF.Rows
-                            If Trim(Columns) = "" Then
-                                Columns = "U_" & row("aliasID") & ","
-                            Else
-                                Columns = Columns & "U_" & row("aliasID") & ","
-                            End If
+                            Dim ValuesBefore As String = Values
 
                             ' validationType "N" reads a TextBox named txtU_<aliasID>, and "V"
                             ' reads a DropDownList named cboU_<aliasID>. Other combinations add
@@ -130,6 +126,13 @@ Partial Class SalesQuotationForm
                                 Else
                                     Values = Values & "@U_" & row("aliasID") & ","
                                     mySqlCmd.Parameters.AddWithValue("@U_" & row("aliasID"), Trim(txtField.Text))
+                                End If
+                            End If
+                            If Values <> ValuesBefore Then
+                                If Trim(Columns) = "" Then
+                                    Columns = "U_" & row("aliasID") & ","
+                                Else
+                                    Columns = Columns & "U_" & row("aliasID") & ","
                                 End If
                             End If
                         Next

@@ -275,20 +275,24 @@ Partial Class SalesOrderForm
                 Dim lblDiscAmount As Label = TryCast(myRow.Cells(0).FindControl("lblDiscountAmount"), Label)
 
                 ' Keeps the discount percent and the per-unit discount amount consistent before
-                ' any total is computed. With a unit price of 200: 10% with amount 0 gives an
-                ' amount of 20. Amount 30 with a positive percent recomputes the percent to 15.
-                ' Percent 0 with amount 25 gives 12.5%. Price, percent and amount must already be
-                ' numeric here, because these conversions run before the IsNumeric checks further
-                ' down.
-                If CDbl(txtDisc.Text) > 0 Then
-                    If CDbl(txtDiscAmount.Text) = 0 Then
+                ' any total is computed. With a unit price of 200: a changed percent of 15 gives
+                ' an amount of 30. Otherwise 10% with amount 0 gives an amount of 20, amount 30
+                ' with a positive percent recomputes the percent to 15, and percent 0 with amount
+                ' 25 gives 12.5%. A non-numeric price, percent or amount is left to the IsNumeric
+                ' checks further down.
+                If IsNumeric(txtDisc.Text) And IsNumeric(txtDiscAmount.Text) And IsNumeric(txtUnitPrice.Text) Then
+                    If CDbl(txtDisc.Text) <> CDbl(lblDisc.Text) Then
                         txtDiscAmount.Text = CDbl(txtUnitPrice.Text) * (CDbl(txtDisc.Text) / 100)
+                    ElseIf CDbl(txtDisc.Text) > 0 Then
+                        If CDbl(txtDiscAmount.Text) = 0 Then
+                            txtDiscAmount.Text = CDbl(txtUnitPrice.Text) * (CDbl(txtDisc.Text) / 100)
+                        Else
+                            txtDisc.Text = CDbl(txtDiscAmount.Text) / CDbl(txtUnitPrice.Text) * 100
+                        End If
                     Else
-                        txtDisc.Text = CDbl(txtDiscAmount.Text) / CDbl(txtUnitPrice.Text) * 100
-                    End If
-                Else
-                    If CDbl(txtDiscAmount.Text) > 0 Then
-                        txtDisc.Text = CDbl(txtDiscAmount.Text) / CDbl(txtUnitPrice.Text) * 100
+                        If CDbl(txtDiscAmount.Text) > 0 Then
+                            txtDisc.Text = CDbl(txtDiscAmount.Text) / CDbl(txtUnitPrice.Text) * 100
+                        End If
                     End If
                 End If
 
