@@ -29,7 +29,7 @@ Partial Class DeliveryForm
         Dim itmGrpCde As String = ""
         Dim bomID As String = ""
         Dim bomclass As String = ""
-        Dim vatgourpCalc As String = "Y"
+        Dim vatgourpCalc As String = "N"
         Dim mwarrantyOption As String = ""
         Dim mVatGroup As New DataTable
 
@@ -302,7 +302,7 @@ Partial Class DeliveryForm
                    " ocrCode5 " &
                    " ) " &
                    "Values ( " &
-                   " '" & Replace(Trim(txtTransNo.Text), "'", "''") & "', " &
+                   " '" & SqlText(Trim(txtTransNo.Text)) & "', " &
                    " '" & SqlText(Session("brcode")) & "', " &
                    " '" & SqlText(Session("usercd")) & "', " &
                    " '" & SqlText(Trim(mItemcode)) & "', " &
@@ -324,7 +324,7 @@ Partial Class DeliveryForm
                    " '" & lineTotal & "', " &
                    " '" & SqlText(cboCurrency.SelectedValue) & "', " &
                    " '" & lineTotalFC & "', " &
-                   " 'WHSEMAIN', " &
+                   " '" & vatgourpCalc & "', " &
                    " '" & SqlText(mwarrantyOption) & "', " &
                     " now(), " &
                    " IFNULL((" & mOCRCODE & "),''), " &
