@@ -138,7 +138,7 @@ Partial Public Class DeliveryForm
             Next
 
             SQL = "Delete From deliveryl Where bomID='" & Replace(Replace(Trim(bomID), "\", "\\"), "'", "''") & "' " &
-                  "      and transno='" & Session("grpotransNo") & "' " &
+                  "      and transno='" & Session("transNo") & "' " &
                   "     and usercd = '" & Session("usercd") & "' "
             oBase.RunSQL(SQL, Session("dbName"))
         Else
