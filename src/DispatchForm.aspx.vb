@@ -142,9 +142,14 @@ Public Class DispatchForm
         Dim bp As New BasePage
 
         sSQL = "Delete from dispatchl " &
-               "Where transNo='" & Replace(Trim(txtTransNo.Text), "'", "''") & "' " &
+               "Where transNo='" & SqlText(Trim(txtTransNo.Text)) & "' " &
                "       and brCode = '" & Session("brcode") & "'" &
                "       and usercd = '" & Session("usercd") & "'"
+
+        If Trim(txtTransNo.Text) <> "" Then
+            sSQL = sSQL & " and dtAdded > (select ifnull(h.dtlastModified, h.dtAdded) from dispatchh h " &
+                   "Where h.draftNo='" & SqlText(Trim(txtTransNo.Text)) & "' or h.transNo='" & SqlText(Trim(txtTransNo.Text)) & "' limit 1)"
+        End If
 
         bp.RunSQL(sSQL, Session("dbName"))
 
@@ -314,7 +319,7 @@ Public Class DispatchForm
 
         Else
             sSQL = sSQL & "" &
-               "where p.transno='" & Replace(Trim(txtTransNo.Text), "'", "''") & "' " &
+               "where p.transno='" & SqlText(Trim(txtTransNo.Text)) & "' " &
                "Order by p.lid  "
         End If
 
@@ -348,10 +353,10 @@ Public Class DispatchForm
                "           End),'') as approvalStat " &
                "From dispatchh p "
 
-        dt = bp.GetSQLQuery(sSQL & "Where p.transno='" & Replace(Trim(txtTransNo.Text), "'", "''") & "' ", Session("dbName"))
+        dt = bp.GetSQLQuery(sSQL & "Where p.transno='" & SqlText(Trim(txtTransNo.Text)) & "' ", Session("dbName"))
 
         If dt.Rows.Count = 0 Then
-            dt = bp.GetSQLQuery(sSQL & "Where p.draftno='" & Replace(Trim(txtTransNo.Text), "'", "''") & "' ", Session("dbName"))
+            dt = bp.GetSQLQuery(sSQL & "Where p.draftno='" & SqlText(Trim(txtTransNo.Text)) & "' ", Session("dbName"))
         End If
 
         For Each r In dt.Rows
@@ -411,6 +416,7 @@ Public Class DispatchForm
         Dim dsItems As New DataSet
 
         MysqlConn = bp.GetConnection(Session("dbName"))
+        Try
         MysqlConn.Open()
         Tran = MysqlConn.BeginTransaction(IsolationLevel.Serializable)
         With cmd
@@ -441,7 +447,7 @@ Public Class DispatchForm
 
         While bTrans = True
             Dim ds As New DataSet
-            sSQL = "Select * From dispatchh where transNo = '" & Replace(Trim(transNo), "'", "''") & "'"
+            sSQL = "Select * From dispatchh where transNo = '" & SqlText(Trim(transNo)) & "'"
             cmd.CommandText = sSQL
             cmd.CommandTimeout = 360
             sda = New MySqlDataAdapter(cmd)
@@ -472,24 +478,36 @@ Public Class DispatchForm
                 bTrans = False
 
                 Try
-                    If Session("stat") = "Draft" And Trim(txtTransNo.Text) <> "" Then
+                    If Trim(lblStatus.Text) = "Draft" And Trim(txtTransNo.Text) <> "" Then
                         sSQL = "" &
                             "Update dispatchh set " &
-                            "   transNo = '" & Replace(transNo, "'", "''") & "', " &
+                            "   transNo = '" & SqlText(transNo) & "', " &
                             "   brcode = '" & Session("brcode") & "', " &
                             "   status = 'Open', " &
                             "   transDate = '" & Format(CDate(txtTransDate.Text), "yyyy-MM-dd") & "', " &
                             "   deliveryDate = '" & Format(CDate(txtDeliveryDate.Text), "yyyy-MM-dd") & "', " &
-                            "   driver = '" & Replace(Trim(txtDriver.Text), "'", "''") & "', " &
-                            "   plate = '" & Replace(Trim(txtPlate.Text), "'", "''") & "', " &
-                            "   remarks = '" & Replace(Trim(txtRemarks.Text), "'", "''") & "',  " &
+                            "   driver = '" & SqlText(Trim(txtDriver.Text)) & "', " &
+                            "   plate = '" & SqlText(Trim(txtPlate.Text)) & "', " &
+                            "   remarks = '" & SqlText(Trim(txtRemarks.Text)) & "',  " &
                             "   dtlastModified = now(), " &
                             "   lastmodifiedByUser = '" & Session("usercd") & "'  " &
-                            "Where draftNo = '" & Replace(Trim(txtTransNo.Text), "'", "''") & "' "
+                            "Where draftNo = '" & SqlText(Trim(txtTransNo.Text)) & "' "
 
                         cmd.CommandText = sSQL
                         cmd.CommandType = CommandType.Text
                         cmd.ExecuteNonQuery()
+
+                        sSQL = "" &
+                           "Update dispatchl set " &
+                           "   transno=@transNo " &
+                           "where transno=@draftNo"
+
+                        cmd.CommandText = sSQL
+                        cmd.CommandType = CommandType.Text
+                        cmd.Parameters.AddWithValue("@transNo", Trim(transNo))
+                        cmd.Parameters.AddWithValue("@draftNo", Trim(txtTransNo.Text))
+                        cmd.ExecuteNonQuery()
+                        cmd.Parameters.Clear()
                     Else
                         sSQL = "" &
                             "Insert Into dispatchh ( " &
@@ -504,14 +522,14 @@ Public Class DispatchForm
                             " dtAdded, " &
                             " addedByuser " &
                             " ) Values ( " &
-                            " '" & Replace(Trim(transNo), "'", "''") & "', " &
+                            " '" & SqlText(Trim(transNo)) & "', " &
                             " '" & Session("brcode") & "', " &
                             " 'Open', " &
                             " '" & Format(CDate(txtTransDate.Text), "yyyy-MM-dd") & "', " &
                             " '" & Format(CDate(txtDeliveryDate.Text), "yyyy-MM-dd") & "', " &
-                            " '" & Replace(Trim(txtDriver.Text), "'", "''") & "', " &
-                            " '" & Replace(Trim(txtPlate.Text), "'", "''") & "', " &
-                            " '" & Replace(Trim(txtRemarks.Text), "'", "''") & "', " &
+                            " '" & SqlText(Trim(txtDriver.Text)) & "', " &
+                            " '" & SqlText(Trim(txtPlate.Text)) & "', " &
+                            " '" & SqlText(Trim(txtRemarks.Text)) & "', " &
                             " now(), " &
                             " '" & Session("usercd") & "' " &
                             " ) "
@@ -522,7 +540,7 @@ Public Class DispatchForm
 
                         sSQL = "" &
                            "Update dispatchl set " &
-                           "   transno='" & Replace(Trim(transNo), "'", "''") & "' " &
+                           "   transno='" & SqlText(Trim(transNo)) & "' " &
                            "where transno=''" &
                            "       and brcode='" & Session("brcode") & "'" &
                            "       and usercd='" & Session("usercd") & "'"
@@ -577,6 +595,16 @@ Public Class DispatchForm
             End If
 
         End While
+        Catch ex As Exception
+            If MysqlConn.State = ConnectionState.Open Then
+                If Tran IsNot Nothing Then Tran.Rollback()
+                MysqlConn.Close()
+            End If
+            sda.Dispose()
+            cmd.Dispose()
+
+            ShowPopupMessage("Error:" & Replace(ex.Message, "'", ""), "Not Saved!")
+        End Try
     End Sub
 
     Public Sub SaveDraftDocument()
@@ -588,7 +616,7 @@ Public Class DispatchForm
         If Trim(txtTransNo.Text) = "" Then
             txtTransNo.Text = GenerateNewDraftNo()
             While bTrans = True
-                sSQL = "Select * From dispatchh where draftNo = '" & Replace(Trim(txtTransNo.Text), "'", "''") & "'"
+                sSQL = "Select * From dispatchh where draftNo = '" & SqlText(Trim(txtTransNo.Text)) & "'"
                 dt = bp.GetSQLQuery(sSQL, Session("dbName"))
 
                 If dt.Rows.Count > 0 Then
@@ -627,14 +655,14 @@ Public Class DispatchForm
                                 " dtAdded, " &
                                 " addedByuser " &
                                 " ) Values ( " &
-                                " '" & Replace(Trim(txtTransNo.Text), "'", "''") & "', " &
+                                " '" & SqlText(Trim(txtTransNo.Text)) & "', " &
                                 " '" & Session("brcode") & "', " &
                                 " 'Draft', " &
                                 " '" & Format(CDate(txtTransDate.Text), "yyyy-MM-dd") & "', " &
                                 " '" & Format(CDate(txtDeliveryDate.Text), "yyyy-MM-dd") & "', " &
-                                " '" & Replace(Trim(txtDriver.Text), "'", "''") & "', " &
-                                " '" & Replace(Trim(txtPlate.Text), "'", "''") & "', " &
-                                " '" & Replace(Trim(txtRemarks.Text), "'", "''") & "', " &
+                                " '" & SqlText(Trim(txtDriver.Text)) & "', " &
+                                " '" & SqlText(Trim(txtPlate.Text)) & "', " &
+                                " '" & SqlText(Trim(txtRemarks.Text)) & "', " &
                                 " now(), " &
                                 " '" & Session("usercd") & "' " &
                                 " ) "
@@ -645,7 +673,7 @@ Public Class DispatchForm
 
                             sSQL = "" &
                                "Update dispatchl set " &
-                               "   transno='" & Replace(Trim(txtTransNo.Text), "'", "''") & "' " &
+                               "   transno='" & SqlText(Trim(txtTransNo.Text)) & "' " &
                                "where transno=''" &
                                "       and brcode='" & Session("brcode") & "'" &
                                "       and usercd='" & Session("usercd") & "'"
@@ -658,12 +686,12 @@ Public Class DispatchForm
                                      "Update dispatchh set " &
                                      "   transDate = '" & Format(CDate(txtTransDate.Text), "yyyy-MM-dd") & "', " &
                                      "   deliveryDate = '" & Format(CDate(txtDeliveryDate.Text), "yyyy-MM-dd") & "', " &
-                                     "   driver = '" & Replace(Trim(txtDriver.Text), "'", "''") & "', " &
-                                     "   plate = '" & Replace(Trim(txtPlate.Text), "'", "''") & "', " &
-                                     "   remarks = '" & Replace(Trim(txtRemarks.Text), "'", "''") & "',  " &
+                                     "   driver = '" & SqlText(Trim(txtDriver.Text)) & "', " &
+                                     "   plate = '" & SqlText(Trim(txtPlate.Text)) & "', " &
+                                     "   remarks = '" & SqlText(Trim(txtRemarks.Text)) & "',  " &
                                      "   dtlastModified = now(), " &
                                      "   lastmodifiedByUser = '" & Session("usercd") & "'  " &
-                                     "Where draftNo = '" & Replace(Trim(txtTransNo.Text), "'", "''") & "' "
+                                     "Where draftNo = '" & SqlText(Trim(txtTransNo.Text)) & "' "
 
                             cmd.CommandText = sSQL
                             cmd.CommandType = CommandType.Text
@@ -745,12 +773,12 @@ Public Class DispatchForm
                          "Update dispatchh set " &
                          "   transDate = '" & Format(CDate(txtTransDate.Text), "yyyy-MM-dd") & "', " &
                          "   deliveryDate = '" & Format(CDate(txtDeliveryDate.Text), "yyyy-MM-dd") & "', " &
-                         "   driver = '" & Replace(Trim(txtDriver.Text), "'", "''") & "', " &
-                         "   plate = '" & Replace(Trim(txtPlate.Text), "'", "''") & "', " &
-                         "   remarks = '" & Replace(Trim(txtRemarks.Text), "'", "''") & "',  " &
+                         "   driver = '" & SqlText(Trim(txtDriver.Text)) & "', " &
+                         "   plate = '" & SqlText(Trim(txtPlate.Text)) & "', " &
+                         "   remarks = '" & SqlText(Trim(txtRemarks.Text)) & "',  " &
                          "   dtlastModified = now(), " &
                          "   lastmodifiedByUser = '" & Session("usercd") & "'  " &
-                         "Where draftNo = '" & Replace(Trim(txtTransNo.Text), "'", "''") & "' "
+                         "Where draftNo = '" & SqlText(Trim(txtTransNo.Text)) & "' "
 
                 cmd.CommandText = sSQL
                 cmd.CommandType = CommandType.Text
@@ -904,7 +932,7 @@ Public Class DispatchForm
             Else
                 sSQL = "select * " &
                                "From dispatchl  p " &
-                               "where transno='" & Replace(Trim(txtTransNo.Text), "'", "''") & "' "
+                               "where transno='" & SqlText(Trim(txtTransNo.Text)) & "' "
             End If
             dt = bp.GetSQLQuery(sSQL, Session("dbName"))
             If dt.Rows.Count = 0 Then
@@ -965,8 +993,8 @@ Public Class DispatchForm
         Dim lID As String = commandArgs(0)
 
         sSQL = "Delete From dispatchl " &
-               "Where lID='" & Replace(Trim(lID), "'", "''") & "' " &
-               "       and transno='" & Replace(Trim(txtTransNo.Text), "'", "''") & "' " &
+               "Where lID='" & SqlText(Trim(lID)) & "' " &
+               "       and transno='" & SqlText(Trim(txtTransNo.Text)) & "' " &
                "      and usercd = '" & Session("usercd") & "' "
 
         bp.RunSQL(sSQL, Session("dbName"))
@@ -974,6 +1002,10 @@ Public Class DispatchForm
         PopulateItems()
 
     End Sub
+
+    Private Function SqlText(ByVal mValue As String) As String
+        Return Replace(Replace(mValue, "\", "\\"), "'", "''")
+    End Function
 
     Private Sub ShowPopupMessage(message As String, messageHeading As String)
         ScriptManager.RegisterClientScriptBlock(Page, GetType(Page), "Alert", "AlertMessage('" & message & "', '" & messageHeading & "');", True)
@@ -986,7 +1018,7 @@ Public Class DispatchForm
         EnableFields(True)
         txtTransDate.Text = Format(Now, "MM/dd/yyyy")
         txtDeliveryDate.Text = Format(Now, "MM/dd/yyyy")
-        txtTransNo.Text = GenerateNewTransNo()
+        txtTransNo.Text = ""
         lblStatus.Text = "New"
         Dim btnAddNew = TryCast(ActionPanel.FindControl("btnAddNew"), Button)
         If Not IsNothing(btnAddNew) Then
@@ -1048,7 +1080,7 @@ Public Class DispatchForm
 
 
         sSQL = "" &
-                "select d.transNo,        ifnull(d.customerRefNo, '') as refno,        date_format(d.transdate,'%m/%d/%Y') as transdate,        ifnull(c.customerName,'') as customername,        ifnull((Select address                  from customeraddress                  where cardcode = c.code                     and adresType = 'S'                 order by lineNum                 limit 1 ),'') as address From deliveryh d left Join Customer c on d.customercode = c.code  left outer Join dispatchl ds on d.transNo = ds.deltransNo  where (d.transNo like '%" & Replace(Trim(txtSearchItem.Text), "'", "''") & "%'    OR c.customername LIKE '%" & Replace(Trim(txtSearchItem.Text), "'", "''") & "%')    And ds.transNo Is null UNION ALL SELECT A.transNo, " & vbTab & "    A.prfNo,        A.transDate,        A.toWarehouse AS customerName,          IFNULL(CONCAT(CASE WHEN IFNULL(B.streetPOBox, '') = '' THEN '' ELSE CONCAT(B.streetPOBox, ', ') END,
+                "select d.transNo,        ifnull(d.customerRefNo, '') as refno,        date_format(d.transdate,'%m/%d/%Y') as transdate,        ifnull(c.customerName,'') as customername,        ifnull((Select address                  from customeraddress                  where cardcode = c.code                     and adresType = 'S'                 order by lineNum                 limit 1 ),'') as address From deliveryh d left Join Customer c on d.customercode = c.code  left outer Join dispatchl ds on d.transNo = ds.deltransNo  where (d.transNo like '%" & SqlText(Trim(txtSearchItem.Text)) & "%'    OR c.customername LIKE '%" & SqlText(Trim(txtSearchItem.Text)) & "%')    And ds.transNo Is null UNION ALL SELECT A.transNo, " & vbTab & "    A.prfNo,        A.transDate,        A.toWarehouse AS customerName,          IFNULL(CONCAT(CASE WHEN IFNULL(B.streetPOBox, '') = '' THEN '' ELSE CONCAT(B.streetPOBox, ', ') END,
                                     CASE WHEN IFNULL(B.streetNo, '') = '' THEN '' ELSE CONCAT(B.streetNo, ', ') END,
                                     CASE WHEN IFNULL(B.block, '') = '' THEN '' ELSE CONCAT(B.block, ', ') END,
                                     CASE WHEN IFNULL(B.bldngFlrRm, '') = '' THEN '' ELSE CONCAT(B.bldngFlrRm, ', ') END,
@@ -1058,7 +1090,7 @@ Public Class DispatchForm
                                     CASE WHEN IFNULL(B.country, '') = '' THEN '' ELSE CONCAT(B.country, ', ') END, 
                                     CASE WHEN IFNULL(B.state, '') = '' THEN '' ELSE CONCAT(B.state, ', ') END,
                                     CASE WHEN IFNULL(B.tin, '') = '' THEN '' ELSE CONCAT(B.tin, ', ') END,
-                                    CASE WHEN IFNULL(B.gln, ', ') = '' THEN '' ELSE CONCAT(B.gln, ', ') END ), '') as address FROM inventorytransferh A LEFT JOIN warehouse B ON A.toWarehouse = B.warehouseCode WHERE A.transNo Like '%" & Replace(Trim(txtSearchItem.Text), "'", "''") & "%' Order by transDate desc, transNo desc LIMIT 20"
+                                    CASE WHEN IFNULL(B.gln, ', ') = '' THEN '' ELSE CONCAT(B.gln, ', ') END ), '') as address FROM inventorytransferh A LEFT JOIN warehouse B ON A.toWarehouse = B.warehouseCode WHERE A.transNo Like '%" & SqlText(Trim(txtSearchItem.Text)) & "%' Order by transDate desc, transNo desc LIMIT 20"
 
         dt = bp.GetSQLQuery(sSQL, Session("dbName"))
 
@@ -1078,7 +1110,7 @@ Public Class DispatchForm
                "   `dtClosed` = now(), " &
                "   `closedByUser` = '" & Session("usercd") & "', " &
                "   `closedFromModule` = 'Dispatch' " &
-               "Where h.transNo='" & Replace(Trim(txtTransNo.Text), "'", "''") & "' "
+               "Where transNo='" & SqlText(Trim(txtTransNo.Text)) & "' "
 
         bp.RunSQL(sSQL, Session("dbName"))
 
@@ -1107,9 +1139,9 @@ Public Class DispatchForm
 
                     sSQL = "" &
                    "Update dispatchl set " &
-                   "   address = '" & Replace(txtAddress.Text, "'", "''") & "', " &
-                   "   amountCollected = " & CDbl(txtAmountCollected.Text) & " " &
-                   "Where lid = '" & Replace(lblLid.Text, "'", "''") & "' "
+                   "   address = '" & SqlText(txtAddress.Text) & "', " &
+                   "   amountCollected = " & If(IsNumeric(txtAmountCollected.Text), CDbl(txtAmountCollected.Text), 0) & " " &
+                   "Where lid = '" & SqlText(lblLid.Text) & "' "
                     bp.RunSQL(sSQL, Session("dbName"))
 
 
@@ -1190,7 +1222,7 @@ Public Class DispatchForm
         Dim bp As New BasePage
         Dim dt As New DataTable
 
-        sSQL = "Select transno From deliveryh where transno = '" & Replace(Trim(txtDrNo.Text), "'", "''") & "'    and docType = 'Item' "
+        sSQL = "Select transno From deliveryh where transno = '" & SqlText(Trim(txtDrNo.Text)) & "'    and docType = 'Item' "
         dt = bp.GetSQLQuery(sSQL, Session("dbName"))
 
         For Each r In dt.Rows
@@ -1218,7 +1250,7 @@ Public Class DispatchForm
                         "         ifnull(c.customerName,'') as customerName, " &
                         "         ifnull(c.U_ShipToAddress,'') as address " &
                         "From deliveryh d Left Join customer c on c.code = d.customerCode " &
-                        "where d.transNo = '" & Replace(Trim(mTransNo), "'", "''") & "' "
+                        "where d.transNo = '" & SqlText(Trim(mTransNo)) & "' "
 
         dt = bp.GetSQLQuery(sSQL, Session("dbName"))
 
@@ -1236,13 +1268,13 @@ Public Class DispatchForm
                 " usercd, " &
                 " amountCollected " &
                 " ) Values ( " &
-                " '" & Replace(Trim(txtTransNo.Text), "'", "''") & "', " &
+                " '" & SqlText(Trim(txtTransNo.Text)) & "', " &
                 " '" & Session("brcode") & "', " &
-                " '" & Replace(mTransNo, "'", "''") & "', " &
-                " '" & Replace(Trim(r("customercode")), "'", "''") & "', " &
-                " '" & Replace(Trim(r("customerrefNo")), "'", "''") & "', " &
-                " '" & Replace(Trim(r("customername")), "'", "''") & "', " &
-                " '" & Replace(Trim(r("address")), "'", "''") & "', " &
+                " '" & SqlText(mTransNo) & "', " &
+                " '" & SqlText(Trim(r("customercode"))) & "', " &
+                " '" & SqlText(Trim(r("customerrefNo"))) & "', " &
+                " '" & SqlText(Trim(r("customername"))) & "', " &
+                " '" & SqlText(Trim(r("address"))) & "', " &
                 " now(), " &
                 " '" & Session("usercd") & "', " &
                 " 0 " &
@@ -1267,7 +1299,7 @@ Public Class DispatchForm
                                     CASE WHEN IFNULL(B.country, '') = '' THEN '' ELSE CONCAT(B.country, ', ') END, 
                                     CASE WHEN IFNULL(B.state, '') = '' THEN '' ELSE CONCAT(B.state, ', ') END,
                                     CASE WHEN IFNULL(B.tin, '') = '' THEN '' ELSE CONCAT(B.tin, ', ') END,
-                                    CASE WHEN IFNULL(B.gln, ', ') = '' THEN '' ELSE CONCAT(B.gln, ', ') END ), '') as address FROM inventorytransferh A LEFT JOIN warehouse B ON A.toWarehouse = B.warehouseCode WHERE A.transNo = '" & Replace(Trim(mTransNo), "'", "''") & "' "
+                                    CASE WHEN IFNULL(B.gln, ', ') = '' THEN '' ELSE CONCAT(B.gln, ', ') END ), '') as address FROM inventorytransferh A LEFT JOIN warehouse B ON A.toWarehouse = B.warehouseCode WHERE A.transNo = '" & SqlText(Trim(mTransNo)) & "' "
 
         dt = bp.GetSQLQuery(sSQL, Session("dbName"))
 
@@ -1285,13 +1317,13 @@ Public Class DispatchForm
                 " usercd, " &
                 " amountCollected " &
                 " ) Values ( " &
-                " '" & Replace(Trim(txtTransNo.Text), "'", "''") & "', " &
+                " '" & SqlText(Trim(txtTransNo.Text)) & "', " &
                 " '" & Session("brcode") & "', " &
-                " '" & Replace(mTransNo, "'", "''") & "', " &
-                " '" & Replace(Trim(r("customercode")), "'", "''") & "', " &
-                " '" & Replace(Trim(r("customerrefNo")), "'", "''") & "', " &
-                " '" & Replace(Trim(r("customername")), "'", "''") & "', " &
-                " '" & Replace(Trim(r("address")), "'", "''") & "', " &
+                " '" & SqlText(mTransNo) & "', " &
+                " '" & SqlText(Trim(r("customercode"))) & "', " &
+                " '" & SqlText(Trim(r("customerrefNo"))) & "', " &
+                " '" & SqlText(Trim(r("customername"))) & "', " &
+                " '" & SqlText(Trim(r("address"))) & "', " &
                 " now(), " &
                 " '" & Session("usercd") & "', " &
                 " 0 " &
@@ -1322,7 +1354,7 @@ Public Class DispatchForm
         For Each r In dt.Rows
             mValue = "<li style='padding-6'>" &
                      "       <a class='dropdown-item' href='#' onclick='window.open(" & Chr(34) &
-                     "../Reports/PrintReportForm.aspx?m=" & DirectCast(QCore.QAccess.UserAccess.QObjModules.Dispatch, Integer) & "&l=" & r("layoutID") & "&t=" & Trim(txtTransNo.Text) & Chr(34) & "); return false;'> " &
+                     "../Reports/PrintReportForm.aspx?m=" & DirectCast(QCore.QAccess.UserAccess.QObjModules.Dispatch, Integer) & "&l=" & r("layoutID") & "&t=" & HttpUtility.UrlEncode(Trim(txtTransNo.Text)) & Chr(34) & "); return false;'> " &
                      "           <div class='dropdown-message small'>" & r("layoutName") & "</div> " &
                      "       </a> " &
                      "       <div class='dropdown-divider'></div> " &
