@@ -92,12 +92,12 @@ Public Class DispatchListForm
         Dim mSQLQuery As String, mFilter As String = ""
         Dim mSearchFilter As String = ""
 
+        If Session("Searchcode") <> "" Then
+            txtSearch.Text = Session("Searchcode")
+            Session("Searchcode") = ""
+        End If
         If (Trim(txtSearch.Text) <> "") Then
             gvList.PageIndex = Session("pagesession")
-            If Session("Searchcode") <> "" Then
-                txtSearch.Text = Session("Searchcode")
-                Session("Searchcode") = ""
-            End If
             Dim mSearchText As String = MySql.Data.MySqlClient.MySqlHelper.EscapeString(Trim(txtSearch.Text))
             mSearchFilter = "    (p.transNo like '%" + mSearchText + "%'       or       " +
                 "p.draftNo like '%" + mSearchText + "%'       or       " +
@@ -134,9 +134,14 @@ Public Class DispatchListForm
         mTbl = mList.GetSQLQuery(mSQLQuery, Session("dbName"))
 
         If Not sortExpression Is Nothing Then
+            ViewState("SortExpression") = sortExpression
             Dim mDv As DataView = mTbl.AsDataView()
             SortDirection = IIf(SortDirection = "ASC", "DESC", "ASC")
             mDv.Sort = sortExpression & " " & SortDirection
+            gvList.DataSource = mDv
+        ElseIf ViewState("SortExpression") IsNot Nothing Then
+            Dim mDv As DataView = mTbl.AsDataView()
+            mDv.Sort = Convert.ToString(ViewState("SortExpression")) & " " & SortDirection
             gvList.DataSource = mDv
         Else
             gvList.DataSource = mTbl
