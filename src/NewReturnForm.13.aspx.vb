@@ -111,8 +111,10 @@ Partial Public Class NewReturnForm
 
             Next
 
-            ' Upper-cased to match the upper-cased codes the warehouse query returns.
+            ' Upper-cased to match the upper-cased codes the warehouse query returns. A code the
+            ' list leaves out is added, so the line keeps its warehouse.
             Dim cboWrhse As String = UCase(CType(e.Row.FindControl("lblWrhse"), Label).Text)
+            If CboGvWarehouse.Items.FindByValue(cboWrhse) Is Nothing Then CboGvWarehouse.Items.Add(New ListItem(cboWrhse, cboWrhse))
             CboGvWarehouse.SelectedValue = cboWrhse
 
             ' When lblUOM is "-1" the unit is typed and items per unit can be edited. Otherwise

@@ -119,8 +119,10 @@ Partial Class NewReturnForm
         For Each dr In tblList.Rows
             cboCurrency.Items.Add(New ListItem(dr.Item("currencyCode"), dr.Item("currencyCode")))
         Next
-        ' If the default currency is not in the active list, this assignment throws.
-        cboCurrency.SelectedValue = defCurrency
+        ' A default currency missing from the active list leaves the placeholder selected.
+        If Not IsNothing(cboCurrency.Items.FindByValue(defCurrency)) Then
+            cboCurrency.SelectedValue = defCurrency
+        End If
 
 
     End Sub
