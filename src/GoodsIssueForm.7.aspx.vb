@@ -40,9 +40,9 @@ Partial Public Class GoodsIssueForm
         ' An empty transNo means the issue is not saved yet. The list shows live stock, and picks
         ' stay editable.
         If Trim(mTransNo) = "" Then
-            ' remqty subtracts every unsaved GI pick for the serial, this line's own included. qty
-            ' is this line's current pick. For example, stock 10 with 3 held here and 2 on another
-            ' line shows remqty 5 and qty 3.
+            ' remqty subtracts every unsaved GI pick for the serial on other lines. qty is this
+            ' line's current pick. For example, stock 10 with 3 held here and 2 on another line
+            ' shows remqty 8 and qty 3.
             vSql = "select serialNo, " _
                                 & "/*ifnull(attribute,'') as attribute, */" _
                                 & "       date_format(expirationdate,'%m/%d/%Y') as expirationdate,  " _
@@ -53,6 +53,7 @@ Partial Public Class GoodsIssueForm
                                 & "                  and isActive = '1'                 " _
                                 & "                  and fromModule = 'GI' " _
                                 & "                  and transNo = ''" _
+                                & "                  and lid <> '" & SqlText(lineID) & "' " _
                                 & "               ),0)) as remqty, " _
                                 & "       ifNull((Select sum(qty)  " _
                                 & "                From serialtrans   " _
