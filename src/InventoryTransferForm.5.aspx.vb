@@ -392,7 +392,7 @@ Partial Public Class InventoryTransferForm
 
     Protected Sub OnPageIndexChanging(sender As Object, e As GridViewPageEventArgs)
         gvItemList.PageIndex = e.NewPageIndex
-        PopulateSearchItem(Trim(txtSearchItem.Text))
+        btnSearchItem_Click(sender, e)
         ScriptManager.RegisterClientScriptBlock(Page, GetType(Page), "Pop", "ShowSearchItem();", True)
     End Sub
 

@@ -41,6 +41,7 @@ Partial Public Class InventoryTransferForm
                     "                  and isActive = '1' " & _
                     "                  and fromModule = 'IT' " & _
                     "                  and transNo = '' " & _
+                    "                  and lid <> '" & Replace(lineID, "'", "''") & "' " & _
                     "              ),0)) as remqty, " & _
                     "       ifNull((Select sum(qty) " & _
                     "               From serialtrans  " & _
@@ -164,6 +165,7 @@ Partial Public Class InventoryTransferForm
         Next
 
         lblTotalSelected.Text = FormatNumber(totQty, 6)
+        totQty = Math.Round(totQty, 6)
 
         If totQty = 0 Then
             lblSerialPopStat.Text = "No selected qty! Kindly select and input a qty."
@@ -171,13 +173,13 @@ Partial Public Class InventoryTransferForm
             Exit Sub
         End If
 
-        If totQty > CDbl(txtItemQtyPop.Text) Then
+        If totQty > Math.Round(CDbl(txtItemQtyPop.Text), 6) Then
             lblSerialPopStat.Text = "Over Selected! The total selected qty is greater than the qty required."
             ScriptManager.RegisterClientScriptBlock(Page, GetType(Page), "SerialPopup", "ShowSerialPop();", True)
             Exit Sub
         End If
 
-        If totQty <> CDbl(txtItemQtyPop.Text) Then
+        If totQty <> Math.Round(CDbl(txtItemQtyPop.Text), 6) Then
             lblSerialPopStat.Text = "Selected Qty not Equal to the qty required!"
             ScriptManager.RegisterClientScriptBlock(Page, GetType(Page), "SerialPopup", "ShowSerialPop();", True)
             Exit Sub

@@ -174,6 +174,7 @@ Partial Public Class InventoryTransferForm
     End Sub
 
     Protected Sub btnSearch_Click(sender As Object, e As EventArgs) Handles btnSearch.Click
+        If gvList.SelectedRow Is Nothing Then Exit Sub
         searchSerialv()
     End Sub
 
