@@ -29,6 +29,7 @@ Partial Public Class InventoryAgingReport
         ' The session database name is lower-cased before the connection is looked up.
         mycon = clsBase.GetConnection(LCase(Session("dbName")))
         mycon.Open()
+        Try
 
         mycmd.Connection = mycon
         mycmd.CommandText = "InventoryAgingReport"
@@ -55,9 +56,9 @@ Partial Public Class InventoryAgingReport
         Dim DiskOpts As New DiskFileDestinationOptions
         Dim vFormatPDFOpts As New PdfRtfWordFormatOptions
 
-        ' The stamp is 14 digits and hh is the 12-hour hour, so 14:05:09 ends the name with
-        ' 020509.
-        strDateTime = Format(Now(), "yyyyMMddhhmmss")
+        ' The stamp is 14 digits and HH is the 24-hour hour, so 14:05:09 ends the name with
+        ' 140509.
+        strDateTime = Format(Now(), "yyyyMMddHHmmss")
         strDocName = Session("usercd") & strDateTime
 
         DiskOpts.DiskFileName = Server.MapPath("~/Uploads/" & strDocName & ".pdf")
@@ -70,11 +71,14 @@ Partial Public Class InventoryAgingReport
         End With
         ' Export has to run before Close and Dispose release the document.
         rptDocument.Export()
-        rptDocument.Close()
-        rptDocument.Dispose()
 
         'write code for print preview
         Session("pagePrint") = "~/Uploads/" & strDocName & ".pdf"
+        Finally
+            mycon.Close()
+            rptDocument.Close()
+            rptDocument.Dispose()
+        End Try
         ' Relative URL, resolved against this page's own folder rather than ~/Reports.
         Response.Redirect("DisplayPrintForm.aspx")
     End Sub

@@ -70,7 +70,7 @@ Public Class InventoryBalanceReportForm
                         "Union (select '998' as brCode, 'HEAD OFFICE - REPAIR' as brnme)" &
                         "Union ( select brCode,brnme from branch where brCode<>'" & SqlValue(Session("brcode")) & "' " &
                         "       and (Type='Branch' or (Type='HO' and brnme like '%VARIANCE') ) " &
-                        "Order by brnme) "
+                        ") Order by case brCode when '9999' then 0 when '000' then 1 when '999' then 2 when '998' then 3 else 4 end, brnme "
             cboBranch.Enabled = True
         Else
             sqlString = "select brCode,brnme " +
@@ -143,7 +143,7 @@ Public Class InventoryBalanceReportForm
                 TdBranchName.Font.Bold = True
                 TdBranchName.ColumnSpan = 4
                 tdBranchCode.Text = "Branch Code:" & mRow("brcode")
-                TdBranchName.Text = "Branch Name:" & mRow("brnme")
+                TdBranchName.Text = "Branch Name:" & Server.HtmlEncode(Convert.ToString(mRow("brnme")))
                 trBranch.Cells.Add(tdBranchCode)
                 trBranch.Cells.Add(TdBranchName)
                 tblInventoryBalanceReport.Rows.Add(trBranch)

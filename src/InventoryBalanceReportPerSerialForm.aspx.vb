@@ -61,7 +61,7 @@ Partial Public Class InventoryBalanceReportPerSerialForm
                     "Union (select '998' as brCode, 'HEAD OFFICE - REPAIR' as brnme)" & _
                     "Union ( select brCode,brnme" & _
                     " from branch where brCode<>'" & EscapeSqlValue(Session("brcode")) & "' " & _
-                    "       and Type='Branch' Order by brnme) "
+                    "       and Type='Branch') Order by case brCode when '000' then 0 when '999' then 1 when '998' then 2 else 3 end, brnme "
             Me.cboBranch.Enabled = True
         Else
             mysql = "select brCode,brnme from branch where brCode = '" & EscapeSqlValue(Session("brcode")) & "' " & _
@@ -137,7 +137,7 @@ Partial Public Class InventoryBalanceReportPerSerialForm
                 ' spans.
                 TCell02.ColumnSpan = 4
                 TCell01.Text = "Branch Code:" & row("brcode")
-                TCell02.Text = "Branch Name:" & row("brnme")
+                TCell02.Text = "Branch Name:" & Server.HtmlEncode(Convert.ToString(row("brnme")))
                 Trow.Cells.Add(TCell01)
                 Trow.Cells.Add(TCell02)
                 Me.tblInventoryBalanceReport.Rows.Add(Trow)

@@ -36,6 +36,7 @@ Partial Public Class InventoryReportPosting
         ' The session database name is lower-cased before the connection is looked up.
         mycon = clsBase.GetConnection(LCase(Session("dbName")))
         mycon.Open()
+        Try
 
         mycmd.Connection = mycon
         mycmd.CommandText = "InventoryReportPosting"
@@ -61,9 +62,9 @@ Partial Public Class InventoryReportPosting
         Dim DiskOpts As New DiskFileDestinationOptions
         Dim vFormatPDFOpts As New PdfRtfWordFormatOptions
 
-        ' The stamp is 14 digits and hh is the 12-hour hour, so 14:05:09 ends the name with
-        ' 020509.
-        strDateTime = Format(Now(), "yyyyMMddhhmmss")
+        ' The stamp is 14 digits and HH is the 24-hour hour, so 14:05:09 ends the name with
+        ' 140509.
+        strDateTime = Format(Now(), "yyyyMMddHHmmss")
         strDocName = Session("usercd") & strDateTime
 
         DiskOpts.DiskFileName = Server.MapPath("~/Uploads/" & strDocName & ".pdf")
@@ -76,11 +77,14 @@ Partial Public Class InventoryReportPosting
         End With
         ' Export has to run before Close and Dispose release the document.
         rptDocument.Export()
-        rptDocument.Close()
-        rptDocument.Dispose()
 
         'write code for print preview
         Session("pagePrint") = "~/Uploads/" & strDocName & ".pdf"
+        Finally
+            mycon.Close()
+            rptDocument.Close()
+            rptDocument.Dispose()
+        End Try
         ' The session path set above must stay in step with DiskOpts.DiskFileName.
         Response.Redirect("~/Reports/DisplayPrintForm.aspx")
     End Sub

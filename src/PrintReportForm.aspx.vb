@@ -51,6 +51,7 @@ Public Class PrintReportForm
 
                     SQLconnection = _basePage.GetConnection(LCase(Session("dbName")))
                     SQLconnection.Open()
+                    Try
                     SQLcommand.Connection = SQLconnection
                     SQLcommand.CommandText = dr("spname")
                     SQLcommand.CommandType = Data.CommandType.StoredProcedure
@@ -101,7 +102,7 @@ Public Class PrintReportForm
 
                     Dim defOptions As New DiskFileDestinationOptions
                     Dim formatOptions As New PdfRtfWordFormatOptions
-                    Dim uniqueFileName As String = Session("usercd") & Format(Now, "yyyyMMddhhmmss")
+                    Dim uniqueFileName As String = Session("usercd") & Format(Now, "yyyyMMddHHmmss")
                     defOptions.DiskFileName = Server.MapPath("~/Uploads/" & uniqueFileName & ".pdf")
 
                     Dim reportExportOption As ExportOptions
@@ -115,8 +116,6 @@ Public Class PrintReportForm
                     End With
 
                     ReportDocument.Export()
-                    ReportDocument.Close()
-                    ReportDocument.Dispose()
 
                     Dim _access As New UserAccess
                     Dim blnIsPrinted As Boolean = False
@@ -128,6 +127,11 @@ Public Class PrintReportForm
                     End If
 
                     Session("pagePrint") = "~/Uploads/" & uniqueFileName & ".pdf"
+                    Finally
+                        SQLconnection.Close()
+                        ReportDocument.Close()
+                        ReportDocument.Dispose()
+                    End Try
                     Response.Redirect("DisplayPrintForm.aspx")
 
                 End If
@@ -171,7 +175,7 @@ Public Class PrintReportForm
             'Export Options'
             Dim defOptions As New DiskFileDestinationOptions
             Dim formatOptions As New PdfRtfWordFormatOptions
-            Dim uniqueFileName As String = Session("usercd") & Format(Now, "yyyyMMddhhmmss")
+            Dim uniqueFileName As String = Session("usercd") & Format(Now, "yyyyMMddHHmmss")
             defOptions.DiskFileName = Server.MapPath("~/Uploads/" & uniqueFileName & ".pdf")
 
             Dim reportExportOption As ExportOptions
@@ -225,7 +229,7 @@ Public Class PrintReportForm
             'Export Options' 
             Dim defOptions As New DiskFileDestinationOptions
             Dim formatOptions As New PdfRtfWordFormatOptions
-            Dim uniqueFileName As String = Session("usercd") & Format(Now, "yyyyMMddhhmmss")
+            Dim uniqueFileName As String = Session("usercd") & Format(Now, "yyyyMMddHHmmss")
             defOptions.DiskFileName = Server.MapPath("~/Uploads/" & uniqueFileName & ".pdf")
 
             Dim reportExportOption As ExportOptions
@@ -279,7 +283,7 @@ Public Class PrintReportForm
             'Export Options'
             Dim defOptions As New DiskFileDestinationOptions
             Dim formatOptions As New PdfRtfWordFormatOptions
-            Dim uniqueFileName As String = Session("usercd") & Format(Now, "yyyyMMddhhmmss")
+            Dim uniqueFileName As String = Session("usercd") & Format(Now, "yyyyMMddHHmmss")
             defOptions.DiskFileName = Server.MapPath("~/Uploads/" & uniqueFileName & ".pdf")
 
             Dim reportExportOption As ExportOptions
@@ -332,7 +336,7 @@ Public Class PrintReportForm
             'Export Options'
             Dim defOptions As New DiskFileDestinationOptions
             Dim formatOptions As New PdfRtfWordFormatOptions
-            Dim uniqueFileName As String = Session("usercd") & Format(Now, "yyyyMMddhhmmss")
+            Dim uniqueFileName As String = Session("usercd") & Format(Now, "yyyyMMddHHmmss")
             defOptions.DiskFileName = Server.MapPath("~/Uploads/" & uniqueFileName & ".pdf")
 
             Dim reportExportOption As ExportOptions
@@ -389,7 +393,7 @@ Public Class PrintReportForm
             'Export Options'
             Dim defOptions As New DiskFileDestinationOptions
             Dim formatOptions As New PdfRtfWordFormatOptions
-            Dim uniqueFileName As String = Session("usercd") & Format(Now, "yyyyMMddhhmmss")
+            Dim uniqueFileName As String = Session("usercd") & Format(Now, "yyyyMMddHHmmss")
             defOptions.DiskFileName = Server.MapPath("~/Uploads/" & uniqueFileName & ".pdf")
 
             Dim reportExportOption As ExportOptions
@@ -441,7 +445,7 @@ Public Class PrintReportForm
             'Export Options'
             Dim defOptions As New DiskFileDestinationOptions
             Dim formatOptions As New PdfRtfWordFormatOptions
-            Dim uniqueFileName As String = Session("usercd") & Format(Now, "yyyyMMddhhmmss")
+            Dim uniqueFileName As String = Session("usercd") & Format(Now, "yyyyMMddHHmmss")
             defOptions.DiskFileName = Server.MapPath("~/Uploads/" & uniqueFileName & ".pdf")
 
             Dim reportExportOption As ExportOptions
@@ -488,7 +492,7 @@ Public Class PrintReportForm
             'Export Options'
             Dim defOptions As New DiskFileDestinationOptions
             Dim formatOptions As New PdfRtfWordFormatOptions
-            Dim uniqueFileName As String = Session("usercd") & Format(Now, "yyyyMMddhhmmss")
+            Dim uniqueFileName As String = Session("usercd") & Format(Now, "yyyyMMddHHmmss")
             defOptions.DiskFileName = Server.MapPath("~/Uploads/" & uniqueFileName & ".pdf")
 
             Dim reportExportOption As ExportOptions
@@ -535,7 +539,7 @@ Public Class PrintReportForm
             'Export Options'
             Dim defOptions As New DiskFileDestinationOptions
             Dim formatOptions As New PdfRtfWordFormatOptions
-            Dim uniqueFileName As String = Session("usercd") & Format(Now, "yyyyMMddhhmmss")
+            Dim uniqueFileName As String = Session("usercd") & Format(Now, "yyyyMMddHHmmss")
             defOptions.DiskFileName = Server.MapPath("~/Uploads/" & uniqueFileName & ".pdf")
 
             Dim reportExportOption As ExportOptions
@@ -580,7 +584,7 @@ Public Class PrintReportForm
             'Export Options'
             Dim defOptions As New DiskFileDestinationOptions
             Dim formatOptions As New PdfRtfWordFormatOptions
-            Dim uniqueFileName As String = Session("usercd") & Format(Now, "yyyyMMddhhmmss")
+            Dim uniqueFileName As String = Session("usercd") & Format(Now, "yyyyMMddHHmmss")
             defOptions.DiskFileName = Server.MapPath("~/Uploads/" & uniqueFileName & ".pdf")
 
             Dim reportExportOption As ExportOptions
@@ -630,7 +634,7 @@ Public Class PrintReportForm
             'Export Options'
             Dim defOptions As New DiskFileDestinationOptions
             Dim formatOptions As New PdfRtfWordFormatOptions
-            Dim uniqueFileName As String = Session("usercd") & Format(Now, "yyyyMMddhhmmss")
+            Dim uniqueFileName As String = Session("usercd") & Format(Now, "yyyyMMddHHmmss")
             defOptions.DiskFileName = Server.MapPath("~/Uploads/" & uniqueFileName & ".pdf")
 
             Dim reportExportOption As ExportOptions
@@ -680,7 +684,7 @@ Public Class PrintReportForm
             'Export Options'
             Dim defOptions As New DiskFileDestinationOptions
             Dim formatOptions As New PdfRtfWordFormatOptions
-            Dim uniqueFileName As String = Session("usercd") & Format(Now, "yyyyMMddhhmmss")
+            Dim uniqueFileName As String = Session("usercd") & Format(Now, "yyyyMMddHHmmss")
             defOptions.DiskFileName = Server.MapPath("~/Uploads/" & uniqueFileName & ".pdf")
 
             Dim reportExportOption As ExportOptions
@@ -733,7 +737,7 @@ Public Class PrintReportForm
             'Export Options'
             Dim defOptions As New DiskFileDestinationOptions
             Dim formatOptions As New PdfRtfWordFormatOptions
-            Dim uniqueFileName As String = Session("usercd") & Format(Now, "yyyyMMddhhmmss")
+            Dim uniqueFileName As String = Session("usercd") & Format(Now, "yyyyMMddHHmmss")
             defOptions.DiskFileName = Server.MapPath("~/Uploads/" & uniqueFileName & ".pdf")
 
 
@@ -788,7 +792,7 @@ Public Class PrintReportForm
             'Export Options'
             Dim defOptions As New DiskFileDestinationOptions
             Dim formatOptions As New PdfRtfWordFormatOptions
-            Dim uniqueFileName As String = Session("usercd") & Format(Now, "yyyyMMddhhmmss")
+            Dim uniqueFileName As String = Session("usercd") & Format(Now, "yyyyMMddHHmmss")
             defOptions.DiskFileName = Server.MapPath("~/Uploads/" & uniqueFileName & ".pdf")
 
 
@@ -850,7 +854,7 @@ Public Class PrintReportForm
             'Export Options'
             Dim defOptions As New DiskFileDestinationOptions
             Dim formatOptions As New PdfRtfWordFormatOptions
-            Dim uniqueFileName As String = Session("usercd") & Format(Now, "yyyyMMddhhmmss")
+            Dim uniqueFileName As String = Session("usercd") & Format(Now, "yyyyMMddHHmmss")
             defOptions.DiskFileName = Server.MapPath("~/Uploads/" & uniqueFileName & ".pdf")
 
 
@@ -897,7 +901,7 @@ Public Class PrintReportForm
             'Export Options'
             Dim defOptions As New DiskFileDestinationOptions
             Dim formatOptions As New PdfRtfWordFormatOptions
-            Dim uniqueFileName As String = Session("usercd") & Format(Now, "yyyyMMddhhmmss")
+            Dim uniqueFileName As String = Session("usercd") & Format(Now, "yyyyMMddHHmmss")
             defOptions.DiskFileName = Server.MapPath("~/Uploads/" & uniqueFileName & ".pdf")
 
 
@@ -944,7 +948,7 @@ Public Class PrintReportForm
             'Export Options'
             Dim defOptions As New DiskFileDestinationOptions
             Dim formatOptions As New PdfRtfWordFormatOptions
-            Dim uniqueFileName As String = Session("usercd") & Format(Now, "yyyyMMddhhmmss")
+            Dim uniqueFileName As String = Session("usercd") & Format(Now, "yyyyMMddHHmmss")
             defOptions.DiskFileName = Server.MapPath("~/Uploads/" & uniqueFileName & ".pdf")
 
 

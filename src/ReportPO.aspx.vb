@@ -31,6 +31,7 @@ Public Class ReportPO
 
         conn = bp.GetConnection(VB.LCase(Session("dbName")))
         conn.Open()
+        Try
         mySqlComm.Connection = conn
         mySqlComm.CommandText = "PurchaseOrder_Report"
         mySqlComm.CommandType = CommandType.StoredProcedure
@@ -58,8 +59,8 @@ Public Class ReportPO
         Dim pdfOpts As New PdfRtfWordFormatOptions
 
         Dim reportfilename As String
-        ' hh is the 12-hour clock: user u1 at 14:05:09 gives u1, then yyyyMMdd, then 020509.
-        reportfilename = Session("usercd") & VB.Format(Now(), "yyyyMMddhhmmss")
+        ' HH is the 24-hour clock: user u1 at 14:05:09 gives u1, then yyyyMMdd, then 140509.
+        reportfilename = Session("usercd") & VB.Format(Now(), "yyyyMMddHHmmss")
         myDDO.DiskFileName = Server.MapPath("~/Uploads/" & reportfilename & ".pdf")
 
         exOpts = rptname.ExportOptions
@@ -72,10 +73,13 @@ Public Class ReportPO
         ' Export has to run before Close; ~/Uploads must exist and be writable.
         rptname.Export()
 
-        rptname.Close()
-        rptname.Dispose()
         ' This is set only after a successful export, so the path names a written file.
         Session("pagePrint") = "~/Uploads/" & reportfilename & ".pdf"
+        Finally
+            conn.Close()
+            rptname.Close()
+            rptname.Dispose()
+        End Try
         Response.Redirect("DisplayPrintForm.aspx")
     End Sub
 

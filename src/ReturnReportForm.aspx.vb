@@ -83,7 +83,7 @@ Public Class ReturnReportForm
                    "       and brnme <> 'In-Transit'" & _
                    "       and brnme not like '%VARIANCE'" & _
                    "       and brnme not like '%Repair'" & _
-                   "Order by brnme) "
+                   ") Order by case when brCode='999' then 0 else 1 end, brnme "
             cboBranch.Enabled = True
         Else
             ' Other users get only their own branch and cannot change it.
@@ -111,6 +111,8 @@ Public Class ReturnReportForm
         Else
             cCode = "   and d.brcode='" & MySqlHelper.EscapeString(CStr(If(Session("brcode"), ""))) & "'"
         End If
+        If Not IsDate(txtStartDate.Text) Then txtStartDate.Text = Format(Now(), "MM/dd/yyyy")
+        If Not IsDate(txtEndDate.Text) Then txtEndDate.Text = Format(Now(), "MM/dd/yyyy")
         strSQLQueryString = "select d.transNo," & _
                             "       date_format(d.transDate, '%m/%d/%Y') as transdate," & _
                             "       ifnull(b.brnme,'') as brnme," & _

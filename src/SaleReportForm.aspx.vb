@@ -83,7 +83,7 @@ Public Class SaleReportForm
                     & "       and brnme <> 'In-Transit'" _
                     & "       and brnme not like '%VARIANCE'" _
                     & "       and brnme not like '%Repair'" _
-                    & "Order by brnme) "
+                    & ") Order by case when brCode='999' then 0 else 1 end, brnme "
             cboBranch.Enabled = True
         Else
             sqlstr = "select brCode,brnme from branch " _
@@ -112,10 +112,11 @@ Public Class SaleReportForm
         Else
             txt = "   and i.brcode='" & MySqlHelper.EscapeString(CStr(Session("brcode"))) & "'"
         End If
+        If Not IsDate(txtStartDate.Text) Then txtStartDate.Text = Format(Now(), "MM/dd/yyyy")
+        If Not IsDate(txtEndDate.Text) Then txtEndDate.Text = Format(Now(), "MM/dd/yyyy")
 
         ' The end date gets 23:59:59 so its whole day is included; a one-day range runs from
-        ' midnight to 23:59:59 of that date. CDate throws if either box holds text that is not a
-        ' date.
+        ' midnight to 23:59:59 of that date. A box that holds no date falls back to today.
         sqlstr = _
             "select i.transNo, " & _
             "       date_format(i.transDate, '%m/%d/%Y') as transdate, " & _

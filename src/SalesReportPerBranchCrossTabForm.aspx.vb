@@ -104,7 +104,7 @@ Public Class SalesReportPerBranchCrossTabForm
                       "       and brnme <> 'In-Transit'" &
                       "       and brnme not like '%VARIANCE'" &
                       "       and brnme not like '%Repair'" &
-                      "Order by brnme) "
+                      ") Order by case when brCode='999' then 0 else 1 end, brnme "
             cboBranch.Enabled = True
         Else
             mySQL1 = "select brCode," &
@@ -145,6 +145,8 @@ Public Class SalesReportPerBranchCrossTabForm
         Else
             condx = "   and ln.brcode='" & SqlText(Session("brcode")) & "'"
         End If
+        If Not IsDate(txtStartDate.Text) Then txtStartDate.Text = Format(Now(), "MM/dd/yyyy")
+        If Not IsDate(txtEndDate.Text) Then txtEndDate.Text = Format(Now(), "MM/dd/yyyy")
 
         dt1.Columns.Add("ITEM", GetType(String))
 
@@ -160,14 +162,13 @@ Public Class SalesReportPerBranchCrossTabForm
         dt = bp.GetSQLQuery(mySQL, Session("dbName"))
 
         For Each r As Object In dt.Rows
-            ' Apostrophes are removed from branch names when they become column names.
-            dt1.Columns.Add(Replace(r("brnme"), "'", ""), GetType(String))
+            dt1.Columns.Add(CStr(r("brnme")), GetType(String))
         Next
         dt1.Columns.Add("TOTAL", GetType(String))
 
         dtTotal.Columns.Add("ITEM", GetType(String))
         For Each r As Object In dt.Rows
-            dtTotal.Columns.Add(Replace(r("brnme"), "'", ""), GetType(String))
+            dtTotal.Columns.Add(CStr(r("brnme")), GetType(String))
         Next
         dtTotal.Columns.Add("TOTAL", GetType(String))
         rw = dtTotal.NewRow

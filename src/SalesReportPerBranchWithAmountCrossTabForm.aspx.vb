@@ -85,7 +85,7 @@ Partial Public Class SalesReportPerBranchWithAmountCrossTabForm
                         "       and brnme <> 'In-Transit'" & _
                         "       and brnme not like '%VARIANCE'" & _
                         "       and brnme not like '%Repair'" & _
-                        "Order by brnme) "
+                        ") Order by case when brCode='999' then 0 else 1 end, brnme "
             cboBranch.Enabled = True
         Else
             SQLString = "select brCode,brnme from branch where brCode = '" & SqlText(Session("brcode")) & "' " & _
@@ -120,6 +120,8 @@ Partial Public Class SalesReportPerBranchWithAmountCrossTabForm
         Else
             branchList = "   and ln.brcode='" & SqlText(Session("brcode")) & "'"
         End If
+        If Not IsDate(txtStartDate.Text) Then txtStartDate.Text = Format(Now(), "MM/dd/yyyy")
+        If Not IsDate(txtEndDate.Text) Then txtEndDate.Text = Format(Now(), "MM/dd/yyyy")
 
         dtCrossTabReport.Columns.Add("ITEM", GetType(String))
         ' Columns follow brnme order, and the same query result drives both the report and the
@@ -134,7 +136,7 @@ Partial Public Class SalesReportPerBranchWithAmountCrossTabForm
 
         dtBranch = lVBHelper.GetSQLQuery(SQLString, Session("dbName"))
         For Each row In dtBranch.Rows
-            dtCrossTabReport.Columns.Add(Replace(row("brnme"), "'", ""), GetType(String))
+            dtCrossTabReport.Columns.Add(CStr(row("brnme")), GetType(String))
         Next
         dtCrossTabReport.Columns.Add("TOTAL", GetType(String))
 
@@ -142,10 +144,10 @@ Partial Public Class SalesReportPerBranchWithAmountCrossTabForm
         Dim rowTot As DataRow
         dtSalesTot.Columns.Add("ITEM", GetType(String))
         For Each row In dtBranch.Rows
-            dtSalesTot.Columns.Add(Replace(row("brnme"), "'", ""), GetType(String))
+            dtSalesTot.Columns.Add(CStr(row("brnme")), GetType(String))
             ' Each branch gets two accumulator columns: the branch name for units and the name
             ' plus "2" for the amount. TOTAL and TOTAL2 play the same roles for the grand total.
-            dtSalesTot.Columns.Add(Replace(row("brnme"), "'", "") & "2", GetType(String))
+            dtSalesTot.Columns.Add(CStr(row("brnme")) & "2", GetType(String))
         Next
         dtSalesTot.Columns.Add("TOTAL", GetType(String))
         dtSalesTot.Columns.Add("TOTAL2", GetType(String))

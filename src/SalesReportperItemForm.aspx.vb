@@ -97,7 +97,7 @@ Public Class SalesReportperItemForm
                   "       and brnme <> 'In-Transit'" & _
                   "       and brnme not like '%VARIANCE'" & _
                   "       and brnme not like '%Repair'" & _
-                  "Order by brnme) "
+                  ") Order by case when brCode='999' then 0 else 1 end, brnme "
             cboBranch.Enabled = True
         Else
             SQL = "select brCode,brnme from branch where brCode = '" & Session("brcode") & "' " & _
@@ -133,6 +133,8 @@ Public Class SalesReportperItemForm
         Else
             tmpSQL = "   and ln.brcode='" & Session("brcode") & "'"
         End If
+        If Not IsDate(txtStartDate.Text) Then txtStartDate.Text = Format(Now(), "MM/dd/yyyy")
+        If Not IsDate(txtEndDate.Text) Then txtEndDate.Text = Format(Now(), "MM/dd/yyyy")
 
         ' count() counts invl lines, so each line is one unit. For example, 3 posted lines for an
         ' item give "Total: 3". An empty item box matches every item name. The time 23:59:59 is

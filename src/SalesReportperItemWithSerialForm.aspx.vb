@@ -97,7 +97,7 @@ Public Class SalesReportperItemWithSerialForm
                   "       and brnme <> 'In-Transit'" & _
                   "       and brnme not like '%VARIANCE'" & _
                   "       and brnme not like '%Repair'" & _
-                  "Order by brnme) "
+                  ") Order by case when brCode='999' then 0 else 1 end, brnme "
             cboBranch.Enabled = True
         Else
             sql = "select brCode,brnme from branch where brCode = '" & MySqlHelper.EscapeString(Convert.ToString(Session("brcode"))) & "' " & _
@@ -131,10 +131,12 @@ Public Class SalesReportperItemWithSerialForm
         Else
             wClause = "   and ln.brcode='" & MySqlHelper.EscapeString(Convert.ToString(Session("brcode"))) & "'"
         End If
+        If Not IsDate(txtStartDate.Text) Then txtStartDate.Text = Format(Now(), "MM/dd/yyyy")
+        If Not IsDate(txtEndDate.Text) Then txtEndDate.Text = Format(Now(), "MM/dd/yyyy")
 
         ' Quantity is the count of posted lines per item code, so each line counts as one unit. An
         ' empty item box matches every name. The end date gets 23:59:59 so the whole last day is
-        ' included. CDate throws if either date box holds text it cannot parse.
+        ' included. A date box that holds no date falls back to today.
         sql = "Select " & _
               "       ln.itemCd, " & _
               "       ln.itemnm, " & _
@@ -196,7 +198,7 @@ Public Class SalesReportperItemWithSerialForm
 
                     DataTableCell_1_1.ColumnSpan = 6
                     DataTableCell_2_1.HorizontalAlign = HorizontalAlign.Right
-                    DataTableCell_1_1.Text = Trim(row1("brnme"))
+                    DataTableCell_1_1.Text = Server.HtmlEncode(Trim(row1("brnme")))
                     DataTableCell_2_1.Text = "Sub Total: " & row1("qty")
 
                     DataTableRow_1.Cells.Add(DataTableCell_1_1)

@@ -28,6 +28,7 @@ Public Class StoreReportInventory
 
         Conn = bp.GetConnection(LCase(Session("dbName")))
         Conn.Open()
+        Try
 
         cmd.Connection = Conn
         cmd.CommandText = "StoreInventoryReport"
@@ -55,7 +56,7 @@ Public Class StoreReportInventory
         Dim CrFormatTypeOptions As New PdfRtfWordFormatOptions()
 
         ' Prefixing the user code keeps exports of different users in separate files.
-        Dim strOutputFileName As String = Session("usercd") & Format(Now, "yyyyMMddhhmmss")
+        Dim strOutputFileName As String = Session("usercd") & Format(Now, "yyyyMMddHHmmss")
 
         CrDiskFileDestinationOptions.DiskFileName = Server.MapPath("~/Uploads/" & strOutputFileName & ".pdf")
 
@@ -69,11 +70,14 @@ Public Class StoreReportInventory
         End With
         ' Export has to run before Close and Dispose release the report.
         rpt.Export()
-        rpt.Close()
-        rpt.Dispose()
 
         'Open dialog for printing
         Session("pagePrint") = "~/Uploads/" & strOutputFileName & ".pdf"
+        Finally
+            Conn.Close()
+            rpt.Close()
+            rpt.Dispose()
+        End Try
         ' The PDF path travels in the session because this redirect ends the current request.
         Response.Redirect("DisplayPrintForm.aspx")
     End Sub
