@@ -48,7 +48,7 @@ Public Class ChequeDueListForm
                     & "       and brnme <> 'In-Transit'" _
                     & "       and brnme not like '%VARIANCE'" _
                     & "       and brnme not like '%Repair'" _
-                    & "Order by brnme) "
+                    & ") Order by case when brCode='999' then 0 else 1 end, brnme "
             dtb = obj.GetSQLQuery(strSQLQuery, Session("dbName"))
             cboBranch.Enabled = True
         Else

@@ -93,7 +93,7 @@ Public Class DailyExpectedTransferForm
                     & "       and brnme <> 'In-Transit'" _
                     & "       and brnme not like '%VARIANCE'" _
                     & "       and brnme not like '%Repair'" _
-                    & "Order by brnme) "
+                    & ") Order by case when brCode='000' then 0 else 1 end, brnme "
             cboBranch.Enabled = True
         Else
             ' Other branches get only their own entry, and the dropdown is locked.
@@ -115,6 +115,8 @@ Public Class DailyExpectedTransferForm
         Dim cls As New BasePage
         Dim SQL As String = ""
         Dim sqlCondition As String = ""
+        If Not IsDate(txtStartDate.Text) Then txtStartDate.Text = Format(Now(), "MM/dd/yyyy")
+        If Not IsDate(txtEndDate.Text) Then txtEndDate.Text = Format(Now(), "MM/dd/yyyy")
 
         ' Head office filters on the chosen destination, and the value "999" adds no destination
         ' filter. Other branches are always limited to their own code, whatever the dropdown

@@ -76,7 +76,7 @@ Public Class InventoryCountForm
         SQL = "(select '000' as brCode, 'Head Office' as brnme) " &
                 "Union ( select brCode,brnme from branch where /*brCode<>'" & Session("brcode") & "' " &
                 "       and*/ Type='Branch' " &
-                    "Order by brnme) "
+                    ") Order by case when brCode='000' then 0 else 1 end, brnme "
         dt = bp.GetSQLQuery(SQL, Session("dbName"))
 
         cboBranch.Items.Clear()

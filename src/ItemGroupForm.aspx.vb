@@ -151,7 +151,7 @@ Public Class ItemGroupForm
                         Select Case drudf("validationType")
                             Case "N"
                                 Dim txtEntry As TextBox = TryCast(pnlUDF.FindControl("txtU_" & drudf("aliasID")), TextBox)
-                                txtEntry.Text = DisplayPrice(dr("U_" & drudf("aliasID")))
+                                txtEntry.Text = If(IsNumeric(dr("U_" & drudf("aliasID"))), DisplayPrice(dr("U_" & drudf("aliasID"))), "")
                             Case "V"
                                 Dim cboEntry As DropDownList = TryCast(pnlUDF.FindControl("cboU_" & drudf("aliasID")), DropDownList)
                                 cboEntry.SelectedValue = dr("U_" & drudf("aliasID"))

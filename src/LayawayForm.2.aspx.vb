@@ -152,9 +152,11 @@ Partial Public Class LayawayForm
         For Each row As Object In objDataTable1.Rows
             cboCurrency.Items.Add(New ListItem(row("currencyCode"), row("currencyCode")))
         Next
-        ' The code must be an active currency or SelectedValue throws. With no generalsettings row
-        ' it stays empty and selects the "Select Currency" item. A null column gives 'PHP'.
-        cboCurrency.SelectedValue = mCurrencyCode
+        ' A code missing from the active currencies leaves the "Select Currency" item selected, as
+        ' does no generalsettings row. A null column gives 'PHP'.
+        If Not IsNothing(cboCurrency.Items.FindByValue(mCurrencyCode)) Then
+            cboCurrency.SelectedValue = mCurrencyCode
+        End If
     End Sub
 
     Public Sub GetMainWarehouse()

@@ -243,7 +243,7 @@ Public Class PaymentTermsForm
                         Select Case drw("validationType")
                             Case "N"
                                 Dim txt As TextBox = TryCast(pnlUDF.FindControl("txtU_" & drw("aliasID")), TextBox)
-                                txt.Text = DisplayPrice(drw1("U_" & drw("aliasID")))
+                                txt.Text = If(IsNumeric(drw1("U_" & drw("aliasID"))), DisplayPrice(drw1("U_" & drw("aliasID"))), "")
 
                                 Exit Select
                             Case "V"

@@ -473,7 +473,7 @@ Partial Public Class ProcurementPlanForm
         btnClose.Visible = False
         btnAddNew.Visible = False
         btnEdit.Visible = False
-        btnEdit.Text = "Save as Draft"
+        btnSaveAsDraft.Text = "Save as Draft"
         lnkSearchCustomer.Style("display") = "inline"
         btnApplyChanges.Enabled = True
         btnEditList.Enabled = False
@@ -482,7 +482,7 @@ Partial Public Class ProcurementPlanForm
 
     Protected Sub btnEdit_Click(sender As Object, e As EventArgs) Handles btnEdit.Click
         EnableFields(True)
-        btnEdit.Text = "Save"
+        btnSaveAsDraft.Text = "Save"
         btnPost.Visible = True
         btnSaveAsDraft.Visible = True
         btnCancel.Visible = True

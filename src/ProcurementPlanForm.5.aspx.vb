@@ -60,6 +60,12 @@ Partial Public Class ProcurementPlanForm
 
                     Dim gvRm As GridView = TryCast(gvr.Cells(0).FindControl("gvRawmaterials"), GridView)
                     Dim rowRM As GridViewRow
+                    For Each rowRM In gvRm.Rows
+                        If rowRM.RowType = DataControlRowType.DataRow AndAlso Not IsNumeric(CType(rowRM.Cells(5).FindControl("txtRMUnitPrice"), TextBox).Text) Then
+                            ShowPopupMessage("You have entered an invalid Unit Price for item code " & Replace(rowRM.Cells(0).Text, "'", ""), "Invalid unit price")
+                            Exit Sub
+                        End If
+                    Next
 
                     ' Every component row is rewritten on each click, whether or not the parent's
                     ' fields changed. Each component uses the parent's quantity, discount, tax

@@ -333,7 +333,7 @@ Partial Public Class SalesOrderForm
                           "  '" & CStr(lineTot) & "', " & _
                           "  '" & SqlText(cboCurrency.SelectedValue) & "', " & _
                           "  '" & CStr(lineTotFC) & "', " & _
-                          "  '" & SqlText(cboWarehouse.SelectedValue) & "', " & _
+                          "  '" & defVatInc & "', " & _
                           "  '" & SqlText(warrntTmp) & "', " & _
                           " now(), " & _
                           " IFNULL((" & ocrCode & "),''), " & _

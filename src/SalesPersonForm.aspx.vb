@@ -167,7 +167,7 @@ Public Class SalesPersonForm
                             Case "N"
                                 Dim txtUDF As TextBox = TryCast(pnlUDF.FindControl("txtU_" & roww("aliasID")), TextBox)
                                 ' Numeric text fields are shown with the session price format.
-                                txtUDF.Text = DisplayPrice(row("U_" & roww("aliasID")))
+                                txtUDF.Text = If(IsNumeric(row("U_" & roww("aliasID"))), DisplayPrice(row("U_" & roww("aliasID"))), "")
                             Case "V"
                                 Dim cboUDF As DropDownList = TryCast(pnlUDF.FindControl("cboU_" & roww("aliasID")), DropDownList)
                                 cboUDF.SelectedValue = row("U_" & roww("aliasID"))

@@ -171,7 +171,7 @@ Public Class TeamForm
                     Select Case drUDF("validationType")
                         Case "N"
                             Dim txtUDF As TextBox = CType(pnlUDF.FindControl("txtU_" & drUDF("aliasID")), TextBox)
-                            txtUDF.Text = DisplayPrice(dbrow("U_" & drUDF("aliasID")))
+                            txtUDF.Text = If(IsNumeric(dbrow("U_" & drUDF("aliasID"))), DisplayPrice(dbrow("U_" & drUDF("aliasID"))), "")
                         Case "V"
                             Dim cboUDF As DropDownList = CType(pnlUDF.FindControl("cboU_" & drUDF("aliasID")), DropDownList)
                             cboUDF.SelectedValue = dbrow("U_" & drUDF("aliasID"))

@@ -173,7 +173,7 @@ Public Class WarehouseForm
                     Select Case rowUDFData("validationType")
                         Case "N"
                             Dim txt As TextBox = TryCast(pnlUDF.FindControl("txtU_" & rowUDFData("aliasID")), TextBox)
-                            txt.Text = DisplayPrice(CDbl(rowData("U_" & rowUDFData("aliasID"))))
+                            txt.Text = If(IsNumeric(rowData("U_" & rowUDFData("aliasID"))), DisplayPrice(CDbl(rowData("U_" & rowUDFData("aliasID")))), "")
 
                         Case "V"
                             Dim cbo As DropDownList = TryCast(pnlUDF.FindControl("cboU_" & rowUDFData("aliasID")), DropDownList)

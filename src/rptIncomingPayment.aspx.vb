@@ -22,6 +22,7 @@ Partial Class rptIncomingPayment
         ' The database name is lowercased before the connection lookup.
         conn = SubBasePage.GetConnection(LCase(Session("dbName")))
         conn.Open()
+        Try
         cmd.Connection = conn
         cmd.CommandText = "IncomingPayment"
         cmd.CommandType = CommandType.StoredProcedure
@@ -37,7 +38,7 @@ Partial Class rptIncomingPayment
         Dim moDiskOpts As New CrystalDecisions.Shared.DiskFileDestinationOptions()
         Dim moPDFOpts As New PdfRtfWordFormatOptions
         ' User code followed by a 14-digit timestamp to the second.
-        Dim vcFileName As String = Session("usercd") & Format(Now, "yyyyMMddhhmmss")
+        Dim vcFileName As String = Session("usercd") & Format(Now, "yyyyMMddHHmmss")
         moDiskOpts.DiskFileName = Server.MapPath("~/Uploads/" & vcFileName & ".pdf")
         With crvw.ExportOptions
             .ExportDestinationType = ExportDestinationType.DiskFile
@@ -46,12 +47,15 @@ Partial Class rptIncomingPayment
             .FormatOptions = moPDFOpts
         End With
         crvw.Export()
-        ' Closed and disposed before the redirect below, since the redirect ends the response and
-        ' skips anything after it.
-        crvw.Close()
-        crvw.Dispose()
         ' Handed to DisplayPrintForm.aspx through the session as an app-relative path.
         Session("pagePrint") = "~/Uploads/" & vcFileName & ".pdf"
+        ' Closed and disposed before the redirect below, since the redirect ends the response and
+        ' skips anything after it.
+        Finally
+            conn.Close()
+            crvw.Close()
+            crvw.Dispose()
+        End Try
         Response.Redirect("DisplayPrintForm.aspx")
     End Sub
 End Class
