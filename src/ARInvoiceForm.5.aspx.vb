@@ -176,14 +176,14 @@ Partial Class ARInvoiceForm
                     ' customer price-list price for this item and branch. It is 0 when there is no
                     ' customer match or no price. The leading empty row gives a blank choice with
                     ' base quantity 1.
-                    SQL = "(SELECT '' as UoMcode, '' as UoMName, 1 as baseQty, 0 as price) " &
+                    SQL = "(SELECT '' as UoMcode, '' as UoMName, 1 as baseQty, 0 as price, 0 as sortGrp, 0 as sortLine) " &
                        "Union " &
                        "(SELECT UoMCode,         UoMName,         baseQty,          ifnull((SELECT                   ifnull(p.price,0) as price                from Customer c                Left Join prclst p  on c.listnum=p.pricelist and p.brcode = '" & Session("brcode") & "' and p.itemcode = '" & Replace(ItemCode, "'", "''") & "' " &
-                       "               Where c.code = '" & MySqlHelper.EscapeString(txtCustomerCode.Text) & "'),0) as price " &
+                       "               Where c.code = '" & MySqlHelper.EscapeString(txtCustomerCode.Text) & "'),0) as price, 1 as sortGrp, ugp1.lineNum as sortLine " &
                        "FROM ugp1  " &
                        "Left Join uom on ugp1.UoMEntry = uom.UoMEntry " &
                        "where ugp1.ugpEntry = '" & MySqlHelper.EscapeString(lblUOM.Text) & "' " &
-                       "Order by ugp1.lineNum) "
+                       ") Order by sortGrp, sortLine "
 
                     dtUOM1 = oBase.GetSQLQuery(SQL, Session("dbName"))
                     cboUoM.Items.Clear()
