@@ -759,7 +759,7 @@ Partial Public Class ARInvoiceForm
                                     adapter = New MySql.Data.MySqlClient.MySqlDataAdapter(sqlComm)
                                     Call adapter.Fill(dsOnhand)
                                     dtItems = dsOnhand.Tables(0)
-                                    If dtItems.Rows.Count = 0 Then
+                                    If dtItems.Rows.Count = 0 OrElse CDbl(dtItems.Rows(0).Item(1)) < CDbl(dr("qty")) * invItmUnit Then
                                         ShowPopupMessage("Posting will create a negative quantity for item " & Replace(dr("itemname"), "'", "") & " on warehouse.", "Posting not valid.")
                                         sqlTran.Rollback()
                                         Call adapter.Dispose()
@@ -961,7 +961,7 @@ Partial Public Class ARInvoiceForm
                     btnApplyChanges.Enabled = False
                     btnEditList.Enabled = False
                 Catch ex As Exception
-                    sqlTran.Rollback()
+                    If sqlConn.State = ConnectionState.Open Then sqlTran.Rollback()
                     Call adapter.Dispose()
                     sqlComm.Dispose()
                     sqlConn.Close()
