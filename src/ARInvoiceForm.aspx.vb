@@ -292,6 +292,9 @@ Partial Public Class ARReserveInvoiceForm
             Else
                 lineTotalLocal = (UnitPrice * tQty - tprice + taxamt)
             End If
+            If Not IsNumeric(txtExchangeRate.Text) Then
+                txtExchangeRate.Text = "1"
+            End If
             LineTotalFx = lineTotalLocal * CDbl(txtExchangeRate.Text)
 
             'This is for Get the lists of the Raw Materials for BOM which used to insert itms + rm in invoice
