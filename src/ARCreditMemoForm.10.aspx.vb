@@ -470,7 +470,7 @@ Partial Public Class ARCreditMemoForm
                         btnEditList.Enabled = False
 
                     Catch ex As Exception
-                        trans.Rollback()
+                        If conn.State = ConnectionState.Open Then trans.Rollback()
                         adp.Dispose()
                         cmd.Dispose()
                         conn.Close()
@@ -682,7 +682,7 @@ Partial Public Class ARCreditMemoForm
                 Session("EditMode") = "False"
 
             Catch ex As Exception
-                trans.Rollback()
+                If conn.State = ConnectionState.Open Then trans.Rollback()
                 adp.Dispose()
                 cmd.Dispose()
                 conn.Close()

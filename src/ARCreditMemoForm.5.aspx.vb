@@ -176,7 +176,7 @@ Partial Public Class ARCreditMemoForm
                     ' The first row is a blank choice with base quantity 1 and price 0. The price
                     ' comes from the customer's price list for this branch and item, and is 0 when
                     ' either is missing.
-                    strSQL = "(SELECT '' as UoMcode, '' as UoMName, 1 as baseQty, 0 as price) Union " _
+                    strSQL = "(SELECT '' as UoMcode, '' as UoMName, 1 as baseQty, 0 as price, 0 as sortGrp, 0 as sortLine) Union " _
                              & "(SELECT UoMCode," _
                              & "         UoMName," _
                              & "         baseQty," _
@@ -184,11 +184,11 @@ Partial Public Class ARCreditMemoForm
                              & "                   ifnull(p.price,0) as price" _
                              & "                from Customer c" _
                              & "                Left Join prclst p  on c.listnum=p.pricelist and p.brcode = '" & MySqlHelper.EscapeString(Convert.ToString(Session("brcode"))) & "' and p.itemcode = '" & MySqlHelper.EscapeString(Convert.ToString(tItemCode)) & "' " _
-                             & "               Where c.code = '" & MySqlHelper.EscapeString(Convert.ToString(txtCustomerCode.Text)) & "'),0) as price " _
+                             & "               Where c.code = '" & MySqlHelper.EscapeString(Convert.ToString(txtCustomerCode.Text)) & "'),0) as price, 1 as sortGrp, ugp1.lineNum as sortLine " _
                              & "FROM ugp1  " _
                              & "Left Join uom on ugp1.UoMEntry = uom.UoMEntry " _
                              & "where ugp1.ugpEntry = '" & MySqlHelper.EscapeString(Convert.ToString(lblUOM.Text)) & "' " _
-                             & "Order by ugp1.lineNum) "
+                             & ") Order by sortGrp, sortLine "
                     dt1 = dB.GetSQLQuery(strSQL, Session("dbName"))
                     cboGvUom.Items.Clear()
 

@@ -978,7 +978,7 @@ Partial Public Class ARCreditMemoForm
                     btnEditList.Enabled = False
 
                 Catch ex As Exception
-                    Mytran.Rollback()
+                    If myConnection.State = ConnectionState.Open Then Mytran.Rollback()
 
                     mydataadapter.Dispose()
                     myCommand.Dispose()

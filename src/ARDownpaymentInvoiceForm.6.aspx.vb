@@ -682,7 +682,7 @@ Partial Public Class ARDownpaymentInvoiceForm   'VB.NET
                     ' Rollback undoes the header, line and schedule writes together, so a failed
                     ' post leaves no partial invoice. The buttons and fields are left as they
                     ' were, because the read-only switch runs only after commit.
-                    tr.Rollback()
+                    If cn.State = ConnectionState.Open Then tr.Rollback()
                     da.Dispose()
                     cm.Dispose()
                     cn.Close()

@@ -354,7 +354,7 @@ Partial Class ARDownpaymentInvoiceForm
                         btnEditList.Enabled = False
                     Catch ex As Exception
 
-                        MyTransaction.Rollback()
+                        If MyConnection.State = ConnectionState.Open Then MyTransaction.Rollback()
                         ODBCDataAdp.Dispose()
                         MyCommand.Dispose()
                         MyConnection.Close()
@@ -533,7 +533,7 @@ Partial Class ARDownpaymentInvoiceForm
                 Session("EditMode") = "False"
 
             Catch ex As Exception
-                MyTransaction.Rollback()
+                If MyConnection.State = ConnectionState.Open Then MyTransaction.Rollback()
                 ODBCDataAdp.Dispose()
                 MyCommand.Dispose()
                 MyConnection.Close()

@@ -482,7 +482,7 @@ Partial Class ARInvoiceForm
                     Catch ex As Exception
                         ' Rollback undoes the header and all link statements. There is no Finally
                         ' block, so disposal and closing are repeated here for the failure path.
-                        objTrans.Rollback()
+                        If objConnection.State = ConnectionState.Open Then objTrans.Rollback()
                         objAdapter.Dispose()
                         objCommand.Dispose()
                         objConnection.Close()
@@ -716,7 +716,7 @@ Partial Class ARInvoiceForm
             Catch ex As Exception
                 ' All header and tax changes are undone. Quotes are removed from the message
                 ' before it goes to the popup.
-                objTrans.Rollback()
+                If objConnection.State = ConnectionState.Open Then objTrans.Rollback()
                 objAdapter.Dispose()
                 objCommand.Dispose()
                 objConnection.Close()
