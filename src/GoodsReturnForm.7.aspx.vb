@@ -65,6 +65,7 @@ Partial Public Class GoodsReturnForm
 
         tmpSQL = "Delete From serialtrans  " +
                  "Where itemcode = '" & SqlText(txtItemCodePop.Text) & "'    and addedByUser = '" & Session("usercd") & "' " +
+                 "   and LID = '" & SqlText(Me.txtLineIDPop.Text) & "' " +
                  "   and isActive = '1' " +
                  "   and fromModule = 'GRT' " +
                  "   and transNo = '' "
@@ -166,7 +167,7 @@ Partial Public Class GoodsReturnForm
                 If CDbl(mSelectedQty) > 0 Then
                     chkRow.Checked = True
                     totalSelectedQty = totalSelectedQty + mSelectedQty
-                Else
+                ElseIf Trim(mTransNo) <> "" Then
                     gvSerial.Rows(row.RowIndex).Visible = False
                 End If
 
