@@ -170,6 +170,10 @@ Partial Public Class GoodsReturnForm
                 If Not folderPath.StartsWith(baseFolder, StringComparison.OrdinalIgnoreCase) Then
                     Throw New InvalidOperationException("Invalid transaction number.")
                 End If
+                Dim blockedExtensions As String() = {".aspx", ".asp", ".ashx", ".asmx", ".ascx", ".asax", ".axd", ".svc", ".soap", ".rem", ".xamlx", ".config", ".master", ".cshtml", ".vbhtml", ".shtml", ".shtm", ".stm", ".cer", ".cs", ".vb", ".dll", ".exe", ".bat", ".cmd", ".php", ".jsp"}
+                If Array.IndexOf(blockedExtensions, Path.GetExtension(Path.GetFileName(FileUploadAttatchement.FileName).TrimEnd("."c, " "c)).ToLowerInvariant()) >= 0 Then
+                    Throw New InvalidOperationException("File type not allowed.")
+                End If
                 ' Check whether the directory (this directory) exists. 
                 If Not Directory.Exists(folderPath) Then
                     ' Create directory. 
