@@ -155,8 +155,9 @@ Partial Public Class APCreditMemoForm
             cboCurrency.Items.Add(New ListItem(DR("currencyCode"), DR("currencyCode")))
         Next
 
-        ' The default code must be among the active currencies, or SelectedValue throws.
-        cboCurrency.SelectedValue = mCurrencyCode   ' SetDefault Currency
+        ' The default code is set only when it is among the active currencies, as SelectedValue
+        ' throws otherwise.
+        If Not IsNothing(cboCurrency.Items.FindByValue(mCurrencyCode)) Then cboCurrency.SelectedValue = mCurrencyCode   ' SetDefault Currency
 
     End Sub
 

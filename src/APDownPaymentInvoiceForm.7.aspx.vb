@@ -130,25 +130,24 @@ Partial Public Class APDownPaymentInvoiceForm
                 If CDbl(r("StartMonths")) > 0 Then
                     txtDeliveryDate.Text = Format(DateAdd(DateInterval.Month, r("StartMonths"), CDate(txtDocumentDate.Text)), "MM/dd/yyyy")
                 End If
-                ' Both offsets start from the same base date, so a positive StartDays replaces the
-                ' StartMonths result. E.g. months 1, days 30, document date 01/15/2024: 02/15/2024
-                ' is overwritten by 02/14/2024.
+                ' A positive StartDays is added onto the StartMonths result. E.g. months 1, days 30,
+                ' document date 01/15/2024: 02/15/2024 plus 30 days gives 03/16/2024.
                 If CDbl(r("StartDays")) > 0 Then
-                    txtDeliveryDate.Text = Format(DateAdd(DateInterval.Day, r("StartDays"), CDate(txtDocumentDate.Text)), "MM/dd/yyyy")
+                    txtDeliveryDate.Text = Format(DateAdd(DateInterval.Day, r("StartDays"), If(CDbl(r("StartMonths")) > 0, CDate(txtDeliveryDate.Text), CDate(txtDocumentDate.Text))), "MM/dd/yyyy")
                 End If
             ElseIf r("DueDateBasedOn") = "Posting Date" Then
                 If CDbl(r("StartMonths")) > 0 Then
                     txtDeliveryDate.Text = Format(DateAdd(DateInterval.Month, r("StartMonths"), CDate(txtTransDate.Text)), "MM/dd/yyyy")
                 End If
                 If CDbl(r("StartDays")) > 0 Then
-                    txtDeliveryDate.Text = Format(DateAdd(DateInterval.Day, r("StartDays"), CDate(txtTransDate.Text)), "MM/dd/yyyy")
+                    txtDeliveryDate.Text = Format(DateAdd(DateInterval.Day, r("StartDays"), If(CDbl(r("StartMonths")) > 0, CDate(txtDeliveryDate.Text), CDate(txtTransDate.Text))), "MM/dd/yyyy")
                 End If
             ElseIf r("DueDateBasedOn") = "System Date" Then
                 If CDbl(r("StartMonths")) > 0 Then
                     txtDeliveryDate.Text = Format(DateAdd(DateInterval.Month, r("StartMonths"), Now), "MM/dd/yyyy")
                 End If
                 If CDbl(r("StartDays")) > 0 Then
-                    txtDeliveryDate.Text = Format(DateAdd(DateInterval.Day, r("StartDays"), Now), "MM/dd/yyyy")
+                    txtDeliveryDate.Text = Format(DateAdd(DateInterval.Day, r("StartDays"), If(CDbl(r("StartMonths")) > 0, CDate(txtDeliveryDate.Text), Now)), "MM/dd/yyyy")
                 End If
             End If
 

@@ -215,7 +215,7 @@ Partial Class APDownPaymentInvoiceForm
                  "   and ( " &
                  "(i.purchaseItem = 1) " &
                  ") " &
-                 "   and  i.itmcode='" & MySqlHelper.EscapeString(Trim(itemcode)) & "' "
+                 "   and  i.itmcode='" & MySqlHelper.EscapeString(Trim(txtItemCode.Text)) & "' "
         dt = clsBase.GetSQLQuery(sqlCommand, Session("dbName"))
         ' Only the first returned row is used. When the item is inactive or not a purchase item,
         ' no row comes back, so price, UoM and qty keep their earlier values while the edit popup

@@ -46,10 +46,10 @@ Partial Public Class APNewInvoiceForm
                 End If
 
                 ' This check runs after the month check, so when both offsets are set, the days
-                ' result replaces the months result; they are not added together. StartMonths 1
-                ' and StartDays 10 give base plus 10 days.
+                ' are added onto the months result. StartMonths 1 and StartDays 10 give base plus
+                ' 1 month and 10 days.
                 If CDbl(r("StartDays")) > 0 Then
-                    txtDeliveryDate.Text = Format(DateAdd(DateInterval.Day, r("StartDays"), CDate(txtDocumentDate.Text)), "MM/dd/yyyy")
+                    txtDeliveryDate.Text = Format(DateAdd(DateInterval.Day, r("StartDays"), If(CDbl(r("StartMonths")) > 0, CDate(txtDeliveryDate.Text), CDate(txtDocumentDate.Text))), "MM/dd/yyyy")
                 End If
             ElseIf r("DueDateBasedOn") = "Posting Date" Then
                 If CDbl(r("StartMonths")) > 0 Then
@@ -57,7 +57,7 @@ Partial Public Class APNewInvoiceForm
                 End If
 
                 If CDbl(r("StartDays")) > 0 Then
-                    txtDeliveryDate.Text = Format(DateAdd(DateInterval.Day, r("StartDays"), CDate(txtTransDate.Text)), "MM/dd/yyyy")
+                    txtDeliveryDate.Text = Format(DateAdd(DateInterval.Day, r("StartDays"), If(CDbl(r("StartMonths")) > 0, CDate(txtDeliveryDate.Text), CDate(txtTransDate.Text))), "MM/dd/yyyy")
                 End If
             ElseIf r("DueDateBasedOn") = "System Date" Then
                 If CDbl(r("StartMonths")) > 0 Then
@@ -65,7 +65,7 @@ Partial Public Class APNewInvoiceForm
                 End If
 
                 If CDbl(r("StartDays")) > 0 Then
-                    txtDeliveryDate.Text = Format(DateAdd(DateInterval.Day, r("StartDays"), Now()), "MM/dd/yyyy")
+                    txtDeliveryDate.Text = Format(DateAdd(DateInterval.Day, r("StartDays"), If(CDbl(r("StartMonths")) > 0, CDate(txtDeliveryDate.Text), Now())), "MM/dd/yyyy")
                 End If
             End If
 

@@ -137,8 +137,8 @@ Partial Public Class APNewInvoiceForm
             cboCurrency.Items.Add(New ListItem(dr("currencyCode"), dr("currencyCode")))
         Next
         ' If the general settings hold no row, mainCurrency stays "" and matches the placeholder.
-        ' A code missing from the active currency list makes the setter throw once items exist.
-        cboCurrency.SelectedValue = mainCurrency
+        ' A code missing from the active currency list would make the setter throw, so it is skipped.
+        If Not IsNothing(cboCurrency.Items.FindByValue(mainCurrency)) Then cboCurrency.SelectedValue = mainCurrency
     End Sub
     Sub GetMainWarehouse()
         Dim dt As New DataTable

@@ -418,7 +418,7 @@ Partial Public Class APNewInvoiceForm
         Dim vendorCode, vendorName, vendorTerms, currencyCode As String
         vendorCode = HttpUtility.HtmlDecode(gvVendorList.SelectedRow.Cells(0).Text)
         vendorName = HttpUtility.HtmlDecode(gvVendorList.SelectedRow.Cells(1).Text)
-        vendorTerms = HttpUtility.HtmlDecode(gvVendorList.SelectedRow.Cells(2).Text)
+        vendorTerms = HttpUtility.HtmlDecode(gvVendorList.SelectedRow.Cells(2).Text).Trim()
         currencyCode = HttpUtility.HtmlDecode(gvVendorList.SelectedRow.Cells(3).Text).Trim()
 
         txtVendorCode.Text = vendorCode

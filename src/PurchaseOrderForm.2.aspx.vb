@@ -138,9 +138,9 @@ Partial Public Class PurchaseOrderForm
             cboCurrency.Items.Add(New ListItem(row("currencyCode"), row("currencyCode")))
         Next
 
-        ' The default code must be in the active list. DropDownList throws when SelectedValue
-        ' names a value it does not hold.
-        cboCurrency.SelectedValue = defaultValue
+        ' The default code is selected only when it is in the active list; otherwise the
+        ' placeholder stays. DropDownList throws when SelectedValue names a value it does not hold.
+        If Not IsNothing(cboCurrency.Items.FindByValue(defaultValue)) Then cboCurrency.SelectedValue = defaultValue
     End Sub
 
     Sub PopulateWarehouse()

@@ -38,16 +38,15 @@ Partial Public Class PurchaseOrderForm
                     ' DateAdd by month clamps to the last day of the target month, so adding one
                     ' month to the 31st lands on the last day of the next month.
                     If CDbl(r("StartMonths")) > 0 Then txtDeliveryDate.Text = Format(DateAdd(DateInterval.Month, r("StartMonths"), CDate(txtDocumentDate.Text)), "MM/dd/yyyy")
-                    ' When both StartMonths and StartDays are positive, the day offset wins,
-                    ' because it is applied second from the same base date rather than added onto
-                    ' the month result.
-                    If CDbl(r("StartDays")) > 0 Then txtDeliveryDate.Text = Format(DateAdd(DateInterval.Day, r("StartDays"), CDate(txtDocumentDate.Text)), "MM/dd/yyyy")
+                    ' When both StartMonths and StartDays are positive, the day offset is added
+                    ' onto the month result.
+                    If CDbl(r("StartDays")) > 0 Then txtDeliveryDate.Text = Format(DateAdd(DateInterval.Day, r("StartDays"), If(CDbl(r("StartMonths")) > 0, CDate(txtDeliveryDate.Text), CDate(txtDocumentDate.Text))), "MM/dd/yyyy")
                 Case "Posting Date"
                     If CDbl(r("StartMonths")) > 0 Then txtDeliveryDate.Text = Format(DateAdd(DateInterval.Month, r("StartMonths"), CDate(txtTransDate.Text)), "MM/dd/yyyy")
-                    If CDbl(r("StartDays")) > 0 Then txtDeliveryDate.Text = Format(DateAdd(DateInterval.Day, r("StartDays"), CDate(txtTransDate.Text)), "MM/dd/yyyy")
+                    If CDbl(r("StartDays")) > 0 Then txtDeliveryDate.Text = Format(DateAdd(DateInterval.Day, r("StartDays"), If(CDbl(r("StartMonths")) > 0, CDate(txtDeliveryDate.Text), CDate(txtTransDate.Text))), "MM/dd/yyyy")
                 Case "System Date"
                     If CDbl(r("StartMonths")) > 0 Then txtDeliveryDate.Text = Format(DateAdd(DateInterval.Month, r("StartMonths"), Now()), "MM/dd/yyyy")
-                    If CDbl(r("StartDays")) > 0 Then txtDeliveryDate.Text = Format(DateAdd(DateInterval.Day, r("StartDays"), Now()), "MM/dd/yyyy")
+                    If CDbl(r("StartDays")) > 0 Then txtDeliveryDate.Text = Format(DateAdd(DateInterval.Day, r("StartDays"), If(CDbl(r("StartMonths")) > 0, CDate(txtDeliveryDate.Text), Now())), "MM/dd/yyyy")
             End Select
             ' Only the first matching payment term row is used. If no row matches, the delivery
             ' date keeps whatever value it already had.

@@ -110,6 +110,7 @@ Public Class PurchaseOrderListForm
         End Set
     End Property
     Protected Sub OnSorting(sender As Object, e As GridViewSortEventArgs)
+        ViewState("SortExpression") = e.SortExpression
         PopulateList(e.SortExpression)
     End Sub
 
@@ -191,6 +192,10 @@ Public Class PurchaseOrderListForm
             Dim dv As DataView = rsList.AsDataView()
             SortDirection = IIf(SortDirection = "ASC", "DESC", "ASC")
             dv.Sort = sortExpression & " " & SortDirection
+            gvList.DataSource = dv
+        ElseIf ViewState("SortExpression") IsNot Nothing Then
+            Dim dv As DataView = rsList.AsDataView()
+            dv.Sort = Convert.ToString(ViewState("SortExpression")) & " " & SortDirection
             gvList.DataSource = dv
         Else
             gvList.DataSource = rsList

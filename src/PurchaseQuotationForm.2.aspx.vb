@@ -79,10 +79,10 @@ Partial Public Class PurchaseQuotationForm
         For Each lvDR As Object In lvDataTable.Rows
             cboCurrency.Items.Add(New ListItem(lvDR("currencyCode"), lvDR("currencyCode")))
         Next
-        ' The default must be an active currency, because a SelectedValue missing from the list
-        ' throws. If generalsettings has no rows, the default stays empty and the "Select
+        ' The default is selected only when it is an active currency, because a SelectedValue
+        ' missing from the list throws. Otherwise, or if generalsettings has no rows, the "Select
         ' Currency" entry is chosen.
-        cboCurrency.SelectedValue = lvDefault
+        If Not IsNothing(cboCurrency.Items.FindByValue(lvDefault)) Then cboCurrency.SelectedValue = lvDefault
     End Sub
     Public Sub PopulateWarehouse()
         Dim lvDataTable As New Data.DataTable

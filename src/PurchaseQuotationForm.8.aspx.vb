@@ -197,11 +197,11 @@ Partial Public Class PurchaseQuotationForm
         ' These cell indexes follow the grid's column layout, not the order of the select list.
         Dim vendorCodeinList As String = gvvendorList.SelectedRow.Cells(0).Text
         Dim vendorNameinList As String = gvvendorList.SelectedRow.Cells(1).Text
-        Dim PaymentTerms As String = gvvendorList.SelectedRow.Cells(2).Text
+        Dim PaymentTerms As String = HttpUtility.HtmlDecode(gvvendorList.SelectedRow.Cells(2).Text).Trim()
         Dim CurrencyCode As String = gvvendorList.SelectedRow.Cells(3).Text
 
-        ' Bound cell text is HTML-encoded, so code and name are decoded. Terms and currency are
-        ' used as the raw cell text.
+        ' Bound cell text is HTML-encoded, so code, name and terms are decoded. Currency is used
+        ' as the raw cell text.
         txtvendorCode.Text = HttpUtility.HtmlDecode(vendorCodeinList)
         txtvendorName.Text = HttpUtility.HtmlDecode(vendorNameinList)
         cboPaymentTerms.SelectedValue = PaymentTerms
@@ -261,25 +261,24 @@ Partial Public Class PurchaseQuotationForm
                     If CDbl(r("StartMonths")) > 0 Then
                         txtDeliveryDate.Text = Format(DateAdd(DateInterval.Month, r("StartMonths"), CDate(txtDocumentDate.Text)), "MM/dd/yyyy")
                     End If
-                    ' StartDays is added to the base date, not to the month result, so when both
-                    ' are set the days result replaces the months result. For example, 1 month and
-                    ' 15 days gives base date plus 15 days.
+                    ' StartDays is added onto the month result when both are set. For example,
+                    ' 1 month and 15 days gives base date plus 1 month and 15 days.
                     If CDbl(r("StartDays")) > 0 Then
-                        txtDeliveryDate.Text = Format(DateAdd(DateInterval.Day, r("StartDays"), CDate(txtDocumentDate.Text)), "MM/dd/yyyy")
+                        txtDeliveryDate.Text = Format(DateAdd(DateInterval.Day, r("StartDays"), If(CDbl(r("StartMonths")) > 0, CDate(txtDeliveryDate.Text), CDate(txtDocumentDate.Text))), "MM/dd/yyyy")
                     End If
                 Case "Posting Date"
                     If CDbl(r("StartMonths")) > 0 Then
                         txtDeliveryDate.Text = Format(DateAdd(DateInterval.Month, r("StartMonths"), CDate(txtTransDate.Text)), "MM/dd/yyyy")
                     End If
                     If CDbl(r("StartDays")) > 0 Then
-                        txtDeliveryDate.Text = Format(DateAdd(DateInterval.Day, r("StartDays"), CDate(txtTransDate.Text)), "MM/dd/yyyy")
+                        txtDeliveryDate.Text = Format(DateAdd(DateInterval.Day, r("StartDays"), If(CDbl(r("StartMonths")) > 0, CDate(txtDeliveryDate.Text), CDate(txtTransDate.Text))), "MM/dd/yyyy")
                     End If
                 Case "System Date"
                     If CDbl(r("StartMonths")) > 0 Then
                         txtDeliveryDate.Text = Format(DateAdd(DateInterval.Month, r("StartMonths"), Now), "MM/dd/yyyy")
                     End If
                     If CDbl(r("StartDays")) > 0 Then
-                        txtDeliveryDate.Text = Format(DateAdd(DateInterval.Day, r("StartDays"), Now), "MM/dd/yyyy")
+                        txtDeliveryDate.Text = Format(DateAdd(DateInterval.Day, r("StartDays"), If(CDbl(r("StartMonths")) > 0, CDate(txtDeliveryDate.Text), Now)), "MM/dd/yyyy")
                     End If
             End Select
             Exit For

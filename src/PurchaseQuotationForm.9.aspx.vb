@@ -34,7 +34,7 @@ Partial Public Class PurchaseQuotationForm
 
         For Each gvRow In gvList.Rows
             If gvRow.RowType = DataControlRowType.DataRow Then
-                Dim mitmcode As String = gvRow.Cells(1).Text
+                Dim mitmcode As String = HttpUtility.HtmlDecode(gvRow.Cells(1).Text)
 
                 Dim txtUnitPrice As TextBox = TryCast(gvRow.Cells(0).FindControl("txtUnitPrice"), TextBox)
                 Dim lblUnitPrice As Label = TryCast(gvRow.Cells(0).FindControl("lblUnitPrice"), Label)

@@ -118,7 +118,7 @@ Partial Public Class PurchaseRequestForm
          cboCurrency.Items.Add(New ListItem(r("currencyCode"), r("currencyCode")))
       Next
 
-      cboCurrency.SelectedValue = vCurr
+      If Not IsNothing(cboCurrency.Items.FindByValue(vCurr)) Then cboCurrency.SelectedValue = vCurr
    End Sub
 
    Sub PopulateDepartment()

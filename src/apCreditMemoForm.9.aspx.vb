@@ -306,7 +306,7 @@ Partial Public Class APCreditMemoForm
     Protected Sub OnSelectedVendorIndexChanged(sender As Object, e As EventArgs) Handles gvVendorList.SelectedIndexChanged
         Dim VendCode As String = HttpUtility.HtmlDecode(gvVendorList.SelectedRow.Cells(0).Text)
         Dim VendName As String = HttpUtility.HtmlDecode(gvVendorList.SelectedRow.Cells(1).Text)
-        Dim PayTerms As String = HttpUtility.HtmlDecode(gvVendorList.SelectedRow.Cells(2).Text)
+        Dim PayTerms As String = HttpUtility.HtmlDecode(gvVendorList.SelectedRow.Cells(2).Text).Trim()
         Dim cCode As String = HttpUtility.HtmlDecode(gvVendorList.SelectedRow.Cells(3).Text).Trim()
 
         txtVendorCode.Text = VendCode
@@ -371,7 +371,7 @@ Partial Public Class APCreditMemoForm
                     End If
 
                     If dr("StartDays") > 0 Then
-                        txtDeliveryDate.Text = Format(DateAdd(DateInterval.Day, dr("StartDays"), CDate(txtDocumentDate.Text)), "MM/dd/yyyy")
+                        txtDeliveryDate.Text = Format(DateAdd(DateInterval.Day, dr("StartDays"), If(dr("StartMonths") > 0, CDate(txtDeliveryDate.Text), CDate(txtDocumentDate.Text))), "MM/dd/yyyy")
                     End If
 
                 Case "Posting Date"
@@ -380,7 +380,7 @@ Partial Public Class APCreditMemoForm
                     End If
 
                     If dr("StartDays") > 0 Then
-                        txtDeliveryDate.Text = Format(DateAdd(DateInterval.Day, dr("StartDays"), CDate(txtTransDate.Text)), "MM/dd/yyyy")
+                        txtDeliveryDate.Text = Format(DateAdd(DateInterval.Day, dr("StartDays"), If(dr("StartMonths") > 0, CDate(txtDeliveryDate.Text), CDate(txtTransDate.Text))), "MM/dd/yyyy")
                     End If
 
                 Case "System Date"
@@ -389,7 +389,7 @@ Partial Public Class APCreditMemoForm
                     End If
 
                     If dr("StartDays") > 0 Then
-                        txtDeliveryDate.Text = Format(DateAdd(DateInterval.Day, dr("StartDays"), Now()), "MM/dd/yyyy")
+                        txtDeliveryDate.Text = Format(DateAdd(DateInterval.Day, dr("StartDays"), If(dr("StartMonths") > 0, CDate(txtDeliveryDate.Text), Now())), "MM/dd/yyyy")
                     End If
 
             End Select

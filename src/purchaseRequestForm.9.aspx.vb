@@ -19,7 +19,7 @@ Partial Public Class PurchaseRequestForm
         Dim objBaSe As New BasePage
         For Each row As GridViewRow In gvList.Rows
             If row.RowType = DataControlRowType.DataRow Then
-                Dim lnItemCode As String = row.Cells(1).Text
+                Dim lnItemCode As String = HttpUtility.HtmlDecode(row.Cells(1).Text)
                 Dim lnUnitPrice As TextBox = TryCast(row.Cells(0).FindControl("txtUnitPrice"), TextBox)
                 Dim lnUnitPriceLbl As Label = TryCast(row.Cells(0).FindControl("lblUnitPrice"), Label)
                 Dim lnQty As TextBox = TryCast(row.Cells(0).FindControl("txtItemQty"), TextBox)
