@@ -129,7 +129,7 @@ Partial Public Class APCreditMemoForm
             ' audit popover blank.
             lblStatus.Attributes("data-content") = "Added By: " + Replace(dr2("addedByUser"), "'", "") & _
                 "</br>Date Added: " & If(IsDate(dr2("dtAdded")), _
-                    Format(CDate(dr2("dtAdded")), "dd MMM yyyy, ddd hh:mm"), "")
+                    Format(CDate(dr2("dtAdded")), "dd MMM yyyy, ddd hh:mm tt"), "")
             txtRemarks.Text = dr2("remarks")
             txtDeliveryDate.Text = Format(CDate(dr2("deliveryDate")), "MM/dd/yyyy")
             txtDocumentDate.Text = Format(CDate(dr2("documentDate")), "MM/dd/yyyy")

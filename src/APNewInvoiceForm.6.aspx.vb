@@ -162,7 +162,7 @@ Partial Class APNewInvoiceForm
             lblStatus.Attributes("title") = "Audit Trail"
             ' The audit popover is shown as HTML, so the line break is markup. Single quotes are
             ' stripped from the user name before it goes into the attribute.
-            lblStatus.Attributes("data-content") = "Added By: " & Replace(dr("addedByUser"), "'", "") & "</br>Date Added: " & If(IsDate(dr("dtAdded")), Format(CDate(dr("dtAdded")), "dd MMM yyyy, ddd hh:mm"), "")
+            lblStatus.Attributes("data-content") = "Added By: " & Replace(dr("addedByUser"), "'", "") & "</br>Date Added: " & If(IsDate(dr("dtAdded")), Format(CDate(dr("dtAdded")), "dd MMM yyyy, ddd hh:mm tt"), "")
             txtRemarks.Text = dr("remarks")
             txtDeliveryDate.Text = Format(CDate(dr("deliveryDate")), "MM/dd/yyyy")
             txtDocumentDate.Text = Format(CDate(dr("documentDate")), "MM/dd/yyyy")

@@ -137,7 +137,7 @@ Partial Public Class ARCreditMemoForm
             lblStatus.Attributes("title") = "Audit Trail"
             ' The audit text is placed in a data-content attribute and uses </br>, so it is
             ' read as HTML. Single quotes are stripped from the user name first.
-            lblStatus.Attributes("data-content") = "Added By: " & Replace(r("addedByUser"), "'", "") & "</br>Date Added: " & IIf(IsDate(r("dtAdded")), Format(CDate(r("dtAdded")), "dd MMM yyyy, ddd hh:mm"), "")
+            lblStatus.Attributes("data-content") = "Added By: " & Replace(r("addedByUser"), "'", "") & "</br>Date Added: " & If(IsDate(r("dtAdded")), Format(CDate(r("dtAdded")), "dd MMM yyyy, ddd hh:mm tt"), "")
             txtRemarks.Text = r("remarks")
             txtDeliveryDate.Text = Format(CDate(r("deliveryDate")), "MM/dd/yyyy")
             txtDocumentDate.Text = Format(CDate(r("documentDate")), "MM/dd/yyyy")

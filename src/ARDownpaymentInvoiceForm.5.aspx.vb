@@ -132,7 +132,7 @@ Partial Public Class ARDownpaymentInvoiceForm
             lblStatus.Attributes("title") = "Audit Trail"
             ' The popover text holds a </br> tag. Apostrophes are stripped from the user name, and
             ' dtAdded shows as empty when it is not a date.
-            lblStatus.Attributes("data-content") = "Added By: " & Replace(row("addedByUser"), "'", "") & "</br>Date Added: " & IIf(IsDate(row("dtAdded")), Format(CDate(row("dtAdded")), "dd MMM yyyy, ddd hh:mm"), "")
+            lblStatus.Attributes("data-content") = "Added By: " & Replace(row("addedByUser"), "'", "") & "</br>Date Added: " & If(IsDate(row("dtAdded")), Format(CDate(row("dtAdded")), "dd MMM yyyy, ddd hh:mm tt"), "")
             lblAddedByUser.Text = row("addedByUser")
             txtTransDate.Text = Format(CDate(row("transDate")), "MM/dd/yyyy")
             txtRemarks.Text = row("remarks")

@@ -195,7 +195,7 @@ Partial Public Class ARInvoiceForm
             ' The popover text holds an HTML line break. The date added is left blank when dtAdded
             ' is not a valid date.
             lblStatus.Attributes("data-content") = "Added By: " & Replace(r("addedByUser"), "'", "") & "</br>" &
-                                                    "Date Added: " & IIf(IsDate(r("dtAdded")), Format(CDate(r("dtAdded")), "dd MMM yyyy, ddd hh:mm"), "")
+                                                    "Date Added: " & If(IsDate(r("dtAdded")), Format(CDate(r("dtAdded")), "dd MMM yyyy, ddd hh:mm tt"), "")
 
             txtRemarks.Text = r("remarks")
             txtDeliveryDate.Text = Format(CDate(r("deliveryDate")), "MM/dd/yyyy")

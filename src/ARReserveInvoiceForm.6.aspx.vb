@@ -114,7 +114,7 @@ Partial Public Class ARReserveInvoiceForm
             lblStatus.Text = drow("status")
             txtTransDate.Text = Format(CDate(drow("transDate")), "MM/dd/yyyy")
             lblStatus.Attributes("title") = "Audit Trail"
-            lblStatus.Attributes("data-content") = "Added By: " & Replace(drow("addedByUser"), "'", "") & "</br>Date Added: " & If(IsDate(drow("dtAdded")), Format(CDate(drow("dtAdded")), "dd MMM yyyy, ddd hh:mm"), "")
+            lblStatus.Attributes("data-content") = "Added By: " & Replace(drow("addedByUser"), "'", "") & "</br>Date Added: " & If(IsDate(drow("dtAdded")), Format(CDate(drow("dtAdded")), "dd MMM yyyy, ddd hh:mm tt"), "")
             txtRemarks.Text = drow("remarks")
             txtDeliveryDate.Text = Format(CDate(drow("deliveryDate")), "MM/dd/yyyy")
             txtDocumentDate.Text = Format(CDate(drow("documentDate")), "MM/dd/yyyy")

@@ -105,7 +105,7 @@ Partial Public Class DeliveryForm
                 ' Apostrophes are removed from the user name before it goes into the popover.
                 ' dtAdded shows blank when it isn't a date. "hh" is a 12-hour clock with no AM/PM,
                 ' so 14:30 on 5 Mar 2021 shows as "05 Mar 2021, Fri 02:30".
-                lblStatus.Attributes("data-content") = "Added By: " & Replace(r("addedByUser"), "'", "") & "</br>Date Added: " & IIf(IsDate(r("dtAdded")), Format(CDate(r("dtAdded")), "dd MMM yyyy, ddd hh:mm"), "")
+                lblStatus.Attributes("data-content") = "Added By: " & Replace(r("addedByUser"), "'", "") & "</br>Date Added: " & If(IsDate(r("dtAdded")), Format(CDate(r("dtAdded")), "dd MMM yyyy, ddd hh:mm tt"), "")
                 txtRemarks.Text = r("remarks")
                 txtDeliveryDate.Text = Format(CDate(r("deliveryDate")), "MM/dd/yyyy")
                 txtDocumentDate.Text = Format(CDate(r("documentDate")), "MM/dd/yyyy")

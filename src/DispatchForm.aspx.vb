@@ -366,7 +366,7 @@ Public Class DispatchForm
 
             lblStatus.Attributes("title") = "Audit Trail"
             lblStatus.Attributes("data-content") = "Added By: " & Replace(r("addedByUser"), "'", "") & "</br>" &
-                                                   "Date Added: " & IIf(IsDate(r("dtAdded")), Format(CDate(r("dtAdded")), "dd MMM yyyy, ddd hh:mm"), "")
+                                                   "Date Added: " & If(IsDate(r("dtAdded")), Format(CDate(r("dtAdded")), "dd MMM yyyy, ddd hh:mm tt"), "")
 
             txtRemarks.Text = r("remarks")
             txtDeliveryDate.Text = Format(CDate(r("deliveryDate")), "MM/dd/yyyy")

@@ -92,7 +92,7 @@ Partial Public Class GoodsIssueForm
             ' Apostrophes are stripped from the user name. dtAdded comes back as '' when null, so
             ' IsDate decides whether a date is shown.
             lblStatus.Attributes("data-content") = "Added By: " & Replace(dr("addedByUser"), "'", "") & _
-                "</br>Date Added: " & IIf(IsDate(dr("dtAdded")), Format(CDate(dr("dtAdded")), "dd MMM yyyy, ddd hh:mm tt"), "")
+                "</br>Date Added: " & If(IsDate(dr("dtAdded")), Format(CDate(dr("dtAdded")), "dd MMM yyyy, ddd hh:mm tt"), "")
             lblApprovalStatus.Text = dr("approvalStat")
             lblAddedByUser.Text = dr("addedByuser")
             txtRemarks.Text = dr("remarks").ToString()

@@ -81,7 +81,7 @@ Partial Public Class GoodsReceiptForm
             ' The popover content uses an HTML line break, and apostrophes are stripped from the
             ' user name. dtAdded comes back as '' when null, so IsDate decides whether to format
             ' it.
-            lblStatus.Attributes("data-content") = "Added By: " & Replace(odr("addedByUser"), "'", "") & "</br>Date Added: " & IIf(IsDate(odr("dtAdded")), Format(CDate(odr("dtAdded")), "dd MMM yyyy, ddd hh:mm tt"), "")
+            lblStatus.Attributes("data-content") = "Added By: " & Replace(odr("addedByUser"), "'", "") & "</br>Date Added: " & If(IsDate(odr("dtAdded")), Format(CDate(odr("dtAdded")), "dd MMM yyyy, ddd hh:mm tt"), "")
             lblApprovalStatus.Text = odr("approvalStat")
             lblAddedByUser.Text = odr("addedByuser")
             txtTransDate.Text = Format(CDate(odr("transDate")), "MM/dd/yyyy")

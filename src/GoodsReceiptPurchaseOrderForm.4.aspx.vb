@@ -144,7 +144,7 @@ Partial Public Class GoodsReceiptPurchaseOrderForm
             ' Single quotes are stripped from the user name. An unparseable dtAdded leaves the
             ' date part empty instead of failing.
             lblStatus.Attributes("data-content") = "Added By: " & Replace(r("addedByUser"), "'", "") & "</br>" & _
-                                                   "Date Added: " & If(IsDate(r("dtAdded")), Format(CDate(r("dtAdded")), "dd MMM yyyy, ddd hh:mm"), "")
+                                                   "Date Added: " & If(IsDate(r("dtAdded")), Format(CDate(r("dtAdded")), "dd MMM yyyy, ddd hh:mm tt"), "")
 
             txtRemarks.Text = r("remarks")
             txtDeliveryDate.Text = Format(CDate(r("deliveryDate")), "MM/dd/yyyy")

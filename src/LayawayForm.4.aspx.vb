@@ -168,7 +168,7 @@ Partial Public Class LayawayForm
             Me.lblStatus.Attributes("title") = "Audit Trail"
             ' Single quotes are stripped from the user name before it is placed in the
             ' data-content attribute.
-            Me.lblStatus.Attributes("data-content") = "Added By: " & Replace(dr("addedByUser"), "'", "") & "</br>Date Added: " & IIf(IsDate(dr("dtAdded")) = True, Format(CDate(dr("dtAdded")), "dd MMM yyyy, ddd hh:mm"), "")
+            Me.lblStatus.Attributes("data-content") = "Added By: " & Replace(dr("addedByUser"), "'", "") & "</br>Date Added: " & If(IsDate(dr("dtAdded")) = True, Format(CDate(dr("dtAdded")), "dd MMM yyyy, ddd hh:mm tt"), "")
             txtRemarks.Text = dr("remarks")
             Me.txtDeliveryDate.Text = Format(CDate(dr("deliveryDate")), "MM/dd/yyyy")
             Me.txtDocumentDate.Text = Format(CDate(dr("documentDate")), "MM/dd/yyyy")

@@ -172,7 +172,7 @@ Partial Public Class NewReturnForm
             lblStatus.Attributes("title") = "Audit Trail"
             ' Single quotes are stripped from the user name before it goes into the audit-trail
             ' popup text.
-            lblStatus.Attributes("data-content") = "Added By: " & Replace(Row.Item("addedByUser"), "'", "") & "</br>Date Added: " & IIf(IsDate(Row.Item("dtAdded")), Format(CDate(Row.Item("dtAdded")), "dd MMM yyyy, ddd hh:mm"), "")
+            lblStatus.Attributes("data-content") = "Added By: " & Replace(Row.Item("addedByUser"), "'", "") & "</br>Date Added: " & If(IsDate(Row.Item("dtAdded")), Format(CDate(Row.Item("dtAdded")), "dd MMM yyyy, ddd hh:mm tt"), "")
             txtRemarks.Text = Row.Item("remarks")
             txtDeliveryDate.Text = Format(CDate(Row.Item("deliveryDate")), "MM/dd/yyyy")
             txtDocumentDate.Text = Format(CDate(Row.Item("documentDate")), "MM/dd/yyyy")

@@ -121,7 +121,7 @@ Partial Public Class PurchaseOrderForm
             ' data-content is HTML for the audit popover, so the line break is "</br>". Single
             ' quotes are removed from the user name. A dtAdded that is not a date shows as blank.
             ' "hh" is a 12-hour clock with no AM/PM marker.
-            lblStatus.Attributes("data-content") = "Added By: " & Replace(dr("addedByUser"), "'", "") & "</br>Date Added: " & If(IsDate(dr("dtAdded")), Format(CDate(dr("dtAdded")), "dd MMM yyyy, ddd hh:mm"), "")
+            lblStatus.Attributes("data-content") = "Added By: " & Replace(dr("addedByUser"), "'", "") & "</br>Date Added: " & If(IsDate(dr("dtAdded")), Format(CDate(dr("dtAdded")), "dd MMM yyyy, ddd hh:mm tt"), "")
 
             txtRemarks.Text = dr("remarks")
             txtDeliveryDate.Text = Format(CDate(dr("deliveryDate")), "MM/dd/yyyy")

@@ -78,7 +78,7 @@ Partial Public Class SalesOrderForm
             txtTransDate.Text = Format(CDate(r("transDate")), "MM/dd/yyyy")
             lblStatus.Attributes("title") = "Audit Trail"
             ' Popover text with an HTML line break. Single quotes are removed from the user name.
-            lblStatus.Attributes("data-content") = "Added By: " & Replace(r("addedByUser"), "'", "") & "</br>Date Added: " & If(IsDate(r("dtAdded")), Format(CDate(r("dtAdded")), "dd MMM yyyy, ddd hh:mm"), "")
+            lblStatus.Attributes("data-content") = "Added By: " & Replace(r("addedByUser"), "'", "") & "</br>Date Added: " & If(IsDate(r("dtAdded")), Format(CDate(r("dtAdded")), "dd MMM yyyy, ddd hh:mm tt"), "")
             txtDiscountPercentage.Text = r("discountPercentage")
             txtRemarks.Text = r("remarks")
             txtDeliveryDate.Text = Format(CDate(r("deliveryDate")), "MM/dd/yyyy")

@@ -130,7 +130,7 @@ Partial Public Class SalesQuotationForm
             txtTransDate.Text = Format(CDate(r("transDate")), "MM/dd/yyyy")
             lblStatus.Attributes("title") = "Audit Trail"
             lblStatus.Attributes("data-content") = "Added By: " & Replace(r("addedByUser"), "'", "") & "</br>Date Added: " &
-                If(IsDate(r("dtAdded")), Format(CDate(r("dtAdded")), "dd MMM yyyy, ddd hh:mm"), "")
+                If(IsDate(r("dtAdded")), Format(CDate(r("dtAdded")), "dd MMM yyyy, ddd hh:mm tt"), "")
             txtRemarks.Text = r("remarks")
             txtDeliveryDate.Text = Format(CDate(r("deliveryDate")), "MM/dd/yyyy")
             txtDocumentDate.Text = Format(CDate(r("documentDate")), "MM/dd/yyyy")

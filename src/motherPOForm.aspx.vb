@@ -402,7 +402,7 @@ Public Class MotherPOForm
             lblStatus.Text = row("status")
             lblStatus.Attributes("title") = "Audit Trail"
             lblStatus.Attributes("data-content") = "Added By: " & Replace(row("addedByUser"), "'", "") & "</br>Date Added: " &
-                IIf(IsDate(row("dtAdded")), Format(CDate(row("dtAdded")), "dd MMM yyyy, ddd hh:mm"), "")
+                If(IsDate(row("dtAdded")), Format(CDate(row("dtAdded")), "dd MMM yyyy, ddd hh:mm tt"), "")
 
             txtProductionDate.Text = Format(CDate(row("ProdDate")), "MM/dd/yyyy")
             txtProductionDueDate.Text = Format(CDate(row("ProdDueDate")), "MM/dd/yyyy")
