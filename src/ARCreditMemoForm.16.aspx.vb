@@ -185,15 +185,20 @@ Partial Public Class ARCreditMemoForm
                 Dim lblDiscount As Label = TryCast(row.Cells(0).FindControl("lblDiscount"), Label)
                 Dim txtDiscountAmount As TextBox = TryCast(row.Cells(0).FindControl("txtDiscountAmount"), TextBox)
                 Dim lblDiscountAmount As Label = TryCast(row.Cells(0).FindControl("lblDiscountAmount"), Label)
-                If txtDiscount.Text > 0 Then
-                    If txtDiscountAmount.Text = 0 Then
+                If IsNumeric(txtDiscount.Text) And IsNumeric(txtDiscountAmount.Text) And IsNumeric(txtUnitPrice.Text) Then
+                    If IsNumeric(lblDiscount.Text) AndAlso CDbl(txtDiscount.Text) <> CDbl(lblDiscount.Text) Then
+                        ' A changed discount percent sets the amount.
                         txtDiscountAmount.Text = txtUnitPrice.Text * (txtDiscount.Text / 100)
+                    ElseIf txtDiscount.Text > 0 Then
+                        If txtDiscountAmount.Text = 0 Then
+                            txtDiscountAmount.Text = txtUnitPrice.Text * (txtDiscount.Text / 100)
+                        Else
+                            txtDiscount.Text = txtDiscountAmount.Text / txtUnitPrice.Text * 100
+                        End If
                     Else
-                        txtDiscount.Text = txtDiscountAmount.Text / txtUnitPrice.Text * 100
-                    End If
-                Else
-                    If txtDiscountAmount.Text > 0 Then
-                        txtDiscount.Text = txtDiscountAmount.Text / txtUnitPrice.Text * 100
+                        If txtDiscountAmount.Text > 0 Then
+                            txtDiscount.Text = txtDiscountAmount.Text / txtUnitPrice.Text * 100
+                        End If
                     End If
                 End If
 

@@ -57,7 +57,7 @@ Partial Public Class ARInvoiceForm
 
             lStrSQL = "Delete From invoicel " _
                 & "Where bomID='" & Replace(Replace(Trim(mBomID), "\", "\\"), "'", "''") & "'       " _
-                & "and transno='" & Session("grpotransNo") & "'" _
+                & "and transno='" & Session("transNo") & "'" _
                 & "      and usercd = '" & Session("usercd") & "' "
             lBasePage.RunSQL(lStrSQL, Session("dbName"))
         Else

@@ -873,7 +873,7 @@ Partial Public Class ARReserveInvoiceForm
                 Catch ex As Exception
                     ' This undoes every write of this post: the header, lines, down-payment
                     ' deductions, schedule rows and source quantities.
-                    mySQLTransaction.Rollback()
+                    If mySQLConnection.State = ConnectionState.Open Then mySQLTransaction.Rollback()
                     'dispose command and connection objects
                     mySQLDataAdapter.Dispose()
                     mySQLCommand.Dispose()

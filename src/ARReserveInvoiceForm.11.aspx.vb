@@ -406,7 +406,7 @@ Partial Public Class ARReserveInvoiceForm
             End If
 
         Catch ex As Exception
-            trans.Rollback()
+            If conn.State = ConnectionState.Open Then trans.Rollback()
             adapter.Dispose()
             cmd.Dispose()
             conn.Close()

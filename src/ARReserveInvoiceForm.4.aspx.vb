@@ -182,7 +182,7 @@ Partial Public Class ARReserveInvoiceForm
                     ' be selected. The price does not depend on the UoM: every row carries the
                     ' customer's price-list price for this branch and item, or 0 when none is
                     ' found.
-                    sql = "(SELECT '' as UoMcode, '' as UoMName, 1 as baseQty, 0 as price) " _
+                    sql = "(SELECT '' as UoMcode, '' as UoMName, 1 as baseQty, 0 as price, 0 as sortGrp, 0 as sortLine) " _
                         & "Union " _
                         & "(SELECT UoMCode, " _
                         & "        UoMName, " _
@@ -191,11 +191,11 @@ Partial Public Class ARReserveInvoiceForm
                         & "                 ifnull(p.price,0) as price " _
                         & "               from Customer c " _
                         & "               Left Join prclst p  on c.listnum=p.pricelist and p.brcode = '" & EscapeSqlLiteral(Session("brcode")) & "' and p.itemcode = '" & EscapeSqlLiteral(ItemCode) & "' " _
-                        & "               Where c.code = '" & EscapeSqlLiteral(txtCustomerCode.Text) & "'),0) as price " _
+                        & "               Where c.code = '" & EscapeSqlLiteral(txtCustomerCode.Text) & "'),0) as price, 1 as sortGrp, ugp1.lineNum as sortLine " _
                         & "FROM ugp1  " _
                         & "Left Join uom on ugp1.UoMEntry = uom.UoMEntry " _
                         & "where ugp1.ugpEntry = '" & EscapeSqlLiteral(lblUOMGrp.Text) & "' " _
-                        & "Order by ugp1.lineNum) "
+                        & ") Order by sortGrp, sortLine "
 
                     ItemUomTable = account.GetSQLQuery(sql, Session("dbName"))
 

@@ -507,7 +507,7 @@ Partial Public Class ARReserveInvoiceForm
                     Catch ex As Exception
                         ' Undoes the header insert and any line or down-payment links made in this
                         ' attempt, so pending rows stay unlinked.
-                        mySqltrans.Rollback()
+                        If mysqlConn.State = ConnectionState.Open Then mySqltrans.Rollback()
                         mysqlAdapter.Dispose()
                         mysqlCmd.Dispose()
                         mysqlConn.Close()
@@ -700,7 +700,7 @@ Partial Public Class ARReserveInvoiceForm
             Catch ex As Exception
                 ' Any exception from parsing, validation or SQL undoes every statement in this
                 ' save. The message is shown with single quotes removed.
-                mySqltrans.Rollback()
+                If mysqlConn.State = ConnectionState.Open Then mySqltrans.Rollback()
                 mysqlAdapter.Dispose()
                 mysqlCmd.Dispose()
                 mysqlConn.Close()

@@ -97,7 +97,9 @@ Partial Public Class GoodsReturnForm
         For Each row In dsData.Rows
             cboCurrency.Items.Add(New ListItem(row("currencyCode"), row("currencyCode")))
         Next
-        cboCurrency.SelectedValue = defaultcurr
+        If Not IsNothing(cboCurrency.Items.FindByValue(defaultcurr)) Then
+            cboCurrency.SelectedValue = defaultcurr
+        End If
     End Sub
 
     Public Sub GetMainWarehouse()

@@ -207,7 +207,7 @@ Partial Public Class LayawayForm
                     StrSql = "(SELECT '' as UoMcode, " & _
                              "'' as UoMName, " & _
                              "1 as baseQty, " & _
-                             "0 as price) " & _
+                             "0 as price, 0 as sortGrp, 0 as sortLine) " & _
                              "Union " & _
                              "(SELECT UoMCode, " & _
                              "        UoMName, " & _
@@ -216,11 +216,11 @@ Partial Public Class LayawayForm
                              "                  ifnull(p.price,0) as price " & _
                              "               from Customer c " & _
                              "               Left Join prclst p  on c.listnum=p.pricelist and p.brcode = '" & MySqlHelper.EscapeString(Convert.ToString(Session("brcode"))) & "' and p.itemcode = '" & MySqlHelper.EscapeString(Convert.ToString(ItemCode)) & "' " & _
-                             "               Where c.code = '" & MySqlHelper.EscapeString(Convert.ToString(txtCustomerCode.Text)) & "'),0) as price " & _
+                             "               Where c.code = '" & MySqlHelper.EscapeString(Convert.ToString(txtCustomerCode.Text)) & "'),0) as price, 1 as sortGrp, ugp1.lineNum as sortLine " & _
                              "FROM ugp1  " & _
                              "Left Join uom on ugp1.UoMEntry = uom.UoMEntry " & _
                              "where ugp1.ugpEntry = '" & MySqlHelper.EscapeString(Convert.ToString(lblUOM.Text)) & "' " & _
-                             "Order by ugp1.lineNum) "
+                             ") Order by sortGrp, sortLine "
 
                     tblUom = oCls.GetSQLQuery(StrSql, Session("dbName"))
 

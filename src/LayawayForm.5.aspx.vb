@@ -684,7 +684,7 @@ Partial Public Class LayawayForm
                 Catch ex As Exception
                     ' This rolls back every write, including the header and the schedule. isReady
                     ' is already False, so the loop ends after the message.
-                    g_TRANS.Rollback()
+                    If g_Conn.State = ConnectionState.Open Then g_TRANS.Rollback()
                     g_DA.Dispose()
                     g_Cmd.Dispose()
                     g_Conn.Close()

@@ -374,7 +374,7 @@ Partial Class LayawayForm
                         btnApplyChanges.Enabled = False '--btn cancel LIST
                         btnEditList.Enabled = False
                     Catch ex As Exception
-                        dbTrans.Rollback()
+                        If dbConnection.State = ConnectionState.Open Then dbTrans.Rollback()
                         dAdapter.Dispose()
                         dbCommand.Dispose()
                         dbConnection.Close()
@@ -548,7 +548,7 @@ Partial Class LayawayForm
 
                 Session("EditMode") = "False"
             Catch ex As Exception
-                dbTrans.Rollback()
+                If dbConnection.State = ConnectionState.Open Then dbTrans.Rollback()
                 dAdapter.Dispose()
                 dbCommand.Dispose()
                 dbConnection.Close()

@@ -138,7 +138,7 @@ Partial Public Class NewReturnForm
                 ' list always offers an empty choice. The price comes from the customer's price
                 ' list for this branch and item, and falls back to 0 when the customer or price
                 ' row is missing.
-                str = "(SELECT '' as UoMcode, '' as UoMName, 1 as baseQty, 0 as price)" _
+                str = "(SELECT '' as UoMcode, '' as UoMName, 1 as baseQty, 0 as price, 0 as sortGrp, 0 as sortLine)" _
                     & " Union " _
                     & "(SELECT UoMCode, " _
                     & "        UoMName, " _
@@ -147,11 +147,11 @@ Partial Public Class NewReturnForm
                     & "                  ifnull(p.price,0) as price " _
                     & "               from Customer c " _
                     & "               Left Join prclst p  on c.listnum=p.pricelist and p.brcode = '" & MySqlHelper.EscapeString(Convert.ToString(Session("brcode"))) & "' and p.itemcode = '" & MySqlHelper.EscapeString(ItemCode) & "' " _
-                    & "               Where c.code = '" & MySqlHelper.EscapeString(txtCustomerCode.Text) & "'),0) as price " _
+                    & "               Where c.code = '" & MySqlHelper.EscapeString(txtCustomerCode.Text) & "'),0) as price, 1 as sortGrp, ugp1.lineNum as sortLine " _
                     & "FROM ugp1  " _
                     & "Left Join uom on ugp1.UoMEntry = uom.UoMEntry " _
                     & "where ugp1.ugpEntry = '" & MySqlHelper.EscapeString(lblUOM.Text) & "' " _
-                    & "Order by ugp1.lineNum) "
+                    & ") Order by sortGrp, sortLine "
 
 
                 dt3 = cls.GetSQLQuery(str, Session("dbName"))

@@ -150,7 +150,7 @@ Partial Public Class SalesOrderForm
                     sqlQuery = "(SELECT '' as UoMcode, " &
                                "'' as UoMName, " &
                                "1 as baseQty, " &
-                               "0 as price) " &
+                               "0 as price, 0 as sortGrp, 0 as sortLine) " &
                                "Union " &
                                "(SELECT UoMCode, " &
                                "        UoMName, " &
@@ -159,11 +159,11 @@ Partial Public Class SalesOrderForm
                                "                  ifnull(p.price,0) as price " &
                                "               from Customer c " &
                                "               Left Join prclst p  on c.listnum=p.pricelist and p.brcode = '" & EscapeSqlLiteral(Session("brcode")) & "' and p.itemcode = '" & EscapeSqlLiteral(itemcode) & "' " &
-                               "               Where c.code = '" & EscapeSqlLiteral(txtCustomerCode.Text) & "'),0) as price " &
+                               "               Where c.code = '" & EscapeSqlLiteral(txtCustomerCode.Text) & "'),0) as price, 1 as sortGrp, ugp1.lineNum as sortLine " &
                                "FROM ugp1  " &
                                "Left Join uom on ugp1.UoMEntry = uom.UoMEntry " &
                                "where ugp1.ugpEntry = '" & EscapeSqlLiteral(lblUOM.Text) & "' " &
-                               "Order by ugp1.lineNum) "
+                               ") Order by sortGrp, sortLine "
                     dtUom = DB.GetSQLQuery(sqlQuery, Session("dbName"))
 
                     ucboUom.Items.Clear()

@@ -188,13 +188,13 @@ Partial Public Class SalesQuotationForm
                     ' The price comes from the customer's price list for the session branch and
                     ' this item. It falls back to 0 when there is no customer or no price. The
                     ' same price appears on every UoM row; it is not scaled by baseQty.
-                    strSQL = "(SELECT '' as UoMcode, '' as UoMName, 1 as baseQty, 0 as price) Union " & _
+                    strSQL = "(SELECT '' as UoMcode, '' as UoMName, 1 as baseQty, 0 as price, 0 as sortGrp, 0 as sortLine) Union " & _
                         "(SELECT UoMCode,         UoMName,         baseQty,          ifnull((SELECT                   ifnull(p.price,0) as price                from Customer c                Left Join prclst p  on c.listnum=p.pricelist and p.brcode = '" & EscapeSqlText(Session("brcode")) & "' and p.itemcode = '" & EscapeSqlText(ItemCode) & "' " & _
-                        "               Where c.code = '" & EscapeSqlText(txtCustomerCode.Text) & "'),0) as price " & _
+                        "               Where c.code = '" & EscapeSqlText(txtCustomerCode.Text) & "'),0) as price, 1 as sortGrp, ugp1.lineNum as sortLine " & _
                         "FROM ugp1  " & _
                         "Left Join uom on ugp1.UoMEntry = uom.UoMEntry " & _
                         "where ugp1.ugpEntry = '" & EscapeSqlText(lblUom.Text) & "' " & _
-                        "Order by ugp1.lineNum) "
+                        ") Order by sortGrp, sortLine "
 
 
                     dblo1 = bp.GetSQLQuery(strSQL, Session("dbName"))
