@@ -310,7 +310,7 @@ Partial Public Class APCreditMemoForm
                     ' The leading row gives a blank choice with base quantity 1 and price 0. Each
                     ' unit's price is the vendor's price-list price for this branch and item, or 0
                     ' when there is none.
-                    strSql = "(SELECT '' as UoMcode, '' as UoMName, 1 as baseQty, 0 as price) " _
+                    strSql = "(SELECT '' as UoMcode, '' as UoMName, 1 as baseQty, 0 as price, 0 as sortGrp, 0 as sortLine) " _
                 & "Union " _
                 & "(SELECT UoMCode,  " _
                 & "        UoMName,  " _
@@ -319,11 +319,11 @@ Partial Public Class APCreditMemoForm
                 & "                  ifnull(p.price,0) as price " _
                 & "               from Vendor c  " _
                 & "               Left Join prclst p  on c.listnum=p.pricelist and p.brcode = '" & Replace(Replace(Session("brcode"), "\", "\\"), "'", "''") & "' and p.itemcode = '" & Replace(Replace(itemCode, "\", "\\"), "'", "''") & "' " _
-                & "               Where c.code = '" & Replace(Replace(txtVendorCode.Text, "\", "\\"), "'", "''") & "'),0) as price " _
+                & "               Where c.code = '" & Replace(Replace(txtVendorCode.Text, "\", "\\"), "'", "''") & "'),0) as price, 1 as sortGrp, ugp1.lineNum as sortLine " _
                 & "FROM ugp1  " _
                 & "Left Join uom on ugp1.UoMEntry = uom.UoMEntry " _
                 & "where ugp1.ugpEntry = '" & Replace(Replace(lblUoM.Text, "\", "\\"), "'", "''") & "' " _
-                & "Order by ugp1.lineNum) "
+                & ") Order by sortGrp, sortLine "
                     dt3 = BasePage.GetSQLQuery(strSql, Session("dbName"))
 
                     cboGvUom.Items.Clear()

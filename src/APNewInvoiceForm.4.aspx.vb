@@ -163,7 +163,7 @@ Partial Public Class APNewInvoiceForm
                     ' price 0. The price is the vendor's price-list price for this branch and
                     ' item. It falls back to 0 when the vendor, its list or the item's price row
                     ' is absent.
-                    mSQL = "(SELECT '' as UoMcode, '' as UoMName, 1 as baseQty, 0 as price)" _
+                    mSQL = "(SELECT '' as UoMcode, '' as UoMName, 1 as baseQty, 0 as price, 0 as sortGrp, 0 as sortLine)" _
                         & " Union" _
                         & " (SELECT UoMCode," _
                         & "         UoMName," _
@@ -172,11 +172,11 @@ Partial Public Class APNewInvoiceForm
                         & "                  ifnull(p.price,0) as price " _
                         & "               from Vendor c " _
                         & "               Left Join prclst p  on c.listnum=p.pricelist and p.brcode = '" & MySqlHelper.EscapeString(Convert.ToString(Session("brcode"))) & "' and p.itemcode = '" & MySqlHelper.EscapeString(Convert.ToString(GVItemCode)) & "' " _
-                        & "               Where c.code = '" & MySqlHelper.EscapeString(Convert.ToString(txtVendorCode.Text)) & "'),0) as price " _
+                        & "               Where c.code = '" & MySqlHelper.EscapeString(Convert.ToString(txtVendorCode.Text)) & "'),0) as price, 1 as sortGrp, ugp1.lineNum as sortLine " _
                         & "FROM ugp1  " _
                         & "Left Join uom on ugp1.UoMEntry = uom.UoMEntry " _
                         & "where ugp1.ugpEntry = '" & MySqlHelper.EscapeString(Convert.ToString(lblUOM.Text)) & "' " _
-                        & "Order by ugp1.lineNum) "
+                        & ") Order by sortGrp, sortLine "
                     TblUoM = Base.GetSQLQuery(mSQL, Session("dbName"))
                     ' Cleared so each binding starts from an empty list.
                     cboGvUom.Items.Clear()

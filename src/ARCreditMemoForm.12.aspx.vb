@@ -353,21 +353,21 @@ Partial Class ARCreditMemoForm
                         txtDeliveryDate.Text = Format(DateAdd(DateInterval.Month, CDbl(mRow("StartMonths")), CDate(txtDocumentDate.Text)), "MM/dd/yyyy")
                     End If
                     If CDbl(mRow("StartDays")) > 0 Then
-                        txtDeliveryDate.Text = Format(DateAdd(DateInterval.Day, CDbl(mRow("StartDays")), CDate(txtDocumentDate.Text)), "MM/dd/yyyy")
+                        txtDeliveryDate.Text = Format(DateAdd(DateInterval.Day, CDbl(mRow("StartDays")), If(CDbl(mRow("StartMonths")) > 0, CDate(txtDeliveryDate.Text), CDate(txtDocumentDate.Text))), "MM/dd/yyyy")
                     End If
                 Case "Posting Date"
                     If CDbl(mRow("StartMonths")) > 0 Then
                         txtDeliveryDate.Text = Format(DateAdd(DateInterval.Month, CDbl(mRow("StartMonths")), CDate(txtTransDate.Text)), "MM/dd/yyyy")
                     End If
                     If CDbl(mRow("StartDays")) > 0 Then
-                        txtDeliveryDate.Text = Format(DateAdd(DateInterval.Day, CDbl(mRow("StartDays")), CDate(txtTransDate.Text)), "MM/dd/yyyy")
+                        txtDeliveryDate.Text = Format(DateAdd(DateInterval.Day, CDbl(mRow("StartDays")), If(CDbl(mRow("StartMonths")) > 0, CDate(txtDeliveryDate.Text), CDate(txtTransDate.Text))), "MM/dd/yyyy")
                     End If
                 Case "System Date"
                     If CDbl(mRow("StartMonths")) > 0 Then
                         txtDeliveryDate.Text = Format(DateAdd(DateInterval.Month, CDbl(mRow("StartMonths")), Now), "MM/dd/yyyy")
                     End If
                     If CDbl(mRow("StartDays")) > 0 Then
-                        txtDeliveryDate.Text = Format(DateAdd(DateInterval.Day, CDbl(mRow("StartDays")), Now), "MM/dd/yyyy")
+                        txtDeliveryDate.Text = Format(DateAdd(DateInterval.Day, CDbl(mRow("StartDays")), If(CDbl(mRow("StartMonths")) > 0, CDate(txtDeliveryDate.Text), Now)), "MM/dd/yyyy")
                     End If
             End Select
             Exit For

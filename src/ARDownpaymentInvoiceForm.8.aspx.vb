@@ -307,15 +307,14 @@ Partial Public Class ARDownpaymentInvoiceForm
         ' three handled values, the delivery date keeps whatever it already holds.
         For Each r As DataRow In dt.Rows
             Dim sBasedOn As Object = r("DueDateBasedOn")
-            ' Months and days are each added to the same base date, not stacked. When both are
-            ' set, the day result replaces the month result: StartMonths 1 with StartDays 15 gives
-            ' base plus 15 days, not base plus one month and 15 days.
+            ' When both months and days are set, the days are added onto the month result:
+            ' StartMonths 1 with StartDays 15 gives base plus one month and 15 days.
             If sBasedOn = "Document Date" Then
                 If CDbl(r("StartMonths")) > 0 Then
                     txtDeliveryDate.Text = Format(DateAdd(DateInterval.Month, CDbl(r("StartMonths")), CDate(txtDocumentDate.Text)), "MM/dd/yyyy")
                 End If
                 If CDbl(r("StartDays")) > 0 Then
-                    txtDeliveryDate.Text = Format(DateAdd(DateInterval.Day, CDbl(r("StartDays")), CDate(txtDocumentDate.Text)), "MM/dd/yyyy")
+                    txtDeliveryDate.Text = Format(DateAdd(DateInterval.Day, CDbl(r("StartDays")), If(CDbl(r("StartMonths")) > 0, CDate(txtDeliveryDate.Text), CDate(txtDocumentDate.Text))), "MM/dd/yyyy")
                 End If
 
             ElseIf sBasedOn = "Posting Date" Then
@@ -323,14 +322,14 @@ Partial Public Class ARDownpaymentInvoiceForm
                     txtDeliveryDate.Text = Format(DateAdd(DateInterval.Month, CDbl(r("StartMonths")), CDate(txtTransDate.Text)), "MM/dd/yyyy")
                 End If
                 If CDbl(r("StartDays")) > 0 Then
-                    txtDeliveryDate.Text = Format(DateAdd(DateInterval.Day, CDbl(r("StartDays")), CDate(txtTransDate.Text)), "MM/dd/yyyy")
+                    txtDeliveryDate.Text = Format(DateAdd(DateInterval.Day, CDbl(r("StartDays")), If(CDbl(r("StartMonths")) > 0, CDate(txtDeliveryDate.Text), CDate(txtTransDate.Text))), "MM/dd/yyyy")
                 End If
             ElseIf sBasedOn = "System Date" Then
                 If CDbl(r("StartMonths")) > 0 Then
                     txtDeliveryDate.Text = Format(DateAdd(DateInterval.Month, CDbl(r("StartMonths")), Now), "MM/dd/yyyy")
                 End If
                 If CDbl(r("StartDays")) > 0 Then
-                    txtDeliveryDate.Text = Format(DateAdd(DateInterval.Day, CDbl(r("StartDays")), Now), "MM/dd/yyyy")
+                    txtDeliveryDate.Text = Format(DateAdd(DateInterval.Day, CDbl(r("StartDays")), If(CDbl(r("StartMonths")) > 0, CDate(txtDeliveryDate.Text), Now)), "MM/dd/yyyy")
                 End If
             End If
 

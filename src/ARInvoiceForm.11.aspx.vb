@@ -346,21 +346,21 @@ Partial Public Class ARInvoiceForm
                         txtDeliveryDate.Text = Format(DateAdd(DateInterval.Month, CDbl(r("StartMonths")), CDate(txtDocumentDate.Text)), "MM/dd/yyyy")
                     End If
                     If CDbl(r("StartDays")) > 0 Then
-                        txtDeliveryDate.Text = Format(DateAdd(DateInterval.Day, CDbl(r("StartDays")), CDate(txtDocumentDate.Text)), "MM/dd/yyyy")
+                        txtDeliveryDate.Text = Format(DateAdd(DateInterval.Day, CDbl(r("StartDays")), If(CDbl(r("StartMonths")) > 0, CDate(txtDeliveryDate.Text), CDate(txtDocumentDate.Text))), "MM/dd/yyyy")
                     End If
                 Case "Posting Date"
                     If CDbl(r("StartMonths")) > 0 Then
                         txtDeliveryDate.Text = Format(DateAdd(DateInterval.Month, CDbl(r("StartMonths")), CDate(txtTransDate.Text)), "MM/dd/yyyy")
                     End If
                     If CDbl(r("StartDays")) > 0 Then
-                        txtDeliveryDate.Text = Format(DateAdd(DateInterval.Day, CDbl(r("StartDays")), CDate(txtTransDate.Text)), "MM/dd/yyyy")
+                        txtDeliveryDate.Text = Format(DateAdd(DateInterval.Day, CDbl(r("StartDays")), If(CDbl(r("StartMonths")) > 0, CDate(txtDeliveryDate.Text), CDate(txtTransDate.Text))), "MM/dd/yyyy")
                     End If
                 Case "System Date"
                     If CDbl(r("StartMonths")) > 0 Then
                         txtDeliveryDate.Text = Format(DateAdd(DateInterval.Month, CDbl(r("StartMonths")), Now), "MM/dd/yyyy")
                     End If
                     If CDbl(r("StartDays")) > 0 Then
-                        txtDeliveryDate.Text = Format(DateAdd(DateInterval.Day, CDbl(r("StartDays")), Now), "MM/dd/yyyy")
+                        txtDeliveryDate.Text = Format(DateAdd(DateInterval.Day, CDbl(r("StartDays")), If(CDbl(r("StartMonths")) > 0, CDate(txtDeliveryDate.Text), Now)), "MM/dd/yyyy")
                     End If
             End Select
             Exit For

@@ -148,25 +148,25 @@ Partial Public Class AnnualProcurementPlanForm
                     If CDbl(dr("StartMonths")) > 0 Then
                         txtDeliveryDate.Text = Format(DateAdd(DateInterval.Month, dr("StartMonths"), CDate(txtDocumentDate.Text)), "MM/dd/yyyy")
                     End If
-                    ' When both offsets are positive, this day offset replaces the month result
-                    ' rather than adding to it. StartMonths 1 with StartDays 15 gives the base
-                    ' date plus 15 days, not plus one month and 15 days.
+                    ' When both offsets are positive, this day offset is added onto the month
+                    ' result. StartMonths 1 with StartDays 15 gives the base date plus one month
+                    ' and 15 days.
                     If CDbl(dr("StartDays")) > 0 Then
-                        txtDeliveryDate.Text = Format(DateAdd(DateInterval.Day, dr("StartDays"), CDate(txtDocumentDate.Text)), "MM/dd/yyyy")
+                        txtDeliveryDate.Text = Format(DateAdd(DateInterval.Day, dr("StartDays"), If(CDbl(dr("StartMonths")) > 0, CDate(txtDeliveryDate.Text), CDate(txtDocumentDate.Text))), "MM/dd/yyyy")
                     End If
                 Case "Posting Date"
                     If CDbl(dr("StartMonths")) > 0 Then
                         txtDeliveryDate.Text = Format(DateAdd(DateInterval.Month, dr("StartMonths"), CDate(txtTransDate.Text)), "MM/dd/yyyy")
                     End If
                     If CDbl(dr("StartDays")) > 0 Then
-                        txtDeliveryDate.Text = Format(DateAdd(DateInterval.Day, dr("StartDays"), CDate(txtTransDate.Text)), "MM/dd/yyyy")
+                        txtDeliveryDate.Text = Format(DateAdd(DateInterval.Day, dr("StartDays"), If(CDbl(dr("StartMonths")) > 0, CDate(txtDeliveryDate.Text), CDate(txtTransDate.Text))), "MM/dd/yyyy")
                     End If
                 Case "System Date"
                     If CDbl(dr("StartMonths")) > 0 Then
                         txtDeliveryDate.Text = Format(DateAdd(DateInterval.Month, dr("StartMonths"), Now()), "MM/dd/yyyy")
                     End If
                     If CDbl(dr("StartDays")) > 0 Then
-                        txtDeliveryDate.Text = Format(DateAdd(DateInterval.Day, dr("StartDays"), Now()), "MM/dd/yyyy")
+                        txtDeliveryDate.Text = Format(DateAdd(DateInterval.Day, dr("StartDays"), If(CDbl(dr("StartMonths")) > 0, CDate(txtDeliveryDate.Text), Now())), "MM/dd/yyyy")
                     End If
             End Select
             Exit For

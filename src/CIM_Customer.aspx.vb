@@ -43,8 +43,10 @@ Partial Public Class CustomerForm
         For Each rowTrans In dt.Rows
             cboCurrency.Items.Add(New ListItem(rowTrans("currencyCode"), rowTrans("currencyCode")))
         Next
-        ' The value must match an item in the list, so the default needs to be an active currency.
-        ' An empty default selects the "Select Currency" entry.
-        cboCurrency.SelectedValue = defCurrency
+        ' The default is selected only when it is an active currency in the list; otherwise, or
+        ' when it is empty, the "Select Currency" entry stays.
+        If Not IsNothing(cboCurrency.Items.FindByValue(defCurrency)) Then
+            cboCurrency.SelectedValue = defCurrency
+        End If
     End Sub
 End Class

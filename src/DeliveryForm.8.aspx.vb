@@ -92,29 +92,28 @@ Partial Public Class DeliveryForm
         For Each xRow In xTable.Rows
             Select Case xRow.Item("DueDateBasedOn")
                 Case "Document Date"
-                    ' Months and days are each added to the same base date, so when both are
-                    ' positive the day result overwrites the month result instead of adding to it.
+                    ' When both are positive, the day offset is added onto the month result.
                     ' Example: document date 01/15/2024 with StartMonths 1 and StartDays 30 gives
-                    ' 02/14/2024, not 03/15/2024.
+                    ' 03/16/2024.
                     If CDbl(xRow.Item("StartMonths")) > 0 Then
                         txtDeliveryDate.Text = VB.Format(VB.DateAdd(DateInterval.Month, xRow.Item("StartMonths"), CDate(txtDocumentDate.Text)), "MM/dd/yyyy")
                     End If
                     If CDbl(xRow.Item("StartDays")) > 0 Then
-                        txtDeliveryDate.Text = VB.Format(VB.DateAdd(DateInterval.Day, xRow.Item("StartDays"), CDate(txtDocumentDate.Text)), "MM/dd/yyyy")
+                        txtDeliveryDate.Text = VB.Format(VB.DateAdd(DateInterval.Day, xRow.Item("StartDays"), If(CDbl(xRow.Item("StartMonths")) > 0, CDate(txtDeliveryDate.Text), CDate(txtDocumentDate.Text))), "MM/dd/yyyy")
                     End If
                 Case "Posting Date"
                     If CDbl(xRow.Item("StartMonths")) > 0 Then
                         txtDeliveryDate.Text = VB.Format(VB.DateAdd(DateInterval.Month, xRow.Item("StartMonths"), CDate(txtTransDate.Text)), "MM/dd/yyyy")
                     End If
                     If CDbl(xRow.Item("StartDays")) > 0 Then
-                        txtDeliveryDate.Text = VB.Format(VB.DateAdd(DateInterval.Day, xRow.Item("StartDays"), CDate(txtTransDate.Text)), "MM/dd/yyyy")
+                        txtDeliveryDate.Text = VB.Format(VB.DateAdd(DateInterval.Day, xRow.Item("StartDays"), If(CDbl(xRow.Item("StartMonths")) > 0, CDate(txtDeliveryDate.Text), CDate(txtTransDate.Text))), "MM/dd/yyyy")
                     End If
                 Case "System Date"
                     If CDbl(xRow.Item("StartMonths")) > 0 Then
                         txtDeliveryDate.Text = VB.Format(VB.DateAdd(DateInterval.Month, xRow.Item("StartMonths"), Now), "MM/dd/yyyy")
                     End If
                     If CDbl(xRow.Item("StartDays")) > 0 Then
-                        txtDeliveryDate.Text = VB.Format(VB.DateAdd(DateInterval.Day, xRow.Item("StartDays"), Now), "MM/dd/yyyy")
+                        txtDeliveryDate.Text = VB.Format(VB.DateAdd(DateInterval.Day, xRow.Item("StartDays"), If(CDbl(xRow.Item("StartMonths")) > 0, CDate(txtDeliveryDate.Text), Now)), "MM/dd/yyyy")
                     End If
             End Select
             Exit For

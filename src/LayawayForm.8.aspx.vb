@@ -29,7 +29,7 @@ Partial Public Class LayawayForm
                         txtDeliveryDate.Text = Format(DateAdd(DateInterval.Month, terms("StartMonths"), CDate(txtDocumentDate.Text)), "MM/dd/yyyy")
                     End If
                     If CDbl(terms("StartDays")) > 0 Then
-                        txtDeliveryDate.Text = Format(DateAdd(DateInterval.Day, terms("StartDays"), CDate(txtDocumentDate.Text)), "MM/dd/yyyy")
+                        txtDeliveryDate.Text = Format(DateAdd(DateInterval.Day, terms("StartDays"), If(CDbl(terms("StartMonths")) > 0, CDate(txtDeliveryDate.Text), CDate(txtDocumentDate.Text))), "MM/dd/yyyy")
                     End If
 
                 Case Is = "Posting Date"
@@ -37,7 +37,7 @@ Partial Public Class LayawayForm
                         txtDeliveryDate.Text = Format(DateAdd(DateInterval.Month, terms("StartMonths"), CDate(txtTransDate.Text)), "MM/dd/yyyy")
                     End If
                     If CDbl(terms("StartDays")) > 0 Then
-                        txtDeliveryDate.Text = Format(DateAdd(DateInterval.Day, terms("StartDays"), CDate(txtTransDate.Text)), "MM/dd/yyyy")
+                        txtDeliveryDate.Text = Format(DateAdd(DateInterval.Day, terms("StartDays"), If(CDbl(terms("StartMonths")) > 0, CDate(txtDeliveryDate.Text), CDate(txtTransDate.Text))), "MM/dd/yyyy")
                     End If
 
                 Case Is = "System Date"
@@ -45,7 +45,7 @@ Partial Public Class LayawayForm
                         txtDeliveryDate.Text = Format(DateAdd(DateInterval.Month, terms("StartMonths"), Now()), "MM/dd/yyyy")
                     End If
                     If CDbl(terms("StartDays")) > 0 Then
-                        txtDeliveryDate.Text = Format(DateAdd(DateInterval.Day, terms("StartDays"), Now()), "MM/dd/yyyy")
+                        txtDeliveryDate.Text = Format(DateAdd(DateInterval.Day, terms("StartDays"), If(CDbl(terms("StartMonths")) > 0, CDate(txtDeliveryDate.Text), Now())), "MM/dd/yyyy")
                     End If
             End Select
             Exit For

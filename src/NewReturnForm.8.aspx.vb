@@ -392,7 +392,7 @@ Partial Class NewReturnForm
                         txtDeliveryDate.Text = Format(DateAdd(DateInterval.Month, row("StartMonths"), CDate(txtDocumentDate.Text)), "MM/dd/yyyy")
                     End If
                     If CDbl(row("StartDays")) > 0 Then
-                        txtDeliveryDate.Text = Format(DateAdd(DateInterval.Day, row("StartDays"), CDate(txtDocumentDate.Text)), "MM/dd/yyyy")
+                        txtDeliveryDate.Text = Format(DateAdd(DateInterval.Day, row("StartDays"), If(CDbl(row("StartMonths")) > 0, CDate(txtDeliveryDate.Text), CDate(txtDocumentDate.Text))), "MM/dd/yyyy")
                     End If
 
                 Case "Posting Date"
@@ -400,7 +400,7 @@ Partial Class NewReturnForm
                         txtDeliveryDate.Text = Format(DateAdd(DateInterval.Month, row("StartMonths"), CDate(txtTransDate.Text)), "MM/dd/yyyy")
                     End If
                     If CDbl(row("StartDays")) > 0 Then
-                        txtDeliveryDate.Text = Format(DateAdd(DateInterval.Day, row("StartDays"), CDate(txtTransDate.Text)), "MM/dd/yyyy")
+                        txtDeliveryDate.Text = Format(DateAdd(DateInterval.Day, row("StartDays"), If(CDbl(row("StartMonths")) > 0, CDate(txtDeliveryDate.Text), CDate(txtTransDate.Text))), "MM/dd/yyyy")
                     End If
 
                 Case "System Date"
@@ -408,7 +408,7 @@ Partial Class NewReturnForm
                         txtDeliveryDate.Text = Format(DateAdd(DateInterval.Month, row("StartMonths"), Now()), "MM/dd/yyyy")
                     End If
                     If CDbl(row("StartDays")) > 0 Then
-                        txtDeliveryDate.Text = Format(DateAdd(DateInterval.Day, row("StartDays"), Now()), "MM/dd/yyyy")
+                        txtDeliveryDate.Text = Format(DateAdd(DateInterval.Day, row("StartDays"), If(CDbl(row("StartMonths")) > 0, CDate(txtDeliveryDate.Text), Now())), "MM/dd/yyyy")
                     End If
 
             End Select

@@ -164,11 +164,10 @@ Partial Public Class ProcurementPlanForm
                 If CDbl(rowPayTerm("StartMonths")) > 0 Then
                     txtDeliveryDate.Text = Format(DateAdd(DateInterval.Month, rowPayTerm("StartMonths"), CDate(txtDocumentDate.Text)), "MM/dd/yyyy")
                 End If
-                ' Days are not added to the months result. Both start again from the base date, so
-                ' with StartMonths 1 and StartDays 10 the delivery date is the base date plus 10
-                ' days.
+                ' Days are added onto the months result, so with StartMonths 1 and StartDays 10
+                ' the delivery date is the base date plus one month and 10 days.
                 If CDbl(rowPayTerm("StartDays")) > 0 Then
-                    txtDeliveryDate.Text = Format(DateAdd(DateInterval.Day, rowPayTerm("StartDays"), CDate(txtDocumentDate.Text)), "MM/dd/yyyy")
+                    txtDeliveryDate.Text = Format(DateAdd(DateInterval.Day, rowPayTerm("StartDays"), If(CDbl(rowPayTerm("StartMonths")) > 0, CDate(txtDeliveryDate.Text), CDate(txtDocumentDate.Text))), "MM/dd/yyyy")
                 End If
             ElseIf rowPayTerm("DueDateBasedOn") = "Posting Date" Then
                 'check what interval and apply  
@@ -176,7 +175,7 @@ Partial Public Class ProcurementPlanForm
                     txtDeliveryDate.Text = Format(DateAdd(DateInterval.Month, rowPayTerm("StartMonths"), CDate(txtTransDate.Text)), "MM/dd/yyyy")
                 End If
                 If CDbl(rowPayTerm("StartDays")) > 0 Then
-                    txtDeliveryDate.Text = Format(DateAdd(DateInterval.Day, rowPayTerm("StartDays"), CDate(txtTransDate.Text)), "MM/dd/yyyy")
+                    txtDeliveryDate.Text = Format(DateAdd(DateInterval.Day, rowPayTerm("StartDays"), If(CDbl(rowPayTerm("StartMonths")) > 0, CDate(txtDeliveryDate.Text), CDate(txtTransDate.Text))), "MM/dd/yyyy")
                 End If
             ElseIf rowPayTerm("DueDateBasedOn") = "System Date" Then
                 'check what interval and apply  
@@ -184,7 +183,7 @@ Partial Public Class ProcurementPlanForm
                     txtDeliveryDate.Text = Format(DateAdd(DateInterval.Month, rowPayTerm("StartMonths"), Now), "MM/dd/yyyy")
                 End If
                 If CDbl(rowPayTerm("StartDays")) > 0 Then
-                    txtDeliveryDate.Text = Format(DateAdd(DateInterval.Day, rowPayTerm("StartDays"), Now), "MM/dd/yyyy")
+                    txtDeliveryDate.Text = Format(DateAdd(DateInterval.Day, rowPayTerm("StartDays"), If(CDbl(rowPayTerm("StartMonths")) > 0, CDate(txtDeliveryDate.Text), Now)), "MM/dd/yyyy")
                 End If
             End If
 

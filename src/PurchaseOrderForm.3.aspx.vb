@@ -189,7 +189,7 @@ Partial Public Class PurchaseOrderForm
                     ' selectable. The price subquery does not depend on the UoM row, so every unit
                     ' gets the same price. That price comes from the vendor's price list for this
                     ' branch and item, and is 0 when there is no vendor or no price.
-                    mSQLUoM = "(SELECT '' as UoMcode, '' as UoMName, 1 as baseQty, 0 as price) Union " & _
+                    mSQLUoM = "(SELECT '' as UoMcode, '' as UoMName, 1 as baseQty, 0 as price, 0 as sortGrp, 0 as sortLine) Union " & _
                                     "(SELECT UoMCode, " & _
                                     "        UoMName, " & _
                                     "        baseQty, " & _
@@ -197,11 +197,11 @@ Partial Public Class PurchaseOrderForm
                                     "                  ifnull(p.price,0) as price " & _
                                     "               from vendor c " & _
                                     "               Left Join prclst p  on c.listnum=p.pricelist and p.brcode = '" & SqlText(Session("brcode")) & "' and p.itemcode = '" & SqlText(mItemCode) & "' " & _
-                                    "               Where c.code = '" & SqlText(txtVendorCode.Text) & "'),0) as price " & _
+                                    "               Where c.code = '" & SqlText(txtVendorCode.Text) & "'),0) as price, 1 as sortGrp, ugp1.lineNum as sortLine " & _
                                     "FROM ugp1  " & _
                                     "Left Join uom on ugp1.UoMEntry = uom.UoMEntry " & _
                                     "where ugp1.ugpEntry = '" & SqlText(lblUOM.Text) & "' " & _
-                                    "Order by ugp1.lineNum) "
+                                    ") Order by sortGrp, sortLine "
                     mTableUom = bp.GetSQLQuery(mSQLUoM, Session("dbName"))
                     cboUom.Items.Clear()
                     Dim mUomValue As String = Trim(txtUOM.Text)
