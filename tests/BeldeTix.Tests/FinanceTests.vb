@@ -634,8 +634,14 @@ Public Class FinanceTests
         Dim s = Suffix()
         Dim customer = ArFixture(s, 600, 100)
         ChequePaymentFixture(s, customer, ArNo(s, 1), 600)
-        Db.Execute("INSERT INTO deposith (transNo, brcode, incomingStat, transDate, depositDate, amount, noofcheque, bankCode) VALUES (@p0, '000', 'Posted', curdate(), curdate(), 600, 1, 'FB')", "FDE-" & s & "X00000")
-        Db.Execute("INSERT INTO depositl (transNo, duedate, customer, bank, branch, accountNo, chequeNo, amount, brcode, addedByUser) VALUES (@p0, curdate(), @p1, 'First Bank', 'Main', @p2, @p3, 600, '000', 'manager')",
+        ' the same cheque, 700 in all, pays the second invoice too
+        Db.Execute("INSERT INTO incomingpaymentschedule (transno, invTransNo, invSched, invDate, dueDate, invType, InvAmount, amountBalance, totalPayment) " &
+                   "VALUES (@p0, @p1, '1', curdate(), curdate(), 'A/R Invoice', 100, 100, 100)", "FIP-" & s & "X00000", ArNo(s, 2))
+        Db.Execute("UPDATE invoiceh SET amountPaid = 100, amountBalance = 0, status = 'Closed' WHERE transNo = @p0", ArNo(s, 2))
+        Db.Execute("UPDATE invoiceschedule SET amountPaid = 100, amountBalance = 0 WHERE transNo = @p0", ArNo(s, 2))
+        Db.Execute("UPDATE incomingpaymentl SET payamnt = 700 WHERE chequeNo = @p0", "CH" & s)
+        Db.Execute("INSERT INTO deposith (transNo, brcode, incomingStat, transDate, depositDate, amount, noofcheque, bankCode) VALUES (@p0, '000', 'Posted', curdate(), curdate(), 700, 1, 'FB')", "FDE-" & s & "X00000")
+        Db.Execute("INSERT INTO depositl (transNo, duedate, customer, bank, branch, accountNo, chequeNo, amount, brcode, addedByUser) VALUES (@p0, curdate(), @p1, 'First Bank', 'Main', @p2, @p3, 700, '000', 'manager')",
                    "FDE-" & s & "X00000", "Customer " & s, "AC" & s, "CH" & s)
         Db.Execute("UPDATE incomingpaymentl SET isDeposit = 1 WHERE chequeNo = @p0", "CH" & s)
 
@@ -651,8 +657,15 @@ Public Class FinanceTests
         Assert.Contains("Record Successfully Saved!", Alerts(b))
         Assert.Equal(600D, Num(Db.Scalar("SELECT amountBalance FROM invoiceh WHERE transNo = @p0", ArNo(s, 1))))
         Assert.Equal("Open", Db.Scalar("SELECT status FROM invoiceh WHERE transNo = @p0", ArNo(s, 1)))
+        Assert.Equal(100D, Num(Db.Scalar("SELECT amountBalance FROM invoiceh WHERE transNo = @p0", ArNo(s, 2))))
+        Assert.Equal(100D, Num(Db.Scalar("SELECT amountBalance FROM invoiceschedule WHERE transNo = @p0", ArNo(s, 2))))
         Assert.Equal(1, Convert.ToInt32(Db.Scalar("SELECT stat FROM depositl WHERE chequeNo = @p0", "CH" & s)))
         Assert.Equal(2, Convert.ToInt32(Db.Scalar("SELECT isDeposit FROM incomingpaymentl WHERE chequeNo = @p0", "CH" & s)))
+        ' a second cancellation of the same cheque is refused and reverses nothing again
+        b.Click("btnAddNew")
+        b.Click("btnPost", F("txtBranch", "Main", "txtAccountNo", "AC" & s))
+        Assert.Contains("Cheque is already cancelled.", Alerts(b))
+        Assert.Equal(600D, Num(Db.Scalar("SELECT amountBalance FROM invoiceh WHERE transNo = @p0", ArNo(s, 1))))
 
         b.Get("Banking/ChequeCancellationForm.aspx")
         b.Click("btnFilter", F("txtChequeNo", "CH" & s))

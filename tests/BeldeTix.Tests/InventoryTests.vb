@@ -168,6 +168,24 @@ Public Class InventoryTests
         Assert.Equal("Posted", Status(b))
         Assert.Equal(2, RowNames(b, "gvList", "txtItemQty").Count)
     End Sub
+
+    <Fact>
+    Public Sub GoodsIssueOfOneItemOnTwoLinesRecordsTheStockLeftAfterEach()
+        Dim item = NewItem("None", 10)
+        Dim b = NewUserBrowser()
+        NewGoodsIssue(b, IssueType, item, item)
+        Dim qty = RowNames(b, "gvList", "txtItemQty")
+        Dim lines = Dimensions(b, "gvList")
+        lines(qty(0)) = "3"
+        lines(qty(1)) = "2"
+        b.Click("btnApplyChanges", lines)
+        b.Click("btnPost", Fields("cboType", IssueType, "txtDocReference", "REF2"))
+        Assert.Equal("Posted", Status(b))
+        Assert.Equal(5.0, OnHand(item))
+        Dim moves = Db.Table("select min(beginQty) as b, min(endQty) as e from inventorymovement where itemcode=@p0 and transno=@p1", item, b.Text("txtTransNo")).Rows(0)
+        Assert.Equal(5.0, CDbl(moves("e")))
+        Assert.True(CDbl(moves("b")) < 10.0, "the second line begins with the stock the first left")
+    End Sub
     ''' <summary>An approval template of one stage for the module, asked of the user, approved by manager.</summary>
     Private Shared Sub NeedsApproval(user As String, moduleID As Integer)
         Db.Execute("insert into apptemp (name, objType, isActive) values (@p0, @p1, 1)", "Approval " & user, moduleID)

@@ -157,6 +157,21 @@ Public Class MasterDataTests
     End Sub
 
     <Fact>
+    Public Sub CustomerAddressEditLeavesTheSameAddressOfTheOtherType()
+        Dim c = NewCustomer()
+        Db.Execute("insert into customeraddress (CardCode, AdresType, Address, Country) values (@p0, 'B', @p1, 'PH'), (@p0, 'S', @p1, 'PH')", c, "Twin " & c)
+        Dim b = Manager()
+        Find(b, "CustomerListForm.aspx", c)
+        b.Click("lnkShipTo")
+        OpenRow(b, "Twin " & c)
+        b.Click("btnEdit")
+        b.Click("btnSave", Fields("txtStreet", "Elm St"))
+        Assert.Equal("Elm St", Db.Scalar("select street from customeraddress where CardCode=@p0 and AdresType='S'", c))
+        Assert.Equal("", CStr(Db.Scalar("select ifnull(max(street),'') from customeraddress where CardCode=@p0 and AdresType='B'", c)))
+        Assert.Equal(1L, CLng(Db.Scalar("select count(*) from customeraddress where CardCode=@p0 and AdresType='B'", c)))
+    End Sub
+
+    <Fact>
     Public Sub CustomerAddressNeedsACountry()
         Dim c = NewCustomer()
         Dim b = Manager()
@@ -528,6 +543,33 @@ Public Class MasterDataTests
         b.Click("btnEdit")
         b.Click("btnSave", Fields("txtName", "Audit " & d))
         Assert.Equal("Audit " & d, Db.Scalar("select departmentName from department where DepartmentCode=@p0", d))
+    End Sub
+
+    <Fact>
+    Public Sub DepartmentCustomFieldsAreSavedAndShown()
+        Dim note = Code("T"), count = Code("N")
+        Db.Execute("alter table department add column U_" & note & " varchar(50) null, add column U_" & count & " decimal(18,6) null")
+        Db.Execute("insert into department (DepartmentCode, departmentName, isactive) values (@p0, @p1, 1)", "O" & note, "Old " & note)
+        Db.Execute("insert into oudf (tableID, fieldID, aliasID, descr, datatype, structureType, typeSize, validationType, isActive) values ('department', 0, @p0, @p1, 'T', 'R', '50', 'N', 1), ('department', 0, @p2, @p3, 'N', 'R', '1', 'N', 1)", note, "Note " & note, count, "Staff " & count)
+        Try
+            ' a department saved before the numeric field existed opens with the field empty
+            Dim b = Manager()
+            Find(b, "Maintenance/DepartmentListForm.aspx", "O" & note)
+            Assert.Equal("Old " & note, b.Text("txtName"))
+            Assert.Equal("", b.Text("txtU_" & count))
+            ' a text field is saved with a new department and on an edit
+            Dim d = Code("D")
+            b.Get("Maintenance/DepartmentListForm.aspx")
+            b.Click("btnNewBranch")
+            b.Click("btnSave", Fields("txtCode", d, "txtName", "Sales " & d, "txtU_" & note, "north wing", "txtU_" & count, "4"))
+            Assert.Equal("north wing", Db.Scalar("select U_" & note & " from department where DepartmentCode=@p0", d))
+            b.Click("btnEdit")
+            b.Click("btnSave", Fields("txtU_" & note, "south wing"))
+            Assert.Equal("south wing", Db.Scalar("select U_" & note & " from department where DepartmentCode=@p0", d))
+        Finally
+            Db.Execute("delete from oudf where aliasID in (@p0, @p1)", note, count)
+            Db.Execute("alter table department drop column U_" & note & ", drop column U_" & count)
+        End Try
     End Sub
 
     <Fact>

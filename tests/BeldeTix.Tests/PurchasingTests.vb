@@ -499,6 +499,7 @@ Public Class PurchasingTests
         Dim vendor = NewVendor()
         Dim a = NewItem(vendor), c = NewItem(vendor)
         Dim po = FixtureOrder(vendor, {a, c}, {4, 6})
+        Db.Execute("update purchaseorderl set discount=10 where transno=@p0 and itemcd=@p1", po, c)
         Dim b = NewUserBrowser()
         b.Get("Purchasing/GoodsReceiptPurchaseOrderListForm.aspx")
         b.Click("btnNewBranch")
@@ -516,6 +517,8 @@ Public Class PurchasingTests
         AssertPrintLink(b, 24, grpo)
         Assert.Equal(4D, OnHand(a))
         Assert.Equal(3D, OnHand(c))
+        ' the changed line keeps its own 10% discount
+        Assert.Equal(10D, CDec(Db.Scalar("select discount from grpol where transno=@p0 and itemcd=@p1", grpo, c)))
         Assert.Equal(0D, CDec(Db.Scalar("select openQty from purchaseorderl where transno=@p0 and itemcd=@p1", po, a)))
         Assert.Equal(3D, CDec(Db.Scalar("select openQty from purchaseorderl where transno=@p0 and itemcd=@p1", po, c)))
         Assert.Equal("Open", Db.Scalar("select status from purchaseorderh where transNo=@p0", po))
@@ -561,6 +564,11 @@ Public Class PurchasingTests
         b.PostBack("gvList", "Select$0")
         Assert.Equal(s, b.Text("txtItemCodePop"))
         Dim prefix = "SN" & s & "-"
+        ' a serial already entered for this receipt is refused
+        b.Click("btnAddSerialNoPop", Fields("txtSerialNoPop", prefix & "001"))
+        b.Click("btnAddSerialNoPop", Fields("txtSerialNoPop", prefix & "001"))
+        Assert.Contains("Serial number already exists", b.Text("lblSerialPopStat"))
+        b.PostBack("gvSerial", "Select$0")
         b.Click("btnAutoCreate", Fields("txtString", prefix, "txtNumber", "001"))
         Assert.Equal("2.00", b.Text("lblTotalSelected"))
         b.Click("btnSerialPopClose")
@@ -607,6 +615,30 @@ Public Class PurchasingTests
         b.Click("btnApplyChanges")
         b.Click("btnPost")
         Assert.Contains("Please add an item first before posting.", Alerts(b))
+    End Sub
+
+    <Fact>
+    Public Sub GoodsReturnOfASerialItemOnTwoLinesReturnsTheSerialPickedForEachLine()
+        Dim vendor = NewVendor()
+        Dim s = NewItem(vendor, "Serial")
+        Db.Execute("insert into itembranch (itemcode, brcode, warehouse, onHand, isComitted, onOrder) values (@p0, '000', 'WHSEMAIN', 2, 0, 0)", s)
+        Db.Execute("insert into osri (itemcode, serialNo, status, remqty, qty, warehousecode) values (@p0, @p1, 0, 1, 1, 'WHSEMAIN'), (@p0, @p2, 0, 1, 1, 'WHSEMAIN')", s, s & "-A", s & "-B")
+        Dim b = NewUserBrowser()
+        b.Get("Purchasing/GoodsReturnListForm.aspx")
+        b.Click("btnNewBranch")
+        PickVendor(b, "txtSearchCustomer", "btnSearchCustomer", "gvCustomerList", vendor)
+        ' each new line opens its serial pop-up with the serials in stock and takes one of them
+        For Each serial In {s & "-A", s & "-B"}
+            b.Click("btnSearchItem", Fields("txtSearchItem", "Item " & s))
+            SelectRow(b, "gvItemList", s)
+            b.Click("btnSaveEdit", Fields("txtQty", "1"))
+            Dim lineIDs = Regex.Matches(b.Html, "lblLineID[^""]*""[^>]*>(\d+)<").Cast(Of Match)().Select(Function(m) m.Groups(1).Value).ToList()
+            b.PostBack("gvList", "Select$" & lineIDs.IndexOf(Db.Scalar("select max(grlID) from goodsreturnl where itemcd=@p0", s).ToString()))
+            b.Click("btnAddSerialNoPop", New Dictionary(Of String, String) From {{RowField(b, "chkRow", serial), "on"}})
+        Next
+        b.Click("btnPost")
+        Assert.Equal(0D, OnHand(s))
+        Assert.Equal(0D, CDec(Db.Scalar("select sum(remQty) from osri where itemcode=@p0", s)))
     End Sub
 #End Region
 

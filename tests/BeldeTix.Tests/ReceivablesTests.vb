@@ -233,6 +233,44 @@ Public Class ReceivablesTests
     End Sub
 
     <Fact>
+    Public Sub ARInvoice_ServiceDraftReopenedShowsItsLine()
+        Dim f As New Fixture
+        Dim account = Code("4")
+        Db.Execute("insert into oact (acctCode, acctName, Finanse, Postable, validFor) values (@p0, @p1, 'N', 'Y', 'N')", account, "Service " & f.Suffix)
+        Dim b = NewUserBrowser()
+        NewDocument(b, "Sales/InvoiceListForm.aspx", f)
+        b.Click("btnSearchItem", Fields("cboDocType", "Service", "txtSearchItem", account))
+        b.Click("btnSelect", Fields(GridFields(b, "gvItemList", "chkRow")(0), "on"))
+        Dim lines = LineFields(b, "txtUnitPrice", "100")
+        lines(GridFields(b, "gvList", "txtDescription")(0)) = "Repair " & f.Suffix
+        b.Click("btnApplyChanges", lines)
+        b.Click("btnSaveAsDraft", Fields("cbosalesPerson", f.Seller, "cboShipTo", "Ship " & f.Suffix, "cboBillTo", "Bill " & f.Suffix, "txtCustomerRefNo", "CR" & f.Suffix))
+        Assert.Contains("Record Successfully Saved!", Alerts(b))
+
+        OpenFromList(b, "Sales/InvoiceListForm.aspx", CStr(Header("invoiceh", f.Customer, "draftNo")))
+        Assert.Equal({"Repair " & f.Suffix}, GridFields(b, "gvList", "txtDescription").Select(Function(n) b.FormFields()(n)))
+    End Sub
+
+    <Fact>
+    Public Sub ARInvoice_PostingRefusesAWarehouseWithoutStock()
+        Dim f As New Fixture
+        Dim depot = Code("W")
+        Db.Execute("insert into warehouse (warehouseCode, warehouseName, isactive, isMain, clearingWhse, dtAdded, addedByUser) values (@p0, @p1, 1, 0, 'N', now(), 'manager')", depot, "Depot " & depot)
+        Db.Execute("insert into itembranch (brcode, itemcode, warehouse, onHand, isComitted, onOrder) values ('000', @p0, @p1, 0, 0, 0)", f.ItemA, depot)
+        Dim b = NewUserBrowser()
+        NewDocument(b, "Sales/InvoiceListForm.aspx", f)
+        For Each warehouse In {"WHSEMAIN", depot}
+            b.Click("btnSearchItem", Fields("txtSearchItem", f.ItemA, "cboWarehouse", warehouse))
+            b.Click("btnSelect", Fields(GridFields(b, "gvItemList", "chkRow")(0), "on"))
+        Next
+        b.Click("btnApplyChanges", LineFields(b, "txtItemQty"))
+        b.Click("btnPost", Fields("cbosalesPerson", f.Seller, "cboShipTo", "Ship " & f.Suffix, "txtCustomerRefNo", "CR" & f.Suffix))
+        Assert.Equal(0L, CLng(Db.Scalar("select count(*) from invoiceh where customercode = @p0 and status = 'Open'", f.Customer)))
+        Assert.Equal(100.0, f.Stock(f.ItemA))
+        Assert.Equal(0.0, CDbl(Db.Scalar("select onHand from itembranch where itemcode = @p0 and warehouse = @p1", f.ItemA, depot)))
+    End Sub
+
+    <Fact>
     Public Sub ARInvoice_CopiedFromSalesOrderWithDownPaymentClosesBoth()
         Dim f As New Fixture
         Dim order = f.SalesDocument("salesorderh", "salesorderl", "SO")
@@ -431,6 +469,22 @@ Public Class ReceivablesTests
         Assert.Equal("Cancelled", CStr(Header("invoiceh", f.Customer, "status")))
         Assert.Equal("Open", CStr(Db.Scalar("select status from salesorderh where transNo = @p0", order)))
         Assert.Equal(5D, CDec(Db.Scalar("select sum(openQty) from salesorderl where transno = @p0", order)))
+    End Sub
+
+    <Fact>
+    Public Sub ARReserveInvoice_CopiedLineKeepsAChangedDiscountPercent()
+        Dim f As New Fixture
+        Dim order = f.SalesDocument("salesorderh", "salesorderl", "SK")
+        Db.Execute("update salesorderl set discount = 10, discountamount = 10 where transno = @p0 and itemcd = @p1", order, f.ItemA)
+        Dim b = NewUserBrowser()
+        NewDocument(b, "Sales/ARReserveInvoiceListForm.aspx", f)
+        b.Click("btnCopyFrom")
+        b.PostBack("gvCopyFrom", "Select$0")
+        b.Click("btnApplyChanges", LineFields(b, "txtDiscount", "20"))
+        ' 2 x 100 at 20% off, VAT inclusive
+        Dim line = Db.Table("select discount, lineTotalLocal from invoicel where transno = '' and itemcd = @p0", f.ItemA).Rows(0)
+        Assert.Equal(20D, CDec(line("discount")))
+        Assert.Equal(160D, CDec(line("lineTotalLocal")))
     End Sub
 
     <Fact>

@@ -422,6 +422,20 @@ Public Class ReportsTests
         Assert.Equal(Mdy(Date.Now), b.Text("lblStartDate"))
         Assert.Equal(Mdy(Date.Now), b.Text("lblEndDate"))
     End Sub
+
+    ''' <summary>A report refreshed with dates that are not dates lists today's.</summary>
+    <Fact>
+    Public Sub ReportWithoutDatesListsToday()
+        Dim b = LoggedIn()
+        For Each link In {"CheckTransactionReportLink", "GiftCertificateReportLink", "ExchangeReportLink", "SalesReportLink"}
+            OpenMenu(b, 102)
+            b.Click(link)
+            b.Click("btnRefresh", F("cboBranch", "999", "txtStartDate", "someday", "txtEndDate", ""))
+            Assert.Equal(HttpStatusCode.OK, b.Status)
+            Assert.Equal(Mdy(Date.Now), b.Text("txtStartDate"))
+            Assert.Equal(Mdy(Date.Now), b.Text("txtEndDate"))
+        Next
+    End Sub
 #End Region
 
 #Region "Inventory reports"
@@ -498,6 +512,9 @@ Public Class ReportsTests
         Assert.Contains("WA3" & p.S, text)
         Assert.DoesNotContain(p.ItemB, text)
 
+        ' a branch whose name holds an apostrophe heads its column by that name
+        p.N2 = "Store D'Arcy " & p.S
+        Db.Execute("update branch set brnme = @p1 where brCode = @p0", p.B2, p.N2)
         Dim criteria = F("txtFromItem", p.ItemA, "txtToItem", p.ItemB, "cboBranch", "999", "txtStartDate", Mdy(p.Day), "txtEndDate", Mdy(p.Day))
         OpenMenu(b, 103)
         b.Click("InventoryBalanceReportperBranchLink")

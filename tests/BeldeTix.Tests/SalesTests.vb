@@ -482,6 +482,23 @@ Public Class SalesTests
         Assert.Equal("2", Value("select count(*) from serialtrans where transNo = @p0 and fromModule = 'DEL' and itemCode = @p1", del, item))
         Assert.Equal("48.000000", Value("select onHand from itembranch where itemcode = @p0", item))
     End Sub
+
+    <Fact>
+    Public Sub DeliveryOfOneItemOnTwoLinesBeyondItsStockIsRefused()
+        Dim fx As New Fixture({100})
+        Dim b = NewUserBrowser()
+        NewDocument(b, "Sales/DeliveryListForm.aspx", fx.Customer)
+        For i = 1 To 2
+            b.Click("btnSearchItem", Fields("txtSearchItem", fx.Customer))
+            b.Click("btnSelect", Fields(GridFields(b, "gvItemList", "chkRow")(0), "on"))
+        Next
+        ' 30 + 30 of the 50 in stock: each line fits, the two together do not
+        b.Click("btnApplyChanges", LineFields(b, "txtItemQty", "30"))
+        b.Click("btnPost")
+        Assert.Contains("Posting will create a negative quantity", Alert(b))
+        Assert.Equal("0", Value("select count(*) from deliveryh where customercode = @p0", fx.Customer))
+        Assert.Equal("50.000000", Value("select onHand from itembranch where itemcode = @p0", fx.Items(0)))
+    End Sub
 #End Region
 
 #Region "Dispatch"
@@ -489,17 +506,7 @@ Public Class SalesTests
     Public Sub DispatchOfADeliveryIsPostedAndListed()
         Dim fx As New Fixture({100})
         Dim b = NewUserBrowser()
-        PostedOrder(b, fx)
-        NewDocument(b, "Sales/DeliveryListForm.aspx", fx.Customer)
-        b.Click("btnCopyFrom")
-        b.PostBack("gvCopyFrom", "Select$0")
-        b.Click("btnApplyChanges", LineFields(b, "txtItemQty", "3"))
-        b.Click("btnPost")
-        Dim del = Value("select transNo from deliveryh where customercode = @p0", fx.Customer)
-
-        b.Get("Sales/DispatchListForm.aspx")
-        b.Click("btnNewBranch")
-        b.Click("btnAddItemByDrNo", Fields("txtDrNo", del))
+        Dim del = NewDispatchOfADelivery(b, fx)
         Assert.Single(GridFields(b, "gvList", "txtAmountCollected"))
         b.Click("btnApplyChanges", Fields(GridFields(b, "gvList", "txtAmountCollected")(0), "336"))
         ' the plate number is required
@@ -516,6 +523,40 @@ Public Class SalesTests
         b.Click("btnSearch", Fields("txtSearch", dispatch))
         Assert.Contains("ABC-123", b.Html)
     End Sub
+
+    <Fact>
+    Public Sub DispatchDraftIsPostedWithItsLines()
+        Dim fx As New Fixture({100})
+        Dim b = NewUserBrowser()
+        Dim del = NewDispatchOfADelivery(b, fx)
+        b.Click("btnApplyChanges", Fields(GridFields(b, "gvList", "txtAmountCollected")(0), "336"))
+        b.Click("btnSaveAsDraft", Fields("txtDriver", "Juan", "txtPlate", "ABC-123"))
+        Dim draft = Value("select transNo from dispatchl where deltransno = @p0", del)
+        Assert.StartsWith("DRAFT-DIS-", draft)
+
+        b.Get("Sales/DispatchForm.aspx?id=" & draft)
+        b.Click("btnPost")
+        Assert.Contains("Record Successfully Saved!", Alert(b))
+        Dim dispatch = Value("select transNo from dispatchl where deltransno = @p0", del)
+        Assert.StartsWith("DIS-000-", dispatch)
+        Assert.Equal("Open", Value("select status from dispatchh where draftNo = @p0 and transNo = @p1", draft, dispatch))
+    End Sub
+
+    ''' <summary>A delivery of 3 copied from a posted order, added to a new dispatch; returns the delivery's number.</summary>
+    Private Shared Function NewDispatchOfADelivery(b As Browser, fx As Fixture) As String
+        PostedOrder(b, fx)
+        NewDocument(b, "Sales/DeliveryListForm.aspx", fx.Customer)
+        b.Click("btnCopyFrom")
+        b.PostBack("gvCopyFrom", "Select$0")
+        b.Click("btnApplyChanges", LineFields(b, "txtItemQty", "3"))
+        b.Click("btnPost")
+        Dim del = Value("select transNo from deliveryh where customercode = @p0", fx.Customer)
+
+        b.Get("Sales/DispatchListForm.aspx")
+        b.Click("btnNewBranch")
+        b.Click("btnAddItemByDrNo", Fields("txtDrNo", del))
+        Return del
+    End Function
 #End Region
 
 #Region "Pick and pack"
