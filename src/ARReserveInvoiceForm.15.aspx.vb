@@ -189,28 +189,8 @@ Partial Public Class ARReserveInvoiceForm
 
         For Each row In gridDP.Rows
             chkRowDP = DirectCast(row.FindControl("chkDPRow"), CheckBox)
-            txtDpAmount = DirectCast(row.FindControl("txtDPPrice"), TextBox)
-            If chkRowDP.Checked = True Then
-                If Not IsNumeric(txtDpAmount.Text) Then
-                    ScriptManager.RegisterClientScriptBlock(Page, GetType(Page), "Popup", "HideDownPaymentPop();AlertMessage('Please enter a valid Amount','Invalid entry')", True)
-                    Exit Sub
-                End If
-
-                If CDbl(row.Cells(2).Text) < txtDpAmount.Text Then
-                    ScriptManager.RegisterClientScriptBlock(Page, GetType(Page), "Popup", "HideDownPaymentPop();AlertMessage('Please enter an amount not greater than the DP amount','Invalid entry')", True)
-                    Exit Sub
-                End If
-            End If
-        Next
-
-        For Each row In gridDP.Rows
-
-            chkRowDP = DirectCast(row.FindControl("chkDPRow"), CheckBox)
-            transNo = MySqlHelper.EscapeString(row.Cells(1).Text)
             remainingDP = row.Cells(2).Text
             txtDpAmount = DirectCast(row.FindControl("txtDPPrice"), TextBox)
-            raDpMount = DirectCast(row.FindControl("lblDPPrice"), Label)
-
             If chkRowDP.Checked = True Then
                 If Not IsNumeric(txtDpAmount.Text) Then
                     ScriptManager.RegisterClientScriptBlock(Page, GetType(Page), "Popup", "HideDownPaymentPop();AlertMessage('Please enter a valid Amount','Invalid entry')", True)
@@ -222,7 +202,14 @@ Partial Public Class ARReserveInvoiceForm
                     Exit Sub
                 End If
             End If
+        Next
 
+        For Each row In gridDP.Rows
+
+            chkRowDP = DirectCast(row.FindControl("chkDPRow"), CheckBox)
+            transNo = MySqlHelper.EscapeString(row.Cells(1).Text)
+            txtDpAmount = DirectCast(row.FindControl("txtDPPrice"), TextBox)
+            raDpMount = DirectCast(row.FindControl("lblDPPrice"), Label)
 
             Dim dtSO As New DataTable
             If Trim(Session("transNo")) <> "" Then
