@@ -204,7 +204,47 @@ Public Class IncomingPaymentForm
 
                     For Each row In lDtTable.Rows
                         Dim nInvTransNo As String = MySqlHelper.EscapeString(row("invTransNo").ToString)
-                        If row("invType") <> "A/R Credit Memo" Then
+                        incomestock.Parameters.Clear()
+                        incomestock.Parameters.AddWithValue("@amount", CDbl(row("totalPayment")))
+                        incomestock.Parameters.AddWithValue("@invTransNo", row("invTransNo").ToString)
+                        If row("invType") = "A/R Downpayment Invoice" Then
+                            lSQL = "UPDATE ardownpaymentinvoiceh " & _
+                                                "SET amountBalance = (amountBalance + @amount), " & _
+                                                "    remainingDP = (ifnull(remainingDP,0) - @amount), " & _
+                                                "    amountPaid = (amountPaid - @amount), " & _
+                                                "    `status` = 'Open' " & _
+                                                "WHERE transNo = @invTransNo "
+                            incomestock.CommandText = lSQL
+                            incomestock.CommandType = CommandType.Text
+                            incomestock.CommandTimeout = 360
+                            incomestock.ExecuteNonQuery()
+                            lSQL = "UPDATE ardownpaymentinvoiceschedule " & _
+                                               "SET amountBalance = (amountBalance + @amount), " & _
+                                               "    amountPaid = (amountPaid - @amount) " & _
+                                               "WHERE transNo = @invTransNo "
+                            incomestock.CommandText = lSQL
+                            incomestock.CommandType = CommandType.Text
+                            incomestock.CommandTimeout = 360
+                            incomestock.ExecuteNonQuery()
+                        ElseIf row("invType") = "A/P Credit Memo" Then
+                            lSQL = "UPDATE apcreditmemoh " & _
+                                                "SET amountBalance = (amountBalance - @amount), " & _
+                                                "    amountPaid = (amountPaid + @amount), " & _
+                                                "    `status` = 'Open' " & _
+                                                "WHERE transNo = @invTransNo "
+                            incomestock.CommandText = lSQL
+                            incomestock.CommandType = CommandType.Text
+                            incomestock.CommandTimeout = 360
+                            incomestock.ExecuteNonQuery()
+                            lSQL = "UPDATE apcreditmemoschedule " & _
+                                               "SET amountBalance = (amountBalance - @amount), " & _
+                                               "    amountPaid = (amountPaid + @amount) " & _
+                                               "WHERE transNo = @invTransNo "
+                            incomestock.CommandText = lSQL
+                            incomestock.CommandType = CommandType.Text
+                            incomestock.CommandTimeout = 360
+                            incomestock.ExecuteNonQuery()
+                        ElseIf row("invType") <> "A/R Credit Memo" Then
                             lSQL = "UPDATE invoiceh " & _
                                                 "SET amountBalance = (amountBalance + " & CDbl(row("totalPayment")) & "), " & _
                                                 "    amountPaid = (amountPaid - " & CDbl(row("totalPayment")) & ") " & _
@@ -230,16 +270,16 @@ Public Class IncomingPaymentForm
                             incomestock.ExecuteNonQuery()
                         ElseIf row("invType") = "A/R Credit Memo" Then
                             lSQL = "UPDATE arcreditmemoh " & _
-                                                "SET amountBalance = (amountBalance + " & CDbl(row("totalPayment")) & "), " & _
-                                                "    amountPaid = (amountPaid - " & CDbl(row("totalPayment")) & ") " & _
+                                                "SET amountBalance = (amountBalance - " & CDbl(row("totalPayment")) & "), " & _
+                                                "    amountPaid = (amountPaid + " & CDbl(row("totalPayment")) & ") " & _
                                                 "WHERE transNo = '" & nInvTransNo & "' "
                             incomestock.CommandText = lSQL
                             incomestock.CommandType = CommandType.Text
                             incomestock.CommandTimeout = 360
                             incomestock.ExecuteNonQuery()
                             lSQL = "UPDATE arcreditmemoschedule " & _
-                                               "SET amountBalance = (amountBalance + " & CDbl(row("totalPayment")) & "), " & _
-                                               "    amountPaid = (amountPaid - " & CDbl(row("totalPayment")) & ") " & _
+                                               "SET amountBalance = (amountBalance - " & CDbl(row("totalPayment")) & "), " & _
+                                               "    amountPaid = (amountPaid + " & CDbl(row("totalPayment")) & ") " & _
                                                "WHERE transNo = '" & nInvTransNo & "' "
                             incomestock.CommandText = lSQL
                             incomestock.CommandType = CommandType.Text
@@ -254,17 +294,17 @@ Public Class IncomingPaymentForm
                             incomestock.ExecuteNonQuery()
                         End If
 
-                        lSQL = "UPDATE incomingpaymenth " & _
-                                    "SET incomingstat = 'Cancelled', " & _
-                                    "    `status` = 'Cancelled' " & _
-                                    "WHERE transNo = '" & MySqlHelper.EscapeString(Trim(txtTransNo.Text)) & "' "
-                        incomestock.CommandText = lSQL
-                        incomestock.CommandType = CommandType.Text
-                        incomestock.CommandTimeout = 360
-                        incomestock.ExecuteNonQuery()
-
                     Next
                 End If
+
+                lSQL = "UPDATE incomingpaymenth " & _
+                            "SET incomingstat = 'Cancelled', " & _
+                            "    `status` = 'Cancelled' " & _
+                            "WHERE transNo = '" & MySqlHelper.EscapeString(Trim(txtTransNo.Text)) & "' "
+                incomestock.CommandText = lSQL
+                incomestock.CommandType = CommandType.Text
+                incomestock.CommandTimeout = 360
+                incomestock.ExecuteNonQuery()
 
                 trans.Commit()
                 MyDA.Dispose()
@@ -276,6 +316,10 @@ Public Class IncomingPaymentForm
 
                 btnCancel.Visible = False
             Else
+                trans.Rollback()
+                MyDA.Dispose()
+                incomestock.Dispose()
+                cn.Close()
                 ShowPopupMessage("You are not authorized to cancel this document.", "Authorization Error")
             End If
 
@@ -628,6 +672,7 @@ Public Class IncomingPaymentForm
                     Dim MyDA As New MySqlDataAdapter
                     Dim iDs As New DataSet
                     Dim iDt As New DataTable
+                    Dim pendingAlerts As New List(Of String())
 
                     cn = lBasePage.GetConnection(Session("dbName"))
                     cn.Open()
@@ -788,12 +833,13 @@ Public Class IncomingPaymentForm
                                                 incomestock.CommandTimeout = 360
 
                                                 MyDA = New MySqlDataAdapter(incomestock)
+                                                iDs = New DataSet
                                                 MyDA.Fill(iDs)
                                                 iDt = iDs.Tables(0)
 
                                                 If iDt.Rows.Count > 0 Then
                                                     If iDt.Rows(0).Item("invStat").ToString = "Closed" Then
-                                                        InsertAlertNotif(row.Cells(1).Text, "AR")
+                                                        pendingAlerts.Add(New String() {row.Cells(1).Text, "AR"})
                                                     End If
                                                 End If
 
@@ -833,12 +879,13 @@ Public Class IncomingPaymentForm
                                                 incomestock.CommandTimeout = 360
 
                                                 MyDA = New MySqlDataAdapter(incomestock)
+                                                iDs = New DataSet
                                                 MyDA.Fill(iDs)
                                                 iDt = iDs.Tables(0)
 
                                                 If iDt.Rows.Count > 0 Then
                                                     If iDt.Rows(0).Item("invStat").ToString = "Paid" Then
-                                                        InsertAlertNotif(row.Cells(1).Text, "ARR")
+                                                        pendingAlerts.Add(New String() {row.Cells(1).Text, "ARR"})
                                                     End If
                                                 End If
 
@@ -916,6 +963,10 @@ Public Class IncomingPaymentForm
                         MyDA.Dispose()
                         incomestock.Dispose()
                         cn.Close()
+
+                        For Each nAlert As String() In pendingAlerts
+                            InsertAlertNotif(nAlert(0), nAlert(1))
+                        Next
 
                         Session("transNo") = txtTransNo.Text
 
@@ -1143,7 +1194,7 @@ Public Class IncomingPaymentForm
         Dim lDtTable As New DataTable
 
         lSQL = "Select * from invoicel " &
-               "where transno='" & Session("usercd") & "' " &
+               "where transno='' " &
                "       and brcode='" & Session("brcode") & "' " &
                "       and usercd='" & Session("usercd") & "' " &
                "       and itemcd='" & MySqlHelper.EscapeString(Trim(txtItemCode.Text)) & "' "
@@ -1209,7 +1260,7 @@ Public Class IncomingPaymentForm
 
     End Sub
     Private Sub ShowPopupMessage(ByVal message As String, ByVal messageHeading As String)
-        ScriptManager.RegisterClientScriptBlock(Page, GetType(Page), "Alert", "AlertMessage('" & message & "', '" & messageHeading & "');", True)
+        ScriptManager.RegisterClientScriptBlock(Page, GetType(Page), "Alert", "AlertMessage('" & System.Web.HttpUtility.JavaScriptStringEncode(message) & "', '" & System.Web.HttpUtility.JavaScriptStringEncode(messageHeading) & "');", True)
     End Sub
     Protected Sub btnAddNew_Click(sender As Object, e As EventArgs) Handles btnAddNew.Click
         Session("transNo") = ""
@@ -1730,7 +1781,7 @@ Public Class IncomingPaymentForm
 
         lBasePage.RunSQL(lSQL, Session("dbName"))
 
-        txtPaymentCashAmount.Text = ""
+        txtPaymentBankTransferAmount.Text = ""
 
         PopulatePayments()
         ScriptManager.RegisterClientScriptBlock(Page, GetType(Page), "Pop Payment", "ShowDownPaymentModal();", True)
@@ -1831,7 +1882,7 @@ Public Class IncomingPaymentForm
 
         lBasePage.RunSQL(lSQL, Session("dbName"))
 
-        txtPaymentCashAmount.Text = ""
+        txtPaymentChequeAmount.Text = ""
 
         PopulatePayments()
         ScriptManager.RegisterClientScriptBlock(Page, GetType(Page), "Pop Payment", "ShowDownPaymentModal();", True)
@@ -1854,7 +1905,7 @@ Public Class IncomingPaymentForm
 
         For Each mrow In mDtTable.Rows
             lstr = "<li style='padding-6'>" & _
-                   "        <a class='dropdown-item' href='#' onclick='window.open(""../Reports/PrintReportForm.aspx?m=" & QCore.QAccess.UserAccess.QObjModules.incomingPayment & "&l=" & mrow("layoutID") & "&t=" & Session("transNo") & """); return false;'>  " & _
+                   "        <a class='dropdown-item' href='#' onclick='window.open(""../Reports/PrintReportForm.aspx?m=" & QCore.QAccess.UserAccess.QObjModules.incomingPayment & "&l=" & mrow("layoutID") & "&t=" & Uri.EscapeDataString(CStr(Session("transNo"))) & """); return false;'>  " & _
                    "         <div class='dropdown-message small'>" & mrow("layoutName") & "</div> " & _
                    "       </a> " & _
                    "       <div class='dropdown-divider'></div>  " & _
