@@ -112,6 +112,9 @@ Public Class IncomingPaymentListForm
     End Property
 
     Protected Sub OnSorting(sender As Object, e As GridViewSortEventArgs)
+        ' The direction flips on every sort, whichever column is clicked, and starts from ASC,
+        ' so the first click sorts DESC.
+        SortDirection = IIf(SortDirection = "ASC", "DESC", "ASC")
         Call PopulateList(e.SortExpression)
     End Sub
 
@@ -122,6 +125,25 @@ Public Class IncomingPaymentListForm
     Private Function SqlText(value As Object) As String
         Dim text As String = Convert.ToString(value)
         Return text.Replace("\", "\\").Replace("'", "''")
+    End Function
+
+    Private Function SortableColumn(table As DataTable, columnName As String) As String
+        If String.Equals(columnName, "transdate", StringComparison.OrdinalIgnoreCase) Then
+            table.Columns.Add("transdateSort", GetType(DateTime))
+            For Each row As DataRow In table.Rows
+                Dim d As DateTime
+                If DateTime.TryParseExact(Convert.ToString(row("transdate")), "MM/dd/yyyy", System.Globalization.CultureInfo.InvariantCulture, System.Globalization.DateTimeStyles.None, d) Then row("transdateSort") = d
+            Next
+            Return "transdateSort"
+        ElseIf String.Equals(columnName, "totalPaymentDue", StringComparison.OrdinalIgnoreCase) Then
+            table.Columns.Add("totalPaymentDueSort", GetType(Decimal))
+            For Each row As DataRow In table.Rows
+                Dim v As Decimal
+                If Decimal.TryParse(Convert.ToString(row("totalPaymentDue")), System.Globalization.NumberStyles.Number, System.Globalization.CultureInfo.InvariantCulture, v) Then row("totalPaymentDueSort") = v
+            Next
+            Return "totalPaymentDueSort"
+        End If
+        Return columnName
     End Function
 
     Sub PopulateList(Optional sortExpression As String = Nothing)
@@ -144,8 +166,8 @@ Public Class IncomingPaymentListForm
 
         ' There are three branches, for customer (a null docType counts as Customer), supplier and
         ' account payments, each joined to its own name table under alias C. Every branch shows
-        ' Closed and Cancelled payments. Only drafts with approvalStat 0 or null are limited to
-        ' their creator. Any draft with approvalStat above 0, including 4, is shown to all users.
+        ' Closed and Cancelled payments. Drafts with approvalStat 0, null or 4 (For Edit) are limited
+        ' to their creator. Any other draft with approvalStat above 0 is shown to all users.
         ' The outer ORDER BY and LIMIT cap the combined result at 2000 rows.
         mSQL = "(select p.transno, " &
                "       date_format(p.transdate,'%m/%d/%Y') as transdate, " &
@@ -170,7 +192,7 @@ Public Class IncomingPaymentListForm
                "               or " &
                "           (p.`status`= 'Draft' and (ifnull(p.approvalStat,0) = 0 or ifnull(p.approvalStat,0) = 4) and p.addedByUser='" & SqlText(Session("usercd")) & "')      " &
                "               or " &
-               "           (p.`status`= 'Draft' and ifnull(p.approvalStat,0) > 0)      " &
+               "           (p.`status`= 'Draft' and ifnull(p.approvalStat,0) > 0 and ifnull(p.approvalStat,0) <> 4)      " &
                "       ) " &
                "" & IIf(Trim(txtSearch.Text) = "", "", " and " & mCrit & " ") & "" &
                "Order by p.transNo DESC) " &
@@ -198,7 +220,7 @@ Public Class IncomingPaymentListForm
                "               or " &
                "           (p.`status`= 'Draft' and (ifnull(p.approvalStat,0) = 0 or ifnull(p.approvalStat,0) = 4) and p.addedByUser='" & SqlText(Session("usercd")) & "')      " &
                "               or " &
-               "           (p.`status`= 'Draft' and ifnull(p.approvalStat,0) > 0)      " &
+               "           (p.`status`= 'Draft' and ifnull(p.approvalStat,0) > 0 and ifnull(p.approvalStat,0) <> 4)      " &
                "       ) " &
                "" & IIf(Trim(txtSearch.Text) = "", "", " and " & mCrit.Replace("customerName", "vendorname") & " ") & "" &
                "Order by p.transNo DESC) " &
@@ -226,7 +248,7 @@ Public Class IncomingPaymentListForm
                "               or " &
                "           (p.`status`= 'Draft' and (ifnull(p.approvalStat,0) = 0 or ifnull(p.approvalStat,0) = 4) and p.addedByUser='" & SqlText(Session("usercd")) & "')      " &
                "               or " &
-               "           (p.`status`= 'Draft' and ifnull(p.approvalStat,0) > 0)      " &
+               "           (p.`status`= 'Draft' and ifnull(p.approvalStat,0) > 0 and ifnull(p.approvalStat,0) <> 4)      " &
                "       ) " &
                "" & IIf(Trim(txtSearch.Text) = "", "", " and " & mCrit.Replace("customerName", "acctname") & " ") & "" &
                "Order by p.transNo DESC) " &
@@ -235,16 +257,15 @@ Public Class IncomingPaymentListForm
         mTable = nTable.GetSQLQuery(mSQL, Session("dbName"))
 
         If Not sortExpression Is Nothing Then
-            Dim dataView As DataView = mTable.AsDataView()
-            ' The direction flips on every sort, whichever column is clicked, and starts from ASC,
-            ' so the first click sorts DESC.
-            SortDirection = IIf(SortDirection = "ASC", "DESC", "ASC")
+            ViewState("SortExpression") = sortExpression
             ' The transdate and totalPaymentDue columns come back as text from date_format and
-            ' format, so they sort as strings. For example, "1,000.00" sorts before "200.00"
-            ' ascending.
-            dataView.Sort = sortExpression & " " & SortDirection
+            ' format, so they are sorted on typed copies of their values.
+            Dim sortColumn As String = SortableColumn(mTable, sortExpression)
+            Dim dataView As DataView = mTable.AsDataView()
+            dataView.Sort = sortColumn & " " & SortDirection
             gvList.DataSource = dataView
         Else
+            ViewState("SortExpression") = Nothing
             gvList.DataSource = mTable
         End If
         gvList.DataBind()
@@ -280,8 +301,8 @@ Public Class IncomingPaymentListForm
 
     Protected Sub OnPageIndexChanging(sender As Object, e As GridViewPageEventArgs)
         gvList.PageIndex = e.NewPageIndex
-        ' Paging rebinds in the query's own order without the chosen sort.
-        Call PopulateList()
+        ' Paging rebinds with the sort last chosen, if any.
+        Call PopulateList(TryCast(ViewState("SortExpression"), String))
     End Sub
 
     Protected Sub btnSearch_Click(sender As Object, e As EventArgs) Handles btnSearch.Click
