@@ -69,6 +69,7 @@ Public Class InventoryAging
     End Property
 
     Protected Sub OnSorting(sender As Object, e As GridViewSortEventArgs)
+        ViewState("SortExpression") = e.SortExpression
         PopulateList(e.SortExpression)
     End Sub
 
@@ -111,6 +112,10 @@ Public Class InventoryAging
             Dim dataView As DataView = dt.AsDataView()
             SortDirection = If(SortDirection = "ASC", "DESC", "ASC")
             dataView.Sort = sortExpression & " " & SortDirection
+            gvList.DataSource = dataView
+        ElseIf ViewState("SortExpression") IsNot Nothing Then
+            Dim dataView As DataView = dt.AsDataView()
+            dataView.Sort = Convert.ToString(ViewState("SortExpression")) & " " & SortDirection
             gvList.DataSource = dataView
         Else
             gvList.DataSource = dt
