@@ -48,7 +48,7 @@ Partial Public Class InventoryBalancePopForm
                 "From Item I left join osri o on I.itmCode=o.itemCode " & _
                 "where o.`status`=0 " & _
                 "       and o.brcode='" & EscapeSqlValue(brcode) & "' " & _
-                "       and I.itmCode ='" & EscapeSqlValue(itemCode) & " ' " & _
+                "       and I.itmCode ='" & EscapeSqlValue(itemCode) & "' " & _
                 "Group By I.itmCode "
         ' The osri conditions sit in the WHERE clause, so items with no unsold serial at the
         ' branch drop out. Every row returned has a qty of at least one.
