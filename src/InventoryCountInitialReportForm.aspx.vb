@@ -384,6 +384,11 @@ Public Class InventoryCountInitialReportForm
             Exit For
         Next
 
+        If strTrNo = "" Then
+            Call PopulateList()
+            Exit Sub
+        End If
+
         If UCase(strCountType) = UCase("Partial Count") Then
             FilterString = "  and (" & _
                             "      IM.itmcode in (select code from invCountFilter where transNo = '" & SqlValue(strTrNo) & "' and filterType = 'Item')" & _
@@ -394,11 +399,11 @@ Public Class InventoryCountInitialReportForm
             FilterString = ""
         End If
 
-        ' Count lines whose item sits in osri under another branch get varianceCount 1, and their
+        ' Count lines whose serial is on hand in osri under another branch get varianceCount 1, and their
         ' osri row is moved to this branch with status 0. Running this first keeps the step at 505
         ' off these lines, since that step only takes varianceCount null.
         strSQL = "Update invcountln I " & _
-                        "Left Join osri O on I.itemcd=O.itemCode " & _
+                        "Left Join osri O on I.serno=O.serialNo " & _
                         "Left Join Item IM on IM.itmcode=O.itemCode  " & _
                         "Set " & _
                         "   I.varianceCount = 1, " & _
@@ -409,7 +414,7 @@ Public Class InventoryCountInitialReportForm
                         "  and I.transNo = '" & SqlValue(strTrNo) & "' " & _
                         "  and I.brCode <> O.brCode " & _
                         FilterString & _
-                        "  /*and O.`status` = 0*/ "
+                        "  and O.`status` = 0 "
         BasePage.RunSQL(strSQL, Session("dbName"))
 
         ' Every on-hand item at this branch with no line in this count gets a VARIANCE line with
@@ -458,7 +463,6 @@ Public Class InventoryCountInitialReportForm
                         "Left Join Item IM on IM.itmcode=O.itemCode " & _
                         "Set " & _
                         "   I.stat = 'POSTED', " & _
-                        "   O.`status`= 0, " & _
                         "   I.varianceCount = 0 " & _
                         "Where O.brCode = '" & SqlValue(Session("invBranchCode")) & "' " & _
                         "  and I.transNo = '" & SqlValue(strTrNo) & "' " & _
