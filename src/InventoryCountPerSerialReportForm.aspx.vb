@@ -113,7 +113,7 @@ Public Class InventoryCountPerSerialReportForm
                 "      varianceCount " & _
                 "From invcountln I where I.varianceCount is not null  " & _
                 "      and I.transNo='" & Replace(Replace(txtTransNo.Text, "\", "\\"), "'", "''") & "'  " & _
-                "      and I.itemCd='" & Replace(dRow("itemCd"),"'","''") & "' " & _
+                "      and I.itemCd='" & Replace(Replace(Convert.ToString(dRow("itemCd")), "\", "\\"), "'", "''") & "' " & _
                 "order By varianceCount "
                 dserial = cReports.GetSQLQuery(mySQL, Session("dbName"))
                 For Each drow1 In dserial.Rows
