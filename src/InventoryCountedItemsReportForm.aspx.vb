@@ -121,7 +121,7 @@ Public Class InventoryCountedItemsReportForm
                 strSQL = "Select distinct I.serNo, " & _
                          "      varianceCount From invcountln I where (I.varianceCount=0 or I.varianceCount=1) " & _
                          "       and I.transNo='" & Replace(Replace(txtTransNo.Text, "\", "\\"), "'", "''") & "'" & _
-                         "        and I.itemCd='" & Replace(drRow("itemCd"), "'", "''") & "' order By varianceCount "
+                         "        and I.itemCd='" & Replace(Replace(drRow("itemCd").ToString(), "\", "\\"), "'", "''") & "' order By varianceCount "
                 dtItems = mBase.GetSQLQuery(strSQL, Session("dbName"))
 
                 For Each drItem In dtItems.Rows
