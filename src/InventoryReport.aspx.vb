@@ -38,9 +38,13 @@ Public Class InventoryReport
         dt = base.GetSQLQuery(sql, Session("dbName"))
         gvList.DataSource = dt
         gvList.DataBind()
-        ' Both lists are rebuilt here, so their selection returns to "All".
+        ' Both lists are rebuilt here; their current selection is kept when it still exists.
+        Dim grpSel As String = cboGrpName.SelectedValue
+        Dim whSel As String = cboWarehouse.SelectedValue
         PopulateListCbo()
         PopulateWarehouse()
+        If cboGrpName.Items.FindByValue(grpSel) IsNot Nothing Then cboGrpName.SelectedValue = grpSel
+        If cboWarehouse.Items.FindByValue(whSel) IsNot Nothing Then cboWarehouse.SelectedValue = whSel
         ScriptManager.RegisterClientScriptBlock(Me.Page, GetType(Page), "Popup", "ShowSearchCustomer()", True)
 
     End Sub
