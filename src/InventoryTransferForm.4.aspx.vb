@@ -43,6 +43,7 @@ Partial Class InventoryTransferForm
                     Cmd.Parameters.AddWithValue("@prfNo", Trim(txtPrfNo.Text))
                     Cmd.Parameters.AddWithValue("@fromWarehouse", cboFromWarehouse.SelectedValue)
                     Cmd.Parameters.AddWithValue("@toWarehouse", cboToWarehouse.SelectedValue)
+                    Dim isCommitted As Boolean = False
                     Try
                         '1. HEADER
                         strSQL = "Insert Into InventoryTransferh ( " & _
@@ -333,7 +334,7 @@ Partial Class InventoryTransferForm
                                                           "       now(), " & _
                                                           "       '0', " & _
                                                           "       '" & CDbl(dRowSerial("qty")) & "', " & _
-                                                          "       '" & CDbl(dRowSerial("qty")) & "', " & _
+                                                          "       '" & (0 - CDbl(dRowSerial("qty"))) & "', " & _
                                                           "       '" & Replace(Trim(cboFromWarehouse.SelectedValue), "'", "''") & "', " & _
                                                           "      " & IIf(IsNothing(dExpiration) = True, "null", "'" & Format(dExpiration, "yyyy-MM-dd") & "'") & " " & _
                                                           "  )     "
@@ -504,6 +505,7 @@ Partial Class InventoryTransferForm
                         Next
 
                         trans.Commit()
+                        isCommitted = True
                         objMsda.Dispose()
                         Cmd.Dispose()
                         Cnn.Close()
@@ -531,7 +533,9 @@ Partial Class InventoryTransferForm
                         PopulateItems()
                         ShowPopupMessage("Record Successfully Saved!", "Saved!")
                     Catch ex As Exception
-                        trans.Rollback()
+                        If Not isCommitted Then
+                            trans.Rollback()
+                        End If
                         objMsda.Dispose()
                         Cmd.Dispose()
                         Cnn.Close()
