@@ -75,7 +75,7 @@ Partial Public Class InventoryTransferForm
         Dim dt As DataTable = New DataTable
         ' Only active inventory items match. If items share a barcode, the earliest added wins. An
         ' unknown barcode adds nothing but still reloads the page.
-        strSQL = "Select itmcode From Item where barcode = '" + Replace(Trim(txtItemSerialNo.Text), "'", "''") + "' " + _
+        strSQL = "Select itmcode From Item where barcode = '" + Replace(Replace(Trim(txtItemSerialNo.Text), "\", "\\"), "'", "''") + "' " + _
             "  and isactive =1  " + _
             "  and invntlItem = 1 Order by dtadded Limit 1"
         dt = base.GetSQLQuery(strSQL, Session("dbName"))
