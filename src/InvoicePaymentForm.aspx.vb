@@ -640,7 +640,7 @@ Partial Public Class InvoicePaymentForm
                         Dim myData2 As New DataTable
                         mSQL = " Select ifnull(o.status,0) as stat, " &
                                "        o.serialNo, " &
-                               "        o.itemcode " &
+                               "        t.itemcd as itemcode " &
                                " From invl t " & 'TABLE FROM
                                " Left Join osri o on t.itemcd=o.itemcode " & 'JOIN
                                " where t.transno='' " &
@@ -750,6 +750,8 @@ Partial Public Class InvoicePaymentForm
                         MyDataAdapter.Dispose()
                         MyCommand.Dispose()
                         MyConnection.Close()
+                        ShowPopupMessage("Unable to post the transaction. " & ex.Message, "Error!", PopupMessageType.Error)
+                        Exit Sub
                     End Try
                 End If
             End While
@@ -929,6 +931,7 @@ Partial Public Class InvoicePaymentForm
         Session("CustAddress") = ""
         Session("CustPlan") = ""
         Session("CustSimcard") = ""
+        Session("CustEmail") = ""
 
         Session("DiscountApprovedBy") = ""
 
