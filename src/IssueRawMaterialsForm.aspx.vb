@@ -703,7 +703,7 @@ Public Class IssueRawMaterialsForm
                "        i.firmname " &
                "FROM osri o " &
                "Left Join item i on i.itmcode=o.itemcode " &
-               "where o.itemcode='" & Trim(serialNo) & "' "
+               "where o.serialNo='" & Trim(serialNo) & "' "
         mTable = mClass.GetSQLQuery(mSQL, Session("dbName"))
 
         If mTable.Rows.Count = 0 Then Exit Sub
@@ -744,7 +744,7 @@ Public Class IssueRawMaterialsForm
         mSQL = "Delete From issuerawmaterialsl " &
                "Where itemcd='" & Replace(Trim(mString), "'", "''") & "'" &
                "       and transno='" & Session("transNo") & "'" &
-               "      and usercd = '" & Session("usercd") & "' "
+               "      and addedByUser = '" & Session("usercd") & "' "
         mClass.RunSQL(mSQL, Session("dbName"))
 
         mSQL = "Delete From serialtrans " &
@@ -1278,7 +1278,8 @@ Public Class IssueRawMaterialsForm
                    "where itemcd = '" & Replace(Trim(txtEditItemCode.Text), "'", "''") & "' " &
                    "   and isActive = '1' " &
                    "   and transNo = '" & Trim(Session("transNo")) & "' " &
-                   "   and productionTransNo = '" & MySqlHelper.EscapeString(Trim(txtProductionOrder.Text)) & "'"
+                   "   and productionTransNo = '" & MySqlHelper.EscapeString(Trim(txtProductionOrder.Text)) & "'" &
+                   If(Trim(Session("transNo")) = "", "   and addedByUser = '" & Session("usercd") & "' ", "")
             mClass.RunSQL(mSQL, Session("dbName"))
 
             SaveSession()
@@ -1298,7 +1299,7 @@ Public Class IssueRawMaterialsForm
                    "      and addedByuser = '" & Session("usercd") & "' "
         Else
             mSQL = "Update issuerawmaterialsl Set   " &
-               " isActive = 1, " &
+               " isActive = 0, " &
                " dtDeleted = now(), " &
                " deletedByUser = '" & Session("usercd") & "' " &
                "Where transno='" & Session("transNo") & "'"
