@@ -274,7 +274,7 @@ Partial Public Class ItemClassForm
               "   isactive = 0, " & _
               "   dtDeleted = now(), " & _
               "   deletedByUser = '" & Session.Item("usercd") & "' " & _
-              "Where Code = '" & MySqlHelper.EscapeString(Trim(Session.Item("code"))) & "'"
+              "Where Code = '" & MySqlHelper.EscapeString(Trim(txtCode.Text)) & "'"
         ' The code is already in the SQL. Clearing it here means the next visit to this form opens
         ' in add mode.
         Session.Item("code") = ""
