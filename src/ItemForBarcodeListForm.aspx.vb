@@ -179,9 +179,12 @@ Partial Class ItemForBarcodeListForm
         ' Each export replaces the whole table rather than adding to it.
         dbCommand.CommandText = "Delete * from tblBarcode "
         dbCommand.Connection = cnDB
-        cnDB.Open()
-        dbCommand.ExecuteNonQuery()
-        cnDB.Close()
+        Try
+            cnDB.Open()
+            dbCommand.ExecuteNonQuery()
+        Finally
+            cnDB.Close()
+        End Try
 
         For Each gr As GridViewRow In gvList.Rows
             Dim code As String = gr.Cells(1).Text
@@ -189,12 +192,12 @@ Partial Class ItemForBarcodeListForm
 
 
             Dim grams As String = gr.Cells(4).Text
-            Dim karat As String = gr.Cells(5).Text
-            Dim GoldType As String = Trim(gr.Cells(6).Text)
-            Dim GoldKarat As String = Trim(gr.Cells(7).Text)
-            ' The grid renders an empty cell as "&nbsp;"; only this column maps it back to empty.
+            Dim karat As String = IIf(Trim(gr.Cells(5).Text) = "&nbsp;", "", gr.Cells(5).Text)
+            Dim GoldType As String = Trim(IIf(Trim(gr.Cells(6).Text) = "&nbsp;", "", gr.Cells(6).Text))
+            Dim GoldKarat As String = Trim(IIf(Trim(gr.Cells(7).Text) = "&nbsp;", "", gr.Cells(7).Text))
+            ' The grid renders an empty cell as "&nbsp;"; these text columns map it back to empty.
             Dim DiamondCarat As String = Trim(IIf(Trim(gr.Cells(8).Text) = "&nbsp;", "", gr.Cells(8).Text))
-            Dim UoM As String = Trim(gr.Cells(9).Text)
+            Dim UoM As String = Trim(IIf(Trim(gr.Cells(9).Text) = "&nbsp;", "", gr.Cells(9).Text))
             Dim price As String = Trim(gr.Cells(10).Text)
 
 
@@ -214,9 +217,12 @@ Partial Class ItemForBarcodeListForm
             dbCommand.Parameters.AddWithValue("@UoM", Trim(UoM))
             dbCommand.Parameters.AddWithValue("@price", price)
             dbCommand.Connection = cnDB
-            cnDB.Open()
-            dbCommand.ExecuteNonQuery()
-            cnDB.Close()
+            Try
+                cnDB.Open()
+                dbCommand.ExecuteNonQuery()
+            Finally
+                cnDB.Close()
+            End Try
 
         Next
 
