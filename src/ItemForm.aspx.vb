@@ -132,9 +132,9 @@ Public Class ItemForm
 #Region "Form 1 Events"
 
     Protected Sub Page_Load(ByVal sender As Object, ByVal e As EventArgs) Handles Me.Load
-        ' A non-empty "c" query value replaces Session("code") on every load, including postbacks.
-        ' An absent or empty value keeps whatever item the session already holds.
-        If Me.Page.Request.QueryString("c") IsNot Nothing And Me.Page.Request.QueryString("c") <> "" Then
+        ' A non-empty "c" query value replaces Session("code") on the first load only; postbacks keep
+        ' the session value. An absent or empty value keeps whatever item the session already holds.
+        If IsPostBack = False And Me.Page.Request.QueryString("c") IsNot Nothing And Me.Page.Request.QueryString("c") <> "" Then
             Dim mCode As String = Request.QueryString("c").ToString
             If mCode <> "" Then
                 Session("code") = Request.QueryString("c").ToString
@@ -656,10 +656,12 @@ Public Class ItemForm
                 ' valid only if every U_ name gets exactly one value in the same position. Both
                 ' lists end in a comma and sit just before "isActive".
                 For Each dr In mDT.Rows
-                    If Trim(mFieldsUDFName) = "" Then
-                        mFieldsUDFName = "U_" & dr("aliasID") & ","
-                    Else
-                        mFieldsUDFName = mFieldsUDFName & "U_" & dr("aliasID") & ","
+                    If dr("dataType") = "A" Or dr("dataType") = "N" Then
+                        If Trim(mFieldsUDFName) = "" Then
+                            mFieldsUDFName = "U_" & dr("aliasID") & ","
+                        Else
+                            mFieldsUDFName = mFieldsUDFName & "U_" & dr("aliasID") & ","
+                        End If
                     End If
 
                     If dr("dataType") = "A" Then
@@ -695,6 +697,7 @@ Public Class ItemForm
                                         End If
                                     Else
                                         ShowPopupMessage("Please enter a valid numeric value for " & Replace(dr("descr"), "'", ""), "Invalid entry")
+                                        Exit Sub
                                     End If
                                 Case "V"
                                     Dim cbo As DropDownList = TryCast(pnlUDF.FindControl("cboU_" & dr("aliasID")), DropDownList)
@@ -706,6 +709,7 @@ Public Class ItemForm
                                         End If
                                     Else
                                         ShowPopupMessage("Please enter a valid numeric value for " & Replace(dr("descr"), "'", ""), "Invalid entry")
+                                        Exit Sub
                                     End If
                             End Select
                         End If
@@ -824,6 +828,7 @@ Public Class ItemForm
                                         End If
                                     Else
                                         ShowPopupMessage("Please enter a valid numeric value for " & Replace(dr("descr"), "'", ""), "Invalid entry")
+                                        Exit Sub
                                     End If
                                 Case "V"
                                     Dim cbo As DropDownList = TryCast(pnlUDF.FindControl("cboU_" & dr("aliasID")), DropDownList)
@@ -835,6 +840,7 @@ Public Class ItemForm
                                         End If
                                     Else
                                         ShowPopupMessage("Please enter a valid numeric value for " & Replace(dr("descr"), "'", ""), "Invalid entry")
+                                        Exit Sub
                                     End If
                             End Select
                         End If
@@ -1066,13 +1072,13 @@ Public Class ItemForm
         Dim mQuery As String = ""
         Dim oBase As New BasePage
 
-        ' A row reads as altUoMUnit of the alternate unit equalling baseUoMUnit of the base unit,
-        ' for example 1 box = 12 pieces.
-        mQuery = "Insert Into uomconversion (altUoMCode, altUoMUnit, baseUoMCode, baseUoMUnit ) " & _
-                 "Values ('" & EscapeSqlText(cboAltUoM.SelectedValue) & "', '" & CDbl(txtAltQty.Text) & "', " & _
-                 "'" & EscapeSqlText(Trim(txtBaseUoM.Text)) & "', '" & CDbl(txtBaseQty.Text) & "' )"
-
         Try
+            ' A row reads as altUoMUnit of the alternate unit equalling baseUoMUnit of the base unit,
+            ' for example 1 box = 12 pieces.
+            mQuery = "Insert Into uomconversion (altUoMCode, altUoMUnit, baseUoMCode, baseUoMUnit ) " & _
+                     "Values ('" & EscapeSqlText(cboAltUoM.SelectedValue) & "', '" & CDbl(txtAltQty.Text) & "', " & _
+                     "'" & EscapeSqlText(Trim(txtBaseUoM.Text)) & "', '" & CDbl(txtBaseQty.Text) & "' )"
+
             oBase.RunSQL(mQuery, Session("dbName"))
             ShowPopupMessage("UoM Conversion successfully saved", "Saved!")
 
@@ -1080,7 +1086,7 @@ Public Class ItemForm
             ' visible when an error is shown.
             trUoMConversion.Style("display") = "none"
         Catch ex As Exception
-            ShowPopupMessage(ex.Message, "Error!")
+            ShowPopupMessage(Replace(ex.Message, "'", ""), "Error!")
         End Try
 
     End Sub
@@ -1119,7 +1125,7 @@ Public Class ItemForm
                    "  AND sol.openqty > 0 " & _
                    "  AND sol.itemcd = '" & EscapeSqlText(txtCode.Text) & "' " & _
                    "  AND soh.status = 'Open' " & _
-                   "GROUP BY sol.itemcd "
+                   "GROUP BY sol.transno, soh.deliveryDate, cust.customername "
         Else
             hDetails.InnerText = "On Order"
 
@@ -1134,7 +1140,7 @@ Public Class ItemForm
                    "  AND pol.openqty > 0 " & _
                    "  AND pol.itemcd = '" & EscapeSqlText(txtCode.Text) & "' " & _
                    "  AND poh.status = 'Open' " & _
-                   "GROUP BY pol.itemcd "
+                   "GROUP BY pol.transno, poh.deliveryDate, ven.vendorname "
         End If
 
         DT = oBase.GetSQLQuery(mQuery, Session("dbName"))
