@@ -63,8 +63,8 @@ Public Class ItemGroupListForm
               "From itemGroup " & _
               "Where isActive = 1 AND" & _
               " (code LIKE '%" & EscapeSql(Trim(txtSearch.Text)) & "%' " & _
-              "     OR description LIKE '%" & EscapeSql(txtSearch.Text) & "%' " & _
-              "     OR shortName LIKE '%" & EscapeSql(txtSearch.Text) & "%') "
+              "     OR description LIKE '%" & EscapeSql(Trim(txtSearch.Text)) & "%' " & _
+              "     OR shortName LIKE '%" & EscapeSql(Trim(txtSearch.Text)) & "%') "
 
         mydt = myDB.GetSQLQuery(cmd, Session("dbName"))
         gvList.DataSource = mydt
