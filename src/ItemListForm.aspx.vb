@@ -85,7 +85,12 @@ Public Class ItemListForm
             ' Flips on every sort request, whatever the column, and persists in ViewState, so the
             ' first sort gives DESC and the next ASC.
             Me.SortDirection = If(Me.SortDirection = "ASC", "DESC", "ASC")
+            ViewState("SortExpression") = sortExpression
             dv.Sort = sortExpression & " " & Me.SortDirection
+            gvList.DataSource = dv
+        ElseIf ViewState("SortExpression") IsNot Nothing Then
+            Dim dv As DataView = dt.AsDataView()
+            dv.Sort = Convert.ToString(ViewState("SortExpression")) & " " & Me.SortDirection
             gvList.DataSource = dv
         Else
             gvList.DataSource = dt
