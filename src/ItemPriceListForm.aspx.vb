@@ -236,15 +236,15 @@ Partial Class ItemPriceListForm
             ' part.
             strSQL = "select p.id,p.listname pricelist,p1.oldprice,p1.mrkuppercent,                           p1.price,cast(CAST(p1.dtEfFrom as date) as char) AS dtEfFrom ,  cast(CAST(p1.dtEfTo as date) as char) AS dtEfTo,p1.specialprice  " &
                      "from pricelist p " &
-                     " left Join prclst p1 on p.listname = p1.listname " &
-                     "                                     where itemcode =  '" & EscapeSql(mItemcode) & "' And brcode ='" & EscapeSql(mBranchcode) & "'  And p.isactive = 1           " &
+                     " left Join prclst p1 on p.listname = p1.listname and p1.itemcode =  '" & EscapeSql(mItemcode) & "' And p1.brcode ='" & EscapeSql(mBranchcode) & "' " &
+                     "                                     where p.isactive = 1           " &
                      "                                                         order by p.id; "
 
             dt = bpg.GetSQLQuery(strSQL, Session("dbName"))
 
-            ' When saved prices exist, they are shown and the query at the end is skipped.
-            ' Otherwise every active price list is listed with blank values so new prices can be
-            ' typed in.
+            ' Every active price list is shown with its saved prices, or blank values where none
+            ' exist yet so new prices can be typed in. The query at the end runs only when no
+            ' price list is active.
             If dt.Rows.Count > 0 Then
                 gvList.DataSource = dt
                 gvList.DataBind()
