@@ -85,14 +85,16 @@ Partial Public Class JournalEntryForm
             Dim dtTaxCode As New DataTable
 
             ' The union puts a blank code first, so a line with no tax code still matches an item.
-            ' Setting SelectedValue below to a code missing from the list throws
-            ' ArgumentOutOfRangeException.
+            ' A saved code no longer active is added to the list, so the line keeps it.
             sSQL = "(select '' as code) Union (select code from taxgroup where isactive=1 Order by Code) "
             dtTaxCode = oBP.GetSQLQuery(sSQL, Session("dbName"))
             CboGVTaxCode.DataSource = dtTaxCode
             CboGVTaxCode.DataTextField = "code"
             CboGVTaxCode.DataValueField = "code"
             CboGVTaxCode.DataBind()
+            If CboGVTaxCode.Items.FindByValue(txtetTC) Is Nothing Then
+                CboGVTaxCode.Items.Add(New ListItem(txtetTC, txtetTC))
+            End If
             CboGVTaxCode.SelectedValue = txtetTC
 
             ' A numeric debit forces the credit on the same line to 0. Non-numeric input is
@@ -183,7 +185,9 @@ Partial Public Class JournalEntryForm
                     Dim txtValue As TextBox = DirectCast(e.Row.FindControl("txt" & dr("aliasID")), TextBox)
                     ' The bound data must have a "U_" plus aliasID column for every active "N"
                     ' field, or the item lookup throws.
-                    txtValue.Text = TryCast(e.Row.DataItem, DataRowView).Row.Item("U_" & dr("aliasID")).ToString()
+                    If txtValue IsNot Nothing Then
+                        txtValue.Text = TryCast(e.Row.DataItem, DataRowView).Row.Item("U_" & dr("aliasID")).ToString()
+                    End If
                 ElseIf validationType = "V" Then
 
                 End If
@@ -328,8 +332,10 @@ Partial Public Class JournalEntryForm
                 Dim validationType = dr("validationType")
                 If validationType = "N" Then
                     Dim txtValue As TextBox = DirectCast(row.FindControl("txt" & dr("aliasID")), TextBox)
-                    Dim p = txtValue.Text
-                    dt.Rows(c)("U_" & dr("aliasID")) = p
+                    If txtValue IsNot Nothing Then
+                        Dim p = txtValue.Text
+                        dt.Rows(c)("U_" & dr("aliasID")) = p
+                    End If
                 ElseIf validationType = "V" Then
 
                 End If
