@@ -181,6 +181,11 @@ Partial Public Class JournalEntryForm
                                                 strValues = strValues & "'" & CDbl(txtField.Text) & "',"
                                             End If
                                         Else
+                                            sqlTrans.Rollback()
+                                            dataAdapter.Dispose()
+                                            sqlComm.Dispose()
+                                            sqlConn.Close()
+
                                             ShowPopupMessage("Please enter a valid numeric value for " & Replace(row("descr"), "'", ""), "Invalid entry")
                                             Exit Try
                                         End If
@@ -194,6 +199,11 @@ Partial Public Class JournalEntryForm
                                                 strValues = strValues & "'" & CDbl(cboField.SelectedValue) & "', "
                                             End If
                                         Else
+                                            sqlTrans.Rollback()
+                                            dataAdapter.Dispose()
+                                            sqlComm.Dispose()
+                                            sqlConn.Close()
+
                                             ShowPopupMessage("Please enter a valid numeric value for " & Replace(row("descr"), "'", ""), "Invalid entry")
                                             Exit Try
                                         End If
@@ -430,8 +440,8 @@ Partial Public Class JournalEntryForm
                                      " '" & MySqlHelper.EscapeString(Trim(txtAccntCode.Text)) & "', " & _
                                      " '" & CheckIfNumber(txtDebit.Text) & "', " & _
                                      " '" & CheckIfNumber(txtCredit.Text) & "', " & _
-                                     " '" & CheckIfNumber(txtCredit.Text) & "', " & _
-                                     " '" & CheckIfNumber(txtDebit.Text) & "', " & _
+                                     " '" & CheckIfNumber(txtCreSC.Text) & "', " & _
+                                     " '" & CheckIfNumber(txtDebSC.Text) & "', " & _
                                      " '" & CheckIfNumber(txtDebFC.Text) & "', " & _
                                      " '" & CheckIfNumber(txtCreFC.Text) & "', " & _
                                      " '" & IIf(cboCurrency.SelectedValue = "PHP" Or cboCurrency.SelectedValue = "", "PHP", MySqlHelper.EscapeString(cboCurrency.SelectedValue)) & "', " & _
