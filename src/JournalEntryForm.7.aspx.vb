@@ -10,6 +10,8 @@ Imports MySql.Data.MySqlClient
 Partial Public Class JournalEntryForm
     Inherits System.Web.UI.Page
 
+    Private mDraftSaved As Boolean = False
+
     Function CheckIfNumber(ByVal mValue As String) As Double
         If IsNumeric(mValue) Then
             CheckIfNumber = CDbl(mValue)
@@ -22,6 +24,7 @@ Partial Public Class JournalEntryForm
         Dim QueryString As String = ""
         Dim ldt As New DataTable
         Dim CheckNewDraft As Boolean = True
+        mDraftSaved = False
         ' A document that is not a draft yet (New shows the next journal entry number) gets a draft number.
         If lblStatus.Text <> "Draft" Then
             txtTransNo.Text = GenerateNewDraftNo()
@@ -159,7 +162,7 @@ Partial Public Class JournalEntryForm
                                           " dtAdded, " &
                                           " addedByuser " &
                                           " ) Values " &
-                                          "( @transID, @lineID, @lType, @account, @debit, @credit, @credit, @debit, @debitFC, @creditFC, " &
+                                          "( @transID, @lineID, @lType, @account, @debit, @credit, @creditSC, @debitSC, @debitFC, @creditFC, " &
                                           " @currency, @dueDate, '', @remarks, @ref1, @ref2, @ref3, @vatAmount, @vatCode, @baseAmount, " &
                                           " 0, 0, 0, 0, 0, 0, @ocrCode, @ocrCode2, @ocrCode3, @ocrCode4, @ocrCode5, '1', @remarks, now(), @addedByUser ) "
                             cmd.CommandText = QueryString
@@ -170,6 +173,8 @@ Partial Public Class JournalEntryForm
                             cmd.Parameters.AddWithValue("@account", Trim(CType(mRow.FindControl("txtControlAcct"), TextBox).Text))
                             cmd.Parameters.AddWithValue("@debit", CheckIfNumber(CType(mRow.FindControl("txtDebit"), TextBox).Text))
                             cmd.Parameters.AddWithValue("@credit", CheckIfNumber(CType(mRow.FindControl("txtCredit"), TextBox).Text))
+                            cmd.Parameters.AddWithValue("@debitSC", CheckIfNumber(CType(mRow.FindControl("txtDebitSC"), TextBox).Text))
+                            cmd.Parameters.AddWithValue("@creditSC", CheckIfNumber(CType(mRow.FindControl("txtCreditSC"), TextBox).Text))
                             cmd.Parameters.AddWithValue("@debitFC", CheckIfNumber(CType(mRow.FindControl("txtDebitFC"), TextBox).Text))
                             cmd.Parameters.AddWithValue("@creditFC", CheckIfNumber(CType(mRow.FindControl("txtCreditFC"), TextBox).Text))
                             cmd.Parameters.AddWithValue("@currency", IIf(cboCurrency.SelectedValue = "", "PHP", cboCurrency.SelectedValue))
@@ -192,6 +197,7 @@ Partial Public Class JournalEntryForm
                         Next
 
                         trans.Commit()
+                        mDraftSaved = True
                         da.Dispose()
                         cmd.Dispose()
                         conn.Close()
@@ -224,7 +230,7 @@ Partial Public Class JournalEntryForm
                         ShowPopupMessage("Record Successfully Saved!", "Saved!")
                         EnableDisableGvList(False)
                     Catch ex As Exception
-                        trans.Rollback()
+                        If Not mDraftSaved Then trans.Rollback()
                         da.Dispose()
                         cmd.Dispose()
                         conn.Close()
@@ -289,6 +295,7 @@ Partial Public Class JournalEntryForm
                 QueryString = "Delete from JEL where transID = '" & lblTransID.Text & "' "
 
                 trans.Commit()
+                mDraftSaved = True
                 da.Dispose()
                 cmd.Dispose()
                 conn.Close()
@@ -314,7 +321,7 @@ Partial Public Class JournalEntryForm
                 ShowPopupMessage("Record Successfully Updated!", "Updated!")
                 EnableDisableGvList(False)
             Catch ex As Exception
-                trans.Rollback()
+                If Not mDraftSaved Then trans.Rollback()
                 da.Dispose()
                 cmd.Dispose()
                 conn.Close()
@@ -345,15 +352,10 @@ Partial Public Class JournalEntryForm
     End Sub
 
     Protected Sub btnForApproval_Click(sender As Object, e As EventArgs) Handles btnForApproval.Click
-        Dim mTempTransNo As String = ""
-        If lblStatus.Text <> "Draft" Then
-            mTempTransNo = GenerateNewDraftNo()
-        Else
-            mTempTransNo = txtTransNo.Text
-        End If
         ScriptManager.RegisterClientScriptBlock(Page, GetType(Page), "Popup", "HideForApproval();", True)
         SaveDraftDocument()
-        If QUserAccess.SendNotification(Session("usercd"), QCore.QAccess.UserAccess.QObjModules.JournalEntry, mTempTransNo, txtApprovalRemarks.Text, Session("dbName")) <> 0 Then
+        If Not mDraftSaved Then Exit Sub
+        If QUserAccess.SendNotification(Session("usercd"), QCore.QAccess.UserAccess.QObjModules.JournalEntry, txtTransNo.Text, txtApprovalRemarks.Text, Session("dbName")) <> 0 Then
             ShowPopupMessage("Sending of Approval failed.", "An issue occurred.")
         Else
             btnEdit.Visible = False
