@@ -95,8 +95,7 @@ Partial Public Class LayawayForm
                         For Each dr_N As DataRow In dtLines_N.Rows
                             ' Text custom fields ("A") are bound as parameters. Numeric ones ("N")
                             ' are checked with IsNumeric and written inline. A non-numeric entry
-                            ' only raises a popup; the field is left out of the statement and
-                            ' posting carries on.
+                            ' in a numeric text field stops the post with a popup.
                             If dr_N.Item("dataType") = "A" Then
                                 Select Case dr_N.Item("validationType")
                                     Case "N"
@@ -131,6 +130,10 @@ Partial Public Class LayawayForm
                                             End If
                                         Else
                                             ShowPopupMessage("Please enter a valid numeric value for " & Replace(dr_N.Item("descr"), "'", ""), "Invalid entry")
+                                            g_TRANS.Rollback()
+                                            g_Cmd.Dispose()
+                                            g_Conn.Close()
+                                            Exit Sub
                                         End If
                                     Case "V"
                                         Dim drpCtrl As DropDownList = pnlUDF.FindControl("cboU_" & dr_N.Item("aliasID"))
@@ -220,11 +223,7 @@ Partial Public Class LayawayForm
                             ' list at the same position. Both must therefore name the same fields
                             ' in the same order, and each fragment must end in a comma because
                             ' wtaxamount follows it.
-                            If Trim(udfName_N) = "" Then
-                                udfName_N = "U_" & dr_N.Item("aliasID") & ","
-                            Else
-                                udfName_N &= "U_" & dr_N.Item("aliasID") & ","
-                            End If
+                            Dim valueLen_N As Integer = Len(udfValue_N)
                             If dr_N.Item("dataType") = "A" Then
                                 Select Case dr_N.Item("validationType")
                                     Case "N"
@@ -257,6 +256,10 @@ Partial Public Class LayawayForm
                                             End If
                                         Else
                                             ShowPopupMessage("Please enter a valid numeric value for " & Replace(dr_N.Item("descr"), "'", ""), "Invalid entry")
+                                            g_TRANS.Rollback()
+                                            g_Cmd.Dispose()
+                                            g_Conn.Close()
+                                            Exit Sub
                                         End If
                                     Case "V"
                                         Dim drpCtrl As DropDownList = pnlUDF.FindControl("cboU_" & dr_N.Item("aliasID"))
@@ -270,6 +273,13 @@ Partial Public Class LayawayForm
                                             ShowPopupMessage("Please enter a valid numeric value for " & Replace(dr_N.Item("descr"), "'", ""), "Invalid entry")
                                         End If
                                 End Select
+                            End If
+                            If Len(udfValue_N) > valueLen_N Then
+                                If Trim(udfName_N) = "" Then
+                                    udfName_N = "U_" & dr_N.Item("aliasID") & ","
+                                Else
+                                    udfName_N &= "U_" & dr_N.Item("aliasID") & ","
+                                End If
                             End If
                         Next
                         g_SQL = "Insert Into invoiceh ( transno, " & _
@@ -609,8 +619,8 @@ Partial Public Class LayawayForm
                             "                           Where  qty >= 0 and TransNo = @basedTransNo),0) " & _
                             "                   When 0 then 'Closed' " & _
                             "                   Else 'Open'" & _
-                            "              End),    dtClosed = now(),    closedByuser = '" & Session("usercd") & "', " & _
-                            "   closedFromModule = 'AR RESERVE INVOICE' " & _
+                            "              End),    dtClosed = if(`status` = 'Closed', now(), dtClosed),    closedByuser = if(`status` = 'Closed', '" & Session("usercd") & "', closedByuser), " & _
+                            "   closedFromModule = if(`status` = 'Closed', 'AR RESERVE INVOICE', closedFromModule) " & _
                             " where transNo =@basedTransNo " & _
                             "   and `status` <> 'Closed' "
                             g_Cmd.CommandText = g_SQL
@@ -638,8 +648,8 @@ Partial Public Class LayawayForm
                             "                           Where  qty >= 0 and TransNo = @basedTransNo),0) " & _
                             "                   When 0 then 'Closed' " & _
                             "                   Else 'Open'" & _
-                            "              End),    dtClosed = now(),    closedByuser = '" & Session("usercd") & "', " & _
-                            "   closedFromModule = 'AR Reserve invoice' " & _
+                            "              End),    dtClosed = if(`status` = 'Closed', now(), dtClosed),    closedByuser = if(`status` = 'Closed', '" & Session("usercd") & "', closedByuser), " & _
+                            "   closedFromModule = if(`status` = 'Closed', 'AR Reserve invoice', closedFromModule) " & _
                             " where transNo =@basedTransNo " & _
                             "   and `status` <> 'Closed' "
                             g_Cmd.CommandText = g_SQL
