@@ -22,7 +22,7 @@ Partial Class LayawayForm
             txtTransNo.Text = GenerateNewDraftNo()
             '-------------CHECK IF TRANSACTION NUMBER EXIST----------------
             While checkExistTransaction
-                strsql = "Select * From salesorderh where draftNo = '" & Trim(txtTransNo.Text) & "'"
+                strsql = "Select * From invoiceh where draftNo = '" & Trim(txtTransNo.Text) & "'"
                 objDataTable = bp.GetSQLQuery(strsql, Session("dbName"))
                 If objDataTable.Rows.Count > 0 Then
                     checkExistTransaction = True   'TRANSACTION NUMBER EXIST
@@ -98,6 +98,10 @@ Partial Class LayawayForm
                                                 End If
                                             Else
                                                 ShowPopupMessage("Please enter a valid numeric value for " & Replace(r("descr").ToString, "'", ""), "Invalid entry")
+                                                dbTrans.Rollback()
+                                                dbCommand.Dispose()
+                                                dbConnection.Close()
+                                                Exit Sub
                                             End If
                                         Case "V"
                                             Dim cbokey As DropDownList = TryCast(Me.pnlUDF.FindControl("cboU_" & r("aliasID")), System.Web.UI.WebControls.DropDownList)
@@ -438,6 +442,10 @@ Partial Class LayawayForm
                                     End If
                                 Else
                                     ShowPopupMessage("Please enter a valid numeric value for " & Replace(r("descr").ToString, "'", ""), "Invalid entry")
+                                    dbTrans.Rollback()
+                                    dbCommand.Dispose()
+                                    dbConnection.Close()
+                                    Exit Sub
                                 End If
                             Case "V"
                                 Dim cbokey As DropDownList = TryCast(Me.pnlUDF.FindControl("cboU_" & r("aliasID")), DropDownList)
@@ -500,6 +508,9 @@ Partial Class LayawayForm
                        & "       and lnstatus='' " _
                        & "       and brcode='" & Session("brcode") & "'" _
                        & "       and usercd='" & Session("usercd") & "'"
+                dbCommand.CommandText = strsql
+                dbCommand.CommandType = CommandType.Text
+                dbCommand.ExecuteNonQuery()
                 '================================================================================================================================
                 '================================================================================================================================
                 'Commit Transaction
