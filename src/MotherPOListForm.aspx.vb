@@ -125,6 +125,7 @@ Public Class MotherPOListForm
         End Set
     End Property
     Protected Sub OnSorting(ByVal sender As Object, ByVal e As GridViewSortEventArgs)
+        ViewState("SortExpression") = e.SortExpression
         PopulateList(e.SortExpression)
     End Sub
 
@@ -146,7 +147,18 @@ Public Class MotherPOListForm
 
         dt = bp.GetSQLQuery(newSql, Session("dbName"))
 
-        gvList.DataSource = dt
+        If Not String.IsNullOrEmpty(sortExpression) Then
+            Me.SortDirection = IIf(Me.SortDirection = "ASC", "DESC", "ASC")
+            Dim dv As DataView = dt.DefaultView
+            dv.Sort = sortExpression & " " & Me.SortDirection
+            gvList.DataSource = dv
+        ElseIf ViewState("SortExpression") IsNot Nothing Then
+            Dim dv As DataView = dt.DefaultView
+            dv.Sort = Convert.ToString(ViewState("SortExpression")) & " " & Me.SortDirection
+            gvList.DataSource = dv
+        Else
+            gvList.DataSource = dt
+        End If
         gvList.DataBind()
     End Sub
 
