@@ -51,7 +51,9 @@ Partial Public Class NewReturnForm
             CboReturnReason.DataBind()
             ' The selection is set after DataBind because the value must already exist among the
             ' items.
-            CboReturnReason.SelectedValue = lblGvReason.Text
+            If CboReturnReason.Items.FindByValue(lblGvReason.Text) IsNot Nothing Then
+                CboReturnReason.SelectedValue = lblGvReason.Text
+            End If
 
             dt2 = New DataTable
             ' Inactive warehouses and those whose name contains "variance" are left out, and the
