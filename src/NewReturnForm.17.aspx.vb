@@ -83,7 +83,7 @@ Partial Public Class NewReturnForm
                                     "  ) Values" & _
                                     " (" & _
                                     "     'RETURN'," & _
-                                    "    '" & MySqlHelper.EscapeString(Trim(Session("grpotransNo"))) & "'," & _
+                                    "    '" & MySqlHelper.EscapeString(Trim(Session("transNo"))) & "'," & _
                                     "    '" & MySqlHelper.EscapeString(Trim(txtItemCodePop.Text)) & "'," & _
                                     "    '" & MySqlHelper.EscapeString(Trim(txtSerialNoPop.Text)) & "'," & _
                                     "    '" & CDbl(txtQtyPop.Text) * CDbl(txtItemsPerUnitPop.Text) & "'," & _
@@ -111,7 +111,7 @@ Partial Public Class NewReturnForm
                                    "  ) Values" & _
                                    " (" & _
                                    "     'RETURN'," & _
-                                   "    '" & MySqlHelper.EscapeString(Trim(Session("grpotransNo"))) & "'," & _
+                                   "    '" & MySqlHelper.EscapeString(Trim(Session("transNo"))) & "'," & _
                                    "    '" & MySqlHelper.EscapeString(Trim(txtItemCodePop.Text)) & "'," & _
                                    "    '" & MySqlHelper.EscapeString(Trim(txtSerialNoPop.Text)) & "'," & _
                                    "    '1'," & _
