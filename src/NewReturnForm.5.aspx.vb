@@ -18,6 +18,7 @@ Partial Public Class NewReturnForm
         Dim dt As New DataTable
         Dim isNewTrans As Boolean = True
         Dim isDel As Boolean = False
+        Dim isCommitted As Boolean = False
         Dim conn As New MySqlConnection
         Dim cmd As New MySqlCommand
         Dim SQLtrans As MySqlTransaction
@@ -97,9 +98,9 @@ Partial Public Class NewReturnForm
                                     Case "N"
                                         Dim txtU_Field As TextBox = TryCast(pnlUDF.FindControl("txtU_" & r.Item("aliasID")), TextBox)
                                         If Trim(strCustomFields) = "" Then
-                                            strCustomFields = "U_" & r.Item("aliasID") & " = '" & Trim(Replace(txtU_Field.Text, "'", "''")) & "',"
+                                            strCustomFields = "U_" & r.Item("aliasID") & " = '" & Trim(MySqlHelper.EscapeString(txtU_Field.Text)) & "',"
                                         Else
-                                            strCustomFields = strCustomFields & "U_" & r.Item("aliasID") & " = '" & Trim(Replace(txtU_Field.Text, "'", "''")) & "',"
+                                            strCustomFields = strCustomFields & "U_" & r.Item("aliasID") & " = '" & Trim(MySqlHelper.EscapeString(txtU_Field.Text)) & "',"
                                         End If
                                     Case "V"
                                         Dim txtU_Field As DropDownList = TryCast(pnlUDF.FindControl("cboU_" & r.Item("aliasID")), DropDownList)
@@ -146,13 +147,13 @@ Partial Public Class NewReturnForm
                             "   transDate = '" & Format(CDate(Me.txtTransDate.Text), "yyyy-MM-dd") & "', " +
                             "   deliveryDate = '" & Format(CDate(Me.txtDeliveryDate.Text), "yyyy-MM-dd") & "', " +
                             "   documentDate = '" & Format(CDate(Me.txtDocumentDate.Text), "yyyy-MM-dd") & "', " +
-                            "   customercode = '" & Replace(Trim(Me.txtCustomerCode.Text), "'", "''") & "', " +
-                            "   paymentTerms = '" & Replace(Me.cboPaymentTerms.SelectedValue, "'", "''") & "', " +
-                            "   currencyCode = '" & Replace(Me.cboCurrency.SelectedValue, "'", "''") & "', " +
+                            "   customercode = @customerCode, " +
+                            "   paymentTerms = @paymentTerms, " +
+                            "   currencyCode = @currencyCode, " +
                             "   exchangerate = '" & CDbl(Me.txtExchangeRate.Text) & "', " +
                             "   doctype = @docType, " +
-                            "   customerRefNo = '" & Replace(Trim(Me.txtCustomerRefNo.Text), "'", "''") & "', " +
-                            "   remarks = '" & Replace(Trim(Me.txtRemarks.Text), "'", "''") & "', " +
+                            "   customerRefNo = @customerRefNo, " +
+                            "   remarks = @remarks, " +
                             "   totalBeforeDiscount = '" & CDbl(Me.txtTotalPaymentDue.Text) & "', " +
                             "   discount = '" & CDbl(Me.txtDiscount.Text) & "', " +
                             "   freight = '" & CDbl(Me.txtFreight.Text) & "', " +
@@ -165,6 +166,11 @@ Partial Public Class NewReturnForm
                             " where draftNo = '" & Trim(CStr(Session("transNo"))) & "' "
 
                         cmd.Parameters.Clear()
+                        cmd.Parameters.AddWithValue("@customerCode", Trim(Me.txtCustomerCode.Text))
+                        cmd.Parameters.AddWithValue("@paymentTerms", Me.cboPaymentTerms.SelectedValue)
+                        cmd.Parameters.AddWithValue("@currencyCode", Me.cboCurrency.SelectedValue)
+                        cmd.Parameters.AddWithValue("@customerRefNo", Trim(Me.txtCustomerRefNo.Text))
+                        cmd.Parameters.AddWithValue("@remarks", Trim(Me.txtRemarks.Text))
                         cmd.Parameters.AddWithValue("@docType", Me.cboDocType.SelectedValue)
                         cmd.Parameters.AddWithValue("@salesPerson", Me.cbosalesPerson.SelectedValue)
                         cmd.Parameters.AddWithValue("@returnType", cboReturnType.SelectedValue)
@@ -192,20 +198,16 @@ Partial Public Class NewReturnForm
                         Dim dtUF As New DataTable
                         dtUF = CustomFields(g_TableName)
                         For Each r In dtUF.Rows
-                            If Trim(strCustomValues) = "" Then
-                                strCustomValues = "U_" & r.Item("aliasID") & ","
-                            Else
-                                strCustomValues = strCustomValues & "U_" & r.Item("aliasID") & ","
-                            End If
+                            Dim prevCustomFields As String = strCustomFields
 
                             If r.Item("dataType") = "A" Then
                                 Select Case r.Item("validationType")
                                     Case "N"
                                         Dim txtU_Field As TextBox = TryCast(pnlUDF.FindControl("txtU_" & r.Item("aliasID")), TextBox)
                                         If Trim(strCustomFields) = "" Then
-                                            strCustomFields = "'" & Trim(Replace(txtU_Field.Text, "'", "''")) & "',"
+                                            strCustomFields = "'" & Trim(MySqlHelper.EscapeString(txtU_Field.Text)) & "',"
                                         Else
-                                            strCustomFields = strCustomFields & "'" & Trim(Replace(txtU_Field.Text, "'", "''")) & "',"
+                                            strCustomFields = strCustomFields & "'" & Trim(MySqlHelper.EscapeString(txtU_Field.Text)) & "',"
                                         End If
                                     Case "V"
                                         Dim txtU_Field As DropDownList = TryCast(pnlUDF.FindControl("cboU_" & r.Item("aliasID")), DropDownList)
@@ -228,6 +230,11 @@ Partial Public Class NewReturnForm
                                             End If
                                         Else
                                             ShowPopupMessage("Please enter a valid numeric value for " & Replace(r.Item("descr"), "'", ""), "Invalid entry")
+                                            SQLtrans.Rollback()
+                                            dta.Dispose()
+                                            cmd.Dispose()
+                                            conn.Close()
+                                            Exit Sub
                                         End If
 
                                     Case "V"
@@ -240,8 +247,16 @@ Partial Public Class NewReturnForm
                                             End If
                                         Else
                                             ShowPopupMessage("Please enter a valid numeric value for " & Replace(r.Item("descr"), "'", ""), "Invalid entry")
+                                            SQLtrans.Rollback()
+                                            dta.Dispose()
+                                            cmd.Dispose()
+                                            conn.Close()
+                                            Exit Sub
                                         End If
                                 End Select
+                            End If
+                            If strCustomFields <> prevCustomFields Then
+                                strCustomValues = strCustomValues & "U_" & r.Item("aliasID") & ","
                             End If
                         Next
 
@@ -278,13 +293,13 @@ Partial Public Class NewReturnForm
                                    " '" & Format(CDate(Me.txtTransDate.Text), "yyyy-MM-dd") & "', " +
                                    " '" & Format(CDate(Me.txtDeliveryDate.Text), "yyyy-MM-dd") & "', " +
                                    " '" & Format(CDate(Me.txtDocumentDate.Text), "yyyy-MM-dd") & "', " +
-                                   " '" & Replace(Trim(Me.txtCustomerCode.Text), "'", "''") & "', " +
+                                   " @customerCode, " +
                                    " @paymentTerms, " +
-                                    " '" & Replace(Me.cboCurrency.SelectedValue, "'", "''") & "', " +
+                                    " @currencyCode, " +
                                    " '" & CDbl(Me.txtExchangeRate.Text) & "', " +
                                    " @docType, " +
-                                   " '" & Replace(Trim(Me.txtCustomerRefNo.Text), "'", "''") & "', " +
-                                   " '" & Replace(Trim(Me.txtRemarks.Text), "'", "''") & "', " +
+                                   " @customerRefNo, " +
+                                   " @remarks, " +
                                    " '" & CDbl(Me.txtTotalPaymentDue.Text) & "', " +
                                    " '" & CDbl(Me.txtDiscount.Text) & "', " +
                                    " '" & CDbl(Me.txtFreight.Text) & "', " +
@@ -296,6 +311,10 @@ Partial Public Class NewReturnForm
                                    " @returnType " +
                                    " ) "
                         cmd.Parameters.Clear()
+                        cmd.Parameters.AddWithValue("@customerCode", Trim(Me.txtCustomerCode.Text))
+                        cmd.Parameters.AddWithValue("@currencyCode", Me.cboCurrency.SelectedValue)
+                        cmd.Parameters.AddWithValue("@customerRefNo", Trim(Me.txtCustomerRefNo.Text))
+                        cmd.Parameters.AddWithValue("@remarks", Trim(Me.txtRemarks.Text))
                         cmd.Parameters.AddWithValue("@paymentTerms", Me.cboPaymentTerms.SelectedValue)
                         cmd.Parameters.AddWithValue("@docType", Me.cboDocType.SelectedValue)
                         cmd.Parameters.AddWithValue("@salesPerson", Me.cbosalesPerson.SelectedValue)
@@ -767,8 +786,8 @@ Partial Public Class NewReturnForm
                                     strSQL = "DELETE A 
                                                              FROM equipmentcard A 
                                                              LEFT JOIN serialTrans B ON A.internalSN = B.serialNo
-                                                             WHERE B.LID = '" & dtbasedPickID.Rows(0).Item("dellID") & "'
-                                                             AND B.transNo = '" & dtbasedPickID.Rows(0).Item("transNo") & "'
+                                                             WHERE B.LID = '" & r.Item("basedLineID") & "'
+                                                             AND B.transNo = '" & r.Item("basedTransNo") & "'
                                                              AND A.customerCode = '" & Replace(Trim(Me.txtCustomerCode.Text), "'", "''") & "'
                                                              AND A.itemcode = '" & Trim(CStr(r.Item("itemcd"))) & "' "
                                     cmd.CommandText = strSQL
@@ -920,8 +939,8 @@ Partial Public Class NewReturnForm
                                     strSQL = "DELETE A 
                                                              FROM equipmentcard A 
                                                              LEFT JOIN serialTrans B ON A.internalSN = B.serialNo
-                                                             WHERE B.LID = '" & dtbasedPickID.Rows(0).Item("dellID") & "'
-                                                             AND B.transNo = '" & dtbasedPickID.Rows(0).Item("transNo") & "'
+                                                             WHERE B.LID = '" & r.Item("basedLineID") & "'
+                                                             AND B.transNo = '" & r.Item("basedTransNo") & "'
                                                              AND A.customerCode = '" & Replace(Trim(Me.txtCustomerCode.Text), "'", "''") & "'
                                                              AND A.itemcode = '" & Trim(CStr(r.Item("itemcd"))) & "' "
                                     cmd.CommandText = strSQL
@@ -938,7 +957,7 @@ Partial Public Class NewReturnForm
                                                              FROM equipmentcard A 
                                                              LEFT JOIN serialTrans B ON A.internalSN = B.serialNo
                                                              WHERE B.LID = '" & r.Item("dellID") & "'
-                                                             AND B.transNo = '" & Replace(txtTransNo.Text, "'", "''") & "'
+                                                             AND B.transNo = '" & Replace(Trim(transNo), "'", "''") & "'
                                                              AND A.customerCode = '" & Replace(Trim(Me.txtCustomerCode.Text), "'", "''") & "'
                                                              AND A.itemcode = '" & Trim(CStr(r.Item("itemcd"))) & "' "
                         cmd.CommandText = strSQL
@@ -954,6 +973,7 @@ Partial Public Class NewReturnForm
                         cmd.ExecuteNonQuery()
                     End If
                     SQLtrans.Commit()
+                    isCommitted = True
                     dta.Dispose()
                     cmd.Dispose()
                     conn.Close()
@@ -1001,11 +1021,13 @@ Partial Public Class NewReturnForm
                     ShowPopupMessage("Record Successfully Saved!", "Saved!")
 
                 Catch ex As Exception
-                    SQLtrans.Rollback()
+                    If Not isCommitted Then
+                        SQLtrans.Rollback()
+                    End If
                     dta.Dispose()
                     cmd.Dispose()
                     conn.Close()
-                    ShowPopupMessage("Error:" & Replace(ex.Message, "'", ""), "Not Saved!")
+                    ShowPopupMessage("Error:" & Replace(ex.Message, "'", ""), If(isCommitted, "Saved!", "Not Saved!"))
                 End Try
             End If
         End While
