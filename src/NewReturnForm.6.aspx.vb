@@ -68,12 +68,8 @@ Partial Public Class NewReturnForm
                         ' Each entry ends with a comma so the fixed column that follows still
                         ' parses. An empty list leaves the statement as it is.
                         For Each row In dt.Rows
-                            ' UDFHeader gets a column for every row, whatever its dataType.
-                            If Trim(UDFHeader) = "" Then
-                                UDFHeader = "U_" & row("aliasID") & ","
-                            Else
-                                UDFHeader = UDFHeader & "U_" & row("aliasID") & ","
-                            End If
+                            ' UDFHeader gets a column only for a row that adds a value to UDFVal.
+                            Dim prevUDFVal As String = UDFVal
 
                             ' "A" fields are bound as trimmed text and "N" fields are converted
                             ' with CDbl. validationType "N" reads a TextBox and "V" reads a
@@ -130,6 +126,9 @@ Partial Public Class NewReturnForm
                                             ShowPopupMessage("Please enter a valid numeric value for " & Replace(row("descr"), "'", ""), "Invalid entry")
                                         End If
                                 End Select
+                            End If
+                            If UDFVal <> prevUDFVal Then
+                                UDFHeader = UDFHeader & "U_" & row("aliasID") & ","
                             End If
                         Next
 
