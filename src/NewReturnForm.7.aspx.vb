@@ -89,15 +89,22 @@ Partial Public Class NewReturnForm
         Dim SQL As String = ""
         Dim B As New BasePage
 
+        If Session("transNo") = "" Then
         SQL = "SELECT * 
                      FROM returnl 
                      WHERE transNo = ''
                      AND brcode = '" & Replace(Session("brcode"), "'", "''") & "'
                      AND usercd = '" & Replace(Session("usercd"), "'", "''") & "'
                      AND basedTransNo IS NULL "
+        Else
+            SQL = "SELECT * 
+                     FROM returnl 
+                     WHERE transNo = '" & Replace(Session("transNo"), "'", "''") & "'
+                     AND basedTransNo IS NULL "
+        End If
         dt = B.GetSQLQuery(SQL, Session("dbName"))
 
-        ' Unsaved lines for this branch and user that have no basedTransNo mean the return is not
+        ' Lines of this document that have no basedTransNo mean the return is not
         ' tied to a delivery, so ReschedDel is refused.
         If dt.Rows.Count > 0 And cboReturnType.SelectedValue = "ReschedDel" Then
             ShowPopupMessage("Re-scheduling of delivery is only applicable if this is linked to a delivery document.", "Invalid Return Parameter")
