@@ -209,7 +209,12 @@ Public Class NewReturnListForm
             ' The direction flips on every sort, whichever column is clicked. The first sort is
             ' descending because the default is "ASC".
             SortDirection = IIf(SortDirection = "ASC", "DESC", "ASC")
+            ViewState("SortExpression") = sortExpression
             dv.Sort = sortExpression & " " & SortDirection
+            gvList.DataSource = dv
+        ElseIf ViewState("SortExpression") IsNot Nothing Then
+            Dim dv As DataView = dt.AsDataView
+            dv.Sort = Convert.ToString(ViewState("SortExpression")) & " " & SortDirection
             gvList.DataSource = dv
         Else
             gvList.DataSource = dt
