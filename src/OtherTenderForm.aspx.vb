@@ -97,7 +97,7 @@ Public Class OtherTenderForm
             Dim mNewNo As Double = 0
             Dim mLastNo As Double = 0
 
-            ' The INSERT in btnSave_Click does not write tenderID. After saving, the number shown
+            ' The INSERT in btnSave_Click writes this number as tenderID. After saving, the number shown
             ' here becomes the session ID, so it must equal the ID the new row actually receives.
             mQuery = "SELECT tenderID " & _
                      "FROM otherTenders " & _
@@ -150,7 +150,7 @@ Public Class OtherTenderForm
 
         ' The LEFT JOIN keeps the tender even when its glAccount has no oact row. The IFNULLs turn
         ' missing values into '' or 0 so DBNull never reaches a Text property.
-        mQuery = "SELECT A.tenderID,        " & _
+        mQuery = "SELECT " & mAlias & "A.tenderID,        " & _
                  "A.tenderName,        " & _
                  "IFNULL(A.glAccount, '') AS glAccount,        " & _
                  "IFNULL(B.AcctName, '') AS AcctName,        " & _
@@ -195,7 +195,7 @@ Public Class OtherTenderForm
                             Case "N"
                                 Dim txtUDF As TextBox
                                 txtUDF = TryCast(pnlUDF.FindControl("txtU_" & UDFData("aliasID")), System.Web.UI.WebControls.TextBox)
-                                txtUDF.Text = DisplayPrice(row("U_" & UDFData("aliasID")))
+                                txtUDF.Text = If(IsNumeric(row("U_" & UDFData("aliasID"))), DisplayPrice(row("U_" & UDFData("aliasID"))), "")
                             Case "V"
                                 Dim cboUDF As DropDownList
                                 cboUDF = TryCast(pnlUDF.FindControl("cboU_" & UDFData("aliasID")), System.Web.UI.WebControls.DropDownList)
@@ -324,6 +324,7 @@ Public Class OtherTenderForm
                                         End If
                                     Else
                                         ShowPopupMessage("Please enter a valid numeric value for " & Replace(row("descr"), "'", ""), "Invalid entry")
+                                        Exit Sub
                                     End If
                                 Case "V"
                                     Dim cboUDF As DropDownList
@@ -336,18 +337,21 @@ Public Class OtherTenderForm
                                         End If
                                     Else
                                         ShowPopupMessage("Please enter a valid numeric value for " & Replace(row("descr"), "'", ""), "Invalid entry")
+                                        Exit Sub
                                     End If
                             End Select
                         End If
                     End If
                 Next
 
-                ' tenderID is left out of the column list, so the stored ID comes from the table's
-                ' own default.
-                mQuery = "INSERT INTO othertenders(tenderName, " & _
+                ' tenderID is written from the number shown on the form, so the stored ID is the
+                ' one that becomes the session ID.
+                mQuery = "INSERT INTO othertenders(" & mAlias & "tenderID, " & _
+                         "                         tenderName, " & _
                          "                         glAccount, " & _
                          "                         isCreditCard) " & _
-                         "VALUES('" & EscapeSql(Trim(txtTenderName.Text)) & "', " & _
+                         "VALUES(" & mValue & "'" & EscapeSql(Trim(txtTenderID.Text)) & "', " & _
+                         "                              '" & EscapeSql(Trim(txtTenderName.Text)) & "', " & _
                          "                              '" & EscapeSql(Trim(txtGLAccountCode.Text)) & "', " & _
                          "                              '" & EscapeSql(cboIsCreditCard.SelectedValue) & "')"
             Else
@@ -371,7 +375,7 @@ Public Class OtherTenderForm
                                 If Trim(mValue) = "" Then
                                     mValue = "U_" & row("aliasID") & " = " & "'" & Trim(Replace(cboUDF.SelectedValue, "'", "''")) & "',"
                                 Else
-                                    mValue = mValue + "U_" & row("aliasID") & " = " & "'" & Trim(Replace(cboUDF.SelectedValue, "'", "''")) & "'"
+                                    mValue = mValue + "U_" & row("aliasID") & " = " & "'" & Trim(Replace(cboUDF.SelectedValue, "'", "''")) & "',"
                                 End If
                         End Select
                     Else
@@ -388,6 +392,7 @@ Public Class OtherTenderForm
                                         End If
                                     Else
                                         ShowPopupMessage("Please enter a valid numeric value for " & Replace(row("descr"), "'", ""), "Invalid entry")
+                                        Exit Sub
                                     End If
                                 Case "V"
                                     Dim cboUDF As DropDownList
@@ -400,6 +405,7 @@ Public Class OtherTenderForm
                                         End If
                                     Else
                                         ShowPopupMessage("Please enter a valid numeric value for " & Replace(row("descr"), "'", ""), "Invalid entry")
+                                        Exit Sub
                                     End If
                             End Select
                         End If
@@ -407,7 +413,7 @@ Public Class OtherTenderForm
                 Next
 
                 mQuery = "UPDATE othertenders " & _
-                         "SET tenderName = '" & EscapeSql(Trim(txtTenderName.Text)) & "', " & _
+                         "SET " & mValue & "tenderName = '" & EscapeSql(Trim(txtTenderName.Text)) & "', " & _
                          "        glAccount = '" & EscapeSql(Trim(txtGLAccountCode.Text)) & "', " & _
                          "        isCreditCard = '" & EscapeSql(cboIsCreditCard.SelectedValue) & "' " & _
                          "WHERE tenderID = '" & EscapeSql(Trim(txtTenderID.Text)) & "' "
@@ -486,8 +492,8 @@ Public Class OtherTenderForm
     Protected Sub btnAdd_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles btnAdd.Click
 
         Session("tenderID") = ""
-        LoadData()
         ClearFields()
+        LoadData()
         EnableFields(True)
         btnAdd.Visible = False
         btnEdit.Visible = False
