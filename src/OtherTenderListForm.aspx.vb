@@ -111,7 +111,9 @@ Public Class OtherTenderListForm
 #Region "Form For Approval Function"
 
     Protected Sub Page_Load(sender As Object, e As EventArgs) Handles Me.Load
-        Call PopulateList()
+        If Not IsPostBack Then
+            Call PopulateList()
+        End If
         ' The reset runs in Load, before postback event handlers. A row click or Create New sets
         ' the value again after this line, just before redirecting.
         Session("tenderID") = ""
@@ -143,6 +145,10 @@ Public Class OtherTenderListForm
     End Property
     ' Sub for Sort
     Protected Sub OnSorting(ByVal sender As Object, ByVal e As GridViewSortEventArgs)
+        ' Each click flips the stored direction, even when a different column is clicked. With
+        ' nothing stored, the first sort reads "ASC" and flips it, so the first click gives DESC.
+        SortDirection = IIf(SortDirection = "ASC", "DESC", "ASC")
+        ViewState("SortExpression") = e.SortExpression
         PopulateList(e.SortExpression)
     End Sub
 
@@ -176,10 +182,6 @@ Public Class OtherTenderListForm
 
         If sortExpression IsNot Nothing Then
             Dim dataView As DataView = DT.AsDataView()
-            ' Every call with a sort expression flips the stored direction, even when a different
-            ' column is clicked. With nothing stored, the first sort reads "ASC" and flips it, so
-            ' the first click gives DESC.
-            SortDirection = IIf(SortDirection = "ASC", "DESC", "ASC")
             dataView.Sort = sortExpression & " " & SortDirection
             gvList.DataSource = dataView
         Else
@@ -214,11 +216,12 @@ Public Class OtherTenderListForm
     'Handle Page Change
     Protected Sub OnPageIndexChanging(sender As Object, e As GridViewPageEventArgs)
         gvList.PageIndex = e.NewPageIndex
-        ' Paging rebinds without a sort expression, so the rows come back in query order.
-        PopulateList()
+        ' Paging rebinds with the sort last chosen, if any.
+        PopulateList(TryCast(ViewState("SortExpression"), String))
     End Sub
 
     Protected Sub btnSearch_Click(sender As Object, e As EventArgs) Handles btnSearch.Click
+        ViewState("SortExpression") = Nothing
         Call PopulateList()
     End Sub
 
