@@ -4,7 +4,7 @@ Imports System.Web.UI.HtmlControls
 
 Partial Public Class PMSetForm
     Inherits System.Web.UI.Page
-    Dim g_TableName As String = "serviceteamh"
+    Dim g_TableName As String = "pmseth"
     'Function to display formatted quantity
     Function DisplayQty(ByVal iValue As String) As String
         Dim iReturn As String = ""
@@ -30,7 +30,7 @@ Partial Public Class PMSetForm
         Return iReturn
     End Function
     Private Sub SalesPersonForm_Init(ByVal sender As Object, ByVal e As EventArgs) Handles Me.Init
-        Call InitiatePageDisplay("Sales Person Details")
+        Call InitiatePageDisplay("PM Set Details")
     End Sub
     Protected Sub Page_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Load
         If Page.IsPostBack = False Then
@@ -112,7 +112,7 @@ Partial Public Class PMSetForm
                             firstPM,
                             secondPM,
                             thirdPM,
-                            fourthPM FROM pmseth WHERE id = '" & SqlText(Trim(txtCode.Text)) & "'"
+                            fourthPM" & If(colUDF = "", "", ", " & colUDF.TrimEnd(","c)) & " FROM pmseth WHERE id = '" & SqlText(Trim(txtCode.Text)) & "'"
         dtTbl = objBase.GetSQLQuery(strSQL, Session("dbName"))
         For Each row In dtTbl.Rows
             txtName.Text = row("setname")
@@ -141,7 +141,7 @@ Partial Public Class PMSetForm
                     Select Case Urow("validationType")
                         Case "N" '/// NONE
                             Dim txt As TextBox = TryCast(pnlUDF.FindControl("txtU_" & Urow("aliasID")), TextBox) '// Pang Assign lang ng lalabas sa UDF textbox 
-                            txt.Text = DisplayPrice(row("U_" & Urow("aliasID")))
+                            txt.Text = If(IsNumeric(row("U_" & Urow("aliasID"))), DisplayPrice(row("U_" & Urow("aliasID"))), "")
                         Case "V" '/// DROP DOWN LIST
                             Dim cbo As DropDownList = TryCast(pnlUDF.FindControl("cboU_" & Urow("aliasID")), DropDownList)
                             cbo.SelectedValue = row("U_" & Urow("aliasID"))
@@ -229,7 +229,9 @@ Partial Public Class PMSetForm
                 Dim udf As DataTable = New DataTable()
                 udf = CustomFields(g_TableName)
                 For Each row In udf.Rows
-                    If Trim(colUDF) = "" Then
+                    If row("dataType") <> "A" AndAlso row("dataType") <> "N" Then
+                        Continue For
+                    ElseIf Trim(colUDF) = "" Then
                         colUDF = "U_" & row("aliasID") & ","
                     Else
                         colUDF = colUDF & "U_" & row("aliasID") & ","
@@ -264,6 +266,7 @@ Partial Public Class PMSetForm
                                     End If
                                 Else
                                     ShowPopupMessage("Please enter a valid numeric value for " & Replace(row("descr"), "'", ""), "Invalid entry")
+                                    Exit Sub
                                 End If
                             Case "V"
                                 Dim cbo As DropDownList = TryCast(pnlUDF.FindControl("cboU_" & row("aliasID")), DropDownList)
@@ -275,22 +278,23 @@ Partial Public Class PMSetForm
                                     End If
                                 Else
                                     ShowPopupMessage("Please enter a valid numeric value for " & Replace(row("descr"), "'", ""), "Invalid entry")
+                                    Exit Sub
                                 End If
                         End Select
                     End If
                 Next
 
-                strSQL = "INSERT INTO pmseth(setname, 
+                strSQL = "INSERT INTO pmseth(id, setname, 
                                                 addedByUser,
                                                 firstPM,
                                                 secondPM,
                                                 thirdPM,
-                                                fourthPM) VALUES('" & SqlText(Trim(txtName.Text)) & "',
+                                                fourthPM" & If(colUDF = "", "", ", " & colUDF.TrimEnd(","c)) & ") VALUES('" & SqlText(Trim(txtCode.Text)) & "', '" & SqlText(Trim(txtName.Text)) & "',
                                                                  '" & SqlText(Session("usercd")) & "',
                                                                  Case When '" & dtFP & "' = '' THEN NULL ELSE '" & dtFP & "' END, 
                                                                  CASE WHEN '" & dtSP & "' = '' THEN NULL ELSE '" & dtSP & "' END, 
                                                                  CASE WHEN '" & dtTP & "' = '' THEN NULL ELSE '" & dtTP & "' END, 
-                                                                 CASE WHEN '" & dtFOP & "' = '' THEN NULL ELSE '" & dtFOP & "' END) "
+                                                                 CASE WHEN '" & dtFOP & "' = '' THEN NULL ELSE '" & dtFOP & "' END" & If(ucolUDF = "", "", ", " & ucolUDF.TrimEnd(","c, " "c)) & ") "
             Else
                 Dim colUDF As String = ""
                 Dim udf As DataTable = New DataTable()
@@ -310,7 +314,7 @@ Partial Public Class PMSetForm
                                 If Trim(colUDF) = "" Then
                                     colUDF = "U_" & row("aliasID") & " = '" & Trim(Replace(cbo.SelectedValue, "'", "''")) & "',"
                                 Else
-                                    colUDF = colUDF & "U_" & row("aliasID") & " = '" & Trim(Replace(cbo.SelectedValue, "'", "''")) & "'"
+                                    colUDF = colUDF & "U_" & row("aliasID") & " = '" & Trim(Replace(cbo.SelectedValue, "'", "''")) & "',"
                                 End If
                         End Select
                     ElseIf row("dataType") = "N" Then '//// NUMERIC
@@ -325,6 +329,7 @@ Partial Public Class PMSetForm
                                     End If
                                 Else
                                     ShowPopupMessage("Please enter a valid numeric value for " & Replace(row("descr"), "'", ""), "Invalid entry")
+                                    Exit Sub
                                 End If
                             Case "V" '/// DROP DOWN LIST
                                 Dim cbo As DropDownList = TryCast(pnlUDF.FindControl("cboU_" & row("aliasID")), DropDownList)
@@ -336,13 +341,14 @@ Partial Public Class PMSetForm
                                     End If
                                 Else
                                     ShowPopupMessage("Please enter a valid numeric value for " & Replace(row("descr"), "'", ""), "Invalid entry")
+                                    Exit Sub
                                 End If
                         End Select
                     End If
                 Next
 
                 strSQL = "UPDATE pmseth 
-                             SET setname = '" & SqlText(Trim(txtName.Text)) & "',
+                             SET " & colUDF & "setname = '" & SqlText(Trim(txtName.Text)) & "',
                                  firstPM = Case When '" & dtFP & "' = '' THEN NULL ELSE '" & dtFP & "' END,
                                  secondPM = CASE WHEN '" & dtSP & "' = '' THEN NULL ELSE '" & dtSP & "' END, 
                                  thirdPM = CASE WHEN '" & dtTP & "' = '' THEN NULL ELSE '" & dtTP & "' END, 

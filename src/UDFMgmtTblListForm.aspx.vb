@@ -24,7 +24,7 @@ Public Class UDFMgmtTblListForm
         {"Master Data", "customer", "Customers"}, {"Master Data", "item", "Items"}, {"Master Data", "itemgroup", "Item Groups"},
         {"Master Data", "warehouse", "Warehouses"}, {"Master Data", "department", "Departments"}, {"Master Data", "salesemp", "Sales Persons"},
         {"Service", "equipmentcard", "Equipment Cards"}, {"Service", "servicecall", "Service Call"}, {"Service", "serviceiteneraryh", "Service Itinerary"},
-        {"Service", "serviceteamh", "Service Teams"}, {"Service", "servicevehicle", "Service Vehicles"}}
+        {"Service", "serviceteamh", "Service Teams"}, {"Service", "servicevehicle", "Service Vehicles"}, {"Service", "pmseth", "PM Sets"}}
 
     Private Sub UDFMgmtTblListForm_Init(sender As Object, e As EventArgs) Handles Me.Init
         InitiatePageDisplay("User-Defined Fields")
