@@ -32,7 +32,7 @@ Partial Public Class PMSetListForm
     End Function
 
     Private Sub InvoicePaymentForm_Init(sender As Object, e As EventArgs) Handles Me.Init
-        InitiatePageDisplay("Inventory Transfer List")
+        InitiatePageDisplay("PM Set List")
         CheckUserAccess()
     End Sub
 
@@ -117,6 +117,7 @@ Partial Public Class PMSetListForm
     End Property
 
     Protected Sub OnSorting(sender As Object, e As GridViewSortEventArgs)
+        ViewState("SortExpression") = e.SortExpression
         PopulateList(e.SortExpression)
     End Sub
 
@@ -148,6 +149,10 @@ Partial Public Class PMSetListForm
             Dim dataView As DataView = mTable.AsDataView()
             SortDirection = IIf(SortDirection = "ASC", "DESC", "ASC")
             dataView.Sort = sortExpression & " " & SortDirection
+            gvList.DataSource = dataView
+        ElseIf ViewState("SortExpression") IsNot Nothing Then
+            Dim dataView As DataView = mTable.AsDataView()
+            dataView.Sort = Convert.ToString(ViewState("SortExpression")) & " " & SortDirection
             gvList.DataSource = dataView
         Else
             gvList.DataSource = mTable
