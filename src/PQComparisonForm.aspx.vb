@@ -122,7 +122,7 @@ Public Class PQComparisonForm
                "       p.transNo, " & _
                "       p.unitPrice, " & _
                "       p.qty, " & _
-               "       p.qty as openQty, " & _
+               "       p.openQty as openQty, " & _
                "       ifnull(p.UoMCode,'') as UoMCode, " & _
                "       format(ifnull(p.exchangeRate,0),6) as exchangeRate, " & _
                "       format(ifnull(p.unitPrice,0),6) as uprice, " & _
@@ -621,17 +621,14 @@ Public Class PQComparisonForm
                        "   and lineID <> '" & SqlText(mLineID) & "'"
                 gh.RunSQL(tsql, Session("dbName"))
 
-                ' This must run after the zeroing above, because it sums the same competing lines
-                ' within each of their headers. It then sets those headers to Closed or Open.
+                ' This must run after the zeroing above, because it sums all lines of each header
+                ' that holds a competing line. It then sets those headers to Closed or Open.
                 tsql = "Update purchaseQuotationh h " & _
                        "Left Join purchaseQuotationl l on h.transNo = l.transNo " & _
                        "set  " & _
                        "   h.`status` = (Case ifnull((Select sum(openQty) " & _
                        "                           From purchaseQuotationl  " & _
-                       "                           Where TransNo = h.transNo " & _
-                       "                                   and basedLineID='" & SqlText(Trim(basedLineID)) & "' " & _
-                       "                                   and basedTransNo ='" & SqlText(Trim(basedTransNo)) & "' " & _
-                       "                                   and lineID <> '" & SqlText(mLineID) & "'),0) " & _
+                       "                           Where TransNo = h.transNo),0) " & _
                        "                   When 0 then 'Closed' " & _
                        "                   Else 'Open' " & _
                        "              End), " & _
