@@ -126,9 +126,10 @@ Public Class PaymentTypeForm
 
             For Each dr In mTable.Rows
                 .txtName.Text = dr("paynm")
-                ' The stored Type must be one of the four PopulateType items and the price list
-                ' must still be active, or setting SelectedValue throws.
+                ' The stored Type must be one of the four PopulateType items, or setting SelectedValue
+                ' throws. A stored price list that is no longer active is added so it can be shown.
                 .cboType.SelectedValue = dr("Type")
+                If .cboPricelist.Items.FindByValue(dr("pricelist")) Is Nothing Then .cboPricelist.Items.Add(New System.Web.UI.WebControls.ListItem(dr("pricelist"), dr("pricelist")))
                 .cboPricelist.SelectedValue = dr("pricelist")
                 ' hold is stored as 1 or 0.
                 If dr("hold") = 1 Then .chkHold.Checked = True Else .chkHold.Checked = False
