@@ -75,10 +75,12 @@ Public Class PickListForm
             lblStatus.Text = row.Item("stat")
             txtPickDate.Text = Format(CDate(row.Item("pickDate")), "MM/dd/yyyy")
             txtRemarks.Text = row.Item("remarks")
+            If cboUser.Items.FindByValue(row.Item("usercode").ToString) Is Nothing Then cboUser.Items.Add(New ListItem(row.Item("usercode").ToString, row.Item("usercode").ToString))
             cboUser.SelectedValue = row.Item("usercode")
             If Trim(row.Item("picker")) = "" Then
                 cboPicker.SelectedValue = Session("usercd")
             Else
+                If cboPicker.Items.FindByValue(row.Item("picker").ToString) Is Nothing Then cboPicker.Items.Add(New ListItem(row.Item("picker").ToString, row.Item("picker").ToString))
                 cboPicker.SelectedValue = row.Item("picker")
             End If
             Call PopulateItems()
@@ -326,7 +328,9 @@ Public Class PickListForm
                     Exit Sub
                 End If
             End If
+        Next
 
+        For Each row In mDt.Rows
             If row.Item("transType") = "SO" Then
                 lSQL = "UPDATE salesorderl 
                                  SET pickedQty = pickedQty - " & CDbl(row.Item("remainingQty")) & " 
@@ -351,7 +355,7 @@ Public Class PickListForm
             lSQL = "UPDATE picklistl 
                              SET releasedQty = releasedQty - " & CDbl(row.Item("remainingQty")) & " 
                              WHERE itemcode = '" & row.Item("itemcode") & "'
-                             AND lineID = '" & row.Item("lineID") & "' "
+                             AND lineID = '" & row.Item("lineID") & "' AND parentID = '" & Session("ID") & "' "
             lbase.RunSQL(lSQL, Session("dbName"))
             lSQL = "UPDATE itembranch 
                              SET forPick = forPick - " & CDbl(row.Item("remainingQty")) & "
@@ -808,7 +812,7 @@ Where l.pickedqty > 0
     End Function
 
     Private Sub ShowPopupMessage(ByVal message As String, ByVal messageHeading As String)
-        ScriptManager.RegisterClientScriptBlock(Me.Page, GetType(Page), "Alert", "AlertMessage('" & messageHeading & "', '" & message & "');", True)
+        ScriptManager.RegisterClientScriptBlock(Me.Page, GetType(Page), "Alert", "AlertMessage('" & HttpUtility.JavaScriptStringEncode(HttpUtility.HtmlEncode(message)) & "', '" & HttpUtility.JavaScriptStringEncode(HttpUtility.HtmlEncode(messageHeading)) & "');", True)
     End Sub
     Sub PopulateItems()
         Dim mDt As New DataTable
@@ -1052,8 +1056,11 @@ Where l.pickedqty > 0
         Dim lSQL As String = ""
 
         lblSerialPopStat.Text = ""
-        txtSearch.Text = ""
-        searchSerialv()
+        If ListBox1.Items.Count > 0 Then
+            ' Serials chosen under an earlier search are checked again in the full list.
+            txtSearch.Text = ""
+            searchSerialv()
+        End If
 
         Dim ttl As Double = 0
         For Each row As GridViewRow In gvSerial.Rows
@@ -1065,7 +1072,7 @@ Where l.pickedqty > 0
                     Dim lremQty As String = lremQtyControl.Text
                     Dim lSelectedQty As String = TryCast(row.Cells(4).FindControl("txtSelected"), TextBox).Text
 
-                    lSQL = "SELECT transNo FROM serialTRans WHERE serialNo = '" & lserialNo & "' AND fromModule = 'DEL' AND transNo LIKE '%DRAFT%'"
+                    lSQL = "SELECT transNo FROM serialTRans WHERE serialNo = '" & SqlText(HttpUtility.HtmlDecode(lserialNo)) & "' AND fromModule = 'DEL' AND transNo LIKE '%DRAFT%'"
                     lDT = lbase.GetSQLQuery(lSQL, Session("dbName"))
                     If lDT.Rows.Count > 0 Then
                         lblSerialPopStat.Text = "Serial Number already allocated at delivery " & lDT.Rows(0)("transNo").ToString
@@ -1142,10 +1149,10 @@ Where l.pickedqty > 0
                             "    'PL'," &
                             "   '" & Trim(Session("ID")) & "'," &
                             "   '" & SqlText(Trim(txtItemCodePop.Text)) & "'," &
-                            "   '" & Replace(Trim(lserialNo), "'", "''") & "'," &
+                            "   '" & SqlText(HttpUtility.HtmlDecode(Trim(lserialNo))) & "'," &
                             "   '" & CDbl(lSelectedQty) * CDbl(txtItemsPerUnitPop.Text) & "'," &
                             "   '" & SqlText(txtItemLineID.Text) & "'," &
-                            "   '" & CDbl(lremQty) & "'," &
+                            "   '" & CDbl(lremQty) * CDbl(txtItemsPerUnitPop.Text) & "'," &
                             "    " & IIf(IsNothing(lExpirationDate) = False, "'" & Format(lExpirationDate, "yyyy-MM-dd") & "'", "null") & ", " &
                             "   '1'," &
                             "   '" & Trim(Session("usercd")) & "', " &
