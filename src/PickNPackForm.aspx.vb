@@ -132,7 +132,7 @@ Public Class PickNPackForm
 
                 If chkItem.Checked Then
                     isSelected = True
-                    If Not IsNumeric(txtReleaseQty.Text) Then
+                    If Not IsNumeric(txtReleaseQty.Text) OrElse CDbl(txtReleaseQty.Text) < 0 Then
                         ShowPopupMessage("You have entered an invalid qty for item " & Replace(itemcode, "'", ""), "Invalid entry")
                         Exit Sub
                     End If
@@ -236,7 +236,7 @@ Public Class PickNPackForm
                         isValid = False
                     Else
                         For Each rowlookup In dtvalidate.Rows
-                            If CDbl(rowlookup("pickedqty")) <= CDbl(rowlookup("openQty")) Then
+                            If CDbl(rowlookup("pickedqty")) + CDbl(txtReleaseQty.Text) <= CDbl(rowlookup("openQty")) Then
                                 isValid = True
                             Else
                                 isValid = False
@@ -537,7 +537,8 @@ Public Class PickNPackForm
                     "       CASE WHEN i.invntItem = '1' THEN format(ifnull(( (ifnull(w.onhand,0)) * (1/ifnull(l.itemsPerUnit,1)) ),0) ,2) ELSE 0 END as availableQty, " &
                     "      ifnull(l.wrhse, '') as wrhse, " &
                     "       'SO' as transType, " &
-                    "       i.invntitem AS invType " &
+                    "       i.invntitem AS invType, " &
+                    "       h.deliveryDate as deliveryDate " &
                     "From SalesOrderl l " &
                     "Left Join Salesorderh h on l.transNo=h.transNo " &
                     "Left Join customer C on h.customerCode=c.code " &
@@ -588,7 +589,8 @@ Public Class PickNPackForm
                         "       CASE WHEN i.invntItem = '1' THEN format(ifnull(( (ifnull(w.onhand,0)) * (1/ifnull(l.itemsPerUnit,1)) ),0) ,2) ELSE 0 END as availableQty, " &
                         "       ifnull(l.wrhse,'') as wrhse, " &
                         "       'A/R Reserve Invoice' as transType, " &
-                        "       i.invntitem AS invType " &
+                        "       i.invntitem AS invType, " &
+                        "       h.deliveryDate as deliveryDate " &
                         "From invoicel l " &
                         "Left Join invoiceh h on l.transNo=h.transNo " &
                         "Left Join customer C on h.customerCode=c.code " &
@@ -610,7 +612,7 @@ Public Class PickNPackForm
 
 
         If Trim(soQry) <> "" And Trim(reserveQry) <> "" Then
-            sqlstring = "(" & soQry & ") Union (" & reserveQry & ")"
+            sqlstring = "(" & soQry & ") Union (" & reserveQry & ") Order by deliveryDate "
         ElseIf Trim(soQry) = "" And Trim(reserveQry) <> "" Then
             sqlstring = reserveQry
         ElseIf Trim(soQry) <> "" And Trim(reserveQry) = "" Then
