@@ -136,7 +136,7 @@ Partial Public Class DeliveryForm
         "        p.itemcd," &
         "        p.itemnm," &
         "        sum(p.qty) as qty," &
-        "        p.itemsperunit," &
+        "        p.itemsperunit as rawItemsPerUnit," &
         "        ifnull(p.itemsperunit,1) as itemsperunit," &
         "        ifnull(i.manageItemBy,'NONE') as manageItemBy," &
         "        ifnull(i.bomID,'0') as bomID," &
@@ -155,7 +155,7 @@ Partial Public Class DeliveryForm
         "        p.itemcd," &
         "        p.itemnm," &
         "        sum(p.qty) as qty," &
-        "        p.itemsperunit," &
+        "        p.itemsperunit as rawItemsPerUnit," &
         "        ifnull(p.itemsperunit,1) as itemsperunit," &
         "        ifnull(i.manageItemBy,'NONE') as manageItemBy," &
         "        ifnull(i.bomID,'0') as bomID," &
@@ -297,7 +297,7 @@ Partial Public Class DeliveryForm
         "        i.invntitem, " &
         "        i.itmsgrpcod, " &
         "        i.itmsgrpnam, " &
-        "        i.firmname FROM osri o Left Join item i on i.itmcode=o.itemcode where o.itemcode='" & MySqlHelper.EscapeString(Trim(serialNo)) & "' "
+        "        i.firmname FROM osri o Left Join item i on i.itmcode=o.itemcode where o.serialNo='" & MySqlHelper.EscapeString(Trim(serialNo)) & "' "
 
         dt = objBase.GetSQLQuery(strSql, Session("dbName"))
 
