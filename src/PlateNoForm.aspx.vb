@@ -160,7 +160,7 @@ Public Class PlateNoForm
         Dim [myBase] As New BasePage
 
 
-        mSQL = "SELECT pID, " & _
+        mSQL = "SELECT " & myUDFFields & " pID, " & _
                 "       plateNo, " & _
                 "       IFNULL(driverID, 0) AS driverID, " & _
                 "       plateType " & _
@@ -201,7 +201,7 @@ Public Class PlateNoForm
                         Case "N"
                             Dim myTextBox As TextBox
                             myTextBox = CType(pnlUDF.FindControl("txtU_" & myUDFTableRow("aliasID")), TextBox)
-                            myTextBox.Text = DisplayPrice(CDbl(myRow("U_" & myUDFTableRow("aliasID"))))
+                            myTextBox.Text = If(IsNumeric(myRow("U_" & myUDFTableRow("aliasID"))), DisplayPrice(CDbl(myRow("U_" & myUDFTableRow("aliasID")))), "")
                         Case "V"
                             Dim myDropDown As DropDownList
                             myDropDown = CType(pnlUDF.FindControl("cboU_" & myUDFTableRow("aliasID")), DropDownList)
@@ -285,10 +285,12 @@ Public Class PlateNoForm
                 myUDFTable = CustomFields(g_TableName)
 
                 For Each myUDFTableRow As Object In myUDFTable.Rows
-                    If Trim(myUDFFields) = "" Then
-                        myUDFFields = "U_" & myUDFTableRow("aliasID") & ","
-                    Else
-                        myUDFFields = myUDFFields & "U_" & myUDFTableRow("aliasID") & ","
+                    If myUDFTableRow("dataType") = "A" Or myUDFTableRow("dataType") = "N" Then
+                        If Trim(myUDFFields) = "" Then
+                            myUDFFields = "U_" & myUDFTableRow("aliasID") & ","
+                        Else
+                            myUDFFields = myUDFFields & "U_" & myUDFTableRow("aliasID") & ","
+                        End If
                     End If
 
                     'Apply U_defined Fields
@@ -327,6 +329,7 @@ Public Class PlateNoForm
                                     End If
                                 Else
                                     ShowPopupMessage("Please enter a valid numeric value for " & Replace(myUDFTableRow("descr"), "'", ""), "Invalid entry")
+                                    Exit Sub
                                 End If
                             Case "V"
                                 Dim myDropDown As DropDownList
@@ -339,6 +342,7 @@ Public Class PlateNoForm
                                     End If
                                 Else
                                     ShowPopupMessage("Please enter a valid numeric value for " & Replace(myUDFTableRow("descr"), "'", ""), "Invalid entry")
+                                    Exit Sub
                                 End If
                         End Select
 
@@ -347,9 +351,9 @@ Public Class PlateNoForm
 
                 ' Plate type, plate number and driver are escaped with SqlText before being placed
                 ' inside the quoted literals.
-                mSQL = "INSERT INTO servicevehicle(plateType, " & _
+                mSQL = "INSERT INTO servicevehicle(" & myUDFFields & "plateType, " & _
                           "                           plateNo, " & _
-                          "                           driverID) VALUES('" & SqlText(cboPlateType.SelectedValue) & "', " & _
+                          "                           driverID) VALUES(" & myUDFValues & "'" & SqlText(cboPlateType.SelectedValue) & "', " & _
                           "                                           '" & SqlText(Trim(txtPlateNo.Text)) & "', " & _
                           "                                           '" & SqlText(cboDriver.SelectedValue) & "')"
 
@@ -376,7 +380,7 @@ Public Class PlateNoForm
                                 If Trim(myUDFFields) = "" Then
                                     myUDFFields = "U_" & myUDFTableRow("aliasID") & " = '" & Trim(Replace(myDropDown.SelectedValue, "'", "''")) & "',"
                                 Else
-                                    myUDFFields = myUDFFields & "U_" & myUDFTableRow("aliasID") & " = '" & Trim(Replace(myDropDown.SelectedValue, "'", "''")) & "'"
+                                    myUDFFields = myUDFFields & "U_" & myUDFTableRow("aliasID") & " = '" & Trim(Replace(myDropDown.SelectedValue, "'", "''")) & "',"
                                 End If
                         End Select
                     ElseIf myUDFTableRow("dataType") = "N" Then
@@ -392,6 +396,7 @@ Public Class PlateNoForm
                                     End If
                                 Else
                                     ShowPopupMessage("Please enter a valid numeric value for " & Replace(myUDFTableRow("descr"), "'", ""), "Invalid entry")
+                                    Exit Sub
                                 End If
                             Case "V"
                                 Dim myDropDown As DropDownList
@@ -404,6 +409,7 @@ Public Class PlateNoForm
                                     End If
                                 Else
                                     ShowPopupMessage("Please enter a valid numeric value for " & Replace(myUDFTableRow("descr"), "'", ""), "Invalid entry")
+                                    Exit Sub
                                 End If
                         End Select
 
@@ -412,13 +418,17 @@ Public Class PlateNoForm
                 Next
 
 
-                mSQL = "UPDATE servicevehicle SET plateType = '" & SqlText(cboPlateType.SelectedValue) & "', " & _
+                mSQL = "UPDATE servicevehicle SET " & myUDFFields & "plateType = '" & SqlText(cboPlateType.SelectedValue) & "', " & _
                          "                              driverID = '" & SqlText(cboDriver.SelectedValue) & "', " & _
                          "                              plateNo = '" & SqlText(Trim(txtPlateNo.Text)) & "' WHERE pID = '" & SqlText(Trim(txtPID.Text)) & "'"
             End If
 
             Try
                 [myBase].RunSQL(mSQL, Session("dbName"))
+                If Session("pID") = "" Then
+                    mSQL = "SELECT pID FROM servicevehicle ORDER BY pID DESC LIMIT 1"
+                    txtPID.Text = [myBase].GetSQLQuery(mSQL, Session("dbName")).Rows(0).Item("pID").ToString
+                End If
                 ShowPopupMessage("Record Successfully Saved!", "Saved!")
                 ' Storing the ID switches the page to view mode, so a later Save updates this row
                 ' instead of inserting again.
@@ -480,8 +490,8 @@ Public Class PlateNoForm
     ''' </summary>
     Protected Sub btnAdd_Click(sender As Object, e As EventArgs) Handles btnAdd.Click
         Session("pID") = ""
-        LoadData()
         ClearFields()
+        LoadData()
         EnableFields(True)
         btnAdd.Visible = False
         btnEdit.Visible = False
