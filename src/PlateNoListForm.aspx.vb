@@ -102,6 +102,7 @@ Public Class PlateNoListForm
     End Property
 
     Protected Sub OnSorting(ByVal sender As Object, ByVal e As GridViewSortEventArgs)
+        ViewState("SortExpression") = e.SortExpression
         PopulateList(e.SortExpression)
     End Sub
 
@@ -131,6 +132,10 @@ Public Class PlateNoListForm
             Dim dataView As DataView = dt.AsDataView()
             SortDirection = IIf(SortDirection = "ASC", "DESC", "ASC")
             dataView.Sort = sortExpression & " " & SortDirection
+            gvList.DataSource = dataView
+        ElseIf ViewState("SortExpression") IsNot Nothing Then
+            Dim dataView As DataView = dt.AsDataView()
+            dataView.Sort = Convert.ToString(ViewState("SortExpression")) & " " & SortDirection
             gvList.DataSource = dataView
         Else
             gvList.DataSource = dt
