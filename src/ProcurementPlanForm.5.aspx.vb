@@ -14,6 +14,9 @@ Partial Public Class ProcurementPlanForm
         Dim strSQL As String = ""
         Dim objBase As New BasePage
         Dim gvr As GridViewRow
+        If Not (IsNumeric(txtExchangeRate.Text)) Then
+            txtExchangeRate.Text = "1"
+        End If
         For Each gvr In gvList.Rows
             If gvr.RowType = DataControlRowType.DataRow Then
                 Dim bomItemCode As String = gvr.Cells(1).Text
