@@ -81,6 +81,8 @@ Partial Class PurchaseOrderForm
                         ' they become "U_3,U_7," and "@U0,@U1,". With no custom fields both stay
                         ' empty and only the fixed columns are written.
                         For Each row In dtUDF.Rows
+                            Dim sValPrev As String = sVal
+                            Dim nParamCount As Integer = dbCmd.Parameters.Count
                             If Trim(sVal) = "" Then
                                 sVal = "U_" & row("aliasID") & ","
                             Else
@@ -117,7 +119,7 @@ Partial Class PurchaseOrderForm
                                                 sValData = sValData & AddUDFParameter(dbCmd, CDbl(UDF_Text.Text)) & ","
                                             End If
                                         Else
-                                            ShowPopupMessage("Please enter a valid numeric value for " & Replace(row("descr"), "'", "") & "", "Invalid entry")
+                                            Throw New Exception("Please enter a valid numeric value for " & row("descr"))
                                         End If
                                     Case "V"
                                         Dim UDF_Combo = TryCast(pnlUDF.FindControl("cboU_" & row("aliasID")), DropDownList)
@@ -128,10 +130,11 @@ Partial Class PurchaseOrderForm
                                                 sValData = sValData & AddUDFParameter(dbCmd, CDbl(UDF_Combo.SelectedValue)) & ", "
                                             End If
                                         Else
-                                            ShowPopupMessage("Please enter a valid numeric value for " & Replace(row("descr"), "'", "") & "", "Invalid entry")
+                                            Throw New Exception("Please enter a valid numeric value for " & row("descr"))
                                         End If
                                 End Select
                             End If
+                            If dbCmd.Parameters.Count = nParamCount Then sVal = sValPrev
                         Next
 
                         ' transno is inserted empty and status is fixed to 'Draft'. The row is
@@ -284,6 +287,7 @@ Partial Class PurchaseOrderForm
                         da.Dispose()
                         dbCmd.Dispose()
                         dbConn.Close()
+                        txtTransNo.Text = ""
                         ShowPopupMessage("Error:" & Replace(ex.Message, "'", ""), "Not Saved!")
                     End Try
                 End If
@@ -341,7 +345,7 @@ Partial Class PurchaseOrderForm
                                         sValEdit = sValEdit & "U_" & row("aliasID") & " = " & AddUDFParameter(dbCmd, CDbl(UDF_Text.Text)) & ","
                                     End If
                                 Else
-                                    ShowPopupMessage("Please enter a valid numeric value for " & Replace(row("descr"), "'", "") & "", "Invalid entry")
+                                    Throw New Exception("Please enter a valid numeric value for " & row("descr"))
                                 End If
                             Case "V"
                                 Dim UDF_Combo = TryCast(pnlUDF.FindControl("cboU_" & row("aliasID")), DropDownList)
@@ -352,7 +356,7 @@ Partial Class PurchaseOrderForm
                                         sValEdit = sValEdit & "U_" & row("aliasID") & " = " & AddUDFParameter(dbCmd, CDbl(UDF_Combo.SelectedValue)) & ", "
                                     End If
                                 Else
-                                    ShowPopupMessage("Please enter a valid numeric value for " & Replace(row("descr"), "'", "") & "", "Invalid entry")
+                                    Throw New Exception("Please enter a valid numeric value for " & row("descr"))
                                 End If
                         End Select
                     End If
@@ -423,6 +427,10 @@ Partial Class PurchaseOrderForm
                            "       and lnstatus='' " &
                            "       and brcode='" & Session("brcode") & "'" &
                            "       and usercd='" & Session("usercd") & "'"
+
+                dbCmd.CommandText = sSQL
+                dbCmd.CommandType = CommandType.Text
+                dbCmd.ExecuteNonQuery()
 
                 dbTrans.Commit()
                 da.Dispose()
