@@ -72,8 +72,8 @@ Partial Public Class PurchaseOrderForm
     End Sub
 
     Public Function ValidateFields() As Boolean
-        Dim dtmTransdate As Date = CDate(Format(CDate(txtTransDate.Text), "MM/dd/yyyy"))
-        Dim dtmDocumentDate As Date = CDate(Format(CDate(txtDocumentDate.Text), "MM/dd/yyyy"))
+        Dim dtmTransdate As Date = If(IsDate(txtTransDate.Text), CDate(Format(CDate(txtTransDate.Text), "MM/dd/yyyy")), Nothing)
+        Dim dtmDocumentDate As Date = If(IsDate(txtDocumentDate.Text), CDate(Format(CDate(txtDocumentDate.Text), "MM/dd/yyyy")), Nothing)
 
         If btnApplyChanges.Enabled Then
             ShowPopupMessage("Kindly click the Apply Changes button before posting.", "List not Finalized!")
