@@ -207,6 +207,7 @@ Partial Public Class PurchaseQuotationForm
             '----------------------------------------------------
 
             Dim WarehouseCode As String = CType(e.Row.FindControl("lblWrhse"), Label).Text
+            If ddlWarehouse.Items.FindByValue(WarehouseCode) Is Nothing Then ddlWarehouse.Items.Add(New ListItem(WarehouseCode, WarehouseCode))
             ddlWarehouse.Items.FindByValue(WarehouseCode).Selected = True
 
 
@@ -222,6 +223,7 @@ Partial Public Class PurchaseQuotationForm
             dropTaxDownList.DataValueField = "code"
             dropTaxDownList.DataBind()
             Dim taxCode As String = CType(e.Row.FindControl("lblTaxCode"), Label).Text
+            If dropTaxDownList.Items.FindByValue(taxCode) Is Nothing Then dropTaxDownList.Items.Add(New ListItem(taxCode, taxCode))
             dropTaxDownList.Items.FindByValue(taxCode).Selected = True
 
 
