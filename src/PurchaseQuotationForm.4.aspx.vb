@@ -208,10 +208,11 @@ Partial Public Class PurchaseQuotationForm
         Dim qtySum As Double = 0
         Dim totalTax As Double = 0
         For Each r In dtg.Rows
-            ' Unit prices are summed without multiplying by quantity. For example, lines priced 10
-            ' and 5 with quantities 3 and 2 give 15.
-            totalSum += r("uprice")
+            ' Quantity times unit price is summed. For example, lines priced 10
+            ' and 5 with quantities 3 and 2 give 40.
+            totalSum += r("qty") * r("uprice")
             qtySum += r("qty")
+            totalTax += r("taxAmount")
         Next
 
         txtDocCurrency.Text = cboCurrency.SelectedValue
