@@ -63,6 +63,7 @@ Partial Public Class PurchaseQuotationForm
             txtDocumentDate.Text = Format(CDate(dRow("documentDate")), "MM/dd/yyyy")
             txtvendorCode.Text = dRow("vendorcode")
             txtvendorName.Text = dRow("supplier")
+            cboDocType.SelectedValue = dRow("doctype")
             cboPaymentTerms.SelectedValue = dRow("paymentTerms")
             txtvendorRefNo.Text = dRow("vendorRefNo")
             ' Totals display with two decimals, so 1234.5 becomes "1,234.50" with the current
