@@ -117,7 +117,7 @@ Partial Public Class PurchaseQuotationForm
                                             mColsV = mColsV & "'" & CDbl(tb.Text) & "',"
                                         End If
                                     Else
-                                        ShowPopupMessage("Please enter a valid numeric value for " & Replace(r("descr"), "'", ""), "Invalid entry")
+                                        Throw New Exception("Please enter a valid numeric value for " & Replace(r("descr"), "'", ""))
                                     End If
                                 Case "V"
                                     Dim cbo As DropDownList = TryCast(pnlUDF.FindControl("cboU_" & r("aliasID")), DropDownList)
@@ -128,7 +128,7 @@ Partial Public Class PurchaseQuotationForm
                                             mColsV = mColsV & "'" & CDbl(cbo.SelectedValue) & "', "
                                         End If
                                     Else
-                                        ShowPopupMessage("Please enter a valid numeric value for " & Replace(r("descr"), "'", ""), "Invalid entry")
+                                        Throw New Exception("Please enter a valid numeric value for " & Replace(r("descr"), "'", ""))
                                     End If
                                 Case Else
                             End Select
