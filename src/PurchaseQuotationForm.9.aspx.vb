@@ -106,6 +106,7 @@ Partial Public Class PurchaseQuotationForm
                                     End If
                                 Else
                                     ShowPopupMessage("Please enter a valid numeric value for " & Replace(drRes("descr"), "'", ""), "Invalid entry")
+                                    Exit Sub
                                 End If
 
                             Case "V"
@@ -118,6 +119,7 @@ Partial Public Class PurchaseQuotationForm
                                     End If
                                 Else
                                     ShowPopupMessage("Please enter a valid numeric value for " & Replace(drRes("descr"), "'", ""), "Invalid entry")
+                                    Exit Sub
                                 End If
 
                         End Select
