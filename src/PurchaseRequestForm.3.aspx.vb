@@ -222,9 +222,10 @@ Partial Public Class PurchaseRequestForm
             Next
 
             Dim strwh = CType(e.Row.FindControl("lblWrhse"), Label).Text
-            ' The stored warehouse code must be one of the listed codes: an active warehouse whose
-            ' name has no "variance", or blank. Otherwise FindByValue returns Nothing and setting
-            ' Selected throws.
+            ' The stored warehouse code is normally one of the listed codes: an active warehouse whose
+            ' name has no "variance", or blank. Any other stored code is added to the list so it
+            ' can still be selected.
+            If dlwh.Items.FindByValue(strwh) Is Nothing Then dlwh.Items.Add(New ListItem(strwh, strwh))
             dlwh.Items.FindByValue(strwh).Selected = True
 
             'tax
@@ -242,6 +243,7 @@ Partial Public Class PurchaseRequestForm
             ddlTax.DataBind()
 
             Dim strTax = CType(e.Row.FindControl("lblTaxCode"), Label).Text
+            If ddlTax.Items.FindByValue(strTax) Is Nothing Then ddlTax.Items.Add(New ListItem(strTax, strTax))
             ddlTax.Items.FindByValue(strTax).Selected = True
 
         ElseIf e.Row.RowType = DataControlRowType.Header Then
