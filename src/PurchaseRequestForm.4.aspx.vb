@@ -228,10 +228,11 @@ Partial Public Class PurchaseRequestForm
         totTax = 0
 
         For Each drRow As DataRow In dtLine.Rows
-            ' The total sums unit prices, not qty times price. For example, lines priced 10 and 5
-            ' give 15 whatever the quantities.
-            totAmount = totAmount + CDbl(drRow("uprice"))
+            ' The total sums qty times unit price for each line. For example, 2 at 10 and 1 at 5
+            ' give 25.
+            totAmount = totAmount + (CDbl(drRow("qty")) * CDbl(drRow("uprice")))
             totQty = totQty + CDbl(drRow("qty"))
+            totTax = totTax + If(IsDBNull(drRow("taxAmount")), 0, CDbl(drRow("taxAmount")))
         Next
 
         txtDocCurrency.Text = cboCurrency.SelectedValue
