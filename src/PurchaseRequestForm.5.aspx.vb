@@ -74,7 +74,7 @@ Partial Public Class PurchaseRequestForm
             txtTax.Text = Row("tax")
             txtTotalPaymentDue.Text = FormatNumber(CDbl(Row("totalPaymentDue")), 2)
             txtBuyer.Text = Row("buyer")
-            cboDepartment.SelectedValue = Row("department")
+            cboDocType.SelectedValue = Row("doctype")
             cboCurrency.SelectedValue = Row("currencyCode")
 
             For Each Row1 In dtUDF.Rows
