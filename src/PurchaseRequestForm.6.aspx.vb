@@ -135,6 +135,10 @@ Partial Public Class PurchaseRequestForm
                                                 strQuery = strQuery & "U_" & dr2("aliasID") & " = '" & CDbl(txtU_.Text) & "',"
                                             End If
                                         Else
+                                            dbTrans.Rollback()
+                                            dba.Dispose()
+                                            dbCmd.Dispose()
+                                            dbConn.Close()
                                             ShowPopupMessage("Please enter a valid numeric value for " & Replace(dr2("descr"), "'", ""), "Invalid entry")
                                             Exit Sub
                                         End If
@@ -149,6 +153,10 @@ Partial Public Class PurchaseRequestForm
                                                 strQuery = strQuery & "U_" & dr2("aliasID") & " = '" & CDbl(cboU_.SelectedValue) & "', "
                                             End If
                                         Else
+                                            dbTrans.Rollback()
+                                            dba.Dispose()
+                                            dbCmd.Dispose()
+                                            dbConn.Close()
                                             ShowPopupMessage("Please enter a valid numeric value for " & Replace(dr2("descr"), "'", ""), "Invalid entry")
                                             Exit Sub
                                         End If
@@ -308,6 +316,10 @@ Partial Public Class PurchaseRequestForm
                                             strLUDF = strLUDF & "'" & CDbl(txtU_.Text) & "',"
                                         End If
                                     Else
+                                        dbTrans.Rollback()
+                                        dba.Dispose()
+                                        dbCmd.Dispose()
+                                        dbConn.Close()
                                         ShowPopupMessage("Please enter a valid numeric value for " & Replace(dr2("descr"), "'", ""), "Invalid entry")
                                         Exit Sub
                                     End If
@@ -322,6 +334,10 @@ Partial Public Class PurchaseRequestForm
                                             strLUDF = strLUDF & "'" & CDbl(cboU_.SelectedValue) & "', "
                                         End If
                                     Else
+                                        dbTrans.Rollback()
+                                        dba.Dispose()
+                                        dbCmd.Dispose()
+                                        dbConn.Close()
                                         ShowPopupMessage("Please enter a valid numeric value for " & Replace(dr2("descr"), "'", ""), "Invalid entry")
                                         Exit Sub
                                     End If
