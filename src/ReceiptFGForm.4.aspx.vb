@@ -147,7 +147,7 @@ Partial Public Class ReceiptFGForm
         "        i.itmsgrpcod, " & _
         "        i.itmsgrpnam, " & _
         "        i.firmname " & _
-        "FROM osri o Left Join item i on i.itmcode=o.itemcode where o.itemcode='" & Replace(Replace(Trim(serialNo), "\", "\\"), "'", "''") & "' "
+        "FROM osri o Left Join item i on i.itmcode=o.itemcode where o.serialNo='" & Replace(Replace(Trim(serialNo), "\", "\\"), "'", "''") & "' "
         ds = dB.GetSQLQuery(mySql, CStr(Session("dbName")))
         If ds.Rows.Count = 0 Then
         Else
@@ -185,7 +185,7 @@ Partial Public Class ReceiptFGForm
         'DELETE ITEM FROM LIST
         mySql = "Delete From receiptfromproductionl Where itemcd='" & Replace(Trim(mArg), "'", "''") & "' " & _
         "      and transno='" & Session("transNo") & "'" & _
-        "      and usercd = '" & Session("usercd") & "' "
+        "      and addedByUser = '" & Session("usercd") & "' "
         dB.RunSQL(mySql, CStr(Session("dbName")))
 
         'DELETE SERIAL 
@@ -203,7 +203,7 @@ Partial Public Class ReceiptFGForm
         ScriptManager.RegisterClientScriptBlock(Me.Page,
                                               GetType(Page),
                                               "Alert",
-                                              "AlertMessage('" & Replace(message, "'", "") & "', '" & messageHeading & "');",
+                                              "AlertMessage('" & HttpUtility.JavaScriptStringEncode(Replace(message, "'", "")) & "', '" & HttpUtility.JavaScriptStringEncode(messageHeading) & "');",
                                               True)
     End Sub
 
