@@ -354,8 +354,8 @@ Partial Public Class ReceiptFGForm
             strSQL = "Delete From receiptfromproductionl " & _
                     "Where transno='" & SqlText(Session("transNo")) & "'" & _
                     "      and addedByuser = '" & SqlText(Session("usercd")) & "' "
+            data.RunSQL(strSQL, Session("dbName"))
         End If
-        data.RunSQL(strSQL, Session("dbName"))
     End Sub
 
     Protected Sub btnSerialPopClose_Click(ByVal sender As Object, ByVal e As EventArgs) Handles btnSerialPopClose.Click
@@ -385,6 +385,7 @@ Partial Public Class ReceiptFGForm
             strSQL = "Delete From serialtrans " & _
                     "Where itemcode='" & SqlText(Trim(txtItemCodePop.Text)) & "' " & _
                     "      and fromModule='RP' " & _
+                    "      and LID = '" & SqlText(Trim(txtlID.Text)) & "' " & _
                     "     and transno='" & SqlText(Session("transNo")) & "'" & _
                     "      and addedByUser = '" & SqlText(Session("usercd")) & "' "
             data.RunSQL(strSQL, Session("dbName"))
