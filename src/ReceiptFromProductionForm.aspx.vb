@@ -314,7 +314,7 @@ Public Class ReceiptFromProductionForm
                     End If
 
                     cmdText = "Update item set   " & _
-                              "  onHand = (onHand + " & CDbl(txtCompleted.Text) + CDbl(txtReworked.Text) & ")  " & _
+                              "  onHand = (onHand + " & CDbl(txtCompleted.Text) & ")  " & _
                               "where itmcode=@productNo "
                     SQLcmd.CommandText = cmdText
                     SQLcmd.CommandType = CommandType.Text
@@ -505,7 +505,7 @@ Public Class ReceiptFromProductionForm
                 "        i.itmsgrpcod, " & _
                 "        i.itmsgrpnam, " & _
                 "        i.firmname FROM osri o " & _
-                "Left Join item i on i.itmcode=o.itemcode where o.itemcode=@itemCode "
+                "Left Join item i on i.itmcode=o.itemcode where o.serialNo=@itemCode "
         cmdTable = GetDataTable(mySQL, New MySqlParameter("@itemCode", Trim(serialNo)))
 
         If cmdTable.Rows.Count = 0 Then
@@ -554,7 +554,7 @@ Public Class ReceiptFromProductionForm
 
         'serial
         cmdText = "Delete From serialtrans Where itemcode=@itemCode  " & _
-            "    and fromModule='IR'     and transno=@transNo" & _
+            "    and fromModule='RP'     and transno=@transNo" & _
             "   and addedByUser = @usercd "
         ExecuteCommand(cmdText, _
                        New MySqlParameter("@itemCode", Trim(code)), _
@@ -591,7 +591,7 @@ Public Class ReceiptFromProductionForm
     End Sub
 
     Private Sub ShowPopupMessage(ByVal message As String, ByVal messageHeading As String)
-        ScriptManager.RegisterClientScriptBlock(Page, GetType(Page), "Alert", "AlertMessage('" & message & "', '" & messageHeading & "');", True)
+        ScriptManager.RegisterClientScriptBlock(Page, GetType(Page), "Alert", "AlertMessage('" & System.Web.HttpUtility.JavaScriptStringEncode(message) & "', '" & System.Web.HttpUtility.JavaScriptStringEncode(messageHeading) & "');", True)
     End Sub
 
     Protected Sub btnAddNew_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles btnAddNew.Click
@@ -720,7 +720,7 @@ Public Class ReceiptFromProductionForm
                    " where itemcode = @itemCode " & _
                    "   and isActive = '1' " & _
                    "   and serialNo = @serialNo " & _
-                   "   and fromModule = 'IR' " & _
+                   "   and fromModule = 'RP' " & _
                    "   and transNo = @transNo " & _
                    "Order by serialNo, dtAdded "
         ExecuteCommand(cmdText2, _
@@ -741,7 +741,7 @@ Public Class ReceiptFromProductionForm
                   "       date_format(expirationdate,'%m/%d/%Y') as expirationdate " & _
                   "From serialtrans  where itemcode = @itemCode " & _
                   "   and isActive = '1' " & _
-                  "   and fromModule = 'IR' " & _
+                  "   and fromModule = 'RP' " & _
                   "   and transNo = @transNo " & _
                   "Order by serialNo, dtAdded"
         cmdTable = GetDataTable(cmdText, _
@@ -780,7 +780,7 @@ Public Class ReceiptFromProductionForm
                   "  dtAdded " & _
                   ") Values ( " & _
                   " " & _
-                  "  'IR',  " & _
+                  "  'RP',  " & _
                   "  @transNo,  " & _
                   "  @itemCode,  " & _
                   "  @serialNo,  " & _
