@@ -26,6 +26,7 @@ Public Class Reconciliation
         If Session("usercd") = Nothing Or Session("code") = Nothing Then
             Response.Redirect("~/LoginForm.aspx")
         End If
+        CheckUserAccess()
         If Not IsPostBack Then
             PopulateList()
         End If
@@ -61,7 +62,8 @@ Public Class Reconciliation
 ifnull(rt.amountpaid, inv.amountPaid) amountPaid, ifnull(rt.amountbalance, inv.amountBalance)  amountBalance, '0' isNegative, c.currencyCode currencyCode
 From invoiceh inv
 inner join customer c on inv.customercode=c.code and inv.currencyCode = '" & EscapeSql(Session("currency")) & "'
-Left Join reconTrans rt on inv.transno=rt.transno
+Left Join (select max(reconid) as maxrecon, transno from reconTrans group by transno) maxrecon0 on (maxrecon0.transno=inv.transno)
+left join reconTrans rt on maxrecon0.maxrecon=rt.reconid
 where inv.customercode = '" & EscapeSql(Session("code")) & "' and (inv.status='Open' and inv.amountbalance>0))
 UNION ALL
 (select ip.transno transno, ip.transdate transdate, null as deliverydate, ip.amntpaid as totalpaymentdue, ifnull(rt.amountpaid, ip.amntpaid) amountPaid, 
@@ -83,7 +85,8 @@ where acm.customercode = '" & EscapeSql(Session("code")) & "' And acm.amountbala
 ifnull(rt.amountpaid, inv.amountPaid) amountPaid, ifnull(rt.amountbalance, inv.amountBalance)  amountBalance, '0' isNegative, inv.currencyCode currencyCode
 From apinvoiceh inv
 inner join vendor v on inv.vendorcode=v.code
-Left Join reconTrans rt on inv.transno=rt.transno
+Left Join (select max(reconid) as maxrecon, transno from reconTrans group by transno) maxrecon0 on (maxrecon0.transno=inv.transno)
+left join reconTrans rt on maxrecon0.maxrecon=rt.reconid
 where inv.vendorcode = '" & EscapeSql(Session("code")) & "' and inv.currencyCode = '" & EscapeSql(Session("currency")) & "' and (inv.status='Open' and inv.amountbalance>0))
 UNION ALL
 (select op.transno transno, op.transdate transdate, null as deliverydate, op.amntpaid as totalpaymentdue, ifnull(rt.amountpaid, op.amntpaid) amountPaid, 
@@ -97,7 +100,8 @@ UNION ALL
 (ifnull(rt.amountBalance, apm.amountBalance)  * -1) amountBalance, '1' isNegative, apm.currencyCode currencyCode
 From apcreditmemoh apm
 inner join vendor v on apm.vendorcode=v.code
-Left Join reconTrans rt on apm.transno=rt.transno
+Left Join (select max(reconid) as maxrecon, transno from reconTrans group by transno) maxrecon1 on (maxrecon1.transno=apm.transno)
+left join reconTrans rt on maxrecon1.maxrecon=rt.reconid
 where apm.vendorcode = '" & EscapeSql(Session("code")) & "' and apm.currencyCode = '" & EscapeSql(Session("currency")) & "' And apm.amountbalance>0);"
         End If
         dt = bp.GetSQLQuery(sqlstr, Session("dbName"))
@@ -281,35 +285,40 @@ where apm.vendorcode = '" & EscapeSql(Session("code")) & "' and apm.currencyCode
 
             sqlstr = "INSERT INTO reconTrans (transno,amountPaid,amountBalance,reconDate,reconStatus) " & _
                 "VALUES ('" & EscapeSql(transno) & "', '" & Convert.ToDouble(CType(gvr.Cells(7).FindControl("txtAmountPaid"), TextBox).Text.Replace("-", "")).ToString() & "', '" & amountbalance.ToString() & "', Now(), '" & IIf(amountbalance = 0, "Closed", "Open") & "')"
-            bp.RunSQL(sqlstr, Session("dbName"))
+            sqlcmd.CommandText = sqlstr : sqlcmd.ExecuteNonQuery()
 
             If transno.IndexOf("ARCM") > -1 Then
                 sqlstr = "update arcreditmemoh set status='" & IIf(amountbalance = 0, "Closed", "Open") & "', amountpaid=amountpaid+" & Convert.ToDouble(CType(gvr.Cells(7).FindControl("txtAmountPaid"), TextBox).Text.Replace("-", "")).ToString() & ", amountbalance=" & amountbalance.ToString() & " where transno='" & EscapeSql(gvr.Cells(2).Text) & "'"
             ElseIf transno.IndexOf("AR") > -1 Then
                 sqlstr = "update invoiceschedule set amountpaid=amountpaid+" & Convert.ToDouble(CType(gvr.Cells(7).FindControl("txtAmountPaid"), TextBox).Text.Replace("-", "")).ToString() & ", amountbalance=" & amountbalance.ToString() & " where transno='" & EscapeSql(gvr.Cells(2).Text) & "'"
-                bp.RunSQL(sqlstr, Session("dbName"))
+                sqlcmd.CommandText = sqlstr : sqlcmd.ExecuteNonQuery()
                 sqlstr = "update invoiceh set status='" & IIf(amountbalance = 0, "Closed", "Open") & "',amountpaid=amountpaid+" & Convert.ToDouble(CType(gvr.Cells(7).FindControl("txtAmountPaid"), TextBox).Text.Replace("-", "")).ToString() & ", amountbalance=" & amountbalance.ToString() & " where transno='" & EscapeSql(gvr.Cells(2).Text) & "'"
             ElseIf transno.IndexOf("INPAY") > -1 Then
                 sqlstr = "update incomingpaymentschedule set totalpayment=amountpaid+" & Convert.ToDouble(CType(gvr.Cells(7).FindControl("txtAmountPaid"), TextBox).Text.Replace("-", "")).ToString() & ", amountbalance=" & amountbalance.ToString() & " where transno='" & EscapeSql(gvr.Cells(2).Text) & "'"
-                bp.RunSQL(sqlstr, Session("dbName"))
+                sqlcmd.CommandText = sqlstr : sqlcmd.ExecuteNonQuery()
                 sqlstr = "update incomingpaymenth set status='" & IIf(amountbalance = 0, "Closed", "Open") & "',amntpaid=amntpaid+" & Convert.ToDouble(CType(gvr.Cells(7).FindControl("txtAmountPaid"), TextBox).Text.Replace("-", "")).ToString() & ", amntdue=" & amountbalance.ToString() & " where transno='" & EscapeSql(gvr.Cells(2).Text) & "'"
             ElseIf transno.IndexOf("APCM") > -1 Then
                 sqlstr = "update apcreditmemoh set status='" & IIf(amountbalance = 0, "Closed", "Open") & "', amountpaid=amountpaid+" & Convert.ToDouble(CType(gvr.Cells(7).FindControl("txtAmountPaid"), TextBox).Text.Replace("-", "")).ToString() & ", amountbalance=" & amountbalance.ToString() & " where transno='" & EscapeSql(gvr.Cells(2).Text) & "'"
             ElseIf transno.IndexOf("AP") > -1 Then
                 sqlstr = "update apinvoiceschedule set amountpaid=amountpaid+" & Convert.ToDouble(CType(gvr.Cells(7).FindControl("txtAmountPaid"), TextBox).Text.Replace("-", "")).ToString() & ", amountbalance=" & amountbalance.ToString() & " where transno='" & EscapeSql(gvr.Cells(2).Text) & "'"
-                bp.RunSQL(sqlstr, Session("dbName"))
+                sqlcmd.CommandText = sqlstr : sqlcmd.ExecuteNonQuery()
                 sqlstr = "update apinvoiceh set status='" & IIf(amountbalance = 0, "Closed", "Open") & "',amountpaid=amountpaid+" & Convert.ToDouble(CType(gvr.Cells(7).FindControl("txtAmountPaid"), TextBox).Text.Replace("-", "")).ToString() & ", amountbalance=" & amountbalance.ToString() & " where transno='" & EscapeSql(gvr.Cells(2).Text) & "'"
             ElseIf transno.IndexOf("OUTPAY") > -1 Then
                 sqlstr = "update outgoingpaymentschedule set totalpayment=amountpaid+" & Convert.ToDouble(CType(gvr.Cells(7).FindControl("txtAmountPaid"), TextBox).Text.Replace("-", "")).ToString() & ", amountbalance=" & amountbalance.ToString() & " where transno='" & EscapeSql(gvr.Cells(2).Text) & "'"
-                bp.RunSQL(sqlstr, Session("dbName"))
+                sqlcmd.CommandText = sqlstr : sqlcmd.ExecuteNonQuery()
                 sqlstr = "update outgoingpaymenth set status='" & IIf(amountbalance = 0, "Closed", "Open") & "',amntpaid=amntpaid+" & Convert.ToDouble(CType(gvr.Cells(7).FindControl("txtAmountPaid"), TextBox).Text.Replace("-", "")).ToString() & ", amntdue=" & amountbalance.ToString() & " where transno='" & EscapeSql(gvr.Cells(2).Text) & "'"
             End If
             sqlcmd.CommandText = sqlstr
             sqlcmd.CommandType = CommandType.Text
             sqlcmd.ExecuteNonQuery()
+            trans.Commit()
 
         Catch ex As Exception
-
+            trans.Rollback()
+            Throw
+        Finally
+            sqlcmd.Dispose()
+            sqlconn.Close()
         End Try
     End Sub
 
@@ -318,8 +327,8 @@ where apm.vendorcode = '" & EscapeSql(Session("code")) & "' and apm.currencyCode
         PopulateList()
     End Sub
 
-    Private Sub gvList_SelectedIndexChanged(sender As Object, e As System.Web.UI.WebControls.GridViewSelectEventArgs) Handles gvList.SelectedIndexChanged
-        gvList.SelectedRow.BackColor = System.Drawing.Color.White
+    Private Sub gvList_SelectedIndexChanged(sender As Object, e As System.Web.UI.WebControls.GridViewSelectEventArgs) Handles gvList.SelectedIndexChanging
+        If gvList.SelectedRow IsNot Nothing Then gvList.SelectedRow.BackColor = System.Drawing.Color.White
         gvList.Rows(e.NewSelectedIndex).BackColor = System.Drawing.Color.DarkGray
     End Sub
 
