@@ -153,7 +153,14 @@ Public Class ReportInventoryPostingList
 
         DTCompanyInfo = dbsetting.GetSQLQuery(SQL, Session("dbName"))
 
-        gvList.DataSource = DTCompanyInfo
+        If Not String.IsNullOrEmpty(sortExpression) Then
+            Me.SortDirection = If(Me.SortDirection = "ASC", "DESC", "ASC")
+            ViewState("SortExpression") = sortExpression
+        End If
+        If ViewState("SortExpression") IsNot Nothing Then
+            DTCompanyInfo.DefaultView.Sort = Convert.ToString(ViewState("SortExpression")) & " " & Me.SortDirection
+        End If
+        gvList.DataSource = DTCompanyInfo.DefaultView
         gvList.DataBind()
     End Sub
 
@@ -188,7 +195,7 @@ Public Class ReportInventoryPostingList
 
     Protected Sub OnPageIndexChanging(sender As Object, e As GridViewPageEventArgs)
         gvList.PageIndex = e.NewPageIndex
-        ' A page change re-queries without a sort expression.
+        ' A page change re-queries and keeps the last sort.
         PopulateList(txtFromDate.Text, txtToDate.Text, lblitemCode.Text)
     End Sub
 

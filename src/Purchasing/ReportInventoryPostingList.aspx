@@ -24,16 +24,16 @@
     <asp:GridView ID="gvList" runat="server" AutoGenerateColumns="false" AllowPaging="true" PageSize="20" AllowSorting="true" CssClass="grid"
         OnSorting="OnSorting" OnPageIndexChanging="OnPageIndexChanging" EmptyDataText="No records.">
         <Columns>
-            <asp:BoundField DataField="postingdate" HeaderText="Posting Date" />
-            <asp:BoundField DataField="Document" HeaderText="Document" />
-            <asp:BoundField DataField="warehouseCode" HeaderText="Warehouse" />
-            <asp:BoundField DataField="itemname" HeaderText="Item" />
-            <asp:BoundField DataField="inventoryUoM" HeaderText="UoM" />
-            <asp:BoundField DataField="beginQty" HeaderText="Begin Qty" DataFormatString="{0:N2}" />
-            <asp:BoundField DataField="InQty" HeaderText="In" DataFormatString="{0:N2}" />
-            <asp:BoundField DataField="OutQty" HeaderText="Out" DataFormatString="{0:N2}" />
-            <asp:BoundField DataField="Balance" HeaderText="Balance" DataFormatString="{0:N2}" />
-            <asp:BoundField DataField="priceAfterDesc" HeaderText="Price" DataFormatString="{0:N2}" />
+            <asp:BoundField DataField="postingdate" HeaderText="Posting Date" SortExpression="postingdate" />
+            <asp:BoundField DataField="Document" HeaderText="Document" SortExpression="Document" />
+            <asp:BoundField DataField="warehouseCode" HeaderText="Warehouse" SortExpression="warehouseCode" />
+            <asp:BoundField DataField="itemname" HeaderText="Item" SortExpression="itemname" />
+            <asp:BoundField DataField="inventoryUoM" HeaderText="UoM" SortExpression="inventoryUoM" />
+            <asp:BoundField DataField="beginQty" HeaderText="Begin Qty" SortExpression="beginQty" DataFormatString="{0:N2}" />
+            <asp:BoundField DataField="InQty" HeaderText="In" SortExpression="InQty" DataFormatString="{0:N2}" />
+            <asp:BoundField DataField="OutQty" HeaderText="Out" SortExpression="OutQty" DataFormatString="{0:N2}" />
+            <asp:BoundField DataField="Balance" HeaderText="Balance" SortExpression="Balance" DataFormatString="{0:N2}" />
+            <asp:BoundField DataField="priceAfterDesc" HeaderText="Price" SortExpression="priceAfterDesc" DataFormatString="{0:N2}" />
         </Columns>
     </asp:GridView>
 
