@@ -128,7 +128,7 @@ Partial Public Class PurchaseQuotationForm
             txtDiscount.Text = Session("Discount")
             txtFreight.Text = Session("Freight")
             txtTax.Text = Session("Tax")
-            txtBuyer.Text = Session("buyer")
+            txtBuyer.Text = Session("salesPerson")
             txtRemarks.Text = Session("Remarks")
             cboCurrency.SelectedValue = Session("currencyCode")
             txtExchangeRate.Text = Session("exchangeRate")
@@ -307,7 +307,7 @@ Partial Public Class PurchaseQuotationForm
                 "       h.refNo " & _
                 "From PurchaseRequesth h " & _
                 "Left Join Users u on h.usercode = u.usercd" & _
-                " where (u.usercd like '%" & EscapeSqlText(mTransNo) & "' " & _
+                " where (u.usercd like '%" & EscapeSqlText(mTransNo) & "%' " & _
                 "   or h.transNo like '%" & EscapeSqlText(mTransNo) & "%') " & _
                 "   and h.`status` = 'Open'" & _
                 " Order by h.transDate desc, h.transNo desc"
