@@ -98,8 +98,6 @@ Partial Public Class PurchaseRequestForm
                                 Select Case item("validationType")
                                     Case "N"
                                         Dim txt = TryCast(pnlUDF.FindControl("txtU_" & item("aliasID")), TextBox)
-                                        ' A non-numeric entry shows a message but adds no
-                                        ' placeholder, so strF and strV no longer match.
                                         If IsNumeric(txt.Text) Then
                                             If Trim(strV) = "" Then
                                                 strV = "@U_" & item("aliasID") & ","
@@ -108,7 +106,7 @@ Partial Public Class PurchaseRequestForm
                                             End If
                                             cm.Parameters.AddWithValue("@U_" & item("aliasID"), CDbl(txt.Text))
                                         Else
-                                            ShowPopupMessage("Please enter a valid numeric value for " & Replace(item("descr"), "'", ""), "Invalid entry")
+                                            Throw New Exception("Please enter a valid numeric value for " & Replace(item("descr"), "'", ""))
                                         End If
                                     Case "V"
                                         Dim cb = TryCast(pnlUDF.FindControl("cboU_" & item("aliasID")), DropDownList)
@@ -120,7 +118,7 @@ Partial Public Class PurchaseRequestForm
                                             End If
                                             cm.Parameters.AddWithValue("@U_" & item("aliasID"), CDbl(cb.SelectedValue))
                                         Else
-                                            ShowPopupMessage("Please enter a valid numeric value for " & Replace(item("descr"), "'", ""), "Invalid entry")
+                                            Throw New Exception("Please enter a valid numeric value for " & Replace(item("descr"), "'", ""))
                                         End If
                                 End Select
                             End If
