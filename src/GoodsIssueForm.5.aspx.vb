@@ -460,7 +460,7 @@ Partial Class GoodsIssueForm
                                 da.Fill(ds2)
                                 dt2 = ds2.Tables(0)
                                 ' When this warehouse has no OSRI row for the serial, a new row
-                                ' starts with qty and remqty both equal to the issued quantity.
+                                ' starts with qty at the issued quantity and remqty at minus it.
                                 ' Its sysserial is the line ID. beginQty stays 0, so the movement
                                 ' row records begin 0 and end at minus the quantity.
                                 If dt2.Rows.Count = 0 Then
@@ -494,7 +494,7 @@ Partial Class GoodsIssueForm
                                                 "       now(), " &
                                                 "       '0', " &
                                                 "       @serialQty, " &
-                                                "       @serialQty, " &
+                                                "       -@serialQty, " &
                                                 "       @warehouseCode, " &
                                      "      " & IIf(IsNothing(expDate), "null", "'" & Format(expDate, "yyyy-MM-dd") & "'") & " " &
                                                 " )     "
