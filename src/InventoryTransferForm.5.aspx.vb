@@ -212,7 +212,7 @@ Partial Public Class InventoryTransferForm
     End Function
 
     Private Sub ShowPopupMessage(ByVal message As String, ByVal messageHeading As String)
-        ScriptManager.RegisterClientScriptBlock(Page, GetType(Page), "Alert", "AlertMessage('" & messageHeading & "', '" & message & "');", True)
+        ScriptManager.RegisterClientScriptBlock(Page, GetType(Page), "Alert", "AlertMessage('" & HttpUtility.JavaScriptStringEncode(messageHeading) & "', '" & HttpUtility.JavaScriptStringEncode(message) & "');", True)
     End Sub
 
     Protected Sub btnAddNew_Click(sender As Object, e As EventArgs)
