@@ -193,7 +193,7 @@ Partial Public Class InventoryTransferForm
 
         'Delete All serial txns first
         sqlstr = "Delete From serialtrans  " & _
-                 "Where itemcode = '" & Replace(txtItemCodePop.Text, "'", "''") & "' " & _
+                 "Where itemcode = '" & MySqlHelper.EscapeString(txtItemCodePop.Text) & "' " & _
                  "   and lid = '" & MySqlHelper.EscapeString(txtItemLineID.Text) & "' " & _
                  "   and addedByUser = '" & Session("usercd") & "' " & _
                  "   and isActive = '1' " & _
@@ -244,7 +244,7 @@ Partial Public Class InventoryTransferForm
                              " ) Values ( " & _
                              "    'IT', " & _
                              "   '" & Trim(Session("transNo")) & "', " & _
-                             "   '" & Replace(Trim(txtItemCodePop.Text), "'", "''") & "', " & _
+                             "   '" & MySqlHelper.EscapeString(Trim(txtItemCodePop.Text)) & "', " & _
                              "   '" & Replace(Trim(mSerialNo), "'", "''") & "', " & _
                              "   '" & CDbl(mSelectedQty) & "', " & _
                              "   '" & MySqlHelper.EscapeString(txtItemLineID.Text) & "', " & _
