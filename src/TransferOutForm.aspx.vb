@@ -678,7 +678,7 @@ Public Class TransferOutForm
                                                "       now(), " & _
                                                "       '0', " & _
                                                "       '" & CDbl(sRow("qty")) & "', " & _
-                                               "       '" & CDbl(sRow("qty")) & "', " & _
+                                               "       '" & (0 - CDbl(sRow("qty"))) & "', " & _
                                                "       '" & SqlText(Trim(cboFromWarehouse.SelectedValue)) & "', " & _
                                                "      " & IIf(IsNothing(myDate), "null", "'" & Format(myDate, "yyyy-MM-dd") & "'") & " " & _
                                                "  )     "
