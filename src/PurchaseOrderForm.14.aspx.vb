@@ -42,7 +42,7 @@ Partial Public Class PurchaseOrderForm
         Dim itmsGrpCode As String = ""
         Dim bomClass As String = ""
         Dim bomID As String = ""
-        Dim vatInc As String = "Y"
+        Dim vatInc As String = cboDefVatInc.SelectedValue
         Dim WarrntTmpl As String = ""
 
         'vat
@@ -311,12 +311,12 @@ Partial Public Class PurchaseOrderForm
                                                 " ocrCode4, " &
                                                 " ocrCode5 " &
                                                 " ) Values " &
-                                                "(  '" & Replace(Trim(txtTransNo.Text), "'", "''") & "', " &
+                                                "(  '" & SqlText(Trim(txtTransNo.Text)) & "', " &
                                                 " '" & Session("brcode") & "', " &
                                                 " '" & Session("usercd") & "', " &
                                                 " '" & SqlText(Trim(mItemcode)) & "', " &
                                                 " '" & SqlText(Trim(mItemcode)) & "', " &
-                                                " '" & Replace(Trim(itemName), "'", "''") & "', " &
+                                                " '" & SqlText(Trim(itemName)) & "', " &
                                                 " '" & itemPrice & "', " &
                                                 " '" & currencyCode & "', " &
                                                 " '" & CDbl(txtExchangeRate.Text) & "', " &
@@ -574,12 +574,12 @@ Partial Public Class PurchaseOrderForm
                      "   ( " &
                      "      ( " &
                      "         SELECT " &
-                     "            '" & Replace(Trim(txtTransNo.Text), "'", "''") & "' as transno, " &
+                     "            '" & SqlText(Trim(txtTransNo.Text)) & "' as transno, " &
                      "           '" & Session("brcode") & "' as brcode, " &
                      "           '" & Session("usercd") & "' as usercd, " &
                      "           '" & SqlText(Trim(mItemcode)) & "' as serno, " &
                      "           '" & SqlText(Trim(mItemcode)) & "' as itemcd, " &
-                     "           '" & Replace(Trim(itemName), "'", "''") & "' as itemnm, " &
+                     "           '" & SqlText(Trim(itemName)) & "' as itemnm, " &
                      "           '" & itemPrice & "' as unitprice, " &
                      "           '" & currencyCode & "' as currencyCode, " &
                      "           '" & CDbl(txtExchangeRate.Text) & "' as exchangeRate, " &
@@ -611,7 +611,7 @@ Partial Public Class PurchaseOrderForm
                      "       UNION ALL " &
                      "       ( " &
                      "         SELECT  " &
-                     "           '" & Replace(Trim(txtTransNo.Text), "'", "''") & "' as transno, " &
+                     "           '" & SqlText(Trim(txtTransNo.Text)) & "' as transno, " &
                      "           '" & Session("brcode") & "' as brcode, " &
                      "           '" & Session("usercd") & "' as usercd, " &
                      "           i.itmcode as serno, " &
