@@ -37,7 +37,7 @@ Partial Class PurchaseOrderForm
         sLineUpdate = "SELECT ifnull(c.ECVatGroup,'') as ECVatGroup," & _
         "         ifnull((select rate from taxgroup where code=c.ECVatGroup) ,0) as taxrate, " & _
         "       '' as U_SalesEmpCode, " & _
-        "       'ALL' as u_brand From vendor c Where c.code = '" & Replace(supplierCode, "'", "''") & "'"
+        "       'ALL' as u_brand From vendor c Where c.code = '" & SqlText(supplierCode) & "'"
 
         dtSupp = oBase.GetSQLQuery(sLineUpdate, Session("dbName"))
         For Each oRow In dtSupp.Rows
@@ -147,9 +147,9 @@ Partial Class PurchaseOrderForm
                                 'No validation
                                 Dim oTextBox As TextBox = TryCast(row.Cells(0).FindControl("txtU_" & dtRow("aliasID")), TextBox)
                                 If Trim(sUserDefineField) = "" Then
-                                    sUserDefineField = "U_" & dtRow("aliasID") & " = '" & Trim(Replace(oTextBox.Text, "'", "''")) & "',"
+                                    sUserDefineField = "U_" & dtRow("aliasID") & " = '" & Trim(SqlText(oTextBox.Text)) & "',"
                                 Else
-                                    sUserDefineField = sUserDefineField & "U_" & dtRow("aliasID") & " = '" & Trim(Replace(oTextBox.Text, "'", "''")) & "',"
+                                    sUserDefineField = sUserDefineField & "U_" & dtRow("aliasID") & " = '" & Trim(SqlText(oTextBox.Text)) & "',"
                                 End If
                             Case "V"
                                 'List of Values
