@@ -74,7 +74,7 @@ Partial Public Class JournalEntryForm
             lblStatus.Text = oRow("status")
             lblStatus.Attributes("title") = "Audit Trail"
             ' Apostrophes are stripped from the user name before it goes into the popover markup.
-            ' Time uses hh, a 12-hour clock with no AM/PM.
+            ' Time uses hh with tt, a 12-hour clock with AM/PM.
             lblStatus.Attributes("data-content") = "Added By: " & Replace(oRow("addedByUser"), "'", "") & "</br>Date Added: " & If(IsDate(oRow("dtAdded")), Format(CDate(oRow("dtAdded")), "dd MMM yyyy, ddd hh:mm tt"), "")
             txtRemarks.Text = oRow("remarks")
             ' These dates are read without ifnull, so CDate needs a real date in each column.
