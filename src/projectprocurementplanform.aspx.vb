@@ -294,9 +294,8 @@ Partial Public Class ProcurementPlanForm
 
             'Select the value after the DropDownList is populated
             Dim defaultValue As String = CType(e.Row.FindControl("lblWrhse"), Label).Text
-            ' Precondition: the row's saved warehouse code must be empty or an active,
-            ' non-variance warehouse. FindByValue returns Nothing for any other code, and setting
-            ' Selected on it then throws.
+            ' A saved warehouse that is no longer active, or a variance one, is added to the list.
+            If ddl.Items.FindByValue(defaultValue) Is Nothing Then ddl.Items.Add(New ListItem(defaultValue, defaultValue))
             ddl.Items.FindByValue(defaultValue).Selected = True
 
             Dim ddlTax As DropDownList = CType(e.Row.FindControl("cboGvTaxCode"), DropDownList)
@@ -313,8 +312,8 @@ Partial Public Class ProcurementPlanForm
 
             'Select the value after the DropDownList is populated
             Dim defaultTaxValue As String = CType(e.Row.FindControl("lblTaxCode"), Label).Text
-            ' Same rule as for the warehouse: the saved tax code must be empty or an active
-            ' category 'I' code, or this line throws.
+            ' As for the warehouse, a saved tax code missing from the list is added to it.
+            If ddlTax.Items.FindByValue(defaultTaxValue) Is Nothing Then ddlTax.Items.Add(New ListItem(defaultTaxValue, defaultTaxValue))
             ddlTax.Items.FindByValue(defaultTaxValue).Selected = True
         End If
     End Sub
