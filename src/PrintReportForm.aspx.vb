@@ -189,6 +189,8 @@ Public Class PrintReportForm
             End With
 
             purOrder.Export()
+            purOrder.Close()
+            purOrder.Dispose()
             Session("pagePrint") = "~/Uploads/" & uniqueFileName & ".pdf"
             Response.Redirect("DisplayPrintForm.aspx")
 
@@ -243,6 +245,8 @@ Public Class PrintReportForm
             End With
 
             _forPPMP.Export()
+            _forPPMP.Close()
+            _forPPMP.Dispose()
             Session("pagePrint") = "~/Uploads/" & uniqueFileName & ".pdf"
             Response.Redirect("DisplayPrintForm.aspx")
 
@@ -297,6 +301,8 @@ Public Class PrintReportForm
             End With
 
             _forpro.Export()
+            _forpro.Close()
+            _forpro.Dispose()
             Session("pagePrint") = "~/Uploads/" & uniqueFileName & ".pdf"
             Response.Redirect("DisplayPrintForm.aspx")
 
@@ -350,6 +356,8 @@ Public Class PrintReportForm
             End With
 
             forpur.Export()
+            forpur.Close()
+            forpur.Dispose()
             Session("pagePrint") = "~/Uploads/" & uniqueFileName & ".pdf"
             Response.Redirect("DisplayPrintForm.aspx")
 
@@ -407,6 +415,8 @@ Public Class PrintReportForm
             End With
 
             forpq.Export()
+            forpq.Close()
+            forpq.Dispose()
             Session("pagePrint") = "~/Uploads/" & uniqueFileName & ".pdf"
             Response.Redirect("DisplayPrintForm.aspx")
 
@@ -459,6 +469,8 @@ Public Class PrintReportForm
             End With
 
             isRept.Export()
+            isRept.Close()
+            isRept.Dispose()
             Session("pagePrint") = "~/Uploads/" & uniqueFileName & ".pdf"
             Response.Redirect("DisplayPrintForm.aspx")
 
@@ -506,6 +518,8 @@ Public Class PrintReportForm
             End With
 
             _forg.Export()
+            _forg.Close()
+            _forg.Dispose()
             Session("pagePrint") = "~/Uploads/" & uniqueFileName & ".pdf"
             Response.Redirect("DisplayPrintForm.aspx")
 
@@ -553,6 +567,8 @@ Public Class PrintReportForm
             End With
 
             _forgr.Export()
+            _forgr.Close()
+            _forgr.Dispose()
             Session("pagePrint") = "~/Uploads/" & uniqueFileName & ".pdf"
             Response.Redirect("DisplayPrintForm.aspx")
 
@@ -598,6 +614,8 @@ Public Class PrintReportForm
             End With
 
             _forto.Export()
+            _forto.Close()
+            _forto.Dispose()
             Session("pagePrint") = "~/Uploads/" & uniqueFileName & ".pdf"
             Response.Redirect("DisplayPrintForm.aspx")
 
@@ -648,6 +666,8 @@ Public Class PrintReportForm
             End With
 
             _forti.Export()
+            _forti.Close()
+            _forti.Dispose()
             Session("pagePrint") = "~/Uploads/" & uniqueFileName & ".pdf"
             Response.Redirect("DisplayPrintForm.aspx")
 
@@ -698,6 +718,8 @@ Public Class PrintReportForm
             End With
 
             _forret.Export()
+            _forret.Close()
+            _forret.Dispose()
             Session("pagePrint") = "~/Uploads/" & uniqueFileName & ".pdf"
             Response.Redirect("DisplayPrintForm.aspx")
 
@@ -752,6 +774,8 @@ Public Class PrintReportForm
             End With
 
             _forgrpo.Export()
+            _forgrpo.Close()
+            _forgrpo.Dispose()
             Session("pagePrint") = "~/Uploads/" & uniqueFileName & ".pdf"
             Response.Redirect("DisplayPrintForm.aspx")
 
@@ -807,6 +831,8 @@ Public Class PrintReportForm
             End With
 
             _grt.Export()
+            _grt.Close()
+            _grt.Dispose()
             Session("pagePrint") = "~/Uploads/" & uniqueFileName & ".pdf"
             Response.Redirect("DisplayPrintForm.aspx")
 
@@ -869,6 +895,8 @@ Public Class PrintReportForm
             End With
 
             salesOrdReport.Export()
+            salesOrdReport.Close()
+            salesOrdReport.Dispose()
             Session("pagePrint") = "~/Uploads/" & uniqueFileName & ".pdf"
             Response.Redirect("DisplayPrintForm.aspx")
 
@@ -916,6 +944,8 @@ Public Class PrintReportForm
             End With
 
             salesOrdReport.Export()
+            salesOrdReport.Close()
+            salesOrdReport.Dispose()
             Session("pagePrint") = "~/Uploads/" & uniqueFileName & ".pdf"
             Response.Redirect("DisplayPrintForm.aspx")
 
@@ -963,6 +993,8 @@ Public Class PrintReportForm
             End With
 
             _deliveryRep.Export()
+            _deliveryRep.Close()
+            _deliveryRep.Dispose()
             Session("pagePrint") = "~/Uploads/" & uniqueFileName & ".pdf"
             Response.Redirect("DisplayPrintForm.aspx")
 
