@@ -71,8 +71,10 @@ Public Class StoreInventoryReport
 
         gvList.DataSource = udtDB
         gvList.DataBind()
-        ' Rebuilding the list clears it, so the warehouse selection goes back to All.
+        ' The list is rebuilt here; its current selection is kept when it still exists.
+        Dim whSel As String = cboWarehouse.SelectedValue
         PopulateWarehouse()
+        If cboWarehouse.Items.FindByValue(whSel) IsNot Nothing Then cboWarehouse.SelectedValue = whSel
         ' This reopens the search popup on the client after the postback.
         ScriptManager.RegisterClientScriptBlock(Page, GetType(Page), "Popup", "ShowSearchCustomer()", True)
     End Sub
