@@ -119,8 +119,8 @@ Partial Public Class NewReturnForm
                         "     AND A.itemCode = B.itemcd " & _
                         "LEFT JOIN deliveryh C ON B.transNo = C.transNo " & _
                         "LEFT JOIN osri D ON A.itemcode = D.itemcode " & _
-                        "WHERE C.customercode = '" & Replace(Trim(txtCustomerCode.Text), "'", "''") & "' " & _
-                        "AND A.itemcode = '" & Replace(mItemCode, "'", "''") & "' " & _
+                        "WHERE C.customercode = '" & MySql.Data.MySqlClient.MySqlHelper.EscapeString(Trim(txtCustomerCode.Text)) & "' " & _
+                        "AND A.itemcode = '" & MySql.Data.MySqlClient.MySqlHelper.EscapeString(mItemCode) & "' " & _
                         "/*AND A.LID = ?*/ " & _
                         "AND A.fromModule = 'DEL' " & _
                         "/*And A.transNo = ''*/ " & _
@@ -132,7 +132,7 @@ Partial Public Class NewReturnForm
                             "       date_format(expirationdate,'%m/%d/%Y') as expirationdate, " & _
                             "       (ifNull(remqty, 0)/" & CDbl(txtItemsPerUnitPop.Text) & ") as remqty, " & _
                             "       (ifNull(qty, 0)/" & CDbl(txtItemsPerUnitPop.Text) & ") as qty From serialtrans  " & _
-                            "where itemcode = '" & Replace(mItemCode, "'", "''") & "' " & _
+                            "where itemcode = '" & MySql.Data.MySqlClient.MySqlHelper.EscapeString(mItemCode) & "' " & _
                             "   and LID = '" & MySql.Data.MySqlClient.MySqlHelper.EscapeString(Trim(mLineID)) & "' " & _
                             "   and isActive = '1' " & _
                             "   and fromModule = 'RETURN' " & _
@@ -152,8 +152,8 @@ Partial Public Class NewReturnForm
                             "                                   A.qty" & vbLf &
                             "                            FROM serialTrans A" & vbLf &
                             "                            LEFT JOIN equipmentcard B ON A.itemCode = B.itemCode" & vbLf &
-                            "                            WHERE B.customerCode = '" & Replace(txtCustomerCode.Text, "'", "''") & "'" & vbLf &
-                            "                            And B.itemCode = '" & Replace(mItemCode, "'", "''") & "' " & vbCrLf &
+                            "                            WHERE B.customerCode = '" & MySql.Data.MySqlClient.MySqlHelper.EscapeString(txtCustomerCode.Text) & "'" & vbLf &
+                            "                            And B.itemCode = '" & MySql.Data.MySqlClient.MySqlHelper.EscapeString(mItemCode) & "' " & vbCrLf &
                             "                            GROUP BY B.internalSN"
 
                 mNoserialFound = "1"
@@ -239,13 +239,13 @@ Partial Public Class NewReturnForm
         End If
 
 
-        If (selectedQty > (txtItemQtyPop.Text * txtItemsPerUnitPop.Text)) Then
+        If (selectedQty > CDbl(txtItemQtyPop.Text)) Then
             lblSerialPopStat.Text = "Over Selected! The total selected qty is greater than the qty required."
             ScriptManager.RegisterClientScriptBlock(Page, GetType(Page), "SerialPopup", "ShowSerialPop();", True)
             Exit Sub
         End If
 
-        If (Not selectedQty = (txtItemQtyPop.Text * txtItemsPerUnitPop.Text)) Then
+        If (Not selectedQty = CDbl(txtItemQtyPop.Text)) Then
             lblSerialPopStat.Text = "Selected Qty not Equal to the qty required!"
             ScriptManager.RegisterClientScriptBlock(Page, GetType(Page), "SerialPopup", "ShowSerialPop();", True)
             Exit Sub
@@ -259,11 +259,11 @@ Partial Public Class NewReturnForm
         Dim commandTextRemove As String = ""
         'Delete query
         commandTextRemove = "Delete From serialtrans " & _
-            " Where itemcode = '" & Replace(txtItemCodePop.Text, "'", "''") & "' " & _
+            " Where itemcode = '" & MySql.Data.MySqlClient.MySqlHelper.EscapeString(txtItemCodePop.Text) & "' " & _
             "   and addedByUser = '" & Session("usercd") & "' " & _
             "   and isActive = '1' " & _
             "   and fromModule = 'RETURN' " & _
-            "   and transNo = '' "
+            "   and transNo = '" & Trim(Session("transNo")) & "' "
         clsBaseRemove.RunSQL(commandTextRemove, Session("dbName"))
 
         '2nd Insert selected serial on serialTrans for this item
@@ -289,7 +289,7 @@ Partial Public Class NewReturnForm
                     mSQLQuery = "Insert Into serialtrans " & _
                         "(    LID,    fromModule,    transNo,    itemCode,    serialNo,    qty,    remQty,    expirationdate,    isActive,    addedByUser,    dtAdded  ) " & _
                         "Values ( " & _
-                        "    '" & Replace(txtLineIDPop.Text, "'", "''") & "',    'RETURN',    '" & Trim(Session("transNo")) & "',    '" & Replace(Trim(txtItemCodePop.Text), "'", "''") & "',    '" & Replace(Trim(mSerialNo), "'", "''") & "',    '" & mSelected * txtItemsPerUnitPop.Text & "',    '" & mRemQty * txtItemsPerUnitPop.Text & "',     " & IIf(Not IsNothing(mExpirationdate), "'" & Format(mExpirationdate, "yyyy-MM-dd") & "'", "null") & ", " & _
+                        "    '" & MySql.Data.MySqlClient.MySqlHelper.EscapeString(txtLineIDPop.Text) & "',    'RETURN',    '" & Trim(Session("transNo")) & "',    '" & MySql.Data.MySqlClient.MySqlHelper.EscapeString(Trim(txtItemCodePop.Text)) & "',    '" & Replace(Trim(mSerialNo), "'", "''") & "',    '" & mSelected * txtItemsPerUnitPop.Text & "',    '" & mRemQty * txtItemsPerUnitPop.Text & "',     " & IIf(Not IsNothing(mExpirationdate), "'" & Format(mExpirationdate, "yyyy-MM-dd") & "'", "null") & ", " & _
                         "   '1', " & _
                         "   '" & Trim(Session("usercd")) & "', " & _
                         "   now() " & _
