@@ -183,7 +183,7 @@ Public Class InvoiceListForm
               "               or " & _
               "           (p.`status`= 'Draft' and (ifnull(p.approvalStat,0) = 0 or ifnull(p.approvalStat,0) = 4) and p.addedByUser='" & MySqlHelper.EscapeString(Convert.ToString(Session("usercd"))) & "')      " & _
               "               or " & _
-              "           (p.`status`= 'Draft' and ifnull(p.approvalStat,0) > 0)      " & _
+              "           (p.`status`= 'Draft' and ifnull(p.approvalStat,0) > 0 and ifnull(p.approvalStat,0) <> 4)      " & _
               "                " & IIf(Trim(txtSearch.Text) = "", "", " or (p.`status`= 'Closed' and " & wC & ") ") & _
               "       ) " & _
               IIf(Trim(txtSearch.Text) = "", "", " and " & wC & " ") & _
