@@ -384,7 +384,7 @@ Public Class PaymentTermsForm
                                                 mUDFVal = mUDFVal & "'" & CDbl(txt.Text) & "',"
                                             End If
                                         Else
-                                            ShowPopupMessage("Please enter a valid numeric value for " & Replace(drw("descr"), "'", ""), "Invalid entry")
+                                            Throw New Exception("Please enter a valid numeric value for " & Replace(drw("descr"), "'", ""))
                                         End If
 
                                         Exit Select
@@ -397,7 +397,7 @@ Public Class PaymentTermsForm
                                                 mUDFVal = mUDFVal & "'" & CDbl(cbo.SelectedValue) & "', "
                                             End If
                                         Else
-                                            ShowPopupMessage("Please enter a valid numeric value for " & Replace(drw("descr"), "'", ""), "Invalid entry")
+                                            Throw New Exception("Please enter a valid numeric value for " & Replace(drw("descr"), "'", ""))
                                         End If
                                         Exit Select
                                 End Select
@@ -473,7 +473,7 @@ Public Class PaymentTermsForm
                                                 mUDFUpdate = mUDFUpdate & "U_" & drw("aliasID") & " = '" & CDbl(txt.Text) & "',"
                                             End If
                                         Else
-                                            ShowPopupMessage("Please enter a valid numeric value for " & Replace(drw("descr"), "'", ""), "Invalid entry")
+                                            Throw New Exception("Please enter a valid numeric value for " & Replace(drw("descr"), "'", ""))
                                         End If
 
                                         Exit Select
@@ -486,7 +486,7 @@ Public Class PaymentTermsForm
                                                 mUDFUpdate = mUDFUpdate & "U_" & drw("aliasID") & " = '" & CDbl(cbo.SelectedValue) & "', "
                                             End If
                                         Else
-                                            ShowPopupMessage("Please enter a valid numeric value for " & Replace(drw("descr"), "'", ""), "Invalid entry")
+                                            Throw New Exception("Please enter a valid numeric value for " & Replace(drw("descr"), "'", ""))
                                         End If
                                         Exit Select
                                 End Select
@@ -550,7 +550,7 @@ Public Class PaymentTermsForm
                 ShowPopupMessage("Record Successfully Saved!", "Saved!")
 
             Catch ex As Exception
-                mysqltrans.Rollback()
+                If mysqlconn.State = ConnectionState.Open Then mysqltrans.Rollback()
                 dad.Dispose()
                 cmd.Dispose()
                 mysqlconn.Close()
@@ -595,14 +595,12 @@ Public Class PaymentTermsForm
         Response.Redirect("PaymentTermsListForm.aspx")
     End Sub
     Private Sub ShowPopupMessage(ByVal message As String, ByVal messageHeading As String)
-        System.Web.UI.ScriptManager.RegisterClientScriptBlock(Page, GetType(Page), "Alert", "AlertMessage('" & message & "', '" & messageHeading & "');", True)
+        System.Web.UI.ScriptManager.RegisterClientScriptBlock(Page, GetType(Page), "Alert", "AlertMessage('" & System.Web.HttpUtility.JavaScriptStringEncode(message) & "', '" & System.Web.HttpUtility.JavaScriptStringEncode(messageHeading) & "');", True)
     End Sub
 
     Protected Sub btnAddNew_Click(sender As Object, e As EventArgs) Handles btnAddNew.Click
         Session("paymentTypeCode") = ""
-        ClearFields()
-        EnableFields(True)
-        txtPaymentTermsCode.Focus()
+        LoadData()
 
     End Sub
 
