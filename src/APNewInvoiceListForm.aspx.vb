@@ -160,7 +160,7 @@ Partial Public Class APNewInvoiceListForm
                         "               or " & _
                         "           (p.`status`= 'Draft' and (ifnull(p.approvalStat,0) = 0 or ifnull(p.approvalStat,0) = 4) and p.addedByUser='" & MySqlHelper.EscapeString(CStr(Session("usercd")) & "") & "')      " & _
                         "               or " & _
-                        "           (p.`status`= 'Draft' and ifnull(p.approvalStat,0) > 0 and ifnull(p.approvalStat,0) <> 3)      " & _
+                        "           (p.`status`= 'Draft' and ifnull(p.approvalStat,0) > 0 and ifnull(p.approvalStat,0) <> 3 and ifnull(p.approvalStat,0) <> 4)      " & _
                         "                " & IIf(Trim(txtSearch.Text) = "", "", " or ((p.`status`= 'Closed' or p.`status`= 'Draft') and " & SQLSearch & ") ") & _
                         "       ) " & _
                         IIf(Trim(txtSearch.Text) = "", "", " and " & SQLSearch & " ") & _

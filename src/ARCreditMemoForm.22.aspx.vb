@@ -175,7 +175,7 @@ Public Class ARCreditMemoListForm
                    "               or " &
                    "           (p.`status`= 'Draft' and (ifnull(p.approvalStat,0) = 0 or ifnull(p.approvalStat,0) = 4) and p.addedByUser='" & SqlEscape(Session("usercd")) & "')      " &
                    "               or " &
-                   "           (p.`status`= 'Draft' and ifnull(p.approvalStat,0) > 0)      " &
+                   "           (p.`status`= 'Draft' and ifnull(p.approvalStat,0) > 0 and ifnull(p.approvalStat,0) <> 4)      " &
                    "                " & IIf(Trim(txtSearch.Text) = "", "", " or (p.`status`= 'Closed' and " & sqlCondition & ") ") &
                    "       ) " & IIf(Trim(txtSearch.Text) = "", "", " and " & sqlCondition & " ")
 

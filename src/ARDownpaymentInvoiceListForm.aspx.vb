@@ -168,7 +168,7 @@ Public Class ARDownpaymentInvoiceListForm
                  "               or " &
                  "           (p.`status`= 'Draft' and (ifnull(p.approvalStat,0) = 0 or ifnull(p.approvalStat,0) = 4) and p.addedByUser='" & Session("usercd") & "')      " &
                  "               or " &
-                 "           (p.`status`= 'Draft' and ifnull(p.approvalStat,0) > 0)      " &
+                 "           (p.`status`= 'Draft' and ifnull(p.approvalStat,0) > 0 and ifnull(p.approvalStat,0) <> 4)      " &
                  "                " & IIf(Trim(txtSearch.Text) = "", "", " or (p.`status`= 'Closed' and " & mCriteria & ") ") &
                  "       ) " &
                  IIf(Trim(txtSearch.Text) = "", "", " and " & mCriteria & " ") &

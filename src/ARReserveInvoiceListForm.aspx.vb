@@ -129,7 +129,7 @@ Public Class ARReserveInvoiceListForm
                         "(p.`status`= 'Draft' and (ifnull(p.approvalStat,0) = 0 " &
                         "or ifnull(p.approvalStat,0) = 4) and p.addedByUser='" & Session("usercd") & "') " &
                         "               or " &
-                        "           (p.`status`= 'Draft' and ifnull(p.approvalStat,0) > 0) " &
+                        "           (p.`status`= 'Draft' and ifnull(p.approvalStat,0) > 0 and ifnull(p.approvalStat,0) <> 4) " &
                         "       ) "
         End If
 

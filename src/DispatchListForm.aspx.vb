@@ -125,7 +125,7 @@ Public Class DispatchListForm
             "               or " &
             "           (p.`status`= 'Draft' and (ifnull(p.approvalStat,0) = 0 or ifnull(p.approvalStat,0) = 4) and p.addedByUser='" & Session("usercd") & "')      " &
             "               or " &
-            "           (p.`status`= 'Draft' and ifnull(p.approvalStat,0) > 0)      " &
+            "           (p.`status`= 'Draft' and ifnull(p.approvalStat,0) > 0 and ifnull(p.approvalStat,0) <> 4)      " &
             IIf(Trim(txtSearch.Text) = "", "", " or ((p.`status`= 'Closed' or p.`status`= 'Draft') and " + mSearchFilter + ") ") &
             "       ) " &
             IIf(Trim(txtSearch.Text) = "", "", " and " + mSearchFilter + " ") &

@@ -155,7 +155,7 @@ Public Class GoodsIssueListForm
         End If
 
         ' Rows are limited to the session branch and to Open documents, the user's own drafts with
-        ' approvalStat 0 or 4, and any draft with approvalStat above 0. Posted documents appear
+        ' approvalStat 0 or 4, and any other draft with approvalStat above 0. Posted documents appear
         ' only while search text is entered. The search text is also ANDed onto every row, and
         ' only the newest 1000 rows by dtAdded are returned. Drafts show draftNo in the transNo
         ' column.
@@ -176,7 +176,7 @@ Public Class GoodsIssueListForm
                "               or " &
                "           (p.`status`= 'Draft' and (ifnull(p.approvalStat,0) = 0 or ifnull(p.approvalStat,0) = 4) and p.addedByUser='" & EscapeSql(CStr(Session("usercd"))) & "')      " &
                "               or " &
-               "           (p.`status`= 'Draft' and ifnull(p.approvalStat,0) > 0)      " &
+               "           (p.`status`= 'Draft' and ifnull(p.approvalStat,0) > 0 and ifnull(p.approvalStat,0) <> 4)      " &
                "                " & IIf(Trim(txtSearch.Text) = "", "", " or (p.`status`= 'Posted' and " & strSearch & ") ") & "       ) " &
                IIf(Trim(txtSearch.Text) = "", "", " and " & strSearch & " ") &
                "Order by dtAdded desc " &

@@ -126,7 +126,7 @@ Partial Public Class GoodsReceiptListForm
         End If
 
         ' Branch-wide rows are open receipts and drafts that have any approval status. Drafts
-        ' never submitted (approvalStat null or 0) appear only to the user who added them. Posted
+        ' never submitted (approvalStat null or 0) or For Edit (4) appear only to the user who added them. Posted
         ' receipts appear only while a search is active, and the search filter is also applied to
         ' every row. Only the newest 1000 by dtAdded are returned.
         SQLQuery = "select (case p.`status` when 'Draft' then p.draftNo else p.transNo end) as transNo, " & _
@@ -146,7 +146,7 @@ Partial Public Class GoodsReceiptListForm
                         "               or " & _
                         "           (p.`status`= 'Draft' and (ifnull(p.approvalStat,0) = 0 or ifnull(p.approvalStat,0) = 4) and p.addedByUser='" & Session("usercd") & "')      " & _
                         "               or " & _
-                        "           (p.`status`= 'Draft' and ifnull(p.approvalStat,0) > 0)      " & _
+                        "           (p.`status`= 'Draft' and ifnull(p.approvalStat,0) > 0 and ifnull(p.approvalStat,0) <> 4)      " & _
                         "                " & IIf(Trim(txtSearch.Text) = "", "", " or (p.`status`= 'Posted' and " & filterString & ") ") & _
                         "       ) " & _
                         "" & IIf(Trim(txtSearch.Text) = "", "", " and " & filterString & " ") & _

@@ -168,7 +168,7 @@ Public Class GoodsReceiptPurchaseOrderListForm
                 "               or " & _
                 "           (p.`status`= 'Draft' and (ifnull(p.approvalStat,0) = 0 or ifnull(p.approvalStat,0) = 4) and p.addedByUser='" & Session("usercd") & "')      " & _
                 "               or " & _
-                "           (p.`status`= 'Draft' and ifnull(p.approvalStat,0) > 0)      " & _
+                "           (p.`status`= 'Draft' and ifnull(p.approvalStat,0) > 0 and ifnull(p.approvalStat,0) <> 4)      " & _
                 IIf(Trim(txtSearch.Text) = "", "", " or ((p.`status`= 'Closed' or p.`status`= 'Draft') and " & strsrch & ") ") & _
                 "       ) " & IIf(Trim(txtSearch.Text) = "", "", " and " & strsrch & " ") & _
                 "Group by p.transNo " & _

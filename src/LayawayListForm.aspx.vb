@@ -159,7 +159,7 @@ Public Class LayawayListForm
                 "               or " &
                 "           (p.`status`= 'Draft' and (ifnull(p.approvalStat,0) = 0 or ifnull(p.approvalStat,0) = 4) and p.addedByUser='" & SqlText(Session("usercd")) & "')      " &
                 "               or " &
-                "           (p.`status`= 'Draft' and ifnull(p.approvalStat,0) > 0)      " &
+                "           (p.`status`= 'Draft' and ifnull(p.approvalStat,0) > 0 and ifnull(p.approvalStat,0) <> 4)      " &
                 "                " &
                  IIf(Trim(txtSearch.Text) = "", "", " or (p.`status`= 'Closed' and " & mStrWhere & ") or p.status='Paid' ") &
                 "       ) " &

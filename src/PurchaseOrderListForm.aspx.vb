@@ -168,8 +168,8 @@ Public Class PurchaseOrderListForm
                  "Where p.brcode='" & SqlEscape(Session("brcode")) & "'"
 
         ' Rows shown: all Open orders; the current user's own drafts not yet submitted
-        ' (approvalStat null or 0) or returned for edit (4); and any draft with approvalStat 1, 2
-        ' or 4, but never rejected (3). With search text, Closed orders and any draft may also
+        ' (approvalStat null or 0) or returned for edit (4); and any draft with approvalStat 1 or 2,
+        ' but never rejected (3). With search text, Closed orders and any draft may also
         ' match, but the outer AND then keeps only rows matching the search. At most the 2000 most
         ' recently added rows come back.
         sql = sql & "   and ( " & _
@@ -177,7 +177,7 @@ Public Class PurchaseOrderListForm
                     "               or " & _
                     "           (p.`status`= 'Draft' and (ifnull(p.approvalStat,0) = 0 or ifnull(p.approvalStat,0) = 4) and p.addedByUser='" & SqlEscape(Session("usercd")) & "')      " & _
                     "               or " & _
-                    "           (p.`status`= 'Draft' and ifnull(p.approvalStat,0) > 0 and ifnull(p.approvalStat,0) <> 3)      " & _
+                    "           (p.`status`= 'Draft' and ifnull(p.approvalStat,0) > 0 and ifnull(p.approvalStat,0) <> 3 and ifnull(p.approvalStat,0) <> 4)      " & _
                     "                " & IIf(Trim(txtSearch.Text) = "", "", " or ((p.`status`= 'Closed' or p.`status`= 'Draft') and " & WhereList & ") ") & _
                     "       ) " & _
                      IIf(Trim(txtSearch.Text) = "", "", " and " & WhereList) & _

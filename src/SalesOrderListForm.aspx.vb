@@ -148,7 +148,7 @@ Public Class SalesOrderListForm
             "or            " &
             "(p.`status`= 'Draft' and (ifnull(p.approvalStat,0) = 0 or ifnull(p.approvalStat,0) = 4) and p.addedByUser='" & SqlText(Session("usercd")) & "')      " &
             "               or " &
-            "           (p.`status`= 'Draft' and ifnull(p.approvalStat,0) > 0)      " &
+            "           (p.`status`= 'Draft' and ifnull(p.approvalStat,0) > 0 and ifnull(p.approvalStat,0) <> 4)      " &
             "                " &
             "           or (p.`status`= 'Closed' or p.status='Paid' )" &
             "       ) "

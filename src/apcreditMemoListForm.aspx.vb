@@ -162,7 +162,7 @@ Public Class APCreditMemoListForm
               "               or " & _
               "           (p.`status`= 'Draft' and (ifnull(p.approvalStat,0) = 0 or ifnull(p.approvalStat,0) = 4) and p.addedByUser='" & Session("usercd") & "')      " & _
               "               or " & _
-              "           (p.`status`= 'Draft' and ifnull(p.approvalStat,0) > 0 and ifnull(p.approvalStat,0) <> 3)      " & _
+              "           (p.`status`= 'Draft' and ifnull(p.approvalStat,0) > 0 and ifnull(p.approvalStat,0) <> 3 and ifnull(p.approvalStat,0) <> 4)      " & _
               "                " & IIf(Trim(txtSearch.Text) = "", "", " or ((p.`status`= 'Closed' or p.`status`= 'Draft') and " + searchFilter + ") ") & _
               "       ) " & _
               IIf(Trim(txtSearch.Text) = "", "", " and " + searchFilter + " ") & _
