@@ -239,11 +239,13 @@ Public Class ItemGroupForm
 
                 For Each dr In dt.Rows
 
-                    If Trim(SQLFields) = "" Then
-                        SQLFields = "U_" & dr("aliasID") & ","
-                    Else
-                        SQLFields = SQLFields & "U_" & dr("aliasID") & ","
+                    If dr("dataType") = "A" Or dr("dataType") = "N" Then
+                        If Trim(SQLFields) = "" Then
+                            SQLFields = "U_" & dr("aliasID") & ","
+                        Else
+                            SQLFields = SQLFields & "U_" & dr("aliasID") & ","
 
+                        End If
                     End If
 
                     Select Case dr("dataType")
@@ -278,6 +280,7 @@ Public Class ItemGroupForm
                                         End If
                                     Else
                                         ShowPopupMessage("Please enter a valid numeric value for " & Replace(dr("descr"), "'", ""), "Invalid entry")
+                                        Exit Sub
                                     End If
                                 Case "V"
                                     Dim cboEntry As DropDownList = TryCast(pnlUDF.FindControl("cboU_" & dr("aliasID")), DropDownList)
@@ -289,6 +292,7 @@ Public Class ItemGroupForm
                                         End If
                                     Else
                                         ShowPopupMessage("Please enter a valid numeric value for " & Replace(dr("descr"), "'", ""), "Invalid entry")
+                                        Exit Sub
                                     End If
                             End Select
                     End Select
@@ -353,6 +357,7 @@ Public Class ItemGroupForm
                                         End If
                                     Else
                                         ShowPopupMessage("Please enter a valid numeric value for " & Replace(dr("descr"), "'", ""), "Invalid entry")
+                                        Exit Sub
                                     End If
                                 Case "V"
                                     Dim cboEntry As DropDownList = TryCast(pnlUDF.FindControl("cboU_" & dr("aliasID")), DropDownList)
@@ -364,6 +369,7 @@ Public Class ItemGroupForm
                                         End If
                                     Else
                                         ShowPopupMessage("Please enter a valid numeric value for " & Replace(dr("descr"), "'", ""), "Invalid entry")
+                                        Exit Sub
                                     End If
                             End Select
                     End Select
