@@ -295,13 +295,11 @@ Public Class AcquisitionForm
         Dim SQL As String = ""
         Dim db As New BasePage
 
-        ' The record is found by the session code, not the text box, so unsaved edits to the
-        ' fields do not matter here.
         SQL = "Update Acquisition set" & _
              "    isactive = 0," & _
              "    dtDeleted = now()," & _
              "    deletedByUser = '" & Session("usercd") & "' " & _
-             "Where Code = '" & MySqlHelper.EscapeString(Trim(Session("code"))) & "'"
+             "Where Code = '" & MySqlHelper.EscapeString(Trim(txtCode.Text)) & "'"
 
         ' The statement is already built, so clearing the code first is safe; it means the form
         ' opens blank next time unless a code is set again.

@@ -283,7 +283,7 @@ Public Class ColorForm
               "   isactive = 0, " & _
               "   dtDeleted = now(), " & _
               "   deletedByUser = '" & SqlText(CStr(Session("usercd"))) & "' " & _
-              "Where Code = '" & SqlText(Trim(CStr(Session("code")))) & "'"
+              "Where Code = '" & SqlText(Trim(txtCode.Text)) & "'"
         ' Cleared before the update runs, so the next open of this page starts in add mode even if
         ' the update fails.
         Session("code") = ""

@@ -267,7 +267,7 @@ Public Class DesignForm
                     "  isactive = 0,  " & _
                     "  dtDeleted = now(),  " & _
                     "  deletedByUser = '" & EscapeSqlText(Convert.ToString(Session("usercd"))) & "' " & _
-               "Where Code = '" & EscapeSqlText(Trim(Session("code"))) & "'"
+               "Where Code = '" & EscapeSqlText(Trim(txtCode.Text)) & "'"
         ' The code is already built into sSQL, so clearing the session key here does not change
         ' which row is retired; it leaves the session in add mode.
         Session("code") = ""

@@ -229,7 +229,7 @@ Partial Class GoldTypeForm
                 & "    isactive = 0," _
                 & "    dtDeleted = now()," _
                 & "    deletedByUser = '" & Session("usercd") & "' " _
-                & "Where Code = '" & Replace(Trim(Session("code")), "'", "''") & "'"
+                & "Where Code = '" & Replace(Trim(txtCode.Text), "'", "''") & "'"
         Session("code") = ""
         tmpBase.RunSQL(iSQLstmt, Session("dbName"))
         Response.Redirect("GoldTypeListForm.aspx")

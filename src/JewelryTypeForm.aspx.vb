@@ -326,7 +326,7 @@ Public Class JewelryTypeForm
                     "   isactive = 0, " & _
                     "   dtDeleted = now(), " & _
                     "   deletedByUser = '" & SqlText(Convert.ToString(Session("usercd"))) & "' " & _
-                    "Where Code = '" & SqlText(Trim(Session("code"))) & "'"
+                    "Where Code = '" & SqlText(Trim(txtCode.Text)) & "'"
 
         ' The statement already holds the code, so clearing it first is harmless. Clearing it
         ' means the form opens empty in add mode next time.

@@ -278,7 +278,7 @@ Partial Public Class KaratForm
                 " isactive = 0,  " & _
                 "  dtDeleted = now(),  " & _
                 "  deletedByUser = '" & Session("usercd") & "' " & _
-                "Where Code = '" & Replace(Trim(Session("code")), "'", "''") & "'"
+                "Where Code = '" & Replace(Trim(txtCode.Text), "'", "''") & "'"
         ' The statement above already holds the code, so clearing the session value here does not
         ' change which row is deactivated.
         Session("code") = ""

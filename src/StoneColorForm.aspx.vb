@@ -256,7 +256,7 @@ Public Class StoneColorForm
                        "   isactive = 0, " & _
                        "   dtDeleted = now(), " & _
                        "   deletedByUser = '" & EscapeSqlText(Session("usercd")) & "' " & _
-                       "Where Code = '" & EscapeSqlText(Trim(Session("code"))) & "'"
+                       "Where Code = '" & EscapeSqlText(Trim(txtCode.Text)) & "'"
         ' The statement already holds the code, so clearing the session first does not change
         ' which row is retired. Retiring only sets isactive to 0, and the row stays in the table.
         Session("code") = ""

@@ -296,7 +296,7 @@ Public Class StoneTypeForm
             & "   isactive = 0, " _
             & "   dtDeleted = now(), " _
             & "   deletedByUser = '" & Session.Item("usercd") & "' " _
-            & "Where Code = '" & SqlText(Trim(CStr(Session.Item("code")))) & "'"
+            & "Where Code = '" & SqlText(Trim(txtCode.Text)) & "'"
         ' This is safe after the SQL is built because the code is already embedded in the string.
         ' If RunSQL throws, the session code is still cleared.
         Session.Item("code") = ""
