@@ -118,6 +118,7 @@ Public Class ServiceIteneraryListForm
 
 
     Protected Sub OnSorting(ByVal sender As Object, ByVal e As System.Web.UI.WebControls.GridViewSortEventArgs)
+        ViewState("SortExpression") = e.SortExpression
         PopulateList(e.SortExpression)
     End Sub
 
@@ -149,6 +150,10 @@ Public Class ServiceIteneraryListForm
             Dim dataView As DataView = dt.AsDataView()
             SortDirection = IIf(SortDirection = "ASC", "DESC", "ASC")
             dataView.Sort = sortExpression + " " + SortDirection
+            gvList.DataSource = dataView
+        ElseIf ViewState("SortExpression") IsNot Nothing Then
+            Dim dataView As DataView = dt.AsDataView()
+            dataView.Sort = Convert.ToString(ViewState("SortExpression")) + " " + SortDirection
             gvList.DataSource = dataView
         Else
             gvList.DataSource = dt

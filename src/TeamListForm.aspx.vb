@@ -116,6 +116,7 @@ Public Class TeamListForm
     End Property
 
     Protected Sub OnSorting(sender As Object, e As System.Web.UI.WebControls.GridViewSortEventArgs)
+        ViewState("SortExpression") = e.SortExpression
         PopulateList(e.SortExpression)
     End Sub
 
@@ -135,6 +136,10 @@ Public Class TeamListForm
             Dim dataView As DataView = ds.AsDataView()
             Me.SortDirection = IIf(Me.SortDirection = "ASC", "DESC", "ASC")
             dataView.Sort = sortExpression & " " & Me.SortDirection
+            gvList.DataSource = dataView
+        ElseIf ViewState("SortExpression") IsNot Nothing Then
+            Dim dataView As DataView = ds.AsDataView()
+            dataView.Sort = Convert.ToString(ViewState("SortExpression")) & " " & Me.SortDirection
             gvList.DataSource = dataView
         Else
             gvList.DataSource = ds
