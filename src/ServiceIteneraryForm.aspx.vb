@@ -161,7 +161,7 @@ Public Class ServiceIteneraryForm
                        B.usercd,
                        A.dtAdded, 
                        A.addedByUser, 
-                       IFNULL(A.vehicle, '') AS vehicle
+                       " & arrSelect & "IFNULL(A.vehicle, '') AS vehicle
                 FROM serviceIteneraryh A
                 LEFT JOIN users B
                 ON A.driver = B.usercd
@@ -207,7 +207,7 @@ Public Class ServiceIteneraryForm
                             Dim txtUDF As TextBox
                             txtUDF = TryCast(pnlUDF.FindControl("txtU_" & rowUDF("aliasID")), TextBox)
                             ' Numeric text fields are shown with the session's price format.
-                            txtUDF.Text = DisplayPrice(row_header("U_" & rowUDF("aliasID")))
+                            txtUDF.Text = If(IsNumeric(row_header("U_" & rowUDF("aliasID"))), DisplayPrice(row_header("U_" & rowUDF("aliasID"))), "")
 
                         Case "V" ' ----- value
                             Dim cboUDF As DropDownList
@@ -299,10 +299,12 @@ Public Class ServiceIteneraryForm
                 dtUDF = CustomFields(g_TableName)
 
                 For Each row In dtUDF.Rows
-                    If Trim(arrFields) = "" Then
-                        arrFields = "U_" & row("aliasID") & ","
-                    Else
-                        arrFields &= "U_" & row("aliasID") & ","
+                    If row("dataType") = "A" Or row("dataType") = "N" Then
+                        If Trim(arrFields) = "" Then
+                            arrFields = "U_" & row("aliasID") & ","
+                        Else
+                            arrFields &= "U_" & row("aliasID") & ","
+                        End If
                     End If
 
                     If row("dataType") = "A" Then
@@ -337,6 +339,7 @@ Public Class ServiceIteneraryForm
                                     End If
                                 Else
                                     ShowPopupMessage("Please enter a valid numeric value for " & Replace(row("descr"), "'", ""), "Invalid entry")
+                                    Exit Sub
                                 End If
 
                             Case "V" ' ----- value
@@ -350,6 +353,7 @@ Public Class ServiceIteneraryForm
                                     End If
                                 Else
                                     ShowPopupMessage("Please enter a valid numeric value for " & Replace(row("descr"), "'", ""), "Invalid entry")
+                                    Exit Sub
                                 End If
 
                         End Select
@@ -359,12 +363,12 @@ Public Class ServiceIteneraryForm
                 ' The job order number stored is the text of txtID, so PopulateList and
                 ' DeleteRecord find the lines by that value. dtAdded comes from the database
                 ' server's clock.
-                sql = "INSERT INTO serviceiteneraryh(joborderNo, 
+                sql = "INSERT INTO serviceiteneraryh(" & arrFields & "id, joborderNo, 
                               teamID,
                               driver,
                               addedByUser,
                               dtAdded,
-                              vehicle) VALUES('" & EscapeSql(Trim(txtID.Text)) & "', 
+                              vehicle) VALUES(" & arrData & "'" & EscapeSql(Trim(txtID.Text)) & "', '" & EscapeSql(Trim(txtID.Text)) & "', 
                                               '" & EscapeSql(cboTeam.SelectedValue) & "', 
                                               '" & EscapeSql(cboDriver.SelectedValue) & "', 
                                               '" & EscapeSql(Session("usernm")) & "', 
@@ -395,7 +399,7 @@ Public Class ServiceIteneraryForm
                                 If Trim(arrEdit) = "" Then
                                     arrEdit = "U_" & row("aliasID") & " = '" & Trim(Replace(cboUDF.SelectedValue, "'", "''")) & "',"
                                 Else
-                                    arrEdit &= "U_" & row("aliasID") & " = '" & Trim(Replace(cboUDF.SelectedValue, "'", "''")) & "'"
+                                    arrEdit &= "U_" & row("aliasID") & " = '" & Trim(Replace(cboUDF.SelectedValue, "'", "''")) & "',"
                                 End If
                         End Select
                     ElseIf row("dataType") = "N" Then
@@ -411,6 +415,7 @@ Public Class ServiceIteneraryForm
                                     End If
                                 Else
                                     ShowPopupMessage("Please enter a valid numeric value for " & Replace(row("descr"), "'", ""), "Invalid entry")
+                                    Exit Sub
                                 End If
 
                             Case "V" ' ----- value
@@ -424,12 +429,13 @@ Public Class ServiceIteneraryForm
                                     End If
                                 Else
                                     ShowPopupMessage("Please enter a valid numeric value for " & Replace(row("descr"), "'", ""), "Invalid entry")
+                                    Exit Sub
                                 End If
                         End Select
                     End If
                 Next
 
-                sql = "UPDATE serviceiteneraryh SET joborderNo = '" & EscapeSql(Trim(txtID.Text)) & "', 
+                sql = "UPDATE serviceiteneraryh SET " & arrEdit & "joborderNo = '" & EscapeSql(Trim(txtID.Text)) & "', 
                               teamID = '" & EscapeSql(cboTeam.SelectedValue) & "', 
                               driver = '" & EscapeSql(cboDriver.SelectedValue) & "', 
                               vehicle = '" & EscapeSql(cboPlateNo.SelectedValue) & "'

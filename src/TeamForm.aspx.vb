@@ -244,10 +244,12 @@ Public Class TeamForm
                 dtUDF = CustomFields(g_TableName)
 
                 For Each dbrow In dtUDF.Rows
-                    If Trim(iFieldID) = "" Then
-                        iFieldID = "U_" & dbrow("aliasID") & ","
-                    Else
-                        iFieldID = iFieldID & "U_" & dbrow("aliasID") & ","
+                    If dbrow("dataType") = "A" Or dbrow("dataType") = "N" Then
+                        If Trim(iFieldID) = "" Then
+                            iFieldID = "U_" & dbrow("aliasID") & ","
+                        Else
+                            iFieldID = iFieldID & "U_" & dbrow("aliasID") & ","
+                        End If
                     End If
 
                     If dbrow("dataType") = "A" Then
@@ -283,6 +285,7 @@ Public Class TeamForm
                                     End If
                                 Else
                                     ShowPopupMessage("Please enter a valid numeric value for " & Replace(dbrow("descr"), "'", ""), "Invalid entry")
+                                    Exit Sub
                                 End If
                             Case "V"  'Dropdown list
                                 Dim cboUDF As DropDownList = CType(pnlUDF.FindControl("cboU_" & dbrow("aliasID")), DropDownList)
@@ -295,12 +298,13 @@ Public Class TeamForm
                                     End If
                                 Else
                                     ShowPopupMessage("Please enter a valid numeric value for " & Replace(dbrow("descr"), "'", ""), "Invalid entry")
+                                    Exit Sub
                                 End If
                         End Select
                     End If
                 Next
-                iSQL = "INSERT INTO serviceteamh(teamName)" &
-                       " VALUES('" & SafeSQL(Trim(txtName.Text)) & "')"
+                iSQL = "INSERT INTO serviceteamh(teamID, " & iFieldID & "teamName)" &
+                       " VALUES('" & SafeSQL(Trim(txtCode.Text)) & "', " & iFieldValue & "'" & SafeSQL(Trim(txtName.Text)) & "')"
             Else
                 Dim iUDF As String = ""
 
@@ -325,7 +329,7 @@ Public Class TeamForm
                                 If Trim(iUDF) = "" Then
                                     iUDF = "U_" & dbrow("aliasID") & " = '" & Trim(Replace(cboUDF.SelectedValue, "'", "''")) & "',"
                                 Else
-                                    iUDF = iUDF & "U_" & dbrow("aliasID") & " = '" & Trim(Replace(cboUDF.SelectedValue, "'", "''")) & "'"
+                                    iUDF = iUDF & "U_" & dbrow("aliasID") & " = '" & Trim(Replace(cboUDF.SelectedValue, "'", "''")) & "',"
                                 End If
                         End Select
                     ElseIf dbrow("dataType") = "N" Then
@@ -341,6 +345,7 @@ Public Class TeamForm
                                     End If
                                 Else
                                     ShowPopupMessage("Please enter a valid numeric value for " & Replace(dbrow("descr"), "'", ""), "Invalid entry")
+                                    Exit Sub
                                 End If
                             Case "V"  'Dropdown list
                                 Dim cboUDF As DropDownList = CType(pnlUDF.FindControl("cboU_" & dbrow("aliasID")), DropDownList)
@@ -353,12 +358,13 @@ Public Class TeamForm
                                     End If
                                 Else
                                     ShowPopupMessage("Please enter a valid numeric value for " & Replace(dbrow("descr"), "'", ""), "Invalid entry")
+                                    Exit Sub
                                 End If
                         End Select
                     End If
                 Next
 
-                iSQL = "UPDATE serviceteamh SET teamName = '" & SafeSQL(Trim(txtName.Text)) & "'" &
+                iSQL = "UPDATE serviceteamh SET " & iUDF & "teamName = '" & SafeSQL(Trim(txtName.Text)) & "'" &
                        " WHERE teamID = '" & SafeSQL(Trim(txtCode.Text)) & "'"
             End If
             Try
