@@ -216,7 +216,7 @@ Partial Public Class LayawayForm
             & "   freight, " _
             & "   tax, " _
             & "   salesPerson, " _
-            & "   totalPaymentDue,    totalPaymentDue as amountBalance From deliveryh p Left Join customer V on p.customercode = V.code Where p.transno='" & SqlText(Trim(sTransNo)) & "'"
+            & "   totalPaymentDue,    totalPaymentDue as amountBalance From salesorderh p Left Join customer V on p.customercode = V.code Where p.transno='" & SqlText(Trim(sTransNo)) & "'"
         rsHead = myBasePage.GetSQLQuery(sSQL, Session("dbName"))
 
         For Each Dtl In rsHead.Rows
@@ -225,7 +225,7 @@ Partial Public Class LayawayForm
             txtDocumentDate.Text = Format(CDate(Dtl("documentDate")), "MM/dd/yyyy")
             txtCustomerCode.Text = Dtl("customercode")
             txtCustomerName.Text = Dtl("customername")
-            txtCustomerRefNo.Text = Dtl("customerRefNo")
+            txtCustomerRefNo.Text = Dtl("customerRefNo").ToString()
             txtTotalBeforeDiscount.Text = FormatNumber(CDbl(Dtl("totalBeforeDiscount")), 2)
             txtDiscount.Text = FormatNumber(CDbl(Dtl("discount")), 2)
             txtFreight.Text = FormatNumber(CDbl(Dtl("freight")), 2)
