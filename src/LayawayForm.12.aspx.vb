@@ -101,11 +101,11 @@ Partial Public Class LayawayForm
             Next
         End If
 
-        If cboCurrency.SelectedValue <> "PHP" Then
+        If Not IsNumeric(txtExchangeRate.Text) Then
+            txtExchangeRate.Text = "1"
+        End If
 
-            If Not IsNumeric(txtExchangeRate.Text) Then
-                txtExchangeRate.Text = "1"
-            End If
+        If cboCurrency.SelectedValue <> "PHP" Then
 
             If CDbl(txtExchangeRate.Text) = 0 Then
                 txtExchangeRate.Text = "1"
