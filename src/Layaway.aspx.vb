@@ -58,7 +58,7 @@ Partial Public Class LayawayForm
                 Dim tblwarehouse As New DataTable
                 ' The union adds an empty code, so a line with no tax code still has an item to
                 ' select.
-                StrSql = "(select '' as code) Union (select code from taxgroup where isactive=1 and category='O' Order by Code) "
+                StrSql = "(select '' as code) Union (select code from taxgroup where isactive=1 and category='O') Order by Code "
                 tblwarehouse = oCls.GetSQLQuery(StrSql, Session("dbName"))
 
                 ddlTaxCode.DataSource = tblwarehouse
@@ -164,7 +164,7 @@ Partial Public Class LayawayForm
                 ddlWarehouse.Items.FindByValue(wRHSE).Selected = True
 
                 Dim tblwarehouse As New DataTable
-                StrSql = "(select '' as code) Union (select code from taxgroup where isactive=1 and category='O' Order by Code) "
+                StrSql = "(select '' as code) Union (select code from taxgroup where isactive=1 and category='O') Order by Code "
                 tblwarehouse = oCls.GetSQLQuery(StrSql, Session("dbName"))
 
                 ddlTaxCode.DataSource = tblwarehouse
