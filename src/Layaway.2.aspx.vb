@@ -102,6 +102,46 @@ Partial Class LayawayForm
             Exit For
         Next
 
+        ' Every row is checked before the discount lines are deleted or any row is updated, so an
+        ' invalid entry leaves the list as it was.
+        For Each vRow As GridViewRow In gvList.Rows
+            If vRow.RowType = DataControlRowType.DataRow Then
+                For Each vFld As DataRow In CustomFields(g_TableNameLine).Rows
+                    If vFld("dataType") = "N" And vFld("validationType") = "N" Then
+                        If IsNumeric(TryCast(vRow.Cells(0).FindControl("txtU_" & vFld("aliasID")), TextBox).Text) = False Then
+                            ShowPopupMessage("Please enter a valid numeric value for " & Replace(vFld("descr"), "'", ""), "Invalid entry")
+                            Exit Sub
+                        End If
+                    End If
+                Next
+                Dim vItemcd As String = Replace(vRow.Cells(1).Text, "'", "")
+                Dim vQty As String = TryCast(vRow.Cells(0).FindControl("txtItemQty"), TextBox).Text
+                If IsNumeric(vQty) = False Then
+                    ShowPopupMessage("You have entered an invalid quantity for item code " & vItemcd, "Invalid quantity")
+                    Exit Sub
+                End If
+                Dim vDimMsg As String = ""
+                If ValidateDimension(vRow, gvList, vDimMsg) = False Then
+                    ShowPopupMessage(vDimMsg, "No Entry")
+                    Exit Sub
+                End If
+                If CDbl(vQty) > 0 Then
+                    If IsNumeric(TryCast(vRow.Cells(0).FindControl("txtItemsPerUnit"), TextBox).Text) = False Then
+                        ShowPopupMessage("You have entered an invalid Items per Unit for item code " & vItemcd, "Invalid Items per Unit")
+                        Exit Sub
+                    End If
+                    If IsNumeric(TryCast(vRow.Cells(0).FindControl("txtUnitPrice"), TextBox).Text) = False Then
+                        ShowPopupMessage("You have entered an invalid Unit Price for item code " & vItemcd, "Invalid unit price")
+                        Exit Sub
+                    End If
+                    If IsNumeric(TryCast(vRow.Cells(0).FindControl("txtDiscount"), TextBox).Text) = False Then
+                        ShowPopupMessage("You have entered an invalid Discount % for item code " & vItemcd, "Invalid Discount %")
+                        Exit Sub
+                    End If
+                End If
+            End If
+        Next
+
         If Trim(_disc1bases) <> "" Then
             sSQL = "Delete from invoicel Where transNo='' " & _
                 "       and brCode = '" & Session("brcode") & "'" & _
@@ -672,6 +712,7 @@ Partial Class LayawayForm
             Dim ntruocr As String = ""
             Dim ntruocr2 As String = ""
             Dim ntruocr3 As String = ""
+            Dim ntruFirst As Boolean = True
             For Each inr As DataRow In _dt.Rows
                 Dim tlprice As Double = CDbl(inr("uprice"))
                 Dim origprice As Double = CDbl(inr("uprice"))
@@ -681,7 +722,8 @@ Partial Class LayawayForm
                 discAmount = tlprice * qty
                 origprice = discAmount
 
-                If Trim(ntruocr) = "" And Trim(ntruocr2) = "" And Trim(ntruocr3) = "" Then
+                If ntruFirst Then
+                    ntruFirst = False
                     ntruocr = inr("ocrCode")
                     ntruocr2 = inr("ocrCode2")
                     ntruocr3 = inr("ocrCode3")
