@@ -184,7 +184,7 @@ Partial Public Class APCreditMemoForm
                 ' The blank code comes first so that a line without a tax code can keep that
                 ' value.
                 strSql = "(select '' as code) " _
-                & "Union (select code from taxgroup where isactive=1 and category='I' Order by Code) "
+                & "Union (select code from taxgroup where isactive=1 and category='I') Order by Code "
                 dt = BasePage.GetSQLQuery(strSql, Session("dbName"))
                 cboGvTaxCode.DataSource = dt
                 cboGvTaxCode.DataTextField = "code"
@@ -272,7 +272,7 @@ Partial Public Class APCreditMemoForm
 
                 dt = New DataTable
                 strSql = "(select '' as code) " _
-                      & "Union (select code from taxgroup where isactive=1 and category='I' Order by Code) "
+                      & "Union (select code from taxgroup where isactive=1 and category='I') Order by Code "
                 dt = BasePage.GetSQLQuery(strSql, Session("dbName"))
                 cboGvTaxCode.DataSource = dt
                 cboGvTaxCode.DataTextField = "code"

@@ -42,7 +42,7 @@ Partial Public Class APNewInvoiceForm
                 ' follow it.
                 mSQL = "(select '' as code)" _
                     & " Union" _
-                    & " (select code from taxgroup where isactive=1 and category='I' Order by Code) "
+                    & " (select code from taxgroup where isactive=1 and category='I') Order by Code "
                 TblTax = Base.GetSQLQuery(mSQL, Session("dbName"))
                 cboGvTaxCode.DataSource = TblTax
                 cboGvTaxCode.DataTextField = "code"
@@ -127,7 +127,7 @@ Partial Public Class APNewInvoiceForm
                 Dim TblTax As New DataTable
                 mSQL = "(select '' as code)" _
                     & " Union" _
-                    & " (select code from taxgroup where isactive=1 and category='I' Order by Code) "
+                    & " (select code from taxgroup where isactive=1 and category='I') Order by Code "
                 TblTax = Base.GetSQLQuery(mSQL, Session("dbName"))
                 cboGvTaxCode.DataSource = TblTax
                 cboGvTaxCode.DataTextField = "code"

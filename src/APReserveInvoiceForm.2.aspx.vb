@@ -266,7 +266,7 @@ Partial Public Class APReserveinvoiceForm
             Dim dt2 As New DataTable
             ' Only active tax groups of category 'I' are offered, with a blank entry for lines
             ' with no tax code.
-            Squery = "(select '' as code) Union (select code from taxgroup where isactive=1 and category='I' Order by Code) "
+            Squery = "(select '' as code) Union (select code from taxgroup where isactive=1 and category='I') Order by Code "
             dt2 = zbase.GetSQLQuery(Squery, Session("dbName"))
             sdaTAxCode1.DataSource = dt2
             sdaTAxCode1.DataTextField = "code"

@@ -43,7 +43,7 @@ Partial Public Class ARCreditMemoForm
                 Dim dt0 As New DataTable
                 ' The blank code comes first so that a line without a tax code still has a
                 ' matching choice.
-                strSQL = "(select '' as code) Union (select code from taxgroup where isactive=1 and category='O' Order by Code) "
+                strSQL = "(select '' as code) Union (select code from taxgroup where isactive=1 and category='O') Order by Code "
                 dt0 = dB.GetSQLQuery(strSQL, Session("dbName"))
                 cboGvTaxCode.DataSource = dt0
                 cboGvTaxCode.DataTextField = "code"
@@ -132,7 +132,7 @@ Partial Public Class ARCreditMemoForm
                 cboGvWarehouse.Items.FindByValue(tWarehouseCode).Selected = True
 
                 Dim dt0 As New DataTable
-                strSQL = "(select '' as code) Union (select code from taxgroup where isactive=1 and category='O' Order by Code) "
+                strSQL = "(select '' as code) Union (select code from taxgroup where isactive=1 and category='O') Order by Code "
                 dt0 = dB.GetSQLQuery(strSQL, Session("dbName"))
                 cboGvTaxCode.DataSource = dt0
                 cboGvTaxCode.DataTextField = "code"

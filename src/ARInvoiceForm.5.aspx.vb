@@ -43,7 +43,7 @@ Partial Class ARInvoiceForm
                 Dim dtTaxNegOls As New DataTable
                 ' The union adds a blank code so that a line without a tax code still has a
                 ' matching entry.
-                SQL = "(select '' as code) Union (select code from taxgroup where isactive=1 and category='O' Order by Code) "
+                SQL = "(select '' as code) Union (select code from taxgroup where isactive=1 and category='O') Order by Code "
                 dtTaxNegOls = oBase.GetSQLQuery(SQL, Session("dbName"))
                 cboTaxCode_gvList.DataSource = dtTaxNegOls
                 cboTaxCode_gvList.DataTextField = "code"
@@ -140,7 +140,7 @@ Partial Class ARInvoiceForm
                 '------------------------------------------------------------------------------------
 
                 Dim dt_Tax As New DataTable
-                SQL = "(select '' as code) Union (select code from taxgroup where isactive=1 and category='O' Order by Code) "
+                SQL = "(select '' as code) Union (select code from taxgroup where isactive=1 and category='O') Order by Code "
                 dt_Tax = oBase.GetSQLQuery(SQL, Session("dbName"))
                 cboTaxCode_gvList.DataSource = dt_Tax
                 cboTaxCode_gvList.DataTextField = "code"

@@ -60,7 +60,7 @@ Partial Public Class ARReserveInvoiceForm
                 Dim dtTax As New DataTable
                 ' The blank first row lets a line keep an empty tax code. UNION drops duplicate
                 ' codes.
-                sql = "(select '' as code) Union (select code from taxgroup where isactive=1 and category='O' Order by Code) "
+                sql = "(select '' as code) Union (select code from taxgroup where isactive=1 and category='O') Order by Code "
                 dtTax = account.GetSQLQuery(sql, Session("dbName"))
                 cboTaxCode.DataSource = dtTax
                 cboTaxCode.DataTextField = "code"
@@ -144,7 +144,7 @@ Partial Public Class ARReserveInvoiceForm
 
 
                 Dim dtTax As New DataTable
-                sql = "(select '' as code) Union (select code from taxgroup where isactive=1 and category='O' Order by Code) "
+                sql = "(select '' as code) Union (select code from taxgroup where isactive=1 and category='O') Order by Code "
                 dtTax = account.GetSQLQuery(sql, Session("dbName"))
                 cboTaxCode.DataSource = dtTax
                 cboTaxCode.DataTextField = "code"

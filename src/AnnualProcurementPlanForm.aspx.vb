@@ -311,7 +311,7 @@ Partial Class AnnualProcurementPlanForm
             Dim cboTaxCode As DropDownList = DirectCast(e.Row.FindControl("cboGvTaxCode"), DropDownList)
             Dim dtTax As New DataTable
             ' Blank first, then active tax groups of category 'I' only.
-            SQL = "(select '' as code) Union (select code from taxgroup where isactive=1 and category='I' Order by Code) "
+            SQL = "(select '' as code) Union (select code from taxgroup where isactive=1 and category='I') Order by Code "
             dtTax = base.GetSQLQuery(SQL, Session("dbName"))
             cboTaxCode.DataSource = dtTax
             cboTaxCode.DataTextField = "code"

@@ -86,7 +86,7 @@ Partial Public Class JournalEntryForm
 
             ' The union puts a blank code first, so a line with no tax code still matches an item.
             ' A saved code no longer active is added to the list, so the line keeps it.
-            sSQL = "(select '' as code) Union (select code from taxgroup where isactive=1 Order by Code) "
+            sSQL = "(select '' as code) Union (select code from taxgroup where isactive=1) Order by Code "
             dtTaxCode = oBP.GetSQLQuery(sSQL, Session("dbName"))
             CboGVTaxCode.DataSource = dtTaxCode
             CboGVTaxCode.DataTextField = "code"

@@ -72,7 +72,7 @@ Partial Public Class PurchaseOrderForm
 
                 Dim dtTempTaxGroup As New DataTable
                 ' The blank code is unioned in so a line can carry no tax code.
-                mStrSQL = "(select '' as code) Union (select code from taxgroup where isactive=1 and category='I' Order by Code) "
+                mStrSQL = "(select '' as code) Union (select code from taxgroup where isactive=1 and category='I') Order by Code "
                 dtTempTaxGroup = bp.GetSQLQuery(mStrSQL, Session("dbName"))
 
                 cboTaxCode.DataSource = dtTempTaxGroup
@@ -157,7 +157,7 @@ Partial Public Class PurchaseOrderForm
                 cboVATInc.SelectedValue = lblVATInc.Text
 
                 Dim dtTempTaxGroup As New DataTable
-                mStrSQL = "(select '' as code) Union (select code from taxgroup where isactive=1 and category='I' Order by Code) "
+                mStrSQL = "(select '' as code) Union (select code from taxgroup where isactive=1 and category='I') Order by Code "
                 dtTempTaxGroup = bp.GetSQLQuery(mStrSQL, Session("dbName"))
 
                 cboTaxCode.DataSource = dtTempTaxGroup

@@ -216,7 +216,7 @@ Partial Public Class PurchaseQuotationForm
             dropTaxDownList = CType(e.Row.FindControl("cboGvTaxCode"), DropDownList)
             Dim dtTaxCode As New DataTable
             strSQL = "(select '' as code) Union " & _
-                        "(select code from taxgroup where isactive=1 and category='I' Order by Code) "
+                        "(select code from taxgroup where isactive=1 and category='I') Order by Code "
             dtTaxCode = dbBase.GetSQLQuery(strSQL, Session("dbName"))
             dropTaxDownList.DataSource = dtTaxCode
             dropTaxDownList.DataTextField = "code"

@@ -235,7 +235,7 @@ Partial Public Class PurchaseRequestForm
             ' input-category ('I') tax groups are offered.
             sqlString = "(select '' as code) Union " _
                         & "(select code from taxgroup " _
-                        & "where isactive=1 and category='I' Order by Code) "
+                        & "where isactive=1 and category='I') Order by Code "
             dtTax = gData.GetSQLQuery(sqlString, Session("dbName"))
             ddlTax.DataSource = dtTax
             ddlTax.DataTextField = "code"

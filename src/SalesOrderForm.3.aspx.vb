@@ -68,7 +68,7 @@ Partial Public Class SalesOrderForm
                 'TaxCode
                 Dim dtTaxGrp As New DataTable
                 ' The union adds a blank code so a line with no tax code can still be selected.
-                sqlQuery = "(select '' as code) Union (select code from taxgroup where isactive=1 and category='O' Order by Code) "
+                sqlQuery = "(select '' as code) Union (select code from taxgroup where isactive=1 and category='O') Order by Code "
                 dtTaxGrp = DB.GetSQLQuery(sqlQuery, Session("dbName"))
                 TaxCode.DataSource = dtTaxGrp
                 TaxCode.DataTextField = "code"
@@ -123,7 +123,7 @@ Partial Public Class SalesOrderForm
 
                 'Taxcode
                 Dim dtTaxGrp As New DataTable
-                sqlQuery = "(select '' as code) Union (select code from taxgroup where isactive=1 and category='O' Order by Code) "
+                sqlQuery = "(select '' as code) Union (select code from taxgroup where isactive=1 and category='O') Order by Code "
                 dtTaxGrp = DB.GetSQLQuery(sqlQuery, Session("dbName"))
                 TaxCode.DataSource = dtTaxGrp
                 TaxCode.DataTextField = "code"

@@ -54,7 +54,7 @@ Partial Public Class SalesQuotationForm
                 Dim dblo As New DataTable
                 ' The blank first row lets a line carry no tax code.
                 strSQL = "(select '' as code) Union " &
-                        "(select code from taxgroup where isactive=1 and category='O' Order by Code) "
+                        "(select code from taxgroup where isactive=1 and category='O') Order by Code "
 
                 dblo = bp.GetSQLQuery(strSQL, Session("dbName"))
 
@@ -160,7 +160,7 @@ Partial Public Class SalesQuotationForm
 
                 Dim dblo2 As New DataTable
                 strSQL = "(select '' as code) Union " &
-                         "(select code from taxgroup where isactive=1 and category='O' Order by Code) "
+                         "(select code from taxgroup where isactive=1 and category='O') Order by Code "
 
                 dblo2 = bp.GetSQLQuery(strSQL, Session("dbName"))
 

@@ -301,7 +301,7 @@ Partial Public Class ProcurementPlanForm
             Dim ddlTax As DropDownList = CType(e.Row.FindControl("cboGvTaxCode"), DropDownList)
             Dim dt2 As New DataTable
             strSQL = "(select '' as code) " &
-                      "Union (select code from taxgroup where isactive=1 and category='I' Order by Code) "
+                      "Union (select code from taxgroup where isactive=1 and category='I') Order by Code "
             dt2 = dbo.GetSQLQuery(strSQL, Session("dbName"))
 
             ddlTax.DataSource = dt2
