@@ -632,9 +632,9 @@ Partial Public Class ARInvoiceForm
                                      "                   When 0 then 'Closed' " & _
                                      "                   Else 'Open' " & _
                                      "              End), " & _
-                                     "   dtClosed = now(), " & _
-                                     "   closedByuser = '" & Session("usercd") & "', " & _
-                                     "   closedFromModule = 'ar invoice' " & _
+                                     "   dtClosed = if(`status` = 'Closed', now(), dtClosed), " & _
+                                     "   closedByuser = if(`status` = 'Closed', '" & Session("usercd") & "', closedByuser), " & _
+                                     "   closedFromModule = if(`status` = 'Closed', 'ar invoice', closedFromModule) " & _
                                      " where transNo ='" & Replace(Trim(dr("basedTransNo")), "'", "''") & "' " & _
                                      "   and `status` <> 'Closed' "
                             sqlComm.CommandText = sqlStr
@@ -732,9 +732,9 @@ Partial Public Class ARInvoiceForm
                                          "                   When 0 then 'Closed' " & _
                                          "                   Else 'Open' " & _
                                          "              End), " & _
-                                         "   dtClosed = now(), " & _
-                                         "   closedByuser = '" & Session("usercd") & "', " & _
-                                         "   closedFromModule = 'invoice' " & _
+                                         "   dtClosed = if(`status` = 'Closed', now(), dtClosed), " & _
+                                         "   closedByuser = if(`status` = 'Closed', '" & Session("usercd") & "', closedByuser), " & _
+                                         "   closedFromModule = if(`status` = 'Closed', 'invoice', closedFromModule) " & _
                                          " where transNo ='" & Replace(Trim(dr("basedTransNo")), "'", "''") & "' " & _
                                          "   and `status` <> 'Closed' "
                                 sqlComm.CommandText = sqlStr

@@ -767,8 +767,7 @@ Partial Public Class ARReserveInvoiceForm
                             ' qty >= 0 sum to zero, or when there are no such lines (ifnull gives
                             ' 0). Otherwise it stays Open. Headers already Closed are skipped, so
                             ' their closing stamp is kept. dtClosed, closedByuser and
-                            ' closedFromModule are written on every update of a header that is not
-                            ' closed, including when it stays Open.
+                            ' closedFromModule are written only when the header becomes Closed.
                             g_Fetch = "Update salesOrderh set " & _
                                       "   `status` = (Case ifnull((Select sum(openQty) " & _
                                       "                           From salesOrderl " & _
@@ -776,9 +775,9 @@ Partial Public Class ARReserveInvoiceForm
                                       "                   When 0 then 'Closed'" & _
                                       "                   Else 'Open'" & _
                                       "              End)," & _
-                                      "   dtClosed = now(), " & _
-                                      "   closedByuser = @usercd, " & _
-                                      "  closedFromModule = @pageFrom " & _
+                                      "   dtClosed = if(`status` = 'Closed', now(), dtClosed), " & _
+                                      "   closedByuser = if(`status` = 'Closed', @usercd, closedByuser), " & _
+                                      "  closedFromModule = if(`status` = 'Closed', @pageFrom, closedFromModule) " & _
                                       "where transNo =@basedTransNo " & _
                                       "   and `status` <> 'Closed' "
 
@@ -814,9 +813,9 @@ Partial Public Class ARReserveInvoiceForm
                                       "                   When 0 then 'Closed'" & _
                                       "                   Else 'Open'" & _
                                       "              End)," & _
-                                      "   dtClosed = now(), " & _
-                                      "   closedByuser = @usercd, " & _
-                                      "  closedFromModule = @pageFrom " & _
+                                      "   dtClosed = if(`status` = 'Closed', now(), dtClosed), " & _
+                                      "   closedByuser = if(`status` = 'Closed', @usercd, closedByuser), " & _
+                                      "  closedFromModule = if(`status` = 'Closed', @pageFrom, closedFromModule) " & _
                                       "where transNo =@basedTransNo " & _
                                       "   and `status` <> 'Closed' "
 
