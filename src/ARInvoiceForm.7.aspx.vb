@@ -287,6 +287,7 @@ Partial Public Class ARInvoiceForm
         txtDiscount.Text = "0"
         txtFreight.Text = "0"
         txtTax.Text = "0"
+        txtDownPayment.Text = "0"
         txtTotalPaymentDue.Text = "0"
         txtRemarks.Text = ""
         txtBalance.Text = ""
