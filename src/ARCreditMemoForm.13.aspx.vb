@@ -213,7 +213,7 @@ Partial Public Class ARCreditMemoForm
             txtDocumentDate.Text = Format(CDate(dR("documentDate")), "MM/dd/yyyy")
             txtCustomerCode.Text = dR("customercode")
             txtCustomerName.Text = dR("customername")
-            txtCustomerRefNo.Text = dR("customerRefNo")
+            txtCustomerRefNo.Text = dR("customerRefNo").ToString()
             txtTotalBeforeDiscount.Text = FormatNumber(CDbl(dR("totalBeforeDiscount")), 2)
             txtDiscount.Text = FormatNumber(CDbl(dR("discount")), 2)
             txtFreight.Text = FormatNumber(CDbl(dR("freight")), 2)

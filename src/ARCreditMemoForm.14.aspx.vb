@@ -238,7 +238,7 @@ Partial Public Class ARCreditMemoForm
             txtDocumentDate.Text = Format(CDate(row("documentDate")), "MM/dd/yyyy")
             txtCustomerCode.Text = row("customercode")
             txtCustomerName.Text = row("customername")
-            txtCustomerRefNo.Text = row("customerRefNo")
+            txtCustomerRefNo.Text = row("customerRefNo").ToString()
             txtTotalBeforeDiscount.Text = FormatNumber(CDbl(row("totalBeforeDiscount")), 2)
             txtDiscount.Text = FormatNumber(CDbl(row("discount")), 2)
             txtFreight.Text = FormatNumber(CDbl(row("freight")), 2)

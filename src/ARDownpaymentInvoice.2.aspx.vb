@@ -183,7 +183,7 @@ Partial Public Class ARDownpaymentInvoiceForm : Inherits System.Web.UI.Page
             txtDocumentDate.Text = Format(CDate(r("documentDate")), "MM/dd/yyyy")
             txtCustomerCode.Text = r("customercode")
             txtCustomerName.Text = r("customername")
-            txtCustomerRefNo.Text = r("customerRefNo")
+            txtCustomerRefNo.Text = r("customerRefNo").ToString()
 
             ' Amounts are shown with two decimals. For example, 1234.5 shows as 1,234.50 under an
             ' en-US culture.

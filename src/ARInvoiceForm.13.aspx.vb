@@ -198,7 +198,7 @@ Partial Public Class ARInvoiceForm
             txtDocumentDate.Text = Format(CDate(dr1.Item("documentDate")), "MM/dd/yyyy")
             txtCustomerCode.Text = dr1.Item("customercode")
             txtCustomerName.Text = dr1.Item("customername")
-            txtCustomerRefNo.Text = dr1.Item("customerRefNo")
+            txtCustomerRefNo.Text = dr1.Item("customerRefNo").ToString()
             txtTotalBeforeDiscount.Text = FormatNumber(CDbl(dr1.Item("totalBeforeDiscount")), 2)
             txtDiscount.Text = FormatNumber(CDbl(dr1.Item("discount")), 2)
             txtFreight.Text = FormatNumber(CDbl(dr1.Item("freight")), 2)

@@ -257,7 +257,7 @@ Partial Public Class ARInvoiceForm
             End If
             txtCustomerCode.Text = dr.Item("customercode")
             txtCustomerName.Text = dr.Item("customername")
-            txtCustomerRefNo.Text = dr.Item("customerRefNo")
+            txtCustomerRefNo.Text = dr.Item("customerRefNo").ToString()
             ' Amounts show two decimals. For example, 1234.5 shows as "1,234.50" in en-US.
             txtTotalBeforeDiscount.Text = FormatNumber(CDbl(dr.Item("totalBeforeDiscount")), 2)
             txtDiscount.Text = FormatNumber(CDbl(dr.Item("discount")), 2)

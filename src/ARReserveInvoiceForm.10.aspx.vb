@@ -220,7 +220,7 @@ Partial Public Class ARReserveInvoiceForm
                 txtDocumentDate.Text = Format(CDate(objrow("documentDate")), "MM/dd/yyyy")
                 txtCustomerCode.Text = objrow("customercode")
                 txtCustomerName.Text = objrow("customername")
-                txtCustomerRefNo.Text = objrow("customerRefNo")
+                txtCustomerRefNo.Text = objrow("customerRefNo").ToString()
                 txtTotalBeforeDiscount.Text = FormatNumber(CDbl(objrow("totalBeforeDiscount")), 2)
                 txtDiscount.Text = FormatNumber(CDbl(objrow("discount")), 2)
                 txtFreight.Text = FormatNumber(CDbl(objrow("freight")), 2)
