@@ -104,10 +104,10 @@ Partial Public Class ARReserveInvoiceForm
         End If
         ' A non-numeric or zero rate is written back as "1", so the multiplication here and the
         ' exchangeRate columns inserted later use the same value.
+        If Not IsNumeric(txtExchangeRate.Text) Then
+            txtExchangeRate.Text = "1"
+        End If
         If cboCurrency.SelectedValue <> "PHP" Then
-            If Not IsNumeric(txtExchangeRate.Text) Then
-                txtExchangeRate.Text = "1"
-            End If
             If CDbl(txtExchangeRate.Text) = 0.0 Then
                 txtExchangeRate.Text = "1"
             End If

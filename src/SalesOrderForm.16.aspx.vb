@@ -113,12 +113,11 @@ Partial Public Class SalesOrderForm
         End If
 
 
-        ' Only non-PHP currencies convert the unit price. A blank, non-numeric or zero rate is
-        ' written back to the box as 1 before use. With PHP selected the box is not checked here,
-        ' so the later CDbl calls need it to hold a number.
+        ' Only non-PHP currencies convert the unit price. A blank or non-numeric rate is written
+        ' back to the box as 1 before use, and for a non-PHP currency a zero rate too.
+        If Not IsNumeric(txtExchangeRate.Text) Then txtExchangeRate.Text = "1"
         If cboCurrency.SelectedValue <> "PHP" Then
             cur = cboCurrency.SelectedValue
-            If Not IsNumeric(txtExchangeRate.Text) Then txtExchangeRate.Text = "1"
             If CDbl(txtExchangeRate.Text) = 0 Then txtExchangeRate.Text = "1"
             unitPriceFC = unitPriceFC * CDbl(txtExchangeRate.Text)
         End If
