@@ -892,6 +892,7 @@ Partial Public Class ARInvoiceForm
             Dim ocrCode2 As String = ""
             Dim ocrCode3 As String = ""
             'each item add discounted item
+            Dim ocrFirst As Boolean = True
             For Each iRow In dt3.Rows
                 Dim uArprice As Double = iRow("uprice")
                 Dim gvUnitPrice As Double = iRow("uprice")
@@ -902,7 +903,8 @@ Partial Public Class ARInvoiceForm
                 gvUnitPrice = totItem
 
                 'first row sets the current department
-                If Trim(ocrCode) = "" And Trim(ocrCode2) = "" And Trim(ocrCode3) = "" Then
+                If ocrFirst Then
+                    ocrFirst = False
                     ocrCode = iRow("ocrCode")
                     ocrCode2 = iRow("ocrCode2")
                     ocrCode3 = iRow("ocrCode3")

@@ -109,6 +109,48 @@ Partial Public Class ARReserveInvoiceForm
             Exit For
         Next
 
+        ' Every row is checked before the discount lines are deleted or any row is updated, so an
+        ' invalid entry leaves the list as it was.
+        For Each vRow As GridViewRow In gvList.Rows
+            If vRow.RowType = DataControlRowType.DataRow Then
+                For Each vFld As DataRow In CustomFields(g_TableNameLine).Rows
+                    If vFld("dataType") = "N" Then
+                        Dim vBox As TextBox = TryCast(vRow.Cells(0).FindControl("txtU_" & vFld("aliasID")), TextBox)
+                        Dim vCbo As DropDownList = TryCast(vRow.Cells(0).FindControl("cboU_" & vFld("aliasID")), DropDownList)
+                        If (vFld("validationType") = "N" AndAlso IsNumeric(vBox.Text) = False) OrElse (vFld("validationType") = "V" AndAlso IsNumeric(vCbo.SelectedValue) = False) Then
+                            ShowPopupMessage("Please enter a valid numeric value for " & Replace(vFld("descr"), "'", ""), "Invalid entry")
+                            Exit Sub
+                        End If
+                    End If
+                Next
+                Dim vItemcd As String = Replace(vRow.Cells(1).Text, "'", "")
+                Dim vQty As String = TryCast(vRow.Cells(0).FindControl("txtItemQty"), TextBox).Text
+                If IsNumeric(vQty) = False Then
+                    ShowPopupMessage("You have entered an invalid quantity for item code " & vItemcd, "Invalid quantity")
+                    Exit Sub
+                End If
+                Dim vDimMsg As String = ""
+                If ValidateDimension(vRow, gvList, vDimMsg) = False Then
+                    ShowPopupMessage(vDimMsg, "No Entry")
+                    Exit Sub
+                End If
+                If CDbl(vQty) > 0 Then
+                    If IsNumeric(TryCast(vRow.Cells(0).FindControl("txtItemsPerUnit"), TextBox).Text) = False Then
+                        ShowPopupMessage("You have entered an invalid Items per Unit for item code " & vItemcd, "Invalid Items per Unit")
+                        Exit Sub
+                    End If
+                    If IsNumeric(TryCast(vRow.Cells(0).FindControl("txtUnitPrice"), TextBox).Text) = False Then
+                        ShowPopupMessage("You have entered an invalid Unit Price for item code " & vItemcd, "Invalid unit price")
+                        Exit Sub
+                    End If
+                    If IsNumeric(TryCast(vRow.Cells(0).FindControl("txtDiscount"), TextBox).Text) = False Then
+                        ShowPopupMessage("You have entered an invalid Discount % for item code " & vItemcd, "Invalid Discount %")
+                        Exit Sub
+                    End If
+                End If
+            End If
+        Next
+
         If Trim(bpgroup1) <> "" Then
             sql = "Delete from invoicel Where transNo='" & Session("transNo") & "'" & _
                      "       and brCode = '" & Session("brcode") & "'" & _
@@ -742,6 +784,7 @@ Partial Public Class ARReserveInvoiceForm
             Dim gvOcr2 As String = ""
             Dim gvOcr3 As String = ""
 
+            Dim gvOcrFirst As Boolean = True
             For Each dr In dtItems.Rows
                 Dim Unitprice As Double = dr.Item("uprice")
                 Dim GrossPrice As Double = dr.Item("uprice")
@@ -752,7 +795,8 @@ Partial Public Class ARReserveInvoiceForm
                 itmDiscAmount = Unitprice * qty
                 GrossPrice = itmDiscAmount
 
-                If Trim(gvOcr) = "" And Trim(gvOcr2) = "" And Trim(gvOcr3) = "" Then
+                If gvOcrFirst Then
+                    gvOcrFirst = False
                     gvOcr = dr.Item("ocrCode")
                     gvOcr2 = dr.Item("ocrCode2")
                     gvOcr3 = dr.Item("ocrCode3")

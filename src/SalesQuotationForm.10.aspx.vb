@@ -780,6 +780,7 @@ Partial Public Class SalesQuotationForm
             Dim tempocrCode As String = ""
             Dim tempocrCode2 As String = ""
             Dim tempocrCode3 As String = ""
+            Dim tempocrCodeFirst As Boolean = True
             For Each dtRow In dtRebate.Rows
                 Dim DPrice As Double = CDbl(dtRow("uprice"))
                 Dim unitPrice As Double = CDbl(dtRow("uprice"))
@@ -793,7 +794,8 @@ Partial Public Class SalesQuotationForm
                 End If
                 unitPrice = lineTotal
 
-                If Trim(tempocrCode) = "" And Trim(tempocrCode2) = "" And Trim(tempocrCode3) = "" Then
+                If tempocrCodeFirst Then
+                    tempocrCodeFirst = False
                     tempocrCode = dtRow("ocrCode")
                     tempocrCode2 = dtRow("ocrCode2")
                     tempocrCode3 = dtRow("ocrCode3")
