@@ -111,10 +111,7 @@ Partial Public Class ARReserveInvoiceForm
                                     Select Case oHeaderRow("validationType")
                                         Case "N"
                                             Dim oTextBox As TextBox = TryCast(pnlUDF.FindControl("txtU_" & oHeaderRow("aliasID")), TextBox)
-                                            ' A non-numeric entry shows a popup and leaves both
-                                            ' the column and its parameter out, but the save still
-                                            ' goes on. On insert the column gets its database
-                                            ' default; on update the stored value stays as it was.
+                                            ' A non-numeric entry shows a popup and stops the save.
                                             If IsNumeric(oTextBox.Text) = True Then
                                                 If Trim(strCustom2) = "" Then
                                                     strCustom2 = "@U_" & oHeaderRow("aliasID") & ","
@@ -126,6 +123,10 @@ Partial Public Class ARReserveInvoiceForm
                                                 ' Single quotes are removed from the field
                                                 ' description before it goes into the popup text.
                                                 ShowPopupMessage("Please enter a valid numeric value for " & Replace(oHeaderRow("descr"), "'", ""), "Invalid entry")
+                                                mySqltrans.Rollback()
+                                                mysqlCmd.Dispose()
+                                                mysqlConn.Close()
+                                                Exit Sub
                                             End If
                                         Case "V"
                                             Dim oCombo As DropDownList = TryCast(pnlUDF.FindControl("cboU_" & oHeaderRow("aliasID")), DropDownList)
@@ -335,6 +336,10 @@ Partial Public Class ARReserveInvoiceForm
                                                 mysqlCmd.Parameters.AddWithValue("@U_" & oHeaderRow("aliasID"), CDbl(oTextBox.Text))
                                             Else
                                                 ShowPopupMessage("Please enter a valid numeric value for " & Replace(oHeaderRow("descr"), "'", ""), "Invalid entry")
+                                                mySqltrans.Rollback()
+                                                mysqlCmd.Dispose()
+                                                mysqlConn.Close()
+                                                Exit Sub
                                             End If
                                         Case "V"
                                             Dim oCombo As DropDownList = TryCast(pnlUDF.FindControl("cboU_" & oHeaderRow("aliasID")), DropDownList)
@@ -577,6 +582,10 @@ Partial Public Class ARReserveInvoiceForm
                                     mysqlCmd.Parameters.AddWithValue("@U_" & oHeaderRow("aliasID"), CDbl(oTextBox.Text))
                                 Else
                                     ShowPopupMessage("Please enter a valid numeric value for " & Replace(oHeaderRow("descr"), "'", ""), "Invalid entry")
+                                    mySqltrans.Rollback()
+                                    mysqlCmd.Dispose()
+                                    mysqlConn.Close()
+                                    Exit Sub
                                 End If
                             Case "V"
                                 Dim oCombo As DropDownList = TryCast(pnlUDF.FindControl("cboU_" & oHeaderRow("aliasID")), DropDownList)
