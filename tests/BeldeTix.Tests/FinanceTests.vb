@@ -139,17 +139,24 @@ Public Class FinanceTests
         Dim b = NewJournalEntryWithTwoAccounts()
         b.Click("btnPost", F("txtRemarks", "JE " & s, "txtRef1", "R" & s,
                              RowField("gvList", 0, "txtDebit"), "1500", RowField("gvList", 1, "txtCredit"), "1500",
+                             RowField("gvList", 0, "txtDebitSC"), "30", RowField("gvList", 1, "txtCreditSC"), "30",
                              RowField("gvList", 0, "txtRemarks"), "line " & s))
         Dim h = Db.Table("SELECT transID, transNo, status FROM jeh WHERE remarks = @p0", "JE " & s)
         Assert.Equal(1, h.Rows.Count)
         Assert.Equal("Open", h.Rows(0)("status"))
         Dim transNo = CStr(h.Rows(0)("transNo"))
         Assert.Matches("^JE-000-\d{6}$", transNo)
-        Dim lines = Db.Table("SELECT Account, Debit, Credit, remarks FROM jel WHERE transID = @p0 ORDER BY LineID", h.Rows(0)("transID"))
+        Dim lines = Db.Table("SELECT Account, Debit, Credit, SYSDeb, SYSCred, remarks FROM jel WHERE transID = @p0 ORDER BY LineID", h.Rows(0)("transID"))
         Assert.Equal(2, lines.Rows.Count)
         Assert.Equal(1500D, Num(lines.Rows(0)("Debit")))
         Assert.Equal(1500D, Num(lines.Rows(1)("Credit")))
+        Assert.Equal(30D, Num(lines.Rows(0)("SYSDeb")))
+        Assert.Equal(30D, Num(lines.Rows(1)("SYSCred")))
         Assert.Equal("line " & s, lines.Rows(0)("remarks"))
+
+        ' A line's tax code that has since been deactivated still opens, kept in the line's list.
+        Db.Execute("INSERT INTO taxgroup (code, name, category, rate, isactive) VALUES (@p0, @p0, 'O', 12, 0)", "JT" & s)
+        Db.Execute("UPDATE jel SET vatCode = @p1 WHERE transID = @p0 AND LineID = 0", h.Rows(0)("transID"), "JT" & s)
 
         b.Get("Financials/JournalEntryListForm.aspx")
         b.Click("btnSearch", F("txtSearch", transNo))
@@ -157,6 +164,7 @@ Public Class FinanceTests
         b.PostBack("gvList", "Select$0")
         Assert.Equal(transNo, b.Text("txtTransNo"))
         Assert.Contains("value=""1,500.00""", b.Html)
+        Assert.Contains("selected=""selected"" value=""JT" & s & """", b.Html)
     End Sub
 
     <Fact>
@@ -188,7 +196,8 @@ Public Class FinanceTests
         Dim s = Suffix()
         Dim b = NewJournalEntryWithTwoAccounts()
         b.Click("btnSaveAsDraft", F("txtRemarks", "JD " & s, "txtRef1", "R" & s,
-                                    RowField("gvList", 0, "txtDebit"), "700", RowField("gvList", 1, "txtCredit"), "700"))
+                                    RowField("gvList", 0, "txtDebit"), "700", RowField("gvList", 1, "txtCredit"), "700",
+                                    RowField("gvList", 0, "txtDebitSC"), "70", RowField("gvList", 1, "txtCreditSC"), "70"))
         Dim draft = Db.Table("SELECT transID, transNo, draftNo, status FROM jeh WHERE remarks = @p0", "JD " & s)
         Assert.Equal("Draft", draft.Rows(0)("status"))
         Assert.Equal("", draft.Rows(0)("transNo"))
@@ -201,6 +210,7 @@ Public Class FinanceTests
         Assert.Equal("Open", posted.Rows(0)("status"))
         Assert.Equal(posted.Rows(0)("transNo"), b.Text("txtTransNo"))
         Assert.Equal(700D, Num(Db.Scalar("SELECT sum(Debit) FROM jel WHERE transID = @p0", draft.Rows(0)("transID"))))
+        Assert.Equal(70D, Num(Db.Scalar("SELECT sum(SYSDeb) FROM jel WHERE transID = @p0", draft.Rows(0)("transID"))))
     End Sub
 
     <Fact>
@@ -232,7 +242,11 @@ Public Class FinanceTests
                                  RowField("gvList", 0, "txtDebit"), "200", RowField("gvList", 1, "txtCredit"), "200"))
             Assert.Contains("ShowForApproval();", b.Html)
             Assert.Equal(0L, Convert.ToInt64(Db.Scalar("SELECT count(*) FROM jeh WHERE remarks = @p0", "JA " & s)))
-            b.Click("btnForApproval", F("txtApprovalRemarks", "please approve " & s))
+            ' A draft that fails to save (a bad posting date) is not sent for approval.
+            Dim posting = b.Text("txtPostingDate")
+            b.Click("btnForApproval", F("txtApprovalRemarks", "unsaved " & s, "txtPostingDate", "13/45/2020"))
+            Assert.Equal(0L, Convert.ToInt64(Db.Scalar("SELECT count(*) FROM alertnotification WHERE UserText = @p0", "unsaved " & s)))
+            b.Click("btnForApproval", F("txtApprovalRemarks", "please approve " & s, "txtPostingDate", posting))
             Dim draft = Db.Table("SELECT draftNo, status, approvalStat FROM jeh WHERE remarks = @p0", "JA " & s)
             Assert.Equal("Draft", draft.Rows(0)("status"))
             Assert.Equal(1, Convert.ToInt32(draft.Rows(0)("approvalStat")))
@@ -403,6 +417,11 @@ Public Class FinanceTests
         b.Click("btnPost")
         Assert.Equal(50D, Num(Db.Scalar("SELECT max(percentage) FROM paymenttermsschedule WHERE paymentTermsCode = @p0", "PT" & s)))
         Assert.Equal(2L, Convert.ToInt64(Db.Scalar("SELECT count(*) FROM paymenttermsschedule WHERE paymentTermsCode = @p0", "PT" & s)))
+        ' Add New from the saved record shows Post again and saves the next one
+        b.Click("btnAddNew")
+        b.Click("txtNoOfInstallments", F("txtPaymentTermsCode", "PU" & s, "cboDueDateBasedOn", "Posting Date", "txtStartMonths", "0", "txtStartDays", "0", "txtNoOfInstallments", "1"))
+        b.Click("btnPost")
+        Assert.Equal(100D, Num(Db.Scalar("SELECT percentage FROM paymenttermsschedule WHERE paymentTermsCode = @p0", "PU" & s)))
     End Sub
 
     <Fact>
@@ -420,6 +439,13 @@ Public Class FinanceTests
         Dim row = Db.Table("SELECT tenderID, glAccount, isCreditCard FROM othertenders WHERE tenderName = @p0", "Voucher " & s)
         Assert.Equal("11500", row.Rows(0)("glAccount"))
         Assert.Equal(1, Convert.ToInt32(row.Rows(0)("isCreditCard")))
+        ' Add New, Save, then Edit and Save again: the second save edits the tender just added
+        b.Click("btnAdd")
+        b.Click("btnSave", F("txtTenderName", "Coupon " & s, "txtGLAccountCode", "11500"))
+        b.Click("btnEdit")
+        b.Click("btnSave", F("txtTenderName", "Token " & s))
+        Assert.Equal(1L, Convert.ToInt64(Db.Scalar("SELECT count(*) FROM othertenders WHERE tenderName IN (@p0, @p1)", "Coupon " & s, "Token " & s)))
+        Assert.Equal("Token " & s, Db.Scalar("SELECT tenderName FROM othertenders WHERE tenderID = @p0", b.Text("txtTenderID")))
 
         b.Get("Financials/OtherTenderListForm.aspx")
         b.Click("btnSearch", F("txtSearch", "Voucher " & s))
@@ -546,6 +572,36 @@ Public Class FinanceTests
         Assert.Equal("Cancelled", Db.Scalar("SELECT status FROM incomingpaymenth WHERE transNo = @p0", transNo))
         Assert.Equal(800D, Num(Db.Scalar("SELECT amountBalance FROM invoiceh WHERE transNo = @p0", ArNo(s, 1))))
         Assert.Equal("Open", Db.Scalar("SELECT status FROM invoiceh WHERE transNo = @p0", ArNo(s, 1)))
+    End Sub
+
+    <Fact>
+    Public Sub CancellingAnIncomingPaymentRestoresTheCreditMemoAndCancelsAnAccountPayment()
+        Dim s = Suffix()
+        Dim customer = ArFixture(s, 100, 100)
+        ' a credit memo of 200 of which the payment applied 100, shown and posted as -100
+        Dim memo = "FCM-" & s & "X00000", payment = "FIP-" & s & "X00000", account = "FIA-" & s & "X00000"
+        Db.Execute("INSERT INTO arcreditmemoh (transNo, brcode, customercode, transDate, totalPaymentDue, amountBalance, amountPaid, status, invType) " &
+                   "VALUES (@p0, '000', @p1, curdate(), 200, 100, 100, 'Open', 'A/R Credit Memo')", memo, customer)
+        Db.Execute("INSERT INTO arcreditmemoschedule (transNo, sched, invType, customercode, brcode, transDate, duedate, amountDue, amountBalance, amountPaid) " &
+                   "VALUES (@p0, '1', 'A/R Credit Memo', @p1, '000', curdate(), curdate(), 200, 100, 100)", memo, customer)
+        For Each p In {payment, account}
+            Db.Execute("INSERT INTO incomingpaymenth (transNo, status, brcode, docType, customercode, documentDate, transdate, incomingStat, invoiceTransNo, amntdue, amntpaid, remarks) " &
+                       "VALUES (@p0, 'Closed', '000', @p1, @p2, curdate(), curdate(), 'Posted', '', -100, -100, '')", p, If(p = payment, "Customer", "Account"), If(p = payment, customer, "10100"))
+        Next
+        Db.Execute("INSERT INTO incomingpaymentschedule (transno, invTransNo, invSched, invDate, dueDate, invType, InvAmount, amountBalance, totalPayment) " &
+                   "VALUES (@p0, @p1, '1', curdate(), curdate(), 'A/R Credit Memo', -200, -100, -100)", payment, memo)
+
+        Dim b = LoggedIn()
+        For Each p In {payment, account}
+            b.Get("Banking/IncomingPaymentListForm.aspx")
+            b.Click("btnSearch", F("txtSearch", p))
+            b.PostBack("gvList", "Select$0")
+            b.Click("btnCancel")
+            Assert.Contains("Cancelled Successfully", Alerts(b))
+            Assert.Equal("Cancelled", Db.Scalar("SELECT status FROM incomingpaymenth WHERE transNo = @p0", p))
+        Next
+        Assert.Equal(200D, Num(Db.Scalar("SELECT amountBalance FROM arcreditmemoh WHERE transNo = @p0", memo)))
+        Assert.Equal(0D, Num(Db.Scalar("SELECT amountPaid FROM arcreditmemoschedule WHERE transNo = @p0", memo)))
     End Sub
 
     <Fact>
@@ -695,6 +751,15 @@ Public Class FinanceTests
         Assert.Equal(0D, Num(Db.Scalar("SELECT amountBalance FROM invoiceschedule WHERE transNo = @p0", ArNo(s, 1))))
         Assert.Equal("Closed", Db.Scalar("SELECT reconStatus FROM recontrans WHERE transno = @p0", ArNo(s, 1)))
         Assert.Equal(400D, Num(Db.Scalar("SELECT amountBalance FROM invoiceh WHERE transNo = @p0", ArNo(s, 2))))
+
+        ' Reconciled twice in part, the invoice is listed once, at its latest balance.
+        For Each paid In {"100", "50"}
+            row = RowOf(b, "gvList", ArNo(s, 2))
+            b.Click("btnModify", F(RowField("gvList", row, "chkRow"), "on"))
+            b.Click("btnReconcile", F(RowField("gvList", row, "txtAmountPaid"), paid))
+        Next
+        Assert.Equal(1, Regex.Matches(b.Html, ">" & ArNo(s, 2) & "<").Count)
+        Assert.Contains(">250.00<", b.Html)
     End Sub
 
     <Fact>
@@ -714,6 +779,12 @@ Public Class FinanceTests
         Assert.Equal(350D, Num(bill.Rows(0)("amountBalance")))
         Assert.Equal(150D, Num(bill.Rows(0)("amountpaid")))
         Assert.Equal("Open", bill.Rows(0)("status"))
+
+        row = RowOf(b, "gvList", ApNo(s, 1))
+        b.Click("btnModify", F(RowField("gvList", row, "chkRow"), "on"))
+        b.Click("btnReconcile", F(RowField("gvList", row, "txtAmountPaid"), "100"))
+        Assert.Equal(1, Regex.Matches(b.Html, ">" & ApNo(s, 1) & "<").Count)
+        Assert.Contains(">250.00<", b.Html)
     End Sub
 
     <Fact>

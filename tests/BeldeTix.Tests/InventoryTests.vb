@@ -783,6 +783,22 @@ Public Class InventoryTests
         Assert.Equal(5.0, OnHand(order(2)))
         Assert.Equal(0D, CDec(Db.Scalar("select issued from productionorderl where transno=@p0 and itemcd=@p1", order(4), order(2))))
     End Sub
+
+    <Fact>
+    Public Sub IssueForProductionQuantityEditLeavesAnotherUsersDraftAlone()
+        Dim b = NewUserBrowser()
+        Dim order = ReleasedOrder(b, "3")
+        For Each u In {NewUserBrowser(), b}
+            u.Get("Production/IssueRawMaterialsListForm.aspx")
+            u.Click("btnNewBranch")
+            u.Click("btnSearchProduct", Fields("txtSearchProduct", "Item " & order(0)))
+            u.PostBack("ctl00$MainContent$gvProductList", "Select$" & RowOf(u, "gvProductList", order(4)))
+        Next
+        b.PostBack("ctl00$MainContent$gvList", "View$" & RowOf(b, "gvList", order(2)))
+        b.Click("btnSaveEdit", Fields("txtEditIssued", "2"))
+        Dim drafts = "select group_concat(issued order by issued) from issuerawmaterialsl where transno='' and productionTransNo=@p0 and itemcd=@p1"
+        Assert.Equal("2,6", CStr(Db.Scalar(drafts, order(4), order(2))))
+    End Sub
 #End Region
 
 #Region "Receipt from production"

@@ -417,6 +417,35 @@ Public Class MasterDataTests
     End Sub
 
     <Fact>
+    Public Sub ItemOpenedByItsCodeInTheAddressStaysUntouchedWhenANewItemIsAdded()
+        Dim g = Code("IG")
+        Db.Execute("insert into itemgroup (code, description, isActive) values (@p0, @p0, 1)", g)
+        Dim old = Code("IT")
+        Db.Execute("insert into item (itmcode, itmnme, isActive, onhold) values (@p0, @p1, 1, '0')", old, "Old " & old)
+        Dim b = Manager()
+        b.Get("Maintenance/ItemForm.aspx?c=" & old)
+        b.Click("btnAddNew")
+        Dim item = Code("IT")
+        b.Click("btnSave", Fields("txtCode", item, "txtDescription", "New " & item, "cboItemGroup", g))
+        Assert.Equal("New " & item, Db.Scalar("select itmnme from item where itmcode=@p0", item))
+        Assert.Equal("Old " & old, Db.Scalar("select itmnme from item where itmcode=@p0", old))
+    End Sub
+
+    <Fact>
+    Public Sub ItemListOpensTheRowShownAfterASort()
+        Dim p = Code("SO")
+        Db.Execute("insert into item (itmcode, itmnme, isActive, onhold) values (@p0, @p1, 1, '0'), (@p2, @p3, 1, '0')",
+                   p & "1", "Sorted " & p & " A", p & "2", "Sorted " & p & " B")
+        Dim b = Manager()
+        b.Get("Maintenance/ItemListForm.aspx")
+        b.Click("btnSearch", Fields("txtSearch", "Sorted " & p))
+        ' the first sort is descending, so the second code comes first
+        b.PostBack("gvList", "Sort$sempcd")
+        b.PostBack("gvList", "Select$0")
+        Assert.Equal(p & "2", b.Text("txtCode"))
+    End Sub
+
+    <Fact>
     Public Sub ItemGroupIsCreatedEditedAndDeleted()
         Dim g = Code("G")
         Dim b = Manager()
@@ -659,6 +688,20 @@ Public Class MasterDataTests
         Assert.Equal("Effectivity Date Required", b.Text("lblMessagePopupHeading"))
         Assert.Equal(0L, CLng(Db.Scalar("select count(*) from prclst where itemcode=@p0", item)))
     End Sub
+
+    <Fact>
+    Public Sub ItemPricesListAPriceListWithoutPriceBesideAPricedOne()
+        Dim item = Code("IP")
+        Db.Execute("insert into item (itmcode, itmnme, isActive, salesItem) values (@p0, @p1, 1, 1)", item, "Half " & item)
+        Db.Execute("insert into pricelist (listname, isactive) values (@p0, 1), (@p1, 1)", "PA" & item, "PB" & item)
+        Db.Execute("insert into prclst (listname, itemcode, brcode, price) values (@p0, @p1, '000', 100)", "PA" & item, item)
+        Dim b = Manager()
+        b.Get("Maintenance/ItemPriceListForm.aspx")
+        b.Click("btnFilter", Fields("txtItem", "Half " & item))
+        b.Click("btnDisplay", Fields("cboItem", item, "cboWarehouse", "000"))
+        Assert.Contains(">PA" & item & "<", b.Html)
+        Assert.Contains(">PB" & item & "<", b.Html)
+    End Sub
 #End Region
 
 #Region "Jewelry lookups"
@@ -688,6 +731,24 @@ Public Class MasterDataTests
         b.Click("btnDelete")
         Assert.Equal(0, CInt(Db.Scalar("select isActive from " & table & " where code=@p0", c)))
         Assert.DoesNotContain(">" & c & "<", b.Html)
+    End Sub
+
+    <Fact>
+    Public Sub LookupDeleteRetiresTheRecordOnThePageNotTheOneOpenedLast()
+        Dim c1 = Code("K"), c2 = Code("K")
+        Db.Execute("insert into itemclass (code, description, name, isActive) values (@p0, 'One', 'One', 1), (@p1, 'Two', 'Two', 1)", c1, c2)
+        Dim b = Manager()
+        b.Get("Maintenance/ItemClassListForm.aspx")
+        OpenRow(b, c1)
+        Dim page = b.Html, url = b.Url
+        ' the second record opened in another tab of the same session
+        b.Get("Maintenance/ItemClassListForm.aspx")
+        OpenRow(b, c2)
+        b.Html = page
+        b.Url = url
+        b.Click("btnDelete")
+        Assert.Equal(0, CInt(Db.Scalar("select isActive from itemclass where code=@p0", c1)))
+        Assert.Equal(1, CInt(Db.Scalar("select isActive from itemclass where code=@p0", c2)))
     End Sub
 
     <Fact>

@@ -224,6 +224,7 @@ Public Class PurchasingTests
         Dim qty = RowFields(b, "gvList", "txtItemQty"), price = RowFields(b, "gvList", "txtUnitPrice")
         Assert.Equal(2, qty.Count)
         b.Click("btnApplyChanges", New Dictionary(Of String, String) From {{qty(0), "3"}, {qty(1), "5"}, {price(0), "10"}, {price(1), "20"}})
+        Assert.Equal("130.00", b.Text("txtTotalBeforeDiscount"))
 
         ' without an attachment the request is kept as a draft
         b.Click("btnPost")
@@ -322,7 +323,8 @@ Public Class PurchasingTests
         Assert.Equal("Based From: " & pr, b.Text("txtRemarks"))
         Dim qty = RowFields(b, "gvList", "txtItemQty"), price = RowFields(b, "gvList", "txtUnitPrice")
         Assert.Equal(2, qty.Count)
-        b.Click("btnApplyChanges", New Dictionary(Of String, String) From {{price(0), "12"}, {price(1), "7"}})
+        b.Click("btnApplyChanges", New Dictionary(Of String, String) From {{qty(0), "4"}, {qty(1), "6"}, {price(0), "12"}, {price(1), "7"}})
+        Assert.Equal("90.00", b.Text("txtTotalBeforeDiscount"))
         b.Click("btnPost")
         Dim pq = b.Text("txtTransNo")
         Assert.Matches("^PQ-000-\d{6}$", pq)
@@ -361,9 +363,10 @@ Public Class PurchasingTests
     <Fact>
     Public Sub QuotationComparisonTurnsTheChosenQuotationIntoAnOrder()
         Dim v1 = NewVendor(), v2 = NewVendor()
-        Dim a = NewItem(v1)
-        Dim pr = FixtureRequest({a}, {10})
-        Dim pq1 = FixtureQuotation(v1, pr, {a}, {10}, 15)
+        Dim a = NewItem(v1), c = NewItem(v1)
+        Dim pr = FixtureRequest({a, c}, {10, 3})
+        ' the first vendor also quotes a second line, which stays open
+        Dim pq1 = FixtureQuotation(v1, pr, {a, c}, {10, 3}, 15)
         Dim pq2 = FixtureQuotation(v2, pr, {a}, {10}, 12)
         Dim b = NewUserBrowser()
         b.Get("Purchasing/PQComparisonForm.aspx")
@@ -383,6 +386,7 @@ Public Class PurchasingTests
         Assert.Equal(v2, Db.Scalar("select vendorcode from purchaseorderh where transNo=@p0", po))
         Assert.Equal(12D, CDec(Db.Scalar("select unitPrice from purchaseorderl where transno=@p0 and itemcd=@p1", po, a)))
         Assert.Equal("Closed", Db.Scalar("select status from purchasequotationh where transNo=@p0", pq2))
+        Assert.Equal("Open", Db.Scalar("select status from purchasequotationh where transNo=@p0", pq1))
     End Sub
 
     <Fact>
@@ -490,6 +494,47 @@ Public Class PurchasingTests
         Assert.Matches("^PO-000-\d{6}$", copy)
         Assert.Equal(vendor, Db.Scalar("select vendorcode from purchaseorderh where transNo=@p0 and status='Open'", copy))
         Assert.Equal(4D, CDec(Db.Scalar("select openqty from purchaseorderl where transno=@p0 and itemcd=@p1", copy, a)))
+    End Sub
+
+    <Fact>
+    Public Sub PurchaseOrderLineNotVatInclusiveAddsTheTax()
+        Dim vendor = NewVendor()
+        Dim a = NewItem(vendor)
+        Dim tax = NewTaxCode()
+        Db.Execute("insert into pricelist (listname, listnum, isactive) select @p0, ifnull(max(listnum), 0) + 1, 1 from pricelist", "L" & vendor)
+        Db.Execute("update vendor set ECVatGroup=@p1, VatStatus='L', listnum=(select listnum from pricelist where listname=@p2) where code=@p0", vendor, tax, "L" & vendor)
+        Db.Execute("insert into prclst (listname, itemcode, brcode, price) values (@p0, @p1, '000', 100)", "L" & vendor, a)
+        Dim b = NewUserBrowser()
+        b.Get("Purchasing/PurchaseOrderListForm.aspx")
+        b.Click("btnNewBranch")
+        PickVendor(b, "txtSearchCustomer", "btnSearchCustomer", "gvCustomerList", vendor)
+        b.Click("btnSearchItem", Fields("txtSearchItem", "Item " & a))
+        b.Click("btnSelect", New Dictionary(Of String, String) From {{RowFields(b, "gvItemList", "chkRow")(0), "on"}, {"cboDefVatInc", "N"}})
+        Dim line = Db.Table("select vatinc, taxAmount, lineTotalLocal from purchaseorderl where transno='' and itemcd=@p0", a).Rows(0)
+        Assert.Equal("N", line("vatinc"))
+        Assert.Equal(12D, CDec(line("taxAmount")))
+        Assert.Equal(112D, CDec(line("lineTotalLocal")))
+    End Sub
+
+    <Fact>
+    Public Sub PurchaseOrderDraftIsSavedAfterAFailedSave()
+        Dim vendor = NewVendor()
+        Dim a = NewItem(vendor)
+        Dim tax = NewTaxCode()
+        Dim b = NewUserBrowser()
+        b.Get("Purchasing/PurchaseOrderListForm.aspx")
+        b.Click("btnNewBranch")
+        PickVendor(b, "txtSearchCustomer", "btnSearchCustomer", "gvCustomerList", vendor)
+        b.Click("btnSearchItem", Fields("txtSearchItem", "Item " & a))
+        b.Click("btnSelect", New Dictionary(Of String, String) From {{RowFields(b, "gvItemList", "chkRow")(0), "on"}, {"cboDefVatInc", "Y"}})
+        b.Click("btnApplyChanges", New Dictionary(Of String, String) From {{RowFields(b, "gvList", "cboGvTaxCode")(0), tax}, {"cboDefVatInc", "Y"}})
+        ' a mistyped freight fails the first save; the corrected one saves the draft with its line
+        b.Click("btnSaveAsDraft", Fields("txtFreight", "x"))
+        Assert.Contains("Not Saved!", Alerts(b))
+        b.Click("btnSaveAsDraft", Fields("txtFreight", "0"))
+        Dim draft = b.Text("txtTransNo")
+        Assert.Equal("Draft", Db.Scalar("select status from purchaseorderh where draftNo=@p0", draft))
+        Assert.Equal(1L, CLng(Db.Scalar("select count(*) from purchaseorderl where transno=@p0 and itemcd=@p1", draft, a)))
     End Sub
 #End Region
 

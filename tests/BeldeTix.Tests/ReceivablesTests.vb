@@ -496,6 +496,8 @@ Public Class ReceivablesTests
         NewDocument(b, "Sales/LayawayListForm.aspx", f)
         b.Click("btnCopyFrom")
         b.PostBack("gvCopyFrom", "Select$0")
+        ' the header comes from the sales order
+        Assert.Equal("REF" & f.Suffix, b.Text("txtCustomerRefNo"))
         b.Click("btnApplyDp", Fields(GridFields(b, "gridDP", "chkDPRow")(0), "on"))
         Assert.Equal("250.00", b.Text("txtTotalPaymentDue"))
         b.Click("btnApplyChanges", LineFields(b, "txtItemQty"))
@@ -509,6 +511,35 @@ Public Class ReceivablesTests
         Assert.Equal("Closed", CStr(Db.Scalar("select status from salesorderh where transNo = @p0", order)))
         OpenFromList(b, "Sales/LayawayListForm.aspx", transNo)
         Assert.Contains("PrintReportForm.aspx?m=17&amp;l=", b.Html.Replace("&l=", "&amp;l="))
+        ' a new document after it starts with no down payment
+        b.Click("btnAddNew")
+        Assert.Equal("0", b.Text("txtDownPayment"))
+    End Sub
+
+    <Fact>
+    Public Sub Layaway_CopiedFromPartOfASalesOrderLeavesItOpenAndUnstamped()
+        Dim f As New Fixture
+        Dim order = f.SalesDocument("salesorderh", "salesorderl", "SP")
+        Dim b = NewUserBrowser()
+        NewDocument(b, "Sales/LayawayListForm.aspx", f)
+        b.Click("btnCopyFrom")
+        b.PostBack("gvCopyFrom", "Select$0")
+        b.Click("btnApplyChanges", LineFields(b, "txtItemQty", "1"))
+        b.Click("btnPost", Fields("txtDeliveryDate", TodayText()))
+        Assert.Contains("Record Successfully Saved!", Alerts(b))
+        Assert.Equal("Open", CStr(Db.Scalar("select status from salesorderh where transNo = @p0", order)))
+        Assert.Equal(DBNull.Value, Db.Scalar("select dtClosed from salesorderh where transNo = @p0", order))
+    End Sub
+
+    <Fact>
+    Public Sub Layaway_BadQuantityOnALaterLineChangesNoLine()
+        Dim f As New Fixture
+        Dim b = NewUserBrowser()
+        NewDocument(b, "Sales/LayawayListForm.aspx", f)
+        AddItems(b, f)
+        b.Click("btnApplyChanges", LineFields(b, "txtItemQty", "2", "x"))
+        Assert.Contains("You have entered an invalid quantity for item code " & f.ItemB, Alerts(b))
+        Assert.Equal(1D, CDec(Db.Scalar("select qty from invoicel where transno = '' and itemcd = @p0", f.ItemA)))
     End Sub
 #End Region
 

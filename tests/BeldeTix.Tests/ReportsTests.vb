@@ -540,12 +540,16 @@ Public Class ReportsTests
     <Fact>
     Public Sub CountSearchAndAuditTrailReportsFollowTheSerials()
         Dim p = NewInvData()
+        ' a line whose typed code ends in a backslash
+        Db.Execute("insert into invcountln (transNo, brCode, itemcd, itemnm, serNo, qty, varianceCount, stat, usercd, dtAdded) values (@p0, @p1, @p2, 'Typed', @p3, 1, 0, 'COUNTED', 'manager', now())",
+                   p.Count, p.B1, "T" & p.S & "\", "WT1" & p.S)
         Dim b = LoggedIn()
         OpenMenu(b, 103)
         b.Click("InventoryCountedItemsLink")
         b.Click("btnRefresh", F("txtTransNo", p.Count))
         Dim text = TableText(b, "tblInventoryBalanceReport")
         Assert.Contains(p.ItemA & ";" & p.NameA & ";2", text)
+        Assert.Contains("WT1" & p.S, text)
         Assert.Contains("WA1" & p.S, text)
         Assert.Contains("WA2" & p.S & "*", text)
         Assert.DoesNotContain("WA9" & p.S, text)
@@ -556,6 +560,7 @@ Public Class ReportsTests
         text = TableText(b, "tblInventoryBalanceReport")
         Assert.Contains(p.ItemA & ";" & p.NameA & ";3", text)
         Assert.Contains("(WA9" & p.S & ")", text)
+        Assert.Contains("WT1" & p.S, text)
 
         OpenMenu(b, 103)
         b.Click("SearchItemLink")
@@ -577,6 +582,31 @@ Public Class ReportsTests
         text = TableText(b, "tblInventoryBalanceReport")
         Assert.Contains("Transfer Out;" & p.N1 & " to " & p.N2 & ";" & p.Trout, text)
         Assert.Contains("Inventory Count;" & p.N1 & ";" & p.Count, text)
+    End Sub
+
+    ''' <summary>Posting a count moves to its branch a counted serial that is on hand at another branch,
+    ''' but not the other serials of an item counted by its code; a Post from a page opened before the
+    ''' count was posted changes nothing.</summary>
+    <Fact>
+    Public Sub InventoryCountPostMovesOnlyTheCountedSerials()
+        Dim p = NewInvData()
+        Dim count = "IC-" & p.S & "B"
+        Db.Execute("insert into invcount (transNo, brcode, transDate, status, ttlqty, countType) values (@p0, @p1, now(), 'ON-GOING', 2, 0)", count, p.B2)
+        For Each c In {p.ItemA, "WB1" & p.S}
+            Db.Execute("insert into invcountln (transNo, brCode, itemcd, itemnm, serNo, qty, stat, usercd, dtAdded) values (@p0, @p1, @p2, 'Counted', @p2, 1, 'POSTED', 'manager', now())", count, p.B2, c)
+        Next
+        Dim pages = {LoggedIn(), LoggedIn()}
+        For Each b In pages
+            b.Get("Inventory/InventoryCountForm.aspx")
+            b.PostBack("cboBranch", "", F("cboBranch", p.B2))
+            b.Click("btnPost", F("cboBranch", p.B2))
+        Next
+        pages(0).Click("btnPost")
+        Assert.Equal("POSTED", CStr(Db.Scalar("select status from invcount where transNo = @p0", count)))
+        Dim branchOf = Function(serial As String) CStr(Db.Scalar("select concat(brcode, '/', status) from osri where serialNo = @p0", serial & p.S))
+        Assert.Equal({p.B1 & "/0", p.B1 & "/0", p.B2 & "/0", p.B2 & "/0"}, {branchOf("WA1"), branchOf("WA2"), branchOf("WA3"), branchOf("WB1")})
+        pages(1).Click("btnPost")
+        Assert.Equal(0L, CLng(Db.Scalar("select count(*) from invcountln where brCode = @p0 and transNo = ''", p.B2)))
     End Sub
 
     ''' <summary>The pull-out report lists the day's transfers out per originating branch, the expected
@@ -722,6 +752,8 @@ Public Class ReportsTests
         Dim criteria = F("txtFromDate", Ymd(p.Day), "txtToDate", Ymd(p.Day))
         b.Click("btnSearch", criteria)
         Assert.Equal({p.Day.ToString("MMMM dd, yyyy", Globalization.CultureInfo.InvariantCulture), "GI", p.Warehouse, p.ItemName, "PC", "5.00", "0.00", "2.00", "3.00", "1,000.00"}, RowWith(b, "gvList", "GI"))
+        b.PostBack("gvList", "Sort$OutQty", criteria)
+        Assert.Equal({"GI", "GR"}, Rows(b, "gvList").Skip(1).Select(Function(r) r(1)).ToArray())
         b.Click("btnPrint", criteria)
         Assert.Contains("Reports/InventoryReportPosting.aspx", b.Html)
         Dim pdf = PdfText(b, "Reports/InventoryReportPosting.aspx")

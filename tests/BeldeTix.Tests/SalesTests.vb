@@ -5,7 +5,7 @@ Imports Xunit
 
 ''' <summary>
 ''' Sales documents from the menu's list pages: quotation, order, order tagging, delivery, dispatch,
-''' pick and pack with its pick lists, and the sales opportunity. Customers, items with stock and price
+''' pick and pack with its pick lists, the return and the sales opportunity. Customers, items with stock and price
 ''' lists come from the test's own SQL.
 ''' </summary>
 Public Class SalesTests
@@ -568,6 +568,9 @@ Public Class SalesTests
 
         b.Get("Sales/PickNPackForm.aspx")
         b.Click("btnOK", Fields("txtSoNO", so))
+        Dim other = NewUserBrowser()
+        other.Get("Sales/PickNPackForm.aspx")
+        other.Click("btnOK", Fields("txtSoNO", so))
         Dim lines = GridFields(b, "gvSO", "chkItem")
         Assert.Equal(2, lines.Count)
         ' more than ordered is refused
@@ -577,6 +580,9 @@ Public Class SalesTests
         b.Click("btnRelease", Fields(lines(0), "on", release(0), "3", lines(1), "on"))
         Dim id = Value("select max(parentID) from picklistl where transNo = @p0", so)
         Assert.Equal("2", Value("select count(*) from picklistl where parentID = @p0 and releasedQty = 3", id))
+        ' the same line released again from a grid loaded before is not picked twice
+        other.Click("btnRelease", Fields(lines(0), "on", release(0), "3"))
+        Assert.Equal("1", Value("select count(*) from picklistl where transNo = @p0 and itemcode = @p1", so, fx.Items(0)))
         Assert.Equal("3.000000", Value("select pickedQty from salesorderl where transNo = @p0 and itemcd = @p1", so, fx.Items(0)))
         Assert.Equal(3.0, CDbl(Value("select forPick from itembranch where itemcode = @p0", fx.Items(0))))
 
@@ -595,6 +601,33 @@ Public Class SalesTests
         Dim draft = Value("select draftNo from deliveryh where customercode = @p0 and status = 'Draft'", fx.Customer)
         Assert.StartsWith("DRAFT-DEL-", draft)
         Assert.Equal("2", Value("select count(*) from deliveryl where transNo = @p0", draft))
+    End Sub
+#End Region
+
+#Region "Return"
+    <Fact>
+    Public Sub ReturnCopiedFromADeliveryIsPostedAndTheStockComesBack()
+        Dim fx As New Fixture({100})
+        Dim b = NewUserBrowser()
+        NewDocument(b, "Sales/DeliveryListForm.aspx", fx.Customer)
+        b.Click("btnSearchItem", Fields("txtSearchItem", fx.Customer))
+        b.Click("btnSelect", Fields(GridFields(b, "gvItemList", "chkRow")(0), "on"))
+        b.Click("btnApplyChanges", LineFields(b, "txtItemQty", "3"))
+        b.Click("btnPost")
+        Dim del = Value("select transNo from deliveryh where customercode = @p0", fx.Customer)
+
+        NewDocument(b, "Sales/newreturnlistForm.aspx", fx.Customer)
+        b.Click("btnCopyFrom")
+        Assert.Contains(del, b.Html)
+        b.PostBack("gvCopyFrom", "Select$0")
+        Assert.Single(GridFields(b, "gvList", "txtItemQty"))
+        b.Click("btnApplyChanges", LineFields(b, "txtItemQty", "2"))
+        ' a remark may end in a backslash
+        b.Click("btnPost", Fields("cboReturnType", "Return", "txtRemarks", "Shelf A\"))
+        Assert.Contains("Record Successfully Saved!", Alert(b))
+        Assert.Equal("Shelf A\", Value("select remarks from returnh where customercode = @p0 and transNo like 'RET-000-%'", fx.Customer))
+        Assert.Equal("49.000000", Value("select onHand from itembranch where itemcode = @p0", fx.Items(0)))
+        Assert.Equal("1.000000", Value("select openQty from deliveryl where transNo = @p0", del))
     End Sub
 #End Region
 

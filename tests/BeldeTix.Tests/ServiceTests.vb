@@ -555,6 +555,65 @@ Public Class ServiceTests
         SelectRow(b, "gvList", name)
         Assert.Contains(s1, b.Html)
     End Sub
+
+    <Fact>
+    Public Sub PMSetCustomFieldIsSavedAndShown()
+        Dim c = NewCustomer()
+        Dim s1 = Code("SN")
+        NewCard(c, s1, "IT" & s1)
+        Dim site = Code("P"), checkedOn = Code("D")
+        Dim field = New Random().Next(1000, 99999)
+        Db.Execute("alter table pmseth add column U_" & site & " varchar(50) null, add column U_" & checkedOn & " date null")
+        ' a date field beside the text field: its column takes no value on insert
+        Db.Execute("insert into oudf (tableID, fieldID, aliasID, descr, datatype, structureType, typeSize, validationType, isActive) values " &
+                   "('pmseth', @p2, @p0, 'Site', 'A', 'R', '50', 'N', 1), ('pmseth', @p2 + 1, @p1, 'Checked', 'D', 'D', '10', 'N', 1)", site, checkedOn, field)
+        Try
+            Dim b = Manager()
+            b.Get("Service/PMSetListForm.aspx")
+            b.Click("btnNewBranch")
+            Dim setID = b.Text("txtCode")
+            b.Click("btnSearchTech", Fields("txtSearchTech", c))
+            b.Click("btnSelect", TickAll(b, "gvTechList"))
+            b.Click("btnSave", Fields("txtName", Code("SET"), "txtFirstPM", "01/15/2027", "txtSecondPM", "04/15/2027", "txtThirdPM", "07/15/2027",
+                                      "txtFourthPM", "10/15/2027", "txtU_" & site, "Plant 2"))
+            Assert.Contains("Record Successfully Saved!", Alert(b))
+            Assert.Equal("Plant 2", Db.Scalar("select U_" & site & " from pmseth where id=@p0", setID))
+            Assert.Equal("Plant 2", b.Text("txtU_" & site))
+        Finally
+            Db.Execute("delete from oudf where aliasID in (@p0, @p1)", site, checkedOn)
+            Db.Execute("alter table pmseth drop column U_" & site & ", drop column U_" & checkedOn)
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub ServiceVehicleCustomFieldsAreSavedAndANumberIsRequired()
+        Dim driver = NewUser(16)
+        Dim plate = Code("PL")
+        Dim color = Code("V"), seats = Code("N"), bought = Code("D")
+        Dim field = New Random().Next(1000, 99999)
+        Db.Execute("alter table servicevehicle add column U_" & color & " varchar(50) null, add column U_" & seats & " decimal(19,6) null, add column U_" & bought & " date null")
+        Db.Execute("insert into oudf (tableID, fieldID, aliasID, descr, datatype, structureType, typeSize, validationType, isActive) values " &
+                   "('servicevehicle', @p2, @p0, 'Color', 'A', 'R', '50', 'N', 1), ('servicevehicle', @p2 + 1, @p1, 'Seats', 'N', 'R', '10', 'N', 1), " &
+                   "('servicevehicle', @p2 + 2, @p3, 'Bought', 'D', 'D', '10', 'N', 1)", color, seats, field, bought)
+        Try
+            Dim b = Manager()
+            b.Get("Service/PlateNoListForm.aspx")
+            b.Click("btnNewBranch")
+            Dim f = Fields("txtPlateNo", plate, "cboDriver", driver, "cboPlateType", "Public", "txtU_" & color, "Red", "txtU_" & seats, "x")
+            b.Click("btnSave", f)
+            Assert.Contains("Please enter a valid numeric value for Seats", Alert(b))
+            Assert.Equal(0L, CLng(Db.Scalar("select count(*) from servicevehicle where plateNo=@p0", plate)))
+            f("txtU_" & seats) = "4"
+            b.Click("btnSave", f)
+            Dim row = Db.Table("select * from servicevehicle where plateNo=@p0", plate).Rows(0)
+            Assert.Equal("Red", row("U_" & color))
+            Assert.Equal(4D, CDec(row("U_" & seats)))
+            Assert.Equal("Red", b.Text("txtU_" & color))
+        Finally
+            Db.Execute("delete from oudf where aliasID in (@p0, @p1, @p2)", color, seats, bought)
+            Db.Execute("alter table servicevehicle drop column U_" & color & ", drop column U_" & seats & ", drop column U_" & bought)
+        End Try
+    End Sub
 #End Region
 
 #Region "Repair services"
@@ -652,6 +711,22 @@ Public Class ServiceTests
         SelectRow(b, "gvList", transNo)
         Assert.Equal("INV" & p1, b.Text("txtInvoiceNo"))
         Assert.Contains("Printpage.aspx?m=ip", b.Html)
+    End Sub
+
+    <Fact>
+    Public Sub CashSaleOfAnItemWithNoSerialRowIsPosted()
+        Dim cash = NewPayType()
+        Dim item = Code("NS")
+        Dim b = Manager()
+        b.Get("Transactions/InvoicePaymentListForm.aspx")
+        b.Click("btnNewBranch")
+        b.Click("btnAddItem", Fields("txtInvoiceNo", "INV" & item, "cboPaymentType", cash, "txtSerialNo", item, "txtCode", item, "txtDescription", "Strap " & item, "txtPrice", "300", "txtDiscount", "0", "txtTotal", "300"))
+        b.Click("btnAddPayment", Fields("cboDivPaymentType", cash, "txtPayAmount", "300"))
+        b.Click("btnPost")
+        Assert.Equal("Record Successfully Saved!", b.Text("lblMessagePopupText"))
+        Dim transNo = b.Text("txtTransNo")
+        Assert.Equal(1L, CLng(Db.Scalar("select count(*) from invh where transNo=@p0", transNo)))
+        Assert.Equal("IP", Db.Scalar("select stat from stockcard where transno=@p0 and itemCode=@p1", transNo, item))
     End Sub
 
     <Fact>
