@@ -203,6 +203,17 @@ Public Class PurchasingTests
         b.Click(searchButton, Fields(searchBox, "Vendor " & vendor))
         SelectRow(b, grid, vendor)
     End Sub
+
+    ''' <summary>A new purchase order of the vendor with one line of the item, added with the VAT-inclusive default given.</summary>
+    Private Shared Function NewOrderWithItem(vendor As String, item As String, vatInc As String) As Browser
+        Dim b = NewUserBrowser()
+        b.Get("Purchasing/PurchaseOrderListForm.aspx")
+        b.Click("btnNewBranch")
+        PickVendor(b, "txtSearchCustomer", "btnSearchCustomer", "gvCustomerList", vendor)
+        b.Click("btnSearchItem", Fields("txtSearchItem", "Item " & item))
+        b.Click("btnSelect", New Dictionary(Of String, String) From {{RowFields(b, "gvItemList", "chkRow")(0), "on"}, {"cboDefVatInc", vatInc}})
+        Return b
+    End Function
 #End Region
 
 #Region "Purchase request"
@@ -464,12 +475,7 @@ Public Class PurchasingTests
     Public Sub PurchaseOrderLinesNeedATaxCode()
         Dim vendor = NewVendor()
         Dim a = NewItem(vendor)
-        Dim b = NewUserBrowser()
-        b.Get("Purchasing/PurchaseOrderListForm.aspx")
-        b.Click("btnNewBranch")
-        PickVendor(b, "txtSearchCustomer", "btnSearchCustomer", "gvCustomerList", vendor)
-        b.Click("btnSearchItem", Fields("txtSearchItem", "Item " & a))
-        b.Click("btnSelect", New Dictionary(Of String, String) From {{RowFields(b, "gvItemList", "chkRow")(0), "on"}, {"cboDefVatInc", "Y"}})
+        Dim b = NewOrderWithItem(vendor, a, "Y")
         b.Click("btnApplyChanges", Fields("cboDefVatInc", "Y"))
         Assert.Contains("invalid Tax Code for item code " & a, Alerts(b))
         b.Click("btnPost")
@@ -504,12 +510,7 @@ Public Class PurchasingTests
         Db.Execute("insert into pricelist (listname, listnum, isactive) select @p0, ifnull(max(listnum), 0) + 1, 1 from pricelist", "L" & vendor)
         Db.Execute("update vendor set ECVatGroup=@p1, VatStatus='L', listnum=(select listnum from pricelist where listname=@p2) where code=@p0", vendor, tax, "L" & vendor)
         Db.Execute("insert into prclst (listname, itemcode, brcode, price) values (@p0, @p1, '000', 100)", "L" & vendor, a)
-        Dim b = NewUserBrowser()
-        b.Get("Purchasing/PurchaseOrderListForm.aspx")
-        b.Click("btnNewBranch")
-        PickVendor(b, "txtSearchCustomer", "btnSearchCustomer", "gvCustomerList", vendor)
-        b.Click("btnSearchItem", Fields("txtSearchItem", "Item " & a))
-        b.Click("btnSelect", New Dictionary(Of String, String) From {{RowFields(b, "gvItemList", "chkRow")(0), "on"}, {"cboDefVatInc", "N"}})
+        Dim b = NewOrderWithItem(vendor, a, "N")
         Dim line = Db.Table("select vatinc, taxAmount, lineTotalLocal from purchaseorderl where transno='' and itemcd=@p0", a).Rows(0)
         Assert.Equal("N", line("vatinc"))
         Assert.Equal(12D, CDec(line("taxAmount")))
@@ -521,12 +522,7 @@ Public Class PurchasingTests
         Dim vendor = NewVendor()
         Dim a = NewItem(vendor)
         Dim tax = NewTaxCode()
-        Dim b = NewUserBrowser()
-        b.Get("Purchasing/PurchaseOrderListForm.aspx")
-        b.Click("btnNewBranch")
-        PickVendor(b, "txtSearchCustomer", "btnSearchCustomer", "gvCustomerList", vendor)
-        b.Click("btnSearchItem", Fields("txtSearchItem", "Item " & a))
-        b.Click("btnSelect", New Dictionary(Of String, String) From {{RowFields(b, "gvItemList", "chkRow")(0), "on"}, {"cboDefVatInc", "Y"}})
+        Dim b = NewOrderWithItem(vendor, a, "Y")
         b.Click("btnApplyChanges", New Dictionary(Of String, String) From {{RowFields(b, "gvList", "cboGvTaxCode")(0), tax}, {"cboDefVatInc", "Y"}})
         ' a mistyped freight fails the first save; the corrected one saves the draft with its line
         b.Click("btnSaveAsDraft", Fields("txtFreight", "x"))
