@@ -360,7 +360,13 @@ Partial Public Class ReportLayoutForm
 
         ' This is only a notice. It does not return False, so saving continues and any later popup
         ' replaces this text.
-        If File.Exists(Server.MapPath(txtCrystalReportPath.Text)) = False Then
+        Dim reportFound As Boolean = False
+        Try
+            reportFound = File.Exists(Server.MapPath(txtCrystalReportPath.Text))
+        Catch ex As Exception
+            reportFound = False
+        End Try
+        If reportFound = False Then
             ShowPopupMessage("The Crystal Report does not exists.", "Crystal Report not found", PopupMessageType.Message)
         End If
 
