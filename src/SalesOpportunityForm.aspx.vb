@@ -209,7 +209,13 @@ Public Class SalesOpportunityForm
                 txtClosingDate.Text = Format(CDate(row1("CloseDate")), "MM/dd/yyyy")
             End If
 
+            If cboSalesEmployee.Items.FindByValue(CStr(row1("SlpCode"))) Is Nothing Then
+                cboSalesEmployee.Items.Add(New ListItem(CStr(row1("SlpCode")), CStr(row1("SlpCode"))))
+            End If
             cboSalesEmployee.SelectedValue = row1("SlpCode")
+            If cboOwner.Items.FindByValue(CStr(row1("owner"))) Is Nothing Then
+                cboOwner.Items.Add(New ListItem(CStr(row1("owner")), CStr(row1("owner"))))
+            End If
             cboOwner.SelectedValue = row1("owner")
             txtTerritory.Text = row1("TerritoryName")
             txtOpenActivities.Text = ""
@@ -232,7 +238,7 @@ Public Class SalesOpportunityForm
 
             txtProdictedClosing.Text = DisplayPrice(row1("predictedClosing"))
             cboProdictedClosing.SelectedValue = row1("predictedClosingUOM")
-            txtPredictedClosingDate.Text = Format(CDate(row1("predictedClosingDate")), "MM/dd/yyyy")
+            txtPredictedClosingDate.Text = If(IsDate(row1("predictedClosingDate")), Format(CDate(row1("predictedClosingDate")), "MM/dd/yyyy"), "")
             txtPotentialAmount.Text = DisplayPrice(row1("potentialAmount"))
             txtWeightedAmount.Text = DisplayPrice(row1("weightedAmount"))
             txtGrossProfit.Text = DisplayPrice(row1("grossProfit"))
@@ -348,14 +354,14 @@ Public Class SalesOpportunityForm
                         "   '" & Format(CDate(txtStartDate.Text), "yyyy-MM-dd") & "', " &
                         "   '0', " &
                         "   '" & MySql.Data.MySqlClient.MySqlHelper.EscapeString(txtTerritory.Text) & "', " &
-                        "   null, " &
+                        "   " & IIf(status = "O", "null", "now()") & ", " &
                         "   '" & cboSalesEmployee.SelectedValue & "', " &
                         "   '" & cboOwner.SelectedValue & "', " &
                         "   '0', " &
                         "   '" & Replace("", "'", "''") & "', " &
                         "   '" & CDbl(txtProdictedClosing.Text) & "', " &
                         "   '" & cboProdictedClosing.SelectedValue & "', " &
-                        "   '" & Format(CDate(txtPredictedClosingDate.Text), "yyyy-MM-dd") & "', " &
+                        "   " & If(txtPredictedClosingDate.Text = "", "null", "'" & Format(CDate(txtPredictedClosingDate.Text), "yyyy-MM-dd") & "'") & ", " &
                         "   '" & CDbl(txtPotentialAmount.Text) & "', " &
                         "   '" & CDbl(txtWeightedAmount.Text) & "', " &
                         "   '" & CDbl(txtGrossProfit.Text) & "', " &
@@ -382,7 +388,7 @@ Public Class SalesOpportunityForm
                         "   remarks = '', " &
                         "   predictedClosing = '" & CDbl(txtProdictedClosing.Text) & "', " &
                         "   predictedClosingUOM = '" & cboProdictedClosing.SelectedValue & "', " &
-                        "   predictedClosingDate = '" & Format(CDate(txtPredictedClosingDate.Text), "yyyy-MM-dd") & "', " &
+                        "   predictedClosingDate = " & If(txtPredictedClosingDate.Text = "", "null", "'" & Format(CDate(txtPredictedClosingDate.Text), "yyyy-MM-dd") & "'") & ", " &
                         "   potentialAmount = '" & CDbl(txtPotentialAmount.Text) & "', " &
                         "   weightedAmount = '" & CDbl(txtWeightedAmount.Text) & "', " &
                         "   grossProfit = '" & CDbl(txtGrossProfit.Text) & "', " &
@@ -417,7 +423,7 @@ Public Class SalesOpportunityForm
                 lnkSearchCustomer.Style("display") = "none"
 
                 PopulateItems()
-                btnEdit.Enabled = True
+                btnEdit.Visible = (txtStatus.Text = "Open")
             Catch ex As Exception
                 ShowPopupMessage("An issue occurred:" & Replace(ex.Message, "'", ""), "Not Saved! - Error")
             End Try
@@ -569,7 +575,7 @@ Public Class SalesOpportunityForm
                 "   '" & Session("OpprId") & "', " &
                 "   '" & count & "', " &
                 "   '" & Replace(cboStageSalesEmployee.SelectedValue, "'", "''") & "', " &
-                "   '" & Format(CDate(txtStageStart.Text), "yyyy-MM-dd hh:mm:ss") & "', " &
+                "   '" & Format(CDate(txtStageStart.Text), "yyyy-MM-dd HH:mm:ss") & "', " &
                 "   " & IIf(IsNothing(d_maxDate), "null", "'" & Format(d_maxDate, "yyyy-MM-dd") & "'") & "," &
                 "   '" & Replace(cboStageStage.SelectedValue, "'", "''") & "', " &
                 "   '" & CDbl(txtStageClosingPercentage.Text) & "', " &
@@ -598,6 +604,7 @@ Public Class SalesOpportunityForm
 
             Response.Redirect(Request.Url.AbsoluteUri)
         Catch ex As Exception
+            ShowPopupMessage("An issue occurred:" & Replace(ex.Message, "'", ""), "Not Saved! - Error")
         End Try
     End Sub
 
