@@ -163,7 +163,7 @@ Partial Class SalesOrderForm
 
     Function IsFG(mBomClass As String, mBomID As Double) As Boolean
         If Trim(mBomClass) = "FG" And mBomID > 0 Then
-            Return False
+            Return True
         Else
             Return False
         End If
