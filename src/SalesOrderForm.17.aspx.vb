@@ -383,9 +383,17 @@ Partial Public Class SalesOrderForm : Inherits System.Web.UI.Page
 
                 PopulateItems(Nothing)
             Catch ex As Exception
+                Try
+                    txn.Rollback()
+                Catch
+                End Try
+                sqlconn.Close()
                 ShowPopupMessage("Error updating Child Quantity.", "Error")
                 Exit Sub
             End Try
+        Else
+            txn.Rollback()
+            sqlconn.Close()
         End If
     End Sub
 
