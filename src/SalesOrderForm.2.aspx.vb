@@ -140,13 +140,13 @@ Partial Public Class SalesOrderForm
         Dim mFilterWhSql As String = ""
 
         ' The warehouse list is narrowed only when both the company flag and the user flag are
-        ' "Y". The username is quoted by doubling single quotes.
+        ' "Y". The username is escaped for a single-quoted SQL literal.
         If Session("Q_FilterWHSE") = "Y" And Session("U_FilterWHSE") = "Y" Then
             mFilterWhSql = "   and warehousecode in (SELECT l.whsecode " & _
                 "                       FROM warehousecontroll l  " & _
                 "                        Left Join warehousecontrolh h on l.code=h.code  " & _
                 "                        Where h.isActive = 1  " & _
-                "                         and h.username = '" & Replace(Session("usernm"), "'", "''") & "') "
+                "                         and h.username = '" & EscapeSqlValue(Session("usernm")) & "') "
         End If
 
         mySQL = "select warehouseCode,warehouseName from Warehouse where isactive=1 " & mFilterWhSql & "Order by warehouseName "
