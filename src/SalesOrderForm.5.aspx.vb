@@ -397,9 +397,9 @@ Partial Public Class SalesOrderForm
         txtDocCurrency.Text = cboCurrency.SelectedValue
 
 
-        ' At this point dt holds the tax group lookup if the order had lines, otherwise the grid
-        ' rows. A non-empty result locks the document type, exchange rate and Copy From.
-        If dt.Rows.Count > 0 Then
+        ' dtCurrency holds the order's lines. Any line locks the document type, exchange rate and
+        ' Copy From.
+        If dtCurrency.Rows.Count > 0 Then
 
             cboDocType.Enabled = False
             txtExchangeRate.Enabled = False
