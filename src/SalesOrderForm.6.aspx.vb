@@ -45,7 +45,7 @@ Partial Public Class SalesOrderForm
                     "    ifnull(p.currencyCode,'PHP') as currencyCode," & _
                     "    customerRefNo," & _
                     "    totalBeforeDiscount," & _
-                    "    discountPercentage," & _
+                    "    IFNULL(discountPercentage, 0) AS discountPercentage," & _
                     "    discount," & _
                     "    freight," & _
                     "    tax," & _
@@ -164,6 +164,7 @@ Partial Public Class SalesOrderForm
         txtCustomerRefNo.Text = ""
         txtTotalBeforeDiscount.Text = "0"
         txtDiscount.Text = "0"
+        txtDiscountPercentage.Text = "0"
         txtFreight.Text = "0"
         txtTax.Text = "0"
         txtTotalPaymentDue.Text = "0"
