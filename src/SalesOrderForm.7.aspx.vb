@@ -112,6 +112,9 @@ Partial Public Class SalesOrderForm
                 ' Clearing the flag before the save means the loop ends after this pass, whether
                 ' the save commits or rolls back.
                 isNewTransNo = False
+                ' The caller passes txtTransNo.Text, which takes transNo back on return, so a save
+                ' that stops or rolls back hands this earlier number back.
+                Dim prevTransNo As String = txtTransNo.Text
                 Try
 
                     ' Update path. An existing draft that already has a number, or an order that
@@ -178,6 +181,7 @@ Partial Public Class SalesOrderForm
                                             udfIndex += 1
                                         Else
                                             ShowPopupMessage("Please enter a valid numeric value for " & Replace(drUDF.Item("descr"), "'", ""), "Invalid entry")
+                                            transNo = prevTransNo
                                             Return
                                         End If
                                     Case "V"
@@ -192,6 +196,7 @@ Partial Public Class SalesOrderForm
                                             udfIndex += 1
                                         Else
                                             ShowPopupMessage("Please enter a valid numeric value for " & Replace(drUDF.Item("descr"), "'", ""), "Invalid entry")
+                                            transNo = prevTransNo
                                             Return
                                         End If
                                 End Select
@@ -402,6 +407,7 @@ Partial Public Class SalesOrderForm
                                             udfIndex += 1
                                         Else
                                             ShowPopupMessage("Please enter a valid numeric value for " & Replace(drUDF.Item("descr"), "'", ""), "Invalid entry")
+                                            transNo = prevTransNo
                                             Return
                                         End If
                                     Case "V"
@@ -416,6 +422,7 @@ Partial Public Class SalesOrderForm
                                             udfIndex += 1
                                         Else
                                             ShowPopupMessage("Please enter a valid numeric value for " & Replace(drUDF.Item("descr"), "'", ""), "Invalid entry")
+                                            transNo = prevTransNo
                                             Return
                                         End If
 
@@ -564,8 +571,8 @@ Partial Public Class SalesOrderForm
                     Else
 
                         ' The posted number is shown before the stock steps run. If a later step
-                        ' throws, the transaction is rolled back and the screen still holds this
-                        ' number.
+                        ' throws, the transaction is rolled back and the earlier number is put
+                        ' back on the screen.
                         txtTransNo.Text = transNo
 
                         ' Service orders do not commit stock or consume quotation quantities.
@@ -575,7 +582,7 @@ Partial Public Class SalesOrderForm
                             ' Only lines with a positive qty are read. A missing itemsperunit
                             ' defaults to '1', so a line without a unit conversion commits its qty
                             ' as is.
-                            sql = " Select qty, unitprice, wrhse, " & _
+                            sql = " Select qty, unitprice, " & _
                                   "        t.serNo, " & _
                                   "        ifnull(t.basedFrom,'') as basedFrom, " & _
                                   "        ifnull(t.basedTransNo,'') as basedTransNo, " & _
@@ -820,8 +827,12 @@ Partial Public Class SalesOrderForm
                 Catch ex As Exception
                     ' Any exception in the save undoes every write in this pass, including stock
                     ' and quotation changes. The popup shows the SQL text last in use, with single
-                    ' quotes removed.
-                    trans.Rollback()
+                    ' quotes removed. After the commit the connection is closed and the posted
+                    ' number stays.
+                    If sqlConnection1.State = ConnectionState.Open Then
+                        trans.Rollback()
+                        transNo = prevTransNo
+                    End If
                     da.Dispose()
                     cmd.Dispose()
                     sqlConnection1.Close()
