@@ -305,9 +305,10 @@ Partial Class SalesOrderForm
                         btnApplyChanges.Enabled = False
                         btnEditList.Enabled = False
                     Catch ex As Exception
-                        ' After a rollback, txtTransNo keeps the generated number. A later call
-                        ' therefore takes the update branch, which matches no header row.
+                        ' After a rollback, txtTransNo is cleared so that a later call takes the
+                        ' insert branch again.
                         DMS_trans.Rollback()
+                        txtTransNo.Text = ""
                         DMS_da.Dispose()
                         DMS_cmd.Dispose()
                         DMS_conn.Close()
