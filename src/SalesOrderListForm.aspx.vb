@@ -322,6 +322,8 @@ Public Class SalesOrderListForm
                 Response.End()
             End Using
 
+        Catch ex As System.Threading.ThreadAbortException
+            Throw
         Catch ex As Exception
             Response.Write(ex.StackTrace.ToString())
         End Try
