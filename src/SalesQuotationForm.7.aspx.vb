@@ -102,7 +102,7 @@ Partial Class SalesQuotationForm
                                             End If
                                             mySqlCmd.Parameters.AddWithValue("@U_" & row("aliasID"), CDbl(txtField.Text))
                                         Else
-                                            ShowPopupMessage("Please enter a valid numeric value for " & Replace(row("descr"), "'", "") & "", "Invalid entry")
+                                            Throw New Exception("Please enter a valid numeric value for " & Replace(row("descr"), "'", ""))
                                         End If
                                     Case "V"
                                         Dim cboField As DropDownList = pnlUDF.FindControl("cboU_" & row("aliasID"))
@@ -114,7 +114,7 @@ Partial Class SalesQuotationForm
                                             End If
                                             mySqlCmd.Parameters.AddWithValue("@U_" & row("aliasID"), CDbl(cboField.SelectedValue))
                                         Else
-                                            ShowPopupMessage("Please enter a valid numeric value for " & Replace(row("descr"), "'", "") & "", "Invalid entry")
+                                            Throw New Exception("Please enter a valid numeric value for " & Replace(row("descr"), "'", ""))
                                         End If
                                 End Select
                             ElseIf row("dataType") = "D" Then
@@ -297,9 +297,13 @@ where transno=''
                         btnEditList.Enabled = False
 
                     Catch ex As Exception
-                        ' Rolling back undoes both the header insert and the line linking. Single
-                        ' quotes are removed from the error text before it is shown.
-                        mySqlTrans.Rollback()
+                        ' Rolling back undoes both the header insert and the line linking. Once
+                        ' committed, the connection is closed and the saved draft keeps its number.
+                        ' Single quotes are removed from the error text before it is shown.
+                        If mySqlConn.State = ConnectionState.Open Then
+                            mySqlTrans.Rollback()
+                            txtTransNo.Text = ""
+                        End If
                         myAdapter.Dispose()
                         mySqlCmd.Dispose()
                         mySqlConn.Close()
@@ -366,7 +370,7 @@ where transno=''
                                     End If
                                     mySqlCmd.Parameters.AddWithValue("@U_" & row("aliasID"), CDbl(txtField.Text))
                                 Else
-                                    ShowPopupMessage("Please enter a valid numeric value for " & Replace(row("descr"), "'", "") & "", "Invalid entry")
+                                    Throw New Exception("Please enter a valid numeric value for " & Replace(row("descr"), "'", ""))
                                 End If
                             Case "V"
                                 Dim cboField As DropDownList = pnlUDF.FindControl("cboU_" & row("aliasID"))
@@ -378,7 +382,7 @@ where transno=''
                                     End If
                                     mySqlCmd.Parameters.AddWithValue("@U_" & row("aliasID"), CDbl(cboField.SelectedValue))
                                 Else
-                                    ShowPopupMessage("Please enter a valid numeric value for " & Replace(row("descr"), "'", "") & "", "Invalid entry")
+                                    Throw New Exception("Please enter a valid numeric value for " & Replace(row("descr"), "'", ""))
                                 End If
                         End Select
                     ElseIf row("dataType") = "D" Then
@@ -494,8 +498,9 @@ where transno=''
                 btnEditList.Enabled = False
 
             Catch ex As Exception
-                ' Rolling back leaves the stored draft as it was before this save.
-                mySqlTrans.Rollback()
+                ' Rolling back leaves the stored draft as it was before this save. Once
+                ' committed, the connection is closed and there is nothing to roll back.
+                If mySqlConn.State = ConnectionState.Open Then mySqlTrans.Rollback()
                 myAdapter.Dispose()
                 mySqlCmd.Dispose()
                 mySqlConn.Close()
