@@ -148,6 +148,7 @@ Public Class SalesQuotationListForm
     End Property
 
     Protected Sub OnSorting(ByVal sender As Object, ByVal e As GridViewSortEventArgs)
+        ViewState("SortExpression") = e.SortExpression
         PopulateList(e.SortExpression)
     End Sub
 
@@ -224,7 +225,18 @@ Public Class SalesQuotationListForm
         sql += "Order by p.transNo desc Limit 1000 "
 
         dt = bspg.GetSQLQuery(sql, Session("dbName"))
-        gvList.DataSource = dt
+        If sortExpression IsNot Nothing Then
+            Dim dv As New DataView(dt)
+            Me.SortDirection = IIf(Me.SortDirection = "ASC", "DESC", "ASC")
+            dv.Sort = sortExpression & " " & Me.SortDirection
+            gvList.DataSource = dv
+        ElseIf ViewState("SortExpression") IsNot Nothing Then
+            Dim dv As New DataView(dt)
+            dv.Sort = Convert.ToString(ViewState("SortExpression")) & " " & Me.SortDirection
+            gvList.DataSource = dv
+        Else
+            gvList.DataSource = dt
+        End If
         gvList.DataBind()
     End Sub
 
