@@ -351,7 +351,7 @@ Public Class SalesReportPerBranchCrossTabForm
                         "       and B.brnme <> 'In-Transit'" & _
                         "       and B.brnme not like '%VARIANCE'" & _
                         "       and B.brnme not like '%Repair'" & _
-                        "                " & condx & _
+                        "                " & Replace(condx, "ln.brcode", "B.brcode") & _
                         "Group by B.brcode" & _
                         " Order by B.brnme "
                 dt2 = bp.GetSQLQuery(mySQL, Session("dbName"))
