@@ -101,7 +101,7 @@ Public Class SearchItembySerialForm
                 Dim cell7 As TableCell = New TableCell
                 Dim cell8 As TableCell = New TableCell
 
-                cell5.Text = Server.HtmlEncode(drRow("brnme"))
+                cell5.Text = Server.HtmlEncode(drRow("brnme").ToString())
                 cell6.Text = Server.HtmlEncode(drRow("itmCode"))
                 cell7.Text = Server.HtmlEncode(drRow("itmnme"))
                 ' stat is always one of two fixed literals, so it is written without encoding.
