@@ -381,13 +381,15 @@ Public Class ServiceCallForm
             txtResponseByTime.Text = r("respByTime")
             txtResponseOnDate.Text = r("respOnDate")
             txtResponseOnTime.Text = r("respOnTime")
-            txtResolutionDate.Text = r("resolOnDate")
-            txtResolutionTime.Text = r("resolOnTime")
+            txtResolutionDate.Text = r("resolDate")
+            txtResolutionTime.Text = r("resolTime")
             txtResolutionOnDate.Text = r("resolOnDate")
             txtResolutionOnTime.Text = r("resolOnTime")
             txtRemarks.Text = r("descrption")
             txtResolution.Text = r("resolution")
-            cboServiceCallType.SelectedValue = r("servcallTypID")
+            If cboServiceCallType.Items.FindByValue(CStr(r("servcallTypID"))) IsNot Nothing Then
+                cboServiceCallType.SelectedValue = r("servcallTypID")
+            End If
             If r("isPMS") = 1 Then
                 chkPMS.Checked = True
             Else
@@ -407,7 +409,9 @@ Public Class ServiceCallForm
                             txtText.Text = r("U_" & x("aliasID"))
                         Case "V"
                             Dim cboUDFText As DropDownList = TryCast(pnlUDF.FindControl("cboU_" & x("aliasID")), DropDownList)
-                            cboUDFText.SelectedValue = r("U_" & x("aliasID"))
+                            If cboUDFText.Items.FindByValue(CStr(r("U_" & x("aliasID")))) IsNot Nothing Then
+                                cboUDFText.SelectedValue = r("U_" & x("aliasID"))
+                            End If
                     End Select
                 ElseIf x("dataType") = "N" Then
                     Select Case x("validationType")
@@ -416,7 +420,9 @@ Public Class ServiceCallForm
                             txtText.Text = DisplayPrice(r("U_" & x("aliasID")))
                         Case "V"
                             Dim cboUDFText As DropDownList = TryCast(pnlUDF.FindControl("cboU_" & x("aliasID")), DropDownList)
-                            cboUDFText.SelectedValue = r("U_" & x("aliasID"))
+                            If cboUDFText.Items.FindByValue(CStr(r("U_" & x("aliasID")))) IsNot Nothing Then
+                                cboUDFText.SelectedValue = r("U_" & x("aliasID"))
+                            End If
                     End Select
                 ElseIf x("dataType") = "D" Then
                     Dim txtText As TextBox = TryCast(pnlUDF.FindControl("txtU_" & x("aliasID")), TextBox)
@@ -660,7 +666,7 @@ Public Class ServiceCallForm
                        "   '" + Replace(txtBpName.Text, "'", "''") + "', " &
                        "   '" + Replace(cboServiceCallCustomerAddress.SelectedValue, "'", "''") + "', " &
                        "   '" + Replace(txtAmountCollect.Text, "'", "''") + "', " &
-                       "   0, " &
+                       "   '" + Replace(txtContactPerson.Text, "'", "''") + "', " &
                        "   '" + txtContractNo.Text + "', " &
                        "   null, " &
                        "   null, " &
@@ -729,6 +735,7 @@ Public Class ServiceCallForm
                                     End If
                                 Else
                                     ShowPopupMessage("Please enter a valid numeric value for " + Replace(r("descr"), "'", ""), "Invalid entry")
+                                    Exit Sub
                                 End If
                             Case "V"
                                 Dim cboUDFText As DropDownList = TryCast(pnlUDF.FindControl("cboU_" & r("aliasID")), DropDownList)
@@ -740,6 +747,7 @@ Public Class ServiceCallForm
                                     End If
                                 Else
                                     ShowPopupMessage("Please enter a valid numeric value for " + Replace(r("descr"), "'", ""), "Invalid entry")
+                                    Exit Sub
                                 End If
                         End Select
                     ElseIf r("dataType") = "D" Then
@@ -759,7 +767,7 @@ Public Class ServiceCallForm
                        "   customerName = '" + Replace(txtBpName.Text, "'", "''") + "' , " &
                        "   customerAddress = '" + Replace(cboServiceCallCustomerAddress.SelectedValue, "'", "''") + "' , " &
                        "   collectAmount = '" + Replace(txtAmountCollect.Text, "'", "''") + "' , " &
-                       "   contactCode = 0, " &
+                       "   contactCode = '" + Replace(txtContactPerson.Text, "'", "''") + "', " &
                        "   contractID = '" + txtContractNo.Text + "', " &
                        "   cntrctDate = null, " &
                        "   resolDate = null, " &
@@ -948,7 +956,9 @@ Public Class ServiceCallForm
         If txtServiceCallCustomerAddress.Visible = True Then
             cboServiceCallCustomerAddress.SelectedValue = txtServiceCallCustomerAddress.Text
         ElseIf txtServiceCallCustomerAddress.Visible = False Then
-            cboServiceCallCustomerAddress.SelectedValue = "0"
+            If cboServiceCallCustomerAddress.Items.FindByValue(txtServiceCallCustomerAddress.Text) IsNot Nothing Then
+                cboServiceCallCustomerAddress.SelectedValue = txtServiceCallCustomerAddress.Text
+            End If
         End If
     End Sub
 
@@ -1022,7 +1032,7 @@ Public Class ServiceCallForm
 
         Dim searchString As String = ""
         If Not Trim(txtSearchCustomer.Text) = "" Then
-            Dim searchText As String = Replace(Replace(Trim(txtSearchCustomer.Text), "\", "\\"), "'", "''")
+            Dim searchText As String = Replace(Replace(Trim(txtSearchCustomer.Text), "\", "\\\\"), "'", "''")
             searchString = "AND (customerCode like '%" + searchText + "%'  OR  custmrName like '%" + searchText + "%' )"
         End If
         db.AddParameter("@searchString", searchString)
@@ -1087,6 +1097,7 @@ Public Class ServiceCallForm
                 End If
             Next
         Catch ex As Exception
+            ShowPopupMessage("An issue occurred:" + Replace(ex.Message, "'", ""), "Error")
             Exit Sub
         End Try
         PopulateSerials(gvCustomerList.SelectedRow.Cells(0).Text)
@@ -1173,7 +1184,7 @@ Public Class ServiceCallForm
                "   '" & schedDate & "', " &
                "   '" & Replace(txtDetials.Text, "'", "''") & "', " &
                "   '" & Replace(cboProblemType.SelectedValue, "'", "''") & "', " &
-               "   '" & Replace(cboPriority.SelectedValue, "'", "''") & "', " &
+               "   '" & Replace(cboActivityPriority.SelectedValue, "'", "''") & "', " &
                "   '" & Replace(cboAssignedTo.SelectedValue, "'", "''") & "', " &
                "   '" & Replace(cboActivityStatus.SelectedValue, "'", "''") & "', " &
                "   1, " &
@@ -1190,7 +1201,7 @@ Public Class ServiceCallForm
             cboActivityStatus.SelectedIndex = 0
             Response.Redirect(Request.Url.AbsoluteUri)
         Catch ex As Exception
-
+            ShowPopupMessage("An issue occurred:" + Replace(ex.Message, "'", ""), "Not Saved! - Error")
         End Try
 
     End Sub
@@ -1231,7 +1242,7 @@ Public Class ServiceCallForm
                     "   '" & Replace(r("itemCode"), "'", "''") & "', " &
                     "   '" & Replace(r("itemName"), "'", "''") & "', " &
                     " NOW(), " &
-                    "   '" & Replace(cboHandledBy.Text, "'", "''") & "' " &
+                    "   '" & Session("usercd") & "' " &
                     ")"
         Next
 
@@ -1244,7 +1255,7 @@ Public Class ServiceCallForm
             cboActivityStatus.SelectedIndex = 0
             Response.Redirect(Request.Url.AbsoluteUri)
         Catch ex As Exception
-
+            ShowPopupMessage("An issue occurred:" + Replace(ex.Message, "'", ""), "Not Saved! - Error")
         End Try
     End Sub
 
