@@ -132,9 +132,9 @@ Public Class ServiceCallListForm
 
     Protected Sub OnPageIndexChanging(sender As Object, e As GridViewPageEventArgs)
         gvList.PageIndex = e.NewPageIndex
-        ' Called without dates, so a page change keeps the search text and checkbox but drops the
+        ' Called with the date boxes, so a page change keeps the search text, checkbox and the
         ' date range.
-        Call PopulateList()
+        Call PopulateList(txtDateFrom.Text, txtDateTo.Text)
     End Sub
 
     Private Sub btnFilter_Click(sender As Object, e As EventArgs) Handles btnFilter.Click
@@ -148,6 +148,8 @@ Public Class ServiceCallListForm
     End Sub
 
     Protected Sub btnSearch_Click(sender As Object, e As EventArgs) Handles btnSearch.Click
+        txtDateFrom.Text = ""
+        txtDateTo.Text = ""
         Call PopulateList()
     End Sub
 End Class
