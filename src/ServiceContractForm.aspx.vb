@@ -280,6 +280,10 @@ Partial Public Class ServiceContractForm
             cboVisit.SelectedValue = mRow("pmsVisit")
             txtVisit.Text = mRow("pmxNoofVisit")
             txtContractNo.Text = mRow("ContractID")
+            PopulateBPContact(Convert.ToString(mRow("CstmrCode")))
+            If cboContactPerson.Items.FindByValue(Convert.ToString(mRow("CntctCode"))) IsNot Nothing Then
+                cboContactPerson.SelectedValue = Convert.ToString(mRow("CntctCode"))
+            End If
 
             ' The date columns may be NULL. IsDate skips them so the box stays as it was. Dates
             ' are shown as MM/dd/yyyy, the same format PopulateItems uses for lines.
@@ -429,6 +433,8 @@ Partial Public Class ServiceContractForm
         txtReminder.Text = ""
         cboReminder.SelectedIndex = 0
         txtActiveItems.Text = ""
+        txtRemarks.Text = ""
+        txtContractTemplateRemarks.Text = ""
         chkMonday.Checked = False
         chkTuesday.Checked = False
         chkWednesday.Checked = False
@@ -999,7 +1005,7 @@ Partial Public Class ServiceContractForm
 
         mSQL = "select customerName as customerName, " & _
                "       code From customer " & _
-               " where customerName like '%" & Replace(Replace(Trim(txtSearchCustomer.Text), "\", "\\"), "'", "''") & "%' " & _
+               " where customerName like '%" & Replace(Replace(Trim(txtSearchCustomer.Text), "\", "\\\\"), "'", "''") & "%' " & _
                "Order by customerName "
 
         oTable = oList.GetSQLQuery(mSQL, Session("dbName"))
@@ -1017,7 +1023,8 @@ Partial Public Class ServiceContractForm
         Dim mCustomerName As String = System.Web.HttpUtility.HtmlDecode(gvCustomerList.SelectedRow.Cells(1).Text)
 
         txtBpCode.Text = mCustomerCode
-        txtBPName.Text = System.Web.HttpUtility.HtmlDecode(mCustomerName)
+        txtBPName.Text = mCustomerName
+        PopulateBPContact(mCustomerCode)
 
 
         ScriptManager.RegisterClientScriptBlock(Page, GetType(Page), "Pop", "HideSearchCustomer();", True)
@@ -1157,16 +1164,16 @@ Partial Public Class ServiceContractForm
         Dim oTable As New DataTable
         Dim oList As New BasePage
         Dim mSQL As String = ""
-        ' Backslashes are doubled before quotes are doubled, so the added escapes are not escaped
-        ' again. % and _ are left as they are and act as LIKE wildcards.
-        Dim mSearch As String = Replace(Replace(Trim(txtSearchItem.Text), "\", "\\"), "'", "''")
+        ' Backslashes are escaped for the SQL string and again for LIKE before quotes are doubled,
+        ' so the added escapes are not escaped again. % and _ are left as they are and act as LIKE wildcards.
+        Dim mSearch As String = Replace(Replace(Trim(txtSearchItem.Text), "\", "\\\\"), "'", "''")
 
         ' Items already on a CTR1 line are listed only if a specific CTR1 row has a termination
-        ' date other than 1900-01-01. That row is the one with the smallest contractID, and within
+        ' date other than 1900-01-01. That row is the one with the largest contractID, and within
         ' that contract the highest line. A NULL termination date maps to 1900-01-01 and so
         ' excludes the item. Item name matches anywhere, but code and internal SN match only as a
         ' prefix.
-        mSQL = "select i.itemcode, " & _
+        mSQL = "select distinct i.itemcode, " & _
                "       i.itemname, " & _
                "       i.internalSN " & _
                "From equipmentcard i " & _
@@ -1180,7 +1187,7 @@ Partial Public Class ServiceContractForm
                "                                           from ctr1 " & _
                "                                           Where itemcode=i.itemcode " & _
                "                                                  and internalSN=i.internalSN " & _
-               "                                          Order by contractID, line desc " & _
+               "                                          Order by cast(contractID as unsigned) desc, line desc " & _
                "                                           Limit 1) " & _
                "                                        ,'1900-01-01') <> '1900-01-01' )" & _
                "Order by i.itemname "
