@@ -49,14 +49,15 @@ Partial Public Class ServiceContractListForm
         Dim mTable As New DataTable
         Dim mSQL As String = ""
         Dim mCondSQL As String = ""
-        Dim mSearch As String = Trim(txtSearch.Text).Replace("\", "\\").Replace("'", "''")
+        Dim mSearch As String = Trim(txtSearch.Text).Replace("\", "\\\\").Replace("'", "''")
 
         If Trim(txtSearch.Text) <> "" Then
             mCondSQL = " WHERE contractID like '%" & mSearch & _
                 "%'  OR  CstmrCode like '%" & mSearch & _
                 "%'  Or  CstmrName like '%" & mSearch & _
                 "%'  OR  Descriptio like '%" & mSearch & _
-                "%'  OR  status like '%" & mSearch & "%' "
+                "%'  OR  (case `status` when 'A' then 'Approved' when 'O' then 'On Hold' " & _
+                "when 'D' then 'Draft' when 'T' then 'Terminated' end) like '%" & mSearch & "%' "
         End If
 
         mSQL = "select " & _
