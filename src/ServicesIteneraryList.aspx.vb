@@ -129,7 +129,7 @@ Public Class ServiceIteneraryListForm
         Dim sAddCriteria As String = ""
 
         If Trim(txtSearch.Text) <> "" Then
-            Dim sSearch As String = Replace(Replace(Trim(txtSearch.Text), "\", "\\"), "'", "''")
+            Dim sSearch As String = Replace(Replace(Trim(txtSearch.Text), "\", "\\\\"), "'", "''")
             sAddCriteria = "WHERE A.joborderNo LIKE '%" & sSearch & "%' OR B.teamName LIKE '%" & sSearch & "%' OR A.addedByUser LIKE '%" & sSearch & "%' OR A.driver LIKE '%" & sSearch & "%' "
         End If
 
