@@ -74,10 +74,14 @@ Public Class Site
             intParentMenuID = odr("parentMenuID")
             strMenuID = strMenuID & "," & intModuleID
 
+            Dim strVisited As String = "," & intModuleID & ","
             While intParentMenuID <> 0
+                If strVisited.Contains("," & intParentMenuID & ",") Then Exit While
+                strVisited = strVisited & intParentMenuID & ","
                 Dim odtPMenu As New DataTable
                 strSQL = "Select menuID, parentMenuID From menu Where menuID = '" & intParentMenuID & "' "
                 odtPMenu = oBase.GetSQLQuery(strSQL, Session("dbName"))
+                intParentMenuID = 0
 
                 For Each oPMenu In odtPMenu.Rows
                     intModuleID = oPMenu("menuID")
@@ -150,7 +154,7 @@ Public Class Site
         For Each odr In odt.Rows
             If odr("subject") = "SO Tagging" Or odr("subject") = "AR Invoice" Or odr("subject") = "AR Reserve Invoice" Or odr("subject") = "Service Call" Then
                 strSQL = "<li style='padding-6'>        <a class='dropdown-item noloader' href='#' onclick='LoadMessage(""" & odr("code") & """); return false;'>  " & _
-                         "         <div class='dropdown-message small'>" & IIf(Len(odr("subject")) < 50, Replace(odr("subject"), "'", ""), Mid(Replace(odr("subject"), "'", ""), 1, 47) & "...") & " - " & odr("UserText") & "</div> " & _
+                         "         <div class='dropdown-message small'>" & Server.HtmlEncode(IIf(Len(odr("subject")) < 50, Replace(odr("subject"), "'", ""), Mid(Replace(odr("subject"), "'", ""), 1, 47) & "...").ToString()) & " - " & Server.HtmlEncode(odr("UserText").ToString()) & "</div> " & _
                          "         " & IIf(odr("isOpened") = "0", "<strong>" & Replace(odr("fromUsercd"), "'", "") & "</strong>", Replace(odr("fromUsercd"), "'", "")) & "  " & _
                          "         <span class='small float-right text-muted'>" & IIf(DateDiff(DateInterval.Day, Now(), CDate(odr("dtAdded"))) = 0, Format(CDate(odr("dtAdded")), "HH:mm:ss"), Format(CDate(odr("dtAdded")), "dd MMM yyyy, ddd")) & IIf(Trim(odr("transNo")) = "", "", "-" & odr("transNo")) & "</span> " & _
                          "       </a> " & _
@@ -160,7 +164,7 @@ Public Class Site
                 strSQL = "<li style='padding-6'>        <a class='dropdown-item noloader' href='#' onclick='LoadMessage(""" & odr("code") & """); return false;'>  " & _
                          "         " & IIf(odr("isOpened") = "0", "<strong>" & Replace(odr("fromUsercd"), "'", "") & "</strong>", Replace(odr("fromUsercd"), "'", "")) & "  " & _
                          "         <span class='small float-right text-muted'>" & IIf(DateDiff(DateInterval.Day, Now(), CDate(odr("dtAdded"))) = 0, Format(CDate(odr("dtAdded")), "HH:mm:ss"), Format(CDate(odr("dtAdded")), "dd MMM yyyy, ddd")) & IIf(Trim(odr("transNo")) = "", "", "-" & odr("transNo")) & "</span> " & _
-                         "         <div class='dropdown-message small'>" & IIf(Len(odr("subject")) < 50, Replace(odr("subject"), "'", ""), Mid(Replace(odr("subject"), "'", ""), 1, 47) & "...") & "</div> " & _
+                         "         <div class='dropdown-message small'>" & Server.HtmlEncode(IIf(Len(odr("subject")) < 50, Replace(odr("subject"), "'", ""), Mid(Replace(odr("subject"), "'", ""), 1, 47) & "...").ToString()) & "</div> " & _
                          "       </a> " & _
                          "       <div class='dropdown-divider'></div>  " & _
                          "     </li> "
@@ -231,8 +235,8 @@ Public Class Site
             odt = oBase.GetSQLQuery(strSQL, Session("dbName"))
 
             For Each odr In odt.Rows
-                hHeaderlMessage.InnerHtml = odr("subject")
-                hSender.InnerHtml = "<strong>From:</strong> " & odr("fromusercd") & "<br /><strong>Date:</strong> " & Format(CDate(odr("dtAdded")), "dd MMM yyyy, ddd | hh:mm tt")
+                hHeaderlMessage.InnerText = odr("subject").ToString()
+                hSender.InnerHtml = "<strong>From:</strong> " & Server.HtmlEncode(odr("fromusercd").ToString()) & "<br /><strong>Date:</strong> " & Format(CDate(odr("dtAdded")), "dd MMM yyyy, ddd | hh:mm tt")
                 txtMessage.Text = odr("userText")
                 If odr("wddCode") <> "0" Then
                     wddCode = odr("wddcode")
@@ -298,12 +302,28 @@ Public Class Site
 
     End Sub
 
+    ''' <summary>
+    ''' The first value of strSQL for the approval code in txtWddCode (@wdd) and the logged-in user (@user), or "".
+    ''' </summary>
+    Private Function GetApprovalValue(ByVal strSQL As String) As String
+        Return Convert.ToString(MySqlHelper.ExecuteScalar(New QCore.QCommon().MySQLConnectionString(Session("dbName")), strSQL,
+                                                          New MySqlParameter("@wdd", txtWddCode.Text),
+                                                          New MySqlParameter("@user", Convert.ToString(Session("usercd")))))
+    End Function
+
+    ''' <summary>
+    ''' The header table of the approval's module, taken from the approval itself, not from the page.
+    ''' </summary>
+    Private Function GetApprovalTable() As String
+        Return Regex.Replace(GetApprovalValue("SELECT ifnull(m.tableHeader,'') FROM appstatus a Left Join Menu m on a.objType=m.menuID Where a.wddCode=@wdd"), "[^\w.]", "")
+    End Function
+
     Protected Sub btnShowApproval_Click(sender As Object, e As EventArgs) Handles btnShowApproval.Click
         Dim oBase As New BasePage
         Dim odt As New DataTable
         Dim strSQL As String = ""
-        Dim strTable As String = Regex.Replace(txtobjType.Text, "[^\w.]", "")
         Dim strWddCode As String = MySqlHelper.EscapeString(txtWddCode.Text)
+        Dim strTable As String = GetApprovalTable()
 
 
         txtRequestor.Text = ""
@@ -375,15 +395,18 @@ Public Class Site
         Dim oBase As New BasePage
         Dim odt As New DataTable
         Dim strSQL As String = ""
-        Dim strTable As String = Regex.Replace(txtobjType.Text, "[^\w.]", "")
         Dim strWddCode As String = MySqlHelper.EscapeString(txtWddCode.Text)
+        Dim strTable As String = GetApprovalTable()
 
         If Trim(txtWddCode.Text) <> "" Then
+            ' Only an approver of this request, who got its alert, decides it.
+            If GetApprovalValue("SELECT count(code) FROM alertnotification Where wddcode=@wdd and toUsercd=@user") = "0" Then Exit Sub
+
             'Save Decision
 
             strSQL = "Update appstatus set " & _
                      "   `status` = '" & MySqlHelper.EscapeString(cboDecision.SelectedValue) & "', " & _
-                     "   comment = '" & Trim(Replace(txtApprovalRemarks.Text, "'", "''")) & "'" & _
+                     "   comment = '" & MySqlHelper.EscapeString(Trim(txtApprovalRemarks.Text)) & "'" & _
                      "Where wddCode = '" & strWddCode & "'"
             oBase.RunSQL(strSQL, Session("dbName"))
 
@@ -543,8 +566,8 @@ Public Class Site
                       "where Postable = 'Y' " & _
                       "    and validFor = 'N' " & _
                       "    and Finanse = 'Y' " & _
-                      "    and (acctCode like '%" & Trim(Replace(txtFindGL.Text, "'", "''")) & "%' " & _
-                      "        or acctName like '%" & Trim(Replace(txtFindGL.Text, "'", "''")) & "%') " & _
+                      "    and (acctCode like '%" & MySqlHelper.EscapeString(Trim(txtFindGL.Text)) & "%' " & _
+                      "        or acctName like '%" & MySqlHelper.EscapeString(Trim(txtFindGL.Text)) & "%') " & _
                       "Order by acctCode "
         ElseIf Trim(txtSearchType.Text) = "service" Then
             strSQL = "select acctCode as accountNo, " & _
@@ -553,8 +576,8 @@ Public Class Site
                       "where Postable = 'Y' " & _
                       "    and validFor = 'N' " & _
                       "    /*and (acctCode like '4%' or acctCode like '5%' or acctCode like '6%' or acctCode like '7%' or acctCode like '8%')*/ " & _
-                      "    and (acctCode like '%" & Trim(Replace(txtFindGL.Text, "'", "''")) & "%' " & _
-                      "        or acctName like '%" & Trim(Replace(txtFindGL.Text, "'", "''")) & "%') " & _
+                      "    and (acctCode like '%" & MySqlHelper.EscapeString(Trim(txtFindGL.Text)) & "%' " & _
+                      "        or acctName like '%" & MySqlHelper.EscapeString(Trim(txtFindGL.Text)) & "%') " & _
                       "Order by acctCode Limit 20 "
         Else
             strSQL = "select acctCode as accountNo, " & _
@@ -562,8 +585,8 @@ Public Class Site
                       "From oact  " & _
                       "where Postable = 'Y' " & _
                       "    and validFor = 'N' " & _
-                      "    and (acctCode like '%" & Trim(Replace(txtFindGL.Text, "'", "''")) & "%' " & _
-                      "        or acctName like '%" & Trim(Replace(txtFindGL.Text, "'", "''")) & "%') " & _
+                      "    and (acctCode like '%" & MySqlHelper.EscapeString(Trim(txtFindGL.Text)) & "%' " & _
+                      "        or acctName like '%" & MySqlHelper.EscapeString(Trim(txtFindGL.Text)) & "%') " & _
                       "Order by acctCode "
         End If
 
