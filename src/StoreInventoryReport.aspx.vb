@@ -114,6 +114,9 @@ Public Class StoreInventoryReport
                 & "Left Join osri C ON C.itemcode=A.itemcode And C.warehouseCode = A.warehouseCode And remQty > 0 And A.itemcode = C.itemCode " _
                 & "WHERE A.id Is Not NULL "
 
+        ' The date is an as-of date: movements up to the end of that day count; a blank date lists all.
+        If Trim(fromDate) <> "" Then mySQL += "And DATE(A.dtAdded) <= '" & SqlEscape(fromDate) & "' "
+
         ' "All" is the item-code text that ClearAll sets; it means no item filter.
         If itemCode <> "All" Then
             mySQL += "And A.itemCode = '" & SqlEscape(itemCode) & "' "
