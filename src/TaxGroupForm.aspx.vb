@@ -195,8 +195,7 @@ Public Class TaxGroupForm
                             "   rate = '" & CDbl(txtRate.Text) & "', " &
                             "   effecDate = '" & Format(CDate(txtEffectivity.Text), "yyyy-MM-dd") & "', " &
                             "   account = '" & Trim(SqlEscape(txtAccount.Text)) & "', " &
-                            "   dtLastModified = now(), " &
-                            "   addedByUser = '" & Session("usercd") & "' " &
+                            "   dtLastModified = now() " &
                             " Where code = '" & Trim(SqlEscape(txtCode.Text)) & "' "
                     With cmd
                         .CommandText = mySQL
