@@ -738,7 +738,7 @@ Public Class TransferInForm
                                                            now(), 
                                                            '0', 
                                                            '" & CDbl(roSerial("qty")) & "', 
-                                                           '" & CDbl(roSerial("qty")) & "', 
+                                                           '" & -CDbl(roSerial("qty")) & "', 
                                                            '" & Replace(Trim(mIntransitWarehouse), "'", "''") & "', 
                                                           " & IIf(IsNothing(mExpDate), "null", "'" & Format(mExpDate, "yyyy-MM-dd") & "'") & " 
                                                       )    "
@@ -1135,7 +1135,7 @@ Public Class TransferInForm
     End Sub
 
     Private Sub ShowPopupMessage(message As String, messageHeading As String)
-        ScriptManager.RegisterClientScriptBlock(Me.Page, GetType(Page), "Alert", "AlertMessage('" & messageHeading & "', '" & message & "');", True)
+        ScriptManager.RegisterClientScriptBlock(Me.Page, GetType(Page), "Alert", "AlertMessage('" & HttpUtility.JavaScriptStringEncode(messageHeading) & "', '" & HttpUtility.JavaScriptStringEncode(message) & "');", True)
     End Sub
 
     Protected Sub btnAddNew_Click(sender As Object, e As EventArgs)
@@ -1347,6 +1347,7 @@ Public Class TransferInForm
                                   and serialNo = O.serialNo
                                   and isActive = '1'
                                   and transNo = ''
+                                  and not (ifnull(fromModule, '') = 'TI' and ifnull(lid, '') = '" & Replace(lineID, "'", "''") & "')
                               ),0)) as remqty,
                        ifNull((Select sum(qty) 
                                From serialtrans 
