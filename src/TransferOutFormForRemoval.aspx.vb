@@ -393,7 +393,7 @@ Public Class TransferOutFormForRemoval
                         ' transno on them, or the filter would match nothing. ifnull turns a
                         ' missing osri status into 0.
                         strSQL = " Select ifnull(o.status,0) as stat, " & _
-                                 "        o.serialNo, " & _
+                                 "        ifnull(o.serialNo, t.itemcd) as serialNo, " & _
                                  "        o.itemcode " & _
                                  " From troutln t " & _
                                  " Left Join osri o on t.itemcd=o.itemcode " & _
@@ -515,6 +515,8 @@ Public Class TransferOutFormForRemoval
                         dbcomm.Dispose()
                         dbconn.Close()
 
+                        ShowPopupMessage("The transfer could not be posted. Please try again.", "Not Saved!", PopupMessageType.Error)
+                        Exit Sub
                     End Try
                     'end of transaction
 
@@ -690,8 +692,8 @@ Public Class TransferOutFormForRemoval
         InitializeSession()
 
 
-        PopulateItems()
         ClearFields()
+        PopulateItems()
         EnableFields(True)
 
         txtTransDate.Text = Format(Now(), "MM/dd/yyyy")
