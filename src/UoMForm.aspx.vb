@@ -201,6 +201,8 @@ Public Class UoMForm
             ' Later Delete, Add Conversion and grid queries read the code from the session, so it
             ' must be set after a successful save.
             Session("code") = txtCode.Text
+            txtBaseUoM.Text = txtCode.Text
+            txtAltQty.Text = "1"
             ViewData()
             btnEdit.Visible = True
             btnSave.Visible = False
@@ -340,15 +342,14 @@ Public Class UoMForm
 
         ' The row means altUoMUnit of the alternative unit equals baseUoMUnit of this unit. For
         ' example, 1 BOX = 12 PCS is stored as (BOX, 1, PCS, 12).
-        mySQL = "Insert Into uomconversion (altUoMCode, altUoMUnit, baseUoMCode, baseUoMUnit ) " & _
-                "Values " & _
-                "('" & SqlText(cboAltUoM.SelectedValue) & "', " & _
-                 "'" & CDbl(txtAltQty.Text) & "', " & _
-                 "'" & SqlText(Trim(txtBaseUoM.Text)) & "', " & _
-                 "'" & CDbl(txtBaseQty.Text) & "' )"
-        ' Only the insert and the refresh are guarded. The CDbl conversions above run before this
-        ' block.
+        ' The CDbl conversions, the insert and the refresh are all guarded.
         Try
+            mySQL = "Insert Into uomconversion (altUoMCode, altUoMUnit, baseUoMCode, baseUoMUnit ) " & _
+                    "Values " & _
+                    "('" & SqlText(cboAltUoM.SelectedValue) & "', " & _
+                     "'" & CDbl(txtAltQty.Text) & "', " & _
+                     "'" & SqlText(Trim(txtBaseUoM.Text)) & "', " & _
+                     "'" & CDbl(txtBaseQty.Text) & "' )"
             oBase.RunSQL(mySQL, Session("dbName"))
             ShowPopupMessage("UoM Conversion successfully saved", "Saved!")
             PopulateItems()
