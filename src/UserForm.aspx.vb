@@ -86,9 +86,9 @@ Public Class UserForm
 
         For Each DR In dt.Rows
             txtName.Text = DR.Item("usernm")
-            cboBranch.SelectedValue = DR.Item("brcode")
-            cboDepartment.SelectedValue = DR.Item("departmentCode")
-            cboRole.SelectedValue = DR.Item("roleID")
+            SelectStoredValue(cboBranch, DR.Item("brcode"))
+            SelectStoredValue(cboDepartment, DR.Item("departmentCode"))
+            SelectStoredValue(cboRole, DR.Item("roleID"))
             txtShrm.Text = DR.Item("U_SHRM")
             If DR.Item("admin") = 1 Then
                 chkAdmin.Checked = True
@@ -100,7 +100,7 @@ Public Class UserForm
             Else
                 chkInactive.Checked = False
             End If
-            cboWarehouse.SelectedValue = DR.Item("defaultWarehouse")
+            SelectStoredValue(cboWarehouse, DR.Item("defaultWarehouse"))
             Exit For
         Next
     End Sub
@@ -362,6 +362,17 @@ Public Class UserForm
     Private Function SqlText(ByVal mValue As String) As String
         Return Replace(Replace(mValue, "\", "\\"), "'", "''")
     End Function
+
+    ''' <summary>
+    ''' Selects the user's stored value. One that the list no longer offers (an inactive department or
+    ''' role, a warehouse outside the filter) is added as it is, so that a save keeps it.
+    ''' </summary>
+    Private Sub SelectStoredValue(ByVal cbo As DropDownList, ByVal mValue As String)
+        If cbo.Items.FindByValue(mValue) Is Nothing Then
+            cbo.Items.Add(New ListItem(mValue, mValue))
+        End If
+        cbo.SelectedValue = mValue
+    End Sub
 
     Private Sub ShowPopupMessage(ByVal message As String, ByVal messageHeading As String)
         ScriptManager.RegisterClientScriptBlock(Page, GetType(Page), "Alert", "AlertMessage('" & messageHeading & "', '" & message & "');", True)
