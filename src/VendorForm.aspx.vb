@@ -306,6 +306,7 @@ Partial Public Class VendorForm
     Protected Sub btnEdit_Click(sender As Object, e As EventArgs) Handles btnEdit.Click
         EnableFields(True)
         txtCode.Enabled = False
+        btnGenerate.Enabled = False
         btnEdit.Visible = False
         btnSave.Visible = True
         btnAddNew.Visible = False
