@@ -80,13 +80,13 @@ Public Class _default
                             IFNULL(DATE_FORMAT(dtThirdPM, '%M %d, %Y'), 'N/A') AS thirdPM,
                             IFNULL(DATE_FORMAT(dtFourthPM, '%M %d, %Y'), 'N/A') AS fourthPM
                      FROM equipmentcard
-                     WHERE (DATE_FORMAT(dtFirstPM, '%Y-%m-%d') >= NOW()
+                     WHERE (DATE_FORMAT(dtFirstPM, '%Y-%m-%d') >= CURDATE()
                      	    AND DATE_FORMAT(dtFirstPM, '%Y-%m-%d') < NOW() + INTERVAL 7 DAY)
-                     OR (DATE_FORMAT(dtSecondPM, '%Y-%m-%d') >= NOW()
+                     OR (DATE_FORMAT(dtSecondPM, '%Y-%m-%d') >= CURDATE()
                          AND DATE_FORMAT(dtSecondPM, '%Y-%m-%d') < NOW() + INTERVAL 7 DAY)
-                     OR (DATE_FORMAT(dtThirdPM, '%Y-%m-%d') >= NOW()
+                     OR (DATE_FORMAT(dtThirdPM, '%Y-%m-%d') >= CURDATE()
                      	AND DATE_FORMAT(dtThirdPM, '%Y-%m-%d') < NOW() + INTERVAL 7 DAY)
-                     OR (DATE_FORMAT(dtFourthPM, '%Y-%m-%d') >= NOW()
+                     OR (DATE_FORMAT(dtFourthPM, '%Y-%m-%d') >= CURDATE()
                      	AND DATE_FORMAT(dtFourthPM, '%Y-%m-%d') < NOW() + INTERVAL 7 DAY) "
 
 
