@@ -34,6 +34,7 @@ Partial Public Class APCreditMemoForm
                    "                  and serialNo = O.serialNo " &
                    "                  and isActive = '1' " &
                    "                  and transNo = '' " &
+                   "                  and not (lid = '" & EscapeSqlText(lineID) & "' and fromModule = 'APCM') " &
                    "              ),0)) * (1/" & CDbl(Me.txtItemsPerUnitPop.Text) & ")  as remqty, " &
                    "       ifNull((Select sum(qty) " &
                    "               From serialtrans " &
