@@ -295,7 +295,7 @@ Public Class RoleForm
                 & "        From roleaccess  " _
                 & "        Where moduleID = m.menuID " _
                 & "            and roleID = '" & Session("code") & "' " _
-                & "       ),'No Access') as accessType " _
+                & "       ),'NoAccess') as accessType " _
                 & "From menu m  " _
                 & "where m.isActive ='1' and m.url <> 'javascript:;'  and m.ParentMenuID <> 0 " _
                 & "Order by m.ParentMenuID, m.orderno "
