@@ -366,8 +366,15 @@ Public Class MotherPOForm
                "       end) as status, " &
                "       date_format(p.ReceiptDate,'%m/%d/%Y') as ReceiptDate " &
                "from productionparent1 p " &
-               "Where p.docEntry = '" & txtDocEntry.Text & "' "
-        oDatatable = oBase.GetSQLQuery(xSQL, Session("dbName"))
+               "Where p.docEntry = @docEntry "
+        Dim cn As MySqlConnection = oBase.GetConnection(Session("dbName"))
+        Dim cmd As New MySqlCommand(xSQL, cn)
+        cmd.Parameters.AddWithValue("@docEntry", txtDocEntry.Text)
+        Dim da As New MySqlDataAdapter(cmd)
+        da.Fill(oDatatable)
+        da.Dispose()
+        cmd.Dispose()
+        cn.Close()
 
         gvList.DataSource = oDatatable
         gvList.DataBind()
@@ -998,8 +1005,8 @@ Public Class MotherPOForm
                "   addedByUser " &
                " ) " &
                "Select " &
-               "   '" & txtDocEntry.Text & "', " &
-               "   ifnull((select max(lineID) from productionparent1 where docEntry='" & txtDocEntry.Text & "' and addedByUser='" & Session("usercd") & "'),0) + 1, " &
+               "   @docEntry, " &
+               "   ifnull((select max(lineID) from productionparent1 where docEntry=@docEntry),0) + 1, " &
                "   '" & prodType & "', " &
                "   '" & mTransNo & "', " &
                "   '" & mTransNo & "', " &
@@ -1027,7 +1034,13 @@ Public Class MotherPOForm
                "From productionOrderh p " &
                "Left Join Item i on p.productno=i.itmcode " &
                "Where p.transNo = '" & mTransNo & "' "
-        oBase.RunSQL(xSQL, Session("dbName"))
+        Dim cn As MySqlConnection = oBase.GetConnection(Session("dbName"))
+        Dim cmd As New MySqlCommand(xSQL, cn)
+        cmd.Parameters.AddWithValue("@docEntry", txtDocEntry.Text)
+        cn.Open()
+        cmd.ExecuteNonQuery()
+        cmd.Dispose()
+        cn.Close()
     End Sub
 
     Protected Sub ViewIssueForProd(ByVal sender As System.Object, ByVal e As System.EventArgs)
