@@ -169,9 +169,7 @@ Partial Public Class SalesQuotationForm
                                 End Select
                             Else
                                 ' Numeric fields are converted with CDbl only when IsNumeric
-                                ' passes. Otherwise a message is shown and the field is left out
-                                ' of the SET list, so an existing row keeps that column's current
-                                ' value.
+                                ' passes. Otherwise the post stops with a message naming the field.
                                 If drCF("dataType") = "N" Then
                                     Select Case drCF("validationType")
                                         Case "N"
@@ -185,7 +183,7 @@ Partial Public Class SalesQuotationForm
                                                 End If
                                                 comm.Parameters.AddWithValue("@U_" & drCF("aliasID"), CDbl(pnlTBNumeric.Text))
                                             Else
-                                                ShowPopupMessage("Please enter a valid numeric value for " & Replace(drCF("descr"), "'", ""), "Invalid entry")
+                                                Throw New Exception("Please enter a valid numeric value for " & Replace(drCF("descr"), "'", ""))
                                             End If
 
                                         Case "V"
@@ -199,7 +197,7 @@ Partial Public Class SalesQuotationForm
                                                 End If
                                                 comm.Parameters.AddWithValue("@U_" & drCF("aliasID"), CDbl(pnlCBOValid.SelectedValue))
                                             Else
-                                                ShowPopupMessage("Please enter a valid numeric value for " & Replace(drCF("descr"), "'", ""), "Invalid entry")
+                                                Throw New Exception("Please enter a valid numeric value for " & Replace(drCF("descr"), "'", ""))
                                             End If
                                     End Select
                                 Else
@@ -429,7 +427,7 @@ Partial Public Class SalesQuotationForm
                                                 End If
                                                 comm.Parameters.AddWithValue("@U_" & drCF("aliasID"), CDbl(pnlTBNumeric.Text))
                                             Else
-                                                ShowPopupMessage("Please enter a valid numeric value for " & Replace(drCF("descr"), "'", ""), "Invalid entry")
+                                                Throw New Exception("Please enter a valid numeric value for " & Replace(drCF("descr"), "'", ""))
                                             End If
                                         Case "V"
                                             Dim pnlCBOValid As DropDownList = (CType(pnlUDF.FindControl("cboU_" & drCF("aliasID")), System.Web.UI.WebControls.DropDownList))
@@ -442,7 +440,7 @@ Partial Public Class SalesQuotationForm
                                                 End If
                                                 comm.Parameters.AddWithValue("@U_" & drCF("aliasID"), CDbl(pnlCBOValid.SelectedValue))
                                             Else
-                                                ShowPopupMessage("Please enter a valid numeric value for " & Replace(drCF("descr"), "'", ""), "Invalid entry")
+                                                Throw New Exception("Please enter a valid numeric value for " & Replace(drCF("descr"), "'", ""))
                                             End If
                                     End Select
                                 Else
@@ -638,10 +636,13 @@ Partial Public Class SalesQuotationForm
                     ShowPopupMessage("Record Successfully Saved!", "Saved!")
 
                 Catch ex As Exception
-                    ' Any exception, from the SQL or from the form refresh above, rolls back and
-                    ' closes the connection. sqlOk is already False, so the loop ends and nothing
-                    ' is retried.
-                    trans.Rollback()
+                    ' An exception before the commit rolls back and hands the caller its number
+                    ' back; after it, the connection is already closed and the posted number
+                    ' stays. sqlOk is already False, so the loop ends and nothing is retried.
+                    If conn.State = ConnectionState.Open Then
+                        trans.Rollback()
+                        transNo = Request.QueryString("id")
+                    End If
                     sqlDA.Dispose()
                     comm.Dispose()
                     conn.Close()
