@@ -29,7 +29,6 @@ Partial Class SalesQuotationForm
                 PostDocument(txtTransNo.Text)
             End If
         End If
-        txtTransNo.Text = Request.QueryString("id")
     End Sub
 
 
@@ -404,7 +403,7 @@ Partial Class SalesQuotationForm
         Dim currencyCode As String = HttpUtility.HtmlDecode(gvCustomerList.SelectedRow.Cells(3).Text).Trim()
 
         txtCustomerCode.Text = customerCode
-        txtCustomerName.Text = HttpUtility.HtmlDecode(customerName)
+        txtCustomerName.Text = customerName
         'Populate Payment Terms
         cboPaymentTerms.SelectedValue = paymentTerms
 
