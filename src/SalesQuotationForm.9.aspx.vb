@@ -240,7 +240,7 @@ Partial Public Class SalesQuotationForm
                     "   `status` = 'Closed', " & _
                     "   `dtClosed` = now(), " & _
                     "   `closedByUser` = '" & Session("usercd") & "' " & _
-                    "Where transNO = '" & Replace(Trim(txtTransNo.Text), "'", "''") & "'"
+                    "Where transNO = '" & MySqlHelper.EscapeString(Trim(txtTransNo.Text)) & "'"
         oBase.RunSQL(strSQL, Session("dbName"))
 
         Response.Redirect("SalesQuotationListForm.aspx")
