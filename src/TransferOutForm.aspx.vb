@@ -146,7 +146,7 @@ Public Class TransferOutForm
         AppBase.RunSQL(sSQL, Session("dbName"))
         sSQL = "Delete From serialtrans " & _
                "Where fromModule='TO' " & _
-               "     and transno='" & SqlText(Session("transNo")) & "'" & _
+               "     and transno='' " & _
                "     and addedByUser = '" & Session("usercd") & "' "
         AppBase.RunSQL(sSQL, Session("dbName"))
     End Sub
@@ -549,6 +549,7 @@ Public Class TransferOutForm
                         adp.Fill(ds_onhand)
                         dt_onhand = ds_onhand.Tables(0)
                         If dt_onhand.Rows.Count = 0 Then
+                            mOnHand = 0
                             sSQL = "Insert into itemBranch ( " & _
                                    " itemcode, " & _
                                    " brcode, " & _
@@ -1051,7 +1052,7 @@ Public Class TransferOutForm
     End Sub
 
     Private Sub ShowPopupMessage(ByVal message As String, ByVal messageHeading As String)
-        ScriptManager.RegisterClientScriptBlock(Page, GetType(Page), "Alert", "AlertMessage('" + messageHeading + "', '" + message + "');", True)
+        ScriptManager.RegisterClientScriptBlock(Page, GetType(Page), "Alert", "AlertMessage('" + HttpUtility.JavaScriptStringEncode(messageHeading) + "', '" + HttpUtility.JavaScriptStringEncode(message) + "');", True)
     End Sub
 
     Protected Sub btnAddNew_Click(sender As Object, e As EventArgs)
@@ -1264,6 +1265,7 @@ Public Class TransferOutForm
                     "                  and isActive = '1' " & _
                     "                  and fromModule = 'TO' " & _
                     "                  and transNo = '' " & _
+                    "                  and lid <> '" & SqlText(lineID) & "' " & _
                     "              ),0)) as remqty, " & _
                     "       ifNull((Select sum(qty) " & _
                     "               From serialtrans  " & _
