@@ -423,9 +423,9 @@ Partial Public Class APCreditMemoForm
         mSQL = "select transNo, " & _
                "       ifnull(vendorRefNo, '') as refno, " & _
                "       date_format(transdate,'%m/%d/%Y') as transdate, " & _
-               "       '" & Replace(txtVendorName.Text, "'", "''") & "' as vendorname " & _
+               "       '" & MySqlHelper.EscapeString(txtVendorName.Text) & "' as vendorname " & _
                "From apinvoiceh " & _
-               " where vendorcode = '" & Replace(txtVendorCode.Text, "'", "''") & "' " & _
+               " where vendorcode = '" & MySqlHelper.EscapeString(txtVendorCode.Text) & "' " & _
                "   and `status` = 'Open' " & _
                "   and transNo like '%" & MySqlHelper.EscapeString(Trim(mTransNo)) & "%' " & _
                "Order by apinvoiceh.transDate desc, transNo desc"
@@ -443,9 +443,9 @@ Partial Public Class APCreditMemoForm
         mSQL = "select transNo, " & _
                "       ifnull(vendorRefNo, '') as refno, " & _
                "       date_format(transdate,'%m/%d/%Y') as transdate, " & _
-               "       '" & Replace(txtVendorName.Text, "'", "''") & "' as vendorname " & _
+               "       '" & MySqlHelper.EscapeString(txtVendorName.Text) & "' as vendorname " & _
                "From goodsreturnh " & _
-               " where vendorcode = '" & Replace(txtVendorCode.Text, "'", "''") & "' " & _
+               " where vendorcode = '" & MySqlHelper.EscapeString(txtVendorCode.Text) & "' " & _
                "   and `status` = 'Open' " & _
                "   and transNo like '%" & MySqlHelper.EscapeString(Trim(mTransNo)) & "%' " & _
                "Order by goodsreturnh.transDate desc, transNo desc"
