@@ -199,7 +199,9 @@ Public Class ServiceIteneraryForm
                         Case "V" ' ----- value
                             Dim cboUDF As DropDownList
                             cboUDF = TryCast(pnlUDF.FindControl("cboU_" & rowUDF("aliasID")), DropDownList)
-                            cboUDF.SelectedValue = row_header("U_" & rowUDF("aliasID"))
+                            If cboUDF.Items.FindByValue(CStr(row_header("U_" & rowUDF("aliasID")))) IsNot Nothing Then
+                                cboUDF.SelectedValue = row_header("U_" & rowUDF("aliasID"))
+                            End If
                     End Select
                 ElseIf rowUDF("dataType") = "N" Then
                     Select Case rowUDF("validationType")
@@ -212,7 +214,9 @@ Public Class ServiceIteneraryForm
                         Case "V" ' ----- value
                             Dim cboUDF As DropDownList
                             cboUDF = TryCast(pnlUDF.FindControl("cboU_" & rowUDF("aliasID")), DropDownList)
-                            cboUDF.SelectedValue = row_header("U_" & rowUDF("aliasID"))
+                            If cboUDF.Items.FindByValue(CStr(row_header("U_" & rowUDF("aliasID")))) IsNot Nothing Then
+                                cboUDF.SelectedValue = row_header("U_" & rowUDF("aliasID"))
+                            End If
                     End Select
                 End If
             Next
@@ -455,6 +459,7 @@ Public Class ServiceIteneraryForm
                 btnEdit.Visible = True
                 btnSave.Visible = False
                 btnCancel.Visible = True
+                btnAdd.Visible = True
             Catch ex As Exception
                 ShowPopupMessage("Error: " & Replace(ex.Message, "'", ""), "Error Occurred!")
             End Try
@@ -506,8 +511,8 @@ Public Class ServiceIteneraryForm
     ''' </summary>
     Protected Sub btnAdd_Click(sender As Object, e As EventArgs) Handles btnAdd.Click
         Session("id") = ""
-        LoadData()
         ClearFields()
+        LoadData()
         EnableFields(True)
         btnAdd.Visible = False
         btnEdit.Visible = False
