@@ -165,7 +165,9 @@ Public Class TeamForm
                             txtUDF.Text = dbrow("U_" & drUDF("aliasID"))
                         Case "V"
                             Dim cboUDF As DropDownList = CType(pnlUDF.FindControl("cboU_" & drUDF("aliasID")), DropDownList)
-                            cboUDF.SelectedValue = dbrow("U_" & drUDF("aliasID"))
+                            If cboUDF.Items.FindByValue(CStr(dbrow("U_" & drUDF("aliasID")))) IsNot Nothing Then
+                                cboUDF.SelectedValue = dbrow("U_" & drUDF("aliasID"))
+                            End If
                     End Select
                 ElseIf drUDF("dataType") = "N" Then
                     Select Case drUDF("validationType")
@@ -174,7 +176,9 @@ Public Class TeamForm
                             txtUDF.Text = If(IsNumeric(dbrow("U_" & drUDF("aliasID"))), DisplayPrice(dbrow("U_" & drUDF("aliasID"))), "")
                         Case "V"
                             Dim cboUDF As DropDownList = CType(pnlUDF.FindControl("cboU_" & drUDF("aliasID")), DropDownList)
-                            cboUDF.SelectedValue = dbrow("U_" & drUDF("aliasID"))
+                            If cboUDF.Items.FindByValue(CStr(dbrow("U_" & drUDF("aliasID")))) IsNot Nothing Then
+                                cboUDF.SelectedValue = dbrow("U_" & drUDF("aliasID"))
+                            End If
                     End Select
                 End If
             Next
@@ -377,6 +381,7 @@ Public Class TeamForm
                 btnEdit.Visible = True
                 btnSave.Visible = False
                 btnCancel.Visible = True
+                btnAdd.Visible = True
             Catch ex As Exception
                 ShowPopupMessage("Error: " & Replace(ex.Message, "'", ""), "Error Occurred!")
             End Try
@@ -408,8 +413,8 @@ Public Class TeamForm
 
     Protected Sub btnAdd_Click(sender As Object, e As EventArgs) Handles btnAdd.Click
         Session("teamID") = ""
-        LoadData()
         ClearFields()
+        LoadData()
         EnableFields(True)
         btnAdd.Visible = False
         btnEdit.Visible = False
