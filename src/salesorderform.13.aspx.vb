@@ -944,14 +944,9 @@ Partial Class SalesOrderForm
                 Dim lLine1BaseQty As Double = CDbl(drItems("qty"))
                 Dim lUnitDisc As Double = 0
                 Dim lLineTotal As Double = 0
-                ' For vatinc 'N', which includes a stored null, the stored line total is used as
-                ' the base as is. For any other value the line's taxAmount is subtracted first, so
+                ' The line's taxAmount is subtracted from its stored total, inclusive or not, so
                 ' a total of 112 with tax 12 gives a base of 100.
-                If drItems("vatinc") = "N" Then
-                    lLineTotal = CDbl(drItems("lineTotal"))
-                Else
-                    lLineTotal = CDbl(drItems("lineTotal")) - CDbl(drItems("taxAmount"))
-                End If
+                lLineTotal = CDbl(drItems("lineTotal")) - CDbl(drItems("taxAmount"))
                 lLine1Total = lLineTotal
 
                 ' A group whose three cost centers are all empty counts as "no group yet". While
@@ -967,7 +962,7 @@ Partial Class SalesOrderForm
                 Else
                     ' A difference in any of the three trimmed codes closes the open group.
                     If Trim(lLine1CostCenter2) <> Trim(drItems("ocrCode")) Or Trim(lLine2CostCenter2) <> Trim(drItems("ocrCode2")) Or Trim(lLine3CostCenter2) <> Trim(drItems("ocrCode3")) Then
-                        If Trim(lDisc1ApplicableItems) <> "" Then
+                        If Trim(lDisc1ApplicableItems) <> "" And lLine1Disc > 0 Then
                             ' Writes group 1's discount line for the cost-center group being
                             ' closed. It copies the oldest item whose name equals the group name,
                             ' and that item's itmcode fills both serno and itemcd. If no item has
@@ -1034,7 +1029,7 @@ Partial Class SalesOrderForm
                             objDB.RunSQL(strSQL, Session.Item("dbName"))
                         End If
 
-                        If Trim(lDisc2ApplicableItems) <> "" Then
+                        If Trim(lDisc2ApplicableItems) <> "" And lLine2Disc > 0 Then
                             ' Group 2's line for the closing cost-center group, built from its own
                             ' sum in the same way as group 1's.
                             strSQL = "Insert Into salesOrderl ( " & _
@@ -1093,7 +1088,7 @@ Partial Class SalesOrderForm
                             objDB.RunSQL(strSQL, Session.Item("dbName"))
                         End If
 
-                        If Trim(lDisc3ApplicableItems) <> "" Then
+                        If Trim(lDisc3ApplicableItems) <> "" And lLine3Disc > 0 Then
                             ' Group 3's line for the closing group, same layout and tax treatment.
                             strSQL = "Insert Into salesOrderl ( " & _
                                 "transno, " & _
@@ -1151,7 +1146,7 @@ Partial Class SalesOrderForm
                             objDB.RunSQL(strSQL, Session.Item("dbName"))
                         End If
 
-                        If Trim(lDisc4ApplicableItems) <> "" Then
+                        If Trim(lDisc4ApplicableItems) <> "" And lLine4Disc > 0 Then
                             ' Group 4's line for the closing group, same layout and tax treatment.
                             strSQL = "Insert Into salesOrderl ( " & _
                                 "transno, " & _
@@ -1209,7 +1204,7 @@ Partial Class SalesOrderForm
                             objDB.RunSQL(strSQL, Session.Item("dbName"))
                         End If
 
-                        If Trim(lDisc5ApplicableItems) <> "" Then
+                        If Trim(lDisc5ApplicableItems) <> "" And lLine5Disc > 0 Then
                             ' Group 5's line. It holds only amounts that cascaded from a rate
                             ' whose own group is unnamed.
                             strSQL = "Insert Into salesOrderl ( " & _
@@ -1268,7 +1263,7 @@ Partial Class SalesOrderForm
                             objDB.RunSQL(strSQL, Session.Item("dbName"))
                         End If
 
-                        If Trim(lDisc6ApplicableItems) <> "" Then
+                        If Trim(lDisc6ApplicableItems) <> "" And lLine6Disc > 0 Then
                             ' Group 6's line, filled only through the same cascade.
                             strSQL = "Insert Into salesOrderl ( " & _
                                 "transno, " & _
@@ -1326,7 +1321,7 @@ Partial Class SalesOrderForm
                             objDB.RunSQL(strSQL, Session.Item("dbName"))
                         End If
 
-                        If Trim(lDisc7ApplicableItems) <> "" Then
+                        If Trim(lDisc7ApplicableItems) <> "" And lLine7Disc > 0 Then
                             ' Group 7's line, filled only through the same cascade.
                             strSQL = "Insert Into salesOrderl ( " & _
                                 "transno, " & _
@@ -1384,7 +1379,7 @@ Partial Class SalesOrderForm
                             objDB.RunSQL(strSQL, Session.Item("dbName"))
                         End If
 
-                        If Trim(lDisc8ApplicableItems) <> "" Then
+                        If Trim(lDisc8ApplicableItems) <> "" And lLine8Disc > 0 Then
                             ' Group 8's line, filled only through the same cascade.
                             strSQL = "Insert Into salesOrderl ( " & _
                                 "transno, " & _
@@ -1512,6 +1507,8 @@ Partial Class SalesOrderForm
                                 lUnitDisc = lLineTotal * (lDisc2Rate / 100)
                             Case "NET"
                                 lUnitDisc = lLine1Total * (lDisc2Rate / 100)
+                            Case Else
+                                lUnitDisc = 0
                         End Select
 
                         lLine1Total = lLine1Total - lUnitDisc
@@ -1541,6 +1538,8 @@ Partial Class SalesOrderForm
                                 lUnitDisc = lLineTotal * (lDisc3Rate / 100)
                             Case "NET"
                                 lUnitDisc = lLine1Total * (lDisc3Rate / 100)
+                            Case Else
+                                lUnitDisc = 0
                         End Select
 
                         lLine1Total = lLine1Total - lUnitDisc
@@ -1568,6 +1567,8 @@ Partial Class SalesOrderForm
                                 lUnitDisc = lLineTotal * (lDisc4Rate / 100)
                             Case "NET"
                                 lUnitDisc = lLine1Total * (lDisc4Rate / 100)
+                            Case Else
+                                lUnitDisc = 0
                         End Select
 
                         lLine1Total = lLine1Total - lUnitDisc
