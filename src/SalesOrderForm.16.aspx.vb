@@ -33,7 +33,7 @@ Partial Public Class SalesOrderForm
         Dim itmsGrpCod As String = ""
         Dim isSalesBom As String = ""
         Dim bomid As String = ""
-        Dim defVatInc As String = "Y"
+        Dim defVatInc As String = cboDefVatInc.SelectedValue
         Dim udGrHdr = ""
         Dim dtDefGrs As New DataTable
         Dim warrntTmp As String = ""
