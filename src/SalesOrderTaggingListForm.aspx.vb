@@ -145,14 +145,15 @@ Partial Public Class SalesOrderTaggingListForm
         Dim SearchCriteria As String = ""
         Dim SearchString As String = ""
 
+        ' The search text saved when a document was opened is restored once, then cleared.
+        If Session("Searchcode") <> "" Then
+            txtSearch.Text = Session("Searchcode")
+            Session("Searchcode") = ""
+        End If
+
         If Trim(txtSearch.Text) <> "" Then
             ' Restores the page kept by OnPageIndexChanging; a new search resets it to the first.
             gvList.PageIndex = CInt(Session("pagesession"))
-
-            If Session("Searchcode") <> "" Then
-                txtSearch.Text = Session("Searchcode")
-                Session("Searchcode") = ""
-            End If
 
             ' This criteria is added to both union branches, so it may only use the p and c
             ' columns that both header tables share.
@@ -238,14 +239,19 @@ Partial Public Class SalesOrderTaggingListForm
         dt = bp.GetSQLQuery(SearchString, Session("dbName"))
 
         ' Only column-header sorting passes an expression. Search, paging and update calls leave
-        ' it Nothing, so the grid falls back to the SQL order by dtAdded and drops any column
-        ' sort.
+        ' it Nothing, so the grid reuses the last column sort kept in view state, or the SQL order
+        ' by dtAdded when none was chosen.
         If sortExpression IsNot Nothing Then
             Dim dataView As DataView = dt.AsDataView()
             ' The direction flips on every sort call, whatever column is clicked. Clicking column
             ' A and then column B sorts A descending, then B ascending.
             SortDirection = IIf(SortDirection = "ASC", "DESC", "ASC")
+            ViewState("SortExpression") = sortExpression
             dataView.Sort = sortExpression + " " + SortDirection
+            gvList.DataSource = dataView
+        ElseIf ViewState("SortExpression") IsNot Nothing Then
+            Dim dataView As DataView = dt.AsDataView()
+            dataView.Sort = Convert.ToString(ViewState("SortExpression")) + " " + SortDirection
             gvList.DataSource = dataView
         Else
             gvList.DataSource = dt
@@ -306,7 +312,8 @@ Partial Public Class SalesOrderTaggingListForm
                                     "   U_forPicking = '" & SqlText(cboPick.SelectedValue) & "', " & _
                                     "   U_DtTagged = null, " & _
                                     "   U_taggedByUser = null " & _
-                                    " Where transNo = '" & SqlText(lnkTransno.Text) & "' "
+                                    " Where (transNo = '" & SqlText(lnkTransno.Text) & "' " & _
+                                    "   or (`status` = 'Draft' and draftNo = '" & SqlText(lnkTransno.Text) & "')) "
                         bp.RunSQL(sqlString, Session("dbName"))
 
                     ElseIf cboPick.SelectedValue = "Y" Then
@@ -314,7 +321,8 @@ Partial Public Class SalesOrderTaggingListForm
                                     "   U_forPicking = '" & SqlText(cboPick.SelectedValue) & "', " & _
                                     "   U_DtTagged = now(), " & _
                                     "   U_taggedByUser = '" & SqlText(Session("usercd")) & "'  " & _
-                                    " Where transNo = '" & SqlText(lnkTransno.Text) & "' "
+                                    " Where (transNo = '" & SqlText(lnkTransno.Text) & "' " & _
+                                    "   or (`status` = 'Draft' and draftNo = '" & SqlText(lnkTransno.Text) & "')) "
                         bp.RunSQL(sqlString, Session("dbName"))
 
                         '========================insert to notification================================
