@@ -143,6 +143,10 @@ Partial Public Class SalesOrderForm
         End If
 
         dataTableDetails = oData.GetSQLQuery(SQL, Session("dbName"))
+        If dataTableDetails.Rows.Count = 0 Then
+            ShowPopupMessage("Please enter an item.", "No Item")
+            Return False
+        End If
 
         'If posting from draft - Check if there is still active/pending approval
         If Trim(lblStatus.Text) = "Draft" Then
