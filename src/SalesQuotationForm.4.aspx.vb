@@ -345,7 +345,11 @@ Partial Public Class SalesQuotationForm
         End If
 
         dt = gl.GetSQLQuery(sql, Session("dbName"))
-        gvList.DataSource = dt
+        If Not String.IsNullOrEmpty(sortExpression) Then
+            SortDirection = IIf(SortDirection = "ASC", "DESC", "ASC")
+            dt.DefaultView.Sort = sortExpression & " " & SortDirection
+        End If
+        gvList.DataSource = dt.DefaultView
         gvList.DataBind()
         ' The first line's warehouse and VAT-inclusive flag drive the header selectors. Setting
         ' SelectedValue to a value that is not among a bound list's items raises an error.
