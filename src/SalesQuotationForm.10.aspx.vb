@@ -306,6 +306,7 @@ Partial Public Class SalesQuotationForm
                                         End If
                                     Else
                                         ShowPopupMessage("Please enter a valid numeric value for " & Replace(dtRowC("descr"), "'", ""), "Invalid entry")
+                                        Exit Sub
                                     End If
                                 Case "V"
                                     Dim cboCustomFieldV As DropDownList = TryCast(Row.Cells(0).FindControl("cboU_" & dtRowC("aliasID")), DropDownList)
@@ -317,6 +318,7 @@ Partial Public Class SalesQuotationForm
                                         End If
                                     Else
                                         ShowPopupMessage("Please enter a valid numeric value for " & Replace(dtRowC("descr"), "'", ""), "Invalid entry")
+                                        Exit Sub
                                     End If
                             End Select
                     End Select
@@ -370,6 +372,14 @@ Partial Public Class SalesQuotationForm
                             If IsNumeric(txtDiscountAmount.Text) = False Then
                                 ShowPopupMessage("You have entered an invalid Discount Amount % for item code " & Replace(ItemCode, "'", ""), "Invalid Discount Amount")
                                 Exit Sub
+                            End If
+                            If IsNumeric(txtItemsPerUnit.Text) = False Then
+                                If cboDocType.SelectedValue = "Service" Then
+                                    txtItemsPerUnit.Text = 1
+                                Else
+                                    ShowPopupMessage("You have entered an invalid Items per Unit for item code " & Replace(ItemCode, "'", ""), "Invalid Items per Unit")
+                                    Exit Sub
+                                End If
                             End If
 
                             Dim convertedPrice As Double = 0
@@ -787,11 +797,7 @@ Partial Public Class SalesQuotationForm
                 Dim qty As Double = CDbl(dtRow("qty"))
                 Dim priceDiscount As Double = 0
                 Dim lineTotal As Double = 0
-                If dtRow("vatinc") = "N" Then
-                    lineTotal = CDbl(dtRow("lineTotal"))
-                Else
-                    lineTotal = CDbl(dtRow("lineTotal")) - CDbl(dtRow("taxAmount"))
-                End If
+                lineTotal = CDbl(dtRow("lineTotal")) - CDbl(dtRow("taxAmount"))
                 unitPrice = lineTotal
 
                 If tempocrCodeFirst Then
@@ -802,7 +808,7 @@ Partial Public Class SalesQuotationForm
                 Else
                     If Trim(tempocrCode) <> Trim(dtRow("ocrCode")) Or Trim(tempocrCode2) <> Trim(dtRow("ocrCode2")) Or Trim(tempocrCode3) <> Trim(dtRow("ocrCode3")) Then
                         'new grp
-                        If Trim(item1) <> "" Then
+                        If Trim(item1) <> "" And item1amt > 0 Then
                             sqlString = "Insert Into salesquotationl ( " & _
               "transno, " & _
               " brcode, " & _
@@ -858,7 +864,7 @@ Partial Public Class SalesQuotationForm
                             PC.RunSQL(sqlString, Session("dbName"))
                         End If
 
-                        If Trim(item2) <> "" Then
+                        If Trim(item2) <> "" And item2amt > 0 Then
                             sqlString = "Insert Into salesquotationl ( " & _
               "transno, " & _
               " brcode, " & _
@@ -914,7 +920,7 @@ Partial Public Class SalesQuotationForm
                             PC.RunSQL(sqlString, Session("dbName"))
                         End If
 
-                        If Trim(item3) <> "" Then
+                        If Trim(item3) <> "" And item3amt > 0 Then
                             sqlString = "Insert Into salesquotationl ( " & _
               "transno, " & _
               " brcode, " & _
@@ -970,7 +976,7 @@ Partial Public Class SalesQuotationForm
                             PC.RunSQL(sqlString, Session("dbName"))
                         End If
 
-                        If Trim(item4) <> "" Then
+                        If Trim(item4) <> "" And item4amt > 0 Then
                             sqlString = "Insert Into salesquotationl ( " & _
               "transno, " & _
               " brcode, " & _
@@ -1026,7 +1032,7 @@ Partial Public Class SalesQuotationForm
                             PC.RunSQL(sqlString, Session("dbName"))
                         End If
 
-                        If Trim(item5) <> "" Then
+                        If Trim(item5) <> "" And item5amt > 0 Then
                             sqlString = "Insert Into salesquotationl ( " & _
               "transno, " & _
               " brcode, " & _
@@ -1082,7 +1088,7 @@ Partial Public Class SalesQuotationForm
                             PC.RunSQL(sqlString, Session("dbName"))
                         End If
 
-                        If Trim(item6) <> "" Then
+                        If Trim(item6) <> "" And item6amt > 0 Then
                             sqlString = "Insert Into salesquotationl ( " & _
               "transno, " & _
               " brcode, " & _
@@ -1138,7 +1144,7 @@ Partial Public Class SalesQuotationForm
                             PC.RunSQL(sqlString, Session("dbName"))
                         End If
 
-                        If Trim(item7) <> "" Then
+                        If Trim(item7) <> "" And item7amt > 0 Then
                             sqlString = "Insert Into salesquotationl ( " & _
               "transno, " & _
               " brcode, " & _
@@ -1194,7 +1200,7 @@ Partial Public Class SalesQuotationForm
                             PC.RunSQL(sqlString, Session("dbName"))
                         End If
 
-                        If Trim(item8) <> "" Then
+                        If Trim(item8) <> "" And item8amt > 0 Then
                             sqlString = "Insert Into salesquotationl ( " & _
               "transno, " & _
               " brcode, " & _
@@ -1301,6 +1307,8 @@ Partial Public Class SalesQuotationForm
                                 priceDiscount = (lineTotal) * (Disc2 / 100)
                             Case "NET"
                                 priceDiscount = (unitPrice) * (Disc2 / 100)
+                            Case Else
+                                priceDiscount = 0
 
                         End Select
                         unitPrice = unitPrice - priceDiscount
@@ -1328,6 +1336,8 @@ Partial Public Class SalesQuotationForm
                                 priceDiscount = (lineTotal) * (Disc3 / 100)
                             Case "NET"
                                 priceDiscount = (unitPrice) * (Disc3 / 100)
+                            Case Else
+                                priceDiscount = 0
 
                         End Select
                         unitPrice = unitPrice - priceDiscount
@@ -1355,6 +1365,8 @@ Partial Public Class SalesQuotationForm
                                 priceDiscount = (lineTotal) * (Disc4 / 100)
                             Case "NET"
                                 priceDiscount = (unitPrice) * (Disc4 / 100)
+                            Case Else
+                                priceDiscount = 0
 
                         End Select
                         unitPrice = unitPrice - priceDiscount
