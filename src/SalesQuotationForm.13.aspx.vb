@@ -344,18 +344,18 @@ Partial Public Class SalesQuotationForm
                     " '" & 1.0 & "', " &
                     " '', " &
                     " '" & MySqlHelper.EscapeString(cboWarehouse.SelectedValue) & "', " &
-                    " '" & VB.Trim(UCase(mUOM)) & "', " &
+                    " '" & MySqlHelper.EscapeString(VB.Trim(UCase(mUOM))) & "', " &
                     " '" & mDisc & "', " &
                     " '" & mDiscAmount & "', " &
-                    " '" & mInventoryUoM & "', " &
+                    " '" & MySqlHelper.EscapeString(mInventoryUoM) & "', " &
                     " '" & mQty & "', " &
-                    " '" & mCustVatGroup & "', " &
+                    " '" & MySqlHelper.EscapeString(mCustVatGroup) & "', " &
                     " '" & mVatAmount & "', " &
                     " '" & mNetAmount & "', " &
                     " '" & MySqlHelper.EscapeString(cboCurrency.SelectedValue) & "', " &
                     " '" & mLineTotal & "', " &
                     " '" & MySqlHelper.EscapeString(cboDefVatInc.SelectedValue) & "', " &
-                    " '" & mWarrntTmpl & "', " &
+                    " '" & MySqlHelper.EscapeString(mWarrntTmpl) & "', " &
                     " now(), " &
                     " IFNULL((" & mCOASOCRCode1 & "),''), " &
                     " IFNULL((" & mCOASOCRCode2 & "),''), " &
@@ -613,20 +613,20 @@ Partial Public Class SalesQuotationForm
                         "           '" & 1.0 & "' as qty, " &
                         "           '' as lnstatus, " &
                         "           '" & MySqlHelper.EscapeString(cboWarehouse.SelectedValue) & "' as wrhse, " &
-                        "           '" & VB.Trim(UCase(mUOM)) & "' as UoMCode, " &
+                        "           '" & MySqlHelper.EscapeString(VB.Trim(UCase(mUOM))) & "' as UoMCode, " &
                         "           now() as dtAdded, " &
                         "           '" & mBomID & "' as bomID, " &
                         "           'FG' as bomClass, " &
                         "           '" & mDisc & "' as discount, " &
                         "           '" & mDiscAmount & "' as discountamount, " &
-                        "           '" & mInventoryUoM & "' as inventoryUOM, " &
+                        "           '" & MySqlHelper.EscapeString(mInventoryUoM) & "' as inventoryUOM, " &
                         "           '" & mQty & "' as ItemsPerUnit, " &
-                        "           '" & mCustVatGroup & "' as taxCode, " &
+                        "           '" & MySqlHelper.EscapeString(mCustVatGroup) & "' as taxCode, " &
                         "           '" & mVatAmount & "' as taxAmount, " &
                         "           '" & mNetAmount & "' as lineTotalLocal, " &
                         "           '" & MySqlHelper.EscapeString(cboCurrency.SelectedValue) & "' as lineCurrency, " &
                         "           '" & mLineTotal & "' as lineTotalForeign, " &
-                        "           '" & mWarrntTmpl & "' as WarrntTmpl, " &
+                        "           '" & MySqlHelper.EscapeString(mWarrntTmpl) & "' as WarrntTmpl, " &
                         "           '" & MySqlHelper.EscapeString(cboDefVatInc.SelectedValue) & "' as vatInc, " &
                         "           IFNULL((" & mDim1OCR & "),'') as ocrCode, " &
                         "           IFNULL((" & mDim2OCR & "),'') as ocrCode2, " &
@@ -658,12 +658,12 @@ Partial Public Class SalesQuotationForm
                         "           '" & 0 & "' as discountamount, " &
                         "           i.inventoryUOM as inventoryUOM, " &
                         "           '" & 1 & "' as ItemsPerUnit, " &
-                        "           '" & mCustVatGroup & "' as taxCode, " &
+                        "           '" & MySqlHelper.EscapeString(mCustVatGroup) & "' as taxCode, " &
                         "           0 as taxAmount, " &
                         "           0 as lineTotalLocal, " &
                         "           '" & MySqlHelper.EscapeString(cboCurrency.SelectedValue) & "' as lineCurrency, " &
                         "           0 as lineTotalForeign, " &
-                        "           '" & mWarrntTmpl & "' as WarrntTmpl, " &
+                        "           '" & MySqlHelper.EscapeString(mWarrntTmpl) & "' as WarrntTmpl, " &
                         "           '" & MySqlHelper.EscapeString(cboDefVatInc.SelectedValue) & "' as vatInc, " &
                         "           IFNULL((" & mDim1OCR & "),'') as ocrCode, " &
                         "           IFNULL((" & mDim2OCR & "),'') as ocrCode2, " &
