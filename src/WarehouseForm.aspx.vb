@@ -281,14 +281,6 @@ Public Class WarehouseForm
             Dim sqlstr As String = ""
             Dim bp As New BasePage
             Try
-                If chkMain.Checked = True Then 'set all to not main if checked
-                    sqlstr = "Update warehouse set " &
-                    "   isMain = '0' " &
-                    "Where isMain= '1' "
-
-                    bp.RunSQL(sqlstr, Session("dbName"))
-                End If
-
                 If Session("code") = "" Then
 
 
@@ -304,14 +296,16 @@ Public Class WarehouseForm
                             strAliasID = (strAliasID & "U_" & rowUDF("aliasID") & ",")
                         End If
 
-                        If rowUDF("dataType") = "A" Then
+                        If rowUDF("dataType") = "A" Or rowUDF("dataType") = "T" Or rowUDF("dataType") = "D" Then
                             Select Case rowUDF("validationType")
                                 Case "N"
                                     Dim txt As TextBox = TryCast(pnlUDF.FindControl("txtU_" & rowUDF("aliasID")), TextBox)
-                                    If Trim(strAliasData) = "" Then
-                                        strAliasData = "'" & Trim(Replace(txt.Text, "'", "''")) & "',"
+                                    If rowUDF("dataType") = "D" And Trim(txt.Text) = "" Then
+                                        strAliasData = (strAliasData & "null,")
+                                    ElseIf Trim(strAliasData) = "" Then
+                                        strAliasData = "'" & SqlText(Trim(txt.Text)) & "',"
                                     Else
-                                        strAliasData = (strAliasData & "'" & Trim(Replace(txt.Text, "'", "''")) & "',")
+                                        strAliasData = (strAliasData & "'" & SqlText(Trim(txt.Text)) & "',")
                                     End If
 
                                 Case "V"
@@ -333,8 +327,11 @@ Public Class WarehouseForm
                                         Else
                                             strAliasData = (strAliasData & "'" & CDbl(txt.Text) & "',")
                                         End If
+                                    ElseIf Trim(txt.Text) = "" Then
+                                        strAliasData = (strAliasData & "null,")
                                     Else
                                         ShowPopupMessage("Please enter a valid numeric value for " & Replace(rowUDF("descr"), "'", ""), "Invalid entry")
+                                        Return
                                     End If
 
                                 Case "V"
@@ -407,9 +404,9 @@ Public Class WarehouseForm
                                 Case "N"
                                     Dim txt As TextBox = TryCast(pnlUDF.FindControl("txtU_" & rowUDF("aliasID")), TextBox)
                                     If Trim(strAliasData) = "" Then
-                                        strAliasData = "U_" & rowUDF("aliasID") & " = '" & Trim(Replace(txt.Text, "'", "''")) & "',"
+                                        strAliasData = "U_" & rowUDF("aliasID") & " = '" & SqlText(Trim(txt.Text)) & "',"
                                     Else
-                                        strAliasData = (strAliasData & "U_" & rowUDF("aliasID") & " = '" & Trim(Replace(txt.Text, "'", "''")) & "',")
+                                        strAliasData = (strAliasData & "U_" & rowUDF("aliasID") & " = '" & SqlText(Trim(txt.Text)) & "',")
                                     End If
 
                                 Case "V"
@@ -431,8 +428,11 @@ Public Class WarehouseForm
                                         Else
                                             strAliasData = (strAliasData & "U_" & rowUDF("aliasID") & " = '" & CDbl(txt.Text) & "',")
                                         End If
+                                    ElseIf Trim(txt.Text) = "" Then
+                                        strAliasData = (strAliasData & "U_" & rowUDF("aliasID") & " = null,")
                                     Else
                                         ShowPopupMessage("Please enter a valid numeric value for " & Replace(rowUDF("descr"), "'", ""), "Invalid entry")
+                                        Return
                                     End If
 
                                 Case "V"
@@ -475,6 +475,13 @@ Public Class WarehouseForm
                 End If
 
                 bp.RunSQL(sqlstr, Session("dbName"))
+                If chkMain.Checked = True Then 'set all others to not main once this one is saved
+                    sqlstr = "Update warehouse set " &
+                    "   isMain = '0' " &
+                    "Where isMain= '1' and warehouseCode <> '" & SqlText(Trim(txtCode.Text)) & "' "
+
+                    bp.RunSQL(sqlstr, Session("dbName"))
+                End If
                 ShowPopupMessage("Record Successfully Saved!", "Saved!")
                 Session("code") = txtCode.Text
                 EnableFields(False)
