@@ -153,14 +153,17 @@ Public Class SalesPersonForm
                     sFields = sFields & "ifnull(U_" & roww("aliasID") & ",'') as U_" & roww("aliasID") & ","
                 End If
                 Select Case roww("dataType")
-                    Case "A"
+                    Case "A", "T", "D"
                         Select Case roww("validationType")
                             Case "N"
                                 Dim txtUDF As TextBox = TryCast(pnlUDF.FindControl("txtU_" & roww("aliasID")), TextBox)
-                                txtUDF.Text = row("U_" & roww("aliasID"))
+                                ' A date box takes yyyy-MM-dd, not the stored date and time.
+                                txtUDF.Text = If(CStr(roww("dataType")) = "D" AndAlso IsDate(row("U_" & roww("aliasID"))), Format(CDate(row("U_" & roww("aliasID"))), "yyyy-MM-dd"), row("U_" & roww("aliasID")))
                             Case "V"
                                 Dim cboUDF As DropDownList = TryCast(pnlUDF.FindControl("cboU_" & roww("aliasID")), DropDownList)
-                                cboUDF.SelectedValue = row("U_" & roww("aliasID"))
+                                If cboUDF.Items.FindByValue(row("U_" & roww("aliasID")).ToString()) IsNot Nothing Then
+                                    cboUDF.SelectedValue = row("U_" & roww("aliasID"))
+                                End If
                         End Select
                     Case "N"
                         Select Case roww("validationType")
@@ -170,7 +173,9 @@ Public Class SalesPersonForm
                                 txtUDF.Text = If(IsNumeric(row("U_" & roww("aliasID"))), DisplayPrice(row("U_" & roww("aliasID"))), "")
                             Case "V"
                                 Dim cboUDF As DropDownList = TryCast(pnlUDF.FindControl("cboU_" & roww("aliasID")), DropDownList)
-                                cboUDF.SelectedValue = row("U_" & roww("aliasID"))
+                                If cboUDF.Items.FindByValue(row("U_" & roww("aliasID")).ToString()) IsNot Nothing Then
+                                    cboUDF.SelectedValue = row("U_" & roww("aliasID"))
+                                End If
                         End Select
                 End Select
             Next
@@ -282,16 +287,16 @@ Public Class SalesPersonForm
                     End If
 
                     Select Case row("dataType")
-                        Case "A"
+                        Case "A", "T", "D"
                             Select Case row("validationType")
                                 Case "N"
                                     Dim txtUDF As TextBox = TryCast(pnlUDF.FindControl("txtU_" & row("aliasID")), TextBox)
                                     If Trim(sValues) = "" Then
 
-                                        sValues = "'" & Trim(Replace(txtUDF.Text, "'", "''")) & "',"
+                                        sValues = If(CStr(row("dataType")) = "D" AndAlso Trim(txtUDF.Text) = "", "NULL,", "'" & MySqlHelper.EscapeString(Trim(txtUDF.Text)) & "',")
                                     Else
 
-                                        sValues = sValues & "'" & Trim(Replace(txtUDF.Text, "'", "''")) & "',"
+                                        sValues = sValues & If(CStr(row("dataType")) = "D" AndAlso Trim(txtUDF.Text) = "", "NULL,", "'" & MySqlHelper.EscapeString(Trim(txtUDF.Text)) & "',")
                                     End If
                                 Case "V"
                                     Dim cboUDF As DropDownList = TryCast(pnlUDF.FindControl("cboU_" & row("aliasID")), DropDownList)
@@ -316,8 +321,11 @@ Public Class SalesPersonForm
 
                                             sValues = sValues & "'" & CDbl(txtUDF.Text) & "',"
                                         End If
+                                    ElseIf Trim(txtUDF.Text) = "" Then
+                                        sValues = sValues & "NULL,"
                                     Else
                                         ShowPopupMessage("Please enter a valid numeric value for " & Replace(row("descr"), "'", ""), "Invalid entry")
+                                        Exit Sub
                                     End If
                                 Case "V"
                                     Dim cboUDF As DropDownList = TryCast(pnlUDF.FindControl("cboU_" & row("aliasID")), DropDownList)
@@ -358,14 +366,14 @@ Public Class SalesPersonForm
                 dt = CustomFields(g_TableName)
                 For Each row In dt.Rows
                     Select Case row("dataType")
-                        Case "A"
+                        Case "A", "T", "D"
                             Select Case row("validationType")
                                 Case "N"
                                     Dim txtUDF As TextBox = TryCast(pnlUDF.FindControl("txtU_" & row("aliasID")), TextBox)
                                     If Trim(sFieldValues) = "" Then
-                                        sFieldValues = "U_" & row("aliasID") & " = '" & Trim(Replace(txtUDF.Text, "'", "''")) & "',"
+                                        sFieldValues = "U_" & row("aliasID") & " = " & If(CStr(row("dataType")) = "D" AndAlso Trim(txtUDF.Text) = "", "NULL,", "'" & MySqlHelper.EscapeString(Trim(txtUDF.Text)) & "',")
                                     Else
-                                        sFieldValues = sFieldValues & "U_" & row("aliasID") & " = '" & Trim(Replace(txtUDF.Text, "'", "''")) & "',"
+                                        sFieldValues = sFieldValues & "U_" & row("aliasID") & " = " & If(CStr(row("dataType")) = "D" AndAlso Trim(txtUDF.Text) = "", "NULL,", "'" & MySqlHelper.EscapeString(Trim(txtUDF.Text)) & "',")
                                     End If
 
                                 Case "V"
