@@ -266,7 +266,7 @@ Partial Public Class ARInvoiceForm
         Dim paymentTerms As String = Web.HttpUtility.HtmlDecode(gvCustomerList.SelectedRow.Cells(2).Text)
         Dim currencyCode As String = Web.HttpUtility.HtmlDecode(gvCustomerList.SelectedRow.Cells(3).Text).Trim()
         txtCustomerCode.Text = customerCode
-        txtCustomerName.Text = Web.HttpUtility.HtmlDecode(customerName)
+        txtCustomerName.Text = customerName
         cboPaymentTerms.SelectedValue = paymentTerms
         cboCurrency.SelectedValue = currencyCode
 

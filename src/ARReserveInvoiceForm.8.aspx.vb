@@ -462,7 +462,7 @@ Partial Public Class ARReserveInvoiceForm
         Dim currencyCode As String = HttpUtility.HtmlDecode(gvCustomerList.SelectedRow.Cells(3).Text).Trim()
 
         txtCustomerCode.Text = custcode
-        txtCustomerName.Text = HttpUtility.HtmlDecode(custDesc)
+        txtCustomerName.Text = custDesc
         cboPaymentTerms.SelectedValue = paymentTerms
         cboCurrency.SelectedValue = currencyCode
 

@@ -1068,7 +1068,7 @@ Public Class DispatchForm
         Dim customerCode As String = HttpUtility.HtmlDecode(gvCustomerList.SelectedRow.Cells(0).Text)
         Dim customerName As String = HttpUtility.HtmlDecode(gvCustomerList.SelectedRow.Cells(1).Text)
 
-        txtDriver.Text = HttpUtility.HtmlDecode(customerName)
+        txtDriver.Text = customerName
 
         ScriptManager.RegisterClientScriptBlock(Page, GetType(Page), "Pop", "HideSearchCustomer();", True)
     End Sub

@@ -430,7 +430,7 @@ Partial Public Class LayawayForm
         Dim currency As String = gvCustomerList.SelectedRow.Cells(3).Text
 
         txtCustomerCode.Text = docNo
-        txtCustomerName.Text = HttpUtility.HtmlDecode(customerName)
+        txtCustomerName.Text = customerName
         cboPaymentTerms.SelectedValue = paymentTerms
 
         cboCurrency.SelectedValue = currency

@@ -451,8 +451,8 @@ Partial Public Class PurchaseOrderForm
         Dim customerName As String = HttpUtility.HtmlDecode(gvCustomerList.SelectedRow.Cells(1).Text)
         Dim paymentTerms As String = HttpUtility.HtmlDecode(gvCustomerList.SelectedRow.Cells(2).Text).Trim()
         Dim curCode As String = HttpUtility.HtmlDecode(gvCustomerList.SelectedRow.Cells(3).Text).Trim()
-        txtVendorCode.Text = HttpUtility.HtmlDecode(customerCode)
-        txtVendorName.Text = HttpUtility.HtmlDecode(customerName)
+        txtVendorCode.Text = customerCode
+        txtVendorName.Text = customerName
         cboPaymentTerms.SelectedValue = paymentTerms
         cboCurrency.SelectedValue = curCode
         If curCode <> "PHP" And btnPost.Visible = True Then
