@@ -102,7 +102,7 @@ Partial Public Class APNewInvoiceForm
         sSQL = "select transNo, " &
                 "       ifnull(VendorRefNo, '') as refno, " &
                 "       date_format(transdate,'%m/%d/%Y') as transdate, " &
-                "       '" & Replace(txtVendorName.Text, "'", "''") & "' as Vendorname " &
+                "       '" & SqlText(txtVendorName.Text) & "' as Vendorname " &
                 "From grpoh  where Vendorcode = '" & SqlText(txtVendorCode.Text) & "' " &
                 "   and `status` = 'Open' " &
                 "   and transNo like '%" & SqlText(Trim(mTransNo)) & "%' " &
