@@ -312,7 +312,7 @@ Partial Public Class APCreditMemoForm
                             Dim lineWtaxAmount As Double = 0.0
                             Dim rateDB As New DataTable
                             strSQL = "select  ifnull(t.name,'') as taxName, " &
-                                     "         ifnull((SELECT wTCode from vendor where code='" & Replace(txtVendorCode.Text, "'", "''") & "'),'') as wTCode, " &
+                                     "         ifnull((SELECT wTCode from vendor where code='" & EscapeSqlText(txtVendorCode.Text) & "'),'') as wTCode, " &
                                      "         ifnull(t.rate,'0') as rate From TaxGroup t where t.code = '" & Replace(Trim(cboGvTaxCode.SelectedValue), "'", "''") & "' "
                             rateDB = DBSetting.GetSQLQuery(strSQL, Session("dbName"))
 
@@ -545,7 +545,7 @@ Partial Public Class APCreditMemoForm
                             Dim rateDB As New DataTable
                             strSQL = "select  ifnull(t.name,'') as taxName, " & _
                                      "         ifnull((SELECT wTCode from vendor where code='" & _
-                                     Replace(txtVendorCode.Text, "'", "''") & "'),'') as wTCode, " & _
+                                     EscapeSqlText(txtVendorCode.Text) & "'),'') as wTCode, " & _
                                      "         ifnull(t.rate,'0') as rate From TaxGroup t where t.code = '" & _
                                      Replace(Trim(cboGvTaxCode.SelectedValue), "'", "''") & "' "
                             rateDB = DBSetting.GetSQLQuery(strSQL, Session("dbName"))

@@ -265,7 +265,7 @@ Partial Class APNewInvoiceForm
                             Dim taxcodes As New DataTable
 
                             sSQL = "select  ifnull(t.name,'') as taxName, " & _
-                                "         ifnull((SELECT wTCode from Vendor where code='" & Replace(txtVendorCode.Text, "'", "''") & "'),'') as wTCode, " & _
+                                "         ifnull((SELECT wTCode from Vendor where code='" & MySqlHelper.EscapeString(txtVendorCode.Text) & "'),'') as wTCode, " & _
                                 "         ifnull(t.rate,'0') as rate From TaxGroup t where t.code = '" & Replace(Trim(taxcode.SelectedValue), "'", "''") & "' "
                             taxcodes = BP.GetSQLQuery(sSQL, Session("dbName"))
 
@@ -481,7 +481,7 @@ Partial Class APNewInvoiceForm
                         Dim taxcodes As New DataTable
 
                         sSQL = "select  ifnull(t.name,'') as taxName, " & _
-                            "         ifnull((SELECT wTCode from Vendor where code='" & Replace(txtVendorCode.Text, "'", "''") & "'),'') as wTCode, " & _
+                            "         ifnull((SELECT wTCode from Vendor where code='" & MySqlHelper.EscapeString(txtVendorCode.Text) & "'),'') as wTCode, " & _
                             "         ifnull(t.rate,'0') as rate From TaxGroup t where t.code = '" & Replace(Trim(taxcode.SelectedValue), "'", "''") & "' "
                         taxcodes = BP.GetSQLQuery(sSQL, Session("dbName"))
 
