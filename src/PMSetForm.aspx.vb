@@ -135,7 +135,9 @@ Partial Public Class PMSetForm
                             txt.Text = row("U_" & Urow("aliasID"))
                         Case "V" '/// DROP DOWN LIST
                             Dim cbo As DropDownList = TryCast(pnlUDF.FindControl("cboU_" & Urow("aliasID")), DropDownList)
-                            cbo.SelectedValue = row("U_" & Urow("aliasID"))
+                            If cbo.Items.FindByValue(CStr(row("U_" & Urow("aliasID")))) IsNot Nothing Then
+                                cbo.SelectedValue = row("U_" & Urow("aliasID"))
+                            End If
                     End Select
                 ElseIf Urow("dataType") = "N" Then '//// NUMERIC
                     Select Case Urow("validationType")
@@ -144,7 +146,9 @@ Partial Public Class PMSetForm
                             txt.Text = If(IsNumeric(row("U_" & Urow("aliasID"))), DisplayPrice(row("U_" & Urow("aliasID"))), "")
                         Case "V" '/// DROP DOWN LIST
                             Dim cbo As DropDownList = TryCast(pnlUDF.FindControl("cboU_" & Urow("aliasID")), DropDownList)
-                            cbo.SelectedValue = row("U_" & Urow("aliasID"))
+                            If cbo.Items.FindByValue(CStr(row("U_" & Urow("aliasID")))) IsNot Nothing Then
+                                cbo.SelectedValue = row("U_" & Urow("aliasID"))
+                            End If
                     End Select
                 End If
             Next
@@ -386,6 +390,7 @@ Partial Public Class PMSetForm
                 btnEdit.Visible = True
                 btnSave.Visible = False
                 btnCancel.Visible = True
+                btnAdd.Visible = True
             Catch ex As Exception
                 ShowPopupMessage("Error: " & Replace(ex.Message, "'", ""), "Error Occurred!")
             End Try
