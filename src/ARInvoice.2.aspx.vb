@@ -285,7 +285,9 @@ Partial Public Class ARInvoiceForm
                             Session("txtU_" & drUDF("aliasID")) = drHeader("U_" & drUDF("aliasID"))
                         Case "V"
                             Dim cboUDF As DropDownList = pnlUDF.FindControl("cboU_" & drUDF("aliasID"))
-                            cboUDF.SelectedValue = drHeader("U_" & drUDF("aliasID"))
+                            If cboUDF.Items.FindByValue(CStr(drHeader("U_" & drUDF("aliasID")))) IsNot Nothing Then
+                                cboUDF.SelectedValue = drHeader("U_" & drUDF("aliasID"))
+                            End If
                     End Select
                 ElseIf drUDF("dataType") = "N" Then
                     Select Case drUDF("validationType")
@@ -294,7 +296,9 @@ Partial Public Class ARInvoiceForm
                             txtUDF.Text = If(Trim(Convert.ToString(drHeader("U_" & drUDF("aliasID")))) = "", "", DisplayPrice(CDbl(drHeader("U_" & drUDF("aliasID")))))
                         Case "V"
                             Dim cboUDF As DropDownList = pnlUDF.FindControl("cboU_" & drUDF("aliasID"))
-                            cboUDF.SelectedValue = drHeader("U_" & drUDF("aliasID"))
+                            If cboUDF.Items.FindByValue(CStr(drHeader("U_" & drUDF("aliasID")))) IsNot Nothing Then
+                                cboUDF.SelectedValue = drHeader("U_" & drUDF("aliasID"))
+                            End If
                     End Select
                 End If
             Next

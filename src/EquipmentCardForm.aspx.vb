@@ -215,7 +215,9 @@ Public Class EquipmentCardForm
                             txt2.Text = row("U_" & drUDF("aliasID"))
                         Case "V"
                             Dim cboUDF As DropDownList = TryCast(pnlUDF.FindControl("cboU_" & drUDF("aliasID")), DropDownList)
-                            cboUDF.SelectedValue = row("U_" & drUDF("aliasID"))
+                            If cboUDF.Items.FindByValue(CStr(row("U_" & drUDF("aliasID")))) IsNot Nothing Then
+                                cboUDF.SelectedValue = row("U_" & drUDF("aliasID"))
+                            End If
                     End Select
                 ElseIf drUDF("dataType") = "N" Then
                     Select Case drUDF("validationType")
@@ -224,7 +226,9 @@ Public Class EquipmentCardForm
                             txt1.Text = DisplayPrice(row("U_" & drUDF("aliasID")))
                         Case "V"
                             Dim cboUDF As DropDownList = TryCast(pnlUDF.FindControl("cboU_" & drUDF("aliasID")), DropDownList)
-                            cboUDF.SelectedValue = row("U_" & drUDF("aliasID"))
+                            If cboUDF.Items.FindByValue(CStr(row("U_" & drUDF("aliasID")))) IsNot Nothing Then
+                                cboUDF.SelectedValue = row("U_" & drUDF("aliasID"))
+                            End If
                     End Select
                 End If
 

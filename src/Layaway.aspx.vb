@@ -144,9 +144,11 @@ Partial Public Class LayawayForm
                         Dim cboUDF As DropDownList = DirectCast(e.Row.FindControl("cboU_" & dr.Item("aliasID")), DropDownList)
 
                         PopulateDropDownUDF(cboUDF, dr.Item("tableID"), dr.Item("FieldID"))
-                        ' SelectedValue rejects a value that is not among the list items, so
-                        ' stored values must exist in the field's valid values.
-                        cboUDF.SelectedValue = TryCast(e.Row.DataItem, DataRowView).Row.Item("U_" & dr.Item("aliasID")).ToString
+                        ' SelectedValue rejects a value that is not among the list items, so a
+                        ' stored value that is not among the field's valid values is not selected.
+                        If cboUDF.Items.FindByValue(TryCast(e.Row.DataItem, DataRowView).Row.Item("U_" & dr.Item("aliasID")).ToString) IsNot Nothing Then
+                            cboUDF.SelectedValue = TryCast(e.Row.DataItem, DataRowView).Row.Item("U_" & dr.Item("aliasID")).ToString
+                        End If
                         cboUDF.CssClass = "gvTextEdit"
 
                     End If

@@ -187,7 +187,9 @@ Public Class OtherTenderForm
                         Case "V"
                             Dim cboUDF As DropDownList
                             cboUDF = TryCast(pnlUDF.FindControl("cboU_" & UDFData("aliasID")), System.Web.UI.WebControls.DropDownList)
-                            cboUDF.SelectedValue = row("U_" & UDFData("aliasID"))
+                            If cboUDF.Items.FindByValue(CStr(row("U_" & UDFData("aliasID")))) IsNot Nothing Then
+                                cboUDF.SelectedValue = row("U_" & UDFData("aliasID"))
+                            End If
                     End Select
                 Else
                     If UDFData("dataType") = "N" Then
@@ -199,7 +201,9 @@ Public Class OtherTenderForm
                             Case "V"
                                 Dim cboUDF As DropDownList
                                 cboUDF = TryCast(pnlUDF.FindControl("cboU_" & UDFData("aliasID")), System.Web.UI.WebControls.DropDownList)
-                                cboUDF.SelectedValue = row("U_" & UDFData("aliasID"))
+                                If cboUDF.Items.FindByValue(CStr(row("U_" & UDFData("aliasID")))) IsNot Nothing Then
+                                    cboUDF.SelectedValue = row("U_" & UDFData("aliasID"))
+                                End If
                         End Select
                     End If
                 End If
