@@ -49,7 +49,7 @@ Partial Public Class ARCreditMemoForm
         Dim qty As Double = 1
         Dim isSalesBom As String = ""
         Dim WTaxCode As String = ""
-        Dim inputInclusive As String = "Y"
+        Dim inputInclusive As String = cboDefVatInc.SelectedValue
         Dim ListOfItems As New DataTable
 
         ' Customer defaults. If the code matches no customer, the loop below never runs: the
