@@ -1248,6 +1248,8 @@ Partial Class LayawayForm
                                 discRate = discAmount * (_disc2 / 100)
                             Case Is = "NET"
                                 discRate = origprice * (_disc2 / 100)
+                            Case Else
+                                discRate = 0
                         End Select
                         origprice = origprice - discRate
 
@@ -1274,6 +1276,8 @@ Partial Class LayawayForm
                                 discRate = discAmount * (_disc3 / 100)
                             Case Is = "NET"
                                 discRate = origprice * (_disc3 / 100)
+                            Case Else
+                                discRate = 0
                         End Select
                         origprice = origprice - discRate
 
@@ -1298,6 +1302,8 @@ Partial Class LayawayForm
                                 discRate = discAmount * (_disc4 / 100)
                             Case Is = "NET"
                                 discRate = origprice * (_disc4 / 100)
+                            Case Else
+                                discRate = 0
                         End Select
                         origprice = origprice - discRate
 
