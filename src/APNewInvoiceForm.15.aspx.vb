@@ -314,11 +314,11 @@ Partial Public Class APNewInvoiceForm
                 & " '" & 1 & "', " _
                 & " '', " _
                 & " '" & mWhse & "', " _
-                & " '" & Trim(UCase(mpUOM)) & "', " _
+                & " '" & SqlText(Trim(UCase(mpUOM))) & "', " _
                 & " '" & mVatAmount & "', " _
-                & " '" & mInvUOM & "', " _
+                & " '" & SqlText(mInvUOM) & "', " _
                 & " '" & mpackagingQty & "', " _
-                & " '" & mVatGrp & "', " _
+                & " '" & SqlText(mVatGrp) & "', " _
                 & " '" & MWTaxAmount & "', " _
                 & " '" & mLineTotForeign & "', " _
                 & " '" & mLineCurrency & "', " _
@@ -537,14 +537,14 @@ Partial Public Class APNewInvoiceForm
                 & "       '" & 1 & "', " _
                 & "       '', " _
                 & "       '" & mWhse & "', " _
-                & "       '" & Trim(UCase(mpUOM)) & "', " _
+                & "       '" & SqlText(Trim(UCase(mpUOM))) & "', " _
                 & "       now(), " _
                 & "       '" & mBomID & "', " _
                 & "       'FG', " _
                 & "       '" & mVatAmount & "', " _
-                & "       '" & mInvUOM & "', " _
+                & "       '" & SqlText(mInvUOM) & "', " _
                 & "       '" & mpackagingQty & "', " _
-                & "       '" & mVatGrp & "', " _
+                & "       '" & SqlText(mVatGrp) & "', " _
                 & "       '" & MWTaxAmount & "', " _
                 & "       '" & mLineTotForeign & "', " _
                 & "       '" & mLineCurrency & "', " _
@@ -580,7 +580,7 @@ Partial Public Class APNewInvoiceForm
                 & "       '" & 0 & "', " _
                 & "       i.inventoryUOM, " _
                 & "       '" & 1 & "', " _
-                & "       '" & mVatGrp & "', " _
+                & "       '" & SqlText(mVatGrp) & "', " _
                 & "       0, " _
                 & "       0 , " _
                 & "       '" & mLineCurrency & "', " _

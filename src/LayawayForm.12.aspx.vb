@@ -214,11 +214,11 @@ Partial Public Class LayawayForm
                     " '1', " & _
                     " '', " & _
                     " '" & MySqlHelper.EscapeString(cboWarehouse.SelectedValue) & "', " & _
-                    " '" & Trim(UCase(mSalesUom)) & "', " & _
+                    " '" & MySqlHelper.EscapeString(Trim(UCase(mSalesUom))) & "', " & _
                     " '" & mDiscountper & "', " & _
-                    " '" & mInventoryUoM & "', " & _
+                    " '" & MySqlHelper.EscapeString(mInventoryUoM) & "', " & _
                     " '" & mNumInSales & "', " & _
-                    " '" & mTaxCode & "', " & _
+                    " '" & MySqlHelper.EscapeString(mTaxCode) & "', " & _
                     " '" & mWTax & "', " & _
                     " '" & mLineTotalLocal & "', " & _
                     " '" & MySqlHelper.EscapeString(cboCurrency.SelectedValue) & "', " & _
@@ -330,14 +330,14 @@ Partial Public Class LayawayForm
                        "       '1', " & _
                        "       '', " & _
                        "       '" & MySqlHelper.EscapeString(cboWarehouse.SelectedValue) & "', " & _
-                       "       '" & Trim(UCase(mSalesUom)) & "', " & _
+                       "       '" & MySqlHelper.EscapeString(Trim(UCase(mSalesUom))) & "', " & _
                        "       now(), " & _
                        "       '" & mBomID & "', " & _
                        "       '" & "FG" & "', " & _
                        "       '" & mDiscountper & "', " & _
-                       "       '" & mInventoryUoM & "', " & _
+                       "       '" & MySqlHelper.EscapeString(mInventoryUoM) & "', " & _
                        "       '" & mNumInSales & "', " & _
-                       "       '" & mTaxCode & "', " & _
+                       "       '" & MySqlHelper.EscapeString(mTaxCode) & "', " & _
                        "       '" & mWTax & "', " & _
                        "       '" & mLineTotalLocal & "', " & _
                        "       '" & MySqlHelper.EscapeString(cboCurrency.SelectedValue) & "', " & _
@@ -371,7 +371,7 @@ Partial Public Class LayawayForm
                        "       '" & "0" & "', " & _
                        "       i.inventoryUOM, " & _
                        "       '" & "1" & "', " & _
-                       "       '" & mTaxCode & "', " & _
+                       "       '" & MySqlHelper.EscapeString(mTaxCode) & "', " & _
                        "       0, " & _
                        "       0 , " & _
                        "       '" & MySqlHelper.EscapeString(cboCurrency.SelectedValue) & "', " & _
