@@ -228,6 +228,7 @@ Partial Public Class CustomerForm
         ' Must come after EnableFields, which re-enables txtCode whenever IsAutoGenerateCode is
         ' False. Doing it last keeps an existing record's code read-only in edit mode.
         txtCode.Enabled = False
+        btnGenerate.Enabled = False
 
         btnEdit.Visible = False
         btnSave.Visible = True
