@@ -498,8 +498,7 @@ Public Class PaymentTermsForm
                         "   StartMonths = '" & CInt(txtStartMonths.Text) & "', " & mUDFUpdate &
                         "   StartDays = '" & CInt(txtStartDays.Text) & "', " &
                         "   NoOfInstallments = '" & CInt(txtNoOfInstallments.Text) & "', " &
-                        "   dtLastModified = now(), " &
-                        "   addedByUser = '" & Session("usercd") & "' " &
+                        "   dtLastModified = now() " &
                         " Where paymentTypeCode = '" & Trim(Replace(txtPaymentTermsCode.Text, "'", "''")) & "' "
                     cmd.CommandText = sql
                     cmd.CommandType = CommandType.Text

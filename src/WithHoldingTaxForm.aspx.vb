@@ -268,8 +268,7 @@ Public Class WithHoldingTaxForm
                              "   BaseType = @BaseType, " & _
                              "   OffclCode = @OffclCode, " & _
                              "   account = @account, " & _
-                             "   dtLastModified = now(), " & _
-                             "   addedByUser = @addedByUser " & _
+                             "   dtLastModified = now() " & _
                              " Where WTCode = @WTCode "
 
                     With MyCmd
