@@ -28,7 +28,7 @@ Partial Public Class ARInvoiceForm
         Dim mWtaxCode As String = ""
         Dim mEWtax As Double = 0
 
-        Dim mVatInc As String = "Y"
+        Dim mVatInc As String = cboDefVatInc.SelectedValue
         Dim dtT As New DataTable
         Dim mWarrantyTemplate As String = ""
 
@@ -333,19 +333,19 @@ Partial Public Class ARInvoiceForm
                       " '', " &
                       " /* '" & MySql.Data.MySqlClient.MySqlHelper.EscapeString(cboWarehouse.SelectedValue) & "', */ " &
                       " 'MAIN', " &
-                      " '" & Trim(UCase(mUoM)) & "', " &
+                      " '" & MySql.Data.MySqlClient.MySqlHelper.EscapeString(Trim(UCase(mUoM))) & "', " &
                       " '" & mDiscAmount & "', " &
                       " '" & mDiscount & "', " &
-                      " '" & mInvUoM & "', " &
+                      " '" & MySql.Data.MySqlClient.MySqlHelper.EscapeString(mInvUoM) & "', " &
                       " '" & mQty & "', " &
-                      " '" & mVatGroup & "', " &
+                      " '" & MySql.Data.MySqlClient.MySqlHelper.EscapeString(mVatGroup) & "', " &
                       " '" & mVatAmount & "', " &
                       " '" & mLineCurrencyTtl & "', " &
                       " '" & MySql.Data.MySqlClient.MySqlHelper.EscapeString(cboCurrency.SelectedValue) & "', " &
                       " '" & mLineForeignTotal & "', " &
                       " '" & IIf(mWtaxCode = "", "N", "Y") & "', " &
                       " '" & mEWtax & "', " &
-                      " '" & mWarrantyTemplate & "', " &
+                      " '" & MySql.Data.MySqlClient.MySqlHelper.EscapeString(mWarrantyTemplate) & "', " &
                       " '" & MySql.Data.MySqlClient.MySqlHelper.EscapeString(cboDefVatInc.SelectedValue) & "', " &
                       " now(), " &
                       " IFNULL((" & dimColumn & "),''), " &
@@ -582,22 +582,22 @@ Partial Public Class ARInvoiceForm
                   "       '" & 1 & "', " & _
                   "       '', " & _
                   "       '" & MySql.Data.MySqlClient.MySqlHelper.EscapeString(cboWarehouse.SelectedValue) & "', " & _
-                  "       '" & Trim(UCase(mUoM)) & "', " & _
+                  "       '" & MySql.Data.MySqlClient.MySqlHelper.EscapeString(Trim(UCase(mUoM))) & "', " & _
                   "       now(), " & _
                   "       '" & 0 & "', " & _
                   "       'FG', " & _
                   "       '" & mDiscAmount & "', " & _
                   "       '" & mDiscount & "', " & _
-                  "       '" & mInvUoM & "', " & _
+                  "       '" & MySql.Data.MySqlClient.MySqlHelper.EscapeString(mInvUoM) & "', " & _
                   "       '" & mQty & "', " & _
-                  "       '" & mVatGroup & "', " & _
+                  "       '" & MySql.Data.MySqlClient.MySqlHelper.EscapeString(mVatGroup) & "', " & _
                   "       '" & mVatAmount & "', " & _
                   "       '" & mLineCurrencyTtl & "', " & _
                   "       '" & MySql.Data.MySqlClient.MySqlHelper.EscapeString(cboCurrency.SelectedValue) & "', " & _
                   "       '" & mLineForeignTotal & "', " & _
                   "       '" & IIf(mWtaxCode = "", "N", "Y") & "', " & _
                   "       '" & mEWtax & "', " & _
-                  "       '" & mWarrantyTemplate & "', " & _
+                  "       '" & MySql.Data.MySqlClient.MySqlHelper.EscapeString(mWarrantyTemplate) & "', " & _
                   "       '" & MySql.Data.MySqlClient.MySqlHelper.EscapeString(cboDefVatInc.SelectedValue) & "', " & _
                   "       IFNULL((" & dimColumn & "),''), " & _
                   "       IFNULL((" & dimColumn2 & "),''), " & _
@@ -628,14 +628,14 @@ Partial Public Class ARInvoiceForm
                  "       '" & 0 & "', " & _
                  "       i.inventoryUOM, " & _
                  "       '" & 1 & "', " & _
-                 "       '" & mVatGroup & "', " & _
+                 "       '" & MySql.Data.MySqlClient.MySqlHelper.EscapeString(mVatGroup) & "', " & _
                  "       0, " & _
                  "       0 , " & _
                  "       '" & MySql.Data.MySqlClient.MySqlHelper.EscapeString(cboCurrency.SelectedValue) & "', " & _
                  "       0, " & _
                  "       'N', " & _
                  "       '0', " & _
-                 "       '" & mWarrantyTemplate & "', " & _
+                 "       '" & MySql.Data.MySqlClient.MySqlHelper.EscapeString(mWarrantyTemplate) & "', " & _
                  "       '" & MySql.Data.MySqlClient.MySqlHelper.EscapeString(cboDefVatInc.SelectedValue) & "', " & _
                  "       IFNULL((" & dimColumn & "),''), " & _
                  "       IFNULL((" & dimColumn2 & "),''), " & _
