@@ -57,8 +57,8 @@ Partial Public Class APDownPaymentInvoiceForm
         SQL = "select VendorName as VendorName, " & _
         "       code, " & _
         "       ifnull(paymentTerms,'') as paymentTerms " & _
-        "From Vendor  where VendorName like '%" & MySqlHelper.EscapeString(Trim(txtSearchCustomer.Text)) & "%' " & _
-        "OR `code` LIKE '%" & MySqlHelper.EscapeString(Trim(txtSearchCustomer.Text)) & "%' " & _
+        "From Vendor  where VendorName like '%" & MySqlHelper.EscapeString(Trim(txtSearchCustomer.Text).Replace("\", "\\")) & "%' " & _
+        "OR `code` LIKE '%" & MySqlHelper.EscapeString(Trim(txtSearchCustomer.Text).Replace("\", "\\")) & "%' " & _
         "Order by VendorName "
         mList = bp.GetSQLQuery(SQL, Session("dbName"))
 
@@ -186,7 +186,7 @@ Partial Public Class APDownPaymentInvoiceForm
         "       '" & MySqlHelper.EscapeString(txtCustomerName.Text) & "' as vendorname " & _
         "From purchaseOrderh  where vendorcode = '" & MySqlHelper.EscapeString(txtCustomerCode.Text) & "'  " & _
         "  and `status` = 'Open'  " & _
-        "  and transNo like '%" & MySqlHelper.EscapeString(Trim(mTransNo)) & "%' " & _
+        "  and transNo like '%" & MySqlHelper.EscapeString(Trim(mTransNo).Replace("\", "\\")) & "%' " & _
         "Order by purchaseOrderh.transDate desc, transNo desc"
 
         mList = bp.GetSQLQuery(SQL, Session("dbName"))

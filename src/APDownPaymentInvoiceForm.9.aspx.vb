@@ -165,8 +165,8 @@ Partial Class APDownPaymentInvoiceForm
         ' This matches the search text against either name or code, and lists only purchase items.
         sqlCommand = "select itmnme, " &
                "       itmcode " &
-                        "From Item i where (itmnme like '%" & MySqlHelper.EscapeString(Trim(txtSearchItem.Text)) & "%' " &
-                        "       OR itmcode LIKE '%" & MySqlHelper.EscapeString(Trim(txtSearchItem.Text)) & "%') " &
+                        "From Item i where (itmnme like '%" & MySqlHelper.EscapeString(Trim(txtSearchItem.Text).Replace("\", "\\")) & "%' " &
+                        "       OR itmcode LIKE '%" & MySqlHelper.EscapeString(Trim(txtSearchItem.Text).Replace("\", "\\")) & "%') " &
                         "   And ( " &
                         "(i.purchaseItem = 1) " &
                         ") " &

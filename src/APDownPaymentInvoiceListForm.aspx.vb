@@ -96,13 +96,13 @@ Partial Public Class APDownPaymentInvoiceListForm
         ' The search term is escaped and matched as a substring against transaction number, vendor
         ' code, vendor name and vendor reference.
         If Trim(txtSearch.Text) <> "" Then
-            crit = "    (p.transNo like '%" & MySqlHelper.EscapeString(Trim(txtSearch.Text)) & "%'    " &
+            crit = "    (p.transNo like '%" & MySqlHelper.EscapeString(Trim(txtSearch.Text).Replace("\", "\\")) & "%'    " &
                     "   or    " &
-                    "   c.code like '%" & MySqlHelper.EscapeString(Trim(txtSearch.Text)) & "%'    " &
+                    "   c.code like '%" & MySqlHelper.EscapeString(Trim(txtSearch.Text).Replace("\", "\\")) & "%'    " &
                     "   or    " &
-                    "   c.vendorname like '%" & MySqlHelper.EscapeString(Trim(txtSearch.Text)) & "%'    " &
+                    "   c.vendorname like '%" & MySqlHelper.EscapeString(Trim(txtSearch.Text).Replace("\", "\\")) & "%'    " &
                     "   or    " &
-                    "   p.vendorrefno like '%" & MySqlHelper.EscapeString(Trim(txtSearch.Text)) & "%'      " &
+                    "   p.vendorrefno like '%" & MySqlHelper.EscapeString(Trim(txtSearch.Text).Replace("\", "\\")) & "%'      " &
                     ") "
         End If
 

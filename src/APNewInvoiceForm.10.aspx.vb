@@ -105,7 +105,7 @@ Partial Public Class APNewInvoiceForm
                 "       '" & SqlText(txtVendorName.Text) & "' as Vendorname " &
                 "From grpoh  where Vendorcode = '" & SqlText(txtVendorCode.Text) & "' " &
                 "   and `status` = 'Open' " &
-                "   and transNo like '%" & SqlText(Trim(mTransNo)) & "%' " &
+                "   and transNo like '%" & SqlText(Trim(mTransNo).Replace("\", "\\")) & "%' " &
                 "Order by grpoh.transDate desc, transNo desc"
 
         iDs = DB.GetSQLQuery(sSQL, Session("dbName"))

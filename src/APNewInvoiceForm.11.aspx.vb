@@ -271,8 +271,8 @@ Partial Public Class APNewInvoiceForm
                     " where Postable = 'Y' " &
                     "    and validFor = 'N' " &
                     "    /*and (acctCode like '4%' or acctCode like '5%' or acctCode like '6%' or acctCode like '7%' or acctCode like '8%')*/ " &
-                    "    and (acctCode like '%" & MySqlHelper.EscapeString(Trim(txtSearchItem.Text)) & "%' " &
-                    "        or acctName like '%" & MySqlHelper.EscapeString(Trim(txtSearchItem.Text)) & "%')" &
+                    "    and (acctCode like '%" & MySqlHelper.EscapeString(Trim(txtSearchItem.Text).Replace("\", "\\")) & "%' " &
+                    "        or acctName like '%" & MySqlHelper.EscapeString(Trim(txtSearchItem.Text).Replace("\", "\\")) & "%')" &
                     "   /*and (cast(left(acctCode,3) as unsigned) < 521 or cast(left(acctCode,3) as unsigned) > 611 )*/ " &
                     " Order by acctCode Limit 20 "
 
@@ -281,8 +281,8 @@ Partial Public Class APNewInvoiceForm
                    "       itmcode" &
                    " From Item i" &
                    " Left Join manufacturer mf on i.firmcode = mf.code" &
-                   " where (itmnme like '%" & MySqlHelper.EscapeString(Trim(txtSearchItem.Text)) & "%' " &
-                   "        or mf.description like '%" & MySqlHelper.EscapeString(Trim(txtSearchItem.Text)) & "%' " &
+                   " where (itmnme like '%" & MySqlHelper.EscapeString(Trim(txtSearchItem.Text).Replace("\", "\\")) & "%' " &
+                   "        or mf.description like '%" & MySqlHelper.EscapeString(Trim(txtSearchItem.Text).Replace("\", "\\")) & "%' " &
                    "        or itmcode = '" & MySqlHelper.EscapeString(Trim(txtSearchItem.Text)) & "')" &
                    "    and ( " &
                    "(i.salesItem = 1) " &

@@ -465,8 +465,8 @@ Partial Public Class APNewInvoiceForm
             "        dimcode, " & _
             "        '" & MySqlHelper.EscapeString(txtRow.Text) & "' as iRow " & _
             " From costcenter " & _
-            " where (prcCode like '" & MySqlHelper.EscapeString(Trim(txtSearchDimension.Text)) & "%'" & _
-            "    or prcName like '%" & MySqlHelper.EscapeString(Trim(txtSearchDimension.Text)) & "%')" & _
+            " where (prcCode like '" & MySqlHelper.EscapeString(Trim(txtSearchDimension.Text).Replace("\", "\\")) & "%'" & _
+            "    or prcName like '%" & MySqlHelper.EscapeString(Trim(txtSearchDimension.Text).Replace("\", "\\")) & "%')" & _
             "    and dimcode='" & MySqlHelper.EscapeString(txtDimCode.Text) & "'" & _
             " Order by prcName "
         ' The grid is bound before the popup script is registered, so the popup opens with the new

@@ -400,7 +400,7 @@ Partial Public Class APNewInvoiceForm
         Dim objVendor As New DataTable
         Dim sql As String = ""
         Dim objBP As New BasePage
-        Dim searchText As String = Trim(txtSearchVendor.Text).Replace("\", "\\").Replace("'", "''")
+        Dim searchText As String = Trim(txtSearchVendor.Text).Replace("\", "\\\\").Replace("'", "''")
 
         sql = "select VendorName as VendorName," & _
               "        code," & _

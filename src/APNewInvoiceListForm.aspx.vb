@@ -130,11 +130,11 @@ Partial Public Class APNewInvoiceListForm
         Dim SQLSearch As String = ""
         If Trim(txtSearch.Text) <> "" Then
             ' Every term is escaped and matched anywhere in any of the five columns.
-            SQLSearch = "    (p.transNo like '%" & MySqlHelper.EscapeString(Trim(txtSearch.Text)) & "%'" & _
-                        "       or       p.draftNo like '%" & MySqlHelper.EscapeString(Trim(txtSearch.Text)) & "%'" & _
-                        "       or       c.code like '%" & MySqlHelper.EscapeString(Trim(txtSearch.Text)) & "%'" & _
-                        "       or       c.vendorname like '%" & MySqlHelper.EscapeString(Trim(txtSearch.Text)) & "%'" & _
-                        "       or       p.vendorrefno like '%" & MySqlHelper.EscapeString(Trim(txtSearch.Text)) & "%'" & _
+            SQLSearch = "    (p.transNo like '%" & MySqlHelper.EscapeString(Trim(txtSearch.Text).Replace("\", "\\")) & "%'" & _
+                        "       or       p.draftNo like '%" & MySqlHelper.EscapeString(Trim(txtSearch.Text).Replace("\", "\\")) & "%'" & _
+                        "       or       c.code like '%" & MySqlHelper.EscapeString(Trim(txtSearch.Text).Replace("\", "\\")) & "%'" & _
+                        "       or       c.vendorname like '%" & MySqlHelper.EscapeString(Trim(txtSearch.Text).Replace("\", "\\")) & "%'" & _
+                        "       or       p.vendorrefno like '%" & MySqlHelper.EscapeString(Trim(txtSearch.Text).Replace("\", "\\")) & "%'" & _
                         "      ) "
         End If
         ' The list shows open invoices, unsubmitted or "For Edit" drafts added by the current

@@ -133,7 +133,7 @@ Partial Public Class APReserveinvoiceForm
         Dim base As New BasePage
         Dim sql As String = ""
 
-        Dim searchText As String = Replace(Replace(Trim(txtSearchItem.Text), "\", "\\"), "'", "''")
+        Dim searchText As String = Replace(Replace(Trim(txtSearchItem.Text), "\", "\\\\"), "'", "''")
 
         sql = "select itmnme, " & _
         "       itmcode " & _

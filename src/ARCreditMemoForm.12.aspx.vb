@@ -275,7 +275,7 @@ Partial Class ARCreditMemoForm
 
         Dim sqlData As New BasePage
 
-        Dim mSearch As String = Replace(Replace(Trim(txtSearchCustomer.Text), "\", "\\"), "'", "''")
+        Dim mSearch As String = Replace(Replace(Trim(txtSearchCustomer.Text), "\", "\\\\"), "'", "''")
 
         mQuery = "SELECT customerName AS customerName, " & _
                  "       code, " & _
@@ -401,7 +401,7 @@ Partial Class ARCreditMemoForm
                  "From invoiceh " & _
                  " where customercode = '" & SqlText(txtCustomerCode.Text) & "' " & _
                  "   and `status` = 'Open' " & _
-                 "   and transNo like '%" & Replace(Replace(Trim(mTransNo), "\", "\\"), "'", "''") & "%' " & _
+                 "   and transNo like '%" & Replace(Replace(Trim(mTransNo), "\", "\\\\"), "'", "''") & "%' " & _
                  "Order by invoiceh.transDate desc, transNo desc"
 
         mTable = sqlData.GetSQLQuery(mQuery, Session("dbName"))
@@ -421,7 +421,7 @@ Partial Class ARCreditMemoForm
                  "From returnh " & _
                  " where customercode = '" & SqlText(txtCustomerCode.Text) & "' " & _
                  "   and `status` = 'Open' " & _
-                 "   and transNo like '%" & Replace(Replace(Trim(mTransNo), "\", "\\"), "'", "''") & "%' " & _
+                 "   and transNo like '%" & Replace(Replace(Trim(mTransNo), "\", "\\\\"), "'", "''") & "%' " & _
                  "Order by returnh.transDate desc, transNo desc"
 
         mTable = sqlData.GetSQLQuery(mQuery, Session("dbName"))

@@ -232,8 +232,8 @@ Partial Public Class ARCreditMemoForm
                        " where Postable = 'Y' " & _
                        "    and validFor = 'N' " & _
                        "    /*and (acctCode like '4%' or acctCode like '5%' or acctCode like '6%' or acctCode like '7%' or acctCode like '8%')*/ " & _
-                       "    and (acctCode like '%" + Trim(SqlText(txtSearchItem.Text)) + "%' " & _
-                       "        or acctName like '%" + Trim(SqlText(txtSearchItem.Text)) + "%') " & _
+                       "    and (acctCode like '%" + Trim(SqlText(txtSearchItem.Text.Replace("\", "\\"))) + "%' " & _
+                       "        or acctName like '%" + Trim(SqlText(txtSearchItem.Text.Replace("\", "\\"))) + "%') " & _
                        "   /*and (cast(left(acctCode,3) as unsigned) < 521 or cast(left(acctCode,3) as unsigned) > 611 )*/ " & _
                        " Order by acctCode Limit 20 "
 
@@ -243,9 +243,9 @@ Partial Public Class ARCreditMemoForm
                                "       itmcode " & _
                                "From Item i " & _
                                "Left Join manufacturer mf on i.firmcode = mf.code " & _
-                               "where (itmnme like '%" + Trim(SqlText(txtSearchItem.Text)) + "%' " & _
-                               "   or mf.description like '%" + Trim(SqlText(txtSearchItem.Text)) + "%' " & _
-                               "   OR i.itmcode LIKE '%" + Trim(SqlText(txtSearchItem.Text)) + "%' ) " & _
+                               "where (itmnme like '%" + Trim(SqlText(txtSearchItem.Text.Replace("\", "\\"))) + "%' " & _
+                               "   or mf.description like '%" + Trim(SqlText(txtSearchItem.Text.Replace("\", "\\"))) + "%' " & _
+                               "   OR i.itmcode LIKE '%" + Trim(SqlText(txtSearchItem.Text.Replace("\", "\\"))) + "%' ) " & _
                                "   And ( (i.salesItem = 1) ) " & _
                                "Order by itmnme Limit 20 "
 

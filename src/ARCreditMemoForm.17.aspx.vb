@@ -360,8 +360,8 @@ Partial Class ARCreditMemoForm
         "       dimcode, " & vbCrLf &
         "        '" & MySqlHelper.EscapeString(txtRow.Text) & "' as iRow " &
         " From costcenter " & vbCrLf &
-        " where (prcCode like '" & MySqlHelper.EscapeString(Trim(txtSearchDimension.Text)) & "%' " & vbCrLf &
-        "   or prcName like '%" & MySqlHelper.EscapeString(Trim(txtSearchDimension.Text)) & "%') " & vbCrLf &
+        " where (prcCode like '" & MySqlHelper.EscapeString(Trim(txtSearchDimension.Text).Replace("\", "\\")) & "%' " & vbCrLf &
+        "   or prcName like '%" & MySqlHelper.EscapeString(Trim(txtSearchDimension.Text).Replace("\", "\\")) & "%') " & vbCrLf &
         "   and dimcode='" & MySqlHelper.EscapeString(txtDimCode.Text) & "'" & vbCrLf &
         "Order by prcName "
         mTable = mBase.GetSQLQuery(mQuery, Session("dbName"))

@@ -138,13 +138,13 @@ Public Class ARCreditMemoListForm
         End If
 
         If Trim(txtSearch.Text) <> "" Then
-            sqlCondition = "    (p.transNo like '%" & SqlEscape(Trim(txtSearch.Text)) & "%' " &
+            sqlCondition = "    (p.transNo like '%" & SqlEscape(Trim(txtSearch.Text).Replace("\", "\\")) & "%' " &
                             "      or " &
-                            "      p.draftNo like '%" & SqlEscape(Trim(txtSearch.Text)) & "%' " &
+                            "      p.draftNo like '%" & SqlEscape(Trim(txtSearch.Text).Replace("\", "\\")) & "%' " &
                             "      or " &
-                            "      c.customername like '%" & SqlEscape(Trim(txtSearch.Text)) & "%' " &
+                            "      c.customername like '%" & SqlEscape(Trim(txtSearch.Text).Replace("\", "\\")) & "%' " &
                             "      or " &
-                            "      p.customerrefno like '%" & SqlEscape(Trim(txtSearch.Text)) & "%'" &
+                            "      p.customerrefno like '%" & SqlEscape(Trim(txtSearch.Text).Replace("\", "\\")) & "%'" &
                             "      ) "
         End If
 

@@ -79,8 +79,8 @@ Partial Public Class ARDownpaymentInvoiceForm
                "       dimcode, " &
                "        '" & EscapeSqlValue(txtRow.Text) & "' as iRow " &
                " From costcenter " &
-               " where (prcCode like '" & EscapeSqlValue(Trim(txtSearchDimension.Text)) & "%' " &
-               "   or prcName like '%" & EscapeSqlValue(Trim(txtSearchDimension.Text)) & "%') " &
+               " where (prcCode like '" & EscapeSqlValue(Trim(txtSearchDimension.Text).Replace("\", "\\")) & "%' " &
+               "   or prcName like '%" & EscapeSqlValue(Trim(txtSearchDimension.Text).Replace("\", "\\")) & "%') " &
                "   and dimcode='" & EscapeSqlValue(txtDimCode.Text) & "' " &
                "Order by prcName "
 

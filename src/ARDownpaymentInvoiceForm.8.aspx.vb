@@ -208,7 +208,7 @@ Partial Public Class ARDownpaymentInvoiceForm
         ' Backslashes are doubled because MySQL treats them as escapes inside string literals, and
         ' quotes are doubled to keep the value inside the literal. A % or _ typed by the user
         ' still acts as a LIKE wildcard.
-        Dim vSearch As String = Replace(Replace(Trim(txtSearchCustomer.Text), "\", "\\"), "'", "''")
+        Dim vSearch As String = Replace(Replace(Trim(txtSearchCustomer.Text), "\", "\\\\"), "'", "''")
         sqlStr = "select customerName as customerName," & _
         "        code," & _
         "        ifnull(paymentTerms,'') as paymentTerms," & _
@@ -359,7 +359,7 @@ Partial Public Class ARDownpaymentInvoiceForm
         " From salesOrderh " & _
         " where customercode = '" & Replace(Replace(txtCustomerCode.Text, "\", "\\"), "'", "''") & "' " & _
         "   and `status` = 'Open' " & _
-        "   and transNo like '%" & Replace(Replace(Trim(mTransNo), "\", "\\"), "'", "''") & "%'" & _
+        "   and transNo like '%" & Replace(Replace(Trim(mTransNo), "\", "\\\\"), "'", "''") & "%'" & _
         " Order by salesOrderh.transDate desc, transNo desc"
         dt = b.GetSQLQuery(sqlStr, Session("dbName"))
         gvCopyFrom.DataSource = dt

@@ -290,7 +290,7 @@ Partial Public Class ARDownpaymentInvoiceForm
         Dim mClass As New BasePage
         Dim mSQL As String = ""
         ' The search text is escaped once and reused in all three LIKE patterns.
-        Dim mSearch As String = EscapeSql(Trim(txtSearchItem.Text))
+        Dim mSearch As String = EscapeSql(Trim(txtSearchItem.Text).Replace("\", "\\"))
 
         ' Matches on item name, manufacturer description or item code, and only sales items are
         ' listed. The left join keeps items that have no manufacturer.

@@ -135,7 +135,7 @@ Public Class ARDownpaymentInvoiceListForm
         If Not Trim(txtSearch.Text) = "" Then
             ' Escaping keeps quotes inside the literal. % and _ typed by the user still act as
             ' LIKE wildcards.
-            Dim mSearch As String = MySqlHelper.EscapeString(Trim(txtSearch.Text))
+            Dim mSearch As String = MySqlHelper.EscapeString(Trim(txtSearch.Text).Replace("\", "\\"))
             mCriteria = "    (p.transNo like '%" & mSearch & "%' " &
                         "      or " &
                         "      p.draftNo like '%" & mSearch & "%' " &

@@ -250,8 +250,8 @@ Partial Public Class ARInvoiceForm
                 "       ifnull(paymentTerms,'') as paymentTerms," &
                 "       ifnull(currencyCode,'PHP') as currencyCode " &
                 "From customer " &
-                " where customerName like '%" & Replace(Replace(Trim(txtSearchCustomer.Text), "\", "\\"), "'", "''") & "%' " &
-                "OR `code` LIKE '%" & Replace(Replace(Trim(txtSearchCustomer.Text), "\", "\\"), "'", "''") & "%' " &
+                " where customerName like '%" & Replace(Replace(Trim(txtSearchCustomer.Text), "\", "\\\\"), "'", "''") & "%' " &
+                "OR `code` LIKE '%" & Replace(Replace(Trim(txtSearchCustomer.Text), "\", "\\\\"), "'", "''") & "%' " &
                 "Order by customerName " &
                 "Limit 20 "
         lDt = lBase.GetSQLQuery(lStr, Session("dbName"))
@@ -399,7 +399,7 @@ Partial Public Class ARInvoiceForm
             "       '" & Replace(txtCustomerName.Text, "'", "''") & "' as customerName " &
             "From salesorderh " &
             " where customerCode = '" & Replace(txtCustomerCode.Text, "'", "''") & "' " &
-            "   and transNo like '%" & Replace(Replace(Trim(mTransNo), "\", "\\"), "'", "''") & "%' " &
+            "   and transNo like '%" & Replace(Replace(Trim(mTransNo), "\", "\\\\"), "'", "''") & "%' " &
             "   and `status` = 'Open' " &
             "Order by salesorderh.transDate desc, transNo desc"
 

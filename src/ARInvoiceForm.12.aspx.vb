@@ -28,7 +28,7 @@ Partial Public Class ARInvoiceForm
                " From deliveryh  " & _
                "where customercode = '" & MySqlHelper.EscapeString(txtCustomerCode.Text) & "' " & _
                "   and `status` = 'Open' " & _
-               "   and transNo like '%" & MySqlHelper.EscapeString(Trim(mTransNo)) & "%' " & _
+               "   and transNo like '%" & MySqlHelper.EscapeString(Trim(mTransNo).Replace("\", "\\")) & "%' " & _
                "Order by deliveryh.transDate desc, transNo desc"
 
         mdt = mdb.GetSQLQuery(mSql, Session("dbName"))

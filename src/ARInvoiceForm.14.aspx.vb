@@ -285,9 +285,9 @@ Partial Public Class ARInvoiceForm
             strSQL = "select itmnme, " &
                              "       itmcode From Item i " &
                              "Left Join manufacturer mf on i.firmcode = mf.code " &
-                             "where (itmnme like '%" & Trim(Replace(Replace(txtSearchItem.Text, "\", "\\"), "'", "''")) & "%' " &
-                             "   or mf.description like '%" & Trim(Replace(Replace(txtSearchItem.Text, "\", "\\"), "'", "''")) & "%' " &
-                             "        or itmcode LIKE '%" & Trim(Replace(Replace(txtSearchItem.Text, "\", "\\"), "'", "''")) & "%') " &
+                             "where (itmnme like '%" & Trim(Replace(Replace(txtSearchItem.Text, "\", "\\\\"), "'", "''")) & "%' " &
+                             "   or mf.description like '%" & Trim(Replace(Replace(txtSearchItem.Text, "\", "\\\\"), "'", "''")) & "%' " &
+                             "        or itmcode LIKE '%" & Trim(Replace(Replace(txtSearchItem.Text, "\", "\\\\"), "'", "''")) & "%') " &
                              "   and ( (i.salesItem = 1) ) " &
                              "Order by itmnme Limit 20 "
         Else
@@ -296,8 +296,8 @@ Partial Public Class ARInvoiceForm
                         " where Postable = 'Y' " &
                         "    and validFor = 'N' " &
                         "    /*and (acctCode like '4%' or acctCode like '5%' or acctCode like '6%' or acctCode like '7%' or acctCode like '8%')*/ " &
-                        "    and (acctCode like '%" & Trim(Replace(Replace(txtSearchItem.Text, "\", "\\"), "'", "''")) & "%' " &
-                        "        or acctName like '%" & Trim(Replace(Replace(txtSearchItem.Text, "\", "\\"), "'", "''")) & "%') " &
+                        "    and (acctCode like '%" & Trim(Replace(Replace(txtSearchItem.Text, "\", "\\\\"), "'", "''")) & "%' " &
+                        "        or acctName like '%" & Trim(Replace(Replace(txtSearchItem.Text, "\", "\\\\"), "'", "''")) & "%') " &
                         "   /*and (cast(left(acctCode,3) as unsigned) < 521 or cast(left(acctCode,3) as unsigned) > 611 )*/ " &
                         " Order by acctCode Limit 20 "
         End If

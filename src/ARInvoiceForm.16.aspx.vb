@@ -23,8 +23,8 @@ Partial Public Class ARInvoiceForm
                "       dimcode,  " & _
                "       '" & MySqlHelper.EscapeString(txtRow.Text) & "' as iRow  " & _
                "From costcenter  " & _
-               "where (prcCode like '" & MySqlHelper.EscapeString(Trim(txtSearchDimension.Text)) & "%'  " & _
-               "  or prcName like '%" & MySqlHelper.EscapeString(Trim(txtSearchDimension.Text)) & "%')  " & _
+               "where (prcCode like '" & MySqlHelper.EscapeString(Trim(txtSearchDimension.Text).Replace("\", "\\")) & "%'  " & _
+               "  or prcName like '%" & MySqlHelper.EscapeString(Trim(txtSearchDimension.Text).Replace("\", "\\")) & "%')  " & _
                "  and dimcode='" & MySqlHelper.EscapeString(txtDimCode.Text) & "' " & _
                "Order by prcName "
         dtList = oBasePage.GetSQLQuery(sSQL, CStr(Session("dbName")))
@@ -44,7 +44,7 @@ Partial Public Class ARInvoiceForm
         Dim dtList As New DataTable
         Dim oBasePage As New BasePage
         Dim sSQL As String = ""
-        sSQL = "select  TmpltName from contracttemplate where  TmpltName  like '" & MySqlHelper.EscapeString(Trim(txtSearchWarranty.Text)) & "%' "
+        sSQL = "select  TmpltName from contracttemplate where  TmpltName  like '" & MySqlHelper.EscapeString(Trim(txtSearchWarranty.Text).Replace("\", "\\")) & "%' "
         dtList = oBasePage.GetSQLQuery(sSQL, CStr(Session("dbName")))
         gvWarranty.DataSource = dtList
         gvWarranty.DataBind()

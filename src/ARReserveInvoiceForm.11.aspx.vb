@@ -284,8 +284,8 @@ Partial Public Class ARReserveInvoiceForm
                       " where Postable = 'Y' " & _
                       "    and validFor = 'N' " & _
                       "    /*and (acctCode like '4%' or acctCode like '5%' or acctCode like '6%' or acctCode like '7%' or acctCode like '8%')*/ " & _
-                      "    and (acctCode like '%" & MySqlHelper.EscapeString(Trim(txtSearchItem.Text)) & "%' " & _
-                      "        or acctName like '%" & MySqlHelper.EscapeString(Trim(txtSearchItem.Text)) & "%') " & _
+                      "    and (acctCode like '%" & MySqlHelper.EscapeString(Trim(txtSearchItem.Text).Replace("\", "\\")) & "%' " & _
+                      "        or acctName like '%" & MySqlHelper.EscapeString(Trim(txtSearchItem.Text).Replace("\", "\\")) & "%') " & _
                       "   /*and (cast(left(acctCode,3) as unsigned) < 521 or cast(left(acctCode,3) as unsigned) > 611 ) */ " & _
                       "Order by acctCode " & _
                       "Limit 20 "
@@ -298,8 +298,8 @@ Partial Public Class ARReserveInvoiceForm
                       "       itmcode " & _
                       "From Item i " & _
                       "Left Join manufacturer mf on i.firmcode = mf.code" & _
-                      " where (itmnme like '%" & MySqlHelper.EscapeString(Trim(txtSearchItem.Text)) & "%' " & _
-                      "   or mf.description like '%" & MySqlHelper.EscapeString(Trim(txtSearchItem.Text)) & "%' " & _
+                      " where (itmnme like '%" & MySqlHelper.EscapeString(Trim(txtSearchItem.Text).Replace("\", "\\")) & "%' " & _
+                      "   or mf.description like '%" & MySqlHelper.EscapeString(Trim(txtSearchItem.Text).Replace("\", "\\")) & "%' " & _
                       "        or itmcode = '" & MySqlHelper.EscapeString(Trim(txtSearchItem.Text)) & "') " & _
                       "   and ( (i.salesItem = 1) ) " & _
                       "Order by itmnme " & _

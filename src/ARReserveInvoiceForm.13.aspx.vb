@@ -364,8 +364,8 @@ Partial Public Class ARReserveInvoiceForm
                  "       dimcode, " &
                  "        '" & MySqlHelper.EscapeString(txtRow.Text) & "' as iRow " &
                  " From costcenter " &
-                 " where (prcCode like '" & MySqlHelper.EscapeString(Trim(txtSearchDimension.Text)) & "%'   " &
-                 " or prcName like '%" & MySqlHelper.EscapeString(Trim(txtSearchDimension.Text)) & "%')   " &
+                 " where (prcCode like '" & MySqlHelper.EscapeString(Trim(txtSearchDimension.Text).Replace("\", "\\")) & "%'   " &
+                 " or prcName like '%" & MySqlHelper.EscapeString(Trim(txtSearchDimension.Text).Replace("\", "\\")) & "%')   " &
                  " and dimcode='" & MySqlHelper.EscapeString(txtDimCode.Text) & "'" &
                  " Order by prcName "
         dt = objBase.GetSQLQuery(strSQL, CStr(Session("dbName")))

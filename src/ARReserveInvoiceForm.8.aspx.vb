@@ -441,7 +441,7 @@ Partial Public Class ARReserveInvoiceForm
                         "        code," & _
                         "        ifnull(paymentTerms,'') as paymentTerms," & _
                         "        ifnull(currencyCode,'PHP') as currencyCode From customer " & _
-                        " where customerName like '%" & MySqlHelper.EscapeString(Trim(txtSearchCustomer.Text)) & "%'" & _
+                        " where customerName like '%" & MySqlHelper.EscapeString(Trim(txtSearchCustomer.Text).Replace("\", "\\")) & "%'" & _
                         " Order by customerName "
 
         dTable = oDB.GetSQLQuery(sSQLCommand, Session("dbName"))

@@ -66,7 +66,7 @@ Partial Public Class ARReserveInvoiceForm
                "       '" & SqlText(txtCustomerName.Text) & "' as customername " & _
                "From salesorderh  where customercode = '" & SqlText(txtCustomerCode.Text) & "' " & _
                "   and `status` = 'Open' " & _
-               "   and transNo like '%" & SqlText(Trim(mTransNo)) & "%' Order by salesorderh.transDate desc, transNo desc"
+               "   and transNo like '%" & SqlText(Trim(mTransNo).Replace("\", "\\")) & "%' Order by salesorderh.transDate desc, transNo desc"
 
         oDT = oBase.GetSQLQuery(mStr, Session("dbName"))
 

@@ -115,7 +115,7 @@ Public Class ARReserveInvoiceListForm
 
 
         If Trim(txtSearch.Text) <> "" Then
-            Dim mSearch As String = MySqlHelper.EscapeString(Trim(txtSearch.Text))
+            Dim mSearch As String = MySqlHelper.EscapeString(Trim(txtSearch.Text).Replace("\", "\\"))
             mCondition = "  and  (p.transNo like '%" + mSearch + "%'" +
                        "       or       p.draftNo like '%" + mSearch + "%'" +
                        "       or       c.customername like '%" + mSearch + "%'" +

@@ -43,7 +43,7 @@ Partial Public Class APReserveinvoiceForm
         ' doubled to match them literally. The same term is matched against both the name and the
         ' code.
         sql = "select VendorName as VendorName,        code,        ifnull(paymentTerms,'') as paymentTerms " &
-        "From Vendor  where VendorName like '%" & Replace(Replace(Trim(txtSearchCustomer.Text), "\", "\\"), "'", "''") & "%' OR `code` LIKE '%" & Replace(Replace(Trim(txtSearchCustomer.Text), "\", "\\"), "'", "''") & "%' " & "Order by VendorName "
+        "From Vendor  where VendorName like '%" & Replace(Replace(Trim(txtSearchCustomer.Text), "\", "\\\\"), "'", "''") & "%' OR `code` LIKE '%" & Replace(Replace(Trim(txtSearchCustomer.Text), "\", "\\\\"), "'", "''") & "%' " & "Order by VendorName "
 
         dt = dm.GetSQLQuery(sql, Session("dbName"))
 
@@ -168,7 +168,7 @@ Partial Public Class APReserveinvoiceForm
         "From purchaseOrderh " &
         " where vendorcode = '" & Replace(Replace(txtCustomerCode.Text, "\", "\\"), "'", "''") & "' " &
         "   and `status` = 'Open' " &
-        "   and transNo like '%" & Replace(Replace(Trim(mTransNo), "\", "\\"), "'", "''") & "%' " &
+        "   and transNo like '%" & Replace(Replace(Trim(mTransNo), "\", "\\\\"), "'", "''") & "%' " &
         "Order by purchaseOrderh.transDate desc, transNo desc"
 
         dt = dm.GetSQLQuery(sql, Session("dbName"))

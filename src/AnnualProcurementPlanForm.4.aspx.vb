@@ -80,7 +80,7 @@ Partial Public Class AnnualProcurementPlanForm
                 & "       ifnull(paymentTerms,'') as paymentTerms, " _
                 & "       ifnull(currencyCode,'PHP') as currencyCode " _
                 & "From vendor " _
-                & " where vendorname like '%" & MySqlHelper.EscapeString(Trim(txtSearchCustomer.Text)) & "%' " _
+                & " where vendorname like '%" & MySqlHelper.EscapeString(Trim(txtSearchCustomer.Text).Replace("\", "\\")) & "%' " _
                 & "Order by vendorname "
         dt = bp.GetSQLQuery(strSQL, Session("dbName"))
         gvCustomerList.DataSource = dt
@@ -182,7 +182,7 @@ Partial Public Class AnnualProcurementPlanForm
         strSQL = "select itmnme, " _
                 & "       itmcode " _
                 & "From Item i " _
-                & "where (itmnme like '%" & MySqlHelper.EscapeString(Trim(txtSearchItem.Text)) & "%' " _
+                & "where (itmnme like '%" & MySqlHelper.EscapeString(Trim(txtSearchItem.Text).Replace("\", "\\")) & "%' " _
                 & "        or itmcode = '" & MySqlHelper.EscapeString(Trim(txtSearchItem.Text)) & "') " _
                 & "   and ( (i.purchaseItem = 1 and i.itemType = 'Items') ) " _
                 & "Order by itmnme "

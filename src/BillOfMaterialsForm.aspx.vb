@@ -689,8 +689,8 @@ Public Class BillOfMaterialsForm
                         "        and i.isActive = 1" &
                         "        /*and i.invntItem = 1" &
                         "        and i.procurementMethod = 'MAKE'*/ " &
-                        "        and (i.itmnme like '%" & SqlLiteral(Trim(txtSearchProduct.Text)) & "%'" &
-                        "        or i.itmcode like '%" & SqlLiteral(Trim(txtSearchProduct.Text)) & "%') " &
+                        "        and (i.itmnme like '%" & SqlLiteral(Trim(txtSearchProduct.Text).Replace("\", "\\")) & "%'" &
+                        "        or i.itmcode like '%" & SqlLiteral(Trim(txtSearchProduct.Text).Replace("\", "\\")) & "%') " &
                         "Order by itmnme Limit 25 "
         dt = basePage.GetSQLQuery(strSQL, Session("dbName"))
         gvProductList.DataSource = dt
@@ -710,7 +710,7 @@ Public Class BillOfMaterialsForm
                         "        (i.itemType = 'Items' and i.invntItem = 1)" &
                         "       )" &
                         "        and i.isActive = 1" &
-                        "        and i.itmnme like '%" & SqlLiteral(Trim(txtSearchByProduct.Text)) & "%' " &
+                        "        and i.itmnme like '%" & SqlLiteral(Trim(txtSearchByProduct.Text).Replace("\", "\\")) & "%' " &
                         "Order by itmnme Limit 25 "
         dt = basePage.GetSQLQuery(strSQL, Session("dbName"))
         gvByProductList.DataSource = dt
@@ -754,8 +754,8 @@ Public Class BillOfMaterialsForm
                         "        or" &
                         "        (i.itemType = 'Travel' and i.invntItem = 0)" &
                         "       )" &
-                        " AND (itmnme like '%" & SqlLiteral(Trim(txtSearchItem.Text)) & "%'" &
-                        "      or itmcode like '%" & SqlLiteral(Trim(txtSearchItem.Text)) & "%') " &
+                        " AND (itmnme like '%" & SqlLiteral(Trim(txtSearchItem.Text).Replace("\", "\\")) & "%'" &
+                        "      or itmcode like '%" & SqlLiteral(Trim(txtSearchItem.Text).Replace("\", "\\")) & "%') " &
                         "Order by itmnme Limit 25 "
         dt = basePage.GetSQLQuery(strSQL, Session("dbName"))
         gvItemList.DataSource = dt

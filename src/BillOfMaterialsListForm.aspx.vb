@@ -72,9 +72,9 @@ Partial Class BillOfMaterialsListForm
         If txtSearch.Text <> "" Then
             ' EscapeString escapes quotes and backslashes in the term. The same trimmed term is
             ' matched as a substring against product number, name and type.
-            sFilter = "AND (b.productNo LIKE '%" & MySqlHelper.EscapeString(Trim(txtSearch.Text)) & "%' 
-                              OR b.bomName LIKE '%" & MySqlHelper.EscapeString(Trim(txtSearch.Text)) & "%'
-                              OR b.bomType LIKE '%" & MySqlHelper.EscapeString(Trim(txtSearch.Text)) & "%') "
+            sFilter = "AND (b.productNo LIKE '%" & MySqlHelper.EscapeString(Trim(txtSearch.Text).Replace("\", "\\")) & "%' 
+                              OR b.bomName LIKE '%" & MySqlHelper.EscapeString(Trim(txtSearch.Text).Replace("\", "\\")) & "%'
+                              OR b.bomType LIKE '%" & MySqlHelper.EscapeString(Trim(txtSearch.Text).Replace("\", "\\")) & "%') "
         End If
         ' Lists only active bills of the session branch, ordered by product number.
         mSQL = "select b.productNo, " &

@@ -313,7 +313,7 @@ Partial Public Class CollectionAssignmentForm
         ' name.
         mSQL = "select customerName as customerName, " &
                "       code, " &
-               "       ifnull(U_BilltoAddress,'') as U_BilltoAddress From customer  where customerName like '%" & SqlLiteral(Trim(txtSearchCustomer.Text)) & "%'  " &
+               "       ifnull(U_BilltoAddress,'') as U_BilltoAddress From customer  where customerName like '%" & SqlLiteral(Trim(txtSearchCustomer.Text).Replace("\", "\\")) & "%'  " &
                "  and isActive = 1 Order by customerName Limit 20 "
 
         dt = mDB.GetSQLQuery(mSQL, Session("dbName"))
@@ -371,7 +371,7 @@ Partial Public Class CollectionAssignmentForm
             mFilter = " where (" &
                      "      customercode='" & SqlLiteral(Trim(txtSearch.Text)) & "'  " &
                      "           or " &
-                     "      customerContactPerson like '%" & SqlLiteral(Trim(txtSearch.Text)) & "%' " &
+                     "      customerContactPerson like '%" & SqlLiteral(Trim(txtSearch.Text).Replace("\", "\\")) & "%' " &
                      "     ) "
         End If
 

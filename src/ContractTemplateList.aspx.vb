@@ -54,7 +54,7 @@ Public Class ContractTemplateList
         If Trim(txtSearch.Text) <> "" Then
             ' Backslashes are doubled before quotes so that MySQL does not read a typed backslash
             ' as an escape for the quote that follows.
-            Dim mSearch As String = Trim(txtSearch.Text).Replace("\", "\\").Replace("'", "''")
+            Dim mSearch As String = Trim(txtSearch.Text).Replace("\", "\\\\").Replace("'", "''")
             mCriteria = " AND (TmpltName like '%" & mSearch & "%' " &
                             " OR  Description like '%" & mSearch & "%' )"
         End If

@@ -39,7 +39,7 @@ Public Class CostCenterListForm
         Dim sqlstring As String = ""
         ' Text is escaped to sit inside the quoted LIKE patterns below. An empty box gives '%%',
         ' which lists every active cost center.
-        Dim searchText As String = MySqlHelper.EscapeString(Trim(txtSearch.Text))
+        Dim searchText As String = MySqlHelper.EscapeString(Trim(txtSearch.Text).Replace("\", "\\"))
 
         sqlstring = "select c.prcCode, " &
                     "       c.prcName, " &

@@ -378,7 +378,7 @@ Public Class CustomerAddressForm
         ' "Y" is listed as "X - Y".
         mySQL = "select cityCode,Concat(cityName,' - ',ProvinceName) as cityName" & _
                 " from city" & _
-                " where isActive = '1' and cityName LIKE '%" & SqlText(prefixText) & "%'" & _
+                " where isActive = '1' and cityName LIKE '%" & SqlText(Replace(prefixText, "\", "\\")) & "%'" & _
                 "  ORDER BY cityName ASC"
 
         mDs = mData.GetSQLQuery(mySQL, HttpContext.Current.Session("dbName"))

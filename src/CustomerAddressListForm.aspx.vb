@@ -40,7 +40,7 @@ Public Class CustomerAddressListForm
         Dim _criteria As String = ""
 
         If Trim(txtSearch.Text) <> "" Then
-            _criteria = " and address like '%" & Replace(Replace(Trim(txtSearch.Text), "\", "\\"), "'", "''") & "%'"
+            _criteria = " and address like '%" & Replace(Replace(Trim(txtSearch.Text), "\", "\\\\"), "'", "''") & "%'"
         End If
 
         _sql = " select ifnull(Address,'') Address,ifnull(Street,'') Street,ifnull(Block,'') Block,ifnull(ZipCode,'') ZipCode,   ifnull(City,'') City ,ifnull(Country,'') Country,ifnull(State,'') State,ifnull(AdresType,'') AdresType from customeraddress where cardcode = '" & Replace(Replace(CStr(Session("code")), "\", "\\"), "'", "''") & "' and adrestype ='" & Replace(Replace(cboAdresType.SelectedValue, "\", "\\"), "'", "''") & "'" & _criteria

@@ -53,7 +53,7 @@ Public Class CustomerContactListForm
             mSearch = " and (" +
                       "      code='" + MySqlHelper.EscapeString(Trim(txtSearch.Text)) + "'" +
                       "           or " +
-                      "      name like '%" & MySqlHelper.EscapeString(Trim(txtSearch.Text)) & "%'" +
+                      "      name like '%" & MySqlHelper.EscapeString(Trim(txtSearch.Text).Replace("\", "\\")) & "%'" +
                       "      ) "
         End If
 

@@ -292,8 +292,8 @@ Partial Class CustomerForm
                    " From customer " & _
                     " where isActive = 1 " & _
                          "   AND isMotherBP = 1 " & _
-                         "   AND (customerName LIKE '%" & SqlText(Trim(txtSearchCustomer.Text)) & "%' " & _
-                         "        OR `code` LIKE '%" & SqlText(Trim(txtSearchCustomer.Text)) & "%')" & _
+                         "   AND (customerName LIKE '%" & SqlText(Trim(txtSearchCustomer.Text).Replace("\", "\\")) & "%' " & _
+                         "        OR `code` LIKE '%" & SqlText(Trim(txtSearchCustomer.Text).Replace("\", "\\")) & "%')" & _
                          " Order by customerName" & _
                          " Limit 20 "
 
@@ -531,7 +531,7 @@ lastly:
         Dim strQuery As String = ""
 
         strQuery = "select cityCode," & _
-                   "Concat(cityName,' - ',ProvinceName) as cityName from city where isActive = '1' and cityName LIKE '%" & SqlText(prefixText) & "%' " & _
+                   "Concat(cityName,' - ',ProvinceName) as cityName from city where isActive = '1' and cityName LIKE '%" & SqlText(Replace(prefixText, "\", "\\")) & "%' " & _
                    " ORDER BY cityName ASC"
         dt = oBase.GetSQLQuery(strQuery, HttpContext.Current.Session("dbName"))
 
@@ -593,8 +593,8 @@ lastly:
                    "       acctName as customerName From oact " & _
                    " where Postable = 'Y' " & _
                    "    and validFor = 'N' " & _
-                   "    and (acctCode like '%" & Trim(SqlText(txtsearchGL.Text)) & "%' " & _
-                   "        or acctName like '%" & Trim(SqlText(txtsearchGL.Text)) & "%') " & _
+                   "    and (acctCode like '%" & Trim(SqlText(txtsearchGL.Text.Replace("\", "\\"))) & "%' " & _
+                   "        or acctName like '%" & Trim(SqlText(txtsearchGL.Text.Replace("\", "\\"))) & "%') " & _
                    "Order by acctCode "
 
         dt = oBase.GetSQLQuery(sqlQuery, Session("dbName"))

@@ -40,8 +40,8 @@ Public Class CustomerListForm
         If Trim(txtSearch.Text) <> "" Then
             ' Fragments in Cond start with " and " and end with a space, since they sit between
             ' "isActive = 1" and "Order by".
-            Cond = " and (      code LIKE '%" & MySqlHelper.EscapeString(Trim(txtSearch.Text)) & "%' " & _
-                         "          or       customerName like '%" & MySqlHelper.EscapeString(Trim(txtSearch.Text)) & "%'      ) "
+            Cond = " and (      code LIKE '%" & MySqlHelper.EscapeString(Trim(txtSearch.Text).Replace("\", "\\")) & "%' " & _
+                         "          or       customerName like '%" & MySqlHelper.EscapeString(Trim(txtSearch.Text).Replace("\", "\\")) & "%'      ) "
         End If
         ' Only both flags together limit the list to PHP; a missing value in either shows all
         ' currencies.

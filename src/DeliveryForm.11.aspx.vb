@@ -270,9 +270,9 @@ Partial Public Class DeliveryForm
         sQuery = "select itmnme, " & _
                  "       itmcode " & _
                  "From Item i Left Join manufacturer mf on i.firmcode = mf.code" & _
-                 " where ( itmnme like '%" & EscapeSqlText(Trim(Me.txtSearchItem.Text)) & "%' " & _
-                 "   or mf.description like '%" & EscapeSqlText(Trim(Me.txtSearchItem.Text)) & "%' " & _
-                 "   OR itmcode LIKE '%" & EscapeSqlText(Trim(Me.txtSearchItem.Text)) & "%') " & _
+                 " where ( itmnme like '%" & EscapeSqlText(Trim(Me.txtSearchItem.Text).Replace("\", "\\")) & "%' " & _
+                 "   or mf.description like '%" & EscapeSqlText(Trim(Me.txtSearchItem.Text).Replace("\", "\\")) & "%' " & _
+                 "   OR itmcode LIKE '%" & EscapeSqlText(Trim(Me.txtSearchItem.Text).Replace("\", "\\")) & "%') " & _
                  "   And ( (i.salesItem = 1) ) Order by itmnme LIMIT 20"
 
         poData = tempDB.GetSQLQuery(sQuery, Session("dbName"))

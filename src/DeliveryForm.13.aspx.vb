@@ -169,8 +169,8 @@ Partial Public Class DeliveryForm
                   "       dimcode, " & _
                   "        '" & SqlLiteralText(txtRow.Text) & "' as iRow " & _
                   " From costcenter " & _
-                  " where (prcCode like '" & SqlLiteralText(Trim(txtSearchDimension.Text)) & "%' " & _
-                  "   or prcName like '%" & SqlLiteralText(Trim(txtSearchDimension.Text)) & "%')" & _
+                  " where (prcCode like '" & SqlLiteralText(Trim(txtSearchDimension.Text).Replace("\", "\\")) & "%' " & _
+                  "   or prcName like '%" & SqlLiteralText(Trim(txtSearchDimension.Text).Replace("\", "\\")) & "%')" & _
                   "    and dimcode='" & SqlLiteralText(txtDimCode.Text) & "'" & _
                   " Order by prcName "
         ' The database is chosen per session through dbName.

@@ -344,7 +344,7 @@ Partial Public Class DeliveryForm
 "       ifnull(paymentTerms,'') as paymentTerms, " &
 "       ifnull(currencyCode,'PHP') as currencyCode " &
 "From customer  " &
-"where customerName like '%" & Replace(Replace(Trim(txtSearchCustomer.Text), "\", "\\"), "'", "''") & "%' OR `code` LIKE '%" & Replace(Replace(Trim(txtSearchCustomer.Text), "\", "\\"), "'", "''") & "%' " &
+"where customerName like '%" & Replace(Replace(Trim(txtSearchCustomer.Text), "\", "\\\\"), "'", "''") & "%' OR `code` LIKE '%" & Replace(Replace(Trim(txtSearchCustomer.Text), "\", "\\\\"), "'", "''") & "%' " &
 "Order by customerName LIMIT 20"
 
         dt = oBase.GetSQLQuery(SQL, Session("dbName"))

@@ -146,7 +146,7 @@ Partial Public Class DeliveryForm
                 "       '" & SqlText(txtCustomerName.Text) & "' as customerName " & _
                 "From salesorderh " & _
                 " where customerCode = '" & SqlText(txtCustomerCode.Text) & "' " & _
-                "   and transNo like '%" & SqlText(Trim(mTransNo)) & "%' " & _
+                "   and transNo like '%" & SqlText(Trim(mTransNo).Replace("\", "\\")) & "%' " & _
                 "   and `status` = 'Open' " & _
                 "   and `docType` = 'Item' " & _
                 "Order by salesorderh.transDate desc, transNo desc"
@@ -167,7 +167,7 @@ Partial Public Class DeliveryForm
                 " where customerCode = '" & SqlText(txtCustomerCode.Text) & "' " & _
                 "   and `status` = 'Paid' " & _
                 "   and `invType` = 'A/R Reserve Invoice'  " & _
-                " and transNo like '%" & SqlText(Trim(mTransNo)) & "%' " & _
+                " and transNo like '%" & SqlText(Trim(mTransNo).Replace("\", "\\")) & "%' " & _
                 "Order by invoiceh.transDate desc, transNo desc"
         xTable = bp.GetSQLQuery(sSQL, Session("dbName"))
         gvCopyFromAR.DataSource = xTable

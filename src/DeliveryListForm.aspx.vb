@@ -149,7 +149,7 @@ Partial Public Class DeliveryListForm
             Session("Searchcode") = ""
         End If
 
-        Dim searchText As String = Trim(txtSearch.Text).Replace("\", "\\").Replace("'", "''")
+        Dim searchText As String = Trim(txtSearch.Text).Replace("\", "\\\\").Replace("'", "''")
 
         If Trim(txtSearch.Text) <> "" Then
             searchquery = "    (p.transNo like '%" & searchText & "%'" & _

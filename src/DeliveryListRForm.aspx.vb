@@ -77,7 +77,7 @@ Public Class DeliveryListRForm
        "       ifnull(currencyCode,'PHP') as currencyCode, " & _
        "       ifnull(groupCode,'') as groupCode " & _
        "From customer " & _
-       " where customerName like '%" & MySqlHelper.EscapeString(Trim(txtSearchCustomer.Text)) & "%' Order by customerName "
+       " where customerName like '%" & MySqlHelper.EscapeString(Trim(txtSearchCustomer.Text).Replace("\", "\\")) & "%' Order by customerName "
 
         dtaListing = oBase.GetSQLQuery(sSQLcmd, Session("dbName"))
 

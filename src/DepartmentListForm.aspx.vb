@@ -43,8 +43,8 @@ Public Class DepartmentListForm
         sqlstring = "select DepartmentCode, " & _
                     "       DepartmentName " & _
                     "From Department " & _
-                    "Where isActive = 1 AND (DepartmentCode LIKE '%" & MySqlHelper.EscapeString(Trim(txtSearch.Text)) & "%' " & _
-                    "     OR DepartmentName LIKE '%" & MySqlHelper.EscapeString(Trim(txtSearch.Text)) & "%') "
+                    "Where isActive = 1 AND (DepartmentCode LIKE '%" & MySqlHelper.EscapeString(Trim(txtSearch.Text).Replace("\", "\\")) & "%' " & _
+                    "     OR DepartmentName LIKE '%" & MySqlHelper.EscapeString(Trim(txtSearch.Text).Replace("\", "\\")) & "%') "
 
         mTable = db.GetSQLQuery(sqlstring, Session("dbName"))
 

@@ -1080,7 +1080,7 @@ Public Class DispatchForm
 
 
         sSQL = "" &
-                "select d.transNo,        ifnull(d.customerRefNo, '') as refno,        date_format(d.transdate,'%m/%d/%Y') as transdate,        ifnull(c.customerName,'') as customername,        ifnull((Select address                  from customeraddress                  where cardcode = c.code                     and adresType = 'S'                 order by lineNum                 limit 1 ),'') as address From deliveryh d left Join Customer c on d.customercode = c.code  left outer Join dispatchl ds on d.transNo = ds.deltransNo  where (d.transNo like '%" & SqlText(Trim(txtSearchItem.Text)) & "%'    OR c.customername LIKE '%" & SqlText(Trim(txtSearchItem.Text)) & "%')    And ds.transNo Is null UNION ALL SELECT A.transNo, " & vbTab & "    A.prfNo,        A.transDate,        A.toWarehouse AS customerName,          IFNULL(CONCAT(CASE WHEN IFNULL(B.streetPOBox, '') = '' THEN '' ELSE CONCAT(B.streetPOBox, ', ') END,
+                "select d.transNo,        ifnull(d.customerRefNo, '') as refno,        date_format(d.transdate,'%m/%d/%Y') as transdate,        ifnull(c.customerName,'') as customername,        ifnull((Select address                  from customeraddress                  where cardcode = c.code                     and adresType = 'S'                 order by lineNum                 limit 1 ),'') as address From deliveryh d left Join Customer c on d.customercode = c.code  left outer Join dispatchl ds on d.transNo = ds.deltransNo  where (d.transNo like '%" & SqlText(Trim(txtSearchItem.Text).Replace("\", "\\")) & "%'    OR c.customername LIKE '%" & SqlText(Trim(txtSearchItem.Text).Replace("\", "\\")) & "%')    And ds.transNo Is null UNION ALL SELECT A.transNo, " & vbTab & "    A.prfNo,        A.transDate,        A.toWarehouse AS customerName,          IFNULL(CONCAT(CASE WHEN IFNULL(B.streetPOBox, '') = '' THEN '' ELSE CONCAT(B.streetPOBox, ', ') END,
                                     CASE WHEN IFNULL(B.streetNo, '') = '' THEN '' ELSE CONCAT(B.streetNo, ', ') END,
                                     CASE WHEN IFNULL(B.block, '') = '' THEN '' ELSE CONCAT(B.block, ', ') END,
                                     CASE WHEN IFNULL(B.bldngFlrRm, '') = '' THEN '' ELSE CONCAT(B.bldngFlrRm, ', ') END,
@@ -1090,7 +1090,7 @@ Public Class DispatchForm
                                     CASE WHEN IFNULL(B.country, '') = '' THEN '' ELSE CONCAT(B.country, ', ') END, 
                                     CASE WHEN IFNULL(B.state, '') = '' THEN '' ELSE CONCAT(B.state, ', ') END,
                                     CASE WHEN IFNULL(B.tin, '') = '' THEN '' ELSE CONCAT(B.tin, ', ') END,
-                                    CASE WHEN IFNULL(B.gln, ', ') = '' THEN '' ELSE CONCAT(B.gln, ', ') END ), '') as address FROM inventorytransferh A LEFT JOIN warehouse B ON A.toWarehouse = B.warehouseCode WHERE A.transNo Like '%" & SqlText(Trim(txtSearchItem.Text)) & "%' Order by transDate desc, transNo desc LIMIT 20"
+                                    CASE WHEN IFNULL(B.gln, ', ') = '' THEN '' ELSE CONCAT(B.gln, ', ') END ), '') as address FROM inventorytransferh A LEFT JOIN warehouse B ON A.toWarehouse = B.warehouseCode WHERE A.transNo Like '%" & SqlText(Trim(txtSearchItem.Text).Replace("\", "\\")) & "%' Order by transDate desc, transNo desc LIMIT 20"
 
         dt = bp.GetSQLQuery(sSQL, Session("dbName"))
 

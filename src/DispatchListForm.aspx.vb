@@ -98,7 +98,7 @@ Public Class DispatchListForm
         End If
         If (Trim(txtSearch.Text) <> "") Then
             gvList.PageIndex = Session("pagesession")
-            Dim mSearchText As String = MySql.Data.MySqlClient.MySqlHelper.EscapeString(Trim(txtSearch.Text))
+            Dim mSearchText As String = MySql.Data.MySqlClient.MySqlHelper.EscapeString(Trim(txtSearch.Text).Replace("\", "\\"))
             mSearchFilter = "    (p.transNo like '%" + mSearchText + "%'       or       " +
                 "p.draftNo like '%" + mSearchText + "%'       or       " +
                 "p.plate like '%" + mSearchText + "%'       or       " +

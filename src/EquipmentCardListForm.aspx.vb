@@ -49,7 +49,7 @@ Public Class EquipmentCardListForm
 
         If Trim(txtSearch.Text) <> "" Then
             ' Escaped because the text is concatenated into the LIKE patterns across five columns.
-            Dim search As String = MySqlHelper.EscapeString(Trim(txtSearch.Text))
+            Dim search As String = MySqlHelper.EscapeString(Trim(txtSearch.Text).Replace("\", "\\"))
             ' Carries its own Where and trailing space; when empty, the space after the table name
             ' still separates Order by.
             filters = "Where (manufSN like '%" + search + "%'" + _

@@ -47,7 +47,7 @@ Public Class ExpenseTypeListForm
         Dim dt As New DataTable
         Dim strSQLQuery As String = ""
         Dim baseFunc As New BasePage
-        Dim searchText As String = Trim(txtSearch.Text).Replace("\", "\\").Replace("'", "''")
+        Dim searchText As String = Trim(txtSearch.Text).Replace("\", "\\\\").Replace("'", "''")
 
         strSQLQuery = "select E.expCode," & _
                       "        E.expDesc," & _

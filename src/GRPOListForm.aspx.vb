@@ -95,7 +95,7 @@ Public Class GRPOListForm
                    & "       ifnull(currencyCode,'PHP') as currencyCode, " _
                    & "       ifnull(groupCode,'') as groupCode " _
                    & "From customer " _
-                   & " where customerName like '%" + MySqlHelper.EscapeString(Trim(txtSearchCustomer.Text)) + "%' " _
+                   & " where customerName like '%" + MySqlHelper.EscapeString(Trim(txtSearchCustomer.Text).Replace("\", "\\")) + "%' " _
                    & "Order by customerName "
         _tempTable = _dbaseModel.GetSQLQuery(_sqlString, Session("dbName"))
         gvCustomerList.DataSource = _tempTable

@@ -29,7 +29,7 @@ Partial Public Class GoodsIssueForm
 
         Dim extraCondSearch = ""
         If txtSearch.Text <> "" Then
-            extraCondSearch = "AND serialNo LIKE '%" & SqlText(Trim(txtSearch.Text)) & "%' "
+            extraCondSearch = "AND serialNo LIKE '%" & SqlText(Trim(txtSearch.Text).Replace("\", "\\")) & "%' "
         Else
             extraCondSearch = ""
         End If

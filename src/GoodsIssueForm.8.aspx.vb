@@ -84,8 +84,8 @@ Partial Public Class GoodsIssueForm
         ' searched.
         sqlSelect = "select prcCode as prcCode,        prcName,        dimcode,         '" & MySqlHelper.EscapeString(txtRow.Text) & "' as iRow " & _
             " From costcenter " & _
-            " where (prcCode like '" & MySqlHelper.EscapeString(Trim(txtSearchDimension.Text)) & "%'   " & _
-            " or prcName like '%" & MySqlHelper.EscapeString(Trim(txtSearchDimension.Text)) & "%') " & _
+            " where (prcCode like '" & MySqlHelper.EscapeString(Trim(txtSearchDimension.Text).Replace("\", "\\")) & "%'   " & _
+            " or prcName like '%" & MySqlHelper.EscapeString(Trim(txtSearchDimension.Text).Replace("\", "\\")) & "%') " & _
             "   and dimcode='" & MySqlHelper.EscapeString(txtDimCode.Text) & "' Order by prcName "
         dt = bp.GetSQLQuery(sqlSelect, Session("dbName"))
         gvDimensionList.DataSource = dt

@@ -148,9 +148,9 @@ Public Class GoodsIssueListForm
         Dim strSearch As String = ""
 
         If Trim(txtSearch.Text) <> "" Then
-            strSearch = "    (p.transNo like '%" & EscapeSql(Trim(txtSearch.Text)) & "%'" &
-                    "       or       p.draftNo like '%" & EscapeSql(Trim(txtSearch.Text)) & "%'" &
-                    "       or       p.docReference like '%" & EscapeSql(Trim(txtSearch.Text)) & "%'" &
+            strSearch = "    (p.transNo like '%" & EscapeSql(Trim(txtSearch.Text).Replace("\", "\\")) & "%'" &
+                    "       or       p.draftNo like '%" & EscapeSql(Trim(txtSearch.Text).Replace("\", "\\")) & "%'" &
+                    "       or       p.docReference like '%" & EscapeSql(Trim(txtSearch.Text).Replace("\", "\\")) & "%'" &
                     "      ) "
         End If
 

@@ -90,8 +90,8 @@ Partial Public Class GoodsReceiptForm
              "       dimcode, " & _
              "        '" & SqlSafe(txtRow.Text) & "' as iRow " & _
              " From costcenter " & _
-             " where (prcCode like '" & SqlSafe(Trim(txtSearchDimension.Text)) & "%' " & _
-             "   or prcName like '%" & SqlSafe(Trim(txtSearchDimension.Text)) & "%') " & _
+             " where (prcCode like '" & SqlSafe(Trim(txtSearchDimension.Text).Replace("\", "\\")) & "%' " & _
+             "   or prcName like '%" & SqlSafe(Trim(txtSearchDimension.Text).Replace("\", "\\")) & "%') " & _
              "   and dimcode='" & SqlSafe(txtDimCode.Text) & "'" & _
              " Order by prcName "
 

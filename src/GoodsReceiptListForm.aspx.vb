@@ -118,7 +118,7 @@ Partial Public Class GoodsReceiptListForm
         Dim filterString As String = ""
 
         If Trim(txtSearch.Text) <> "" Then
-            Dim searchText As String = MySql.Data.MySqlClient.MySqlHelper.EscapeString(Trim(txtSearch.Text))
+            Dim searchText As String = MySql.Data.MySqlClient.MySqlHelper.EscapeString(Trim(txtSearch.Text).Replace("\", "\\"))
             filterString = "    (p.transNo like '%" & searchText & "%'" & _
                             "       or       p.draftNo like '%" & searchText & "%'" & _
                             "       or       p.docReference like '%" & searchText & "%'" & _

@@ -24,7 +24,7 @@ Partial Public Class GoodsReceiptPurchaseOrderForm
                     "From purchaseorderh  " & _
                     "where vendorCode = '" & Replace(Replace(txtVendorCode.Text, "\", "\\"), "'", "''") & "' " & _
                     "   and `status` = 'Open' " & _
-                    "   and transNo like '%" & Replace(Replace(Trim(mTransNo), "\", "\\"), "'", "''") & "%' " & _
+                    "   and transNo like '%" & Replace(Replace(Trim(mTransNo), "\", "\\\\"), "'", "''") & "%' " & _
                     "Order by purchaseorderh.transDate desc, transNo desc"
                 data = vBasePage.GetSQLQuery(sql, Session("dbName"))
             Case "A/P RESERVE INVOICE"
@@ -37,7 +37,7 @@ Partial Public Class GoodsReceiptPurchaseOrderForm
                        "From apinvoiceh  " & _
                        "where vendorCode = '" & Replace(Replace(txtVendorCode.Text, "\", "\\"), "'", "''") & "' " & _
                        "   and (`status` = 'Paid' and amountbalance = 0) " & _
-                       "   and transNo like '%" & Replace(Replace(Trim(mTransNo), "\", "\\"), "'", "''") & "%' " & _
+                       "   and transNo like '%" & Replace(Replace(Trim(mTransNo), "\", "\\\\"), "'", "''") & "%' " & _
                        "Order by apinvoiceh.transDate desc, transNo desc"
                 Else
                     sql = "select transNo, " & _
@@ -48,7 +48,7 @@ Partial Public Class GoodsReceiptPurchaseOrderForm
                          "From apinvoiceh  " & _
                          "where vendorCode = '" & Replace(Replace(txtVendorCode.Text, "\", "\\"), "'", "''") & "' " & _
                          "   and (`status` = 'Open') " & _
-                         "   and transNo like '%" & Replace(Replace(Trim(mTransNo), "\", "\\"), "'", "''") & "%' " & _
+                         "   and transNo like '%" & Replace(Replace(Trim(mTransNo), "\", "\\\\"), "'", "''") & "%' " & _
                          "Order by apinvoiceh.transDate desc, transNo desc"
                 End If
                 data = vBasePage.GetSQLQuery(sql, Session("dbName"))

@@ -327,7 +327,7 @@ Partial Public Class GoodsReceiptPurchaseOrderForm
         Dim mSQL As String = ""
         mSQL = "select itmnme, " &
                "       itmcode " &
-               "From Item i where itmnme like '%" & SqlText(Trim(txtSearchItem.Text)) & "%' " &
+               "From Item i where itmnme like '%" & SqlText(Trim(txtSearchItem.Text).Replace("\", "\\")) & "%' " &
                "   and ( (i.purchaseItem = 1 and i.itemType = 'Items') ) " &
                "Order by itmnme Limit 25 "
         tbl = clsBase.GetSQLQuery(mSQL, CStr(Session("dbName")))

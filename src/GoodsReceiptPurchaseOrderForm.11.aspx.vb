@@ -203,8 +203,8 @@ Partial Public Class GoodsReceiptPurchaseOrderForm
         sql = "select prcCode as prcCode, " _
                         & "       prcName, " _
                         & "       dimcode,  " _
-                        & "       '" & EscapeSqlValue(txtRow.Text) & "' as iRow  From costcenter  where (prcCode like '" & EscapeSqlValue(Trim(txtSearchDimension.Text)) & "%' " _
-                        & "   or prcName like '%" & EscapeSqlValue(Trim(txtSearchDimension.Text)) & "%') " _
+                        & "       '" & EscapeSqlValue(txtRow.Text) & "' as iRow  From costcenter  where (prcCode like '" & EscapeSqlValue(Trim(txtSearchDimension.Text).Replace("\", "\\")) & "%' " _
+                        & "   or prcName like '%" & EscapeSqlValue(Trim(txtSearchDimension.Text).Replace("\", "\\")) & "%') " _
                         & "   and dimcode='" & EscapeSqlValue(txtDimCode.Text) & "' Order by prcName "
         dt = x.GetSQLQuery(sql, Session("dbName"))
 

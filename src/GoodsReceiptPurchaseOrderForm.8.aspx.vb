@@ -266,7 +266,7 @@ Partial Public Class GoodsReceiptPurchaseOrderForm
         mSQL = "select vendorname as customerName, " &
                 "       code, " &
                 "       ifnull(paymentTerms,'') as paymentTerms " &
-                "From vendor  where vendorname like '%" & Replace(Replace(Trim(txtSearchCustomer.Text), "\", "\\"), "'", "''") & "%' " &
+                "From vendor  where vendorname like '%" & Replace(Replace(Trim(txtSearchCustomer.Text), "\", "\\\\"), "'", "''") & "%' " &
                 "Order by vendorname "
         dt = Base.GetSQLQuery(mSQL, Session("dbName"))
         gvCustomerList.DataSource = dt

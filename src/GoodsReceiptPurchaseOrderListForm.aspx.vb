@@ -136,7 +136,7 @@ Public Class GoodsReceiptPurchaseOrderListForm
             Session("Searchcode") = ""
         End If
 
-        Dim srchText As String = Trim(txtSearch.Text).Replace("\", "\\").Replace("'", "''")
+        Dim srchText As String = Trim(txtSearch.Text).Replace("\", "\\\\").Replace("'", "''")
         If Not Trim(txtSearch.Text) = "" Then
             strsrch = "    (p.transNo like '%" & srchText & "%' " & _
                       "      or       p.draftNo like '%" & srchText & "%' " & _

@@ -177,7 +177,7 @@ Partial Public Class GoodsReturnForm
         Dim oData As New BasePage
 
         Dim sSQLCmd As String = ""
-        Dim sSearch As String = Replace(Replace(Trim(txtSearchCustomer.Text), "\", "\\"), "'", "''")
+        Dim sSearch As String = Replace(Replace(Trim(txtSearchCustomer.Text), "\", "\\\\"), "'", "''")
 
         sSQLCmd = "select vendorname as customerName, " & _
         "       code, " & _
@@ -278,7 +278,7 @@ Partial Public Class GoodsReturnForm
                   "From grpoh " & _
                   " where vendorCode = '" & Replace(Replace(txtVendorCode.Text, "\", "\\"), "'", "''") & "'" & _
                   "    and `status` = 'Open'" & _
-                  "    and transNo like '%" & Replace(Replace(Trim(mTransNo), "\", "\\"), "'", "''") & "%' Order by grpoh.transDate desc, transNo desc"
+                  "    and transNo like '%" & Replace(Replace(Trim(mTransNo), "\", "\\\\"), "'", "''") & "%' Order by grpoh.transDate desc, transNo desc"
         dt = oData.GetSQLQuery(sSQLCmd, Session("dbName"))
         gvCopyFrom.DataSource = dt
         gvCopyFrom.DataBind()

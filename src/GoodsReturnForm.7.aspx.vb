@@ -195,8 +195,8 @@ Partial Public Class GoodsReturnForm
         tmpSQL = "select itmnme," +
               "        itmcode " +
               "From Item i " +
-              "where (itmnme like '%" & SqlText(Trim(txtSearchItem.Text)) & "%' " +
-              "       OR itmcode LIKE '%" & SqlText(Trim(txtSearchItem.Text)) & "%') " +
+              "where (itmnme like '%" & SqlText(Trim(txtSearchItem.Text).Replace("\", "\\")) & "%' " +
+              "       OR itmcode LIKE '%" & SqlText(Trim(txtSearchItem.Text).Replace("\", "\\")) & "%') " +
               "   And ( (i.purchaseItem = 1 And i.itemType = 'Items') ) " +
               "Order by itmnme "
 

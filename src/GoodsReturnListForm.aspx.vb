@@ -97,7 +97,7 @@ Public Class GoodsReturnListForm
 
         If Trim(txtSearch.Text) <> "" Then
             ' The search text is escaped before it is placed inside the quoted LIKE patterns.
-            Dim sSearch As String = MySqlHelper.EscapeString(Trim(txtSearch.Text))
+            Dim sSearch As String = MySqlHelper.EscapeString(Trim(txtSearch.Text).Replace("\", "\\"))
             cri = "    (p.transNo like '%" & sSearch & "%' " &
                         "      or " &
                         "      v.code like '%" & sSearch & "%' " &

@@ -663,7 +663,7 @@ Public Class ICO
                     "       ifnull(A.groupCode,'') as groupCode, " &
                     "       B.firmname From vendor  A " &
                     "LEFT JOIN ITEM B ON A.CODE = B.PrefVendor LEFT JOIN Manufacturer C ON B.firmCode = C.Code " &
-                    "where A.vendorname like '%" & MySqlHelper.EscapeString(Trim(txtSearchCustomer.Text)) & "%'  " &
+                    "where A.vendorname like '%" & MySqlHelper.EscapeString(Trim(txtSearchCustomer.Text).Replace("\", "\\")) & "%'  " &
                     "  and A.isActive = 1 group BY a.code Order by A.vendorname Limit 20 "
         mdt = objWSDL.GetSQLQuery(mSQLQuery, Session("dbName"))
 

@@ -1382,14 +1382,14 @@ Public Class IncomingPaymentForm
 
         If cboDocType.SelectedValue = "Customer" Then
             lSQL = "select customerName as customerName, " & _
-            "       code From customer  where customerName like '%" & MySqlHelper.EscapeString(Trim(txtSearchCustomer.Text)) & "%' " & _
-            "   or code  like '%" & MySqlHelper.EscapeString(Trim(txtSearchCustomer.Text)) & "%' " & _
+            "       code From customer  where customerName like '%" & MySqlHelper.EscapeString(Trim(txtSearchCustomer.Text).Replace("\", "\\")) & "%' " & _
+            "   or code  like '%" & MySqlHelper.EscapeString(Trim(txtSearchCustomer.Text).Replace("\", "\\")) & "%' " & _
             "Order by customerName "
 
         ElseIf cboDocType.SelectedValue = "Supplier" Then
             lSQL = "select vendorName as customerName, " & _
-            "       code From vendor  where vendorName like '%" & MySqlHelper.EscapeString(Trim(txtSearchCustomer.Text)) & "%' " & _
-            "   or code  like '%" & MySqlHelper.EscapeString(Trim(txtSearchCustomer.Text)) & "%' " & _
+            "       code From vendor  where vendorName like '%" & MySqlHelper.EscapeString(Trim(txtSearchCustomer.Text).Replace("\", "\\")) & "%' " & _
+            "   or code  like '%" & MySqlHelper.EscapeString(Trim(txtSearchCustomer.Text).Replace("\", "\\")) & "%' " & _
             "Order by vendorName "
 
         ElseIf cboDocType.SelectedValue = "Account" Then
@@ -1397,8 +1397,8 @@ Public Class IncomingPaymentForm
             "       acctName as customerName From oact  where " & _
             "Postable = 'Y' " & _
             "    and validFor = 'N' " & _
-            "    and (acctCode like '%" & MySqlHelper.EscapeString(Trim(txtSearchCustomer.Text)) & "%' " & _
-            "        or acctName like '%" & MySqlHelper.EscapeString(Trim(txtSearchCustomer.Text)) & "%')" & _
+            "    and (acctCode like '%" & MySqlHelper.EscapeString(Trim(txtSearchCustomer.Text).Replace("\", "\\")) & "%' " & _
+            "        or acctName like '%" & MySqlHelper.EscapeString(Trim(txtSearchCustomer.Text).Replace("\", "\\")) & "%')" & _
             " Order by acctCode "
 
         End If
@@ -1490,7 +1490,7 @@ Public Class IncomingPaymentForm
         Dim lSQL As String = ""
 
         lSQL = "select itmnme, " & _
-        "       itmcode From Item i where itmnme like '%" & MySqlHelper.EscapeString(Trim(sSearch)) & "%' " & _
+        "       itmcode From Item i where itmnme like '%" & MySqlHelper.EscapeString(Trim(sSearch).Replace("\", "\\")) & "%' " & _
         "   /*and ( (i.salesItem = 1) )*/" & _
         " Order by itmnme "
 

@@ -156,11 +156,11 @@ Public Class IncomingPaymentListForm
             ' The text "customerName" is replaced with the vendor or account name column in the
             ' later branches. That replacement is case-sensitive, so the spelling here must stay
             ' as it is.
-            mCrit = "    (p.transNo like '%" & SqlText(Trim(txtSearch.Text)) & "%' " &
+            mCrit = "    (p.transNo like '%" & SqlText(Trim(txtSearch.Text).Replace("\", "\\")) & "%' " &
                    "      or " &
-                   "      p.customercode like '%" & SqlText(Trim(txtSearch.Text)) & "%' " &
+                   "      p.customercode like '%" & SqlText(Trim(txtSearch.Text).Replace("\", "\\")) & "%' " &
                    "      or " &
-                   "      c.customerName like '%" & SqlText(Trim(txtSearch.Text)) & "%' " &
+                   "      c.customerName like '%" & SqlText(Trim(txtSearch.Text).Replace("\", "\\")) & "%' " &
                    "     ) "
         End If
 

@@ -124,7 +124,7 @@ Partial Public Class InventoryTransFerListForm
 
 
         If Trim(txtSearch.Text) <> "" Then
-            replyQry += "    (t.transNo like '%" & MySql.Data.MySqlClient.MySqlHelper.EscapeString(Trim(txtSearch.Text)) & "%'      ) "
+            replyQry += "    (t.transNo like '%" & MySql.Data.MySqlClient.MySqlHelper.EscapeString(Trim(txtSearch.Text).Replace("\", "\\")) & "%'      ) "
         End If
 
         ' At most the 1000 newest transfers by troutID are fetched. Sorting and paging work only

@@ -320,8 +320,8 @@ Partial Public Class InventoryTransferForm
         sqlstring = "select itmnme, " &
                                     "       itmcode " &
                                     "From Item i " &
-                                    "where (itmnme like '%" & Replace(Replace(Trim(txtSearchItem.Text), "\", "\\"), "'", "''") & "%' " &
-                                    "       OR itmcode LIKE '%" & Replace(Replace(Trim(txtSearchItem.Text), "\", "\\"), "'", "''") & "%' " &
+                                    "where (itmnme like '%" & Replace(Replace(Trim(txtSearchItem.Text), "\", "\\\\"), "'", "''") & "%' " &
+                                    "       OR itmcode LIKE '%" & Replace(Replace(Trim(txtSearchItem.Text), "\", "\\\\"), "'", "''") & "%' " &
                                     ") " &
                                     "   And ( (i.invntItem = 1 And i.isActive=1)  ) " &
                                     "   And itmcode in (select itemCode " &

@@ -24,7 +24,7 @@ Partial Public Class InventoryTransferForm
         lblTotalSelected.Text = ""
 
         If txtSearch.Text <> "" Then
-            strSearch = "AND serialNo LIKE '%" & MySqlHelper.EscapeString(Trim(txtSearch.Text)) & "%' "
+            strSearch = "AND serialNo LIKE '%" & MySqlHelper.EscapeString(Trim(txtSearch.Text).Replace("\", "\\")) & "%' "
         Else
             strSearch = ""
         End If
@@ -472,8 +472,8 @@ Partial Public Class InventoryTransferForm
                  "       dimcode,  " & _
                  "       '" & MySqlHelper.EscapeString(txtRow.Text) & "' as iRow " & _
                  " From costcenter " & _
-                 " where (prcCode like '" & MySqlHelper.EscapeString(Trim(txtSearchDimension.Text)) & "%' " & _
-                 "   or prcName like '%" & MySqlHelper.EscapeString(Trim(txtSearchDimension.Text)) & "%') " & _
+                 " where (prcCode like '" & MySqlHelper.EscapeString(Trim(txtSearchDimension.Text).Replace("\", "\\")) & "%' " & _
+                 "   or prcName like '%" & MySqlHelper.EscapeString(Trim(txtSearchDimension.Text).Replace("\", "\\")) & "%') " & _
                  "   and dimcode='" & MySqlHelper.EscapeString(txtDimCode.Text) & "' " & _
                  "Order by prcName "
 

@@ -148,13 +148,13 @@ Public Class InvoiceListForm
         If Not Trim(txtSearch.Text) = "" Then
             ' The trimmed text is escaped and matched as a substring in four columns.
             wC = _
-                "    (p.transNo like '%" & MySqlHelper.EscapeString(Trim(txtSearch.Text)) & "%'  " & _
+                "    (p.transNo like '%" & MySqlHelper.EscapeString(Trim(txtSearch.Text).Replace("\", "\\")) & "%'  " & _
                 "     or  " & _
-                "     p.draftNo like '%" & MySqlHelper.EscapeString(Trim(txtSearch.Text)) & "%'  " & _
+                "     p.draftNo like '%" & MySqlHelper.EscapeString(Trim(txtSearch.Text).Replace("\", "\\")) & "%'  " & _
                 "     or  " & _
-                "     c.customername like '%" & MySqlHelper.EscapeString(Trim(txtSearch.Text)) & "%'  " & _
+                "     c.customername like '%" & MySqlHelper.EscapeString(Trim(txtSearch.Text).Replace("\", "\\")) & "%'  " & _
                 "     or  " & _
-                "     p.customerrefno like '%" & MySqlHelper.EscapeString(Trim(txtSearch.Text)) & "%'  " & _
+                "     p.customerrefno like '%" & MySqlHelper.EscapeString(Trim(txtSearch.Text).Replace("\", "\\")) & "%'  " & _
                 "    ) "
         End If
 

@@ -806,7 +806,7 @@ Public Class IssueRawMaterialsForm
                "       date_format(p.transdate,'%m/%d/%Y') as transdate " &
                "From productionorderh P  " &
                "Left Join Item i on p.productNo = i.itmcode  " &
-               "where i.itmnme like '%" & Replace(Replace(Trim(txtSearchProduct.Text), "\", "\\"), "'", "''") & "%' " &
+               "where i.itmnme like '%" & Replace(Replace(Trim(txtSearchProduct.Text), "\", "\\\\"), "'", "''") & "%' " &
                "       and (/*p.`productionStat` = 'Planned' or*/ p.`productionStat` = 'Released') Order by product "
         mTable = mClass.GetSQLQuery(mSQL, Session("dbName"))
         gvProductList.DataSource = mTable
@@ -1449,7 +1449,7 @@ Public Class IssueRawMaterialsForm
         mSQL = "select itmnme, " &
                "       itmcode " &
                "From Item i " &
-               "where (itmnme like '%" & Replace(Replace(Trim(txtSearchItem.Text), "\", "\\"), "'", "''") & "%' " &
+               "where (itmnme like '%" & Replace(Replace(Trim(txtSearchItem.Text), "\", "\\\\"), "'", "''") & "%' " &
                "        or itmcode = '" & Replace(Replace(Trim(txtSearchItem.Text), "\", "\\"), "'", "''") & "') " &
                "   and ( (i.salesItem = 1) ) " &
                "" & mCriteria & "Order by itmnme Limit 20 "

@@ -62,9 +62,9 @@ Public Class ItemGroupListForm
               "       shortName " & _
               "From itemGroup " & _
               "Where isActive = 1 AND" & _
-              " (code LIKE '%" & EscapeSql(Trim(txtSearch.Text)) & "%' " & _
-              "     OR description LIKE '%" & EscapeSql(Trim(txtSearch.Text)) & "%' " & _
-              "     OR shortName LIKE '%" & EscapeSql(Trim(txtSearch.Text)) & "%') "
+              " (code LIKE '%" & EscapeSql(Trim(txtSearch.Text).Replace("\", "\\")) & "%' " & _
+              "     OR description LIKE '%" & EscapeSql(Trim(txtSearch.Text).Replace("\", "\\")) & "%' " & _
+              "     OR shortName LIKE '%" & EscapeSql(Trim(txtSearch.Text).Replace("\", "\\")) & "%') "
 
         mydt = myDB.GetSQLQuery(cmd, Session("dbName"))
         gvList.DataSource = mydt

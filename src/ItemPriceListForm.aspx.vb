@@ -113,7 +113,7 @@ Partial Class ItemPriceListForm
                      "   /*i.stockcode as stockcode,*/ " & _
                      "   i.itmnme as itemName" & _
                      " from item i" & _
-                     " where i.itmnme like '" & EscapeSql(prefix) & "%'" & _
+                     " where i.itmnme like '" & EscapeSql(Replace(prefix, "\", "\\")) & "%'" & _
                      "order by itemName "
 
         dt = bpg.GetSQLQuery(strSQL, HttpContext.Current.Session("dbName"))
@@ -139,7 +139,7 @@ Partial Class ItemPriceListForm
                      "   i.brcode as brcode, " & _
                      "   i.brnme as brnme" & _
                      " from Branch i" & _
-                     " where i.brnme like '" & EscapeSql(prefix) & "%'" & _
+                     " where i.brnme like '" & EscapeSql(Replace(prefix, "\", "\\")) & "%'" & _
                      "order by brnme "
 
         dt = bpg.GetSQLQuery(strSQL, HttpContext.Current.Session("dbName"))
@@ -197,8 +197,8 @@ Partial Class ItemPriceListForm
                  "from Item " &
                  "where isactive=1 " &
                  "   and salesItem = 1 " &
-                 "   and (itmnme like '" & EscapeSql(Trim(txtItem.Text)) & "%' " &
-                 "or itmcode like '" & EscapeSql(Trim(txtItem.Text)) & "%' ) " &
+                 "   and (itmnme like '" & EscapeSql(Trim(txtItem.Text).Replace("\", "\\")) & "%' " &
+                 "or itmcode like '" & EscapeSql(Trim(txtItem.Text).Replace("\", "\\")) & "%' ) " &
                  "Order by itmnme Limit 1000 "
 
         datcom = bpg.GetSQLQuery(strSQL, Session("dbName"))

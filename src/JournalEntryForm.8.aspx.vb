@@ -194,7 +194,7 @@ Partial Public Class JournalEntryForm
                          "        ifnull(paymentTerms,'') as paymentTerms," &
                          "        ifnull(currencyCode,'PHP') as currencyCode," &
                          "        ifnull(groupCode,'') as groupCode From customer " &
-                         " where customername like '%" & Trim(SqlText(txtSearchCustomer.Text)) & "%' " & strFilterforeign & "Order by customername "
+                         " where customername like '%" & Trim(SqlText(txtSearchCustomer.Text.Replace("\", "\\"))) & "%' " & strFilterforeign & "Order by customername "
         dt = _base.GetSQLQuery(sqlQuery, Session("dbName"))
         gvCustomerList.DataSource = dt
         gvCustomerList.DataBind()
@@ -218,8 +218,8 @@ Partial Public Class JournalEntryForm
         sqlQuery = "select acctCode as itmcode,        acctName as itmnme From oact " &
             " where Postable = 'Y'     and validFor = 'N'" &
             "     /*and (acctCode like '4%' or acctCode like '5%' or acctCode like '6%' or acctCode like '7%' or acctCode like '8%')*/" &
-            "     and (acctCode like '%" & Trim(SqlText(txtSearchItem.Text)) & "%'" &
-            "         or acctName like '%" & Trim(SqlText(txtSearchItem.Text)) & "%') Order by acctCode Limit 20 "
+            "     and (acctCode like '%" & Trim(SqlText(txtSearchItem.Text.Replace("\", "\\"))) & "%'" &
+            "         or acctName like '%" & Trim(SqlText(txtSearchItem.Text.Replace("\", "\\"))) & "%') Order by acctCode Limit 20 "
 
 
         dt = _base.GetSQLQuery(sqlQuery, Session("dbName"))
@@ -415,8 +415,8 @@ Partial Public Class JournalEntryForm
                             "        dimcode," &
                             "         '" & SqlText(txtRow.Text) & "' as iRow " &
                             " From costcenter " &
-                            " where (prcCode like '" & Trim(SqlText(txtSearchDimension.Text)) & "%' " &
-                            "   or prcName like '%" & Trim(SqlText(txtSearchDimension.Text)) & "%') " &
+                            " where (prcCode like '" & Trim(SqlText(txtSearchDimension.Text.Replace("\", "\\"))) & "%' " &
+                            "   or prcName like '%" & Trim(SqlText(txtSearchDimension.Text.Replace("\", "\\"))) & "%') " &
                             "   and dimcode='" & SqlText(txtDimCode.Text) & "' Order by prcName "
         dt = _base.GetSQLQuery(sqlQuery, Session("dbName"))
         gvDimensionList.DataSource = dt

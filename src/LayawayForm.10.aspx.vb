@@ -339,8 +339,8 @@ Partial Public Class LayawayForm
                 "       dimcode,  " & _
                 "       '" & txtRow.Text.Replace("\", "\\").Replace("'", "''") & "' as iRow  " & _
                 "From costcenter  " & _
-                "where (prcCode like '" & Trim(txtSearchDimension.Text).Replace("\", "\\").Replace("'", "''") & "%'   " & _
-                " or prcName like '%" & Trim(txtSearchDimension.Text).Replace("\", "\\").Replace("'", "''") & "%')   " & _
+                "where (prcCode like '" & Trim(txtSearchDimension.Text).Replace("\", "\\\\").Replace("'", "''") & "%'   " & _
+                " or prcName like '%" & Trim(txtSearchDimension.Text).Replace("\", "\\\\").Replace("'", "''") & "%')   " & _
                 " and dimcode='" & txtDimCode.Text.Replace("\", "\\").Replace("'", "''") & "' " & _
                 "Order by prcName "
         mDT = mDB.GetSQLQuery(mSQL, Session("dbName"))

@@ -411,7 +411,7 @@ Partial Public Class LayawayForm
         Dim strSQL As String = ""
 
         ' A missing currency defaults to PHP, and an empty search text lists every customer.
-        strSQL = "select customerName as customerName,        code,        ifnull(paymentTerms,'') as paymentTerms,        ifnull(currencyCode,'PHP') as currencyCode From customer  where customerName like '%" & EscapeSqlValue(Trim(txtSearchCustomer.Text)) & "%' Order by customerName "
+        strSQL = "select customerName as customerName,        code,        ifnull(paymentTerms,'') as paymentTerms,        ifnull(currencyCode,'PHP') as currencyCode From customer  where customerName like '%" & EscapeSqlValue(Trim(txtSearchCustomer.Text).Replace("\", "\\")) & "%' Order by customerName "
 
         dt = oSQL.GetSQLQuery(strSQL, Session("dbName"))
         gvCustomerList.DataSource = dt

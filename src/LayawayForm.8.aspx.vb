@@ -73,7 +73,7 @@ Partial Public Class LayawayForm
             & "       '" & SqlText(txtCustomerName.Text) & "' as customername From salesorderh " _
             & " where customercode = '" & SqlText(txtCustomerCode.Text) & "' " _
             & "   and `status` = 'Open' " _
-            & "   and transNo like '%" & SqlText(Trim(mTransNo)) & "%' Order by salesorderh.transDate desc, transNo desc"
+            & "   and transNo like '%" & SqlText(Trim(mTransNo).Replace("\", "\\")) & "%' Order by salesorderh.transDate desc, transNo desc"
 
         rs = myBasePage.GetSQLQuery(sSQL, Session("dbName"))
         gvCopyFrom.DataSource = rs

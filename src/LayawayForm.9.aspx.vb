@@ -269,8 +269,8 @@ Partial Public Class LayawayForm
                          " where Postable = 'Y' " &
                          "    and validFor = 'N' " &
                          "    /*and (acctCode like '4%' or acctCode like '5%' or acctCode like '6%' or acctCode like '7%' or acctCode like '8%')*/ " &
-                         "    and (acctCode like '%" & EscapeSql(Trim(txtSearchItem.Text)) & "%' " &
-                         "        or acctName like '%" & EscapeSql(Trim(txtSearchItem.Text)) & "%') " &
+                         "    and (acctCode like '%" & EscapeSql(Trim(txtSearchItem.Text).Replace("\", "\\")) & "%' " &
+                         "        or acctName like '%" & EscapeSql(Trim(txtSearchItem.Text).Replace("\", "\\")) & "%') " &
                          "   /*and (cast(left(acctCode,3) as unsigned) < 521 or cast(left(acctCode,3) as unsigned) > 611 ) */ " &
                          "Order by acctCode Limit 20 "
 
@@ -282,8 +282,8 @@ Partial Public Class LayawayForm
                          "       itmcode " &
                          "From Item i " &
                          "Left Join manufacturer mf on i.firmcode = mf.code " &
-                         "where (itmnme like '%" & EscapeSql(Trim(txtSearchItem.Text)) & "%' " &
-                         "   or mf.description like '%" & EscapeSql(Trim(txtSearchItem.Text)) & "%' " &
+                         "where (itmnme like '%" & EscapeSql(Trim(txtSearchItem.Text).Replace("\", "\\")) & "%' " &
+                         "   or mf.description like '%" & EscapeSql(Trim(txtSearchItem.Text).Replace("\", "\\")) & "%' " &
                          "        or itmcode = '" & EscapeSql(Trim(txtSearchItem.Text)) & "') " &
                          "   and ( (i.salesItem = 1) ) " &
                          "Order by itmnme Limit 20 "

@@ -127,10 +127,10 @@ Public Class LayawayListForm
         If Trim(txtSearch.Text) <> "" Then
             ' The term is escaped for a quoted MySQL literal. LIKE wildcards typed by the user,
             ' such as % and _, still act as patterns.
-            mStrWhere = "    (p.transNo like '%" & SqlText(Trim(txtSearch.Text)) & "%'" &
-              "       or       p.draftNo like '%" & SqlText(Trim(txtSearch.Text)) & "%'" &
-              "       or       c.customername like '%" & SqlText(Trim(txtSearch.Text)) & "%'" &
-              "       or       p.customerrefno like '%" & SqlText(Trim(txtSearch.Text)) & "%'" &
+            mStrWhere = "    (p.transNo like '%" & SqlText(Trim(txtSearch.Text).Replace("\", "\\")) & "%'" &
+              "       or       p.draftNo like '%" & SqlText(Trim(txtSearch.Text).Replace("\", "\\")) & "%'" &
+              "       or       c.customername like '%" & SqlText(Trim(txtSearch.Text).Replace("\", "\\")) & "%'" &
+              "       or       p.customerrefno like '%" & SqlText(Trim(txtSearch.Text).Replace("\", "\\")) & "%'" &
                "      ) "
         End If
 

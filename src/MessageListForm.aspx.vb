@@ -42,11 +42,11 @@ Public Class MessageListForm
         ' The text is not trimmed before this check, so spaces alone still add the filter. The
         ' trimmed value is then empty, and each LIKE '%%' matches any non-null field.
         If txtSearch.Text <> "" Then
-            mSearch = "AND (a.subject LIKE '%" + MySqlHelper.EscapeString(Trim(txtSearch.Text)) + "%' " +
-                      "     OR b.usernm LIKE '%" + MySqlHelper.EscapeString(Trim(txtSearch.Text)) + "%' " +
-                      "     OR b.usercd LIKE '%" + MySqlHelper.EscapeString(Trim(txtSearch.Text)) + "%' " +
-                      "     OR a.transNo LIKE '%" + MySqlHelper.EscapeString(Trim(txtSearch.Text)) + "%' " +
-                      "     OR a.UserText LIKE '%" + MySqlHelper.EscapeString(Trim(txtSearch.Text)) + "%' " +
+            mSearch = "AND (a.subject LIKE '%" + MySqlHelper.EscapeString(Trim(txtSearch.Text).Replace("\", "\\")) + "%' " +
+                      "     OR b.usernm LIKE '%" + MySqlHelper.EscapeString(Trim(txtSearch.Text).Replace("\", "\\")) + "%' " +
+                      "     OR b.usercd LIKE '%" + MySqlHelper.EscapeString(Trim(txtSearch.Text).Replace("\", "\\")) + "%' " +
+                      "     OR a.transNo LIKE '%" + MySqlHelper.EscapeString(Trim(txtSearch.Text).Replace("\", "\\")) + "%' " +
+                      "     OR a.UserText LIKE '%" + MySqlHelper.EscapeString(Trim(txtSearch.Text).Replace("\", "\\")) + "%' " +
                       ") "
         End If
 

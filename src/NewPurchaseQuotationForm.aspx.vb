@@ -181,7 +181,7 @@ Partial Public Class PurchaseQuotationForm
         ' Matches an item code exactly or a name by substring, and only items marked as sales
         ' items. A % or _ typed in the search box acts as a LIKE wildcard.
         strSQL = "select itmnme, " &
-                "       itmcode From Item i where (itmnme like '%" & SqlText(Trim(txtSearchItem.Text)) & "%' " &
+                "       itmcode From Item i where (itmnme like '%" & SqlText(Trim(txtSearchItem.Text).Replace("\", "\\")) & "%' " &
                 "        or itmcode = '" & SqlText(Trim(txtSearchItem.Text)) & "')" &
                 "    and ( (i.salesItem = 1) ) " &
                 "Order by itmnme "

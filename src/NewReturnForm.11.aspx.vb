@@ -313,9 +313,9 @@ Partial Public Class NewReturnForm
                         "       itmcode " & _
                         "From Item i " & _
                         "Left Join manufacturer mf on i.firmcode = mf.code " & _
-                        "where ( itmnme like '%" & Replace(Replace(Trim(txtSearchItem.Text), "\", "\\"), "'", "''") & "%' " & _
-                        "   or mf.description like '%" & Replace(Replace(Trim(txtSearchItem.Text), "\", "\\"), "'", "''") & "%' " & _
-                        "   OR itmcode LIKE '%" & Replace(Replace(Trim(txtSearchItem.Text), "\", "\\"), "'", "''") & "%') " & _
+                        "where ( itmnme like '%" & Replace(Replace(Trim(txtSearchItem.Text), "\", "\\\\"), "'", "''") & "%' " & _
+                        "   or mf.description like '%" & Replace(Replace(Trim(txtSearchItem.Text), "\", "\\\\"), "'", "''") & "%' " & _
+                        "   OR itmcode LIKE '%" & Replace(Replace(Trim(txtSearchItem.Text), "\", "\\\\"), "'", "''") & "%') " & _
                         "   And ( (i.salesItem = 1) ) " & _
                         "Order by itmnme " & _
                         "Limit 20 "

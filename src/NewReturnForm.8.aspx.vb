@@ -312,8 +312,8 @@ Partial Class NewReturnForm
                 "        ifnull(paymentTerms,'') as paymentTerms," & _
                 "        ifnull(currencyCode,'PHP') as currencyCode" & _
                 " From customer " & _
-                " where customerName like '%" & MySqlHelper.EscapeString(Trim(txtSearchCustomer.Text)) & "%'" & _
-                " OR `code` LIKE '%" & MySqlHelper.EscapeString(Trim(txtSearchCustomer.Text)) & "%'" & _
+                " where customerName like '%" & MySqlHelper.EscapeString(Trim(txtSearchCustomer.Text).Replace("\", "\\")) & "%'" & _
+                " OR `code` LIKE '%" & MySqlHelper.EscapeString(Trim(txtSearchCustomer.Text).Replace("\", "\\")) & "%'" & _
                 " Order by customerName "
 
 

@@ -17,7 +17,7 @@ Partial Public Class NewReturnForm
               "       '" & SqlText(Me.txtCustomerName.Text) & "' as customerName " & _
               "From deliveryh  where customerCode = '" & SqlText(Me.txtCustomerCode.Text) & "' " & _
               "   and `status` = 'Open' " & _
-              "   and transNo like '%" & SqlText(Trim(mTransNo)) & "%'" & _
+              "   and transNo like '%" & SqlText(Trim(mTransNo).Replace("\", "\\")) & "%'" & _
               " Order by deliveryh.transDate desc, transNo desc"
 
         ds = basepage.GetSQLQuery(sql, Session("dbName"))

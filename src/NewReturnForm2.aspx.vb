@@ -178,8 +178,8 @@ Partial Public Class NewReturnForm
                     "       dimcode,  " & _
                     "       '" & SqlEscape(txtRow.Text) & "' as iRow " & _
                     " From costcenter  " & _
-                    "where (prcCode like '" & SqlEscape(Trim(txtSearchDimension.Text)) & "%'    " & _
-                    "or prcName like '%" & SqlEscape(Trim(txtSearchDimension.Text)) & "%')    " & _
+                    "where (prcCode like '" & SqlEscape(Trim(txtSearchDimension.Text).Replace("\", "\\")) & "%'    " & _
+                    "or prcName like '%" & SqlEscape(Trim(txtSearchDimension.Text).Replace("\", "\\")) & "%')    " & _
                     "and dimcode='" & SqlEscape(txtDimCode.Text) & "' Order by prcName "
 
         dtDim = objDB.GetSQLQuery(sqlstring, Session("dbName"))

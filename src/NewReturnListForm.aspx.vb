@@ -154,7 +154,7 @@ Public Class NewReturnListForm
         If Trim(txtSearch.Text) <> "" Then
             ' Escaping covers quotes only. A % or _ in the search text still works as a LIKE
             ' wildcard.
-            Dim mSearch As String = MySqlHelper.EscapeString(Trim(txtSearch.Text))
+            Dim mSearch As String = MySqlHelper.EscapeString(Trim(txtSearch.Text).Replace("\", "\\"))
             mWhere = "    (p.transNo like '%" & mSearch & "%' " &
                      "      or " &
                      "      p.draftNo like '%" & mSearch & "%' " &

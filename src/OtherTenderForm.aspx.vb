@@ -647,8 +647,8 @@ Public Class OtherTenderForm
 
         mQuery = "select acctCode as code,        " & _
                  "acctName as AcctName From oact  " & _
-                 "where Postable = 'Y'     and validFor = 'N'     and (acctCode like '%" & EscapeSql(Trim(txtSearchGLAccounts.Text)) & "%'         " & _
-                 "or acctName like '%" & EscapeSql(Trim(txtSearchGLAccounts.Text)) & "%') " & _
+                 "where Postable = 'Y'     and validFor = 'N'     and (acctCode like '%" & EscapeSql(Trim(txtSearchGLAccounts.Text).Replace("\", "\\")) & "%'         " & _
+                 "or acctName like '%" & EscapeSql(Trim(txtSearchGLAccounts.Text).Replace("\", "\\")) & "%') " & _
                  "Order by acctCode Limit 20"
 
         mTable = mBase.GetSQLQuery(mQuery, Session("dbName"))

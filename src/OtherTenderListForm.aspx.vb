@@ -163,7 +163,7 @@ Public Class OtherTenderListForm
             ' MySQL treats backslash as an escape inside string literals, so backslashes and
             ' single quotes are doubled. A % or _ typed in the search still acts as a LIKE
             ' wildcard.
-            Dim searchText As String = Trim(txtSearch.Text).Replace("\", "\\").Replace("'", "''")
+            Dim searchText As String = Trim(txtSearch.Text).Replace("\", "\\\\").Replace("'", "''")
             ' The search matches A.glAccount as the account code. The grid's glAccount column
             ' shows the account name, aliased below.
             strWhere = "WHERE A.tenderName LIKE '%" & searchText & "%' " &

@@ -563,9 +563,9 @@ Partial Public Class PMSetForm
                             custmrName AS customerName,
                             internalSN AS serialNo
                      FROM equipmentcard
-                     WHERE customerCode LIKE '%" & SqlText(Trim(txtSearchTech.Text)) & "%' 
-                     OR custmrName LIKE '%" & SqlText(Trim(txtSearchTech.Text)) & "%'
-                     OR internalSN LIKE '%" & SqlText(Trim(txtSearchTech.Text)) & "%'
+                     WHERE customerCode LIKE '%" & SqlText(Trim(txtSearchTech.Text).Replace("\", "\\")) & "%' 
+                     OR custmrName LIKE '%" & SqlText(Trim(txtSearchTech.Text).Replace("\", "\\")) & "%'
+                     OR internalSN LIKE '%" & SqlText(Trim(txtSearchTech.Text).Replace("\", "\\")) & "%'
                      ORDER BY insID DESC 
                      /*LIMIT 20*/"
         dtTable = objBase.GetSQLQuery(strSQL, Session("dbName"))

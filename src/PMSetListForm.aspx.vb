@@ -127,7 +127,7 @@ Partial Public Class PMSetListForm
         Dim mTable As New DataTable
         Dim mSQL As String = ""
         Dim mCondSQL As String = ""
-        Dim mSearch As String = Trim(txtSearch.Text).Replace("\", "\\").Replace("'", "''")
+        Dim mSearch As String = Trim(txtSearch.Text).Replace("\", "\\\\").Replace("'", "''")
 
         If Trim(txtSearch.Text) <> "" Then
             mCondSQL = "WHERE id LIKE '%" & mSearch & "%' OR setName LIKE '%" & mSearch & "%' 

@@ -188,7 +188,7 @@ Public Class PQComparisonForm
                "       ifnull(paymentTerms,'') as paymentTerms, " & _
                "       ifnull(currencyCode,'PHP') as currencyCode " & _
                "From vendor  " & _
-               "where vendorname like '%" & SqlText(Trim(txtSearchCustomer.Text)) & "%' " & _
+               "where vendorname like '%" & SqlText(Trim(txtSearchCustomer.Text).Replace("\", "\\")) & "%' " & _
                "   or code = '" & SqlText(Trim(txtSearchCustomer.Text)) & "' " & _
                "Order by vendorname "
         dt = gh.GetSQLQuery(tsql, Session("dbName"))
@@ -228,7 +228,7 @@ Public Class PQComparisonForm
                "From Item i " & _
                "left Join purchaserequestl l on i.itmcode=l.itemcd " & _
                "left Join purchaserequesth h on h.transNo=l.transNo " & _
-               "where (i.itmnme like '%" & SqlText(Trim(txtSearchItem.Text)) & "%' " & _
+               "where (i.itmnme like '%" & SqlText(Trim(txtSearchItem.Text).Replace("\", "\\")) & "%' " & _
                "        or i.itmcode = '" & SqlText(Trim(txtSearchItem.Text)) & "') " & _
                "   and ( (i.purchaseItem = 1 and i.itemType = 'Items') ) " & _
                "   and l.openQty > 0 " & _
@@ -705,7 +705,7 @@ Public Class PQComparisonForm
                "From Item i " & _
                "left Join purchaserequestl l on i.itmcode=l.itemcd " & _
                "left Join purchaserequesth h on h.transNo=l.transNo " & _
-               "where (i.itmnme like '%" & SqlText(Trim(txtSearchItem.Text)) & "%' " & _
+               "where (i.itmnme like '%" & SqlText(Trim(txtSearchItem.Text).Replace("\", "\\")) & "%' " & _
                "        or i.itmcode = '" & SqlText(Trim(txtSearchItem.Text)) & "') " & _
                "   and ( (i.purchaseItem = 1 and i.itemType = 'Items') ) " & _
                "   and l.openQty > 0 " & _

@@ -47,7 +47,7 @@ Partial Class PaymentTermsListForm
         Dim mBase As New BasePage
         Dim dtbl As New DataTable
         Dim mstr As String = ""
-        Dim searchText As String = Trim(Me.txtSearch.Text).Replace("\", "\\").Replace("'", "''")
+        Dim searchText As String = Trim(Me.txtSearch.Text).Replace("\", "\\\\").Replace("'", "''")
 
         mstr = "select paymentTypeCode, " &
                 "       DueDateBasedOn, " &

@@ -954,7 +954,7 @@ Where l.pickedqty > 0
                         "AND (fromModule = 'GR' OR fromModule = 'GRPO' OR fromModule = 'RETURN')))  "
 
         If txtSearch.Text <> "" Then
-            searchwhere = searchwhere & "AND serialNo LIKE '%" & Replace(Replace(Trim(txtSearch.Text), "\", "\\"), "'", "''") & "%' "
+            searchwhere = searchwhere & "AND serialNo LIKE '%" & Replace(Replace(Trim(txtSearch.Text), "\", "\\\\"), "'", "''") & "%' "
         Else
             searchwhere = searchwhere & ""
         End If

@@ -56,7 +56,7 @@ Public Class PicklistListForm
         sSearch = ""
 
         If Not Trim(txtSearch.Text) = "" Then
-            Dim sText As String = Replace(Replace(Trim(txtSearch.Text), "\", "\\"), "'", "''")
+            Dim sText As String = Replace(Replace(Trim(txtSearch.Text), "\", "\\\\"), "'", "''")
             sSearch = " AND (p.id LIKE '%" & sText & "%' " &
                  " OR p.picker LIKE '%" & sText & "%' " &
                  " OR (SELECT GROUP_CONCAT(DISTINCT transNo) " &

@@ -115,7 +115,7 @@ Public Class PlateNoListForm
 
 
         If Trim(txtSearch.Text) <> "" Then
-            Dim qSearchText As String = Trim(txtSearch.Text).Replace("\", "\\").Replace("'", "''")
+            Dim qSearchText As String = Trim(txtSearch.Text).Replace("\", "\\\\").Replace("'", "''")
             qSearchStr = "WHERE B.usernm LIKE '%" & qSearchText & "%' OR A.plateType LIKE '%" & qSearchText & "%' OR A.plateNo LIKE '%" & qSearchText & "%' "
         End If
 

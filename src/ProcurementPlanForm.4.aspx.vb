@@ -85,7 +85,7 @@ Partial Public Class ProcurementPlanForm
                        "       ifnull(paymentTerms,'') as paymentTerms, " & _
                       " 	     ifnull(currencyCode,'PHP') as currencyCode " & _
                        "From vendor  " & _
-                       "where vendorname like '%" & MySql.Data.MySqlClient.MySqlHelper.EscapeString(Trim(txtSearchCustomer.Text)) & "%' " & _
+                       "where vendorname like '%" & MySql.Data.MySqlClient.MySqlHelper.EscapeString(Trim(txtSearchCustomer.Text).Replace("\", "\\")) & "%' " & _
                        "Order by vendorname "
 
         dtCustomer = dbHandler.GetSQLQuery(sSQLCommand, Session("dbName"))
@@ -198,7 +198,7 @@ Partial Public Class ProcurementPlanForm
         sSQLCommand = "select itmnme, " & _
                        "       itmcode " & _
                        "From Item i " & _
-                       "where (itmnme like '%" & MySql.Data.MySqlClient.MySqlHelper.EscapeString(Trim(txtSearchItem.Text)) & "%' " & _
+                       "where (itmnme like '%" & MySql.Data.MySqlClient.MySqlHelper.EscapeString(Trim(txtSearchItem.Text).Replace("\", "\\")) & "%' " & _
                        "        or itmcode = '" & MySql.Data.MySqlClient.MySqlHelper.EscapeString(Trim(txtSearchItem.Text)) & "') " & _
                        "   and ( (i.purchaseItem = 1 and i.itemType = 'Items') ) " & _
                        "Order by itmnme Limit 25 "

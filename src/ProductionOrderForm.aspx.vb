@@ -1084,7 +1084,7 @@ Public Class ProductionOrderForm
             & "From Item i " _
             & "where i.itemType = 'Items' " _
             & "       and i.isActive = 1" _
-            & "       and i.itmnme like '%" & MySqlHelper.EscapeString(Trim(txtSearchProduct.Text)) & "%' " _
+            & "       and i.itmnme like '%" & MySqlHelper.EscapeString(Trim(txtSearchProduct.Text).Replace("\", "\\")) & "%' " _
             & "Order by itmnme "
 
         dtData = dbCon.GetSQLQuery(mSQL, Session("dbName"))
@@ -1113,7 +1113,7 @@ Public Class ProductionOrderForm
         mSQL = "select itmnme, " _
             & "       itmcode " _
             & "From Item i " _
-            & "where itmnme like '%" & MySqlHelper.EscapeString(Trim(txtSearchItem.Text)) & "%' " _
+            & "where itmnme like '%" & MySqlHelper.EscapeString(Trim(txtSearchItem.Text).Replace("\", "\\")) & "%' " _
             & "   and ( (i.invntItem = 1) ) " _
             & "Order by itmnme "
 
@@ -1216,7 +1216,7 @@ Public Class ProductionOrderForm
             & "        s.transNo," _
             & "        s.transdate" _
                & " From SalesOrderH S left Join customer c on s.customerCode = c.code " _
-            & "where c.customerName like '%" & MySqlHelper.EscapeString(Trim(txtSearchCustomer.Text)) & "%' " _
+            & "where c.customerName like '%" & MySqlHelper.EscapeString(Trim(txtSearchCustomer.Text).Replace("\", "\\")) & "%' " _
             & "   and s.`status` = 'Open' " _
             & "Order by c.customerName, s.transdate  "
         dtData = dbCon.GetSQLQuery(mSQL, Session("dbName"))
@@ -1247,8 +1247,8 @@ Public Class ProductionOrderForm
             & "        dimcode, " _
             & "        '" & MySqlHelper.EscapeString(txtRow.Text) & "' as iRow " _
             & " From costcenter " _
-            & " where (prcCode like '" & MySqlHelper.EscapeString(Trim(txtSearchDimension.Text)) & "%' " _
-            & "   or prcName like '%" & MySqlHelper.EscapeString(Trim(txtSearchDimension.Text)) & "%') " _
+            & " where (prcCode like '" & MySqlHelper.EscapeString(Trim(txtSearchDimension.Text).Replace("\", "\\")) & "%' " _
+            & "   or prcName like '%" & MySqlHelper.EscapeString(Trim(txtSearchDimension.Text).Replace("\", "\\")) & "%') " _
             & "   and dimcode='" & MySqlHelper.EscapeString(txtDimCode.Text) & "' Order by prcName "
 
         dtData = dbCon.GetSQLQuery(mSQL, Session("dbName"))

@@ -46,8 +46,8 @@ Partial Public Class PurchaseOrderForm
                         "where Postable = 'Y' " &
                         "    and validFor = 'N' " &
                         "    /*and (acctCode like '4%' or acctCode like '5%' or acctCode like '6%' or acctCode like '7%' or acctCode like '8%')*/ " &
-                        "    and (acctCode like '%" & SqlText(Trim(txtSearchItem.Text)) & "%' " &
-                        "        or acctName like '%" & SqlText(Trim(txtSearchItem.Text)) & "%') Order by acctCode Limit 20 "
+                        "    and (acctCode like '%" & SqlText(Trim(txtSearchItem.Text).Replace("\", "\\")) & "%' " &
+                        "        or acctName like '%" & SqlText(Trim(txtSearchItem.Text).Replace("\", "\\")) & "%') Order by acctCode Limit 20 "
             Case Else
                 '-------used to filter the item by its item group-------'
                 If Session("Q_FilterWHSE") = "Y" And Session("U_FilterWHSE") = "Y" Then
@@ -77,9 +77,9 @@ Partial Public Class PurchaseOrderForm
                 End If
 
                 sql = "select itmnme, " &
-                        "       itmcode From Item i Left Join manufacturer mf on i.firmcode = mf.code where (itmnme like '%" & SqlText(Trim(txtSearchItem.Text)) & "%' " &
-                        "        or mf.description like '%" & SqlText(Trim(txtSearchItem.Text)) & "%' " &
-                        "        or itmcode like '%" & SqlText(Trim(txtSearchItem.Text)) & "%')    and (i.purchaseItem = 1 and i.isactive = 1) " & extSQL & catgSQL & "Order by itmnme Limit 20 "
+                        "       itmcode From Item i Left Join manufacturer mf on i.firmcode = mf.code where (itmnme like '%" & SqlText(Trim(txtSearchItem.Text).Replace("\", "\\")) & "%' " &
+                        "        or mf.description like '%" & SqlText(Trim(txtSearchItem.Text).Replace("\", "\\")) & "%' " &
+                        "        or itmcode like '%" & SqlText(Trim(txtSearchItem.Text).Replace("\", "\\")) & "%')    and (i.purchaseItem = 1 and i.isactive = 1) " & extSQL & catgSQL & "Order by itmnme Limit 20 "
         End Select
 
         DataSource = bp.GetSQLQuery(sql, Session("dbName"))

@@ -393,8 +393,8 @@ Partial Public Class PurchaseOrderForm
                 & "        dimcode, " _
                 & "        '" & SqlEscape(txtRow.Text) & "' as iRow " _
                 & " From costcenter " _
-                & " where (prcCode like '" & SqlEscape(Trim(txtSearchDimension.Text)) & "%'" _
-                & "    or prcName like '%" & SqlEscape(Trim(txtSearchDimension.Text)) & "%')" _
+                & " where (prcCode like '" & SqlEscape(Trim(txtSearchDimension.Text).Replace("\", "\\")) & "%'" _
+                & "    or prcName like '%" & SqlEscape(Trim(txtSearchDimension.Text).Replace("\", "\\")) & "%')" _
                 & "    and dimcode='" & SqlEscape(txtDimCode.Text) & "'" _
                 & " Order by prcName "
 

@@ -86,7 +86,7 @@ Partial Public Class PurchaseOrderForm
                 "From purchasequotationh  " & _
                 "where vendorCode = '" & MySqlHelper.EscapeString(txtVendorCode.Text) & "'  " & _
                 "  and `status` = 'Open' " & _
-                "   and transNo like '%" & MySqlHelper.EscapeString(Trim(mTransNo)) & "%' " & _
+                "   and transNo like '%" & MySqlHelper.EscapeString(Trim(mTransNo).Replace("\", "\\")) & "%' " & _
                 "Order by purchasequotationh.transDate desc, transNo desc"
         rst = clsBase.GetSQLQuery(oCommand, Session("dbName"))
 

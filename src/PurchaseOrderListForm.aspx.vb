@@ -146,7 +146,7 @@ Public Class PurchaseOrderListForm
         If Trim(txtSearch.Text) <> "" Then
             ' The same trimmed text is matched as a substring against five columns; % and _ typed
             ' by the user still act as LIKE wildcards.
-            WhereList = "    (p.transNo like '%" & SqlEscape(Trim(txtSearch.Text)) & "%'       or       p.draftNo like '%" & SqlEscape(Trim(txtSearch.Text)) & "%'       or       v.code like '%" & SqlEscape(Trim(txtSearch.Text)) & "%'       or       v.vendorname like '%" & SqlEscape(Trim(txtSearch.Text)) & "%'       or       p.vendorrefno like '%" & SqlEscape(Trim(txtSearch.Text)) & "%'      ) "
+            WhereList = "    (p.transNo like '%" & SqlEscape(Trim(txtSearch.Text).Replace("\", "\\")) & "%'       or       p.draftNo like '%" & SqlEscape(Trim(txtSearch.Text).Replace("\", "\\")) & "%'       or       v.code like '%" & SqlEscape(Trim(txtSearch.Text).Replace("\", "\\")) & "%'       or       v.vendorname like '%" & SqlEscape(Trim(txtSearch.Text).Replace("\", "\\")) & "%'       or       p.vendorrefno like '%" & SqlEscape(Trim(txtSearch.Text).Replace("\", "\\")) & "%'      ) "
         End If
         ' Drafts show their draftNo in the transNo column, so selecting a draft passes its draft
         ' number to the detail form.

@@ -183,8 +183,8 @@ Partial Public Class PurchaseQuotationForm
                 "       ifnull(paymentTerms,'') as paymentTerms," & _
                 "       ifnull(currencyCode,'PHP') as currencyCode " & _
                 "From vendor " & _
-                " where vendorName like '%" & EscapeSqlText(Trim(txtSearchvendor.Text)) & "%' " & _
-                "   OR `code` LIKE '%" & EscapeSqlText(Trim(txtSearchvendor.Text)) & "%'" & _
+                " where vendorName like '%" & EscapeSqlText(Trim(txtSearchvendor.Text).Replace("\", "\\")) & "%' " & _
+                "   OR `code` LIKE '%" & EscapeSqlText(Trim(txtSearchvendor.Text).Replace("\", "\\")) & "%'" & _
                 " Order by vendorName "
         lds = conBase.GetSQLQuery(mySQL, Session("dbName")) 'execute query
         'load result to gridview
@@ -307,8 +307,8 @@ Partial Public Class PurchaseQuotationForm
                 "       h.refNo " & _
                 "From PurchaseRequesth h " & _
                 "Left Join Users u on h.usercode = u.usercd" & _
-                " where (u.usercd like '%" & EscapeSqlText(mTransNo) & "%' " & _
-                "   or h.transNo like '%" & EscapeSqlText(mTransNo) & "%') " & _
+                " where (u.usercd like '%" & EscapeSqlText(Replace(mTransNo, "\", "\\")) & "%' " & _
+                "   or h.transNo like '%" & EscapeSqlText(Replace(mTransNo, "\", "\\")) & "%') " & _
                 "   and h.`status` = 'Open'" & _
                 " Order by h.transDate desc, h.transNo desc"
 

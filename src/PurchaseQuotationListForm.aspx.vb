@@ -82,7 +82,7 @@ Public Class PurchaseQuotationListForm
             Session("Searchcode") = ""
         End If
 
-        Dim search As String = EscapeSql(txtSearch.Text)
+        Dim search As String = EscapeSql(txtSearch.Text.Replace("\", "\\"))
 
         ' The search tests the raw totalPaymentDue, not the formatted text shown, so "1,234" does
         ' not match 1234.50. An empty search gives like '%%', which keeps every row with a

@@ -303,8 +303,8 @@ Partial Public Class PurchaseRequestForm
                     "       dimcode,  " & _
                     "       '" & EscapeSqlValue(txtRow.Text) & "' as iRow " & _
                     " From costcenter " & _
-                    " where (prcCode like '" & EscapeSqlValue(Trim(txtSearchDimension.Text)) & "%' " & _
-                    "   or prcName like '%" & EscapeSqlValue(Trim(txtSearchDimension.Text)) & "%') " & _
+                    " where (prcCode like '" & EscapeSqlValue(Trim(txtSearchDimension.Text).Replace("\", "\\")) & "%' " & _
+                    "   or prcName like '%" & EscapeSqlValue(Trim(txtSearchDimension.Text).Replace("\", "\\")) & "%') " & _
                     "   and dimcode='" & EscapeSqlValue(txtDimCode.Text) & "' " & _
                     "Order by prcName "
 

@@ -82,7 +82,7 @@ Public Class PurchaseRequestListForm
             Session("Searchcode") = ""
         End If
 
-        Dim search As String = EscapeSql(txtSearch.Text)
+        Dim search As String = EscapeSql(txtSearch.Text.Replace("\", "\\"))
 
         ' LIKE on a null department or user name is never true, so rows missing those joins match
         ' a search only through transno or doctype. Those null names still display as empty text.

@@ -255,7 +255,7 @@ Partial Public Class ReceiptFGForm
         "       p.productNo, " & _
         "       p.productionType, " & _
         "       date_format(p.transdate,'%m/%d/%Y') as transdate From productionorderh P  Left Join Item i on p.productNo = i.itmcode " & _
-        " where i.itmnme like '%" & Replace(Replace(Trim(txtSearchProduct.Text), "\", "\\"), "'", "''") & "%' " & _
+        " where i.itmnme like '%" & Replace(Replace(Trim(txtSearchProduct.Text), "\", "\\\\"), "'", "''") & "%' " & _
         "       and (/*p.`productionStat` = 'Planned' or*/ p.`productionStat` = 'Released') Order by product "
         ds = dB.GetSQLQuery(mySql, CStr(Session("dbName")))
         gvProductList.DataSource = ds

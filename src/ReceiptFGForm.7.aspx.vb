@@ -100,7 +100,7 @@ Partial Public Class ReceiptFGForm
         sQuery = "select itmnme, " & _
                 "       itmcode " & _
                 "From Item i " & _
-                "where (itmnme like '%" & EscapeSql(Trim(txtSearchItem.Text)) & "%' " & _
+                "where (itmnme like '%" & EscapeSql(Trim(txtSearchItem.Text).Replace("\", "\\")) & "%' " & _
                 "        or itmcode = '" & EscapeSql(Trim(txtSearchItem.Text)) & "') " & _
                 "   and ( (i.salesItem = 1) ) " & sQueryItemParam & _
                 "Order by itmnme Limit 20 "

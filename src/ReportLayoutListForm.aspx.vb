@@ -45,7 +45,7 @@ Public Class ReportLayoutListForm
 
         If Trim(txtSearch.Text) <> "" Then
             search = " and (      r.layoutid='" & Replace(Replace(Trim(txtSearch.Text), "\", "\\"), "'", "''") & "' " & _
-                     "          or       r.layoutName like '%" & Replace(Replace(Trim(txtSearch.Text), "\", "\\"), "'", "''") & "%'      ) "
+                     "          or       r.layoutName like '%" & Replace(Replace(Trim(txtSearch.Text), "\", "\\\\"), "'", "''") & "%'      ) "
         End If
 
 

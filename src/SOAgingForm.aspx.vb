@@ -157,7 +157,7 @@ Public Class SOAgingForm
                     "       ifnull(paymentTerms,'') as paymentTerms, " & _
                     "       ifnull(currencyCode,'PHP') as currencyCode, " & _
                     "       ifnull(groupCode,'') as groupCode " & _
-                    "From customer  where customerName like '%" & MySqlHelper.EscapeString(Trim(txtSearchCustomer.Text)) & "%' Order by customerName "
+                    "From customer  where customerName like '%" & MySqlHelper.EscapeString(Trim(txtSearchCustomer.Text).Replace("\", "\\")) & "%' Order by customerName "
         dt = [myBase].GetSQLQuery(Vendorsql, CType(Session("dbName"), String))
 
         gvCustomerList.DataSource = dt

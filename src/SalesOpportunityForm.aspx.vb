@@ -662,7 +662,7 @@ Public Class SalesOpportunityForm
         sql = "select customerName as customerName, " &
                        "       code " &
                        "From customer " &
-                       " where customerName like '%" & MySql.Data.MySqlClient.MySqlHelper.EscapeString(Trim(txtSearchCustomer.Text)) & "%' " &
+                       " where customerName like '%" & MySql.Data.MySqlClient.MySqlHelper.EscapeString(Trim(txtSearchCustomer.Text).Replace("\", "\\")) & "%' " &
                        "Order by customerName "
 
         dt = clsBase.GetSQLQuery(sql, Session("dbName"))

@@ -142,7 +142,7 @@ Partial Public Class SalesOrderForm
                         "       '" & MySqlHelper.EscapeString(txtCustomerName.Text) & "' as customerName " & _
                     "From salesquotationh  where customerCode = '" & MySqlHelper.EscapeString(txtCustomerCode.Text) & "' " & _
                     "   and `status` = 'Open' " & _
-                    "   and transNo like '%" & MySqlHelper.EscapeString(Trim(mTransNo)) & "%' Order by salesquotationh.transDate desc, transNo desc"
+                    "   and transNo like '%" & MySqlHelper.EscapeString(Trim(mTransNo).Replace("\", "\\")) & "%' Order by salesquotationh.transDate desc, transNo desc"
 
         dt = clsBase.GetSQLQuery(mquery, Session("dbName"))
 

@@ -22,15 +22,15 @@ Partial Public Class SalesOrderForm
                         "       acctName as itmnme From oact  where Postable = 'Y' " & _
                         "    and validFor = 'N' " & _
                         "    /*and (acctCode like '4%' or acctCode like '5%' or acctCode like '6%' or acctCode like '7%' or acctCode like '8%')*/ " & _
-                        "    and (acctCode like '%" & Trim(MySqlHelper.EscapeString(txtSearchItem.Text)) & "%' " & _
-                        "        or acctName like '%" & Trim(MySqlHelper.EscapeString(txtSearchItem.Text)) & "%') Order by acctCode Limit 20 "
+                        "    and (acctCode like '%" & Trim(MySqlHelper.EscapeString(txtSearchItem.Text.Replace("\", "\\"))) & "%' " & _
+                        "        or acctName like '%" & Trim(MySqlHelper.EscapeString(txtSearchItem.Text.Replace("\", "\\"))) & "%') Order by acctCode Limit 20 "
             Case Else
                 Dim strMinus As String = ""
 
                 sqlstr = "select itmnme, " & _
-                        "       itmcode From Item i Left Join manufacturer mf on i.firmcode = mf.code where (itmnme like '%" & Trim(MySqlHelper.EscapeString(txtSearchItem.Text)) & "%' " & _
-                        "   or mf.description like '%" & Trim(MySqlHelper.EscapeString(txtSearchItem.Text)) & "%' " & _
-                        "        or itmcode LIKE '%" & Trim(MySqlHelper.EscapeString(txtSearchItem.Text)) & "%') " & _
+                        "       itmcode From Item i Left Join manufacturer mf on i.firmcode = mf.code where (itmnme like '%" & Trim(MySqlHelper.EscapeString(txtSearchItem.Text.Replace("\", "\\"))) & "%' " & _
+                        "   or mf.description like '%" & Trim(MySqlHelper.EscapeString(txtSearchItem.Text.Replace("\", "\\"))) & "%' " & _
+                        "        or itmcode LIKE '%" & Trim(MySqlHelper.EscapeString(txtSearchItem.Text.Replace("\", "\\"))) & "%') " & _
                         "   and ( (i.salesItem = 1) ) " & _
                         strMinus & "Order by itmnme Limit 20 "
         End Select

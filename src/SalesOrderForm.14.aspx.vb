@@ -382,8 +382,8 @@ Partial Class SalesOrderForm
                        prcName,
                        dimcode, 
                        '" & MySqlHelper.EscapeString(txtRow.Text) & "' as iRow  From costcenter 
-                where (prcCode like '" & MySqlHelper.EscapeString(Trim(txtSearchDimension.Text)) & "%' 
-                   or prcName like '%" & MySqlHelper.EscapeString(Trim(txtSearchDimension.Text)) & "%') 
+                where (prcCode like '" & MySqlHelper.EscapeString(Trim(txtSearchDimension.Text).Replace("\", "\\")) & "%' 
+                   or prcName like '%" & MySqlHelper.EscapeString(Trim(txtSearchDimension.Text).Replace("\", "\\")) & "%') 
                    and dimcode='" & MySqlHelper.EscapeString(txtDimCode.Text) & "' Order by prcName "
 
         dt = obj.GetSQLQuery(mSQL, Session("dbName"))
@@ -408,7 +408,7 @@ Partial Class SalesOrderForm
         ' Templates are matched by name prefix, so an empty search returns all of them.
         ' EscapeString does not escape LIKE wildcards, so % or _ typed by the user widen the
         ' match.
-        mSQL = "select  TmpltName from contracttemplate where  TmpltName  like '" & MySqlHelper.EscapeString(Trim(txtSearchWarranty.Text)) & "%' "
+        mSQL = "select  TmpltName from contracttemplate where  TmpltName  like '" & MySqlHelper.EscapeString(Trim(txtSearchWarranty.Text).Replace("\", "\\")) & "%' "
         dt = obj.GetSQLQuery(mSQL, Session("dbName"))
 
 

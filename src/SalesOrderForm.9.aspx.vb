@@ -495,7 +495,7 @@ Partial Public Class SalesOrderForm
               "        ifnull(paymentTerms,'') as paymentTerms," & _
               "        ifnull(currencyCode,'PHP') as currencyCode," & _
               "        ifnull(groupCode,'') as groupCode " & _
-              "From customer  where (customerName like '%" & EscapeSql(Trim(txtSearchCustomer.Text)) & "%' OR `code` LIKE '%" & EscapeSql(Trim(txtSearchCustomer.Text)) & "%') " & _
+              "From customer  where (customerName like '%" & EscapeSql(Trim(txtSearchCustomer.Text).Replace("\", "\\")) & "%' OR `code` LIKE '%" & EscapeSql(Trim(txtSearchCustomer.Text).Replace("\", "\\")) & "%') " & _
               "   And isActive = 1 Order by customerName Limit 20 "
 
         dataTableCust = oData.GetSQLQuery(SQL, Session("dbName"))

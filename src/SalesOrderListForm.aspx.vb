@@ -133,10 +133,10 @@ Public Class SalesOrderListForm
 
         ' A search replaces the status filter, so it matches orders in every status.
         If Trim(txtSearch.Text) <> "" Then
-            filt2 = "  and  (p.transNo like '%" & SqlText(Trim(txtSearch.Text)) & "%'" _
-                    & "       or       p.draftNo like '%" & SqlText(Trim(txtSearch.Text)) & "%'" _
-                    & "       or       c.customername like '%" & SqlText(Trim(txtSearch.Text)) & "%'" _
-                    & "       or       p.customerrefno like '%" & SqlText(Trim(txtSearch.Text)) & "%'" _
+            filt2 = "  and  (p.transNo like '%" & SqlText(Trim(txtSearch.Text).Replace("\", "\\")) & "%'" _
+                    & "       or       p.draftNo like '%" & SqlText(Trim(txtSearch.Text).Replace("\", "\\")) & "%'" _
+                    & "       or       c.customername like '%" & SqlText(Trim(txtSearch.Text).Replace("\", "\\")) & "%'" _
+                    & "       or       p.customerrefno like '%" & SqlText(Trim(txtSearch.Text).Replace("\", "\\")) & "%'" _
                     & "      ) "
         Else
             ' Without a search, the list shows Open orders and the current user's own unsubmitted
@@ -261,10 +261,10 @@ Public Class SalesOrderListForm
             Dim filt2 As String = ""
 
             If Trim(txtSearch.Text) <> "" Then
-                filt2 = "    (p.transNo like '%" & SqlText(Trim(txtSearch.Text)) & "%'" _
-                        & "       or       p.draftNo like '%" & SqlText(Trim(txtSearch.Text)) & "%'" _
-                        & "       or       c.customername like '%" & SqlText(Trim(txtSearch.Text)) & "%'" _
-                        & "       or       p.customerrefno like '%" & SqlText(Trim(txtSearch.Text)) & "%'" _
+                filt2 = "    (p.transNo like '%" & SqlText(Trim(txtSearch.Text).Replace("\", "\\")) & "%'" _
+                        & "       or       p.draftNo like '%" & SqlText(Trim(txtSearch.Text).Replace("\", "\\")) & "%'" _
+                        & "       or       c.customername like '%" & SqlText(Trim(txtSearch.Text).Replace("\", "\\")) & "%'" _
+                        & "       or       p.customerrefno like '%" & SqlText(Trim(txtSearch.Text).Replace("\", "\\")) & "%'" _
                         & "      ) "
             End If
 

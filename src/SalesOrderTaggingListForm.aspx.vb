@@ -158,15 +158,15 @@ Partial Public Class SalesOrderTaggingListForm
             ' This criteria is added to both union branches, so it may only use the p and c
             ' columns that both header tables share.
             SearchCriteria = "    " & _
-                                    "(p.transNo like '%" & SqlText(Trim(txtSearch.Text)) & "%' " & _
+                                    "(p.transNo like '%" & SqlText(Trim(txtSearch.Text).Replace("\", "\\")) & "%' " & _
                                     "      or       " & _
-                                    "p.draftNo like '%" & SqlText(Trim(txtSearch.Text)) & "%' " & _
+                                    "p.draftNo like '%" & SqlText(Trim(txtSearch.Text).Replace("\", "\\")) & "%' " & _
                                     "      or       " & _
-                                    "c.customername like '%" & SqlText(Trim(txtSearch.Text)) & "%' " & _
+                                    "c.customername like '%" & SqlText(Trim(txtSearch.Text).Replace("\", "\\")) & "%' " & _
                                     "      or       " & _
-                                    "c.code like '%" & SqlText(Trim(txtSearch.Text)) & "%' " & _
+                                    "c.code like '%" & SqlText(Trim(txtSearch.Text).Replace("\", "\\")) & "%' " & _
                                     "      or       " & _
-                                    "p.`status` like '%" & SqlText(Trim(txtSearch.Text)) & "%' " & _
+                                    "p.`status` like '%" & SqlText(Trim(txtSearch.Text).Replace("\", "\\")) & "%' " & _
                                     "     ) "
         End If
 

@@ -35,7 +35,7 @@ Public Class SalesPersonListForm
 
         ' The left join keeps staff with no matching branch, shown with a blank branch name. The
         ' escaped search text is matched anywhere in the name, and an empty search lists everyone.
-        mSQLQuery = "select S.sempcd,        S.sempnm,        ifnull(B.brnme,'') as brnme,        S.inactive From salesemp S Left Join Branch B on S.brcode=B.brcode Where S.sempnm like '%" & MySqlHelper.EscapeString(Trim(Me.txtSearch.Text)) & "%' GROUP BY S.sempcd Order by S.sempnm "
+        mSQLQuery = "select S.sempcd,        S.sempnm,        ifnull(B.brnme,'') as brnme,        S.inactive From salesemp S Left Join Branch B on S.brcode=B.brcode Where S.sempnm like '%" & MySqlHelper.EscapeString(Trim(Me.txtSearch.Text).Replace("\", "\\")) & "%' GROUP BY S.sempcd Order by S.sempnm "
         mTable = objBase.GetSQLQuery(mSQLQuery, Session("dbName"))
 
         gvList.DataSource = mTable

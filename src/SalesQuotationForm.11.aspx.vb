@@ -380,8 +380,8 @@ Partial Public Class SalesQuotationForm
                            dimcode, 
                            '" & MySqlHelper.EscapeString(txtRow.Text) & "' as iRow 
                            From costcenter 
-                       where (prcCode like '" & MySqlHelper.EscapeString(Trim(txtSearchDimension.Text)) & "%'   
-                           or prcName like '%" & MySqlHelper.EscapeString(Trim(txtSearchDimension.Text)) & "%')   
+                       where (prcCode like '" & MySqlHelper.EscapeString(Trim(txtSearchDimension.Text).Replace("\", "\\")) & "%'   
+                           or prcName like '%" & MySqlHelper.EscapeString(Trim(txtSearchDimension.Text).Replace("\", "\\")) & "%')   
                            and dimcode='" & MySqlHelper.EscapeString(txtDimCode.Text) & "' Order by prcName "
 
         dt = db.GetSQLQuery(strQuery, Session("dbName"))
@@ -401,7 +401,7 @@ Partial Public Class SalesQuotationForm
         ' Template names match by prefix only. An empty search box therefore lists every warranty
         ' template.
         strQuery = "select  TmpltName from contracttemplate 
-                       where  TmpltName  like '" & MySqlHelper.EscapeString(Trim(txtSearchWarranty.Text)) & "%' "
+                       where  TmpltName  like '" & MySqlHelper.EscapeString(Trim(txtSearchWarranty.Text).Replace("\", "\\")) & "%' "
 
         dt = db.GetSQLQuery(strQuery, Session("dbName"))
         gvWarranty.DataSource = dt

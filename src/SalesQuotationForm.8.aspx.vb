@@ -388,7 +388,7 @@ Partial Class SalesQuotationForm
             "        code," &
             "        ifnull(paymentTerms,'') as paymentTerms," &
             "        ifnull(currencyCode,'PHP') as currencyCode," &
-            "        ifnull(groupCode,'') as groupCode From customer  where (customerName like '%" & Replace(Replace(Trim(txtSearchCustomer.Text), "\", "\\"), "'", "''") & "%' OR `code` LIKE '%" & Replace(Replace(Trim(txtSearchCustomer.Text), "\", "\\"), "'", "''") & "%')" &
+            "        ifnull(groupCode,'') as groupCode From customer  where (customerName like '%" & Replace(Replace(Trim(txtSearchCustomer.Text), "\", "\\\\"), "'", "''") & "%' OR `code` LIKE '%" & Replace(Replace(Trim(txtSearchCustomer.Text), "\", "\\\\"), "'", "''") & "%')" &
             "    And isActive = 1 Order by customerName Limit 20 "
         dtAccount = data.GetSQLQuery(strSQL, Session("dbName"))
         gvCustomerList.DataSource = dtAccount

@@ -16,7 +16,7 @@ Partial Public Class SalesQuotationForm
                     " From salesquotationh " & _
                     " where customerCode = '" & EscapeSqlText(txtCustomerCode.Text) & "' " & _
                     "   and `status` = 'Open'" & _
-                    "   and transNo like '%" & EscapeSqlText(Trim(mTransNo)) & "%'" & _
+                    "   and transNo like '%" & EscapeSqlText(Trim(mTransNo).Replace("\", "\\")) & "%'" & _
                     " Order by salesquotationh.transDate desc, transNo desc"
 
         tmpDataTable = oBase.GetSQLQuery(strSQL, Session("dbName"))
@@ -154,16 +154,16 @@ Partial Public Class SalesQuotationForm
                          " where Postable = 'Y' " & _
                          "    and validFor = 'N' " & _
                          "    /*and (acctCode like '4%' or acctCode like '5%' or acctCode like '6%' or acctCode like '7%' or acctCode like '8%')*/ " & _
-                         "    and (acctCode like '%" & Trim(EscapeSqlText(txtSearchItem.Text)) & "%' " & _
-                         "        or acctName like '%" & Trim(EscapeSqlText(txtSearchItem.Text)) & "%')" & _
+                         "    and (acctCode like '%" & Trim(EscapeSqlText(txtSearchItem.Text.Replace("\", "\\"))) & "%' " & _
+                         "        or acctName like '%" & Trim(EscapeSqlText(txtSearchItem.Text.Replace("\", "\\"))) & "%')" & _
                          " Order by acctCode Limit 20 "
             Case Else
                 Dim filter As String = ""
                 strSQL = "select itmnme, " & _
                          "       itmcode" & _
                          " From Item i Left Join manufacturer mf on i.firmcode = mf.code" & _
-                         " where (itmnme like '%" & Trim(EscapeSqlText(txtSearchItem.Text)) & "%' " & _
-                         "   or mf.description like '%" & Trim(EscapeSqlText(txtSearchItem.Text)) & "%' " & _
+                         " where (itmnme like '%" & Trim(EscapeSqlText(txtSearchItem.Text.Replace("\", "\\"))) & "%' " & _
+                         "   or mf.description like '%" & Trim(EscapeSqlText(txtSearchItem.Text.Replace("\", "\\"))) & "%' " & _
                          "        or itmcode = '" & Trim(EscapeSqlText(txtSearchItem.Text)) & "') " & _
                          "    and ( (i.salesItem = 1) ) and i.isActive = 1 " & filter & _
                          "Order by itmnme Limit 20 "

@@ -168,7 +168,7 @@ Public Class SalesQuotationListForm
         If Trim(txtSearch.Text) <> "" Then
             ' MySQL treats a backslash as an escape inside quoted literals, so backslashes and
             ' quotes are doubled. Percent and underscore still act as LIKE wildcards.
-            Dim searchText As String = Trim(txtSearch.Text).Replace("\", "\\").Replace("'", "''")
+            Dim searchText As String = Trim(txtSearch.Text).Replace("\", "\\\\").Replace("'", "''")
             searchcriteria = "    (p.transNo like '%" & searchText & "%'" &
                        "       or       p.draftNo like '%" & searchText & "%'" &
                        "       or       c.customername like '%" & searchText & "%'" &

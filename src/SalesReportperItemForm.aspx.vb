@@ -146,7 +146,7 @@ Public Class SalesReportperItemForm
             "From invl ln " & _
             "left join invh h on ln.transNo = h.transNo " & _
             "where h.`status`= 'Posted' " & _
-            "   and ln.itemnm like '%" & Replace(Replace(Trim(txtItem.Text), "\", "\\"), "'", "''") & "%'" & tmpSQL & _
+            "   and ln.itemnm like '%" & Replace(Replace(Trim(txtItem.Text), "\", "\\\\"), "'", "''") & "%'" & tmpSQL & _
             "       and h.transDate between '" & Format(CDate(txtStartDate.Text), "yyyy-MM-dd") & "' and '" & Format(CDate(txtEndDate.Text), "yyyy-MM-dd") & " 23:59:59' " & _
             "Group By ln.itemCd "
         dtItem = BasePage.GetSQLQuery(SQL, Session("dbName"))

@@ -144,7 +144,7 @@ Public Class SalesReportperItemWithSerialForm
               "From invl ln " & _
               "left join invh h on ln.transNo = h.transNo " & _
               "where h.`status`= 'Posted' " & _
-              "   and ln.itemnm like '%" & MySqlHelper.EscapeString(Trim(txtItem.Text)) & "%'" & _
+              "   and ln.itemnm like '%" & MySqlHelper.EscapeString(Trim(txtItem.Text).Replace("\", "\\")) & "%'" & _
               wClause & _
               "       and h.transDate between '" & Format(CDate(txtStartDate.Text), "yyyy-MM-dd") & "' and '" & Format(CDate(txtEndDate.Text), "yyyy-MM-dd") & " 23:59:59' " & _
               "Group By ln.itemCd "

@@ -82,7 +82,7 @@ Public Class SearchItemForm
                 "      count(o.serialNo) as qty " & _
                 "From Item I left join osri o on I.itmCode=o.itemCode left join Branch B on o.brcode=B.brcode " & _
                 "where o.`status`=0  " & _
-                "      and I.itmnme like '%" & Replace(Replace(Trim(txtItem.Text), "\", "\\"), "'", "''") & "%'  " & _
+                "      and I.itmnme like '%" & Replace(Replace(Trim(txtItem.Text), "\", "\\\\"), "'", "''") & "%'  " & _
                 "      /*and b.brnme not like '" & Session("invBranchName") & "%Variance'*/ " & _
                 "group By o.brcode, I.itmCode "
         dBal = cReports.GetSQLQuery(mySQL, Session("dbName"))

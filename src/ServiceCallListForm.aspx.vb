@@ -59,7 +59,7 @@ Public Class ServiceCallListForm
         Else
             If Trim(txtSearch.Text) <> "" Then
                 ' Escaped because the text is concatenated straight into the LIKE patterns.
-                Dim search As String = MySqlHelper.EscapeString(Trim(txtSearch.Text))
+                Dim search As String = MySqlHelper.EscapeString(Trim(txtSearch.Text).Replace("\", "\\"))
                 filters = " AND (sc.callID like '%" + search + "%' " + _
                                 " OR " + _
                                 " sc.customerName like '%" + search + "%' " + _

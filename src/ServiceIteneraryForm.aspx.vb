@@ -692,7 +692,7 @@ Public Class ServiceIteneraryForm
         Dim whereClause As String = ""
 
         If Trim(txtSearchCall.Text) <> "" Then
-            whereClause = "AND (customerName LIKE '%" & EscapeSql(Trim(txtSearchCall.Text)) & "%' OR `subject` LIKE '%" & EscapeSql(Trim(txtSearchCall.Text)) & "%') "
+            whereClause = "AND (customerName LIKE '%" & EscapeSql(Trim(txtSearchCall.Text).Replace("\", "\\")) & "%' OR `subject` LIKE '%" & EscapeSql(Trim(txtSearchCall.Text).Replace("\", "\\")) & "%') "
         End If
 
         ' Calls already linked to any itinerary are excluded. Under SQL NOT IN rules, a NULL

@@ -50,7 +50,7 @@ Public Class ServicesListForm
         Dim dt As New DataTable
         Dim clsBase As New BasePage
         Dim sQuery As String = ""
-        Dim sSearch As String = Replace(Replace(Trim(txtSearch.Text), "\", "\\"), "'", "''")
+        Dim sSearch As String = Replace(Replace(Trim(txtSearch.Text), "\", "\\\\"), "'", "''")
 
         sQuery = "select transno," & _
                    "        transDate," & _

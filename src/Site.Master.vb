@@ -566,8 +566,8 @@ Public Class Site
                       "where Postable = 'Y' " & _
                       "    and validFor = 'N' " & _
                       "    and Finanse = 'Y' " & _
-                      "    and (acctCode like '%" & MySqlHelper.EscapeString(Trim(txtFindGL.Text)) & "%' " & _
-                      "        or acctName like '%" & MySqlHelper.EscapeString(Trim(txtFindGL.Text)) & "%') " & _
+                      "    and (acctCode like '%" & MySqlHelper.EscapeString(Trim(txtFindGL.Text).Replace("\", "\\")) & "%' " & _
+                      "        or acctName like '%" & MySqlHelper.EscapeString(Trim(txtFindGL.Text).Replace("\", "\\")) & "%') " & _
                       "Order by acctCode "
         ElseIf Trim(txtSearchType.Text) = "service" Then
             strSQL = "select acctCode as accountNo, " & _
@@ -576,8 +576,8 @@ Public Class Site
                       "where Postable = 'Y' " & _
                       "    and validFor = 'N' " & _
                       "    /*and (acctCode like '4%' or acctCode like '5%' or acctCode like '6%' or acctCode like '7%' or acctCode like '8%')*/ " & _
-                      "    and (acctCode like '%" & MySqlHelper.EscapeString(Trim(txtFindGL.Text)) & "%' " & _
-                      "        or acctName like '%" & MySqlHelper.EscapeString(Trim(txtFindGL.Text)) & "%') " & _
+                      "    and (acctCode like '%" & MySqlHelper.EscapeString(Trim(txtFindGL.Text).Replace("\", "\\")) & "%' " & _
+                      "        or acctName like '%" & MySqlHelper.EscapeString(Trim(txtFindGL.Text).Replace("\", "\\")) & "%') " & _
                       "Order by acctCode Limit 20 "
         Else
             strSQL = "select acctCode as accountNo, " & _
@@ -585,8 +585,8 @@ Public Class Site
                       "From oact  " & _
                       "where Postable = 'Y' " & _
                       "    and validFor = 'N' " & _
-                      "    and (acctCode like '%" & MySqlHelper.EscapeString(Trim(txtFindGL.Text)) & "%' " & _
-                      "        or acctName like '%" & MySqlHelper.EscapeString(Trim(txtFindGL.Text)) & "%') " & _
+                      "    and (acctCode like '%" & MySqlHelper.EscapeString(Trim(txtFindGL.Text).Replace("\", "\\")) & "%' " & _
+                      "        or acctName like '%" & MySqlHelper.EscapeString(Trim(txtFindGL.Text).Replace("\", "\\")) & "%') " & _
                       "Order by acctCode "
         End If
 

@@ -64,7 +64,7 @@ Public Class StoreInventoryReport
         ' The search term matches anywhere in the name or the code, and LIMIT 20 caps the popup at
         ' twenty rows.
         mySQL = "SELECT itmnme,        itmcode FROM item" _
-            & " WHERE itmnme LIKE '%" & SqlEscape(Trim(txtSearch.Text)) & "%' OR itmcode LIKE '%" & SqlEscape(Trim(txtSearch.Text)) & "%' LIMIT 20"
+            & " WHERE itmnme LIKE '%" & SqlEscape(Trim(txtSearch.Text).Replace("\", "\\")) & "%' OR itmcode LIKE '%" & SqlEscape(Trim(txtSearch.Text).Replace("\", "\\")) & "%' LIMIT 20"
 
 
         udtDB = gVar.GetSQLQuery(mySQL, Session("dbName"))

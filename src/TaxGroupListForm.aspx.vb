@@ -47,9 +47,9 @@ Public Class TaxGroupListForm
                     "       Name, " & _
                     "       (Case category when 'I' then 'Input' when 'O' then 'Output' else '' end) as category, " & _
                     "       format(rate,2) as rate, " & _
-                    "       account From TaxGroup Where isActive = 1 AND (code LIKE '%" & MySql.Data.MySqlClient.MySqlHelper.EscapeString(Trim(txtSearch.Text)) & "%' " & _
-                    "     OR Name LIKE '%" & MySql.Data.MySqlClient.MySqlHelper.EscapeString(Trim(txtSearch.Text)) & "%' " & _
-                    "     OR account LIKE '%" & MySql.Data.MySqlClient.MySqlHelper.EscapeString(Trim(txtSearch.Text)) & "%') "
+                    "       account From TaxGroup Where isActive = 1 AND (code LIKE '%" & MySql.Data.MySqlClient.MySqlHelper.EscapeString(Trim(txtSearch.Text).Replace("\", "\\")) & "%' " & _
+                    "     OR Name LIKE '%" & MySql.Data.MySqlClient.MySqlHelper.EscapeString(Trim(txtSearch.Text).Replace("\", "\\")) & "%' " & _
+                    "     OR account LIKE '%" & MySql.Data.MySqlClient.MySqlHelper.EscapeString(Trim(txtSearch.Text).Replace("\", "\\")) & "%') "
         dt = bp.GetSQLQuery(sqlstring, Session("dbName"))
         gvList.DataSource = dt
         gvList.DataBind()

@@ -591,8 +591,8 @@ Public Class TeamForm
             " AND A.inactive = 0" &
             " AND A.userid NOT IN(SELECT userid" &
             "                     FROM serviceteaml)" &
-            " AND (A.usercd LIKE '%" & SafeSQL(Trim(txtSearchTech.Text)) & "%'" &
-            " OR A.usernm LIKE '%" & SafeSQL(Trim(txtSearchTech.Text)) & "%')"
+            " AND (A.usercd LIKE '%" & SafeSQL(Trim(txtSearchTech.Text).Replace("\", "\\")) & "%'" &
+            " OR A.usernm LIKE '%" & SafeSQL(Trim(txtSearchTech.Text).Replace("\", "\\")) & "%')"
 
         dt = basePage.GetSQLQuery(iSQL, Session("dbName"))
 

@@ -126,7 +126,7 @@ Public Class TeamListForm
         Dim mSQL As String = ""
         Dim mWhere As String = ""
         If Trim(txtSearch.Text) <> "" Then
-            Dim mSearch As String = Trim(txtSearch.Text).Replace("\", "\\").Replace("'", "''")
+            Dim mSearch As String = Trim(txtSearch.Text).Replace("\", "\\\\").Replace("'", "''")
             mWhere = "WHERE teamID LIKE '%" & mSearch & "%' OR teamName LIKE '%" & mSearch & "%' "
         End If
         mSQL = "SELECT teamID,        teamName FROM serviceteamh " & mWhere

@@ -1221,8 +1221,8 @@ Public Class TransferInForm
                        t.troutln
                 From  troutln t
                 Left Join Item i on t.itemcd=i.itmcode
-                where (i.itmnme like '%" & MySqlHelper.EscapeString(Trim(txtSearchItem.Text)) & "%' 
-                       or i.itmcode LIKE '%" & MySqlHelper.EscapeString(Trim(txtSearchItem.Text)) & "%')
+                where (i.itmnme like '%" & MySqlHelper.EscapeString(Trim(txtSearchItem.Text).Replace("\", "\\")) & "%' 
+                       or i.itmcode LIKE '%" & MySqlHelper.EscapeString(Trim(txtSearchItem.Text).Replace("\", "\\")) & "%')
                        and t.lnstatus <> 'Received'
                        and t.fromWarehouse = '" & MySqlHelper.EscapeString(cboFromWarehouse.SelectedValue) & "'
                        and t.wrhse = '" & MySqlHelper.EscapeString(cboToWarehouse.SelectedValue) & "'
@@ -1244,7 +1244,7 @@ Public Class TransferInForm
         strSQL = "select itmnme, 
                        itmcode
                 From Item i
-                where itmnme like '%" & MySqlHelper.EscapeString(Trim(sSearch)) & "%'
+                where itmnme like '%" & MySqlHelper.EscapeString(Trim(sSearch).Replace("\", "\\")) & "%'
                    and ( (i.invntItem = 1 and i.isActive=1) 
                          ) 
                  Order by itmnme "
@@ -1723,8 +1723,8 @@ Public Class TransferInForm
                        dimcode, 
                         '" & MySqlHelper.EscapeString(txtRow.Text) & "' as iRow 
                 From  costcenter 
-                where (prcCode like '" & MySqlHelper.EscapeString(Trim(txtSearchDimension.Text)) & "%' 
-                   or prcName like '%" & MySqlHelper.EscapeString(Trim(txtSearchDimension.Text)) & "%')
+                where (prcCode like '" & MySqlHelper.EscapeString(Trim(txtSearchDimension.Text).Replace("\", "\\")) & "%' 
+                   or prcName like '%" & MySqlHelper.EscapeString(Trim(txtSearchDimension.Text).Replace("\", "\\")) & "%')
                    and dimcode='" & MySqlHelper.EscapeString(txtDimCode.Text) & "' "
         strSQL = strSQL & "Order by prcName "
         dt = dbase.GetSQLQuery(strSQL, Session("dbName"))

@@ -153,7 +153,7 @@ Public Class TransferInListForm
         Dim sFilterName As String = ""
 
         If Trim(txtSearch.Text) <> "" Then
-            sFilterName = "    (t.transNo like '%" & EscapeSql(Trim(txtSearch.Text)) & "%'      ) "
+            sFilterName = "    (t.transNo like '%" & EscapeSql(Trim(txtSearch.Text).Replace("\", "\\")) & "%'      ) "
         End If
 
         mySQL = "select t.transno," & _

@@ -1150,8 +1150,8 @@ Public Class TransferOutForm
         sSQL = "select itmnme, " & _
                     "       itmcode " & _
                     "From Item i " & _
-                    "where (itmnme like '%" & MySqlHelper.EscapeString(Trim(txtSearchItem.Text)) & "%' " & _
-                    "       OR itmcode LIKE '%" & MySqlHelper.EscapeString(Trim(txtSearchItem.Text)) & "%') " & _
+                    "where (itmnme like '%" & MySqlHelper.EscapeString(Trim(txtSearchItem.Text).Replace("\", "\\")) & "%' " & _
+                    "       OR itmcode LIKE '%" & MySqlHelper.EscapeString(Trim(txtSearchItem.Text).Replace("\", "\\")) & "%') " & _
                     "   And ( (i.invntItem = 1 And i.isActive=1)  ) " & _
                     "   And itmcode in (select itemCode " & _
                     "                   from itembranch " & _
@@ -1173,7 +1173,7 @@ Public Class TransferOutForm
         sSQL = "select itmnme, " & _
                     "       itmcode " & _
                     "From Item i " & _
-                    "where itmnme like '%" & MySqlHelper.EscapeString(Trim(sSearch)) & "%' " & _
+                    "where itmnme like '%" & MySqlHelper.EscapeString(Trim(sSearch).Replace("\", "\\")) & "%' " & _
                     "   and ( (i.invntItem = 1 and i.isActive=1)  ) " & _
                     "Order by itmnme " & _
                     "limit 10"
@@ -1250,7 +1250,7 @@ Public Class TransferOutForm
         lblSerialPopStat.Text = ""
         lblTotalSelected.Text = ""
         If txtSearch.Text <> "" Then
-            sSearch = "AND serialNo LIKE '%" & MySqlHelper.EscapeString(Trim(txtSearch.Text)) & "%' "
+            sSearch = "AND serialNo LIKE '%" & MySqlHelper.EscapeString(Trim(txtSearch.Text).Replace("\", "\\")) & "%' "
         Else
             sSearch = ""
         End If
@@ -1614,8 +1614,8 @@ Public Class TransferOutForm
                 "       dimcode,  " & _
                 "       '" & MySqlHelper.EscapeString(txtRow.Text) & "' as iRow " & _
                 " From costcenter " & _
-                " where (prcCode like '" & MySqlHelper.EscapeString(Trim(txtSearchDimension.Text)) & "%' " & _
-                "   or prcName like '%" & MySqlHelper.EscapeString(Trim(txtSearchDimension.Text)) & "%') " & _
+                " where (prcCode like '" & MySqlHelper.EscapeString(Trim(txtSearchDimension.Text).Replace("\", "\\")) & "%' " & _
+                "   or prcName like '%" & MySqlHelper.EscapeString(Trim(txtSearchDimension.Text).Replace("\", "\\")) & "%') " & _
                 "   and dimcode='" & MySqlHelper.EscapeString(txtDimCode.Text) & "' " & _
                 "Order by prcName "
         dt = AppBase.GetSQLQuery(sSQL, Session("dbName"))

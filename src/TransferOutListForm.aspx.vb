@@ -153,7 +153,7 @@ Public Class TransferOutListForm
         Dim sFilterName As String = ""
 
         If Trim(txtSearch.Text) <> "" Then
-            sFilterName = "    (t.transNo like '%" & EscapeSql(Trim(txtSearch.Text)) & "%'      ) "
+            sFilterName = "    (t.transNo like '%" & EscapeSql(Trim(txtSearch.Text).Replace("\", "\\")) & "%'      ) "
         End If
 
         ' Null ttlqty or status come back as empty text.

@@ -40,8 +40,8 @@ Public Class UoMListForm
         mySQL = "select UoMCode as code, " & _
                 "      UoMName as Name " & _
                 "From UoM Where isActive = 1 AND " & _
-                "(UoMCode LIKE '%" & MySqlHelper.EscapeString(Trim(txtSearch.Text)) & "%' " & _
-                "     OR UoMName LIKE '%" & MySqlHelper.EscapeString(Trim(txtSearch.Text)) & "%') "
+                "(UoMCode LIKE '%" & MySqlHelper.EscapeString(Trim(txtSearch.Text).Replace("\", "\\")) & "%' " & _
+                "     OR UoMName LIKE '%" & MySqlHelper.EscapeString(Trim(txtSearch.Text).Replace("\", "\\")) & "%') "
         dt = d.GetSQLQuery(mySQL, Session("dbName"))
         gvList.DataSource = dt
         gvList.DataBind()

@@ -395,8 +395,8 @@ Public Class UserForm
 
         mySQL = "select prcCode as prcCode, " _
                & "       prcName From costcenter " _
-               & " where (prcCode like '" & SqlText(Trim(txtSearchShrm.Text)) & "%' " _
-               & "   or prcName like '%" & SqlText(Trim(txtSearchShrm.Text)) & "%') " _
+               & " where (prcCode like '" & SqlText(Trim(txtSearchShrm.Text).Replace("\", "\\")) & "%' " _
+               & "   or prcName like '%" & SqlText(Trim(txtSearchShrm.Text).Replace("\", "\\")) & "%') " _
                & "   and dimcode='2' Order by prcName "
 
         dt = bp.GetSQLQuery(mySQL, Session("dbName"))

@@ -51,7 +51,7 @@ Public Class UserListForm
 
         ' The search text is escaped before it is concatenated into the LIKE patterns, and it
         ' applies to user code, user name and department name.
-        Dim mSearch As String = MySql.Data.MySqlClient.MySqlHelper.EscapeString(Trim(txtSearch.Text))
+        Dim mSearch As String = MySql.Data.MySqlClient.MySqlHelper.EscapeString(Trim(txtSearch.Text).Replace("\", "\\"))
 
         mString = "select " &
                     "S.usercd,        " &

@@ -42,7 +42,7 @@ Public Class VendorListForm
 
         If Trim(txtSearch.Text) <> "" Then
             ' The same text matches an exact code or any part of the name.
-            filter = " and (      code='" & EscapeLiteral(Trim(txtSearch.Text)) & "'           or       VendorName like '%" & EscapeLiteral(Trim(txtSearch.Text)) & "%'      ) "
+            filter = " and (      code='" & EscapeLiteral(Trim(txtSearch.Text)) & "'           or       VendorName like '%" & EscapeLiteral(Trim(txtSearch.Text).Replace("\", "\\")) & "%'      ) "
         End If
 
         ' The filter opens with "and" so it follows isActive = 1; an empty search lists every

@@ -35,7 +35,7 @@ Public Class WarehouseListForm
         Dim basePage As New BasePage
         Dim dt As New DataTable
         Dim strSQL As String = ""
-        Dim searchText As String = Trim(txtSearch.Text).Replace("\", "\\").Replace("'", "''")
+        Dim searchText As String = Trim(txtSearch.Text).Replace("\", "\\\\").Replace("'", "''")
 
         strSQL = "select warehouseCode,        warehouseName From warehouse Where isActive = 1 AND (warehouseCode LIKE '%" & searchText & "%'      OR warehouseName LIKE '%" & searchText & "%') "
 

@@ -58,9 +58,9 @@ Public Class WithHoldingTaxListForm
                 "       account " &
                 "From WithHoldingTax " &
                 "Where isActive = 1 " &
-                "AND (WTCode LIKE '%" & SqlEscape(Trim(txtSearch.Text)) & "%' " &
-                "     OR WTName LIKE '%" & SqlEscape(Trim(txtSearch.Text)) & "%' " &
-                "     OR account LIKE '%" & SqlEscape(Trim(txtSearch.Text)) & "%') "
+                "AND (WTCode LIKE '%" & SqlEscape(Trim(txtSearch.Text).Replace("\", "\\")) & "%' " &
+                "     OR WTName LIKE '%" & SqlEscape(Trim(txtSearch.Text).Replace("\", "\\")) & "%' " &
+                "     OR account LIKE '%" & SqlEscape(Trim(txtSearch.Text).Replace("\", "\\")) & "%') "
 
         mDt = mBasePage.GetSQLQuery(mySQL, Session("dbName"))
 

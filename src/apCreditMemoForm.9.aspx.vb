@@ -286,7 +286,7 @@ Partial Public Class APCreditMemoForm
         Dim mTable As New DataTable
         Dim X As New BasePage
         Dim mSQL As String = ""
-        Dim searchText As String = MySqlHelper.EscapeString(Trim(txtSearchVendor.Text))
+        Dim searchText As String = MySqlHelper.EscapeString(Trim(txtSearchVendor.Text).Replace("\", "\\"))
 
         mSQL = "select vendorName as vendorName, " & _
                "       code, " & _
@@ -427,7 +427,7 @@ Partial Public Class APCreditMemoForm
                "From apinvoiceh " & _
                " where vendorcode = '" & MySqlHelper.EscapeString(txtVendorCode.Text) & "' " & _
                "   and `status` = 'Open' " & _
-               "   and transNo like '%" & MySqlHelper.EscapeString(Trim(mTransNo)) & "%' " & _
+               "   and transNo like '%" & MySqlHelper.EscapeString(Trim(mTransNo).Replace("\", "\\")) & "%' " & _
                "Order by apinvoiceh.transDate desc, transNo desc"
         mTable = X.GetSQLQuery(mSQL, Session("dbName"))
 
@@ -447,7 +447,7 @@ Partial Public Class APCreditMemoForm
                "From goodsreturnh " & _
                " where vendorcode = '" & MySqlHelper.EscapeString(txtVendorCode.Text) & "' " & _
                "   and `status` = 'Open' " & _
-               "   and transNo like '%" & MySqlHelper.EscapeString(Trim(mTransNo)) & "%' " & _
+               "   and transNo like '%" & MySqlHelper.EscapeString(Trim(mTransNo).Replace("\", "\\")) & "%' " & _
                "Order by goodsreturnh.transDate desc, transNo desc"
 
         mTable = X.GetSQLQuery(mSQL, Session("dbName"))

@@ -83,7 +83,7 @@ Public Class APReserveinvoiceListForm
         If Trim(txtSearch.Text) <> "" Then
             ' The trimmed search text is escaped and matched anywhere in the invoice number,
             ' vendor name or vendor reference.
-            strfilter = "    (p.transNo like '%" & MySqlHelper.EscapeString(Trim(txtSearch.Text)) & "%'       or       c.vendorname like '%" & MySqlHelper.EscapeString(Trim(txtSearch.Text)) & "%'       or       p.vendorrefno like '%" & MySqlHelper.EscapeString(Trim(txtSearch.Text)) & "%'      ) "
+            strfilter = "    (p.transNo like '%" & MySqlHelper.EscapeString(Trim(txtSearch.Text).Replace("\", "\\")) & "%'       or       c.vendorname like '%" & MySqlHelper.EscapeString(Trim(txtSearch.Text).Replace("\", "\\")) & "%'       or       p.vendorrefno like '%" & MySqlHelper.EscapeString(Trim(txtSearch.Text).Replace("\", "\\")) & "%'      ) "
         End If
 
         ' With an empty search only Open and Paid invoices are listed. With a search, Closed and

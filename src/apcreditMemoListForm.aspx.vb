@@ -131,7 +131,7 @@ Public Class APCreditMemoListForm
 
         If Trim(txtSearch.Text) <> "" Then
             ' The search text is escaped because it is concatenated straight into the SQL below.
-            Dim searchText As String = MySqlHelper.EscapeString(Trim(txtSearch.Text))
+            Dim searchText As String = MySqlHelper.EscapeString(Trim(txtSearch.Text).Replace("\", "\\"))
             searchFilter = "    (p.transNo like '%" + searchText + "%'" & _
                            "       or       p.draftNo like '%" + searchText + "%'" & _
                            "       or       c.code like '%" + searchText + "%'" & _

@@ -236,14 +236,14 @@ Partial Public Class APCreditMemoForm
                        " where Postable = 'Y' " &
                        "    and validFor = 'N' " &
                        "    /*and (acctCode like '4%' or acctCode like '5%' or acctCode like '6%' or acctCode like '7%' or acctCode like '8%')*/ " &
-                       "    and (acctCode like '%" & Trim(EscapeSqlText(Me.txtSearchItem.Text)) & "%' " &
-                       "        or acctName like '%" & Trim(EscapeSqlText(Me.txtSearchItem.Text)) & "%') " &
+                       "    and (acctCode like '%" & Trim(EscapeSqlText(Me.txtSearchItem.Text.Replace("\", "\\"))) & "%' " &
+                       "        or acctName like '%" & Trim(EscapeSqlText(Me.txtSearchItem.Text.Replace("\", "\\"))) & "%') " &
                        "   /*and (cast(left(acctCode,3) as unsigned) < 521 or cast(left(acctCode,3) as unsigned) > 611 )*/ " &
                        " Order by acctCode limit 20 "
             Case Else
                 mSQL = "select itmnme, " &
-                       "       itmcode From Item i where (itmnme like '%" & Trim(EscapeSqlText(Me.txtSearchItem.Text)) & "%' " &
-                       "       OR itmcode LIKE '%" & Trim(EscapeSqlText(Me.txtSearchItem.Text)) & "%') " &
+                       "       itmcode From Item i where (itmnme like '%" & Trim(EscapeSqlText(Me.txtSearchItem.Text.Replace("\", "\\"))) & "%' " &
+                       "       OR itmcode LIKE '%" & Trim(EscapeSqlText(Me.txtSearchItem.Text.Replace("\", "\\"))) & "%') " &
                        "   And ( (i.salesItem = 1) ) " &
                        "Order by itmnme limit 20 "
 

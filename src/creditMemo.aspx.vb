@@ -365,8 +365,8 @@ Partial Class APCreditMemoForm
         sql = sql & "       '" & EscapeSqlLiteral(txtRow.Text) & "' as iRow  From costcenter "
         ' Code matches by prefix, name matches by substring, and both are limited to one
         ' dimension. An empty search lists every cost center of that dimension.
-        sql = sql & " where (prcCode like '" & EscapeSqlLiteral(Trim(txtSearchDimension.Text)) & "%' "
-        sql = sql & "   or prcName like '%" & EscapeSqlLiteral(Trim(txtSearchDimension.Text)) & "%') "
+        sql = sql & " where (prcCode like '" & EscapeSqlLiteral(Trim(txtSearchDimension.Text).Replace("\", "\\")) & "%' "
+        sql = sql & "   or prcName like '%" & EscapeSqlLiteral(Trim(txtSearchDimension.Text).Replace("\", "\\")) & "%') "
         sql = sql & "   and dimcode='" & EscapeSqlLiteral(txtDimCode.Text) & "' Order by prcName "
 
         dt = dbConnection.GetSQLQuery(sql, Session("dbName"))

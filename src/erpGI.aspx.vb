@@ -384,7 +384,7 @@ Partial Public Class GoodsIssueForm
                 "                   where brcode = '" & Session("brcode") & "'" & _
                 "                       and warehouse = '" & MySqlHelper.EscapeString(cboFromWarehouse.SelectedValue) & "' " &
                 "                       and onHand > 0) " &
-                "   AND (itmnme like '%" & MySqlHelper.EscapeString(Trim(txtSearchItem.Text)) & "%' OR itmcode LIKE '%" & MySqlHelper.EscapeString(Trim(txtSearchItem.Text)) & "%') " & stringCon &
+                "   AND (itmnme like '%" & MySqlHelper.EscapeString(Trim(txtSearchItem.Text).Replace("\", "\\")) & "%' OR itmcode LIKE '%" & MySqlHelper.EscapeString(Trim(txtSearchItem.Text).Replace("\", "\\")) & "%') " & stringCon &
                 "Order by itmnme " &
                 "LIMIT 20"
 
@@ -404,7 +404,7 @@ Partial Public Class GoodsIssueForm
 
         sSQL = "select itmnme, " & _
                 "       itmcode " & _
-                "From Item i where itmnme Like '%" & MySqlHelper.EscapeString(Trim(sSearch)) & "%'" & _
+                "From Item i where itmnme Like '%" & MySqlHelper.EscapeString(Trim(sSearch).Replace("\", "\\")) & "%'" & _
                 "    and ( (i.invntItem = 1 and i.isActive=1) " & _
                 " ) Order by itmnme "
 

@@ -37,8 +37,8 @@ Public Class CurrencyListForm
         mySQL = "select currencyCode as code, " _
               & "      currencyName as Name " _
               & "From Currencies Where isActive = 1 " _
-              & "AND (currencyCode LIKE '%" & MySqlHelper.EscapeString(Trim(txtSearch.Text)) & "%' " _
-              & "     OR currencyName LIKE '%" & MySqlHelper.EscapeString(Trim(txtSearch.Text)) & "%') "
+              & "AND (currencyCode LIKE '%" & MySqlHelper.EscapeString(Trim(txtSearch.Text).Replace("\", "\\")) & "%' " _
+              & "     OR currencyName LIKE '%" & MySqlHelper.EscapeString(Trim(txtSearch.Text).Replace("\", "\\")) & "%') "
 
         rsData = oBase.GetSQLQuery(mySQL, Session("dbName"))
         gvList.DataSource = rsData

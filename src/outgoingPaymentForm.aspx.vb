@@ -1172,7 +1172,7 @@ Public Class OutgoingPaymentForm
         mSQLQuery = "select vendorName as vendorName," & _
                     "       code" & _
                     " From vendor " & _
-                    " where vendorName like '%" & EscapeSQL(Trim(txtSearchCustomer.Text)) & "%'" & _
+                    " where vendorName like '%" & EscapeSQL(Trim(txtSearchCustomer.Text).Replace("\", "\\")) & "%'" & _
                     " Order by vendorName "
 
         mDt = mRptBase.GetSQLQuery(mSQLQuery, Session("dbName"))
@@ -1250,7 +1250,7 @@ Public Class OutgoingPaymentForm
         Dim mSQLQuery As String = ""
         mSQLQuery = "select itmnme," & _
                     "       itmcode" & _
-                    " From Item i where itmnme like '%" & EscapeSQL(Trim(sSearch)) & "%'" & _
+                    " From Item i where itmnme like '%" & EscapeSQL(Trim(sSearch).Replace("\", "\\")) & "%'" & _
                     "    /*and ( (i.salesItem = 1) )*/" &
                     " Order by itmnme "
 

@@ -79,9 +79,9 @@ Public Class OutgoingPaymentListForm
         If Trim(txtSearch.Text) <> "" Then
             ' EscapeString covers quotes only. A % or _ typed in the search box still acts as a
             ' LIKE wildcard.
-            mWhere = "    (p.transNo like '%" & EscapeSql(Trim(txtSearch.Text)) & "%'" &
-                    "       or       p.vendorcode like '%" & EscapeSql(Trim(txtSearch.Text)) & "%'" &
-                    "       or       c.vendorname like '%" & EscapeSql(Trim(txtSearch.Text)) & "%'" &
+            mWhere = "    (p.transNo like '%" & EscapeSql(Trim(txtSearch.Text).Replace("\", "\\")) & "%'" &
+                    "       or       p.vendorcode like '%" & EscapeSql(Trim(txtSearch.Text).Replace("\", "\\")) & "%'" &
+                    "       or       c.vendorname like '%" & EscapeSql(Trim(txtSearch.Text).Replace("\", "\\")) & "%'" &
                     "      ) "
         End If
         mQuery = "select p.transno, " & _

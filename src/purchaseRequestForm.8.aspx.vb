@@ -141,7 +141,7 @@ Partial Public Class PurchaseRequestForm
         strSQL = "select usernm as name, " & _
                   "       usercd as code " & _
                   "From users " & _
-                  " where usernm like '%" & MySqlHelper.EscapeString(Trim(txtSearchUser.Text)) & "%' " & _
+                  " where usernm like '%" & MySqlHelper.EscapeString(Trim(txtSearchUser.Text).Replace("\", "\\")) & "%' " & _
                   "   or usercd = '" & MySqlHelper.EscapeString(Trim(txtSearchUser.Text)) & "'" & _
                   "Order by usernm "
 
@@ -185,7 +185,7 @@ Partial Public Class PurchaseRequestForm
               "        '" & MySqlHelper.EscapeString(txtUserName.Text) & "' as vendorName " & _
               "From aprocurementh " & _
               " where `status` = 'Approved'" & _
-              "    and transNo like '%" & MySqlHelper.EscapeString(Trim(mTransNo)) & "%' " & _
+              "    and transNo like '%" & MySqlHelper.EscapeString(Trim(mTransNo).Replace("\", "\\")) & "%' " & _
               "Order by aprocurementh.transDate desc, transNo desc"
 
         dt = objLogin.GetSQLQuery(strSQL, Session("dbName"))
@@ -329,7 +329,7 @@ Partial Public Class PurchaseRequestForm
         strSQL = "select itmnme, " & _
                  "       itmcode " & _
                  "From Item i " & _
-                 "where (itmnme like '%" & MySqlHelper.EscapeString(Trim(txtSearchItem.Text)) & "%' " & _
+                 "where (itmnme like '%" & MySqlHelper.EscapeString(Trim(txtSearchItem.Text).Replace("\", "\\")) & "%' " & _
                  "        or itmcode = '" & MySqlHelper.EscapeString(Trim(txtSearchItem.Text)) & "')" & _
                  "   and ( (i.purchaseItem = 1) ) " & _
                  "Order by itmnme Limit 20 "
