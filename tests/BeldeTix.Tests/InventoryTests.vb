@@ -483,6 +483,18 @@ Public Class InventoryTests
     End Sub
 
     <Fact>
+    Public Sub TransferOutLeftByBackKeepsTheSerialsOfThePostedTransfer()
+        ClearingWarehouse()
+        Dim serial = Code("SN")
+        Dim managed = NewItem("Serial", 1, serials:={serial})
+        Dim b = NewUserBrowser()
+        Dim transNo = PostTransferOut(b, NewWarehouse(), {managed}, {"1"}, {serial})
+        b.Click("btnBack")
+        Assert.Contains("TransferOutListForm.aspx", b.Url)
+        Assert.Equal(1, CInt(Db.Scalar("select count(*) from serialtrans where fromModule='TO' and transno=@p0", transNo)))
+    End Sub
+
+    <Fact>
     Public Sub TransferInReceivesATransferOutIntoItsWarehouse()
         Dim clearing = ClearingWarehouse()
         Dim toWarehouse = NewWarehouse()

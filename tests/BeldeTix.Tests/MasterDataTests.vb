@@ -487,6 +487,21 @@ Public Class MasterDataTests
     End Sub
 
     <Fact>
+    Public Sub ConversionAddedRightAfterANewUnitIsSavedBelongsToThatUnit()
+        Dim alt = Code("BX")
+        Db.Execute("insert into uom (UoMCode, UoMName, isActive) values (@p0, @p0, 1)", alt)
+        Dim u = Code("U")
+        Dim b = Manager()
+        b.Get("Maintenance/UoMListForm.aspx")
+        b.Click("btnNew")
+        b.Click("btnSave", Fields("txtCode", u, "txtName", "Piece " & u))
+        b.Click("btnEdit")
+        b.Click("btnAddConversion", Fields("cboAltUoM", alt, "txtBaseQty", "6"))
+        Assert.Equal("UoM Conversion successfully saved", b.Text("lblMessagePopupText"))
+        Assert.Equal(1D, CDec(Db.Scalar("select altUoMUnit from uomconversion where altUoMCode=@p0 and baseUoMCode=@p1", alt, u)))
+    End Sub
+
+    <Fact>
     Public Sub ConversionNeedsAnAlternativeUnit()
         Dim u = Code("U")
         Db.Execute("insert into uom (UoMCode, UoMName, isActive) values (@p0, @p0, 1)", u)
@@ -614,6 +629,28 @@ Public Class MasterDataTests
         b.Click("btnSave", Fields("txtName", "Rep " & sp, "chkInactive", "on"))
         Assert.Equal("Rep " & sp, Db.Scalar("select sempnm from salesemp where sempcd=@p0", sp))
         Assert.Equal(1, CInt(Db.Scalar("select inactive from salesemp where sempcd=@p0", sp)))
+    End Sub
+
+    <Fact>
+    Public Sub SalesPersonWithADateAndABlankNumberCustomFieldIsSavedAndEdited()
+        Dim day = Code("D"), count = Code("N")
+        Db.Execute("alter table salesemp add column U_" & day & " datetime null, add column U_" & count & " decimal(18,6) null")
+        Db.Execute("insert into oudf (tableID, fieldID, aliasID, descr, datatype, structureType, typeSize, validationType, isActive) values ('salesemp', 0, @p0, @p1, 'D', 'D', '0', 'N', 1), ('salesemp', 0, @p2, @p3, 'N', 'R', '1', 'N', 1)", day, "Hired " & day, count, "Quota " & count)
+        Try
+            Dim sp = Code("SP")
+            Dim b = Manager()
+            b.Get("Maintenance/SalesPersonListForm.aspx")
+            b.Click("btnNewBranch")
+            b.Click("btnSave", Fields("txtCode", sp, "txtName", "Agent " & sp, "cboBranch", "000", "txtU_" & day, "2026-01-10", "txtU_" & count, ""))
+            Assert.Equal("2026-01-10", b.Text("txtU_" & day))
+            b.Click("btnEdit")
+            b.Click("btnSave", Fields("txtName", "Rep " & sp))
+            Assert.Equal("Rep " & sp, Db.Scalar("select sempnm from salesemp where sempcd=@p0", sp))
+            Assert.Equal("2026-01-10", Db.Scalar("select date_format(U_" & day & ", '%Y-%m-%d') from salesemp where sempcd=@p0", sp))
+        Finally
+            Db.Execute("delete from oudf where aliasID in (@p0, @p1)", day, count)
+            Db.Execute("alter table salesemp drop column U_" & day & ", drop column U_" & count)
+        End Try
     End Sub
 
     <Fact>

@@ -737,6 +737,18 @@ Public Class ReportsTests
         Assert.Contains("serialNo: SX1" & p.S, pdf)
     End Sub
 
+    ''' <summary>The store inventory report as of the day before an item's movements lists none of them.</summary>
+    <Fact>
+    Public Sub StoreInventoryAsOfAnEarlierDayLeavesOutLaterMovements()
+        Dim p = NewErpData()
+        Dim b = LoggedIn()
+        OpenMenu(b, 106)
+        b.Click("btnSearch", F("txtSearch", p.Item))
+        b.PostBack("gvList", "Select$0")
+        b.Click("btnsearchPopulate", F("cboWarehouse", p.Warehouse, "txtFromDate", p.Day.AddDays(-1).ToString("yyyy/MM/dd")))
+        Assert.Contains("No records.", b.Html)
+    End Sub
+
     ''' <summary>The inventory posting list shows an item's postings with their balances and prints
     ''' them; searching without an item is refused.</summary>
     <Fact>

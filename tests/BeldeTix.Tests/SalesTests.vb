@@ -194,6 +194,18 @@ Public Class SalesTests
     End Sub
 
     <Fact>
+    Public Sub QuotationLineTakesAnItemsWarrantyWithAnApostrophe()
+        Dim fx As New Fixture({100})
+        Db.Execute("update item set WarrntTmpl = @p1 where itmcode = @p0", fx.Items(0), "Owner's Care")
+        Dim user As String = Nothing
+        Dim b = NewUserBrowser(user)
+        NewDocument(b, "Sales/SalesQuotationListForm.aspx", fx.Customer)
+        b.Click("btnSearchItem", Fields("txtSearchItem", fx.Customer))
+        b.Click("btnSelect", Fields(GridFields(b, "gvItemList", "chkRow")(0), "on"))
+        Assert.Equal("Owner's Care", Value("select WarrntTmpl from salesquotationl where transNo = '' and itemcd = @p0 and usercd = @p1", fx.Items(0), user))
+    End Sub
+
+    <Fact>
     Public Sub QuotationItemSearchLeavesOutDeletedItems()
         Dim fx As New Fixture({100, 50})
         Db.Execute("update item set isActive = 0 where itmcode = @p0", fx.Items(1))
@@ -202,6 +214,24 @@ Public Class SalesTests
         b.Click("btnSearchItem", Fields("txtSearchItem", fx.Customer))
         Assert.Contains(fx.Items(0), b.Html)
         Assert.DoesNotContain(fx.Items(1), b.Html)
+    End Sub
+
+    <Fact>
+    Public Sub QuotationListSortsByTheClickedColumn()
+        Dim fx1 As New Fixture({}), fx2 As New Fixture({})
+        Dim user As String = Nothing
+        Dim b = NewUserBrowser(user)
+        ' the later customer name gets the lower number, so the list's own order shows it last
+        Dim later = If(String.Compare(fx1.Customer, fx2.Customer) > 0, fx1.Customer, fx2.Customer)
+        Dim earlier = If(later = fx1.Customer, fx2.Customer, fx1.Customer)
+        Db.Execute("insert into salesquotationh (transNo, brcode, status, customercode, addedByUser, transDate, totalPaymentDue) " &
+                   "values (@p0, '000', 'Open', @p1, @p4, curdate(), 0), (@p2, '000', 'Open', @p3, @p4, curdate(), 0)",
+                   "SQS-" & later & "-1", later, "SQS-" & later & "-2", earlier, user)
+        b.Get("Sales/SalesQuotationListForm.aspx")
+        ' the first sort is descending
+        b.PostBack("gvList", "Sort$customer")
+        b.PostBack("gvList", "Select$0")
+        Assert.Contains("id=SQS-" & later & "-1", b.Url)
     End Sub
 #End Region
 
@@ -286,6 +316,26 @@ Public Class SalesTests
     End Sub
 
     <Fact>
+    Public Sub OrderGroupDiscountOfALineNotVatInclusiveIsTakenOffItsNet()
+        Dim fx As New Fixture({100})
+        Dim user As String = Nothing
+        Dim b = NewUserBrowser(user)
+        Dim disc = Code("SD")
+        Db.Execute("insert into item (itmcode, itmnme, itemnm, salesItem, purchaseItem, invntitem, isActive, itemType, manageItemBy, inventoryUoM, salesUOM, " &
+                   "numinsales, UgpEntry, itmsgrpcod, bomID, isSalesBom, onHand, isComitted, onOrder, dtadded) " &
+                   "values (@p0, @p1, @p1, 1, 0, 0, 1, 'Items', 'None', 'PC', 'PC', 1, '-1', '100', '0', 0, 0, 0, 0, now())", disc, "Discount " & disc)
+        Db.Execute("update customer set BPGroup1 = @p1, U_Disc1 = 10, U_Discbase1 = 'GROSS' where code = @p0", fx.Customer, "Discount " & disc)
+        NewDocument(b, "Sales/SalesOrderListForm.aspx", fx.Customer)
+        b.Click("btnSearchItem", Fields("txtSearchItem", fx.Customer))
+        b.Click("btnSelect", Fields(GridFields(b, "gvItemList", "chkRow")(0), "on"))
+        Dim f = LineFields(b, "txtItemQty", "1")
+        f(GridFields(b, "gvList", "cboVATInc")(0)) = "N"
+        b.Click("btnApplyChanges", f)
+        ' 10% of the net 100, not of the 112 that holds its VAT
+        Assert.Equal(10.0, CDbl(Value("select unitprice from salesorderl where itemcd = @p0 and usercd = @p1", disc, user)), 2)
+    End Sub
+
+    <Fact>
     Public Sub OrderListIsExportedForExcel()
         Dim fx As New Fixture({100})
         Dim b = NewUserBrowser()
@@ -307,6 +357,22 @@ Public Class SalesTests
         ' Apply Changes is still pending
         b.Click("btnPost")
         Assert.Contains("Kindly click the Apply Changes button before posting.", Alert(b))
+    End Sub
+
+    <Fact>
+    Public Sub OrderWhoseLinesWereRemovedInAnotherWindowIsNotPostedEmpty()
+        Dim fx As New Fixture({100})
+        Dim user As String = Nothing
+        Dim b = NewUserBrowser(user)
+        NewDocumentWithItems(b, "Sales/SalesOrderListForm.aspx", fx, "1")
+        ' a new order opened in the same user's second window removes the unsaved lines
+        Dim other As New Browser
+        other.Login(user, "pw1")
+        other.Get("Sales/SalesOrderListForm.aspx")
+        other.Click("btnNewBranch")
+        b.Click("btnPost")
+        Assert.Contains("Please enter an item.", Alert(b))
+        Assert.Equal("0", Value("select count(*) from salesorderh where customercode = @p0", fx.Customer))
     End Sub
 
     <Fact>
@@ -367,6 +433,21 @@ Public Class SalesTests
 
         b.PostBack(b.FieldName("lnkTransno"), "")
         Assert.Contains("SalesOrderForm.aspx?id=" & so, b.Html)
+    End Sub
+
+    <Fact>
+    Public Sub TaggedDraftOrderIsMarkedForPicking()
+        Dim fx As New Fixture({100})
+        Dim b = NewUserBrowser()
+        NewDocumentWithItems(b, "Sales/SalesOrderListForm.aspx", fx, "1")
+        b.Click("btnSaveAsDraft")
+        Dim draft = Value("select draftNo from salesorderh where customercode = @p0", fx.Customer)
+        b.Get("Sales/SalesOrderTaggingListForm.aspx")
+        b.Click("btnSearch", Fields("txtSearch", draft))
+        Dim pick = GridFields(b, "gvList", "cboPick")
+        Assert.Single(pick)
+        b.Click("btnUpdate", Fields(pick(0), "Y"))
+        Assert.Equal("Y", Value("select U_ForPicking from salesorderh where draftNo = @p0", draft))
     End Sub
 #End Region
 
@@ -656,6 +737,20 @@ Public Class SalesTests
 
         b.Get("Sales/SalesOpportunityListForm.aspx")
         Assert.Contains("Deal " & fx.Customer, b.Html)
+    End Sub
+
+    <Fact>
+    Public Sub OpportunityWithoutAPredictedClosingIsSavedAndCanBeEdited()
+        Dim fx As New Fixture({})
+        Dim b = NewUserBrowser()
+        b.Get("Sales/SalesOpportunityListForm.aspx")
+        b.Click("btnNewBranch")
+        b.Click("btnSearchCustomer", Fields("txtSearchCustomer", "Customer " & fx.Customer))
+        b.PostBack("gvCustomerList", "Select$0")
+        b.Click("btnPost", Fields("txtOppotunityName", "Deal " & fx.Customer, "txtStartDate", "01/10/2026"))
+        Assert.Contains("Record Successfully Saved!", b.Html)
+        Assert.Equal("", Value("select ifnull(predictedClosingDate, '') from salesopprtunity where bpCode = @p0", fx.Customer))
+        Assert.Matches("name=""[^""]*\$btnEdit""", b.Html)
     End Sub
 #End Region
 

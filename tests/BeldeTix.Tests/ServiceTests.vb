@@ -408,6 +408,19 @@ Public Class ServiceTests
     End Sub
 
     <Fact>
+    Public Sub ServiceContractOffersTheCustomersContactsAndKeepsTheOneChosenThroughEditAndPost()
+        Dim c = NewCustomer()
+        Db.Execute("insert into customercontact (customerCode, name, isactive) values (@p0, @p1, 1)", c, "Ana " & c)
+        Dim contact = CStr(Db.Scalar("select contactid from customercontact where customerCode=@p0", c))
+        Dim b = NewContract(c)
+        b.Click("btnPost", Fields("txtStartDate", "01/01/2027", "txtEndDate", "12/31/2027", "txtDescription", "Contract " & c, "cboContactPerson", contact))
+        Find(b, "Service/ServiceContractListForm.aspx", c)
+        b.Click("btnEdit")
+        b.Click("btnPost")
+        Assert.Equal(contact, CStr(Db.Scalar("select CntctCode from octr where CstmrCode=@p0", c)))
+    End Sub
+
+    <Fact>
     Public Sub ServiceContractLineMustEndWithinTheContract()
         Dim c = NewCustomer()
         Dim s1 = Code("SN")
@@ -506,6 +519,18 @@ Public Class ServiceTests
         SelectRow(b, "gvList", name)
         Assert.Equal(name, b.Text("txtName"))
         Assert.Contains(tech2, b.Html)
+    End Sub
+
+    <Fact>
+    Public Sub ServiceTeamAddNewFromAnOpenTeamProposesTheNextCode()
+        Dim name = Code("TM")
+        Db.Execute("insert into serviceteamh (teamName) values (@p0)", name)
+        Dim b = Manager()
+        b.Get("Service/TeamListForm.aspx")
+        b.Click("btnSearch", Fields("txtSearch", name))
+        SelectRow(b, "gvList", name)
+        b.Click("btnAdd")
+        Assert.Equal(CStr(CLng(Db.Scalar("select max(teamID) from serviceteamh")) + 1), b.Text("txtCode"))
     End Sub
 
     <Fact>
