@@ -200,8 +200,11 @@ Public Class MonthlyConsumptionForecastForm
 
         End If
         ds = gen.GetSQLQuery(sqlString, Session("dbName"))
+        If Not String.IsNullOrEmpty(sortExpression) Then
+            ds.DefaultView.Sort = sortExpression
+        End If
 
-        gvList.DataSource = ds
+        gvList.DataSource = ds.DefaultView
         gvList.DataBind()
     End Sub
 
