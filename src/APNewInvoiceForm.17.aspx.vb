@@ -262,9 +262,7 @@ Partial Public Class APNewInvoiceForm
 
         Try
             If FileUploadAttatchement.HasFile Then
-                Dim uploadName As String = System.IO.Path.GetFileName(FileUploadAttatchement.FileName).TrimEnd("."c, " "c)
-                Dim blockedExtensions() As String = {".aspx", ".asp", ".ashx", ".asmx", ".ascx", ".asax", ".axd", ".svc", ".soap", ".rem", ".xamlx", ".config", ".master", ".cshtml", ".vbhtml", ".shtml", ".shtm", ".stm", ".cer", ".cs", ".vb", ".dll", ".exe", ".bat", ".cmd", ".php", ".jsp"}
-                If uploadName.Contains(":") OrElse Array.IndexOf(blockedExtensions, System.IO.Path.GetExtension(uploadName).ToLowerInvariant()) >= 0 Then
+                If BasePage.IsBlockedUpload(FileUploadAttatchement.FileName) Then
                     Throw New InvalidOperationException("File type not allowed.")
                 End If
 

@@ -275,9 +275,7 @@ Partial Public Class APReserveinvoiceForm
 
         Try
             If FileUploadAttatchement.HasFile Then
-                Dim uploadName As String = Path.GetFileName(FileUploadAttatchement.FileName).TrimEnd("."c, " "c)
-                Dim blockedExtensions() As String = {".aspx", ".asp", ".ashx", ".asmx", ".ascx", ".asax", ".axd", ".svc", ".soap", ".rem", ".xamlx", ".config", ".master", ".cshtml", ".vbhtml", ".shtml", ".shtm", ".stm", ".cer", ".cs", ".vb", ".dll", ".exe", ".bat", ".cmd", ".php", ".jsp"}
-                If uploadName.Contains(":") OrElse Array.IndexOf(blockedExtensions, Path.GetExtension(uploadName).ToLowerInvariant()) >= 0 Then
+                If BasePage.IsBlockedUpload(FileUploadAttatchement.FileName) Then
                     Throw New InvalidOperationException("File type not allowed.")
                 End If
                 Dim mFolder As String = Server.MapPath("~/Uploads/" & mBrCode & "/APReserveInvoice/" & mTransNo & "/")

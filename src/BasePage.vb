@@ -35,4 +35,11 @@ Public Class BasePage
         Return QObJCommon.GetConnection(dbName)
     End Function
 
+    ''' <summary>True when an uploaded file name has a ':' or a server-executable extension (trailing dots and spaces ignored).</summary>
+    Public Shared Function IsBlockedUpload(ByVal fileName As String) As Boolean
+        Dim uploadName As String = System.IO.Path.GetFileName(fileName).TrimEnd("."c, " "c)
+        Dim blockedExtensions() As String = {".aspx", ".asp", ".ashx", ".asmx", ".ascx", ".asax", ".axd", ".svc", ".soap", ".rem", ".xamlx", ".config", ".master", ".cshtml", ".vbhtml", ".shtml", ".shtm", ".stm", ".cer", ".cs", ".vb", ".dll", ".exe", ".bat", ".cmd", ".php", ".jsp"}
+        Return uploadName.Contains(":") OrElse Array.IndexOf(blockedExtensions, System.IO.Path.GetExtension(uploadName).ToLowerInvariant()) >= 0
+    End Function
+
 End Class
