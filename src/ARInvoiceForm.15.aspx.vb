@@ -1441,8 +1441,6 @@ Partial Public Class ARInvoiceForm
                                 gvDiscountAmt = totItem * (U_Disc2 / 100)
                             Case "NET"
                                 gvDiscountAmt = gvUnitPrice * (U_Disc2 / 100)
-                            Case Else
-                                gvDiscountAmt = 0
                         End Select
 
                         gvUnitPrice = gvUnitPrice - gvDiscountAmt
@@ -1474,8 +1472,6 @@ Partial Public Class ARInvoiceForm
                                 gvDiscountAmt = totItem * (U_Disc3 / 100)
                             Case "NET"
                                 gvDiscountAmt = gvUnitPrice * (U_Disc3 / 100)
-                            Case Else
-                                gvDiscountAmt = 0
                         End Select
 
                         gvUnitPrice = gvUnitPrice - gvDiscountAmt
@@ -1504,8 +1500,6 @@ Partial Public Class ARInvoiceForm
                                 gvDiscountAmt = totItem * (U_Disc4 / 100)
                             Case "NET"
                                 gvDiscountAmt = gvUnitPrice * (U_Disc4 / 100)
-                            Case Else
-                                gvDiscountAmt = 0
                         End Select
 
                         gvUnitPrice = gvUnitPrice - gvDiscountAmt

@@ -138,11 +138,6 @@ Partial Public Class ARReserveInvoiceForm
                 taxamt = 0
             End If
 
-            ' For PHP documents the check above is skipped, so this is the only guard before CDbl
-            ' on the rate below.
-            If Not IsNumeric(txtExchangeRate.Text) Then
-                txtExchangeRate.Text = 1
-            End If
             Dim dtWTax As New DataTable
             Dim wtaxamt As Double
             sqlStr = "Select Rate,        " & _
@@ -291,9 +286,6 @@ Partial Public Class ARReserveInvoiceForm
                 lineTotalLocal = (UnitPrice * tQty - tprice)
             Else
                 lineTotalLocal = (UnitPrice * tQty - tprice + taxamt)
-            End If
-            If Not IsNumeric(txtExchangeRate.Text) Then
-                txtExchangeRate.Text = "1"
             End If
             LineTotalFx = lineTotalLocal * CDbl(txtExchangeRate.Text)
 

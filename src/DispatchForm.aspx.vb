@@ -946,23 +946,6 @@ Public Class DispatchForm
 
     End Function
 
-    Public Function GenerateNewTransNo() As String
-        Dim dt As New DataTable
-        Dim sSQL As String = ""
-        Dim newTransNo As Long = 0
-        Dim bp As New BasePage
-
-        sSQL = "SELECT  ifnull(max(cast(right(transNo,6) as unsigned)),0) as MaxTrans FROM dispatchh where brcode='" & Session("brcode") & "' "
-        dt = bp.GetSQLQuery(sSQL, Session("dbName"))
-
-        For Each r In dt.Rows
-            newTransNo = r("MaxTrans")
-            Exit For
-        Next
-
-        Return "DIS-" & Session("brcode") & "-" & (newTransNo + 1).ToString().PadLeft(6, "0")
-    End Function
-
     Public Function GenerateNewDraftNo() As String
         Dim dt As New DataTable
         Dim sSQL As String = ""
@@ -1018,7 +1001,6 @@ Public Class DispatchForm
         EnableFields(True)
         txtTransDate.Text = Format(Now, "MM/dd/yyyy")
         txtDeliveryDate.Text = Format(Now, "MM/dd/yyyy")
-        txtTransNo.Text = ""
         lblStatus.Text = "New"
         Dim btnAddNew = TryCast(ActionPanel.FindControl("btnAddNew"), Button)
         If Not IsNothing(btnAddNew) Then

@@ -43,7 +43,6 @@ Partial Class InventoryTransferForm
                     Cmd.Parameters.AddWithValue("@prfNo", Trim(txtPrfNo.Text))
                     Cmd.Parameters.AddWithValue("@fromWarehouse", cboFromWarehouse.SelectedValue)
                     Cmd.Parameters.AddWithValue("@toWarehouse", cboToWarehouse.SelectedValue)
-                    Dim isCommitted As Boolean = False
                     Try
                         '1. HEADER
                         strSQL = "Insert Into InventoryTransferh ( " & _
@@ -505,7 +504,6 @@ Partial Class InventoryTransferForm
                         Next
 
                         trans.Commit()
-                        isCommitted = True
                         objMsda.Dispose()
                         Cmd.Dispose()
                         Cnn.Close()
@@ -533,9 +531,7 @@ Partial Class InventoryTransferForm
                         PopulateItems()
                         ShowPopupMessage("Record Successfully Saved!", "Saved!")
                     Catch ex As Exception
-                        If Not isCommitted Then
-                            trans.Rollback()
-                        End If
+                        If Cnn.State = ConnectionState.Open Then trans.Rollback()
                         objMsda.Dispose()
                         Cmd.Dispose()
                         Cnn.Close()

@@ -130,11 +130,6 @@ Partial Public Class LayawayForm
                 mWTax = 0
             End If
 
-
-            If Not IsNumeric(txtExchangeRate.Text) Then
-                txtExchangeRate.Text = CStr(1)
-            End If
-
             Dim dtRate As New DataTable
             tmpSQL = "Select Rate, " & _
                      "       category, " & _

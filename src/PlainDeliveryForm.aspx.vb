@@ -136,7 +136,6 @@ Partial Public Class DeliveryForm
         "        p.itemcd," &
         "        p.itemnm," &
         "        sum(p.qty) as qty," &
-        "        p.itemsperunit as rawItemsPerUnit," &
         "        ifnull(p.itemsperunit,1) as itemsperunit," &
         "        ifnull(i.manageItemBy,'NONE') as manageItemBy," &
         "        ifnull(i.bomID,'0') as bomID," &
@@ -155,7 +154,6 @@ Partial Public Class DeliveryForm
         "        p.itemcd," &
         "        p.itemnm," &
         "        sum(p.qty) as qty," &
-        "        p.itemsperunit as rawItemsPerUnit," &
         "        ifnull(p.itemsperunit,1) as itemsperunit," &
         "        ifnull(i.manageItemBy,'NONE') as manageItemBy," &
         "        ifnull(i.bomID,'0') as bomID," &

@@ -96,11 +96,8 @@ Partial Public Class ProcurementPlanForm
                             If cboCurrency.SelectedValue = "PHP" Then
                                 forAmount = CDbl(txtRMUnitPrice.Text)
                             Else
-                                ' A non-numeric or zero rate is replaced with 1 in the textbox
-                                ' itself. Later rows and the saved exchangeRate then use 1.
-                                If Not (IsNumeric(txtExchangeRate.Text)) Then
-                                    txtExchangeRate.Text = "1"
-                                End If
+                                ' A zero rate is replaced with 1 in the textbox itself. Later
+                                ' rows and the saved exchangeRate then use 1.
                                 If CDbl(txtExchangeRate.Text) = 0 Then
                                     txtExchangeRate.Text = "1"
                                 End If
@@ -247,9 +244,6 @@ Partial Public Class ProcurementPlanForm
                         Else
                             ' Same reset to 1 as for components. The corrected value remains
                             ' visible on the page after the postback.
-                            If Not (IsNumeric(txtExchangeRate.Text)) Then
-                                txtExchangeRate.Text = "1"
-                            End If
                             If CDbl(txtExchangeRate.Text) = 0 Then
                                 txtExchangeRate.Text = "1"
                             End If

@@ -383,10 +383,7 @@ Partial Public Class SalesOrderForm : Inherits System.Web.UI.Page
 
                 PopulateItems(Nothing)
             Catch ex As Exception
-                Try
-                    txn.Rollback()
-                Catch
-                End Try
+                If sqlconn.State = ConnectionState.Open Then txn.Rollback()
                 sqlconn.Close()
                 ShowPopupMessage("Error updating Child Quantity.", "Error")
                 Exit Sub
