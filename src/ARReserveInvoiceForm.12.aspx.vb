@@ -111,9 +111,10 @@ Partial Public Class ARReserveInvoiceForm
 
         ' Every row is checked before the discount lines are deleted or any row is updated, so an
         ' invalid entry leaves the list as it was.
+        Dim vLineFields As DataTable = CustomFields(g_TableNameLine)
         For Each vRow As GridViewRow In gvList.Rows
             If vRow.RowType = DataControlRowType.DataRow Then
-                For Each vFld As DataRow In CustomFields(g_TableNameLine).Rows
+                For Each vFld As DataRow In vLineFields.Rows
                     If vFld("dataType") = "N" Then
                         Dim vBox As TextBox = TryCast(vRow.Cells(0).FindControl("txtU_" & vFld("aliasID")), TextBox)
                         Dim vCbo As DropDownList = TryCast(vRow.Cells(0).FindControl("cboU_" & vFld("aliasID")), DropDownList)
@@ -319,7 +320,6 @@ Partial Public Class ARReserveInvoiceForm
                                     End If
                                 Else
                                     ShowPopupMessage("Please enter a valid numeric value for " & Replace(drField.Item("descr"), "'", ""), "Invalid entry")
-                                    Exit Sub
                                 End If
                             Case "V"
                                 Dim cboField As DropDownList = TryCast(gvrow.Cells(0).FindControl("cboU_" & drField.Item("aliasID")), DropDownList)
@@ -331,27 +331,10 @@ Partial Public Class ARReserveInvoiceForm
                                     End If
                                 Else
                                     ShowPopupMessage("Please enter a valid numeric value for " & Replace(drField.Item("descr"), "'", ""), "Invalid entry")
-                                    Exit Sub
                                 End If
                         End Select
                     End If
                 Next
-
-                'field validation
-                If IsNumeric(txtQty.Text) = False Then
-                    ShowPopupMessage("You have entered an invalid quantity for item code " & Replace(itmcd, "'", ""), "Invalid quantity")
-                    Exit Sub
-                End If
-
-                'set header column name
-                Dim header As String = ""
-
-                Dim validatedim As Boolean = ValidateDimension(gvrow, gvList, header)
-
-                If validatedim = False Then
-                    ShowPopupMessage(header, "No Entry")
-                    Exit Sub
-                End If
 
 
                 If txtQty.Text > 0 Then

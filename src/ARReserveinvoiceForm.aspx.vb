@@ -119,21 +119,21 @@ Partial Public Class APReserveinvoiceForm
                         txtDeliveryDate.Text = Format(DateAdd(DateInterval.Month, dr("StartMonths"), CDate(txtDocumentDate.Text)), "MM/dd/yyyy")
                     End If
                     If CDbl(dr("StartDays")) > 0 Then
-                        txtDeliveryDate.Text = Format(DateAdd(DateInterval.Day, dr("StartDays"), DateAdd(DateInterval.Month, Math.Max(CDbl(dr("StartMonths")), 0), CDate(txtDocumentDate.Text))), "MM/dd/yyyy")
+                        txtDeliveryDate.Text = Format(DateAdd(DateInterval.Day, dr("StartDays"), If(CDbl(dr("StartMonths")) > 0, CDate(txtDeliveryDate.Text), CDate(txtDocumentDate.Text))), "MM/dd/yyyy")
                     End If
                 Case "Posting Date"
                     If CDbl(dr("StartMonths")) > 0 Then
                         txtDeliveryDate.Text = Format(DateAdd(DateInterval.Month, dr("StartMonths"), CDate(txtTransDate.Text)), "MM/dd/yyyy")
                     End If
                     If CDbl(dr("StartDays")) > 0 Then
-                        txtDeliveryDate.Text = Format(DateAdd(DateInterval.Day, dr("StartDays"), DateAdd(DateInterval.Month, Math.Max(CDbl(dr("StartMonths")), 0), CDate(txtTransDate.Text))), "MM/dd/yyyy")
+                        txtDeliveryDate.Text = Format(DateAdd(DateInterval.Day, dr("StartDays"), If(CDbl(dr("StartMonths")) > 0, CDate(txtDeliveryDate.Text), CDate(txtTransDate.Text))), "MM/dd/yyyy")
                     End If
                 Case "System Date"
                     If CDbl(dr("StartMonths")) > 0 Then
                         txtDeliveryDate.Text = Format(DateAdd(DateInterval.Month, dr("StartMonths"), Now), "MM/dd/yyyy")
                     End If
                     If CDbl(dr("StartDays")) > 0 Then
-                        txtDeliveryDate.Text = Format(DateAdd(DateInterval.Day, dr("StartDays"), DateAdd(DateInterval.Month, Math.Max(CDbl(dr("StartMonths")), 0), Now)), "MM/dd/yyyy")
+                        txtDeliveryDate.Text = Format(DateAdd(DateInterval.Day, dr("StartDays"), If(CDbl(dr("StartMonths")) > 0, CDate(txtDeliveryDate.Text), Now)), "MM/dd/yyyy")
                     End If
             End Select
 

@@ -296,7 +296,6 @@ Partial Public Class GoodsReceiptForm
     Protected Sub OnPageIndexChanging(sender As Object, e As GridViewPageEventArgs)
         gvItemList.PageIndex = e.NewPageIndex
         btnSearchItem_Click(sender, e)
-        ScriptManager.RegisterClientScriptBlock(Me.Page, GetType(Page), "Pop", "ShowSearchItem();", True)
     End Sub
     Sub PopulateSerial(ByVal mTransNo As String, ByVal mItemCode As String, ByVal lineID As String)
 

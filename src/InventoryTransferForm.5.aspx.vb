@@ -393,7 +393,6 @@ Partial Public Class InventoryTransferForm
     Protected Sub OnPageIndexChanging(sender As Object, e As GridViewPageEventArgs)
         gvItemList.PageIndex = e.NewPageIndex
         btnSearchItem_Click(sender, e)
-        ScriptManager.RegisterClientScriptBlock(Page, GetType(Page), "Pop", "ShowSearchItem();", True)
     End Sub
 
     Public Sub PopulateSerial(ByVal mTransNo As String, ByVal mItemCode As String)

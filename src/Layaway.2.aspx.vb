@@ -104,9 +104,10 @@ Partial Class LayawayForm
 
         ' Every row is checked before the discount lines are deleted or any row is updated, so an
         ' invalid entry leaves the list as it was.
+        Dim vLineFields As DataTable = CustomFields(g_TableNameLine)
         For Each vRow As GridViewRow In gvList.Rows
             If vRow.RowType = DataControlRowType.DataRow Then
-                For Each vFld As DataRow In CustomFields(g_TableNameLine).Rows
+                For Each vFld As DataRow In vLineFields.Rows
                     If vFld("dataType") = "N" And vFld("validationType") = "N" Then
                         If IsNumeric(TryCast(vRow.Cells(0).FindControl("txtU_" & vFld("aliasID")), TextBox).Text) = False Then
                             ShowPopupMessage("Please enter a valid numeric value for " & Replace(vFld("descr"), "'", ""), "Invalid entry")
@@ -302,15 +303,6 @@ Partial Class LayawayForm
                         End Select
                     End If
                 Next
-                If IsNumeric(_itemQty.Text) = False Then
-                    ShowPopupMessage("You have entered an invalid quantity for item code " & Replace(_Itemcd, "'", ""), "Invalid quantity")
-                    Exit Sub
-                End If
-                Dim vCostcenter As String = ""
-                If ValidateDimension(gvr, gvList, vCostcenter) = False Then
-                    ShowPopupMessage(vCostcenter, "No Entry")
-                    Exit Sub
-                End If
                 If CDbl(_itemQty.Text) > 0 Then
                     If (CDbl(_itembomID.Text) > 0 And UCase(_itembomClass.Text) = "FG") Then
                         If IsNumeric(_itemQty.Text) = False Then

@@ -74,10 +74,8 @@ Public Class Site
             intParentMenuID = odr("parentMenuID")
             strMenuID = strMenuID & "," & intModuleID
 
-            Dim strVisited As String = "," & intModuleID & ","
             While intParentMenuID <> 0
-                If strVisited.Contains("," & intParentMenuID & ",") Then Exit While
-                strVisited = strVisited & intParentMenuID & ","
+                If ("," & strMenuID & ",").Contains("," & intParentMenuID & ",") Then Exit While
                 Dim odtPMenu As New DataTable
                 strSQL = "Select menuID, parentMenuID From menu Where menuID = '" & intParentMenuID & "' "
                 odtPMenu = oBase.GetSQLQuery(strSQL, Session("dbName"))
