@@ -461,15 +461,21 @@ Public Class MasterDataTests
         Assert.Equal(0, CInt(Db.Scalar("select isActive from itemgroup where code=@p0", g)))
     End Sub
 
+    ''' <summary>A manager's browser right after saving the new unit of measure <paramref name="u"/> ("Piece " and its code) from the list's New.</summary>
+    Private Shared Function ManagerAfterSavingNewUnit(u As String) As Browser
+        Dim b = Manager()
+        b.Get("Maintenance/UoMListForm.aspx")
+        b.Click("btnNew")
+        b.Click("btnSave", Fields("txtCode", u, "txtName", "Piece " & u))
+        Return b
+    End Function
+
     <Fact>
     Public Sub UnitOfMeasureIsCreatedAndItsConversionsAddedAndRemoved()
         Dim alt = Code("BX")
         Db.Execute("insert into uom (UoMCode, UoMName, isActive) values (@p0, @p0, 1)", alt)
         Dim u = Code("U")
-        Dim b = Manager()
-        b.Get("Maintenance/UoMListForm.aspx")
-        b.Click("btnNew")
-        b.Click("btnSave", Fields("txtCode", u, "txtName", "Piece " & u))
+        Dim b = ManagerAfterSavingNewUnit(u)
         Assert.Equal("Piece " & u, Db.Scalar("select UoMName from uom where UoMCode=@p0 and isActive=1", u))
 
         Find(b, "Maintenance/UoMListForm.aspx", u)
@@ -491,10 +497,7 @@ Public Class MasterDataTests
         Dim alt = Code("BX")
         Db.Execute("insert into uom (UoMCode, UoMName, isActive) values (@p0, @p0, 1)", alt)
         Dim u = Code("U")
-        Dim b = Manager()
-        b.Get("Maintenance/UoMListForm.aspx")
-        b.Click("btnNew")
-        b.Click("btnSave", Fields("txtCode", u, "txtName", "Piece " & u))
+        Dim b = ManagerAfterSavingNewUnit(u)
         b.Click("btnEdit")
         b.Click("btnAddConversion", Fields("cboAltUoM", alt, "txtBaseQty", "6"))
         Assert.Equal("UoM Conversion successfully saved", b.Text("lblMessagePopupText"))

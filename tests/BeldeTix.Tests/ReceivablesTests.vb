@@ -254,8 +254,7 @@ Public Class ReceivablesTests
     <Fact>
     Public Sub ARInvoice_PostingRefusesAWarehouseWithoutStock()
         Dim f As New Fixture
-        Dim depot = Code("W")
-        Db.Execute("insert into warehouse (warehouseCode, warehouseName, isactive, isMain, clearingWhse, dtAdded, addedByUser) values (@p0, @p1, 1, 0, 'N', now(), 'manager')", depot, "Depot " & depot)
+        Dim depot = InventoryTests.NewWarehouse()
         Db.Execute("insert into itembranch (brcode, itemcode, warehouse, onHand, isComitted, onOrder) values ('000', @p0, @p1, 0, 0, 0)", f.ItemA, depot)
         Dim b = NewUserBrowser()
         NewDocument(b, "Sales/InvoiceListForm.aspx", f)

@@ -745,7 +745,7 @@ Public Class ReportsTests
         OpenMenu(b, 106)
         b.Click("btnSearch", F("txtSearch", p.Item))
         b.PostBack("gvList", "Select$0")
-        b.Click("btnsearchPopulate", F("cboWarehouse", p.Warehouse, "txtFromDate", p.Day.AddDays(-1).ToString("yyyy/MM/dd")))
+        b.Click("btnsearchPopulate", F("cboWarehouse", p.Warehouse, "txtFromDate", Ymd(p.Day.AddDays(-1))))
         Assert.Contains("No records.", b.Html)
     End Sub
 

@@ -690,10 +690,7 @@ Public Class SalesTests
     Public Sub ReturnCopiedFromADeliveryIsPostedAndTheStockComesBack()
         Dim fx As New Fixture({100})
         Dim b = NewUserBrowser()
-        NewDocument(b, "Sales/DeliveryListForm.aspx", fx.Customer)
-        b.Click("btnSearchItem", Fields("txtSearchItem", fx.Customer))
-        b.Click("btnSelect", Fields(GridFields(b, "gvItemList", "chkRow")(0), "on"))
-        b.Click("btnApplyChanges", LineFields(b, "txtItemQty", "3"))
+        NewDocumentWithItems(b, "Sales/DeliveryListForm.aspx", fx, "3")
         b.Click("btnPost")
         Dim del = Value("select transNo from deliveryh where customercode = @p0", fx.Customer)
 
