@@ -666,7 +666,7 @@ Partial Public Class APCreditMemoForm
                                                     "   '" & Replace(Trim(dr("itemcd")), "'", "''") & "', " & _
                                                     "   '" & Replace(Trim(dr("itemname")), "'", "''") & "', " & _
                                                     "   'APCM', " & _
-                                                    "   '" & Replace(Trim(Trim(transNo)), "'", "''") & "', " & _
+                                                    "   '" & Replace(Trim(transNo), "'", "''") & "', " & _
                                                     "   '" & dr("ID") & "', " & _
                                                     "   '0', " & _
                                                     "   '" & (CDbl(dr("qty")) * multiplierToBase) & "', " & _
@@ -696,7 +696,7 @@ Partial Public Class APCreditMemoForm
                                                 " From SerialTrans S " & _
                                                 " where itemcode='" & Replace(Trim(dr("itemcd")), "'", "''") & "' " & _
                                                 "        and LID = '" & dr("ID") & "' " & _
-                                                "       and transNo ='" & Replace(Trim(Trim(transNo)), "'", "''") & "'"
+                                                "       and transNo ='" & Replace(Trim(transNo), "'", "''") & "'"
 
                                         cmd.CommandText = strSQL
                                         cmd.CommandTimeout = 360
@@ -763,7 +763,7 @@ Partial Public Class APCreditMemoForm
                                                             "   '" & Replace(Trim(dr("itemcd")), "'", "''") & "', " & _
                                                             "   '" & Replace(Trim(dr("itemname")), "'", "''") & "', " & _
                                                             "   'APCM', " & _
-                                                            "   '" & Replace(Trim(Trim(transNo)), "'", "''") & "', " & _
+                                                            "   '" & Replace(Trim(transNo), "'", "''") & "', " & _
                                                             "   '" & dr("id") & "', " & _
                                                             "   '0', " & _
                                                             "   '" & (CDbl(drSN("qty"))) & "', " & _

@@ -717,7 +717,7 @@ Partial Public Class ARCreditMemoForm
                                            "   '" & Replace(Trim(row("itemcd")), "'", "''") & "', " & _
                                            "   '" & Replace(Trim(row("itemname")), "'", "''") & "', " & _
                                            "   'ARCM', " & _
-                                           "   '" & Replace(Trim(Trim(transNo)), "'", "''") & "', " & _
+                                           "   '" & Replace(Trim(transNo), "'", "''") & "', " & _
                                            "   '" & row("invlID") & "', " & _
                                            "   '" & (CDbl(row("qty")) * cPieces) & "', " & _
                                            "   '0', " & _
@@ -748,7 +748,7 @@ Partial Public Class ARCreditMemoForm
                                                 " From SerialTrans S " & _
                                                 " where itemcode='" & Replace(Trim(row("itemcd")), "'", "''") & "' " & _
                                                 "       and LID = '" & row("invlID") & "' " & _
-                                                "       and transNo ='" & Replace(Trim(Trim(transNo)), "'", "''") & "'"
+                                                "       and transNo ='" & Replace(Trim(transNo), "'", "''") & "'"
 
                                         myCommand.CommandText = Sql
                                         myCommand.CommandTimeout = 360
@@ -847,7 +847,7 @@ Partial Public Class ARCreditMemoForm
                                                        "   '" & Replace(Trim(row("itemcd")), "'", "''") & "', " & _
                                                        "   '" & Replace(Trim(row("itemname")), "'", "''") & "', " & _
                                                        "   'ARCM', " & _
-                                                       "   '" & Replace(Trim(Trim(transNo)), "'", "''") & "', " & _
+                                                       "   '" & Replace(Trim(transNo), "'", "''") & "', " & _
                                                        "   '" & row("invlID") & "', " & _
                                                        "   '" & CDbl(x("qty")) & "', " & _
                                                        "   '0', " & _

@@ -808,7 +808,7 @@ Partial Public Class ARInvoiceForm
                                                     "   '" & Replace(Trim(dr("itemcd")), "'", "''") & "', " & _
                                                     "   '" & Replace(Trim(dr("itemname")), "'", "''") & "', " & _
                                                     "   'AR', " & _
-                                                    "   '" & Replace(Trim(Trim(transNo)), "'", "''") & "', " & _
+                                                    "   '" & Replace(Trim(transNo), "'", "''") & "', " & _
                                                     "   '" & dr("invlID") & "', " & _
                                                     "   '0', " & _
                                                     "   '" & CDbl(dr("qty")) * invItmUnit & "', " & _
@@ -838,7 +838,7 @@ Partial Public Class ARInvoiceForm
                                                  " From SerialTrans S" & _
                                                  "  where itemcode='" & Replace(Trim(dr("itemcd")), "'", "''") & "' " & _
                                                  "        and LID = '" & dr("invlID") & "' " & _
-                                                 "       and transNo ='" & Replace(Trim(Trim(transNo)), "'", "''") & "'"
+                                                 "       and transNo ='" & Replace(Trim(transNo), "'", "''") & "'"
                                         sqlComm.CommandText = sqlStr
                                         sqlComm.CommandTimeout = 360
                                         adapter = New MySql.Data.MySqlClient.MySqlDataAdapter(sqlComm)
@@ -900,7 +900,7 @@ Partial Public Class ARInvoiceForm
                                                         "   '" & Replace(Trim(dr("itemcd")), "'", "''") & "', " &
                                                         "   '" & Replace(Trim(dr("itemname")), "'", "''") & "', " &
                                                         "   'AR', " &
-                                                        "   '" & Replace(Trim(Trim(transNo)), "'", "''") & "', " &
+                                                        "   '" & Replace(Trim(transNo), "'", "''") & "', " &
                                                         "   '" & dr("invlID") & "', " & _
                                                         "   '0', " & _
                                                         "   '" & CDbl(serialRow("qty")) & "', " &

@@ -616,7 +616,7 @@ Partial Public Class DeliveryForm
                                     "   '" & Replace(Trim(dsrow("itemcd")), "'", "''") & "', " & _
                                     "   '" & Replace(Trim(dsrow("itemname")), "'", "''") & "', " & _
                                     "   'DELIVERY', " & _
-                                    "   '" & Replace(Trim(Trim(transNo)), "'", "''") & "', " & _
+                                    "   '" & Replace(Trim(transNo), "'", "''") & "', " & _
                                     "   '" & dsrow("dellID") & "', " & _
                                     "   '0', " & _
                                     "   '" & CDbl(dsrow("qty")) * servQty & "', " & _
@@ -647,7 +647,7 @@ Partial Public Class DeliveryForm
                                         "       qty From SerialTrans S " & _
                                         " where itemcode='" & Replace(Trim(dsrow("itemcd")), "'", "''") & "' " & _
                                         "       and LID = '" & dsrow("dellID") & "' " & _
-                                        "       and transNo ='" & Replace(Trim(Trim(transNo)), "'", "''") & "'"
+                                        "       and transNo ='" & Replace(Trim(transNo), "'", "''") & "'"
 
                                 cmd.CommandText = mySQL
                                 cmd.CommandTimeout = 360
@@ -720,7 +720,7 @@ Partial Public Class DeliveryForm
                                             "   '" & Replace(Trim(dsrow("itemcd")), "'", "''") & "', " & _
                                             "   '" & Replace(Trim(dsrow("itemname")), "'", "''") & "', " & _
                                             "   'DELIVERY', " & _
-                                            "   '" & Replace(Trim(Trim(transNo)), "'", "''") & "', " & _
+                                            "   '" & Replace(Trim(transNo), "'", "''") & "', " & _
                                             "   '" & dsrow("dellID") & "', " & _
                                             "   '0', " & _
                                             "   '" & CDbl(drowSerial("qty")) & "', " & _

@@ -524,7 +524,7 @@ Partial Class GoodsReceiptPurchaseOrderForm
                                     "    '" & Replace(Trim(dtrow("itemcd")), "'", "''") & "'," &
                                     "    '" & Replace(Trim(dtrow("itemname")), "'", "''") & "'," &
                                     "    'GRPO'," &
-                                    "    '" & Replace(Trim(Trim(transNo)), "'", "''") & "'," &
+                                    "    '" & Replace(Trim(transNo), "'", "''") & "'," &
                                     "    '" & dtrow("grpolID") & "', " &
                                     "   '" & CDbl(dtrow("qty")) * oEASy & "', " &
                                     "   '0', " &
@@ -554,7 +554,7 @@ Partial Class GoodsReceiptPurchaseOrderForm
                                          "       ifnull((select wrhse from grpol where grpolID=S.lid),'') as wrhse " &
                                          "From SerialTrans S  where itemcode='" & Replace(Trim(dtrow("itemcd")), "'", "''") & "' " &
                                          "       and LID = '" & dtrow("grpolID") & "' " &
-                                         "       and transNo ='" & Replace(Trim(Trim(transNo)), "'", "''") & "'"
+                                         "       and transNo ='" & Replace(Trim(transNo), "'", "''") & "'"
                             sqlComm.CommandText = sqlStr
                             sqlComm.CommandTimeout = 360
                             sqlDa = New MySqlDataAdapter(sqlComm)
@@ -648,7 +648,7 @@ Partial Class GoodsReceiptPurchaseOrderForm
                                             "    '" & Replace(Trim(dtrow("itemcd")), "'", "''") & "'," &
                                             "    '" & Replace(Trim(dtrow("itemname")), "'", "''") & "'," &
                                             "    'GRPO'," &
-                                            "    '" & Replace(Trim(Trim(transNo)), "'", "''") & "'," &
+                                            "    '" & Replace(Trim(transNo), "'", "''") & "'," &
                                             "    '" & dtrow("grpolID") & "', " &
                                             "   '" & CDbl(dtr3("qty")) & "', " &
                                             "   '0', " &

@@ -292,7 +292,7 @@ Partial Public Class SalesOrderForm
                             .CommandText = sql
                             .CommandType = CommandType.Text
                             .Parameters.AddWithValue("@transNo", transNo)
-                            .Parameters.AddWithValue("@docNo", Trim(Trim(txtTransNo.Text)))
+                            .Parameters.AddWithValue("@docNo", Trim(txtTransNo.Text))
                             .Parameters.AddWithValue("@brcode", Session("brcode"))
                             ' CDate and CDbl throw on text they cannot convert. That exception is
                             ' caught below, and the whole transaction is rolled back.
@@ -341,7 +341,7 @@ Partial Public Class SalesOrderForm
                                 .CommandType = CommandType.Text
                                 .Parameters.Clear()
                                 .Parameters.AddWithValue("@transNo", transNo)
-                                .Parameters.AddWithValue("@docNo", Trim(Trim(txtTransNo.Text)))
+                                .Parameters.AddWithValue("@docNo", Trim(txtTransNo.Text))
                                 .Parameters.AddWithValue("@brcode", Session("brcode"))
                                 .Parameters.AddWithValue("@usercd", Session("usercd"))
                                 .ExecuteNonQuery()

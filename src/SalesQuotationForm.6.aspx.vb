@@ -280,7 +280,7 @@ Partial Public Class SalesQuotationForm
                             comm.Parameters.AddWithValue("@shipToAddress", cboShipTo.SelectedValue)
                             comm.Parameters.AddWithValue("@billToAddress", cboBillTo.SelectedValue)
                             comm.Parameters.AddWithValue("@childBP", cboChildBP.SelectedValue)
-                            comm.Parameters.AddWithValue("@oldTransNo", Trim(Trim(txtTransNo.Text)))
+                            comm.Parameters.AddWithValue("@oldTransNo", Trim(txtTransNo.Text))
                             comm.ExecuteNonQuery()
                         Else
 
@@ -338,7 +338,7 @@ Partial Public Class SalesQuotationForm
                             comm.Parameters.AddWithValue("@shipToAddress", cboShipTo.SelectedValue)
                             comm.Parameters.AddWithValue("@billToAddress", cboBillTo.SelectedValue)
                             comm.Parameters.AddWithValue("@childBP", cboChildBP.SelectedValue)
-                            comm.Parameters.AddWithValue("@oldTransNo", Trim(Trim(txtTransNo.Text)))
+                            comm.Parameters.AddWithValue("@oldTransNo", Trim(txtTransNo.Text))
                             comm.ExecuteNonQuery()
                         End If
 
@@ -363,7 +363,7 @@ Partial Public Class SalesQuotationForm
                             ' first avoids adding @transNo and @brcode a second time.
                             comm.Parameters.Clear()
                             comm.Parameters.AddWithValue("@transNo", transNo)
-                            comm.Parameters.AddWithValue("@oldTransNo", Trim(Trim(txtTransNo.Text)))
+                            comm.Parameters.AddWithValue("@oldTransNo", Trim(txtTransNo.Text))
                             comm.Parameters.AddWithValue("@brcode", Session("brcode"))
                             comm.Parameters.AddWithValue("@usercd", Session("usercd"))
                             comm.ExecuteNonQuery()
