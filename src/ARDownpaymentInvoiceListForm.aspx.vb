@@ -47,7 +47,7 @@ Public Class ARDownpaymentInvoiceListForm
     Sub CheckUserAccess()
         mModuleAccess = QUserAccess.GetUserAccess(Session("usercd"), UserAccess.QObjModules.ARDP, Session("dbName"))
         ' An access level of 0 means no access to this module.
-        If mModuleAccess = 0 Then
+        If mModuleAccess = UserAccess.AccessType.NoAccess Then
             Response.Redirect("../AccessDeniedForm.aspx")
         Else
             CreateButtons()

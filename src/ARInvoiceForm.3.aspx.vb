@@ -53,7 +53,7 @@ Partial Public Class ARInvoiceForm
         mModuleAccess = QUserAccess.GetUserAccess(Session("usercd"), mModule, Session("dbName"))
         ' Level 0 means no access. Response.Redirect with one argument ends the response, so
         ' CreateButtons never runs for a denied user.
-        If mModuleAccess = 0 Then
+        If mModuleAccess = AccessType.NoAccess Then
             Response.Redirect("../AccessDeniedForm.aspx")
         Else
             CreateButtons()
@@ -68,9 +68,9 @@ Partial Public Class ARInvoiceForm
             PopulateWarehouse()
             LoadData()
 
-            ' Access level 1 is handled as read-only. It is applied only on the first request,
+            ' Read-only access is applied only on the first request,
             ' after LoadData, so the status label is already filled when DisableButtons reads it.
-            If mModuleAccess = 1 Then
+            If mModuleAccess = AccessType.ReadOnly Then
                 DisableButtons()
             End If
 

@@ -37,7 +37,7 @@ Partial Public Class GoodsReceiptPurchaseOrderForm
         mModuleAccess = UserAccess
         ' An access level of 0 means no access to this module. Any other level builds the action
         ' buttons, including read-only.
-        If UserAccess = 0 Then
+        If UserAccess = QCore.QAccess.UserAccess.AccessType.NoAccess Then
             Response.Redirect("../AccessDeniedForm.aspx")
         Else
             CreateButtons()

@@ -47,7 +47,7 @@ Public Class IncomingPaymentListForm
         ' An access value of 0 sends the user to the denied page, and Response.Redirect ends the
         ' request there; any other value keeps the page and adds the Create New button.
         mModuleAccess = QUserAccess.GetUserAccess(Session("usercd"), CurrentModule, Session("dbName"))
-        If mModuleAccess = 0 Then
+        If mModuleAccess = QCore.QAccess.UserAccess.AccessType.NoAccess Then
             Response.Redirect("../AccessDeniedForm.aspx")
         Else
             Call CreateButtons()
@@ -90,7 +90,7 @@ Public Class IncomingPaymentListForm
         Session("transType") = ""
         If Not IsPostBack Then
             ' An access value of 1 hides the Create New button. This runs only on the first load.
-            If mModuleAccess = 1 Then Call DisableButtons()
+            If mModuleAccess = QCore.QAccess.UserAccess.AccessType.ReadOnly Then Call DisableButtons()
             Call PopulateList()
         End If
     End Sub

@@ -43,7 +43,7 @@ Partial Public Class InventoryTransFerListForm
 
         mModuleAccess = QUserAccess.GetUserAccess(Session("usercd"), QCore.QAccess.UserAccess.QObjModules.InventoryTransfer, Session("dbName"))
         ' An access level of zero means no access to this module.
-        If mModuleAccess = 0 Then
+        If mModuleAccess = QCore.QAccess.UserAccess.AccessType.NoAccess Then
             Response.Redirect("../AccessDeniedForm.aspx")
         Else
             CreateButtons()

@@ -59,7 +59,7 @@ Public Class NewReturnListForm
         mModuleAccess = QUserAccess.GetUserAccess(Session("usercd"), UserAccess.QObjModules.Returns, Session("dbName"))
         ' An access level of 0 means no access. The redirect ends the request, so no buttons are
         ' created.
-        If mModuleAccess = 0 Then 'no access
+        If mModuleAccess = UserAccess.AccessType.NoAccess Then
             Response.Redirect("../AccessDeniedForm.aspx")
         Else
             CreateButtons()
@@ -105,7 +105,7 @@ Public Class NewReturnListForm
         Session("transNo") = ""
         Session("transType") = ""
         If IsPostBack = False Then
-            If mModuleAccess = 1 Then 'read only
+            If mModuleAccess = UserAccess.AccessType.ReadOnly Then
                 DisableButtons()
             End If
 
