@@ -66,7 +66,7 @@ Partial Public Class APCreditMemoForm
             LoadData()
 
             ' This comes after LoadData because DisableButtons decides on printing from lblStatus.
-            If mModuleAccess = QCore.QAccess.UserAccess.AccessType.QView Then
+            If mModuleAccess = QCore.QAccess.UserAccess.AccessType.ReadOnly Then
                 DisableButtons()
             End If
 

@@ -15,7 +15,7 @@ Partial Public Class APNewInvoiceForm
     Protected Sub btnPost_Click(ByVal sender As Object, ByVal e As EventArgs) Handles btnPost.Click
         If ValidateFields() = True Then
             If lblApprovalStatus.Text = "" Or lblApprovalStatus.Text = "For Edit" Then 'FOR NEW TRANSACTION'
-                If QUserAccess.CheckIfNeedsApproval(Session("usercd"), QObjModules.TransactionDocument, Session("dbName"), "") = True Then
+                If QUserAccess.CheckIfNeedsApproval(Session("usercd"), QObjModules.APInvoices, Session("dbName"), "") = True Then
                     txtApprovalRemarks.Focus()
                     ScriptManager.RegisterClientScriptBlock(Page, GetType(Page), "Popup", "ShowForApproval();", True)
                     Exit Sub
@@ -45,7 +45,7 @@ Partial Public Class APNewInvoiceForm
 
         SaveDraftDocument()
 
-        Dim retval As Integer = QUserAccess.SendNotification(Session("usercd"), QObjModules.TransactionDocument, DraftNo, txtApprovalRemarks.Text, Session("dbName"))
+        Dim retval As Integer = QUserAccess.SendNotification(Session("usercd"), QObjModules.APInvoices, DraftNo, txtApprovalRemarks.Text, Session("dbName"))
         If retval <> 0 Then
 
             ShowPopupMessage("Sending of Approval failed.", "An issue occurred.")

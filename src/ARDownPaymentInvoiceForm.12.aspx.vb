@@ -144,7 +144,7 @@ Partial Public Class ARDownpaymentInvoiceForm
                "        layoutName" &
                " FROM RPTLOUT" &
                " Where isActive=1 " &
-               "     and moduleID = '" & AccessModule.AccessModuleID.SalesInvoice & "' " &
+               "     and moduleID = '" & AccessModule.AccessModuleID.ARDownpaymentInvoice & "' " &
                "     and docType = '" & EscapeSqlValue(Mid(cboDocType.SelectedValue, 1, 1)) & "' "
 
         dtPrint = bp.GetSQLQuery(sSQL, Session("dbName"))
@@ -153,7 +153,7 @@ Partial Public Class ARDownpaymentInvoiceForm
             ' Each entry opens the print page for the layout and the transaction number held in
             ' the session.
             liPrint = "<li style='padding-6'> " &
-                      "       <a class='dropdown-item noloader' href='#' onclick='window.open(""../Reports/PrintReportForm.aspx?m=" & AccessModule.AccessModuleID.SalesInvoice & "&l=" & r.Item("layoutID") & "&t=" & Session("transNo") & """); return false;'>  " &
+                      "       <a class='dropdown-item noloader' href='#' onclick='window.open(""../Reports/PrintReportForm.aspx?m=" & AccessModule.AccessModuleID.ARDownpaymentInvoice & "&l=" & r.Item("layoutID") & "&t=" & Session("transNo") & """); return false;'>  " &
                       "         <div class='dropdown-message small'>" & r.Item("layoutName") & "</div> " &
                       "       </a> " &
                       "       <div class='dropdown-divider'></div>  " &

@@ -13,7 +13,7 @@ Partial Public Class ARReserveInvoiceForm
     Protected Sub btnPost_Click(sender As Object, e As EventArgs) Handles btnPost.Click
         If ValidateFields() = True Then
             If lblApprovalStatus.Text = "" Or lblApprovalStatus.Text = "For Edit" Then
-                If QUserAccess.CheckIfNeedsApproval(Session("usercd"), QObjModules.SalesInvoice, Session("dbName")) = True Then
+                If QUserAccess.CheckIfNeedsApproval(Session("usercd"), QObjModules.ARReserveInvoice, Session("dbName")) = True Then
                     txtApprovalRemarks.Focus()
                     ScriptManager.RegisterClientScriptBlock(Page, GetType(Page), "Popup", "ShowForApproval();", True)
                 Else
@@ -42,7 +42,7 @@ Partial Public Class ARReserveInvoiceForm
         ScriptManager.RegisterClientScriptBlock(Page, GetType(Page), "Popup", "HideForApproval();", True)
         SaveDraftDocument()
 
-        If QUserAccess.SendNotification(Session("usercd"), QObjModules.SalesInvoice, draftDocNo, txtApprovalRemarks.Text, Session("dbName")) <> 0 Then
+        If QUserAccess.SendNotification(Session("usercd"), QObjModules.ARReserveInvoice, draftDocNo, txtApprovalRemarks.Text, Session("dbName")) <> 0 Then
             ShowPopupMessage("Sending of Approval failed.", "An issue occurred.")
         Else
             btnEdit.Visible = False

@@ -30,7 +30,7 @@ Public Class ARReserveInvoiceListForm
     End Sub
 
     Sub CheckUserAccess()
-        mModuleAccess = QUserAccess.GetUserAccess(Session("usercd"), UserAccess.QObjModules.ARReserveInvoiceLisst, Session("dbName"))
+        mModuleAccess = QUserAccess.GetUserAccess(Session("usercd"), UserAccess.QObjModules.ARReserveInvoice, Session("dbName"))
         If mModuleAccess = UserAccess.AccessType.None Then Response.Redirect("../AccessDeniedForm.aspx") : Exit Sub
         CreateButtons()
     End Sub

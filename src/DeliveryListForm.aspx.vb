@@ -49,7 +49,7 @@ Partial Public Class DeliveryListForm
     End Sub
 
     Public Sub CheckUserAccess()
-        mModuleAccess = QUserAccess.GetUserAccess(Session("usercd"), QAccess.UserAccess.QObjModules.ModuleQItemRequest, Session("dbName"))
+        mModuleAccess = QUserAccess.GetUserAccess(Session("usercd"), QAccess.UserAccess.QObjModules.Delivery, Session("dbName"))
 
         If mModuleAccess = QAccess.UserAccess.AccessType.NoAccess Then
 

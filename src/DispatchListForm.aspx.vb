@@ -26,7 +26,7 @@ Public Class DispatchListForm
         CheckUserAccess()
     End Sub
     Sub CheckUserAccess()
-        mModuleAccess = QUserAccess.GetUserAccess(Session("usercd"), QCore.QAccess.UserAccess.QObjModules.INV_Invoice, Session("dbName"))
+        mModuleAccess = QUserAccess.GetUserAccess(Session("usercd"), QCore.QAccess.UserAccess.QObjModules.Dispatch, Session("dbName"))
         If mModuleAccess = QCore.QAccess.UserAccess.AccessType.NoAccess Then
             Response.Redirect("../AccessDeniedForm.aspx")
             Exit Sub

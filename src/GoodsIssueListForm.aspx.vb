@@ -50,7 +50,7 @@ Public Class GoodsIssueListForm
 
         mModuleAccess = QUserAccess.GetUserAccess(Session("usercd"), QCore.QAccess.UserAccess.QObjModules.mdGoodsIssueForm, Session("dbName"))
 
-        If mModuleAccess = QCore.QAccess.UserAccess.AccessType.qNone Then
+        If mModuleAccess = QCore.QAccess.UserAccess.AccessType.NoAccess Then
             Response.Redirect("../AccessDeniedForm.aspx")
         Else
             CreateButtons()
@@ -103,7 +103,7 @@ Public Class GoodsIssueListForm
 
         ' mModuleAccess is set in Init on every request. Read-only users still get the button
         ' created, but it is hidden here.
-        If mModuleAccess = QCore.QAccess.UserAccess.AccessType.qReadOnly Then
+        If mModuleAccess = QCore.QAccess.UserAccess.AccessType.ReadOnly Then
             DisableButtons()
         End If
     End Sub

@@ -44,8 +44,8 @@ Public Class GoodsReceiptPurchaseOrderListForm
     '   USER ACCESS/ AUTHORITY
     Sub CheckUserAccess()
         '   Do not edit
-        mModuleAccess = QUserAccess.GetUserAccess(Session("usercd"), QCore.QAccess.UserAccess.QObjModules.QGoodsReceiptPurchaseOrder, Session("dbName"))
-        If mModuleAccess = UserAccess.AccessType.qNotAllowed Then
+        mModuleAccess = QUserAccess.GetUserAccess(Session("usercd"), QCore.QAccess.UserAccess.QObjModules.GoodsReceiptPurchaseOrder, Session("dbName"))
+        If mModuleAccess = UserAccess.AccessType.NoAccess Then
             Response.Redirect("../AccessDeniedForm.aspx")
         Else
 
@@ -93,7 +93,7 @@ Public Class GoodsReceiptPurchaseOrderListForm
         Session("transType") = ""
 
         If Not IsPostBack Then
-            If mModuleAccess = UserAccess.AccessType.qRead Then
+            If mModuleAccess = UserAccess.AccessType.ReadOnly Then
                 DisableButtons()
             End If
 

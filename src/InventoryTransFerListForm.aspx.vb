@@ -93,7 +93,7 @@ Partial Public Class InventoryTransFerListForm
         Session.Item("transType") = ""
 
         ' View-only users keep the list but lose Create New.
-        If mModuleAccess = QCore.QAccess.UserAccess.AccessType.atView Then
+        If mModuleAccess = QCore.QAccess.UserAccess.AccessType.ReadOnly Then
             DisableButtons()
         End If
     End Sub

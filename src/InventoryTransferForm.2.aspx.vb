@@ -31,7 +31,7 @@ Partial Public Class InventoryTransferForm
     End Function
     Private Sub TransferOutForm_Init(sender As Object, e As EventArgs) Handles Me.Init
         InitiatePageDisplay("Transfer Out Details")
-        CheckUserAccess(QAccess.UserAccess.QObjModules.Q_InventoryTransfer)
+        CheckUserAccess(QAccess.UserAccess.QObjModules.InventoryTransfer)
     End Sub
     Public Sub CheckUserAccess(ByVal mModule As QAccess.UserAccess.QObjModules)
         mModuleAccess = QUserAccess.GetUserAccess(Session("usercd"), mModule, Session("dbName"))

@@ -53,7 +53,7 @@ Partial Public Class JournalEntryForm
     ''' </summary>
     Private Sub PurchaseOrderForm_Init(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Init
         InitiatePageDisplay("Journal Entry Details")
-        CheckUserAccess(QObjModules.GLChartofAccountsJournalEntry)
+        CheckUserAccess(QObjModules.JournalEntry)
 
 
     End Sub

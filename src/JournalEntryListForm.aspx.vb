@@ -13,8 +13,8 @@ Public Class JournalEntryListForm
     End Sub
 
     Sub CheckUserAccess()
-        mModuleAccess = QUserAccess.GetUserAccess(Session("usercd"), UserAccess.QObjModules.QFJournalEntry, Session("dbName"))
-        If mModuleAccess = UserAccess.AccessType.None_avail Then
+        mModuleAccess = QUserAccess.GetUserAccess(Session("usercd"), UserAccess.QObjModules.JournalEntry, Session("dbName"))
+        If mModuleAccess = UserAccess.AccessType.NoAccess Then
             Response.Redirect("../AccessDeniedForm.aspx")
             Exit Sub
         End If

@@ -17,7 +17,7 @@ Partial Public Class LayawayForm
             If lblApprovalStatus.Text = "" Or lblApprovalStatus.Text = "For Edit" Then
                 ' When approval is required, only the remarks popup opens here; the request itself
                 ' is sent from btnForApproval_Click.
-                If QUserAccess.CheckIfNeedsApproval(Session("usercd"), QCore.QAccess.UserAccess.QObjModules.Invoice, Session("dbName"), "") = True Then
+                If QUserAccess.CheckIfNeedsApproval(Session("usercd"), QCore.QAccess.UserAccess.QObjModules.SALES_LAYAWAY, Session("dbName"), "") = True Then
                     txtApprovalRemarks.Focus()
                     ScriptManager.RegisterClientScriptBlock(Page, GetType(Page), "Popup", "ShowForApproval();", True)
                 Else
@@ -58,7 +58,7 @@ Partial Public Class LayawayForm
         SaveDraftDocument()
 
         ' A return of 0 counts as success; any other value leaves the status label unchanged.
-        If QUserAccess.SendNotification(Session("usercd"), QCore.QAccess.UserAccess.QObjModules.Invoice, docNo, txtApprovalRemarks.Text, Session("dbName")) = 0 Then
+        If QUserAccess.SendNotification(Session("usercd"), QCore.QAccess.UserAccess.QObjModules.SALES_LAYAWAY, docNo, txtApprovalRemarks.Text, Session("dbName")) = 0 Then
             btnEdit.Visible = False
             lblApprovalStatus.Text = "Pending"
         Else

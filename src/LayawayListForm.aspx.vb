@@ -35,8 +35,8 @@ Public Class LayawayListForm
         CheckUserAccess()
     End Sub
     Public Sub CheckUserAccess()
-        mModuleAccess = QUserAccess.GetUserAccess(Session("usercd"), QCore.QAccess.UserAccess.QObjModules.de_PageLayaway, Session("dbName"))
-        If mModuleAccess = UserAccess.AccessType.Invalid Then
+        mModuleAccess = QUserAccess.GetUserAccess(Session("usercd"), QCore.QAccess.UserAccess.QObjModules.SALES_LAYAWAY, Session("dbName"))
+        If mModuleAccess = UserAccess.AccessType.NoAccess Then
             Response.Redirect("../AccessDeniedForm.aspx")
         Else
             CreateButtons()

@@ -15,10 +15,7 @@ Public Enum REPORT_MODULES
 End Enum
 
 Public Class AccessModule
-    ''' <summary>
-    ''' SalesInvoice is the A/R down payment invoice, the only page that names it.
-    ''' </summary>
     Public Enum AccessModuleID
-        SalesInvoice = UserAccess.QObjModules.ARDownpaymentInvoice
+        ARDownpaymentInvoice = UserAccess.QObjModules.ARDownpaymentInvoice
     End Enum
 End Class

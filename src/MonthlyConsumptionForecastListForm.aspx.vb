@@ -44,7 +44,7 @@ Public Class MonthlyConsumptionForecastListForm
     End Sub
     Public Sub CheckUserAccess()
 
-        mModuleAccess = QUserAccess.GetUserAccess(CStr(Session("usercd")), QCore.QAccess.UserAccess.QObjModules.QMENU_GoodsReturn, CStr(Session("dbName")))
+        mModuleAccess = QUserAccess.GetUserAccess(CStr(Session("usercd")), QCore.QAccess.UserAccess.QObjModules.MonthlyConsumptionForecast, CStr(Session("dbName")))
 
         If mModuleAccess = QCore.QAccess.UserAccess.AccessType.NoAccess Then
             Response.Redirect("../AccessDeniedForm.aspx")

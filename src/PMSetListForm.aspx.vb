@@ -38,7 +38,7 @@ Partial Public Class PMSetListForm
 
     Public Sub CheckUserAccess()
 
-        mModuleAccess = QUserAccess.GetUserAccess(Session("usercd"), QCore.QAccess.UserAccess.QObjModules.EMPLOYEES, Session("dbName"))
+        mModuleAccess = QUserAccess.GetUserAccess(Session("usercd"), QCore.QAccess.UserAccess.QObjModules.PMSets, Session("dbName"))
 
         If mModuleAccess = QCore.QAccess.UserAccess.AccessType.NoAccess Then '--ACCESS DENIED
             Response.Redirect("../AccessDeniedForm.aspx")

@@ -97,7 +97,7 @@ Public Class ReportInventoryPostingList
 
 
         If Not IsPostBack Then
-            If mModuleAccess = UserAccess.AccessType.NonAdmin Then
+            If mModuleAccess = UserAccess.AccessType.ReadOnly Then
             End If
         End If
 

@@ -45,7 +45,7 @@ Public Class SalesOrderListForm
     End Sub
 
     Sub CheckUserAccess()
-        mModuleAccess = QUserAccess.GetUserAccess(Session("usercd"), UserAccess.QObjModules.QODSalesOrder, Session("dbName"))
+        mModuleAccess = QUserAccess.GetUserAccess(Session("usercd"), UserAccess.QObjModules.SalesOrder, Session("dbName"))
         If mModuleAccess = UserAccess.AccessType.NoAccess Then
             Response.Redirect("../AccessDeniedForm.aspx")
         Else

@@ -62,7 +62,7 @@ Partial Public Class SalesOrderTaggingListForm
     Sub CheckUserAccess()
         mModuleAccess = QUserAccess.GetUserAccess(Session("usercd"), UserAccess.QObjModules.modSOTagging, Session("dbName"))
 
-        If mModuleAccess = UserAccess.AccessType.qNoAccess Then
+        If mModuleAccess = UserAccess.AccessType.NoAccess Then
             ' Redirect ends the request, so CreateButtons never runs for users without access.
             Response.Redirect("../AccessDeniedForm.aspx")
         Else
@@ -110,7 +110,7 @@ Partial Public Class SalesOrderTaggingListForm
         Session("transType") = ""
         If Not IsPostBack Then
             ' Only checked on the first load. Update-only users get the list but no Update button.
-            If mModuleAccess = UserAccess.AccessType.qUpdateOnly Then
+            If mModuleAccess = UserAccess.AccessType.ReadOnly Then
                 DisableButtons()
             End If
             PopulateList()

@@ -26,7 +26,7 @@ Partial Public Class SalesQuotationForm
     ''' </summary>
     Private Sub SalesQuotationForm_Init(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Init
         InitiatePageDisplay("Sales Quotation Details")
-        CheckUserAccess(QObjModules.SalesQuotationAndInvoice)
+        CheckUserAccess(QObjModules.SalesQuotation)
     End Sub
     Sub CheckUserAccess(ByVal mModule As QObjModules)
         mModuleAccess = QUserAccess.GetUserAccess(Session("usercd"), mModule, Session("dbName"))

@@ -45,7 +45,7 @@ Public Class TeamListForm
         CheckUserAccess()
     End Sub
     Sub CheckUserAccess()
-        mModuleAccess = QUserAccess.GetUserAccess(Session("usercd"), QCore.QAccess.UserAccess.QObjModules.InventoryTransferForm, Session("dbName"))
+        mModuleAccess = QUserAccess.GetUserAccess(Session("usercd"), QCore.QAccess.UserAccess.QObjModules.ServiceTeams, Session("dbName"))
 
         If mModuleAccess = 0 Then
             'No Access

@@ -102,7 +102,7 @@ Public Class TransferInListForm
         Session("transType") = ""
 
         ' Hidden controls are not rendered, so Normal users get no Create New button to click.
-        If mModuleAccess = QCore.QAccess.UserAccess.AccessType.Normal Then
+        If mModuleAccess = QCore.QAccess.UserAccess.AccessType.ReadOnly Then
             Call DisableButtons()
         End If
     End Sub

@@ -102,7 +102,7 @@ Public Class TransferOutListForm
         Session("transType") = ""
 
         ' A hidden button is not rendered, so Normal users cannot start a new entry from here.
-        If mModuleAccess = QCore.QAccess.UserAccess.AccessType.Normal Then
+        If mModuleAccess = QCore.QAccess.UserAccess.AccessType.ReadOnly Then
             Call DisableButtons()
         End If
     End Sub

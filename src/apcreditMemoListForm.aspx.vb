@@ -44,7 +44,7 @@ Public Class APCreditMemoListForm
     End Sub
 
     Public Sub CheckUserAccess()
-        mModuleAccess = QUserAccess.GetUserAccess(Session("usercd"), QCore.QAccess.UserAccess.QObjModules.FINCreditMemo_IN, Session("dbName"))
+        mModuleAccess = QUserAccess.GetUserAccess(Session("usercd"), QCore.QAccess.UserAccess.QObjModules.APCreditMemo, Session("dbName"))
         If mModuleAccess = QCore.QAccess.UserAccess.AccessType.NoAccess Then
             Response.Redirect("../AccessDeniedForm.aspx")
         Else

@@ -1619,7 +1619,7 @@ Public Class OutgoingPaymentForm
                     "        layoutName" & _
                     " FROM RPTLOUT" & _
                     " Where isActive=1 " & _
-                    "     and moduleID = '" & QAccess.UserAccess.QObjModules.IncomingPaymentForm & "' " & _
+                    "     and moduleID = '" & QAccess.UserAccess.QObjModules.OutgoingPaymentForm & "' " & _
                     "     and docType = 'I' "
 
         mDt = mRptBase.GetSQLQuery(mSQLQuery, Session("dbName"))
@@ -1630,7 +1630,7 @@ Public Class OutgoingPaymentForm
             ' has to hold the saved number before this runs.
             sPrintOutString = "<li style='padding-6'>" & _
                               "        <a class='dropdown-item' href='#' " & _
-                              "onclick='window.open(" & Chr(34) & "../Reports/PrintReportForm.aspx?m=" & QAccess.UserAccess.QObjModules.IncomingPaymentForm & "&l=" & rRow("layoutID") & "&t=" & Session("transNo") & Chr(34) & "); return false;'>  " & _
+                              "onclick='window.open(" & Chr(34) & "../Reports/PrintReportForm.aspx?m=" & QAccess.UserAccess.QObjModules.OutgoingPaymentForm & "&l=" & rRow("layoutID") & "&t=" & Session("transNo") & Chr(34) & "); return false;'>  " & _
                               "         <div class='dropdown-message small'>" & rRow("layoutName") & "</div> " & _
                               "       </a> " & _
                               "       <div class='dropdown-divider'></div>  " & _

@@ -28,14 +28,9 @@ Namespace Global.QCore.QAccess
             ACCESS_DENIED = 0
             accessDisabled = 0
             Forbidden = 0
-            Invalid = 0
             NA = 0
             NO_ACCESS = 0
-            None_avail = 0
             NotAllowed = 0
-            qNoAccess = 0
-            qNone = 0
-            qNotAllowed = 0
             [ReadOnly] = 1
             READ_ONLY = 1
             ViewOnly = 1
@@ -43,19 +38,12 @@ Namespace Global.QCore.QAccess
             Views = 1
             View_only = 1
             Viewer = 1
-            QView = 1
-            atView = 1
             Read = 1
             ReadAccess = 1
             CanRead = 1
-            qRead = 1
-            qReadOnly = 1
             accessReadOnly = 1
             DisplayOnly = 1
             Browse = 1
-            Normal = 1
-            NonAdmin = 1
-            qUpdateOnly = 1
             Full = 2
         End Enum
 
@@ -66,24 +54,18 @@ Namespace Global.QCore.QAccess
         ''' </summary>
         Public Enum QObjModules
             SalesQuotation = 33
-            SalesQuotationAndInvoice = 33
             SalesQuotationTransactions = 33
             SalesOrder = 34
-            QODSalesOrder = 34
             modSalesOrder = 34
             modSOTagging = 13
             Delivery = 35
             mod_Delivery = 35
-            ModuleQItemRequest = 35
             Dispatch = 14
             DeliveryMonitoring = 14
-            INV_Invoice = 14
             ARInvoice = 39
             ARI = 39
             AR_Invoice = 39
             ARReserveInvoice = 58
-            ARReserveInvoiceLisst = 58
-            SalesInvoice = 58
             modARReserveInvoice = 58
             ARDownpaymentInvoice = 16
             ARDP = 16
@@ -94,27 +76,21 @@ Namespace Global.QCore.QAccess
             Returning = 36
             Returns = 36
             SALES_LAYAWAY = 17
-            de_PageLayaway = 17
-            Invoice = 17
             SalesOpportunity = 18
             PurchaseOrder = 23
             modPurchaseOrder = 23
             GoodsReceiptPurchaseOrder = 24
             GoodsReceiptPOForm = 24
-            QGoodsReceiptPurchaseOrder = 24
             APInvoices = 40
-            TransactionDocument = 40
             modAPDirectInvoice = 40
             APCreditMemo = 54
-            FINCreditMemo_IN = 54
-            QMENU_GoodsReturn = 27
+            MonthlyConsumptionForecast = 27
             GoodsIssue = 31
             mdGoodsIssueForm = 31
             GoodsReceipt = 32
             modGoodsReceipt = 32
             Goods_Receipt = 32
             InventoryTransfer = 66
-            Q_InventoryTransfer = 66
             InventoryTransferOut = 30
             Transfer_Out_Entry = 30
             Transfer_In_Entry = 28
@@ -122,16 +98,13 @@ Namespace Global.QCore.QAccess
             PRODUCTION_UTILITIES_PARENT_WO = 74
             incomingPayment = 45
             OutgoingPaymentForm = 46
-            IncomingPaymentForm = 46
             ACTIONS_RECONCILIATION = 49
             JournalEntry = 51
-            GLChartofAccountsJournalEntry = 51
-            QFJournalEntry = 51
             moOtherTender = 64
             menu_ServiceIteneraryForm = 94
-            InventoryTransferForm = 95
+            ServiceTeams = 95
             PlateNoList = 96
-            EMPLOYEES = 97
+            PMSets = 97
         End Enum
 
         Public Function GetUserAccess(ByVal usercd As String, ByVal moduleID As QObjModules, ByVal dbName As String) As AccessType
