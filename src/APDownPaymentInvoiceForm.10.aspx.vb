@@ -88,8 +88,8 @@ Partial Public Class APDownPaymentInvoiceForm
                 gv = TryCast(row.Cells(0).FindControl("gvRawmaterials"), GridView)
                 For Each row1 As GridViewRow In gv.Rows
                     If row1.RowType = DataControlRowType.DataRow Then
-                        Dim txtQty As TextBox = CType(row1.Cells(5).FindControl("txtRMUnitPrice"), TextBox)
-                        txtQty.Enabled = btnApplyChanges.Enabled
+                        Dim txtRMUnitPrice As TextBox = CType(row1.Cells(5).FindControl("txtRMUnitPrice"), TextBox)
+                        txtRMUnitPrice.Enabled = btnApplyChanges.Enabled
                     End If
                 Next
             End If

@@ -75,13 +75,13 @@ Partial Public Class ARDownpaymentInvoiceForm
                             ddl.CssClass = "gvTextEdit"
                     End Select
                 Next
-                Dim sBranch As String = DirectCast(e.Row.FindControl("lblWrhse"), Label).Text
+                Dim sWarehouse As String = DirectCast(e.Row.FindControl("lblWrhse"), Label).Text
                 ' The warehouse is selected only after binding; a line's warehouse that is not
                 ' in the list (inactive or a "variance" one) is added so it can be kept.
-                If cboGvWarehouse.Items.FindByValue(sBranch) Is Nothing Then
-                    cboGvWarehouse.Items.Add(New ListItem(sBranch, sBranch))
+                If cboGvWarehouse.Items.FindByValue(sWarehouse) Is Nothing Then
+                    cboGvWarehouse.Items.Add(New ListItem(sWarehouse, sWarehouse))
                 End If
-                cboGvWarehouse.SelectedValue = sBranch
+                cboGvWarehouse.SelectedValue = sWarehouse
 
                 Dim cboGvTaxCode As DropDownList = DirectCast(e.Row.FindControl("cboGvTaxCode"), DropDownList)
                 Dim dt As New DataTable

@@ -228,8 +228,8 @@ Partial Public Class ARInvoiceForm
                     End If
                 End If
 
-                Dim inventoryUoM As Label = TryCast(gRow.Cells(15).FindControl("lblItemGroup"), Label)
-                Dim itemGroup As Label = TryCast(gRow.Cells(15).FindControl("lblInventoryUoM"), Label)
+                Dim itemGroup As Label = TryCast(gRow.Cells(15).FindControl("lblItemGroup"), Label)
+                Dim inventoryUoM As Label = TryCast(gRow.Cells(15).FindControl("lblInventoryUoM"), Label)
                 Dim lblID As Label = TryCast(gRow.Cells(15).FindControl("lblID"), Label)
                 Dim rowID As String = lblID.Text
 
@@ -478,7 +478,7 @@ Partial Public Class ARInvoiceForm
                                     Dim cbogvUoMVal() As String = cbogvUoM.SelectedValue.Split("<")
                                     Uom = cbogvUoMVal(0)
                                 End If
-                                inventUoM = itemGroup.Text
+                                inventUoM = inventoryUoM.Text
                                 Uperunit = txtItemsPerUnit.Text
                             End If
 
@@ -706,7 +706,7 @@ Partial Public Class ARInvoiceForm
                                     Dim cbogvUoMVal() As String = cbogvUoM.SelectedValue.Split("<")
                                     Uom = cbogvUoMVal(0)
                                 End If
-                                inventUoM = itemGroup.Text
+                                inventUoM = inventoryUoM.Text
                                 Uperunit = txtItemsPerUnit.Text
                             End If
 

@@ -165,11 +165,11 @@ Partial Class ARInvoiceForm
 
                 For Each childRow As GridViewRow In childGridView.Rows
                     If childRow.RowType = DataControlRowType.DataRow Then
-                        Dim txtBoxOrder As TextBox = DirectCast(childRow.Cells(5).FindControl("txtRMUnitPrice"), TextBox)
+                        Dim txtRMUnitPrice As TextBox = DirectCast(childRow.Cells(5).FindControl("txtRMUnitPrice"), TextBox)
                         ' Component price boxes follow btnApplyChanges.Enabled, which is on only
                         ' while the list is in edit mode, so a sub-list opened during editing
                         ' comes up editable.
-                        txtBoxOrder.Enabled = btnApplyChanges.Enabled
+                        txtRMUnitPrice.Enabled = btnApplyChanges.Enabled
                     End If
                 Next
             End If

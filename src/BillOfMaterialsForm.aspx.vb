@@ -231,13 +231,13 @@ Public Class BillOfMaterialsForm
         For Each dr In gvList.Rows
             Dim mUnitPrice As TextBox = TryCast(dr.Cells(0).FindControl("txtUnitPrice"), TextBox)
             Dim mQty As TextBox = TryCast(dr.Cells(0).FindControl("txtItemQty"), TextBox)
-            Dim mBoxNo As DropDownList = TryCast(dr.Cells(0).FindControl("cboIssueMethod"), DropDownList)
-            Dim mSerial As DropDownList = TryCast(dr.Cells(0).FindControl("cboGvWarehouse"), DropDownList)
+            Dim mIssueMethod As DropDownList = TryCast(dr.Cells(0).FindControl("cboIssueMethod"), DropDownList)
+            Dim mWarehouse As DropDownList = TryCast(dr.Cells(0).FindControl("cboGvWarehouse"), DropDownList)
 
             mQty.Enabled = mEnable
             mUnitPrice.Enabled = mEnable
-            mBoxNo.Enabled = mEnable
-            mSerial.Enabled = mEnable
+            mIssueMethod.Enabled = mEnable
+            mWarehouse.Enabled = mEnable
         Next
 
         gvList.Columns(7).Visible = mEnable

@@ -242,7 +242,7 @@ Partial Public Class GoodsReceiptForm
         Dim sItemCode As String = row.Cells(1).Text
         Dim sItemName As String = row.Cells(2).Text
         Dim isSerial As String = UCase(row.Cells(9).Text)
-        Dim txtLineNo As TextBox = TryCast(row.Cells(0).FindControl("txtItemQty"), TextBox)
+        Dim txtQty As TextBox = TryCast(row.Cells(0).FindControl("txtItemQty"), TextBox)
         Dim lblLineID As Label = TryCast(row.Cells(0).FindControl("lblLineID"), Label)
         Dim sLineid As String = lblLineID.Text
 
@@ -251,20 +251,20 @@ Partial Public Class GoodsReceiptForm
             ShowPopupMessage("There is no serial/batch for this item.", "Not Manage by Serial / Batch")
             Exit Sub
         End If
-        If Not IsNumeric(txtLineNo.Text) Then
+        If Not IsNumeric(txtQty.Text) Then
             ShowPopupMessage("Kindly add a valid qty first before adding a serial/batch.", "Qty not valid")
             Exit Sub
         End If
 
         txtItemCodePop.Text = sItemCode
         txtItemNamePop.Text = sItemName
-        txtItemQtyPop.Text = txtLineNo.Text
+        txtItemQtyPop.Text = txtQty.Text
         txtItemGRPOLID.Text = sLineid
         If UCase(isSerial) = "SERIAL" Then
             txtQtyPop.Text = "1"
             txtQtyPop.Enabled = False
         ElseIf UCase(isSerial) = "BATCH" Then
-            txtQtyPop.Text = txtLineNo.Text
+            txtQtyPop.Text = txtQty.Text
             txtQtyPop.Enabled = True
         End If
 

@@ -82,8 +82,8 @@ Partial Public Class GoodsReturnForm
     Public Sub EnableDisableGvList(mEnable As Boolean)
         If mEnable = True Then
             For Each row As Object In gvList.Rows
-                Dim mItemCode As TextBox = TryCast(row.Cells(0).FindControl("txtItemQty"), TextBox)
-                mItemCode.Enabled = True
+                Dim mItemQty As TextBox = TryCast(row.Cells(0).FindControl("txtItemQty"), TextBox)
+                mItemQty.Enabled = True
             Next
             gvList.Columns(8).Visible = True
             AddItemLink.Visible = False
@@ -91,8 +91,8 @@ Partial Public Class GoodsReturnForm
             btnEditList.Enabled = False
         Else
             For Each row As Object In gvList.Rows
-                Dim mItemCode As TextBox = TryCast(row.Cells(0).FindControl("txtItemQty"), TextBox)
-                mItemCode.Enabled = False
+                Dim mItemQty As TextBox = TryCast(row.Cells(0).FindControl("txtItemQty"), TextBox)
+                mItemQty.Enabled = False
             Next
 
             gvList.Columns(8).Visible = False

@@ -136,10 +136,10 @@ Partial Class ProcurementPlanForm
 
                 For Each childrow As GridViewRow In childGV.Rows
                     If childrow.RowType = DataControlRowType.DataRow Then
-                        Dim txtChildSO As TextBox = DirectCast(childrow.Cells(5).FindControl("txtRMUnitPrice"), TextBox)
+                        Dim txtRMUnitPrice As TextBox = DirectCast(childrow.Cells(5).FindControl("txtRMUnitPrice"), TextBox)
                         ' Raw-material prices are editable only while the list is unlocked, which
                         ' btnApplyChanges.Enabled reflects.
-                        txtChildSO.Enabled = btnApplyChanges.Enabled
+                        txtRMUnitPrice.Enabled = btnApplyChanges.Enabled
                     End If
                 Next
             End If

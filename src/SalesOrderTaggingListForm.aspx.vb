@@ -418,12 +418,12 @@ Partial Public Class SalesOrderTaggingListForm
 
     Protected Sub OnRowDataBound(ByVal sender As Object, ByVal e As GridViewRowEventArgs)
         If e.Row.RowType = DataControlRowType.DataRow Then
-            Dim ddlCustomers As DropDownList = DirectCast(e.Row.FindControl("cboPick"), DropDownList)
+            Dim ddlForPicking As DropDownList = DirectCast(e.Row.FindControl("cboPick"), DropDownList)
             Dim lblPick As Label = DirectCast(e.Row.FindControl("lblPick"), Label)
 
             ' The bound text must be one of cboPick's items. The query maps a null U_ForPicking to
             ' 'N' for this reason.
-            ddlCustomers.SelectedValue = lblPick.Text
+            ddlForPicking.SelectedValue = lblPick.Text
         End If
     End Sub
 

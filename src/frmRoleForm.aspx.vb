@@ -276,9 +276,9 @@ Public Class RoleForm
             gvDDL.Items.Insert(1, New ListItem("ReadOnly"))
             gvDDL.Items.Insert(1, New ListItem("FullAccess"))
 
-            Dim currCode As String = DirectCast(e.Row.FindControl("lblAccess"), Label).Text
+            Dim currAccess As String = DirectCast(e.Row.FindControl("lblAccess"), Label).Text
 
-            gvDDL.SelectedValue = currCode
+            gvDDL.SelectedValue = currAccess
 
 
         End If
