@@ -19,7 +19,7 @@ INSERT IGNORE INTO branch (brCode, brnme, Type) VALUES ('000', 'Head Office', 'H
 INSERT IGNORE INTO department (DepartmentCode, departmentName, isactive, dtAdded, addedByUser)
 VALUES ('ADMIN', 'Administration', 1, now(), 'manager');
 
--- 'WHSEMAIN' is the warehouse code the code itself writes (Delivery.2)
+-- 'WHSEMAIN' is the warehouse code the code itself writes (the delivery form's AddItem)
 INSERT IGNORE INTO warehouse (warehouseCode, warehouseName, isMain, isactive, clearingWhse, dtAdded, addedByUser)
 VALUES ('WHSEMAIN', 'Main Warehouse', 1, 1, 'N', now(), 'manager');
 
