@@ -131,12 +131,11 @@ Public Class InventoryTests
 
     <Fact>
     Public Sub GoodsIssueIsPostedWithASerialAndTakesTheStockOut()
-        Dim type = IssueType
         Dim plain = NewItem("None", 10)
         Dim serial = Code("SN")
         Dim managed = NewItem("Serial", 2, serials:={serial, serial & "B"})
         Dim b = NewUserBrowser()
-        NewGoodsIssue(b, type, plain, managed)
+        NewGoodsIssue(b, IssueType, plain, managed)
         Dim qty = RowNames(b, "gvList", "txtItemQty")
         Assert.Equal(2, qty.Count)
         Dim lines = Dimensions(b, "gvList")
@@ -149,7 +148,7 @@ Public Class InventoryTests
         b.Click("btnAddSerialNoPop", Fields(RowNames(b, "gvSerial", "chkRow")(RowOf(b, "gvSerial", serial & "<")), "on"))
         Assert.Equal("1.000000", b.Text("lblTotalSelected"))
 
-        b.Click("btnPost", Fields("cboType", type, "txtDocReference", "REF1"))
+        b.Click("btnPost", Fields("cboType", IssueType, "txtDocReference", "REF1"))
         Assert.Equal("Posted", Status(b))
         Dim transNo = b.Text("txtTransNo")
         Assert.StartsWith("GI-000-", transNo)
@@ -201,14 +200,13 @@ Public Class InventoryTests
 
     <Fact>
     Public Sub GoodsIssueDraftGoesForApprovalAndIsPostedOnceApproved()
-        Dim type = IssueType
         Dim item1 = NewItem("None", 5)
         Dim item2 = NewItem("None", 5)
         Dim b = NewUserBrowser()
         NeedsApproval(UserOf(b), 31)
-        NewGoodsIssue(b, type, item1, item2)
+        NewGoodsIssue(b, IssueType, item1, item2)
         b.Click("btnApplyChanges", Dimensions(b, "gvList"))
-        b.Click("btnPost", Fields("cboType", type, "txtDocReference", "APP1"))
+        b.Click("btnPost", Fields("cboType", IssueType, "txtDocReference", "APP1"))
         Assert.Contains("ShowForApproval();", b.Html)
         b.Click("btnForApproval", Fields("txtApprovalRemarks", "please approve"))
         Dim draftNo = b.Text("txtTransNo")
@@ -240,17 +238,16 @@ Public Class InventoryTests
 
     <Fact>
     Public Sub GoodsIssueAsksForAReferenceAndRefusesMoreThanTheStock()
-        Dim type = IssueType
         Dim item = NewItem("None", 2)
         Dim b = NewUserBrowser()
-        NewGoodsIssue(b, type, item)
+        NewGoodsIssue(b, IssueType, item)
         Dim lines = Dimensions(b, "gvList")
         lines(RowNames(b, "gvList", "txtItemQty")(0)) = "3"
         b.Click("btnApplyChanges", lines)
         Assert.Contains("negative inventory", Alert(b))
         Assert.Equal(1.0, CDbl(Db.Scalar("select qty from gissuel where itemcd=@p0", item)))
 
-        b.Click("btnPost", Fields("cboType", type, "txtDocReference", ""))
+        b.Click("btnPost", Fields("cboType", IssueType, "txtDocReference", ""))
         Assert.Contains("Please enter a reference no.", Alert(b))
         Assert.Equal("", CStr(Db.Scalar("select transno from gissuel where itemcd=@p0", item)))
         Assert.Equal(2.0, OnHand(item))
@@ -261,12 +258,11 @@ Public Class InventoryTests
         Db.Execute("delete from oudf where tableID='gissueh' and aliasID='GINOTE'")
         Db.Execute("insert into oudf (tableID, fieldID, aliasID, descr, datatype, structureType, typeSize, validationType, isActive) values ('gissueh', 0, 'GINOTE', 'Issue Note', 'A', 'R', '50', 'N', 1)")
         Try
-            Dim type = IssueType
             Dim item = NewItem("None", 4)
             Dim b = NewUserBrowser()
-            NewGoodsIssue(b, type, item)
+            NewGoodsIssue(b, IssueType, item)
             b.Click("btnApplyChanges", Dimensions(b, "gvList"))
-            b.Click("btnPost", Fields("cboType", type, "txtDocReference", "UDF1", "txtU_GINOTE", "for the kitchen"))
+            b.Click("btnPost", Fields("cboType", IssueType, "txtDocReference", "UDF1", "txtU_GINOTE", "for the kitchen"))
             Assert.Equal("Posted", Status(b))
             Dim transNo = b.Text("txtTransNo")
             Assert.Equal("for the kitchen", CStr(Db.Scalar("select U_GINOTE from gissueh where transno=@p0", transNo)))
@@ -296,7 +292,6 @@ Public Class InventoryTests
 
     <Fact>
     Public Sub GoodsReceiptCreatesItsSerialsAndPutsTheStockIn()
-        Dim type = ReceiptType
         Dim plain = NewItem("None", 0)
         Dim managed = NewItem("Serial", 0)
         Dim b = NewUserBrowser()
@@ -304,7 +299,7 @@ Public Class InventoryTests
         b.Click("btnNewBranch")
         Assert.Contains("GoodsReceiptForm.aspx", b.Url)
         For Each item In {plain, managed}
-            b.Click("btnSearchItem", Fields("cboToWarehouse", "WHSEMAIN", "cboType", type, "txtSearchItem", item))
+            b.Click("btnSearchItem", Fields("cboToWarehouse", "WHSEMAIN", "cboType", ReceiptType, "txtSearchItem", item))
             b.Click("btnSelect", Fields(RowNames(b, "gvItemList", "chkRow")(0), "on"))
         Next
         Dim qty = RowNames(b, "gvList", "txtItemQty")
@@ -320,7 +315,7 @@ Public Class InventoryTests
         Assert.True(RowOf(b, "gvSerial", prefix & "002") >= 0)
         b.Click("btnSerialPopClose")
 
-        b.Click("btnPost", Fields("cboType", type, "txtDocReference", "GR1"))
+        b.Click("btnPost", Fields("cboType", ReceiptType, "txtDocReference", "GR1"))
         Assert.Equal("Posted", Status(b))
         Dim transNo = b.Text("txtTransNo")
         Assert.StartsWith("GR-", transNo)
@@ -338,9 +333,8 @@ Public Class InventoryTests
 
     <Fact>
     Public Sub GoodsReceiptWantsAllItsSerialsBeforeItIsPostedOrSaved()
-        Dim type = ReceiptType
         Dim managed = NewItem("Serial", 0)
-        Dim b = NewReceiptOfTwo(type, managed)
+        Dim b = NewReceiptOfTwo(ReceiptType, managed)
 
         ' one serial of two, typed by hand; an existing serial is refused
         Dim taken = Code("SN")
@@ -354,7 +348,7 @@ Public Class InventoryTests
         Assert.Contains("does not match", b.Text("lblSerialPopStat"))
 
         b.Get("Inventory/GoodsReceiptForm.aspx")
-        b.Click("btnSaveAsDraft", Fields("cboType", type, "txtDocReference", "GR2"))
+        b.Click("btnSaveAsDraft", Fields("cboType", ReceiptType, "txtDocReference", "GR2"))
         Assert.Contains("serial", Alert(b))
         Assert.Equal(0.0, OnHand(managed))
         Assert.Equal("", CStr(Db.Scalar("select transno from greceiptl where itemcd=@p0", managed)))
@@ -362,17 +356,16 @@ Public Class InventoryTests
 
     <Fact>
     Public Sub GoodsReceiptPostedFromADraftMovesTheStockUnderItsOwnNumber()
-        Dim type = ReceiptType
         Dim managed = NewItem("Serial", 0)
-        Dim b = NewReceiptOfTwo(type, managed)
+        Dim b = NewReceiptOfTwo(ReceiptType, managed)
         b.PostBack(RowLinks(b, "gvList", "lnkSerial")(0), "")
         b.Click("btnAutoCreate", Fields("txtString", Code("S") & "-", "txtNumber", "001"))
         b.Click("btnSerialPopClose")
-        b.Click("btnSaveAsDraft", Fields("cboType", type, "txtDocReference", "GR3"))
+        b.Click("btnSaveAsDraft", Fields("cboType", ReceiptType, "txtDocReference", "GR3"))
         Assert.Equal("Draft", Status(b))
 
         b.Click("btnEdit")
-        b.Click("btnPost", Fields("cboType", type, "txtDocReference", "GR3"))
+        b.Click("btnPost", Fields("cboType", ReceiptType, "txtDocReference", "GR3"))
         Assert.Equal("Posted", Status(b))
         Dim transNo = b.Text("txtTransNo")
         Assert.StartsWith("GR-", transNo)
