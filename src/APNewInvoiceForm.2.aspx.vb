@@ -39,7 +39,7 @@ Partial Public Class APNewInvoiceForm
     ''' The access check runs in Init, so a user with no access is redirected before Load does any
     ''' data work.
     ''' </summary>
-    Private Sub ARInvoiceForm_Init(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Init
+    Private Sub APNewInvoiceForm_Init(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Init
         InitiatePageDisplay("A/P Invoice")
         CheckUserAccess(QAccess.UserAccess.QObjModules.APInvoices)
     End Sub

@@ -98,7 +98,7 @@ Partial Public Class APReserveinvoiceForm
         Return printPercent
     End Function
 
-    Private Sub apinvoiceForm_Init(sender As Object, e As EventArgs) Handles Me.Init
+    Private Sub APReserveinvoiceForm_Init(sender As Object, e As EventArgs) Handles Me.Init
         ' Init runs before Load on every request, so the page display is set up before any
         ' postback handling.
         InitiatePageDisplay("A/P Reserve Invoice")

@@ -10,7 +10,7 @@ Public Class AuditTrailPerSerialForm
     Inherits System.Web.UI.Page
 
 #Region "loads"
-    Private Sub InventoryBalanceReportForm_Init(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Init
+    Private Sub AuditTrailPerSerialForm_Init(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Init
         InitiatePageDisplay("Audit Trail by Serial No Report")
     End Sub
 

@@ -4,7 +4,7 @@ Imports System.Web.UI.WebControls
 Partial Class BranchInventoryBalanceReportCrossTabForm
     Inherits System.Web.UI.Page
 
-    Private Sub InventoryBalanceReportForm_Init(sender As Object, e As System.EventArgs) Handles Me.Init
+    Private Sub BranchInventoryBalanceReportCrossTabForm_Init(sender As Object, e As System.EventArgs) Handles Me.Init
         InitiatePageDisplay("Inventory Balance Report per Branch")
     End Sub
     Sub InitiatePageDisplay(ByVal mTitle As String)

@@ -4,7 +4,7 @@ Imports System.Web.UI.WebControls
 Partial Public Class BranchInventoryBalanceWithAmountReportCrossTabForm
     Inherits System.Web.UI.Page
 
-    Private Sub InventoryBalanceReportForm_Init(sender As Object, e As EventArgs) Handles Me.Init
+    Private Sub BranchInventoryBalanceWithAmountReportCrossTabForm_Init(sender As Object, e As EventArgs) Handles Me.Init
         Call InitiatePageDisplay("Inventory Balance Report per Branch (with Amount)")
     End Sub
 

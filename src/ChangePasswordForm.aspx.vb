@@ -5,7 +5,7 @@ Imports MySql.Data.MySqlClient
 Public Class ChangePasswordForm
     Inherits System.Web.UI.Page
 
-    Private Sub IncomingPaymentListForm_Init(sender As Object, e As EventArgs) Handles Me.Init
+    Private Sub ChangePasswordForm_Init(sender As Object, e As EventArgs) Handles Me.Init
         InitiatePageDisplay("Change Password Form")
     End Sub
 

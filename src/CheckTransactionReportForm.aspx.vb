@@ -8,7 +8,7 @@ Public Class CheckTransactionReportForm
 
 #Region "Custom Subs and Functions"
 
-    Private Sub DiscountReportForm_Init(sender As Object, e As EventArgs) Handles Me.Init
+    Private Sub CheckTransactionReportForm_Init(sender As Object, e As EventArgs) Handles Me.Init
         InitiatePageDisplay("Check Transaction Report")
     End Sub
 

@@ -7,7 +7,7 @@ Public Class ChequeCancellForm
     Inherits System.Web.UI.Page
 
 
-    Private Sub DepositForm_Init(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Init
+    Private Sub ChequeCancellForm_Init(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Init
         InitiatePageDisplay("Cheque Cancellation Details")
     End Sub
 

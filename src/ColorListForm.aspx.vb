@@ -5,7 +5,7 @@ Imports System.Web.UI.WebControls
 
 Public Class ColorListForm
     Inherits System.Web.UI.Page
-    Private Sub ColorForm_Init(sender As Object, e As EventArgs) Handles Me.Init
+    Private Sub ColorListForm_Init(sender As Object, e As EventArgs) Handles Me.Init
         InitiatePageDisplay("Color List")
     End Sub
     Sub InitiatePageDisplay(ByVal mTitle As String)

@@ -60,7 +60,7 @@ Public Class CustomerAddressForm
     ''' Runs at Init rather than Load so the master page labels are filled on every request,
     ''' postbacks included.
     ''' </summary>
-    Private Sub CustomerForm_Init(sender As Object, e As EventArgs) Handles Me.Init
+    Private Sub CustomerAddressForm_Init(sender As Object, e As EventArgs) Handles Me.Init
         InitiatePageDisplay("Customer Details")
     End Sub
 

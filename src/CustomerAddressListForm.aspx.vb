@@ -2,7 +2,7 @@ Imports System.Web.UI.WebControls
 Public Class CustomerAddressListForm
     Inherits System.Web.UI.Page
 
-    Private Sub CustomerContactListForm_Init(sender As Object, e As EventArgs) Handles Me.Init
+    Private Sub CustomerAddressListForm_Init(sender As Object, e As EventArgs) Handles Me.Init
         InitiatePageDisplay("Customer List")
     End Sub
     Public Sub InitiatePageDisplay(mTitle As String)

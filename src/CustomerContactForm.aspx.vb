@@ -51,7 +51,7 @@ Partial Public Class CustomerContactForm
         Return Value
     End Function
 
-    Private Sub CustomerForm_Init(sender As Object, e As EventArgs) Handles Me.Init
+    Private Sub CustomerContactForm_Init(sender As Object, e As EventArgs) Handles Me.Init
         InitiatePageDisplay("Customer Details")
     End Sub
 

@@ -7,7 +7,7 @@ Public Class DailyCertificateReportForm
 
 #Region "Custom Subs and Functions"
 
-    Private Sub DRSummaryForm_Init(sender As Object, e As EventArgs) Handles Me.Init
+    Private Sub DailyCertificateReportForm_Init(sender As Object, e As EventArgs) Handles Me.Init
         If Session("usercd") = Nothing Then Response.Redirect("~/LoginForm.aspx")
 
     End Sub

@@ -10,7 +10,7 @@ Public Class DailyCheckTransactionReportForm
     Inherits System.Web.UI.Page
     Dim brcde As String = ""
 
-    Private Sub DRSummaryForm_Init(sender As Object, e As EventArgs) Handles Me.Init
+    Private Sub DailyCheckTransactionReportForm_Init(sender As Object, e As EventArgs) Handles Me.Init
         If Session("usercd") = Nothing Then
             Response.Redirect("~/LoginForm.aspx")
         End If

@@ -7,7 +7,7 @@ Public Class DailyExchangeReportForm
 
     Dim brcde As String = ""
 
-    Private Sub DRSummaryForm_Init(sender As Object, e As EventArgs) Handles Me.Init
+    Private Sub DailyExchangeReportForm_Init(sender As Object, e As EventArgs) Handles Me.Init
         If Session("usercd") = Nothing Then
             Response.Redirect("~/LoginForm.aspx")
         End If

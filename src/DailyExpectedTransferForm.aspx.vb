@@ -14,7 +14,7 @@ Imports MySql.Data.MySqlClient
 Public Class DailyExpectedTransferForm
     Inherits System.Web.UI.Page
 
-    Private Sub InvoicePaymentForm_Init(sender As Object, e As System.EventArgs) Handles Me.Init
+    Private Sub DailyExpectedTransferForm_Init(sender As Object, e As System.EventArgs) Handles Me.Init
         InitiatePageDisplay("Daily Expected Transfer Report")
     End Sub
 

@@ -6,7 +6,7 @@ Imports MySql.Data.MySqlClient
 Public Class DailyPullOutReportForm
     Inherits System.Web.UI.Page
 
-    Private Sub InvoicePaymentForm_Init(sender As Object, e As EventArgs) Handles Me.Init
+    Private Sub DailyPullOutReportForm_Init(sender As Object, e As EventArgs) Handles Me.Init
         InitiatePageDisplay("Daily Pull Out Report")
     End Sub
 

@@ -9,7 +9,7 @@ Public Class DailySalesReportForm
     ''' </summary>
     Dim brcde As string = ""
 
-    Private Sub DRSummaryForm_Init(sender As Object, e As EventArgs) Handles Me.Init
+    Private Sub DailySalesReportForm_Init(sender As Object, e As EventArgs) Handles Me.Init
         ' This check runs at Init, before Load can query anything.
         If Session("usercd") = Nothing Then
             Response.Redirect("~/LoginForm.aspx")

@@ -9,7 +9,7 @@ Public Class DeliveryListRForm
     ''' Runs at Init, before Load, so the login redirect and the master page labels happen before
     ''' any listing query is built.
     ''' </summary>
-    Private Sub SOAgingForm_Init(sender As Object, e As EventArgs) Handles Me.Init
+    Private Sub DeliveryListRForm_Init(sender As Object, e As EventArgs) Handles Me.Init
         InitiatePageDisplay("DeliveryListRForm")
     End Sub
     ''' <summary>

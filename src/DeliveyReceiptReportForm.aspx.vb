@@ -10,7 +10,7 @@ Imports MySql.Data.MySqlClient
 Public Class DeliveyReceiptReportForm
     Inherits System.Web.UI.Page
 
-    Private Sub InvoicePaymentForm_Init(sender As Object, e As EventArgs) Handles Me.Init
+    Private Sub DeliveyReceiptReportForm_Init(sender As Object, e As EventArgs) Handles Me.Init
         InitiatePageDisplay("Delivery Receipt")
     End Sub
 

@@ -84,7 +84,7 @@ Public Class DispatchForm
         Return mValue
     End Function
 
-    Private Sub ARInvoiceForm_Init(sender As Object, e As EventArgs) Handles Me.Init
+    Private Sub DispatchForm_Init(sender As Object, e As EventArgs) Handles Me.Init
         InitiatePageDisplay("Dispatch")
         CheckUserAccess(QCore.QAccess.UserAccess.QObjModules.DeliveryMonitoring)
     End Sub

@@ -21,7 +21,7 @@ Public Class DispatchListForm
         If IsNumeric(iValue) Then mStrData = String.Format(Session("Q_FormatPercent"), CDbl(iValue))
         Return mStrData
     End Function
-    Private Sub InvoiceListForm_Init(sender As Object, e As EventArgs) Handles Me.Init
+    Private Sub DispatchListForm_Init(sender As Object, e As EventArgs) Handles Me.Init
         InitiatePageDisplay("Dispatch List")
         CheckUserAccess()
     End Sub

@@ -40,7 +40,7 @@ Public Class EquipmentCardForm
         Return sValue
     End Function
 
-    Private Sub ContractTemplateForm_Init(sender As Object, e As EventArgs) Handles Me.Init
+    Private Sub EquipmentCardForm_Init(sender As Object, e As EventArgs) Handles Me.Init
         InitiatePageDisplay("Equipment Card")
     End Sub
 

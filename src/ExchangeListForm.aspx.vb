@@ -24,7 +24,7 @@ Public Class ExchangeListForm
     End If
     Return stemp
   End Function
-  Private Sub InvoicePaymentForm_Init(sender As Object, e As EventArgs) Handles Me.Init
+  Private Sub ExchangeListForm_Init(sender As Object, e As EventArgs) Handles Me.Init
     InitiatePageDisplay("Exchange List")
   End Sub
   Public Sub InitiatePageDisplay(ByVal mTitle As String)

@@ -5,7 +5,7 @@ Imports System.IO
 Public Class ExchangeReportForm
     Inherits System.Web.UI.Page
 
-    Private Sub InvoicePaymentForm_Init(sender As Object, e As EventArgs) Handles Me.Init
+    Private Sub ExchangeReportForm_Init(sender As Object, e As EventArgs) Handles Me.Init
 
         InitiatePageDisplay("Daily Exchange Report")
 

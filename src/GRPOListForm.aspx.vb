@@ -7,7 +7,7 @@ Imports BeldeTix.Helper
 Public Class GRPOListForm
     Inherits System.Web.UI.Page
 
-    Private Sub SOAgingForm_Init(sender As Object, e As EventArgs) Handles Me.Init
+    Private Sub GRPOListForm_Init(sender As Object, e As EventArgs) Handles Me.Init
         InitiatePageDisplay("GRPOListForm")
     End Sub
 

@@ -10,7 +10,7 @@ Imports MySql.Data.MySqlClient
 Public Class GiftCertificateReportForm
     Inherits System.Web.UI.Page
 
-    Private Sub DiscountReportForm_Init(sender As Object, e As EventArgs) Handles Me.Init
+    Private Sub GiftCertificateReportForm_Init(sender As Object, e As EventArgs) Handles Me.Init
         InitiatePageDisplay("Gift Certificate Report")
     End Sub
     ''' <summary>

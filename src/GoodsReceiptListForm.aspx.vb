@@ -35,7 +35,7 @@ Partial Public Class GoodsReceiptListForm
     ''' The Create New button is built here, on every request, so it exists with its Click handler
     ''' before postback events are raised.
     ''' </summary>
-    Private Sub GoodsIssueListForm_Init(sender As Object, e As EventArgs) Handles Me.Init
+    Private Sub GoodsReceiptListForm_Init(sender As Object, e As EventArgs) Handles Me.Init
         Call InitiatePageDisplay("Goods Receipt List")
         CheckUserAccess()
     End Sub

@@ -47,7 +47,7 @@ Public Class GoodsReturnListForm
 
 
     End Function
-    Private Sub GoodsReceiptPurchaseOrderListForm_Init(sender As Object, e As EventArgs) Handles Me.Init
+    Private Sub GoodsReturnListForm_Init(sender As Object, e As EventArgs) Handles Me.Init
         InitiatePageDisplay("Goods Return List")
     End Sub
     Public Sub InitiatePageDisplay(mTitle As String)

@@ -1,6 +1,6 @@
 Partial Public Class InventoryBalanceReportPerSerialForm
     Inherits System.Web.UI.Page
-    Private Sub InventoryBalanceReportForm_Init(sender As Object, e As EventArgs) Handles Me.Init
+    Private Sub InventoryBalanceReportPerSerialForm_Init(sender As Object, e As EventArgs) Handles Me.Init
         Call InitiatePageDisplay("Inventory Balance Report")
     End Sub
     ''' <summary>

@@ -36,7 +36,7 @@ Public Class InventoryCountInitialReportForm
         End If
     End Function
 
-    Private Sub InventoryBalanceReportForm_Init(sender As Object, e As EventArgs) Handles Me.Init
+    Private Sub InventoryCountInitialReportForm_Init(sender As Object, e As EventArgs) Handles Me.Init
         InitiatePageDisplay("Inventory Count Initial Report")
     End Sub
 

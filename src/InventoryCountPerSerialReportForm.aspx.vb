@@ -8,7 +8,7 @@ Imports QCore
 Public Class InventoryCountPerSerialReportForm
     Inherits System.Web.UI.Page
 
-    Private Sub InventoryBalanceReportForm_Init(sender As Object, e As EventArgs) Handles Me.Init
+    Private Sub InventoryCountPerSerialReportForm_Init(sender As Object, e As EventArgs) Handles Me.Init
         InitiatePageDisplay("Inventory Count per Serial Report")
     End Sub
 

@@ -11,7 +11,7 @@ Public Class InventoryCountedItemsReportForm
 
 #Region "Page Display"
 
-    Private Sub InventoryBalanceReportForm_Init(sender As Object, e As EventArgs) Handles Me.Init
+    Private Sub InventoryCountedItemsReportForm_Init(sender As Object, e As EventArgs) Handles Me.Init
         InitiatePageDisplay("Inventory Counted Items Report")
     End Sub
     Sub InitiatePageDisplay(ByVal mTitle As String)

@@ -35,7 +35,7 @@ Partial Public Class InventoryTransFerListForm
     ''' Runs at Init so the access check happens and the dynamic button exists before postback
     ''' events. The button must be recreated on every request for its Click to fire.
     ''' </summary>
-    Private Sub InvoicePaymentForm_Init(sender As Object, e As EventArgs) Handles Me.Init
+    Private Sub InventoryTransFerListForm_Init(sender As Object, e As EventArgs) Handles Me.Init
         InitiatePageDisplay("Inventory Transfer List")
         CheckUserAccess()
     End Sub

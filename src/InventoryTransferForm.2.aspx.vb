@@ -29,7 +29,7 @@ Partial Public Class InventoryTransferForm
         DisplayPercent = ""
         If IsNumeric(iValue) Then DisplayPercent = String.Format(Session("Q_FormatPercent"), iValue)
     End Function
-    Private Sub TransferOutForm_Init(sender As Object, e As EventArgs) Handles Me.Init
+    Private Sub InventoryTransferForm_Init(sender As Object, e As EventArgs) Handles Me.Init
         InitiatePageDisplay("Transfer Out Details")
         CheckUserAccess(QAccess.UserAccess.QObjModules.InventoryTransfer)
     End Sub

@@ -32,7 +32,7 @@ Public Class InvoicePaymentListForm
         End If
     End Function
 
-    Private Sub InvoicePaymentForm_Init(sender As Object, e As EventArgs) Handles Me.Init
+    Private Sub InvoicePaymentListForm_Init(sender As Object, e As EventArgs) Handles Me.Init
         InitiatePageDisplay("Cash Sales List")
     End Sub
 

@@ -31,7 +31,7 @@ Public Class ReceiptFromProductionListForm
         End If
         Return mValue
     End Function
-    Private Sub IssueRawMaterialsListForm_Init(sender As Object, e As EventArgs) Handles Me.Init
+    Private Sub ReceiptFromProductionListForm_Init(sender As Object, e As EventArgs) Handles Me.Init
         ' Put user code to initialize the page here
         InitiatePageDisplay("Receipt from Production List")
     End Sub

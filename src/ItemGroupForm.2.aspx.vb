@@ -17,7 +17,7 @@ Public Class ItemGroupListForm
     ''' Init runs before Load, so the login check and redirect happen before PopulateList queries
     ''' the database.
     ''' </summary>
-    Private Sub WarehouseForm_Init(sender As Object, e As EventArgs) Handles Me.Init
+    Private Sub ItemGroupListForm_Init(sender As Object, e As EventArgs) Handles Me.Init
         InitiatePageDisplay("Item Group List")
     End Sub
 

@@ -8,7 +8,7 @@ Imports System.Web.UI.WebControls
 Public Class JewelryTypeListForm
     Inherits System.Web.UI.Page
 
-    Private Sub WarehouseForm_Init(sender As Object, e As System.EventArgs) Handles Me.Init
+    Private Sub JewelryTypeListForm_Init(sender As Object, e As System.EventArgs) Handles Me.Init
         InitiatePageDisplay("Jewelry Type List")
     End Sub
 

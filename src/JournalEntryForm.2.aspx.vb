@@ -51,7 +51,7 @@ Partial Public Class JournalEntryForm
     ''' is created in code, so it has to be rebuilt on each postback for its Click handler to fire.
     ''' LoadData and DisableButtons look it up by ID.
     ''' </summary>
-    Private Sub PurchaseOrderForm_Init(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Init
+    Private Sub JournalEntryForm_Init(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Init
         InitiatePageDisplay("Journal Entry Details")
         CheckUserAccess(QObjModules.JournalEntry)
 

@@ -5,7 +5,7 @@ Imports System.Web.UI.WebControls.WebControl
 Public Class KaratListForm
     Inherits System.Web.UI.Page
 
-    Private Sub WarehouseForm_Init(sender As Object, e As EventArgs) Handles Me.Init
+    Private Sub KaratListForm_Init(sender As Object, e As EventArgs) Handles Me.Init
         InitiatePageDisplay("Karat List")
     End Sub
 

@@ -43,7 +43,7 @@ Partial Public Class LayawayForm
     ''' Runs in Init so the rights check and the dynamic Add New button happen before Load and
     ''' before postback events are raised.
     ''' </summary>
-    Private Sub ARReserveInvoiceForm_Init(sender As Object, e As EventArgs) Handles Me.Init
+    Private Sub LayawayForm_Init(sender As Object, e As EventArgs) Handles Me.Init
 
 
         InitiatePageDisplay("Lay-Away")

@@ -28,7 +28,7 @@ Public Class LayawayListForm
     ''' <summary>
     ''' Init runs before Load, so mModuleAccess is already set when Page_Load checks it.
     ''' </summary>
-    Private Sub ARReserveInvoiceListForm_Init(sender As Object, e As EventArgs) Handles Me.Init
+    Private Sub LayawayListForm_Init(sender As Object, e As EventArgs) Handles Me.Init
         InitiatePageDisplay("Lay Away List")
         ' The Create New button is added here on every request, including postbacks. Its Click
         ' handler can only fire if the control exists again before postback events are raised.

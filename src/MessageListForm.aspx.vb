@@ -9,7 +9,7 @@ Imports BeldeTix.BasePage
 Public Class MessageListForm
     Inherits System.Web.UI.Page
 
-    Private Sub CurrencyListForm_Init(sender As Object, e As EventArgs) Handles Me.Init
+    Private Sub MessageListForm_Init(sender As Object, e As EventArgs) Handles Me.Init
         InitiatePageDisplay("Message List")
     End Sub
 

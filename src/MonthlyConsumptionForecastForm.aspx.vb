@@ -21,7 +21,7 @@ Public Class MonthlyConsumptionForecastForm
         ValidatePopUp
     End Enum
 
-    Private Sub CurrencyForm_Init(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Me.Init
+    Private Sub MonthlyConsumptionForecastForm_Init(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Me.Init
         InitiatePageDisplay("Currency Details")
     End Sub
 

@@ -38,7 +38,7 @@ Public Class MonthlyConsumptionForecastListForm
     ''' Runs in Init so the action buttons are rebuilt on every request, postbacks included, before
     ''' postback events are raised; their Click handlers would not fire if they were created later.
     ''' </summary>
-    Private Sub GoodsReceiptPurchaseOrderListForm_Init(sender As Object, e As EventArgs) Handles Me.Init
+    Private Sub MonthlyConsumptionForecastListForm_Init(sender As Object, e As EventArgs) Handles Me.Init
         InitiatePageDisplay("Goods Receipt Purchase Order List")
         CheckUserAccess()
     End Sub

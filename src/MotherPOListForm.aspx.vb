@@ -41,7 +41,7 @@ Public Class MotherPOListForm
     ''' Runs in Init so the dynamically created button exists again on each postback before its
     ''' Click event is raised; creating it later would lose the click.
     ''' </summary>
-    Private Sub PuchaseOrderListForm_Init(sender As Object, e As EventArgs) Handles Me.Init
+    Private Sub MotherPOListForm_Init(sender As Object, e As EventArgs) Handles Me.Init
         InitiatePageDisplay("Parent Production List")
         CheckUserAccess()
     End Sub

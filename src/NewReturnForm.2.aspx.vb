@@ -32,7 +32,7 @@ Partial Class NewReturnForm
     ''' Access is checked during Init so that the Add New button exists before postback events are
     ''' raised; otherwise its click handler would not fire.
     ''' </summary>
-    Private Sub DeliveryForm_Init(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Init
+    Private Sub NewReturnForm_Init(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Init
         InitiatePageDisplay("Return Details")
         CheckUserAccess(QCore.QAccess.UserAccess.QObjModules.RECEIPT_RETURN)
     End Sub

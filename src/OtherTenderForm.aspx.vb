@@ -44,7 +44,7 @@ Public Class OtherTenderForm
     ''' Init runs on every request, postbacks included, so the login check and master-page labels
     ''' are always applied before Load.
     ''' </summary>
-    Private Sub SalesPersonForm_Init(sender As Object, e As EventArgs) Handles Me.Init
+    Private Sub OtherTenderForm_Init(sender As Object, e As EventArgs) Handles Me.Init
         InitiatePageDisplay("Other Tender Details")
     End Sub
 

@@ -39,7 +39,7 @@ Public Class OtherTenderListForm
 
 #Region "Page Display"
     'This sub will initiate when you open the page
-    Private Sub InvoicePaymentForm_Init(sender As Object, e As EventArgs) Handles Me.Init
+    Private Sub OtherTenderListForm_Init(sender As Object, e As EventArgs) Handles Me.Init
         InitiatePageDisplay("Other Tender List")
 
         ' Check user access

@@ -29,7 +29,7 @@ Partial Public Class PMSetForm
         End If
         Return iReturn
     End Function
-    Private Sub SalesPersonForm_Init(ByVal sender As Object, ByVal e As EventArgs) Handles Me.Init
+    Private Sub PMSetForm_Init(ByVal sender As Object, ByVal e As EventArgs) Handles Me.Init
         Call InitiatePageDisplay("PM Set Details")
     End Sub
     Protected Sub Page_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Load

@@ -31,7 +31,7 @@ Partial Public Class PMSetListForm
         Return sData
     End Function
 
-    Private Sub InvoicePaymentForm_Init(sender As Object, e As EventArgs) Handles Me.Init
+    Private Sub PMSetListForm_Init(sender As Object, e As EventArgs) Handles Me.Init
         InitiatePageDisplay("PM Set List")
         CheckUserAccess()
     End Sub

@@ -36,7 +36,7 @@ Public Class PaymentTermsForm
         Return mValue
 
     End Function
-    Private Sub LayawayForm_Init(sender As Object, e As EventArgs) Handles Me.Init
+    Private Sub PaymentTermsForm_Init(sender As Object, e As EventArgs) Handles Me.Init
         InitiatePageDisplay("Payment Terms Details")
     End Sub
     Protected Sub Page_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Load

@@ -1,7 +1,7 @@
 Partial Class PaymentTermsListForm
     Inherits System.Web.UI.Page
 
-    Private Sub WarehouseForm_Init(sender As Object, e As EventArgs) Handles Me.Init
+    Private Sub PaymentTermsListForm_Init(sender As Object, e As EventArgs) Handles Me.Init
         InitiatePageDisplay("Payment Terms List")
     End Sub
 

@@ -9,7 +9,7 @@ Imports System.Web.UI.WebControls
 ''' </summary>
 Public Class PaymentTypeListForm
     Inherits System.Web.UI.Page
-    Private Sub PaymentTypeForm_Init(ByVal sender As Object, ByVal e As EventArgs) Handles Me.Init
+    Private Sub PaymentTypeListForm_Init(ByVal sender As Object, ByVal e As EventArgs) Handles Me.Init
         InitiatePageDisplay("Payment Type")
     End Sub
     Sub InitiatePageDisplay(ByVal mTitle As String)

@@ -55,7 +55,7 @@ Public Class PlateNoForm
     ''' The login check and header labels run during Init, before Load and before any button
     ''' handler.
     ''' </summary>
-    Private Sub SalesPersonForm_Init(sender As Object, e As EventArgs) Handles Me.Init
+    Private Sub PlateNoForm_Init(sender As Object, e As EventArgs) Handles Me.Init
         InitiatePageDisplay("Service Itenerary Details")
     End Sub
 

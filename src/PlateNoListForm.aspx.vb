@@ -27,7 +27,7 @@ Public Class PlateNoListForm
         Return impValue
     End Function
 
-    Private Sub InvoicePaymentForm_Init(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Init
+    Private Sub PlateNoListForm_Init(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Init
         InitiatePageDisplay("Inventory Transfer List")
         CheckUserAccess()
     End Sub

@@ -36,7 +36,7 @@ Public Class PurchaseOrderListForm
     ''' The button is created in Init on every request so its Click handler is wired before postback
     ''' events run. mModuleAccess is set here for Page_Load to read.
     ''' </summary>
-    Private Sub PuchaseOrderListForm_Init(sender As Object, e As System.EventArgs) Handles Me.Init
+    Private Sub PurchaseOrderListForm_Init(sender As Object, e As System.EventArgs) Handles Me.Init
         InitiatePageDisplay("Purchase Order List")
         CheckUserAccess()
     End Sub

@@ -39,7 +39,7 @@ Public Class PurchaseOrderReportForm
         End If
     End Function
 
-    Private Sub PuchaseOrderListForm_Init(sender As Object, e As EventArgs) Handles Me.Init
+    Private Sub PurchaseOrderReportForm_Init(sender As Object, e As EventArgs) Handles Me.Init
         InitiatePageDisplay("Purchase Order List")
         ' Order matters: InitiatePageDisplay redirects to login when no user code is present,
         ' before the access lookup reads Session("usercd").

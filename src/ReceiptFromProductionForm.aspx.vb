@@ -27,7 +27,7 @@ Public Class ReceiptFromProductionForm
             DisplayPercent = String.Format(Session("Q_FormatPercent"), iValue)
         End If
     End Function
-    Private Sub GoodsReturnForm_Init(sender As Object, e As EventArgs) Handles Me.Init
+    Private Sub ReceiptFromProductionForm_Init(sender As Object, e As EventArgs) Handles Me.Init
         InitiatePageDisplay("Receipt from Production ")
     End Sub
 

@@ -33,7 +33,7 @@ Public Class ReportInventoryPostingList
         Return sRet
     End Function
 
-    Private Sub PuchaseOrderListForm_Init(sender As Object, e As EventArgs) Handles Me.Init
+    Private Sub ReportInventoryPostingList_Init(sender As Object, e As EventArgs) Handles Me.Init
         'CURRENT PAGE TITLE
         InitiatePageDisplay("Purchase Order List")
 

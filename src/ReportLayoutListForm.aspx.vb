@@ -9,7 +9,7 @@ Imports System.Web.UI.WebControls
 Public Class ReportLayoutListForm
     Inherits System.Web.UI.Page
 
-    Private Sub CustomerListForm_Init(sender As Object, e As EventArgs) Handles Me.Init
+    Private Sub ReportLayoutListForm_Init(sender As Object, e As EventArgs) Handles Me.Init
         InitiatePageDisplay("Report Layout List")
     End Sub
     Public Sub InitiatePageDisplay(ByVal mTitle As String)

@@ -28,7 +28,7 @@ Public Class ReturnListForm
         Return nRetValue
     End Function
 
-    Private Sub InvoicePaymentForm_Init(sender As Object, e As EventArgs) Handles Me.Init
+    Private Sub ReturnListForm_Init(sender As Object, e As EventArgs) Handles Me.Init
         InitiatePageDisplay("Return List")
     End Sub
 

@@ -6,7 +6,7 @@ Imports System.Web.UI.WebControls
 Public Class ReturnReportForm
     Inherits System.Web.UI.Page
 
-    Private Sub InvoicePaymentForm_Init(sender As Object, e As EventArgs) Handles Me.Init
+    Private Sub ReturnReportForm_Init(sender As Object, e As EventArgs) Handles Me.Init
         InitiatePageDisplay("Daily Return Report")
     End Sub
     Public Sub InitiatePageDisplay(ByVal mTitle As String)

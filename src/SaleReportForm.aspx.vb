@@ -5,7 +5,7 @@ Imports System.Web.UI.WebControls
 
 Public Class SaleReportForm
     Inherits System.Web.UI.Page
-    Private Sub InvoicePaymentForm_Init(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Init
+    Private Sub SaleReportForm_Init(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Init
         Me.InitiatePageDisplay("Daily Sales Report")
     End Sub
     Sub InitiatePageDisplay(ByVal mTitle As String)

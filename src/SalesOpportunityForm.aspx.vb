@@ -34,7 +34,7 @@ Public Class SalesOpportunityForm
         Return dispValue
     End Function
 
-    Private Sub ContractTemplateForm_Init(sender As Object, e As EventArgs) Handles Me.Init
+    Private Sub SalesOpportunityForm_Init(sender As Object, e As EventArgs) Handles Me.Init
 
         InitiatePageDisplay("Sales Opportunity")
     End Sub

@@ -39,7 +39,7 @@ Public Class SalesOrderListForm
     ''' read-only access. The button is also added here so its Click handler is wired up again on
     ''' each postback.
     ''' </summary>
-    Private Sub PuchaseOrderListForm_Init(sender As Object, e As EventArgs) Handles Me.Init
+    Private Sub SalesOrderListForm_Init(sender As Object, e As EventArgs) Handles Me.Init
         InitiatePageDisplay("Sales Order List")
         CheckUserAccess()
     End Sub

@@ -54,7 +54,7 @@ Partial Public Class SalesOrderTaggingListForm
     ''' Without this its Click event would not fire. CheckUserAccess also sets mModuleAccess before
     ''' Page_Load reads it.
     ''' </summary>
-    Private Sub PuchaseOrderListForm_Init(sender As Object, e As EventArgs) Handles Me.Init
+    Private Sub SalesOrderTaggingListForm_Init(sender As Object, e As EventArgs) Handles Me.Init
         InitiatePageDisplay("Sales Order List")
         CheckUserAccess()
     End Sub

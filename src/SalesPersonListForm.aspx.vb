@@ -10,7 +10,7 @@ Imports MySql.Data.MySqlClient
 ''' </summary>
 Public Class SalesPersonListForm
     Inherits System.Web.UI.Page
-    Private Sub SalesPersonForm_Init(ByVal sender As Object, ByVal e As EventArgs) Handles Me.Init
+    Private Sub SalesPersonListForm_Init(ByVal sender As Object, ByVal e As EventArgs) Handles Me.Init
         InitiatePageDisplay("Sales Person Setup")
     End Sub
     Sub InitiatePageDisplay(ByVal mTitle As String)

@@ -70,7 +70,7 @@ Public Class SalesQuotationListForm
     ''' Init runs before Load, so mModuleAccess is set in time for Page_Load. The button is re-added
     ''' on each request, including postbacks, so its Click event can be raised.
     ''' </summary>
-    Private Sub PuchaseOrderListForm_Init(sender As Object, e As EventArgs) Handles Me.Init
+    Private Sub SalesQuotationListForm_Init(sender As Object, e As EventArgs) Handles Me.Init
         InitiatePageDisplay("Sales Quotation List")
 
         CheckUserAccess()

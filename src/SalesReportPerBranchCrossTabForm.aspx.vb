@@ -7,7 +7,7 @@ Imports QCore
 Public Class SalesReportPerBranchCrossTabForm
     Inherits System.Web.UI.Page
 
-    Private Sub InventoryBalanceReportForm_Init(sender As Object, e As System.EventArgs) Handles Me.Init
+    Private Sub SalesReportPerBranchCrossTabForm_Init(sender As Object, e As System.EventArgs) Handles Me.Init
         ''*** Put user code to initialize the page here
         InitiatePageDisplay("Sales Report per Branch")
     End Sub

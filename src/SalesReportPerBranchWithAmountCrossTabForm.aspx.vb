@@ -9,7 +9,7 @@ Imports System.Web.UI.WebControls
 Partial Public Class SalesReportPerBranchWithAmountCrossTabForm
     Inherits System.Web.UI.Page
 
-    Private Sub InventoryBalanceReportForm_Init(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Init
+    Private Sub SalesReportPerBranchWithAmountCrossTabForm_Init(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Init
         InitiatePageDisplay("Sales Report per Branch (with Amount)")
     End Sub
     Public Sub InitiatePageDisplay(ByVal mTitle As String)

@@ -8,7 +8,7 @@ Public Class SalesReportperItemForm
     ''' Runs at Init, before Page_Load, so a missing login redirects before any branch or sales
     ''' query runs.
     ''' </summary>
-    Private Sub InventoryBalanceReportForm_Init(sender As Object, e As EventArgs) Handles Me.Init
+    Private Sub SalesReportperItemForm_Init(sender As Object, e As EventArgs) Handles Me.Init
         InitiatePageDisplay("Sales Report per Item Report")
 
     End Sub

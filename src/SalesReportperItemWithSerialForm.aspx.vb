@@ -17,7 +17,7 @@ Public Class SalesReportperItemWithSerialForm
     ''' <summary>
     ''' Runs at Init so the master page labels and links are set before Load.
     ''' </summary>
-    Private Sub InventoryBalanceReportForm_Init(sender As Object, e As EventArgs) Handles Me.Init
+    Private Sub SalesReportperItemWithSerialForm_Init(sender As Object, e As EventArgs) Handles Me.Init
         InitiatePageDisplay("Sales Report per Item With Serial Report")
     End Sub
 

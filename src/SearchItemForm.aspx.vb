@@ -8,7 +8,7 @@ Imports QCore
 Public Class SearchItemForm
     Inherits System.Web.UI.Page
 
-    Private Sub InventoryBalanceReportForm_Init(sender As Object, e As EventArgs) Handles Me.Init
+    Private Sub SearchItemForm_Init(sender As Object, e As EventArgs) Handles Me.Init
         InitiatePageDisplay("Search Item Report")
     End Sub
 

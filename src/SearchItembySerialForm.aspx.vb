@@ -11,7 +11,7 @@ Public Class SearchItembySerialForm
 
 #Region "Page Display"
 
-    Private Sub InventoryBalanceReportForm_Init(sender As Object, e As EventArgs) Handles Me.Init
+    Private Sub SearchItembySerialForm_Init(sender As Object, e As EventArgs) Handles Me.Init
         InitiatePageDisplay("Search Item by Serial Report")
     End Sub
     Sub InitiatePageDisplay(ByVal mTitle As String)

@@ -42,7 +42,7 @@ Public Class ServiceCallForm
         DisplayPercent = mValue
     End Function
 
-    Private Sub ContractTemplateForm_Init(sender As Object, e As EventArgs) Handles Me.Init
+    Private Sub ServiceCallForm_Init(sender As Object, e As EventArgs) Handles Me.Init
         InitiatePageDisplay("Service Call")
     End Sub
 

@@ -9,7 +9,7 @@ Public Class ServiceCallListForm
     ''' <summary>
     ''' Runs at Init so a missing login redirects before Load ever queries the list.
     ''' </summary>
-    Private Sub EquipmentCardListForm_Init(sender As Object, e As EventArgs) Handles Me.Init
+    Private Sub ServiceCallListForm_Init(sender As Object, e As EventArgs) Handles Me.Init
         Call InitiatePageDisplay("Service Call List")
     End Sub
 

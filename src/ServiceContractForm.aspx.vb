@@ -17,7 +17,7 @@ Partial Public Class ServiceContractForm
 
 #Region "Control Codes"
 
-    Private Sub ContractTemplateForm_Init(sender As Object, e As EventArgs) Handles Me.Init
+    Private Sub ServiceContractForm_Init(sender As Object, e As EventArgs) Handles Me.Init
 
 
         ' Runs at Init, before Page_Load, so the login redirect happens before any data is read.

@@ -3,7 +3,7 @@ Imports System.Web.UI.WebControls
 Partial Public Class ServiceContractListForm
     Inherits System.Web.UI.Page
 
-    Private Sub EquipmentCardListForm_Init(sender As Object, e As EventArgs) Handles Me.Init
+    Private Sub ServiceContractListForm_Init(sender As Object, e As EventArgs) Handles Me.Init
         InitiatePageDisplay("Service Call List")
     End Sub
 

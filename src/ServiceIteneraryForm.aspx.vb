@@ -44,7 +44,7 @@ Public Class ServiceIteneraryForm
         Return sValue
     End Function
 
-    Private Sub SalesPersonForm_Init(sender As Object, e As EventArgs) Handles Me.Init
+    Private Sub ServiceIteneraryForm_Init(sender As Object, e As EventArgs) Handles Me.Init
         InitiatePageDisplay("Service Itenerary Details")
     End Sub
     ''' <summary>

@@ -9,7 +9,7 @@ Imports System.Web.Script.Serialization
 Public Class ServicesForm
     Inherits System.Web.UI.Page
 
-    Private Sub ExchangeForm_Init(sender As Object, e As System.EventArgs) Handles Me.Init
+    Private Sub ServicesForm_Init(sender As Object, e As System.EventArgs) Handles Me.Init
         InitiatePageDisplay("Service Details")
     End Sub
     Public Sub InitiatePageDisplay(ByVal mTitle As String)

@@ -37,7 +37,7 @@ Public Class ServiceIteneraryListForm
         Return functionReturnValue
     End Function
 
-    Private Sub InvoicePaymentForm_Init(sender As Object, e As EventArgs) Handles Me.Init
+    Private Sub ServiceIteneraryListForm_Init(sender As Object, e As EventArgs) Handles Me.Init
         InitiatePageDisplay("Inventory Transfer List")
 
         CheckUserAccess()

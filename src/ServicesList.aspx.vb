@@ -11,7 +11,7 @@ Imports System.Data.SqlClient
 Public Class ServicesListForm
     Inherits System.Web.UI.Page
 
-    Private Sub InvoicePaymentForm_Init(sender As Object, e As EventArgs) Handles Me.Init
+    Private Sub ServicesListForm_Init(sender As Object, e As EventArgs) Handles Me.Init
         InitiatePageDisplay("Services List")
     End Sub
 

@@ -6,7 +6,7 @@ Imports VB = Microsoft.VisualBasic
 Public Class TaxGroupForm
     Inherits System.Web.UI.Page
 
-    Private Sub LayawayForm_Init(ByVal sender As Object, ByVal e As EventArgs) Handles Me.Init
+    Private Sub TaxGroupForm_Init(ByVal sender As Object, ByVal e As EventArgs) Handles Me.Init
         InitiatePageDisplay("Tax Group Details")
     End Sub
 

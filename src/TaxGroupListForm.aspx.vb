@@ -1,7 +1,7 @@
 Public Class TaxGroupListForm
     Inherits System.Web.UI.Page
 
-    Private Sub TaxGroupForm_Init(sender As Object, e As EventArgs) Handles Me.Init
+    Private Sub TaxGroupListForm_Init(sender As Object, e As EventArgs) Handles Me.Init
         InitiatePageDisplay("Tax Group List")
     End Sub
 

@@ -52,7 +52,7 @@ Public Class TeamForm
 
 #End Region
 
-    Private Sub SalesPersonForm_Init(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Init
+    Private Sub TeamForm_Init(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Init
 
         InitiatePageDisplay("Sales Person Details")
 

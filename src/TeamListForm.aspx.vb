@@ -37,7 +37,7 @@ Public Class TeamListForm
         Return mValue
     End Function
 
-    Private Sub InvoicePaymentForm_Init(sender As Object, e As EventArgs) Handles Me.Init
+    Private Sub TeamListForm_Init(sender As Object, e As EventArgs) Handles Me.Init
         'Initiate Page Display
         InitiatePageDisplay("Inventory Transfer List")
 

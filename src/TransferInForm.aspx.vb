@@ -33,7 +33,7 @@ Public Class TransferInForm
         Return new_str
     End Function
 
-    Private Sub TransferOutForm_Init(sender As Object, e As EventArgs) Handles Me.Init
+    Private Sub TransferInForm_Init(sender As Object, e As EventArgs) Handles Me.Init
         InitiatePageDisplay("Transfer In Details")
         CheckUserAccess(28)
     End Sub

@@ -41,7 +41,7 @@ Public Class TransferInListForm
     ''' The login check runs before the access check. The button is rebuilt in Init on every request
     ''' so it exists on postback and its Click can be raised.
     ''' </summary>
-    Private Sub InvoicePaymentForm_Init(sender As Object, e As EventArgs) Handles Me.Init
+    Private Sub TransferInListForm_Init(sender As Object, e As EventArgs) Handles Me.Init
         InitiatePageDisplay("Transfer In List")
         Call CheckUserAccess()
     End Sub

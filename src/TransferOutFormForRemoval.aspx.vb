@@ -88,7 +88,7 @@ Public Class TransferOutFormForRemoval
         Return rtnStr
     End Function
 
-    Private Sub TransferOutForm_Init(sender As Object, e As EventArgs) Handles Me.Init
+    Private Sub TransferOutFormForRemoval_Init(sender As Object, e As EventArgs) Handles Me.Init
         InitiatePageDisplay("Transfer Out Details")
     End Sub
 

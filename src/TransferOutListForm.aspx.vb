@@ -41,7 +41,7 @@ Public Class TransferOutListForm
     ''' The login check runs before the access check. The button is rebuilt in Init on every request
     ''' so it exists on postback and its Click can fire.
     ''' </summary>
-    Private Sub InvoicePaymentForm_Init(sender As Object, e As EventArgs) Handles Me.Init
+    Private Sub TransferOutListForm_Init(sender As Object, e As EventArgs) Handles Me.Init
         InitiatePageDisplay("Transfer Out List")
         Call CheckUserAccess()
     End Sub

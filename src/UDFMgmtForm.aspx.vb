@@ -24,7 +24,7 @@ Public Class UDFMgmtForm
     Protected WithEvents UpdatePanelShrm As Global.System.Web.UI.UpdatePanel
     Protected WithEvents gvShrmList As Global.System.Web.UI.WebControls.GridView
 
-    Private Sub UserForm_Init(sender As Object, e As EventArgs) Handles Me.Init
+    Private Sub UDFMgmtForm_Init(sender As Object, e As EventArgs) Handles Me.Init
         InitiatePageDisplay("User Details")
     End Sub
 

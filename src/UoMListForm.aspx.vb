@@ -8,7 +8,7 @@ Imports System.Web.UI.WebControls
 Public Class UoMListForm
     Inherits System.Web.UI.Page
 
-    Private Sub DesignListForm_Init(sender As Object, e As EventArgs) Handles Me.Init
+    Private Sub UoMListForm_Init(sender As Object, e As EventArgs) Handles Me.Init
         InitiatePageDisplay("Unit of Measure List")
     End Sub
     Sub InitiatePageDisplay(ByVal mTitle As String)

@@ -5,7 +5,7 @@ Imports System.Web.UI.WebControls
 Public Class UserListForm
     Inherits System.Web.UI.Page
 
-    Private Sub UserForm_Init(sender As Object, e As EventArgs) Handles Me.Init
+    Private Sub UserListForm_Init(sender As Object, e As EventArgs) Handles Me.Init
         Call InitiatePageDisplay("User Setup")
     End Sub
 

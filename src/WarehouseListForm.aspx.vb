@@ -3,7 +3,7 @@ Imports System.Web.UI.WebControls
 Public Class WarehouseListForm
     Inherits System.Web.UI.Page
 
-    Private Sub WarehouseForm_Init(sender As Object, e As EventArgs) Handles Me.Init
+    Private Sub WarehouseListForm_Init(sender As Object, e As EventArgs) Handles Me.Init
         InitiatePageDisplay("Warehouse Setup")
     End Sub
 

@@ -32,7 +32,7 @@ Public Class WithHoldingTaxForm
     ''' <summary>
     ''' Init runs before Load, so the login redirect happens before any record is read.
     ''' </summary>
-    Private Sub LayawayForm_Init(sender As Object, e As EventArgs) Handles Me.Init
+    Private Sub WithHoldingTaxForm_Init(sender As Object, e As EventArgs) Handles Me.Init
         InitiatePageDisplay("Withholding Tax Details")
     End Sub
 

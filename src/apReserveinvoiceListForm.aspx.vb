@@ -29,7 +29,7 @@ Public Class APReserveinvoiceListForm
         DisplayPercent = strResult
     End Function
 
-    Private Sub APNewInvoiceListForm_Init(sender As Object, e As System.EventArgs) Handles Me.Init
+    Private Sub APReserveinvoiceListForm_Init(sender As Object, e As System.EventArgs) Handles Me.Init
         InitiatePageDisplay("AP Reserve Invoice List")
     End Sub
     Public Sub InitiatePageDisplay(ByVal mTitle As String)
