@@ -1,7 +1,0 @@
-Option Strict On
-Option Explicit On
-
-
-Partial Public Class ARInvoiceForm
-
-End Class

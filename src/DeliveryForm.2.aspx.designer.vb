@@ -1,5 +1,0 @@
-Partial Public Class DeliveryForm
-    Inherits System.Web.UI.Page
-
-
-End Class

@@ -1,4 +1,0 @@
-Partial Public Class GoodsReceiptPurchaseOrderForm
-    Inherits System.Web.UI.Page
-
-End Class
