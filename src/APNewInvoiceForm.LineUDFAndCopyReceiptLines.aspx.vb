@@ -86,12 +86,12 @@ Partial Public Class APNewInvoiceForm
             Dim transno As String = gvCopyFrom.DataKeys(e.Row.RowIndex).Value.ToString
 
             Dim gvProduct As GridView = TryCast(e.Row.FindControl("gvLine"), GridView)
-            gvProduct.DataSource = GetDelLine(String.Format("select transno,itemcd,itemnm,openQty,unitprice,grpolId from grpol where transno ='{0}'", SqlText(transno)))
+            gvProduct.DataSource = GetGRPOLine(String.Format("select transno,itemcd,itemnm,openQty,unitprice,grpolId from grpol where transno ='{0}'", SqlText(transno)))
             gvProduct.DataBind()
         End If
     End Sub
 
-    Public Function GetDelLine(ByVal query As String) As DataTable
+    Public Function GetGRPOLine(ByVal query As String) As DataTable
         Dim bp As New BasePage
         Return bp.GetSQLQuery(query, Session("dbName"))
     End Function
@@ -103,7 +103,7 @@ Partial Public Class APNewInvoiceForm
         For i = 0 To strval.Length - 1
             Dim vals() As String = strval(i).Split("|")
             If vals(0).ToString <> "" Then
-                SaveMultipleDel(vals(0).ToString, vals(1).ToString, vals(2).ToString, vals(3).ToString)
+                SaveMultipleGRPO(vals(0).ToString, vals(1).ToString, vals(2).ToString, vals(3).ToString)
             End If
 
         Next
@@ -130,7 +130,7 @@ Partial Public Class APNewInvoiceForm
     ''' receipt. Only transno and grpolID select the source line, and a line with openqty of zero or
     ''' less copies nothing.
     ''' </summary>
-    Sub SaveMultipleDel(ByVal transno As String, itemcode As String, qty As String, grpolID As String)
+    Sub SaveMultipleGRPO(ByVal transno As String, itemcode As String, qty As String, grpolID As String)
         Dim sqlStr As String = ""
         Dim bp As New BasePage
         Dim dt As New DataTable

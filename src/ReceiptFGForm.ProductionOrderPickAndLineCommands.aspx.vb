@@ -21,7 +21,7 @@ Partial Public Class ReceiptFGForm
         Dim dt As DataTable = New DataTable
         Dim dt2 As DataTable = New DataTable
 
-        RemoveMaterials()
+        RemoveUnsavedLines()
 
         'QUERY HEADER
         strSQL = "Select p.transNo," & _

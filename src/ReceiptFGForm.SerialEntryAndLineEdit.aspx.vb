@@ -346,7 +346,7 @@ Partial Public Class ReceiptFGForm
 
     End Sub
 
-    Sub RemoveMaterials()
+    Sub RemoveUnsavedLines()
         Dim strSQL As String = ""
         Dim data As New BasePage
 
