@@ -226,7 +226,7 @@ Partial Public Class APDownPaymentInvoiceForm
 
     End Function
 
-    Protected Sub btnAddItem_Click(sender As Object, e As EventArgs) Handles btnSaveEdit.Click
+    Protected Sub btnSaveEdit_Click(sender As Object, e As EventArgs) Handles btnSaveEdit.Click
         Dim Sql As String = ""
         Dim bp As New BasePage
         Dim ds As New DataTable

@@ -212,7 +212,7 @@ Partial Class APReserveinvoiceForm
         Return "OutPay-" & Session("brcode") & "-" & (maxTrans + 1).ToString.PadLeft(6, "0"c)
     End Function
 
-    Protected Sub btnAddItem_Click(sender As Object, e As EventArgs) Handles btnSaveEdit.Click
+    Protected Sub btnSaveEdit_Click(sender As Object, e As EventArgs) Handles btnSaveEdit.Click
 
         Dim sql As String = ""
         Dim data As New BasePage

@@ -339,7 +339,7 @@ Partial Public Class ARDownpaymentInvoiceForm
         Return "OutPay-" & Session("brcode") & "-" & (iNextDocNo + 1).ToString.PadLeft(6, "0"c)
     End Function
 
-    Protected Sub btnAddItem_Click(ByVal sender As Object, ByVal e As EventArgs) Handles btnSaveEdit.Click
+    Protected Sub btnSaveEdit_Click(ByVal sender As Object, ByVal e As EventArgs) Handles btnSaveEdit.Click
         Dim sSqlQuery As String = ""
         Dim DBSetting As New BasePage
         Dim oDataTable As New DataTable

@@ -66,7 +66,7 @@ Public Class AcquisitionListForm
         Response.Redirect("AcquisitionForm.aspx")
     End Sub
 
-    Protected Sub btnNewBranch_Click(sender As Object, e As EventArgs) Handles btnNew.Click
+    Protected Sub btnNew_Click(sender As Object, e As EventArgs) Handles btnNew.Click
         ' Clears any code left from an earlier selection before the form opens.
         Session("code") = ""
         Response.Redirect("AcquisitionForm.aspx")

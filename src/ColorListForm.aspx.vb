@@ -79,7 +79,7 @@ Public Class ColorListForm
         Response.Redirect("ColorForm.aspx")
     End Sub
 
-    Protected Sub btnNewBranch_Click(sender As Object, e As EventArgs) Handles btnNew.Click
+    Protected Sub btnNew_Click(sender As Object, e As EventArgs) Handles btnNew.Click
         ' An empty code marks a new entry rather than an edit.
         Session("code") = ""
         Response.Redirect("ColorForm.aspx")

@@ -675,7 +675,7 @@ Public Class ContractTemplateForm
     ''' <summary>
     ''' This handler is bound to chkThursday through Handles, whatever its name says.
     ''' </summary>
-    Private Sub chkMThursday_CheckedChanged(sender As Object, e As EventArgs) Handles chkThursday.CheckedChanged
+    Private Sub chkThursday_CheckedChanged(sender As Object, e As EventArgs) Handles chkThursday.CheckedChanged
         If chkThursday.Checked = True Then
             txtThursdayStart.Enabled = True
             txtThursdayEnd.Enabled = True

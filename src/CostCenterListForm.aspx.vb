@@ -75,7 +75,7 @@ Public Class CostCenterListForm
         Response.Redirect("CostCenterForm.aspx")
     End Sub
 
-    Protected Sub btnNewBranch_Click(sender As Object, e As EventArgs) Handles btnNew.Click
+    Protected Sub btnNew_Click(sender As Object, e As EventArgs) Handles btnNew.Click
         ' Overwrites any code left from an earlier selection.
         Session("prcCode") = ""
         Response.Redirect("CostCenterForm.aspx")

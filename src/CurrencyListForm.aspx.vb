@@ -58,7 +58,7 @@ Public Class CurrencyListForm
         Session("currencyCode") = code
         Response.Redirect("CurrencyForm.aspx")
     End Sub
-    Protected Sub btnNewBranch_Click(sender As Object, e As EventArgs) Handles btnNew.Click
+    Protected Sub btnNew_Click(sender As Object, e As EventArgs) Handles btnNew.Click
         Session("currencyCode") = ""
         Response.Redirect("CurrencyForm.aspx")
     End Sub

@@ -65,7 +65,7 @@ Public Class CustomerAddressListForm
         Response.Redirect("CustomerAddressForm.aspx")
     End Sub
 
-    Protected Sub btnNewBranch_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles btnNew.Click
+    Protected Sub btnNew_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles btnNew.Click
         Session("AddressType") = cboAdresType.SelectedValue
         Session("address") = ""
         Response.Redirect("CustomerAddressForm.aspx")

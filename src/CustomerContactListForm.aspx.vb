@@ -86,7 +86,7 @@ Public Class CustomerContactListForm
         Response.Redirect("CustomerContactForm.aspx")
     End Sub
 
-    Protected Sub btnNewBranch_Click(sender As Object, e As EventArgs) Handles btnNew.Click
+    Protected Sub btnNew_Click(sender As Object, e As EventArgs) Handles btnNew.Click
         Session("contactid") = ""
         Response.Redirect("CustomerContactForm.aspx")
     End Sub

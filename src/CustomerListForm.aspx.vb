@@ -67,7 +67,7 @@ Public Class CustomerListForm
         Session("code") = code
         Response.Redirect("CustomerForm.aspx")
     End Sub
-    Protected Sub btnNewBranch_Click(sender As Object, e As EventArgs) Handles btnNew.Click
+    Protected Sub btnNew_Click(sender As Object, e As EventArgs) Handles btnNew.Click
         Session("code") = ""
         Response.Redirect("CustomerForm.aspx")
     End Sub

@@ -35,7 +35,7 @@ Partial Public Class DeliveryForm
         Return "DRAFT-DEL-" & Session("brcode") & "-" & (resNo + 1).ToString.PadLeft(6, "0")
     End Function
 
-    Protected Sub btnAddItem_Click(sender As Object, e As EventArgs) Handles btnSaveEdit.Click
+    Protected Sub btnSaveEdit_Click(sender As Object, e As EventArgs) Handles btnSaveEdit.Click
         Dim SQL As String = ""
         Dim oBase As New BasePage
         Dim dttable As New DataTable

@@ -90,7 +90,7 @@ Public Class DeliveryListRForm
     Protected Sub btnSearch_Click(sender As Object, e As EventArgs) Handles btnSearch.Click
         ValidateFilters()
     End Sub
-    Protected Sub btnClearAndSearch_Click(sender As Object, e As EventArgs) Handles btnClearFilter.Click
+    Protected Sub btnClearFilter_Click(sender As Object, e As EventArgs) Handles btnClearFilter.Click
         txtFromDate.Text = ""
         txtToDate.Text = ""
 

@@ -103,7 +103,7 @@ Public Class DesignListForm
         Response.Redirect("DesignForm.aspx")
     End Sub
 
-    Protected Sub btnNewBranch_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles btnNew.Click
+    Protected Sub btnNew_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles btnNew.Click
         ' Clears any code left from an earlier selection before opening DesignForm.aspx.
         Session("code") = ""
 

@@ -424,7 +424,7 @@ Public Class ExchangeForm
 
     End Sub
 
-    Protected Sub btnSave_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles btnPost.Click
+    Protected Sub btnPost_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles btnPost.Click
         If ValidateFields() Then
             Dim strSql As String = ""
             Dim dt As New DataTable

@@ -108,7 +108,7 @@ Public Class GRPOListForm
         ValidateFilters()
     End Sub
 
-    Protected Sub btnClearAndSearch_Click(sender As Object, e As EventArgs) Handles btnClearFilter.Click
+    Protected Sub btnClearFilter_Click(sender As Object, e As EventArgs) Handles btnClearFilter.Click
         txtFromDate.Text = ""
         txtToDate.Text = ""
         cboDocType.Text = "All"

@@ -67,7 +67,7 @@ Public Class GoldTypeListForm
         Session("code") = strCode
         Response.Redirect("GoldTypeForm.aspx")
     End Sub
-    Protected Sub btnNewBranch_Click(sender As Object, e As EventArgs) Handles btnNew.Click
+    Protected Sub btnNew_Click(sender As Object, e As EventArgs) Handles btnNew.Click
         ' Clears any code left in the session by an earlier row selection.
         Session("code") = ""
         Response.Redirect("GoldTypeForm.aspx")

@@ -89,7 +89,7 @@ Partial Public Class GoodsReceiptPurchaseOrderForm
 
         Return "DRAFT-GRPO-" & (mTransNo + 1).ToString.PadLeft(6, "0")
     End Function
-    Protected Sub btnAddItem_Click(sender As Object, e As EventArgs) Handles btnSaveEdit.Click
+    Protected Sub btnSaveEdit_Click(sender As Object, e As EventArgs) Handles btnSaveEdit.Click
     End Sub
     Protected Sub btnBack_Click(sender As Object, e As EventArgs) Handles btnBack.Click
         If lblStatus.Text <> "Draft" Then

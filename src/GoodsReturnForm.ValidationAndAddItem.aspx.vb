@@ -235,7 +235,7 @@ Partial Public Class GoodsReturnForm
 
     End Function
 
-    Protected Sub btnAddItem_Click(sender As Object, e As EventArgs) Handles btnSaveEdit.Click
+    Protected Sub btnSaveEdit_Click(sender As Object, e As EventArgs) Handles btnSaveEdit.Click
         'INSERT detail
         Dim mSQL As String = ""
         Dim mFunction As New BasePage

@@ -1188,7 +1188,7 @@ Public Class IncomingPaymentForm
     End Function
 
 
-    Protected Sub btnAddItem_Click(sender As Object, e As EventArgs) Handles btnSaveEdit.Click
+    Protected Sub btnSaveEdit_Click(sender As Object, e As EventArgs) Handles btnSaveEdit.Click
         Dim lSQL As String = ""
         Dim lBasePage As New BasePage
         Dim lDtTable As New DataTable
@@ -1592,7 +1592,7 @@ Public Class IncomingPaymentForm
 
     End Sub
 
-    Protected Sub btnAddPayment_Click(sender As Object, e As EventArgs) Handles btnSavePaymentCash.Click
+    Protected Sub btnSavePaymentCash_Click(sender As Object, e As EventArgs) Handles btnSavePaymentCash.Click
 
         If Not IsNumeric(txtPaymentCashAmount.Text) Then
             ScriptManager.RegisterClientScriptBlock(Page, GetType(Page), "Pop Payment", "HidePaymentCashPop(); AlertMessage('Please enter a valid amount.','Invalid Amount!')", True)

@@ -85,7 +85,7 @@ Public Class ItemClassListForm
         Session("code") = selVal
         Response.Redirect("ItemClassForm.aspx")
     End Sub
-    Protected Sub btnNewBranch_Click(ByVal sender As Object, ByVal e As EventArgs) Handles btnNew.Click
+    Protected Sub btnNew_Click(ByVal sender As Object, ByVal e As EventArgs) Handles btnNew.Click
         ' This clears any code left from an earlier row selection before the edit form opens.
         Session("code") = ""
         Response.Redirect("ItemClassForm.aspx")

@@ -159,7 +159,7 @@ Partial Class ItemForBarcodeListForm
         gvList.PageIndex = e.NewPageIndex
         PopulateList()
     End Sub
-    Protected Sub btnOk_Click(sender As Object, e As EventArgs) Handles btnExport.Click
+    Protected Sub btnExport_Click(sender As Object, e As EventArgs) Handles btnExport.Click
 
         SavetoMsAccessDB()
     End Sub

@@ -99,7 +99,7 @@ Public Class ItemGroupListForm
         Session("code") = code
         Response.Redirect("ItemGroupForm.aspx")
     End Sub
-    Protected Sub btnNewBranch_Click(sender As Object, e As EventArgs) Handles btnNew.Click
+    Protected Sub btnNew_Click(sender As Object, e As EventArgs) Handles btnNew.Click
         ' Cleared so an earlier selection is not carried into the new entry.
         Session("code") = ""
         Response.Redirect("ItemGroupForm.aspx")

@@ -100,7 +100,7 @@ Public Class JewelryTypeListForm
         Response.Redirect("JewelryTypeForm.aspx")
     End Sub
 
-    Protected Sub btnNewBranch_Click(sender As Object, e As EventArgs) Handles btnNew.Click
+    Protected Sub btnNew_Click(sender As Object, e As EventArgs) Handles btnNew.Click
         Session("code") = ""
         Response.Redirect("JewelryTypeForm.aspx")
     End Sub

@@ -94,7 +94,7 @@ Public Class KaratListForm
         Response.Redirect("KaratForm.aspx")
     End Sub
 
-    Protected Sub btnNewBranch_Click(sender As Object, e As EventArgs) Handles btnNew.Click
+    Protected Sub btnNew_Click(sender As Object, e As EventArgs) Handles btnNew.Click
         ' This clears any code left from an earlier row selection.
         Session("code") = ""
         Response.Redirect("KaratForm.aspx")

@@ -90,7 +90,7 @@ Public Class MessageListForm
         Response.Redirect("CurrencyForm.aspx")
     End Sub
 
-    Protected Sub btnNewBranch_Click(sender As Object, e As EventArgs) Handles btnNew.Click
+    Protected Sub btnNew_Click(sender As Object, e As EventArgs) Handles btnNew.Click
         Session("currencyCode") = ""
         Response.Redirect("CurrencyForm.aspx")
     End Sub

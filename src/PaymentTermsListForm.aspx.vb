@@ -77,7 +77,7 @@ Partial Class PaymentTermsListForm
         Response.Redirect("PaymentTermsForm.aspx")
     End Sub
 
-    Protected Sub btnNewBranch_Click(sender As Object, e As EventArgs) Handles btnNewItem.Click
+    Protected Sub btnNewItem_Click(sender As Object, e As EventArgs) Handles btnNewItem.Click
         Session("paymentTypeCode") = ""
         Response.Redirect("PaymentTermsForm.aspx")
     End Sub

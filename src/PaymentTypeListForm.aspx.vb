@@ -53,7 +53,7 @@ Public Class PaymentTypeListForm
         Session("code") = index
         Response.Redirect("PaymentTypeForm.aspx")
     End Sub
-    Protected Sub btnNewBranch_Click(ByVal sender As Object, ByVal e As EventArgs) Handles btnNew.Click
+    Protected Sub btnNew_Click(ByVal sender As Object, ByVal e As EventArgs) Handles btnNew.Click
         ' An empty code puts the detail page in add mode.
         Session("code") = ""
         Response.Redirect("PaymentTypeForm.aspx")

@@ -727,7 +727,7 @@ Public Class ProductionOrderForm
         Return "PROD-" & Session("brcode") & "-" & (intMaxTrans + 1).ToString().PadLeft(6, "0"c)
     End Function
 
-    Protected Sub btnAddItem_Click(ByVal sender As Object, ByVal e As EventArgs) Handles btnSaveEdit.Click
+    Protected Sub btnSaveEdit_Click(ByVal sender As Object, ByVal e As EventArgs) Handles btnSaveEdit.Click
         Dim mSQL As String = ""
         Dim dbCon As New BasePage
         Dim dtData As New DataTable

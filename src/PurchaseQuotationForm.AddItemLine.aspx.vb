@@ -22,7 +22,7 @@ Partial Public Class PurchaseQuotationForm
     ''' session's branch and user, then reloads the page. Price, quantity and exchange rate must be
     ''' numeric text, because the implicit conversions below throw otherwise.
     ''' </summary>
-    Protected Sub btnAddItem_Click(ByVal sender As Object, ByVal e As EventArgs) Handles btnSaveEdit.Click
+    Protected Sub btnSaveEdit_Click(ByVal sender As Object, ByVal e As EventArgs) Handles btnSaveEdit.Click
         Dim strSQL As String = ""
 
         Dim conn As New BasePage

@@ -76,7 +76,7 @@ Public Class ReportLayoutListForm
         Response.Redirect("ReportLayoutForm.aspx")
     End Sub
 
-    Protected Sub btnNewBranch_Click(sender As Object, e As EventArgs) Handles btnNew.Click
+    Protected Sub btnNew_Click(sender As Object, e As EventArgs) Handles btnNew.Click
         Session("code") = ""
         Response.Redirect("ReportLayoutForm.aspx")
     End Sub

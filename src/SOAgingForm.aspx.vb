@@ -174,7 +174,7 @@ Public Class SOAgingForm
     ''' <summary>
     ''' Clearing all four controls sends ValidateFilters down its no-filter branch.
     ''' </summary>
-    Protected Sub btnClearAndSearch_Click(sender As Object, e As EventArgs) Handles btnClearFilter.Click
+    Protected Sub btnClearFilter_Click(sender As Object, e As EventArgs) Handles btnClearFilter.Click
         txtFromDate.Text = ""
         txtToDate.Text = ""
         txtSearch.Text = ""

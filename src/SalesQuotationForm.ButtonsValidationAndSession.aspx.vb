@@ -172,7 +172,7 @@ Partial Class SalesQuotationForm
 
     End Sub
 
-    Protected Sub btnAddItem_Click(sender As Object, e As EventArgs) Handles btnSaveEdit.Click
+    Protected Sub btnSaveEdit_Click(sender As Object, e As EventArgs) Handles btnSaveEdit.Click
         AddItem(txtItemCode.Text)
         txtItemCode.Text = ""
         txtQty.Text = ""

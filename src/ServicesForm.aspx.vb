@@ -281,7 +281,7 @@ Public Class ServicesForm
         lblSimCard.Enabled = mEnable
 
     End Sub
-    Protected Sub btnSave_Click(sender As Object, e As System.EventArgs) Handles btnPost.Click
+    Protected Sub btnPost_Click(sender As Object, e As System.EventArgs) Handles btnPost.Click
 
         If Not ValidateFields() Then
             Exit Sub
@@ -1075,7 +1075,7 @@ Public Class ServicesForm
 
     End Sub
 
-    Protected Sub btnReceived_Click(sender As Object, e As EventArgs) Handles btnReceivedOK.Click
+    Protected Sub btnReceivedOK_Click(sender As Object, e As EventArgs) Handles btnReceivedOK.Click
         Dim mDataTable As New DataTable
         Dim mBasePage As New BasePage
         Dim mSQL As String = ""

@@ -82,7 +82,7 @@ Public Class StoneColorListForm
         Response.Redirect("StoneColorForm.aspx")
     End Sub
 
-    Protected Sub btnNewBranch_Click(sender As Object, e As EventArgs) Handles btnNew.Click
+    Protected Sub btnNew_Click(sender As Object, e As EventArgs) Handles btnNew.Click
         ' Cleared so the edit page does not get the last selected code.
         Session("code") = ""
         Response.Redirect("StoneColorForm.aspx")

@@ -89,7 +89,7 @@ Public Class StoneTypeListForm
         Response.Redirect("StoneTypeForm.aspx")
     End Sub
 
-    Protected Sub btnNewBranch_Click(sender As Object, e As System.EventArgs) Handles btnNew.Click
+    Protected Sub btnNew_Click(sender As Object, e As System.EventArgs) Handles btnNew.Click
         ' This overwrites any code left in session by an earlier row pick.
         Session("code") = ""
         Response.Redirect("StoneTypeForm.aspx")

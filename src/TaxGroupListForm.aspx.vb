@@ -70,7 +70,7 @@ Public Class TaxGroupListForm
         Response.Redirect("TaxGroupForm.aspx")
     End Sub
 
-    Protected Sub btnNewBranch_Click(sender As Object, e As EventArgs) Handles btnNew.Click
+    Protected Sub btnNew_Click(sender As Object, e As EventArgs) Handles btnNew.Click
         Session("code") = ""
         Response.Redirect("TaxGroupForm.aspx")
     End Sub

@@ -58,7 +58,7 @@ Public Class UoMListForm
         Session("code") = code
         Response.Redirect("UoMForm.aspx")
     End Sub
-    Protected Sub btnNewBranch_Click(sender As Object, e As EventArgs) Handles btnNew.Click
+    Protected Sub btnNew_Click(sender As Object, e As EventArgs) Handles btnNew.Click
         Session("code") = ""
         Response.Redirect("UoMForm.aspx")
     End Sub

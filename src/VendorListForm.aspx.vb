@@ -79,7 +79,7 @@ Public Class VendorListForm
         Response.Redirect("VendorForm.aspx")
     End Sub
 
-    Protected Sub btnNewBranch_Click(sender As Object, e As EventArgs) Handles btnNew.Click
+    Protected Sub btnNew_Click(sender As Object, e As EventArgs) Handles btnNew.Click
         ' Clears any code left from an earlier selection.
         Session("code") = ""
         Response.Redirect("VendorForm.aspx")

@@ -99,7 +99,7 @@ Public Class WithHoldingTaxListForm
         Response.Redirect("WithHoldingTaxForm.aspx")
     End Sub
 
-    Protected Sub btnNewBranch_Click(sender As Object, e As EventArgs) Handles btnNew.Click
+    Protected Sub btnNew_Click(sender As Object, e As EventArgs) Handles btnNew.Click
         ' Clears any previously selected code before opening the form for a new entry.
         Session("WTCode") = ""
         Response.Redirect("WithHoldingTaxForm.aspx")

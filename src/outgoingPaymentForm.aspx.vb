@@ -320,7 +320,7 @@ Public Class OutgoingPaymentForm
             txtTransNo.Text = GenerateNewTransNo()
             lblStatus.Text = "New"
             ' This restores the header fields saved before a redirect, such as the one in
-            ' btnAddItem_Click.
+            ' btnSaveEdit_Click.
             GetSession()
             btnPost.Visible = True
             If lblStatus.Text = "Posted" Then
@@ -963,7 +963,7 @@ Public Class OutgoingPaymentForm
         Return "InPay-" & Session("brcode") & "-" & (miLastNum + 1).ToString.PadLeft(6, "0")
     End Function
 
-    Protected Sub btnAddItem_Click(sender As Object, e As EventArgs) Handles btnSaveEdit.Click
+    Protected Sub btnSaveEdit_Click(sender As Object, e As EventArgs) Handles btnSaveEdit.Click
         Dim mSQLQuery As String = ""
         Dim mRptBase As New BasePage
         Dim mDt As New DataTable
@@ -1360,7 +1360,7 @@ Public Class OutgoingPaymentForm
         ScriptManager.RegisterClientScriptBlock(Page, GetType(Page), "Pop Payment", "ShowDownPaymentModal();", True)
     End Sub
 
-    Protected Sub btnAddPayment_Click(sender As Object, e As EventArgs) Handles btnSavePaymentCash.Click
+    Protected Sub btnSavePaymentCash_Click(sender As Object, e As EventArgs) Handles btnSavePaymentCash.Click
         ' "0" is the "Select GL Account" placeholder added by PopulateGLAccount.
         If cboGLAccountCash.SelectedValue = "0" Then
             ScriptManager.RegisterClientScriptBlock(Page, GetType(Page), "Pop Payment", "HidePaymentCashPop(); AlertMessage('Please select GL Account.','No GL Account')", True)
