@@ -285,40 +285,35 @@ where apm.vendorcode = '" & EscapeSql(Session("code")) & "' and apm.currencyCode
 
             sqlstr = "INSERT INTO reconTrans (transno,amountPaid,amountBalance,reconDate,reconStatus) " & _
                 "VALUES ('" & EscapeSql(transno) & "', '" & Convert.ToDouble(CType(gvr.Cells(7).FindControl("txtAmountPaid"), TextBox).Text.Replace("-", "")).ToString() & "', '" & amountbalance.ToString() & "', Now(), '" & IIf(amountbalance = 0, "Closed", "Open") & "')"
-            sqlcmd.CommandText = sqlstr : sqlcmd.ExecuteNonQuery()
+            bp.RunSQL(sqlstr, Session("dbName"))
 
             If transno.IndexOf("ARCM") > -1 Then
                 sqlstr = "update arcreditmemoh set status='" & IIf(amountbalance = 0, "Closed", "Open") & "', amountpaid=amountpaid+" & Convert.ToDouble(CType(gvr.Cells(7).FindControl("txtAmountPaid"), TextBox).Text.Replace("-", "")).ToString() & ", amountbalance=" & amountbalance.ToString() & " where transno='" & EscapeSql(gvr.Cells(2).Text) & "'"
             ElseIf transno.IndexOf("AR") > -1 Then
                 sqlstr = "update invoiceschedule set amountpaid=amountpaid+" & Convert.ToDouble(CType(gvr.Cells(7).FindControl("txtAmountPaid"), TextBox).Text.Replace("-", "")).ToString() & ", amountbalance=" & amountbalance.ToString() & " where transno='" & EscapeSql(gvr.Cells(2).Text) & "'"
-                sqlcmd.CommandText = sqlstr : sqlcmd.ExecuteNonQuery()
+                bp.RunSQL(sqlstr, Session("dbName"))
                 sqlstr = "update invoiceh set status='" & IIf(amountbalance = 0, "Closed", "Open") & "',amountpaid=amountpaid+" & Convert.ToDouble(CType(gvr.Cells(7).FindControl("txtAmountPaid"), TextBox).Text.Replace("-", "")).ToString() & ", amountbalance=" & amountbalance.ToString() & " where transno='" & EscapeSql(gvr.Cells(2).Text) & "'"
             ElseIf transno.IndexOf("INPAY") > -1 Then
                 sqlstr = "update incomingpaymentschedule set totalpayment=amountpaid+" & Convert.ToDouble(CType(gvr.Cells(7).FindControl("txtAmountPaid"), TextBox).Text.Replace("-", "")).ToString() & ", amountbalance=" & amountbalance.ToString() & " where transno='" & EscapeSql(gvr.Cells(2).Text) & "'"
-                sqlcmd.CommandText = sqlstr : sqlcmd.ExecuteNonQuery()
+                bp.RunSQL(sqlstr, Session("dbName"))
                 sqlstr = "update incomingpaymenth set status='" & IIf(amountbalance = 0, "Closed", "Open") & "',amntpaid=amntpaid+" & Convert.ToDouble(CType(gvr.Cells(7).FindControl("txtAmountPaid"), TextBox).Text.Replace("-", "")).ToString() & ", amntdue=" & amountbalance.ToString() & " where transno='" & EscapeSql(gvr.Cells(2).Text) & "'"
             ElseIf transno.IndexOf("APCM") > -1 Then
                 sqlstr = "update apcreditmemoh set status='" & IIf(amountbalance = 0, "Closed", "Open") & "', amountpaid=amountpaid+" & Convert.ToDouble(CType(gvr.Cells(7).FindControl("txtAmountPaid"), TextBox).Text.Replace("-", "")).ToString() & ", amountbalance=" & amountbalance.ToString() & " where transno='" & EscapeSql(gvr.Cells(2).Text) & "'"
             ElseIf transno.IndexOf("AP") > -1 Then
                 sqlstr = "update apinvoiceschedule set amountpaid=amountpaid+" & Convert.ToDouble(CType(gvr.Cells(7).FindControl("txtAmountPaid"), TextBox).Text.Replace("-", "")).ToString() & ", amountbalance=" & amountbalance.ToString() & " where transno='" & EscapeSql(gvr.Cells(2).Text) & "'"
-                sqlcmd.CommandText = sqlstr : sqlcmd.ExecuteNonQuery()
+                bp.RunSQL(sqlstr, Session("dbName"))
                 sqlstr = "update apinvoiceh set status='" & IIf(amountbalance = 0, "Closed", "Open") & "',amountpaid=amountpaid+" & Convert.ToDouble(CType(gvr.Cells(7).FindControl("txtAmountPaid"), TextBox).Text.Replace("-", "")).ToString() & ", amountbalance=" & amountbalance.ToString() & " where transno='" & EscapeSql(gvr.Cells(2).Text) & "'"
             ElseIf transno.IndexOf("OUTPAY") > -1 Then
                 sqlstr = "update outgoingpaymentschedule set totalpayment=amountpaid+" & Convert.ToDouble(CType(gvr.Cells(7).FindControl("txtAmountPaid"), TextBox).Text.Replace("-", "")).ToString() & ", amountbalance=" & amountbalance.ToString() & " where transno='" & EscapeSql(gvr.Cells(2).Text) & "'"
-                sqlcmd.CommandText = sqlstr : sqlcmd.ExecuteNonQuery()
+                bp.RunSQL(sqlstr, Session("dbName"))
                 sqlstr = "update outgoingpaymenth set status='" & IIf(amountbalance = 0, "Closed", "Open") & "',amntpaid=amntpaid+" & Convert.ToDouble(CType(gvr.Cells(7).FindControl("txtAmountPaid"), TextBox).Text.Replace("-", "")).ToString() & ", amntdue=" & amountbalance.ToString() & " where transno='" & EscapeSql(gvr.Cells(2).Text) & "'"
             End If
             sqlcmd.CommandText = sqlstr
             sqlcmd.CommandType = CommandType.Text
             sqlcmd.ExecuteNonQuery()
-            trans.Commit()
 
         Catch ex As Exception
-            trans.Rollback()
-            Throw
-        Finally
-            sqlcmd.Dispose()
-            sqlconn.Close()
+
         End Try
     End Sub
 
