@@ -46,7 +46,6 @@ Public Class ARDownpaymentInvoiceListForm
     End Sub
     Sub CheckUserAccess()
         mModuleAccess = QUserAccess.GetUserAccess(Session("usercd"), UserAccess.QObjModules.ARDP, Session("dbName"))
-        ' An access level of 0 means no access to this module.
         If mModuleAccess = UserAccess.AccessType.NoAccess Then
             Response.Redirect("../AccessDeniedForm.aspx")
         Else

@@ -51,8 +51,8 @@ Partial Public Class ARInvoiceForm
         'Purpose: this will check if user has access to this page
         '         please put this on every page
         mModuleAccess = QUserAccess.GetUserAccess(Session("usercd"), mModule, Session("dbName"))
-        ' Level 0 means no access. Response.Redirect with one argument ends the response, so
-        ' CreateButtons never runs for a denied user.
+        ' Response.Redirect with one argument ends the response, so CreateButtons never runs for a
+        ' denied user.
         If mModuleAccess = AccessType.NoAccess Then
             Response.Redirect("../AccessDeniedForm.aspx")
         Else

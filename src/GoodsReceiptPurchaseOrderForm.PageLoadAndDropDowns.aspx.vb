@@ -35,8 +35,7 @@ Partial Public Class GoodsReceiptPurchaseOrderForm
         Dim UserAccess As QCore.QAccess.UserAccess.AccessType
         UserAccess = QUserAccess.GetUserAccess(Session("usercd"), mModule, Session("dbName"))
         mModuleAccess = UserAccess
-        ' An access level of 0 means no access to this module. Any other level builds the action
-        ' buttons, including read-only.
+        ' Any level but no access builds the action buttons, including read-only.
         If UserAccess = QCore.QAccess.UserAccess.AccessType.NoAccess Then
             Response.Redirect("../AccessDeniedForm.aspx")
         Else

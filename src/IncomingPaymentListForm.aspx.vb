@@ -44,8 +44,8 @@ Public Class IncomingPaymentListForm
     End Sub
 
     Sub CheckUserAccess()
-        ' An access value of 0 sends the user to the denied page, and Response.Redirect ends the
-        ' request there; any other value keeps the page and adds the Create New button.
+        ' No access sends the user to the denied page, and Response.Redirect ends the request
+        ' there; any other level keeps the page and adds the Create New button.
         mModuleAccess = QUserAccess.GetUserAccess(Session("usercd"), CurrentModule, Session("dbName"))
         If mModuleAccess = QCore.QAccess.UserAccess.AccessType.NoAccess Then
             Response.Redirect("../AccessDeniedForm.aspx")
@@ -89,7 +89,7 @@ Public Class IncomingPaymentListForm
         Session("transNo") = ""
         Session("transType") = ""
         If Not IsPostBack Then
-            ' An access value of 1 hides the Create New button. This runs only on the first load.
+            ' Read-only access hides the Create New button. This runs only on the first load.
             If mModuleAccess = QCore.QAccess.UserAccess.AccessType.ReadOnly Then Call DisableButtons()
             Call PopulateList()
         End If

@@ -42,7 +42,6 @@ Partial Public Class InventoryTransFerListForm
     Public Sub CheckUserAccess()
 
         mModuleAccess = QUserAccess.GetUserAccess(Session("usercd"), QCore.QAccess.UserAccess.QObjModules.InventoryTransfer, Session("dbName"))
-        ' An access level of zero means no access to this module.
         If mModuleAccess = QCore.QAccess.UserAccess.AccessType.NoAccess Then
             Response.Redirect("../AccessDeniedForm.aspx")
         Else

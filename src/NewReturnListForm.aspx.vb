@@ -57,8 +57,7 @@ Public Class NewReturnListForm
 
     Sub CheckUserAccess()
         mModuleAccess = QUserAccess.GetUserAccess(Session("usercd"), UserAccess.QObjModules.Returns, Session("dbName"))
-        ' An access level of 0 means no access. The redirect ends the request, so no buttons are
-        ' created.
+        ' The redirect ends the request, so no buttons are created.
         If mModuleAccess = UserAccess.AccessType.NoAccess Then
             Response.Redirect("../AccessDeniedForm.aspx")
         Else

@@ -322,7 +322,7 @@ where apm.vendorcode = '" & EscapeSql(Session("code")) & "' and apm.currencyCode
         PopulateList()
     End Sub
 
-    Private Sub gvList_SelectedIndexChanged(sender As Object, e As System.Web.UI.WebControls.GridViewSelectEventArgs) Handles gvList.SelectedIndexChanging
+    Private Sub gvList_SelectedIndexChanging(sender As Object, e As System.Web.UI.WebControls.GridViewSelectEventArgs) Handles gvList.SelectedIndexChanging
         If gvList.SelectedRow IsNot Nothing Then gvList.SelectedRow.BackColor = System.Drawing.Color.White
         gvList.Rows(e.NewSelectedIndex).BackColor = System.Drawing.Color.DarkGray
     End Sub

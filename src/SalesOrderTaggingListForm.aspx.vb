@@ -109,7 +109,7 @@ Partial Public Class SalesOrderTaggingListForm
         Session("transNo") = ""
         Session("transType") = ""
         If Not IsPostBack Then
-            ' Only checked on the first load. Update-only users get the list but no Update button.
+            ' Only checked on the first load. Read-only users get the list but no Update button.
             If mModuleAccess = UserAccess.AccessType.ReadOnly Then
                 DisableButtons()
             End If

@@ -46,7 +46,7 @@ Public Class ServiceIteneraryListForm
     Public Sub CheckUserAccess()
         mModuleAccess = QUserAccess.GetUserAccess(Session("usercd"), QCore.QAccess.UserAccess.QObjModules.menu_ServiceIteneraryForm, Session("dbName"))
 
-        If mModuleAccess = 0 Then
+        If mModuleAccess = QCore.QAccess.UserAccess.AccessType.NoAccess Then
             Response.Redirect("../AccessDeniedForm.aspx")
 
             Exit Sub

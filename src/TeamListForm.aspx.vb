@@ -47,7 +47,7 @@ Public Class TeamListForm
     Sub CheckUserAccess()
         mModuleAccess = QUserAccess.GetUserAccess(Session("usercd"), QCore.QAccess.UserAccess.QObjModules.ServiceTeams, Session("dbName"))
 
-        If mModuleAccess = 0 Then
+        If mModuleAccess = QCore.QAccess.UserAccess.AccessType.NoAccess Then
             'No Access
             Response.Redirect("../AccessDeniedForm.aspx")
         Else

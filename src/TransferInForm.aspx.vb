@@ -35,12 +35,12 @@ Public Class TransferInForm
 
     Private Sub TransferInForm_Init(sender As Object, e As EventArgs) Handles Me.Init
         InitiatePageDisplay("Transfer In Details")
-        CheckUserAccess(28)
+        CheckUserAccess(UserAccess.QObjModules.Transfer_In_Entry)
     End Sub
 
     Public Sub CheckUserAccess(ByVal mModule As UserAccess.QObjModules)
         mModuleAccess = QUserAccess.GetUserAccess(Session("usercd"), mModule, Session("dbName"))
-        If mModuleAccess = 0 Then
+        If mModuleAccess = UserAccess.AccessType.NoAccess Then
             Response.Redirect("../AccessDeniedForm.aspx")
         Else
             CreateButtons()
@@ -76,7 +76,7 @@ Public Class TransferInForm
             PopulateWarehouse()
             LoadData()
 
-            If mModuleAccess = 1 Then
+            If mModuleAccess = UserAccess.AccessType.ReadOnly Then
                 DisableButtons()
             End If
         End If

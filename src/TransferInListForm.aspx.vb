@@ -101,7 +101,7 @@ Public Class TransferInListForm
         Session("transNo") = ""
         Session("transType") = ""
 
-        ' Hidden controls are not rendered, so Normal users get no Create New button to click.
+        ' Hidden controls are not rendered, so read-only users get no Create New button to click.
         If mModuleAccess = QCore.QAccess.UserAccess.AccessType.ReadOnly Then
             Call DisableButtons()
         End If

@@ -101,7 +101,7 @@ Public Class TransferOutListForm
         Session("transNo") = ""
         Session("transType") = ""
 
-        ' A hidden button is not rendered, so Normal users cannot start a new entry from here.
+        ' A hidden button is not rendered, so read-only users cannot start a new entry from here.
         If mModuleAccess = QCore.QAccess.UserAccess.AccessType.ReadOnly Then
             Call DisableButtons()
         End If
