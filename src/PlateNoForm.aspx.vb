@@ -490,7 +490,6 @@ Public Class PlateNoForm
     ''' </summary>
     Protected Sub btnAdd_Click(sender As Object, e As EventArgs) Handles btnAdd.Click
         Session("pID") = ""
-        ClearFields()
         LoadData()
         EnableFields(True)
         btnAdd.Visible = False

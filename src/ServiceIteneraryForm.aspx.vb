@@ -511,7 +511,6 @@ Public Class ServiceIteneraryForm
     ''' </summary>
     Protected Sub btnAdd_Click(sender As Object, e As EventArgs) Handles btnAdd.Click
         Session("id") = ""
-        ClearFields()
         LoadData()
         EnableFields(True)
         btnAdd.Visible = False

@@ -413,7 +413,6 @@ Public Class TeamForm
 
     Protected Sub btnAdd_Click(sender As Object, e As EventArgs) Handles btnAdd.Click
         Session("teamID") = ""
-        ClearFields()
         LoadData()
         EnableFields(True)
         btnAdd.Visible = False
