@@ -287,10 +287,7 @@ Partial Public Class ARReserveInvoiceForm
                 Dim lblWTax As Label = TryCast(gvrow.Cells(0).FindControl("lblGvWtax"), Label)
 
                 Dim fieldHead As String = ""
-                Dim dtFields As New DataTable
-                dtFields = CustomFields(g_TableNameLine)
-
-                For Each drField In dtFields.Rows
+                For Each drField In vLineFields.Rows
                     If drField.Item("dataType") = "A" Then
                         Select Case drField.Item("validationType")
                             Case "N"
@@ -318,8 +315,6 @@ Partial Public Class ARReserveInvoiceForm
                                     Else
                                         fieldHead = fieldHead & "U_" & drField.Item("aliasID") & " = '" & CDbl(txtField.Text) & "',"
                                     End If
-                                Else
-                                    ShowPopupMessage("Please enter a valid numeric value for " & Replace(drField.Item("descr"), "'", ""), "Invalid entry")
                                 End If
                             Case "V"
                                 Dim cboField As DropDownList = TryCast(gvrow.Cells(0).FindControl("cboU_" & drField.Item("aliasID")), DropDownList)
@@ -329,8 +324,6 @@ Partial Public Class ARReserveInvoiceForm
                                     Else
                                         fieldHead = fieldHead & "U_" & drField.Item("aliasID") & " = '" & CDbl(cboField.SelectedValue) & "', "
                                     End If
-                                Else
-                                    ShowPopupMessage("Please enter a valid numeric value for " & Replace(drField.Item("descr"), "'", ""), "Invalid entry")
                                 End If
                         End Select
                     End If

@@ -256,9 +256,7 @@ Partial Class LayawayForm
 
                 ''''Custom Fields Here
                 Dim ucfsql As String = ""
-                Dim usqlvalue As New DataTable
-                usqlvalue = CustomFields(g_TableNameLine)
-                For Each urws As DataRow In usqlvalue.Rows
+                For Each urws As DataRow In vLineFields.Rows
                     If urws("dataType") = "A" Then
                         Select Case urws("validationType")
                             Case "N"
@@ -286,8 +284,6 @@ Partial Class LayawayForm
                                     Else
                                         ucfsql = ucfsql & "U_" & urws("aliasID") & " = '" & CDbl(nTextBox.Text) & "'" & ","
                                     End If
-                                Else
-                                    ShowPopupMessage("Please enter a valid numeric value for " & Replace(urws("descr"), "'", ""), "Invalid entry")
                                 End If
                             Case "V" 'check if value is from the list
                                 Dim vDropDown As System.Web.UI.WebControls.DropDownList = TryCast(gvr.Cells(0).FindControl("cboU_" & urws("aliasID")), System.Web.UI.WebControls.DropDownList)
