@@ -409,7 +409,6 @@ Partial Public Class NewReturnForm
                 "       ifnull(p.UoMCode,'') as UoMCode, " & _
                 "       format(ifnull(p.unitPrice ,0), 6) as rmuprice, " & _
                 "       format((ifnull(p.unitPrice,0) * p.qty), 6) as totalPrice,  " & _
-                "       ifnull(i.manageItemBy,'None') as manageItemBy," & _
                 "       Ifnull(i.manageItemBy,'None') as manageItemBy," & _
                 "       (Case Ifnull(i.manageItemBy,'None') " & _
                 "           When 'None' then 0 " & _
