@@ -39,8 +39,8 @@ Partial Public Class APReserveinvoiceForm
 
         Dim sql As String = ""
 
-        ' MySQL treats a backslash as an escape character, so backslashes and single quotes are
-        ' doubled to match them literally. The same term is matched against both the name and the
+        ' Backslashes are escaped for the SQL string and again for LIKE, and single quotes are
+        ' doubled, to match them literally. The same term is matched against both the name and the
         ' code.
         sql = "select VendorName as VendorName,        code,        ifnull(paymentTerms,'') as paymentTerms " &
         "From Vendor  where VendorName like '%" & Replace(Replace(Trim(txtSearchCustomer.Text), "\", "\\\\"), "'", "''") & "%' OR `code` LIKE '%" & Replace(Replace(Trim(txtSearchCustomer.Text), "\", "\\\\"), "'", "''") & "%' " & "Order by VendorName "

@@ -205,7 +205,7 @@ Partial Public Class ARDownpaymentInvoiceForm
         Dim dt As New Data.DataTable()
         Dim b As New BasePage
         Dim sqlStr As String = ""
-        ' Backslashes are doubled because MySQL treats them as escapes inside string literals, and
+        ' Backslashes are escaped for the SQL string and again for LIKE, and
         ' quotes are doubled to keep the value inside the literal. A % or _ typed by the user
         ' still acts as a LIKE wildcard.
         Dim vSearch As String = Replace(Replace(Trim(txtSearchCustomer.Text), "\", "\\\\"), "'", "''")

@@ -52,8 +52,8 @@ Public Class ContractTemplateList
         Dim mSQLst As String = ""
         Dim mCriteria As String = ""
         If Trim(txtSearch.Text) <> "" Then
-            ' Backslashes are doubled before quotes so that MySQL does not read a typed backslash
-            ' as an escape for the quote that follows.
+            ' Backslashes are escaped for the SQL string and again for LIKE before quotes are doubled,
+            ' so that MySQL does not read a typed backslash as an escape for the quote that follows.
             Dim mSearch As String = Trim(txtSearch.Text).Replace("\", "\\\\").Replace("'", "''")
             mCriteria = " AND (TmpltName like '%" & mSearch & "%' " &
                             " OR  Description like '%" & mSearch & "%' )"

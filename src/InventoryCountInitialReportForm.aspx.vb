@@ -400,7 +400,7 @@ Public Class InventoryCountInitialReportForm
         End If
 
         ' Count lines whose serial is on hand in osri under another branch get varianceCount 1, and their
-        ' osri row is moved to this branch with status 0. Running this first keeps the step at 505
+        ' osri row is moved to this branch with status 0. Running this first keeps the posting step below
         ' off these lines, since that step only takes varianceCount null.
         strSQL = "Update invcountln I " & _
                         "Left Join osri O on I.serno=O.serialNo " & _
@@ -419,7 +419,7 @@ Public Class InventoryCountInitialReportForm
 
         ' Every on-hand item at this branch with no line in this count gets a VARIANCE line with
         ' varianceCount -1 and qty 1. Serno and itemcd both hold the item code. Lines from the
-        ' step at 454 already exist, so those items are excluded here.
+        ' step above already exist, so those items are excluded here.
         strSQL = "Insert Into invcountln ( " & _
                         "stat, " & _
                         " transno, " & _
@@ -482,7 +482,7 @@ Public Class InventoryCountInitialReportForm
         dt2 = BasePage.GetSQLQuery(strSQL, Session("dbName"))
 
         For Each dr As Object In dt2.Rows
-            ' Moves the on-hand osri rows of items marked -1 at 469 to the variance branch. This
+            ' Moves the on-hand osri rows of items marked -1 by the insert above to the variance branch. This
             ' must run after that insert.
             strSQL = "Update osri o " & _
                         "Left Join Item IM on IM.itmcode=O.itemCode " & _

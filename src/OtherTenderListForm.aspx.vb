@@ -160,8 +160,8 @@ Public Class OtherTenderListForm
         Dim strWhere As String = ""
 
         If Trim(txtSearch.Text) <> "" Then
-            ' MySQL treats backslash as an escape inside string literals, so backslashes and
-            ' single quotes are doubled. A % or _ typed in the search still acts as a LIKE
+            ' Backslashes are escaped for the SQL string and again for LIKE, and single quotes
+            ' are doubled. A % or _ typed in the search still acts as a LIKE
             ' wildcard.
             Dim searchText As String = Trim(txtSearch.Text).Replace("\", "\\\\").Replace("'", "''")
             ' The search matches A.glAccount as the account code. The grid's glAccount column

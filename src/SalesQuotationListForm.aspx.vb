@@ -166,8 +166,8 @@ Public Class SalesQuotationListForm
         End If
 
         If Trim(txtSearch.Text) <> "" Then
-            ' MySQL treats a backslash as an escape inside quoted literals, so backslashes and
-            ' quotes are doubled. Percent and underscore still act as LIKE wildcards.
+            ' Backslashes are escaped for the SQL string and again for LIKE, and quotes are
+            ' doubled. Percent and underscore still act as LIKE wildcards.
             Dim searchText As String = Trim(txtSearch.Text).Replace("\", "\\\\").Replace("'", "''")
             searchcriteria = "    (p.transNo like '%" & searchText & "%'" &
                        "       or       p.draftNo like '%" & searchText & "%'" &
