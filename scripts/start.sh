@@ -103,6 +103,7 @@ http {
   uwsgi_temp_path $RUN/nginx/uwsgi;
   scgi_temp_path $RUN/nginx/scgi;
   fastcgi_read_timeout 600s;
+  map \$sent_http_content_type \$upload_sandbox { ~*(html|xml|svg) sandbox; }
   server {
     listen 127.0.0.1:8080;
     location = /QPortal { return 301 /QPortal/; }
@@ -114,6 +115,13 @@ http {
       include /etc/nginx/fastcgi_params;
       fastcgi_param PATH_INFO "";
       fastcgi_param SCRIPT_FILENAME \$request_filename;
+    }
+    # the attachments the pages upload: files served as they are, never run as pages, and a page among
+    # them opens sandboxed, without its script
+    location /QPortal/Uploads/ {
+      alias $SRC/Uploads/;
+      add_header X-Content-Type-Options nosniff;
+      add_header Content-Security-Policy \$upload_sandbox;
     }
   }
 }

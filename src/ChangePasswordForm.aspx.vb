@@ -38,6 +38,8 @@ Public Class ChangePasswordForm
             TxtNewPassword.Text = ""
             TxtRePassword.Text = ""
             LblNote.Text = "Password did not match. Please re enter a new password."
+        ElseIf System.Text.RegularExpressions.Regex.IsMatch(Trim(TxtNewPassword.Text), "[^A-Za-z0-9$]") Then
+            LblNote.Text = "Password can only accept Alpha and Numeric values."
 
         Else
             sqlStr = "Update Users set    pswrd = aes_encrypt('" & MySqlHelper.EscapeString(Trim(TxtNewPassword.Text)) & "','YOUR_ENCRYPTION_KEY') Where usercd= '" & MySqlHelper.EscapeString(Trim(Session("usercd"))) & "'"

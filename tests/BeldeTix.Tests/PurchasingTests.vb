@@ -247,6 +247,13 @@ Public Class PurchasingTests
         Upload(b, "UploadFileAttachment", "FileUploadAttatchement", "quote.txt", "the supplier's quotation")
         Assert.Contains("File Successfully Saved!", Alerts(b))
         Assert.Equal(1L, CLng(Db.Scalar("select count(*) from fileattachment where transNo=@p0 and parentModule='PurchaseRequestForm'", draft)))
+        ' the attachment opens from its folder; a page stored there opens without running its script
+        Upload(b, "UploadFileAttachment", "FileUploadAttatchement", "quote.html", "<p>the supplier's quotation</p>")
+        Dim folder = Browser.BaseUrl & "Uploads/000/PurchaseRequestForm/" & draft & "/"
+        Assert.Equal("the supplier's quotation", New WebClient().DownloadString(folder & "quote.txt"))
+        Using page = WebRequest.Create(folder & "quote.html").GetResponse()
+            Assert.Equal("sandbox", page.Headers("Content-Security-Policy"))
+        End Using
 
         b.Click("btnPost")
         Dim pr = b.Text("txtTransNo")

@@ -72,6 +72,9 @@ Public Class StartTests
         b.Get("ChangePasswordForm.aspx")
         b.Click("btnSave", Fields("TxtNewPassword", "new2", "TxtRePassword", "new3"))
         Assert.Contains("Password did not match", b.Text("LblNote"))
+        ' the login takes letters, digits and $ only, so a password with other characters could never log in
+        b.Click("btnSave", Fields("TxtNewPassword", "new-2", "TxtRePassword", "new-2"))
+        Assert.Contains("Password can only accept Alpha and Numeric values.", b.Text("LblNote"))
         b.Click("btnSave", Fields("TxtNewPassword", "new2", "TxtRePassword", "new2"))
         Assert.Contains("default.aspx", b.Url, StringComparison.OrdinalIgnoreCase)
 
