@@ -151,8 +151,8 @@ Partial Public Class ARCreditMemoForm
                 intCurrID = currRow("invlID")
             Next
 
-            ' Serials of the return line are matched by the return's transno and the return line's
-            ' dellID.
+            ' Serials of the return line are its active RETURN rows, matched by the return's transno
+            ' and the return line's dellID.
             sSql = "select " & _
                     "p.serialNo, " & _
                     "p.itemcode, " & _
@@ -160,6 +160,8 @@ Partial Public Class ARCreditMemoForm
                     "From serialtrans p " & _
                     "where p.transno='" & SqlText(transNo) & "'" & _
                     "       and p.LID = '" & SqlText(row("dellID")) & "' " & _
+                    "       and p.fromModule = 'RETURN' " & _
+                    "       and p.isActive = '1' " & _
                     "Order by p.dtAdded "
             ' Reassigning dtSub here does not disturb the outer loop, because For Each enumerates
             ' the Rows of the table it started with.

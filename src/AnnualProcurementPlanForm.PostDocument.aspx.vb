@@ -130,7 +130,7 @@ Partial Public Class AnnualProcurementPlanForm
                                 .AddWithValue("@remarks", Trim(txtRemarks.Text))
                                 ' CDbl throws on empty or non-numeric text, so a blank amount
                                 ' aborts and rolls back the whole post.
-                                .AddWithValue("@totalBeforeDiscount", CDbl(txtTotalPaymentDue.Text))
+                                .AddWithValue("@totalBeforeDiscount", CDbl(txtTotalBeforeDiscount.Text))
                                 .AddWithValue("@discount", CDbl(txtDiscount.Text))
                                 .AddWithValue("@freight", CDbl(txtFreight.Text))
                                 .AddWithValue("@tax", CDbl(txtTax.Text))
@@ -292,7 +292,7 @@ Partial Public Class AnnualProcurementPlanForm
                                 .AddWithValue("@docType", cboDocType.SelectedValue)
                                 .AddWithValue("@vendorRefNo", Trim(txtVendorRefNo.Text))
                                 .AddWithValue("@remarks", Trim(txtRemarks.Text))
-                                .AddWithValue("@totalBeforeDiscount", CDbl(txtTotalPaymentDue.Text))
+                                .AddWithValue("@totalBeforeDiscount", CDbl(txtTotalBeforeDiscount.Text))
                                 .AddWithValue("@discount", CDbl(txtDiscount.Text))
                                 .AddWithValue("@freight", CDbl(txtFreight.Text))
                                 .AddWithValue("@tax", CDbl(txtTax.Text))

@@ -97,7 +97,7 @@ Partial Public Class AnnualProcurementPlanForm
                                 " @doctype, " & _
                                 " @vendorRefNo, " & _
                                 " @remarks, " & _
-                                " '" & (CDbl(txtTotalPaymentDue.Text)) & "', " & _
+                                " '" & (CDbl(txtTotalBeforeDiscount.Text)) & "', " & _
                                 " '" & (CDbl(txtDiscount.Text)) & "', " & _
                                 " '" & (CDbl(txtFreight.Text)) & "', " & _
                                 " '" & (CDbl(txtTax.Text)) & "', " & _
@@ -217,7 +217,7 @@ Partial Public Class AnnualProcurementPlanForm
                                 " doctype = @doctype, " & _
                                 " vendorRefNo = @vendorRefNo, " & _
                                 " remarks = @remarks, " & _
-                                " totalBeforeDiscount = '" & (CDbl(txtTotalPaymentDue.Text)) & "', " & _
+                                " totalBeforeDiscount = '" & (CDbl(txtTotalBeforeDiscount.Text)) & "', " & _
                                 " discount = '" & (CDbl(txtDiscount.Text)) & "', " & _
                                 " freight = '" & (CDbl(txtFreight.Text)) & "', " & _
                                 " tax = '" & (CDbl(txtTax.Text)) & "', " & _

@@ -395,6 +395,7 @@ Partial Public Class GoodsReturnForm
         End If
 
         lblTotalQty.Text = FormatNumber(TotalQty, 6)
+        txtTotalBeforeDiscount.Text = TotalPrice
         ComputeTotalPaymentDue()
     End Sub
 

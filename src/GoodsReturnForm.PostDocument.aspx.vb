@@ -118,7 +118,7 @@ Partial Public Class GoodsReturnForm
                             " @docType, " &
                             " @vendorRefNo, " &
                             " @remarks, " &
-                            " '" & CDbl(txtTotalPaymentDue.Text) & "', " &
+                            " '" & CDbl(txtTotalBeforeDiscount.Text) & "', " &
                             " '" & CDbl(txtDiscount.Text) & "', " &
                             " '" & CDbl(txtFreight.Text) & "', " &
                             " '" & CDbl(txtTax.Text) & "', " &

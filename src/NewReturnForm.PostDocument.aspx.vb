@@ -154,7 +154,7 @@ Partial Public Class NewReturnForm
                             "   doctype = @docType, " +
                             "   customerRefNo = @customerRefNo, " +
                             "   remarks = @remarks, " +
-                            "   totalBeforeDiscount = '" & CDbl(Me.txtTotalPaymentDue.Text) & "', " +
+                            "   totalBeforeDiscount = '" & CDbl(Me.txtTotalBeforeDiscount.Text) & "', " +
                             "   discount = '" & CDbl(Me.txtDiscount.Text) & "', " +
                             "   freight = '" & CDbl(Me.txtFreight.Text) & "', " +
                             "   tax = '" & CDbl(Me.txtTax.Text) & "', " & strCustomFields +
@@ -300,7 +300,7 @@ Partial Public Class NewReturnForm
                                    " @docType, " +
                                    " @customerRefNo, " +
                                    " @remarks, " +
-                                   " '" & CDbl(Me.txtTotalPaymentDue.Text) & "', " +
+                                   " '" & CDbl(Me.txtTotalBeforeDiscount.Text) & "', " +
                                    " '" & CDbl(Me.txtDiscount.Text) & "', " +
                                    " '" & CDbl(Me.txtFreight.Text) & "', " +
                                    " '" & CDbl(Me.txtTax.Text) & "', " + strCustomFields +

@@ -651,11 +651,17 @@ Public Class ReceivablesTests
                        "values (@p0, '000', @p1, @p1, @p2, @p2, 'PC', @p3, 'PHP', 1, 'POSTED', 'WHSEMAIN', 0, 'PC', '1', @p4, @p5, @p6, 'PHP', @p6, '0', 'FG', 'Y', now() + interval @p7 second, @p1)",
                        ret, If(i = 0, f.ItemA, f.ItemB), If(i = 0, 2, 3), If(i = 0, 100, 50), f.Tax, If(i = 0, 21.428571, 16.071429), If(i = 0, 200, 150), i)
         Next
-        Dim b = NewUserBrowser()
+        ' the return line's serials: one active, one deactivated, and another module's row under the same number and line id
+        Db.Execute("insert into serialtrans (LID, fromModule, transNo, itemcode, serialNo, qty, remqty, isActive, dtAdded) " &
+                   "select dellID, m, @p0, @p1, concat(m, a, @p2), 1, 1, a, now() from returnl, (select 'RETURN' m, 1 a union all select 'RETURN', 0 union all select 'DEL', 1) s " &
+                   "where transno = @p0 and itemcd = @p1", ret, f.ItemA, f.Suffix)
+        Dim user As String = Nothing
+        Dim b = NewUserBrowser(user)
         NewDocument(b, "Sales/ARCreditMemoListForm.aspx", f)
         b.Click("btnCopyFromReturn")
         b.PostBack("gvCopyFromReturn", "Select$0")
         Assert.Equal(2, GridFields(b, "gvList", "txtItemQty").Count)
+        Assert.Equal("RETURN1" & f.Suffix, CStr(Db.Scalar("select group_concat(serialNo) from serialtrans where fromModule = 'ARCM' and addedByUser = @p0", user)))
         b.Click("btnApplyChanges", LineFields(b, "txtItemQty"))
         b.Click("btnPost")
         Assert.Contains("Record Successfully Saved!", Alerts(b))
@@ -713,6 +719,30 @@ Public Class ReceivablesTests
         Assert.Equal(102.0, f.Stock(f.ItemA))
         Assert.Equal(103.0, f.Stock(f.ItemB))
         Assert.Contains("PrintReportForm.aspx?m=36&amp;l=", b.Html.Replace("&l=", "&amp;l="))
+    End Sub
+
+    <Fact>
+    Public Sub SalesReturn_DraftWithADiscountThenPostedKeepsTheTotalBeforeDiscount()
+        Dim f As New Fixture
+        Dim b = NewUserBrowser()
+        NewDocument(b, "Sales/newreturnlistForm.aspx", f)
+        AddItems(b, f)
+        Dim lines = LineFields(b, "txtItemQty", "2", "2")
+        lines("txtDiscount") = "10"
+        b.Click("btnApplyChanges", lines)
+        Assert.Equal("326.00", b.Text("txtTotalPaymentDue"))
+        b.Click("btnSaveAsDraft", Fields("cboReturnType", "Return"))
+        Assert.Contains("Record Successfully Saved!", Alerts(b))
+        Dim draftNo = CStr(Header("returnh", f.Customer, "draftNo"))
+        ' the lines' totals with their 12% tax
+        Assert.Equal(336D, CDec(Header("returnh", f.Customer, "totalBeforeDiscount")))
+
+        OpenFromList(b, "Sales/newreturnlistForm.aspx", draftNo)
+        b.Click("btnPost", Fields("cboReturnType", "Return"))
+        Assert.Contains("Record Successfully Saved!", Alerts(b))
+        Assert.StartsWith("RET-000-", CStr(Header("returnh", f.Customer, "transNo")))
+        Assert.Equal(336D, CDec(Header("returnh", f.Customer, "totalBeforeDiscount")))
+        Assert.Equal(326D, CDec(Header("returnh", f.Customer, "totalPaymentDue")))
     End Sub
 
     <Fact>
