@@ -121,7 +121,7 @@ Partial Public Class ARInvoiceForm
                              & "       format(ifNull(a.appliedDP, d.totalPaymentDue), 2) as appliedDP " _
                              & "from ardownpaymentinvoiceh d " _
                              & "Left Join invoiceDP a on d.transNo=a.dpTransNo and a.invTransNo='" & SqlText(Session("transNo")) & "' and a.addedByuser='" & SqlText(Session("usercd")) & "' " _
-                             & "where customercode='" & Trim(Replace(txtCustomerCode.Text, "'", "''")) & "' " _
+                             & "where customercode=@customerCode " _
                              & "   and ifnull(remainingDP,0) > 0 "
             Else
                 ' An unsaved invoice matches draft rows by an empty invTransNo plus addedByUser,
@@ -131,13 +131,18 @@ Partial Public Class ARInvoiceForm
                              & "       format(ifNull(a.appliedDP, d.totalPaymentDue), 2) as appliedDP " _
                              & "from ardownpaymentinvoiceh d " _
                              & "Left Join invoiceDP a on d.transNo=a.dpTransNo and a.invTransNo='' and a.addedByuser='" & SqlText(Session("usercd")) & "' " _
-                             & "where customercode='" & Trim(Replace(txtCustomerCode.Text, "'", "''")) & "' " _
+                             & "where customercode=@customerCode " _
                              & "   and ifnull(remainingDP,0) > 0 "
             End If
 
         End If
 
-        dt = bp.GetSQLQuery(linestring, Session("dbName"))
+        Dim cmd As New MySqlCommand(linestring, bp.GetConnection(Session("dbName")))
+        cmd.Parameters.AddWithValue("@customerCode", Trim(txtCustomerCode.Text))
+        Dim da As New MySqlDataAdapter(cmd)
+        da.Fill(dt)
+        da.Dispose()
+        cmd.Dispose()
         gridDP.DataSource = dt
         gridDP.DataBind()
 

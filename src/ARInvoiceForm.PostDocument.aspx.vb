@@ -137,7 +137,7 @@ Partial Public Class ARInvoiceForm
                            "   invType = 'A/R Invoice', " & _
                            "   deliveryDate = '" & Format(CDate(txtDeliveryDate.Text), "yyyy-MM-dd") & "', " & _
                            "   documentDate = '" & Format(CDate(txtDocumentDate.Text), "yyyy-MM-dd") & "', " & _
-                           "   customercode = '" & Replace(Trim(txtCustomerCode.Text), "'", "''") & "', " & _
+                           "   customercode = @customerCode, " & _
                            "   customerRefNo = '" & Replace(Trim(txtCustomerRefNo.Text), "'", "''") & "', " & _
                            "   remarks = '" & Replace(Trim(txtRemarks.Text), "'", "''") & "', " & _
                            "   totalBeforeDiscount = '" & CDbl(txtTotalPaymentDue.Text) & "', " & _
@@ -170,6 +170,7 @@ Partial Public Class ARInvoiceForm
                         sqlComm.Parameters.AddWithValue("@shipToAddress", cboShipTo.SelectedValue)
                         sqlComm.Parameters.AddWithValue("@billToAddress", cboBillTo.SelectedValue)
                         sqlComm.Parameters.AddWithValue("@childBP", cboChildBP.SelectedValue)
+                        sqlComm.Parameters.AddWithValue("@customerCode", Trim(txtCustomerCode.Text))
                         sqlComm.ExecuteNonQuery()
                         sqlComm.Parameters.Clear()
 
@@ -314,7 +315,7 @@ Partial Public Class ARInvoiceForm
                                   " 'A/R Invoice', " & _
                                   " '" & Format(CDate(txtDeliveryDate.Text), "yyyy-MM-dd") & "', " & _
                                   " '" & Format(CDate(txtDocumentDate.Text), "yyyy-MM-dd") & "', " & _
-                                  " '" & Replace(Trim(txtCustomerCode.Text), "'", "''") & "', " & _
+                                  " @customerCode, " & _
                                   " '" & Replace(Trim(txtCustomerRefNo.Text), "'", "''") & "', " & _
                                   " '" & Replace(Trim(txtRemarks.Text), "'", "''") & "', " & _
                                   " '" & CDbl(txtTotalPaymentDue.Text) & "', " & _
@@ -347,6 +348,7 @@ Partial Public Class ARInvoiceForm
                         sqlComm.Parameters.AddWithValue("@shipToAddress", cboShipTo.SelectedValue)
                         sqlComm.Parameters.AddWithValue("@billToAddress", cboBillTo.SelectedValue)
                         sqlComm.Parameters.AddWithValue("@childBP", cboChildBP.SelectedValue)
+                        sqlComm.Parameters.AddWithValue("@customerCode", Trim(txtCustomerCode.Text))
                         sqlComm.ExecuteNonQuery()
                         sqlComm.Parameters.Clear()
 
@@ -496,7 +498,7 @@ Partial Public Class ARInvoiceForm
                                         "'" & Session("brcode") & "', " & _
                                         " '" & Trim(transNo) & "', " & _
                                         " '" & Format(CDate(dDueDate), "yyyy-MM-dd") & "', " & _
-                                        " '" & Replace(Trim(txtCustomerCode.Text), "'", "''") & "', " & _
+                                        " @customerCode, " & _
                                         " '" & Z & " of " & CInt(dr("NoOfInstallments")) & "', " & _
                                         " '" & Format(CDate(dEndDate), "yyyy-MM-dd") & "', " & _
                                         " '" & dAmnt & "', " & _
@@ -507,7 +509,10 @@ Partial Public Class ARInvoiceForm
                                         " ) "
                                 sqlComm.CommandText = sqlStr
                                 sqlComm.CommandType = Data.CommandType.Text
+                                sqlComm.Parameters.Clear()
+                                sqlComm.Parameters.AddWithValue("@customerCode", Trim(txtCustomerCode.Text))
                                 sqlComm.ExecuteNonQuery()
+                                sqlComm.Parameters.Clear()
 
                                 dDueDate = DateAdd(DateInterval.Month, 1, dDueDate)
 
@@ -552,7 +557,7 @@ Partial Public Class ARInvoiceForm
                                     "'" & Session("brcode") & "', " & _
                                     " '" & Trim(transNo) & "', " & _
                                     " '" & Format(CDate(txtTransDate.Text), "yyyy-MM-dd") & "', " & _
-                                    " '" & Replace(Trim(txtCustomerCode.Text), "'", "''") & "', " & _
+                                    " @customerCode, " & _
                                     " '1 of 1', " & _
                                     " '" & Format(CDate(dDueDate), "yyyy-MM-dd") & "', " & _
                                     " '" & CDbl(txtTotalPaymentDue.Text) & "', " & _
@@ -563,7 +568,10 @@ Partial Public Class ARInvoiceForm
                                     " ) "
                             sqlComm.CommandText = sqlStr
                             sqlComm.CommandType = Data.CommandType.Text
+                            sqlComm.Parameters.Clear()
+                            sqlComm.Parameters.AddWithValue("@customerCode", Trim(txtCustomerCode.Text))
                             sqlComm.ExecuteNonQuery()
+                            sqlComm.Parameters.Clear()
                         End If
 
 

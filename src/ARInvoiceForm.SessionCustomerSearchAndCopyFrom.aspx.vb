@@ -289,9 +289,14 @@ Partial Public Class ARInvoiceForm
         lStr = "select IFNULL(U_ShipToAddress, '') AS ShipToAddress," &
                 "       IFNULL(U_BillToAddress, '') AS BillToAddress " &
                 "From customer " &
-                " where code = '" & Replace(Trim(customerCode), "'", "''") & "' "
+                " where code = @code "
 
-        lDt = lBase.GetSQLQuery(lStr, Session("dbName"))
+        Dim cmd As New MySql.Data.MySqlClient.MySqlCommand(lStr, lBase.GetConnection(Session("dbName")))
+        cmd.Parameters.AddWithValue("@code", Trim(customerCode))
+        Dim da As New MySql.Data.MySqlClient.MySqlDataAdapter(cmd)
+        da.Fill(lDt)
+        da.Dispose()
+        cmd.Dispose()
 
         For Each r As DataRow In lDt.Rows
             cboShipTo.SelectedValue = r("ShipToAddress")
@@ -396,14 +401,20 @@ Partial Public Class ARInvoiceForm
         lStr = "select transNo," &
             "       ifnull(customerRefNo, '') as refno," &
             "       date_format(transdate,'%m/%d/%Y') as transdate," &
-            "       '" & Replace(txtCustomerName.Text, "'", "''") & "' as customerName " &
+            "       @customerName as customerName " &
             "From salesorderh " &
-            " where customerCode = '" & Replace(txtCustomerCode.Text, "'", "''") & "' " &
+            " where customerCode = @customerCode " &
             "   and transNo like '%" & Replace(Replace(Trim(mTransNo), "\", "\\\\"), "'", "''") & "%' " &
             "   and `status` = 'Open' " &
             "Order by salesorderh.transDate desc, transNo desc"
 
-        lDt = lBase.GetSQLQuery(lStr, Session("dbName"))
+        Dim cmd As New MySql.Data.MySqlClient.MySqlCommand(lStr, lBase.GetConnection(Session("dbName")))
+        cmd.Parameters.AddWithValue("@customerName", txtCustomerName.Text)
+        cmd.Parameters.AddWithValue("@customerCode", txtCustomerCode.Text)
+        Dim da As New MySql.Data.MySqlClient.MySqlDataAdapter(cmd)
+        da.Fill(lDt)
+        da.Dispose()
+        cmd.Dispose()
         gvCopyFromSO.DataSource = lDt
         gvCopyFromSO.DataBind()
 

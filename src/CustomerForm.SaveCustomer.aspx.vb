@@ -11,6 +11,7 @@ Partial Public Class CustomerForm
         If ValidateFields() = False Then Exit Sub
         Dim strSQL As String = ""
         Dim cls As New BasePage
+        Dim cmd As New MySql.Data.MySqlClient.MySqlCommand
 
 
         If Session("code") = "" Then 'New Entry
@@ -42,17 +43,19 @@ Partial Public Class CustomerForm
                             Case "N"
                                 Dim txtbox As TextBox = TryCast(pnlUDF.FindControl("txtU_" & dr("aliasID")), TextBox)
                                 If Trim(strUDFValues) = "" Then
-                                    strUDFValues = "'" & Trim(Replace(txtbox.Text, "'", "''")) & "',"
+                                    strUDFValues = "@U_" & dr("aliasID") & ","
                                 Else
-                                    strUDFValues = strUDFValues & "'" & Trim(Replace(txtbox.Text, "'", "''")) & "',"
+                                    strUDFValues = strUDFValues & "@U_" & dr("aliasID") & ","
                                 End If
+                                cmd.Parameters.AddWithValue("@U_" & dr("aliasID"), Trim(txtbox.Text))
                             Case "V"
                                 Dim cbo As DropDownList = TryCast(pnlUDF.FindControl("cboU_" & dr("aliasID")), DropDownList)
                                 If Trim(strUDFValues) = "" Then
-                                    strUDFValues = "'" & Trim(Replace(cbo.SelectedValue, "'", "''")) & "',"
+                                    strUDFValues = "@U_" & dr("aliasID") & ","
                                 Else
-                                    strUDFValues = strUDFValues & "'" & Trim(Replace(cbo.SelectedValue, "'", "''")) & "',"
+                                    strUDFValues = strUDFValues & "@U_" & dr("aliasID") & ","
                                 End If
+                                cmd.Parameters.AddWithValue("@U_" & dr("aliasID"), Trim(cbo.SelectedValue))
                         End Select
                     Case "N"
                         Select Case dr("validationType")
@@ -86,7 +89,8 @@ Partial Public Class CustomerForm
                         If txtbox.Text.Trim = "" Then
                             strUDFValues += " null,"
                         Else
-                            strUDFValues = strUDFValues & "'" & Trim(Replace(txtbox.Text, "'", "''")) & "',"
+                            strUDFValues = strUDFValues & "@U_" & dr("aliasID") & ","
+                            cmd.Parameters.AddWithValue("@U_" & dr("aliasID"), Trim(txtbox.Text))
                         End If
                 End Select
             Next
@@ -100,43 +104,43 @@ Partial Public Class CustomerForm
             " U_Disc2,  U_Disc3,  U_Disc4,  U_Discbase1,  U_Discbase2,  U_Discbase3,  U_Discbase4,  u_cost_center,  " & _
             " U_ctype,  AreaCode,  RegionCode,  ProvinceCode,  CityCode,  barangay,  street,  zipCode,  bankCode,  bankName, " & _
             " GLAcnt,  branch, " & strUDFFields & " wtcode,  isMotherBP  " & _
-            ") Values (  '" & Trim(Replace(txtCode.Text, "'", "''")) & "',  " & _
-            "'" & Trim(Replace(txtName.Text.ToUpper, "'", "''")) & "',  " & _
-            "'" & Trim(Replace(txtLastName.Text.ToUpper, "'", "''")) & "',  " & _
-            "'" & Trim(Replace(txtFirstName.Text.ToUpper, "'", "''")) & "',  " & _
-            "'" & Trim(Replace(txtMiddleName.Text.ToUpper, "'", "''")) & "',  " & _
-            "'" & Trim(Replace(txtAddress.Text, "'", "''")) & "',  " & _
-            "'" & Trim(Replace(txtMobileNo.Text, "'", "''")) & "',  " & _
-            "'" & Trim(Replace(txtEmail.Text, "'", "''")) & "',  " & _
-            "'" & Trim(Replace(txtTinNo.Text, "'", "''")) & "',  " & _
-            "'" & cboPaymentTerms.SelectedValue & "',  " & _
+            ") Values (  @code,  " & _
+            "@customername,  " & _
+            "@lastname,  " & _
+            "@firstname,  " & _
+            "@middlename,  " & _
+            "@address,  " & _
+            "@mobileNo,  " & _
+            "@email,  " & _
+            "@tinNo,  " & _
+            "@paymentTerms,  " & _
             "'" & CDbl(txtCreditLimit.Text) & "',  " & _
             "'" & CDbl(txtCommitment.Text) & "',  " & _
-            "'" & cboPriceList.SelectedValue & "',  " & _
-            "'" & Trim(Replace(lblCustomerCode.Text, "'", "''")) & "',  " & _
-            "'" & cboTaxStatus.SelectedValue & "',  " & _
-            "'" & cboTaxGroupCode.SelectedValue & "',  " & _
+            "@listnum,  " & _
+            "@fathercard,  " & _
+            "@VatStatus,  " & _
+            "@ECVatGroup,  " & _
             "'" & IIf(chkSubjectToWithHoldingTax.Checked = True, "1", "0") & "', " & _
-            " '" & cboCurrency.SelectedValue & "', " & _
-            " '" & cboSalesPerson.SelectedValue & "', " & _
-            " '" & cboTerritory.SelectedValue & "', " & _
+            " @currencyCode, " & _
+            " @slpCode, " & _
+            " @territory, " & _
             " '1', " & _
             " now(), " & _
-            " '" & cboBPGroup.SelectedValue & "', " & _
-            " '" & cboContactPerson.SelectedValue & "', " & _
-            " '" & cboShipTo.SelectedValue & "', " & _
-            " '" & cboBillTo.SelectedValue & "', " & _
-            " '" & Replace(txtTelNo.Text, "'", "''") & "', " & _
-            " '" & Replace(txtTelNo2.Text, "'", "''") & "', " & _
-            " '" & Session("usercd") & "'," & _
-            " '" & IIf(chkBPGroup1.Checked, chkBPGroup1.Text, "") & "', " & _
-            " '" & IIf(chkBPGroup2.Checked, chkBPGroup2.Text, "") & "', " & _
-            " '" & IIf(chkBPGroup3.Checked, chkBPGroup3.Text, "") & "', " & _
-            " '" & IIf(chkBPGroup4.Checked, chkBPGroup4.Text, "") & "', " & _
-            " '" & IIf(chkBPGroup5.Checked, chkBPGroup5.Text, "") & "', " & _
-            " '" & IIf(chkBPGroup6.Checked, chkBPGroup6.Text, "") & "', " & _
-            " '" & IIf(chkBPGroup7.Checked, chkBPGroup7.Text, "") & "', " & _
-            " '" & IIf(chkBPGroup8.Checked, chkBPGroup8.Text, "") & "', " & _
+            " @BPGroup, " & _
+            " @ContactPerson, " & _
+            " @ShipToAddress, " & _
+            " @BillToAddress, " & _
+            " @phone1, " & _
+            " @phone2, " & _
+            " @usercd," & _
+            " @BPGroup1, " & _
+            " @BPGroup2, " & _
+            " @BPGroup3, " & _
+            " @BPGroup4, " & _
+            " @BPGroup5, " & _
+            " @BPGroup6, " & _
+            " @BPGroup7, " & _
+            " @BPGroup8, " & _
             " 0," & _
             " 0," & _
             " 0," & _
@@ -146,22 +150,26 @@ Partial Public Class CustomerForm
             " ''," & _
             " ''," & _
             " ''," & _
-            " '" & cboCType.SelectedValue & "'," & _
-            " '" & Replace(txtAreaCode.Text, "'", "''") & "', " & _
-            " '" & lblRegion.Text & "' , " & _
-            " '" & lblProvince.Text & "' , " & _
-            " '" & cboCity.Text & "' , " & _
-            " '" & Replace(txtbarangay.Text, "'", "''") & "' , " & _
-            " '" & Replace(txtSreet.Text, "'", "''") & "' , " & _
-            " '" & cboZipcode.SelectedValue & "' , " & _
-            " '" & Replace(txtbankcode.Text, "'", "''") & "', " & _
-            " '" & Replace(txtbankname.Text, "'", "''") & "', " & _
-            " '" & Replace(txtGLCash.Text, "'", "''") & "', " & _
-            " '" & Replace(txtbranch.Text, "'", "''") & "', " & _
+            " @ctype," & _
+            " @AreaCode, " & _
+            " @RegionCode , " & _
+            " @ProvinceCode , " & _
+            " @CityCode , " & _
+            " @barangay , " & _
+            " @street , " & _
+            " @zipCode , " & _
+            " @bankCode, " & _
+            " @bankName, " & _
+            " @GLAcnt, " & _
+            " @branch, " & _
             strUDFValues & _
-            " '" & cboWTax.SelectedValue & "', " & _
-            " " & cboMotherBP.SelectedValue & " " & _
+            " @wtcode, " & _
+            " @isMotherBP " & _
             " ) "
+            cmd.Parameters.AddWithValue("@customername", Trim(txtName.Text.ToUpper))
+            cmd.Parameters.AddWithValue("@lastname", Trim(txtLastName.Text.ToUpper))
+            cmd.Parameters.AddWithValue("@firstname", Trim(txtFirstName.Text.ToUpper))
+            cmd.Parameters.AddWithValue("@middlename", Trim(txtMiddleName.Text.ToUpper))
 
 
         Else  'UPDATING EXISTING RECORD
@@ -177,17 +185,19 @@ Partial Public Class CustomerForm
                             Case "N"
                                 Dim txtbox As TextBox = TryCast(pnlUDF.FindControl("txtU_" & dr("aliasID")), TextBox)
                                 If Trim(strUDFFields) = "" Then
-                                    strUDFFields = "U_" & dr("aliasID") & " = '" & Trim(Replace(txtbox.Text, "'", "''")) & "',"
+                                    strUDFFields = "U_" & dr("aliasID") & " = @U_" & dr("aliasID") & ","
                                 Else
-                                    strUDFFields = strUDFFields & "U_" & dr("aliasID") & " = '" & Trim(Replace(txtbox.Text, "'", "''")) & "',"
+                                    strUDFFields = strUDFFields & "U_" & dr("aliasID") & " = @U_" & dr("aliasID") & ","
                                 End If
+                                cmd.Parameters.AddWithValue("@U_" & dr("aliasID"), Trim(txtbox.Text))
                             Case "V"
                                 Dim cbo As DropDownList = TryCast(pnlUDF.FindControl("cboU_" & dr("aliasID")), DropDownList)
                                 If Trim(strUDFFields) = "" Then
-                                    strUDFFields = "U_" & dr("aliasID") & " = '" & Trim(Replace(cbo.SelectedValue, "'", "''")) & "',"
+                                    strUDFFields = "U_" & dr("aliasID") & " = @U_" & dr("aliasID") & ","
                                 Else
-                                    strUDFFields = strUDFFields & "U_" & dr("aliasID") & " = '" & Trim(Replace(cbo.SelectedValue, "'", "''")) & "',"
+                                    strUDFFields = strUDFFields & "U_" & dr("aliasID") & " = @U_" & dr("aliasID") & ","
                                 End If
+                                cmd.Parameters.AddWithValue("@U_" & dr("aliasID"), Trim(cbo.SelectedValue))
                         End Select
                     Case "N"
                         Select Case dr("validationType")
@@ -221,69 +231,123 @@ Partial Public Class CustomerForm
                         If txtbox.Text.Trim = "" Then
                             strUDFFields += "U_" & dr("aliasID") & " = null,"
                         Else
-                            strUDFFields += "U_" & dr("aliasID") & " = '" & Trim(Replace(txtbox.Text, "'", "''")) & "',"
+                            strUDFFields += "U_" & dr("aliasID") & " = @U_" & dr("aliasID") & ","
+                            cmd.Parameters.AddWithValue("@U_" & dr("aliasID"), Trim(txtbox.Text))
                         End If
                 End Select
             Next
 
 
             strSQL = "Update Customer set   " & _
-                " customername= '" + Trim(Replace(txtName.Text, "'", "''")) + "',   " & _
-               " lastname = '" & Trim(Replace(txtLastName.Text, "'", "''")) & "',   " & _
-               " firstname = '" & Trim(Replace(txtFirstName.Text, "'", "''")) & "',   " & _
-               " middlename = '" & Trim(Replace(txtMiddleName.Text, "'", "''")) & "',   " & _
-               " address = '" & Trim(Replace(txtAddress.Text, "'", "''")) & "',   " & _
-               " mobileNo = '" & Trim(Replace(txtMobileNo.Text, "'", "''")) & "',   " & _
-               " email = '" & Trim(Replace(txtEmail.Text, "'", "''")) & "',   " & _
-               " tinNo = '" & Trim(Replace(txtTinNo.Text, "'", "''")) & "',   " & _
-               " paymentTerms = '" & cboPaymentTerms.SelectedValue & "',   " & _
+                " customername= @customername,   " & _
+               " lastname = @lastname,   " & _
+               " firstname = @firstname,   " & _
+               " middlename = @middlename,   " & _
+               " address = @address,   " & _
+               " mobileNo = @mobileNo,   " & _
+               " email = @email,   " & _
+               " tinNo = @tinNo,   " & _
+               " paymentTerms = @paymentTerms,   " & _
                " creditLimit = '" & CDbl(txtCreditLimit.Text) & "',   " & _
                " commitmentLimit = '" & CDbl(txtCommitment.Text) & "',   " & _
-               " listnum = '" & cboPriceList.SelectedValue & "',   " & _
-               " fathercard = '" & Trim(Replace(lblCustomerCode.Text, "'", "''")) & "',   " & _
-               " VatStatus = '" & cboTaxStatus.SelectedValue & "',   " & _
-               " ECVatGroup = '" & cboTaxGroupCode.SelectedValue & "',   " & _
+               " listnum = @listnum,   " & _
+               " fathercard = @fathercard,   " & _
+               " VatStatus = @VatStatus,   " & _
+               " ECVatGroup = @ECVatGroup,   " & _
                " WTLiable = '" & IIf(chkSubjectToWithHoldingTax.Checked = True, "1", "0") & "', " & _
-               "   currencyCode = '" & cboCurrency.SelectedValue & "', " & _
-               "   slpCode = '" & cboSalesPerson.SelectedValue & "', " & _
-               "   territory = '" & cboTerritory.SelectedValue & "', " & _
+               "   currencyCode = @currencyCode, " & _
+               "   slpCode = @slpCode, " & _
+               "   territory = @territory, " & _
                "   dtlastModified = now(), " & _
-               "   lastModifiedByUser = '" & Session("usercd") & "'," & _
-               "   U_BPGroup = '" & cboBPGroup.SelectedValue & "'," & _
-               "   U_ContactPerson  = '" & cboContactPerson.SelectedValue & "'," & _
-               "   U_ShipToAddress = '" & cboShipTo.SelectedValue & "'," & _
-               "   U_BillToAddress = '" & cboBillTo.SelectedValue & "'," & _
-               "   phone1 = '" & Replace(txtTelNo.Text, "'", "''") & "'," & _
-               "   phone2 = '" & Replace(txtTelNo2.Text, "'", "''") & "'," & _
-               "   U_ctype = '" & cboCType.SelectedValue & "'," & _
+               "   lastModifiedByUser = @usercd," & _
+               "   U_BPGroup = @BPGroup," & _
+               "   U_ContactPerson  = @ContactPerson," & _
+               "   U_ShipToAddress = @ShipToAddress," & _
+               "   U_BillToAddress = @BillToAddress," & _
+               "   phone1 = @phone1," & _
+               "   phone2 = @phone2," & _
+               "   U_ctype = @ctype," & _
                strUDFFields & _
-               " AreaCode      = '" & Replace(txtAreaCode.Text, "'", "''") & "', " & _
-               " RegionCode    = '" & lblRegion.Text & "', " & _
-               " ProvinceCode  = '" & lblProvince.Text & "', " & _
-               " CityCode      = '" & cboCity.Text & "', " & _
-               " barangay      = '" & Replace(txtbarangay.Text, "'", "''") & "', " & _
-               " street        = '" & Replace(txtSreet.Text, "'", "''") & "', " & _
-               " zipCode       = '" & cboZipcode.SelectedValue & "', " & _
-                " bankCode = '" & Replace(txtbankcode.Text, "'", "''") & "', " & _
-               " bankName = '" & Replace(txtbankname.Text, "'", "''") & "', " & _
-               " GLAcnt   = '" & Replace(txtGLCash.Text, "'", "''") & "', " & _
-               " branch   = '" & Replace(txtbranch.Text, "'", "''") & "', " & _
-               "   wtcode = '" & cboWTax.SelectedValue & "', " & _
-               " BPGroup1 = '" & IIf(chkBPGroup1.Checked, chkBPGroup1.Text, "") & "', " & _
-               " BPGroup2 = '" & IIf(chkBPGroup2.Checked, chkBPGroup2.Text, "") & "', " & _
-               " BPGroup3 = '" & IIf(chkBPGroup3.Checked, chkBPGroup3.Text, "") & "', " & _
-               " BPGroup4 = '" & IIf(chkBPGroup4.Checked, chkBPGroup4.Text, "") & "', " & _
-               " BPGroup5 = '" & IIf(chkBPGroup5.Checked, chkBPGroup5.Text, "") & "', " & _
-               " BPGroup6 = '" & IIf(chkBPGroup6.Checked, chkBPGroup6.Text, "") & "', " & _
-               " BPGroup7 = '" & IIf(chkBPGroup7.Checked, chkBPGroup7.Text, "") & "', " & _
-               " BPGroup8 = '" & IIf(chkBPGroup8.Checked, chkBPGroup8.Text, "") & "', " & _
-               " isMotherBP = " & cboMotherBP.SelectedValue & " " & _
-               "Where code= '" & Trim(Replace(txtCode.Text, "'", "''")) & "'"
+               " AreaCode      = @AreaCode, " & _
+               " RegionCode    = @RegionCode, " & _
+               " ProvinceCode  = @ProvinceCode, " & _
+               " CityCode      = @CityCode, " & _
+               " barangay      = @barangay, " & _
+               " street        = @street, " & _
+               " zipCode       = @zipCode, " & _
+                " bankCode = @bankCode, " & _
+               " bankName = @bankName, " & _
+               " GLAcnt   = @GLAcnt, " & _
+               " branch   = @branch, " & _
+               "   wtcode = @wtcode, " & _
+               " BPGroup1 = @BPGroup1, " & _
+               " BPGroup2 = @BPGroup2, " & _
+               " BPGroup3 = @BPGroup3, " & _
+               " BPGroup4 = @BPGroup4, " & _
+               " BPGroup5 = @BPGroup5, " & _
+               " BPGroup6 = @BPGroup6, " & _
+               " BPGroup7 = @BPGroup7, " & _
+               " BPGroup8 = @BPGroup8, " & _
+               " isMotherBP = @isMotherBP " & _
+               "Where code= @code"
+            cmd.Parameters.AddWithValue("@customername", Trim(txtName.Text))
+            cmd.Parameters.AddWithValue("@lastname", Trim(txtLastName.Text))
+            cmd.Parameters.AddWithValue("@firstname", Trim(txtFirstName.Text))
+            cmd.Parameters.AddWithValue("@middlename", Trim(txtMiddleName.Text))
 
 
         End If
 
-        cls.RunSQL(strSQL, Session("dbName"))
+        With cmd.Parameters
+            .AddWithValue("@code", Trim(txtCode.Text))
+            .AddWithValue("@address", Trim(txtAddress.Text))
+            .AddWithValue("@mobileNo", Trim(txtMobileNo.Text))
+            .AddWithValue("@email", Trim(txtEmail.Text))
+            .AddWithValue("@tinNo", Trim(txtTinNo.Text))
+            .AddWithValue("@paymentTerms", cboPaymentTerms.SelectedValue)
+            .AddWithValue("@listnum", cboPriceList.SelectedValue)
+            .AddWithValue("@fathercard", Trim(lblCustomerCode.Text))
+            .AddWithValue("@VatStatus", cboTaxStatus.SelectedValue)
+            .AddWithValue("@ECVatGroup", cboTaxGroupCode.SelectedValue)
+            .AddWithValue("@currencyCode", cboCurrency.SelectedValue)
+            .AddWithValue("@slpCode", cboSalesPerson.SelectedValue)
+            .AddWithValue("@territory", cboTerritory.SelectedValue)
+            .AddWithValue("@BPGroup", cboBPGroup.SelectedValue)
+            .AddWithValue("@ContactPerson", cboContactPerson.SelectedValue)
+            .AddWithValue("@ShipToAddress", cboShipTo.SelectedValue)
+            .AddWithValue("@BillToAddress", cboBillTo.SelectedValue)
+            .AddWithValue("@phone1", txtTelNo.Text)
+            .AddWithValue("@phone2", txtTelNo2.Text)
+            .AddWithValue("@usercd", Session("usercd"))
+            .AddWithValue("@BPGroup1", IIf(chkBPGroup1.Checked, chkBPGroup1.Text, ""))
+            .AddWithValue("@BPGroup2", IIf(chkBPGroup2.Checked, chkBPGroup2.Text, ""))
+            .AddWithValue("@BPGroup3", IIf(chkBPGroup3.Checked, chkBPGroup3.Text, ""))
+            .AddWithValue("@BPGroup4", IIf(chkBPGroup4.Checked, chkBPGroup4.Text, ""))
+            .AddWithValue("@BPGroup5", IIf(chkBPGroup5.Checked, chkBPGroup5.Text, ""))
+            .AddWithValue("@BPGroup6", IIf(chkBPGroup6.Checked, chkBPGroup6.Text, ""))
+            .AddWithValue("@BPGroup7", IIf(chkBPGroup7.Checked, chkBPGroup7.Text, ""))
+            .AddWithValue("@BPGroup8", IIf(chkBPGroup8.Checked, chkBPGroup8.Text, ""))
+            .AddWithValue("@ctype", cboCType.SelectedValue)
+            .AddWithValue("@AreaCode", txtAreaCode.Text)
+            .AddWithValue("@RegionCode", lblRegion.Text)
+            .AddWithValue("@ProvinceCode", lblProvince.Text)
+            .AddWithValue("@CityCode", cboCity.Text)
+            .AddWithValue("@barangay", txtbarangay.Text)
+            .AddWithValue("@street", txtSreet.Text)
+            .AddWithValue("@zipCode", cboZipcode.SelectedValue)
+            .AddWithValue("@bankCode", txtbankcode.Text)
+            .AddWithValue("@bankName", txtbankname.Text)
+            .AddWithValue("@GLAcnt", txtGLCash.Text)
+            .AddWithValue("@branch", txtbranch.Text)
+            .AddWithValue("@wtcode", cboWTax.SelectedValue)
+            .AddWithValue("@isMotherBP", cboMotherBP.SelectedValue)
+        End With
+        Using conn As MySql.Data.MySqlClient.MySqlConnection = cls.GetConnection(Session("dbName"))
+            conn.Open()
+            cmd.Connection = conn
+            cmd.CommandText = strSQL
+            cmd.ExecuteNonQuery()
+        End Using
 
         Try
 

@@ -41,15 +41,21 @@ Public Class RoleListForm
         Dim iBase As New BasePage
         Dim dt As New DataTable
         Dim sql = ""
-        Dim searchText As String = Replace(Trim(txtSearch.Text), "'", "''")
+        ' A backslash is escaped for LIKE, so that it matches itself.
+        Dim searchText As String = Replace(Trim(txtSearch.Text), "\", "\\")
 
         sql = "select roleID, " & _
               "       roleName " & _
               "From Roles " & _
               "Where isActive = 1 " & _
-              "AND (roleID LIKE '%" & searchText & "%' " & _
-              "     OR roleName LIKE '%" & searchText & "%') "
-        dt = iBase.GetSQLQuery(sql, Session("dbName"))
+              "AND (roleID LIKE @search " & _
+              "     OR roleName LIKE @search) "
+        Dim cmd As New MySql.Data.MySqlClient.MySqlCommand(sql, iBase.GetConnection(Session("dbName")))
+        cmd.Parameters.AddWithValue("@search", "%" & searchText & "%")
+        Dim da As New MySql.Data.MySqlClient.MySqlDataAdapter(cmd)
+        da.Fill(dt)
+        da.Dispose()
+        cmd.Dispose()
         gvList.DataSource = dt
         gvList.DataBind()
     End Sub

@@ -108,7 +108,7 @@ Public Class AdminTests
         b.Login("manager", "manager")
         b.Get("Maintenance/RoleListForm.aspx")
         b.Click("btnNewBranch")
-        Dim name = Unique("Clerk ")
+        Dim name = Unique("Branch\Clerk ")
         b.Click("btnSave", Fields("txtName", name))
         Assert.Equal("Saved!: Record Successfully Saved!", Alert(b))
         Dim role = b.Text("txtCode")
@@ -122,6 +122,9 @@ Public Class AdminTests
         Assert.Equal("ReadOnly", CStr(Db.Scalar("select accessType from roleaccess where roleID = @p0 and moduleID = 34", role)))
         Assert.Equal("NoAccess", CStr(Db.Scalar("select accessType from roleaccess where roleID = @p0 and moduleID = 60", role)))
 
+        b.Get("Maintenance/RoleListForm.aspx")
+        b.Click("btnSearch", Fields("txtSearch", name))
+        Assert.Contains("<td>" & name & "</td>", b.Html)
         OpenFromList(b, "Maintenance/RoleListForm.aspx", role)
         Assert.Equal(role, b.Text("txtCode"))
         Assert.Matches("<option selected=""selected"" value=""ReadOnly"">", Regex.Match(b.Html, "<select name=""" & Regex.Escape(AccessFields(b)("34")) & """.*?</select>", RegexOptions.Singleline).Value)

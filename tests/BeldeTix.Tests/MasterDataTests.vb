@@ -72,10 +72,12 @@ Public Class MasterDataTests
         Assert.Matches("^C-000-\d{6}$", c)
         Dim f = s.Customer(name)
         f("txtGLCash") = s.Account
+        f("txtSreet") = "Unit 5\B"
         b.Click("btnSave", f)
         Assert.Equal("Record Successfully Updated!", b.Text("lblMessagePopupText"))
         Dim row = Db.Table("select * from customer where code=@p0", c).Rows(0)
         Assert.Equal(name, row("customerName"))
+        Assert.Equal("Unit 5\B", row("street"))
         Assert.Equal(CInt(s.PriceList), CInt(row("listnum")))
         Assert.Equal(s.Terms, row("paymentTerms"))
         Assert.Equal(s.Group, row("U_BPGroup"))
@@ -83,8 +85,9 @@ Public Class MasterDataTests
         Assert.Equal(s.OutputTax, row("ECVatGroup"))
 
         b.Click("btnEdit")
-        b.Click("btnSave", Fields("txtName", name & " II", "txtCreditLimit", "7500"))
+        b.Click("btnSave", Fields("txtName", name & " II", "txtCreditLimit", "7500", "txtSreet", "Unit 6\C"))
         Assert.Equal(7500D, CDec(Db.Scalar("select creditLimit from customer where code=@p0", c)))
+        Assert.Equal("Unit 6\C", Db.Scalar("select street from customer where code=@p0", c))
 
         Find(b, "CustomerListForm.aspx", c)
         Assert.Equal(name & " II", b.Text("txtName"))
@@ -270,8 +273,8 @@ Public Class MasterDataTests
             b.Click("btnSave", f)
             Assert.Equal("gold member", b.Text("txtU_" & aliasId))
             b.Click("btnEdit")
-            b.Click("btnSave", Fields("txtU_" & aliasId, "silver member"))
-            Assert.Equal("silver member", Db.Scalar("select U_" & aliasId & " from customer where code=@p0", c))
+            b.Click("btnSave", Fields("txtU_" & aliasId, "silver\member"))
+            Assert.Equal("silver\member", Db.Scalar("select U_" & aliasId & " from customer where code=@p0", c))
         Finally
             Db.Execute("delete from oudf where aliasID=@p0", aliasId)
             Db.Execute("alter table customer drop column U_" & aliasId)

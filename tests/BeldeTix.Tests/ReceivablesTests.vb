@@ -30,7 +30,7 @@ Public Class ReceivablesTests
     ''' </summary>
     Private Class Fixture
         Public Suffix As String = Code("")
-        Public Customer As String = "C" & Suffix
+        Public Customer As String
         Public Terms As String = "RCV30"
         Public Tax As String = "OV12"
         Public Seller As String = "RCVSE"
@@ -39,7 +39,9 @@ Public Class ReceivablesTests
         ''' <summary>A BOM id with no component rows: an item's lines pick up the components of its bomID.</summary>
         Public NoComponents As String = CStr(900000000 + New Random().Next(99999999))
 
-        Public Sub New()
+        ''' <param name="codePrefix">What the customer's code begins with, before the suffix.</param>
+        Public Sub New(Optional codePrefix As String = "C")
+            Customer = codePrefix & Suffix
             ' tax group, terms and seller are shared by these tests, so the pages' lists do not grow with each run
             Db.Execute("insert into taxgroup (code, name, rate, category, isactive) select 'OV12', 'Output VAT 12', 12, 'O', 1 from dual " &
                        "where not exists (select 1 from taxgroup where code = 'OV12')")
@@ -271,7 +273,8 @@ Public Class ReceivablesTests
 
     <Fact>
     Public Sub ARInvoice_CopiedFromSalesOrderWithDownPaymentClosesBoth()
-        Dim f As New Fixture
+        ' a backslash in the customer's code finds its down payment and is posted as typed
+        Dim f As New Fixture("C\")
         Dim order = f.SalesDocument("salesorderh", "salesorderl", "SO")
         Dim dp = f.DownPayment()
         Dim b = CopyFromSOBrowser()
