@@ -41,6 +41,9 @@ Partial Class APCreditMemoForm
                         .Parameters.AddWithValue("@paymentTerms", cboPaymentTerms.SelectedValue)
                         .Parameters.AddWithValue("@docType", cboDocType.SelectedValue)
                         .Parameters.AddWithValue("@currencyCode", cboCurrency.SelectedValue)
+                        .Parameters.AddWithValue("@vendorcode", Trim(txtVendorCode.Text))
+                        .Parameters.AddWithValue("@vendorRefNo", Trim(txtVendorRefNo.Text))
+                        .Parameters.AddWithValue("@remarks", Trim(txtRemarks.Text))
                     End With
 
                     Try
@@ -61,18 +64,20 @@ Partial Class APCreditMemoForm
                                     Select Case drUDFlist("validationType")
                                         Case "N" 'TEXT
                                             Dim udfAlpha As TextBox = TryCast(pnlUDF.FindControl("txtU_" & drUDFlist("aliasID")), TextBox)
+                                            cmdTrans.Parameters.AddWithValue("@U_" & drUDFlist("aliasID"), Trim(udfAlpha.Text))
                                             If Trim(strUDFValues) = "" Then
-                                                strUDFValues = "'" & Trim(Replace(udfAlpha.Text, "'", "''")) & "',"
+                                                strUDFValues = "@U_" & drUDFlist("aliasID") & ","
                                             Else
-                                                strUDFValues = strUDFValues & "'" & Trim(Replace(udfAlpha.Text, "'", "''")) & "',"
+                                                strUDFValues = strUDFValues & "@U_" & drUDFlist("aliasID") & ","
                                             End If
 
                                         Case "V" 'Combo Box
                                             Dim udfCombo As DropDownList = TryCast(pnlUDF.FindControl("cboU_" & drUDFlist("aliasID")), DropDownList)
+                                            cmdTrans.Parameters.AddWithValue("@U_" & drUDFlist("aliasID"), Trim(udfCombo.SelectedValue))
                                             If Trim(strUDFValues) = "" Then
-                                                strUDFValues = "'" & Trim(Replace(udfCombo.SelectedValue, "'", "''")) & "',"
+                                                strUDFValues = "@U_" & drUDFlist("aliasID") & ","
                                             Else
-                                                strUDFValues = strUDFValues & "'" & Trim(Replace(udfCombo.SelectedValue, "'", "''")) & "',"
+                                                strUDFValues = strUDFValues & "@U_" & drUDFlist("aliasID") & ","
                                             End If
                                     End Select
                                 ElseIf drUDFlist("dataType") = "N" Then
@@ -151,9 +156,9 @@ Partial Class APCreditMemoForm
                                         " 'A/P Credit Memo', " &
                                         " '" & Format(CDate(txtDeliveryDate.Text), "yyyy-MM-dd") & "', " &
                                         " '" & Format(CDate(txtDocumentDate.Text), "yyyy-MM-dd") & "', " &
-                                    " '" & Replace(Trim(txtVendorCode.Text), "'", "''") & "', " &
-                                    " '" & Replace(Trim(txtVendorRefNo.Text), "'", "''") & "', " &
-                                    " '" & Replace(Trim(txtRemarks.Text), "'", "''") & "', " &
+                                    " @vendorcode, " &
+                                    " @vendorRefNo, " &
+                                    " @remarks, " &
                                     " '" & CDbl(txtTotalPaymentDue.Text) & "', " &
                                     " '" & CDbl(txtDiscount.Text) & "', " &
                                     " '" & CDbl(txtDownPayment.Text) & "', " &
@@ -197,18 +202,20 @@ Partial Class APCreditMemoForm
                                     Select Case drUDFlist("validationType")
                                         Case "N" 'TEXT
                                             Dim udfAlpha As TextBox = TryCast(pnlUDF.FindControl("txtU_" & drUDFlist("aliasID")), TextBox)
+                                            cmdTrans.Parameters.AddWithValue("@U_" & drUDFlist("aliasID"), Trim(udfAlpha.Text))
                                             If Trim(strUDFValues) = "" Then
-                                                strUDFValues = "U_" & drUDFlist("aliasID") & " = '" & Trim(Replace(udfAlpha.Text, "'", "''")) & "',"
+                                                strUDFValues = "U_" & drUDFlist("aliasID") & " = @U_" & drUDFlist("aliasID") & ","
                                             Else
-                                                strUDFValues = strUDFValues & "U_" & drUDFlist("aliasID") & " = '" & Trim(Replace(udfAlpha.Text, "'", "''")) & "',"
+                                                strUDFValues = strUDFValues & "U_" & drUDFlist("aliasID") & " = @U_" & drUDFlist("aliasID") & ","
                                             End If
 
                                         Case "V" 'Combo Box
                                             Dim udfCombo As DropDownList = TryCast(pnlUDF.FindControl("cboU_" & drUDFlist("aliasID")), DropDownList)
+                                            cmdTrans.Parameters.AddWithValue("@U_" & drUDFlist("aliasID"), Trim(udfCombo.SelectedValue))
                                             If Trim(strUDFValues) = "" Then
-                                                strUDFValues = "U_" & drUDFlist("aliasID") & " = '" & Trim(Replace(udfCombo.SelectedValue, "'", "''")) & "',"
+                                                strUDFValues = "U_" & drUDFlist("aliasID") & " = @U_" & drUDFlist("aliasID") & ","
                                             Else
-                                                strUDFValues = strUDFValues & "U_" & drUDFlist("aliasID") & " = '" & Trim(Replace(udfCombo.SelectedValue, "'", "''")) & "',"
+                                                strUDFValues = strUDFValues & "U_" & drUDFlist("aliasID") & " = @U_" & drUDFlist("aliasID") & ","
                                             End If
                                     End Select
                                 ElseIf drUDFlist("dataType") = "N" Then
@@ -257,9 +264,9 @@ Partial Class APCreditMemoForm
                                         "   invType = 'A/P Credit Memo', " &
                                         "   deliveryDate = '" & Format(CDate(txtDeliveryDate.Text), "yyyy-MM-dd") & "', " &
                                         "   documentDate = '" & Format(CDate(txtDocumentDate.Text), "yyyy-MM-dd") & "', " &
-                                        "   vendorcode = '" & Replace(Trim(txtVendorCode.Text), "'", "''") & "', " &
-                                        "   vendorRefNo = '" & Replace(Trim(txtVendorRefNo.Text), "'", "''") & "', " &
-                                        "   remarks = '" & Replace(Trim(txtRemarks.Text), "'", "''") & "', " &
+                                        "   vendorcode = @vendorcode, " &
+                                        "   vendorRefNo = @vendorRefNo, " &
+                                        "   remarks = @remarks, " &
                                         "   totalBeforeDiscount = '" & CDbl(txtTotalPaymentDue.Text) & "', " &
                                         "   discount = '" & CDbl(txtDiscount.Text) & "', " &
                                      "   downpayment = '" & CDbl(txtDownPayment.Text) & "', " &
@@ -358,6 +365,9 @@ Partial Class APCreditMemoForm
                 .Parameters.AddWithValue("@paymentTerms", cboPaymentTerms.SelectedValue)
                 .Parameters.AddWithValue("@docType", cboDocType.SelectedValue)
                 .Parameters.AddWithValue("@currencyCode", cboCurrency.SelectedValue)
+                .Parameters.AddWithValue("@vendorcode", Trim(txtVendorCode.Text))
+                .Parameters.AddWithValue("@vendorRefNo", Trim(txtVendorRefNo.Text))
+                .Parameters.AddWithValue("@remarks", Trim(txtRemarks.Text))
             End With
 
             Try
@@ -370,18 +380,20 @@ Partial Class APCreditMemoForm
                         Select Case drUDFlist("validationType")
                             Case "N" 'TEXT
                                 Dim udfAlpha As TextBox = TryCast(pnlUDF.FindControl("txtU_" & drUDFlist("aliasID")), TextBox)
+                                cmdTrans.Parameters.AddWithValue("@U_" & drUDFlist("aliasID"), Trim(udfAlpha.Text))
                                 If Trim(strUDFValues) = "" Then
-                                    strUDFValues = "U_" & drUDFlist("aliasID") & " = '" & Trim(Replace(udfAlpha.Text, "'", "''")) & "',"
+                                    strUDFValues = "U_" & drUDFlist("aliasID") & " = @U_" & drUDFlist("aliasID") & ","
                                 Else
-                                    strUDFValues = strUDFValues & "U_" & drUDFlist("aliasID") & " = '" & Trim(Replace(udfAlpha.Text, "'", "''")) & "',"
+                                    strUDFValues = strUDFValues & "U_" & drUDFlist("aliasID") & " = @U_" & drUDFlist("aliasID") & ","
                                 End If
 
                             Case "V" 'Combo Box
                                 Dim udfCombo As DropDownList = TryCast(pnlUDF.FindControl("cboU_" & drUDFlist("aliasID")), DropDownList)
+                                cmdTrans.Parameters.AddWithValue("@U_" & drUDFlist("aliasID"), Trim(udfCombo.SelectedValue))
                                 If Trim(strUDFValues) = "" Then
-                                    strUDFValues = "U_" & drUDFlist("aliasID") & " = '" & Trim(Replace(udfCombo.SelectedValue, "'", "''")) & "',"
+                                    strUDFValues = "U_" & drUDFlist("aliasID") & " = @U_" & drUDFlist("aliasID") & ","
                                 Else
-                                    strUDFValues = strUDFValues & "U_" & drUDFlist("aliasID") & " = '" & Trim(Replace(udfCombo.SelectedValue, "'", "''")) & "',"
+                                    strUDFValues = strUDFValues & "U_" & drUDFlist("aliasID") & " = @U_" & drUDFlist("aliasID") & ","
                                 End If
                         End Select
                     ElseIf drUDFlist("dataType") = "N" Then
@@ -428,10 +440,10 @@ Partial Class APCreditMemoForm
                     "   transDate = '" & Format(CDate(txtTransDate.Text), "yyyy-MM-dd") & "', " &
                     "   deliveryDate = '" & Format(CDate(txtDeliveryDate.Text), "yyyy-MM-dd") & "', " &
                     "   documentDate = '" & Format(CDate(txtDocumentDate.Text), "yyyy-MM-dd") & "', " &
-                    "   vendorcode = '" & Replace(Trim(txtVendorCode.Text), "'", "''") & "', " &
+                    "   vendorcode = @vendorcode, " &
                     "   doctype = @docType, " &
-                    "   vendorRefNo = '" & Replace(Trim(txtVendorRefNo.Text), "'", "''") & "', " &
-                    "   remarks = '" & Replace(Trim(txtRemarks.Text), "'", "''") & "', " &
+                    "   vendorRefNo = @vendorRefNo, " &
+                    "   remarks = @remarks, " &
                     "   totalBeforeDiscount = '" & CDbl(txtTotalPaymentDue.Text) & "', " &
                     "   discount = '" & CDbl(txtDiscount.Text) & "', " &
                     "   freight = '" & CDbl(txtFreight.Text) & "', " &

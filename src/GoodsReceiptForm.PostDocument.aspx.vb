@@ -12,6 +12,7 @@ Partial Class GoodsReceiptForm
         '/ VARIABLE DECLARATION AND ASSIGNMENT
         Dim sUDF1 As String = ""
         Dim sUDFValue As String = ""
+        Dim udfValues As New Dictionary(Of String, String)
         Dim ds As New DataTable
         ds = CustomFields(g_TableName)
         For Each dr In ds.Rows
@@ -25,17 +26,19 @@ Partial Class GoodsReceiptForm
                 Select Case dr.Item("validationType")
                     Case "N"
                         Dim txtEdit As TextBox = TryCast(pnlUDF.FindControl("txtU_" & dr.Item("aliasID")), TextBox)
+                        udfValues("@U_" & dr.Item("aliasID")) = Trim(txtEdit.Text)
                         If Trim(sUDFValue) = "" Then
-                            sUDFValue = "'" & Trim(Replace(txtEdit.Text, "'", "''")) & "',"
+                            sUDFValue = "@U_" & dr.Item("aliasID") & ","
                         Else
-                            sUDFValue &= "'" & Trim(Replace(txtEdit.Text, "'", "''")) & "',"
+                            sUDFValue &= "@U_" & dr.Item("aliasID") & ","
                         End If
                     Case "V"
                         Dim cboEdit As DropDownList = TryCast(pnlUDF.FindControl("cboU_" & dr.Item("aliasID")), DropDownList)
+                        udfValues("@U_" & dr.Item("aliasID")) = Trim(cboEdit.SelectedValue)
                         If Trim(sUDFValue) = "" Then
-                            sUDFValue = "'" & Trim(Replace(cboEdit.SelectedValue, "'", "''")) & "',"
+                            sUDFValue = "@U_" & dr.Item("aliasID") & ","
                         Else
-                            sUDFValue &= "'" & Trim(Replace(cboEdit.SelectedValue, "'", "''")) & "',"
+                            sUDFValue &= "@U_" & dr.Item("aliasID") & ","
                         End If
                 End Select
             ElseIf dr.Item("dataType") = "N" Then
@@ -109,16 +112,16 @@ GenerateNewTransNo:
                             Case "N"
                                 Dim txtEdit As TextBox = TryCast(pnlUDF.FindControl("txtU_" & dr.Item("aliasID")), TextBox)
                                 If Trim(updtUdf) = "" Then
-                                    updtUdf = "U_" & dr.Item("aliasID") & " = '" & Trim(Replace(txtEdit.Text, "'", "''")) & "',"
+                                    updtUdf = "U_" & dr.Item("aliasID") & " = @U_" & dr.Item("aliasID") & ","
                                 Else
-                                    updtUdf &= "U_" & dr.Item("aliasID") & " = '" & Trim(Replace(txtEdit.Text, "'", "''")) & "',"
+                                    updtUdf &= "U_" & dr.Item("aliasID") & " = @U_" & dr.Item("aliasID") & ","
                                 End If
                             Case "V"
                                 Dim cboEdit As DropDownList = TryCast(pnlUDF.FindControl("cboU_" & dr.Item("aliasID")), DropDownList)
                                 If Trim(updtUdf) = "" Then
-                                    updtUdf = "U_" & dr.Item("aliasID") & " = '" & Trim(Replace(cboEdit.SelectedValue, "'", "''")) & "',"
+                                    updtUdf = "U_" & dr.Item("aliasID") & " = @U_" & dr.Item("aliasID") & ","
                                 Else
-                                    updtUdf &= "U_" & dr.Item("aliasID") & " = '" & Trim(Replace(cboEdit.SelectedValue, "'", "''")) & "',"
+                                    updtUdf &= "U_" & dr.Item("aliasID") & " = @U_" & dr.Item("aliasID") & ","
                                 End If
                         End Select
                     ElseIf dr.Item("dataType") = "N" Then
@@ -174,6 +177,9 @@ GenerateNewTransNo:
                         .Parameters.AddWithValue("@issuetype", cboType.SelectedValue)
                         .Parameters.AddWithValue("@docReference", Trim(txtDocReference.Text))
                         .Parameters.AddWithValue("@remarks", Trim(txtRemarks.Text))
+                        For Each udf In udfValues
+                            .Parameters.AddWithValue(udf.Key, udf.Value)
+                        Next
                         .ExecuteNonQuery()
                         .Parameters.Clear()
                     End With
@@ -235,6 +241,9 @@ GenerateNewTransNo:
                         .Parameters.AddWithValue("@issuetype", cboType.SelectedValue)
                         .Parameters.AddWithValue("@docReference", Trim(txtDocReference.Text))
                         .Parameters.AddWithValue("@remarks", Trim(txtRemarks.Text))
+                        For Each udf In udfValues
+                            .Parameters.AddWithValue(udf.Key, udf.Value)
+                        Next
                         .ExecuteNonQuery()
                         .Parameters.Clear()
                     End With

@@ -92,9 +92,12 @@ Public Class ProductionOrderForm
             & "        and i.isActive = 1" _
             & "        and i.invntItem = 1" _
             & "        /*and i.procurementMethod = 'MAKE'*/ " _
-            & "        and  i.itmcode = '" & Replace(txtProductNo.Text, "'", "''") & "' " _
+            & "        and  i.itmcode = @productNo " _
             & "order by itmnme "
-        dtData = dbCon.GetSQLQuery(mSQL, Session("dbName"))
+        Using conn = dbCon.GetConnection(Session("dbName")), da As New MySqlDataAdapter(mSQL, conn)
+            da.SelectCommand.Parameters.AddWithValue("@productNo", txtProductNo.Text)
+            da.Fill(dtData)
+        End Using
 
         If dtData.Rows.Count > 0 Then
             For Each dataRow In dtData.Rows
@@ -117,9 +120,12 @@ Public Class ProductionOrderForm
 
         mSQL = "Select distinct    i.bomID as bomID,    i.bomName as bomName " _
             & "from bomproduct i where i.isActive = 1" _
-            & "    and i.productNo = '" & Replace(productNo, "'", "''") & "' " _
+            & "    and i.productNo = @productNo " _
             & "order by bomName "
-        dtData = dbCon.GetSQLQuery(mSQL, Session("dbName"))
+        Using conn = dbCon.GetConnection(Session("dbName")), da As New MySqlDataAdapter(mSQL, conn)
+            da.SelectCommand.Parameters.AddWithValue("@productNo", productNo)
+            da.Fill(dtData)
+        End Using
 
         If dtData.Rows.Count = 0 Then
             cboBoMName.Items.Add(New ListItem("Free Entry", "0"))
@@ -519,30 +525,30 @@ Public Class ProductionOrderForm
                             & ") Values (  " _
                             & "'" & MySqlHelper.EscapeString(Trim(txtTransNo.Text)) & "',  " _
                             & "'" & Replace(Trim(Session("brcode")), "'", "''") & "',  " _
-                            & "'" & Replace(Trim(txtWareHouse.Text), "'", "''") & "',  " _
+                            & "@warehouse,  " _
                             & "'" & Format(CDate(txtTransDate.Text), "yyyy-MM-dd") & "',  " _
                             & "'" & Format(CDate(txtStartDate.Text), "yyyy-MM-dd") & "',  " _
                             & "'" & Format(CDate(txtEndDate.Text), "yyyy-MM-dd") & "',  " _
-                            & "'" & Replace(Trim(cboProductionType.SelectedValue), "'", "''") & "',  " _
+                            & "@productionType,  " _
                             & "'" & cboStatus.SelectedValue & "',  " _
-                            & "'" & Replace(Trim(txtProductNo.Text), "'", "''") & "',  " _
+                            & "@productNo,  " _
                             & "'" & cboBoMName.SelectedValue & "',  " _
                             & "'" & CDbl(txtPlannedQty.Text) & "',  " _
-                            & "'" & Replace(Trim(txtUoMName.Text), "'", "''") & "',  " _
-                            & "'" & Replace(Trim(txtRemarks.Text), "'", "''") & "',  " _
-                            & "'" & Replace(Trim(txtSalesOrder.Text), "'", "''") & "',  " _
-                            & "'" & Replace(Trim(txtSOCustomerCode.Text), "'", "''") & "',  " _
-                            & "'" & Replace(Trim(txtSOCustomerName.Text), "'", "''") & "',  " _
-                            & "'" & Replace(Trim(txtDistrRule.Text), "'", "''") & "',  " _
-                            & "'" & Replace(Trim(txtProject.Text), "'", "''") & "',  " _
+                            & "@UoMName,  " _
+                            & "@remarks,  " _
+                            & "@salesOrderNo,  " _
+                            & "@soCustomerNo,  " _
+                            & "@soCustomerName,  " _
+                            & "@distributionRule,  " _
+                            & "@projectcode,  " _
                             & "'" & CDbl(txtPercentYield.Text) & "',  " _
-                            & "'" & Replace(Trim(txtByProductNo.Text), "'", "''") & "',  " _
-                            & "'" & Replace(Trim(cboPlant.SelectedValue), "'", "''") & "',  " _
-                            & "'" & Replace(Trim(txtPopOcrCode.Text), "'", "''") & "',  " _
-                            & "'" & Replace(Trim(txtPopOcrCode2.Text), "'", "''") & "',  " _
-                            & "'" & Replace(Trim(txtPopOcrCode3.Text), "'", "''") & "',  " _
-                            & "'" & Replace(Trim(txtPopOcrCode4.Text), "'", "''") & "',  " _
-                            & "'" & Replace(Trim(txtPopOcrCode5.Text), "'", "''") & "',  " _
+                            & "@byProductNo,  " _
+                            & "@plantCode,  " _
+                            & "@ocrCode,  " _
+                            & "@ocrCode2,  " _
+                            & "@ocrCode3,  " _
+                            & "@ocrCode4,  " _
+                            & "@ocrCode5,  " _
                             & "'1',  " _
                             & "now(),  " _
                             & "'" & Session("usercd") & "' " _
@@ -550,6 +556,23 @@ Public Class ProductionOrderForm
 
                         comm.CommandText = mSQL
                         comm.CommandType = CommandType.Text
+                        comm.Parameters.AddWithValue("@warehouse", Trim(txtWareHouse.Text))
+                        comm.Parameters.AddWithValue("@productionType", Trim(cboProductionType.SelectedValue))
+                        comm.Parameters.AddWithValue("@productNo", Trim(txtProductNo.Text))
+                        comm.Parameters.AddWithValue("@UoMName", Trim(txtUoMName.Text))
+                        comm.Parameters.AddWithValue("@remarks", Trim(txtRemarks.Text))
+                        comm.Parameters.AddWithValue("@salesOrderNo", Trim(txtSalesOrder.Text))
+                        comm.Parameters.AddWithValue("@soCustomerNo", Trim(txtSOCustomerCode.Text))
+                        comm.Parameters.AddWithValue("@soCustomerName", Trim(txtSOCustomerName.Text))
+                        comm.Parameters.AddWithValue("@distributionRule", Trim(txtDistrRule.Text))
+                        comm.Parameters.AddWithValue("@projectcode", Trim(txtProject.Text))
+                        comm.Parameters.AddWithValue("@byProductNo", Trim(txtByProductNo.Text))
+                        comm.Parameters.AddWithValue("@plantCode", Trim(cboPlant.SelectedValue))
+                        comm.Parameters.AddWithValue("@ocrCode", Trim(txtPopOcrCode.Text))
+                        comm.Parameters.AddWithValue("@ocrCode2", Trim(txtPopOcrCode2.Text))
+                        comm.Parameters.AddWithValue("@ocrCode3", Trim(txtPopOcrCode3.Text))
+                        comm.Parameters.AddWithValue("@ocrCode4", Trim(txtPopOcrCode4.Text))
+                        comm.Parameters.AddWithValue("@ocrCode5", Trim(txtPopOcrCode5.Text))
                         comm.ExecuteNonQuery()
 
                         mSQL = "Update productionorderl set " _
@@ -735,8 +758,11 @@ Public Class ProductionOrderForm
 
         mSQL = "Select * from productionorderl where transno='' " _
             & "       and addedByUser='" & Session("usercd") & "' " _
-            & "       and itemcd='" & Replace(Trim(txtItemCode.Text), "'", "''") & "' "
-        dtData = dbCon.GetSQLQuery(mSQL, Session("dbName"))
+            & "       and itemcd=@itemcd "
+        Using conn = dbCon.GetConnection(Session("dbName")), da As New MySqlDataAdapter(mSQL, conn)
+            da.SelectCommand.Parameters.AddWithValue("@itemcd", Trim(txtItemCode.Text))
+            da.Fill(dtData)
+        End Using
         If dtData.Rows.Count = 0 Then
             mSQL = "Insert Into productionorderl ( " _
                 & " transno,  " _
@@ -759,21 +785,28 @@ Public Class ProductionOrderForm
                 & "'" & Session("transNo") & "', " _
                 & " '" & Session("brcode") & "', " _
                 & " 'Items', " _
-                & " '" & Replace(Trim(txtItemCode.Text), "'", "''") & "', " _
-                & " '" & Replace(Trim(txtDescription.Text), "'", "''") & "', " _
+                & " @itemcd, " _
+                & " @itemnm, " _
                 & " '" & CDbl(txtQty.Text) & "', " _
                 & " '" & CDbl(txtQty.Text) & "', " _
                 & " '0', " _
                 & " '0', " _
                 & " '" & CDbl(txtAvailableQty.Text) & "', " _
-                & " '" & Replace(Trim(txtUoM.Text), "'", "''") & "', " _
+                & " @UoM, " _
                 & " 'Manual', " _
-                & " '" & Replace(Trim(txtWareHouse.Text), "'", "''") & "', " _
+                & " @wrhse, " _
                 & " '1', " _
                 & " now(), " _
                 & " '" & Session("usercd") & "' " _
                 & " ) "
-            dbCon.RunSQL(mSQL, Session("dbName"))
+            Using conn = dbCon.GetConnection(Session("dbName")), cmd As New MySqlCommand(mSQL, conn)
+                cmd.Parameters.AddWithValue("@itemcd", Trim(txtItemCode.Text))
+                cmd.Parameters.AddWithValue("@itemnm", Trim(txtDescription.Text))
+                cmd.Parameters.AddWithValue("@UoM", Trim(txtUoM.Text))
+                cmd.Parameters.AddWithValue("@wrhse", Trim(txtWareHouse.Text))
+                conn.Open()
+                cmd.ExecuteNonQuery()
+            End Using
         End If
 
         txtItemCode.Text = ""
@@ -981,8 +1014,12 @@ Public Class ProductionOrderForm
 
             mSQL = "Select * from productionorderl where transno='' " _
                     & "       and addedByUser='" & Session("usercd") & "' " _
-                    & "       and itemcd='" & Replace(Trim(dataRow("itemcode")), "'", "''") & "' "
-            dtItemDetails = db.GetSQLQuery(mSQL, Session("dbName"))
+                    & "       and itemcd=@itemcd "
+            dtItemDetails = New DataTable
+            Using conn = db.GetConnection(Session("dbName")), da As New MySqlDataAdapter(mSQL, conn)
+                da.SelectCommand.Parameters.AddWithValue("@itemcd", Trim(dataRow("itemcode")))
+                da.Fill(dtItemDetails)
+            End Using
             If dtItemDetails.Rows.Count = 0 Then
                 mSQL = "Insert Into productionorderl ( " _
                             & " transno,  " _
@@ -1005,21 +1042,29 @@ Public Class ProductionOrderForm
                             & "'',  " _
                             & " '" & Session("brcode") & "',  " _
                             & " 'Items',  " _
-                            & " '" & Replace(Trim(dataRow("itemcode")), "'", "''") & "',  " _
-                            & " '" & Replace(Trim(dataRow("itmnme")), "'", "''") & "',  " _
+                            & " @itemcd,  " _
+                            & " @itemnm,  " _
                             & " '" & CDbl(dataRow("qty")) & "',  " _
                             & " '" & CDbl(dataRow("qty")) * mPlannedQty & "',  " _
                             & " '0',  " _
                             & " '0',  " _
                             & " '" & CDbl(dataRow("availableQty")) & "',  " _
-                            & " '" & Replace(Trim(dataRow("InventoryUoM")), "'", "''") & "',  " _
-                            & " '" & Replace(Trim(dataRow("issuemethod")), "'", "''") & "',  " _
-                            & " '" & Replace(Trim(dataRow("wrhse")), "'", "''") & "',  " _
+                            & " @UoM,  " _
+                            & " @issueMethod,  " _
+                            & " @wrhse,  " _
                             & " '1',  " _
                             & " now(),  " _
                             & " '" & Session("usercd") & "' " _
                             & " ) "
-                db.RunSQL(mSQL, Session("dbName"))
+                Using conn = db.GetConnection(Session("dbName")), cmd As New MySqlCommand(mSQL, conn)
+                    cmd.Parameters.AddWithValue("@itemcd", Trim(dataRow("itemcode")))
+                    cmd.Parameters.AddWithValue("@itemnm", Trim(dataRow("itmnme")))
+                    cmd.Parameters.AddWithValue("@UoM", Trim(dataRow("InventoryUoM")))
+                    cmd.Parameters.AddWithValue("@issueMethod", Trim(dataRow("issuemethod")))
+                    cmd.Parameters.AddWithValue("@wrhse", Trim(dataRow("wrhse")))
+                    conn.Open()
+                    cmd.ExecuteNonQuery()
+                End Using
             End If
         Next
     End Sub
@@ -1148,8 +1193,11 @@ Public Class ProductionOrderForm
             & "Left Join prclst p on i.itmcode=p.itemcode and listname = 'Regular Purchase Price' " _
             & "where i.isActive = 1 " _
             & "   and ( (i.invntItem = 1) ) " _
-            & "   and  i.itmcode='" & Replace(Trim(itemCode), "'", "''") & "' "
-        dtData = dbCon.GetSQLQuery(mSQL, Session("dbName"))
+            & "   and  i.itmcode=@itemCode "
+        Using conn = dbCon.GetConnection(Session("dbName")), da As New MySqlDataAdapter(mSQL, conn)
+            da.SelectCommand.Parameters.AddWithValue("@itemCode", Trim(itemCode))
+            da.Fill(dtData)
+        End Using
 
         For Each dataRow In dtData.Rows
             Me.txtUoM.Text = dataRow("inventoryUoM")
@@ -1596,31 +1644,48 @@ Public Class ProductionOrderForm
                 Dim lblPolID As Label = TryCast(gvRow.Cells(0).FindControl("lblPolID"), Label)
 
                 mSQL = "Update ProductionOrderl Set" _
-                    & "   ocrCode = '" & Trim(Replace(Me.txtPopOcrCode.Text, "'", "''")) & "'," _
-                    & "   ocrCode2 = '" & Trim(Replace(Me.txtPopOcrCode2.Text, "'", "''")) & "'," _
-                    & "   ocrCode3 = '" & Trim(Replace(Me.txtPopOcrCode3.Text, "'", "''")) & "'," _
-                    & "   ocrCode4 = '" & Trim(Replace(Me.txtPopOcrCode4.Text, "'", "''")) & "'," _
-                    & "   ocrCode5 = '" & Trim(Replace(Me.txtPopOcrCode5.Text, "'", "''")) & "' " _
+                    & "   ocrCode = @ocrCode," _
+                    & "   ocrCode2 = @ocrCode2," _
+                    & "   ocrCode3 = @ocrCode3," _
+                    & "   ocrCode4 = @ocrCode4," _
+                    & "   ocrCode5 = @ocrCode5 " _
                     & " Where polID = '" & MySqlHelper.EscapeString(lblPolID.Text) & "' "
 
-                dbCon.RunSQL(mSQL, Session("dbName"))
+                Using conn = dbCon.GetConnection(Session("dbName")), cmd As New MySqlCommand(mSQL, conn)
+                    cmd.Parameters.AddWithValue("@ocrCode", Trim(Me.txtPopOcrCode.Text))
+                    cmd.Parameters.AddWithValue("@ocrCode2", Trim(Me.txtPopOcrCode2.Text))
+                    cmd.Parameters.AddWithValue("@ocrCode3", Trim(Me.txtPopOcrCode3.Text))
+                    cmd.Parameters.AddWithValue("@ocrCode4", Trim(Me.txtPopOcrCode4.Text))
+                    cmd.Parameters.AddWithValue("@ocrCode5", Trim(Me.txtPopOcrCode5.Text))
+                    conn.Open()
+                    cmd.ExecuteNonQuery()
+                End Using
             End If
         Next
 
         mSQL = "Update ProductionOrderh Set" _
             & "   productionStat = '" & Me.cboStatus.SelectedValue & "'," _
-            & "   distributionRule = '" & Trim(Replace(Me.txtDistrRule.Text, "'", "''")) & "'," _
-            & "   ocrCode = '" & Trim(Replace(Me.txtPopOcrCode.Text, "'", "''")) & "'," _
-            & "   ocrCode = '" & Trim(Replace(Me.txtPopOcrCode.Text, "'", "''")) & "'," _
-            & "   ocrCode2 = '" & Trim(Replace(Me.txtPopOcrCode2.Text, "'", "''")) & "'," _
-            & "   ocrCode3 = '" & Trim(Replace(Me.txtPopOcrCode3.Text, "'", "''")) & "'," _
-            & "   ocrCode4 = '" & Trim(Replace(Me.txtPopOcrCode4.Text, "'", "''")) & "'," _
-            & "   ocrCode5 = '" & Trim(Replace(Me.txtPopOcrCode5.Text, "'", "''")) & "'," _
+            & "   distributionRule = @distributionRule," _
+            & "   ocrCode = @ocrCode," _
+            & "   ocrCode = @ocrCode," _
+            & "   ocrCode2 = @ocrCode2," _
+            & "   ocrCode3 = @ocrCode3," _
+            & "   ocrCode4 = @ocrCode4," _
+            & "   ocrCode5 = @ocrCode5," _
             & "   dtLastModified = now()," _
             & "   lastModifiedByUser = '" & Trim(Replace(Session("usercd"), "'", "''")) & "'" _
             & " Where transno = '" & Session("transNo") & "' "
 
-        dbCon.RunSQL(mSQL, Session("dbName"))
+        Using conn = dbCon.GetConnection(Session("dbName")), cmd As New MySqlCommand(mSQL, conn)
+            cmd.Parameters.AddWithValue("@distributionRule", Trim(Me.txtDistrRule.Text))
+            cmd.Parameters.AddWithValue("@ocrCode", Trim(Me.txtPopOcrCode.Text))
+            cmd.Parameters.AddWithValue("@ocrCode2", Trim(Me.txtPopOcrCode2.Text))
+            cmd.Parameters.AddWithValue("@ocrCode3", Trim(Me.txtPopOcrCode3.Text))
+            cmd.Parameters.AddWithValue("@ocrCode4", Trim(Me.txtPopOcrCode4.Text))
+            cmd.Parameters.AddWithValue("@ocrCode5", Trim(Me.txtPopOcrCode5.Text))
+            conn.Open()
+            cmd.ExecuteNonQuery()
+        End Using
 
         EnableFields(False)
         txtTransNo.Enabled = False

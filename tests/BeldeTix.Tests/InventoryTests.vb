@@ -373,6 +373,28 @@ Public Class InventoryTests
         Assert.Equal(2, CInt(Db.Scalar("select count(*) from serialbatchinventorymovement where itemcode=@p0 and transno=@p1", managed, transNo)))
         Assert.Equal(2, CInt(Db.Scalar("select count(*) from osri where itemcode=@p0 and remqty=1", managed)))
     End Sub
+
+    <Fact>
+    Public Sub GoodsReceiptKeepsItsUserDefinedFieldAsTyped()
+        Db.Execute("alter table greceipth add column if not exists U_GRBIN varchar(50) null")
+        Db.Execute("delete from oudf where tableID='greceipth' and aliasID='GRBIN'")
+        Db.Execute("insert into oudf (tableID, fieldID, aliasID, descr, datatype, structureType, typeSize, validationType, isActive) values ('greceipth', 0, 'GRBIN', 'Bin', 'A', 'R', '50', 'N', 1)")
+        Try
+            ' posted at once, and posted from a draft (the draft's row is updated)
+            Dim b = NewReceiptOfTwo(ReceiptType, NewItem("None", 0))
+            b.Click("btnPost", Fields("cboType", ReceiptType, "txtDocReference", "GR4", "txtU_GRBIN", "Rack 4\12"))
+            Assert.Equal("Posted", Status(b))
+            Assert.Equal("Rack 4\12", CStr(Db.Scalar("select U_GRBIN from greceipth where transno=@p0", b.Text("txtTransNo"))))
+            b = NewReceiptOfTwo(ReceiptType, NewItem("None", 0))
+            b.Click("btnSaveAsDraft", Fields("cboType", ReceiptType, "txtDocReference", "GR5"))
+            b.Click("btnEdit")
+            b.Click("btnPost", Fields("cboType", ReceiptType, "txtDocReference", "GR5", "txtU_GRBIN", "Rack 5\13"))
+            Assert.Equal("Posted", Status(b))
+            Assert.Equal("Rack 5\13", CStr(Db.Scalar("select U_GRBIN from greceipth where transno=@p0", b.Text("txtTransNo"))))
+        Finally
+            Db.Execute("delete from oudf where tableID='greceipth' and aliasID='GRBIN'")
+        End Try
+    End Sub
 #End Region
 
 #Region "Inventory transfer"
@@ -671,14 +693,14 @@ Public Class InventoryTests
     End Function
 
     ''' <summary>A production order of the product's BOM for the quantity, added from the list page; returns its number.</summary>
-    Friend Shared Function AddProductionOrder(b As Browser, bom As String(), qty As String) As String
+    Friend Shared Function AddProductionOrder(b As Browser, bom As String(), qty As String, Optional remarks As String = "from the BOM") As String
         b.Get("Production/ProductionOrderListForm.aspx")
         b.Click("btnNewBranch")
         Assert.Contains("ProductionOrderForm.aspx", b.Url)
         b.Click("btnSearchProduct", Fields("txtSearchProduct", "Item " & bom(0)))
         b.PostBack("ctl00$MainContent$gvProductList", "Select$" & RowOf(b, "gvProductList", bom(0)))
         b.PostBack("cboBoMName", "", Fields("cboBoMName", bom(1), "txtPlannedQty", qty))
-        b.Click("btnPost", Fields("cboPlant", Plant, "txtRemarks", "from the BOM"))
+        b.Click("btnPost", Fields("cboPlant", Plant, "txtRemarks", remarks))
         Assert.Contains("Record Successfully Saved", Alert(b))
         Return b.Text("txtTransNo")
     End Function
@@ -686,10 +708,18 @@ Public Class InventoryTests
     <Fact>
     Public Sub ProductionOrderTakesItsMaterialsFromTheBomAndIsReleasedWithAnAddedItem()
         Dim bom = NewBom()
+        ' item codes with a backslash: a raw material of the BOM and the added item
+        Db.Execute("update bomrawmaterials set itemcode=@p1 where itemcode=@p0", bom(2), bom(2) & "\1")
+        Db.Execute("update item set itmcode=@p1 where itmcode=@p0", bom(2), bom(2) & "\1")
+        bom(2) &= "\1"
         Dim extra = NewItem("None", 10)
+        Dim extraName = "Item " & extra
+        Db.Execute("update item set itmcode=@p1 where itmcode=@p0", extra, extra & "\1")
+        extra &= "\1"
         Dim b = NewUserBrowser()
-        Dim transNo = AddProductionOrder(b, bom, "3")
+        Dim transNo = AddProductionOrder(b, bom, "3", "from the BOM in C:\boms")
         Assert.StartsWith("PROD-000-", transNo)
+        Assert.Equal("from the BOM in C:\boms", CStr(Db.Scalar("select remarks from productionorderh where transno=@p0", transNo)))
         Dim lines = Db.Table("select itemcd, BasedQty, plannedQty, wrhse from productionorderl where transno=@p0 order by itemcd", transNo)
         Assert.Equal(2, lines.Rows.Count)
         Assert.Equal(6D, CDec(Db.Scalar("select plannedQty from productionorderl where transno=@p0 and itemcd=@p1", transNo, bom(2))))
@@ -697,7 +727,7 @@ Public Class InventoryTests
         Assert.Equal("Planned", CStr(Db.Scalar("select productionStat from productionorderh where transno=@p0", transNo)))
 
         b.Click("btnEdit")
-        b.Click("btnSearchItem", Fields("txtSearchItem", "Item " & extra))
+        b.Click("btnSearchItem", Fields("txtSearchItem", extraName))
         b.PostBack("ctl00$MainContent$gvItemList", "Select$" & RowOf(b, "gvItemList", extra))
         Assert.Contains("ShowEditPop", b.Html)
         b.Click("btnSaveEdit", Fields("txtQty", "4"))
@@ -728,6 +758,10 @@ Public Class InventoryTests
         b.Click("btnPost", Fields("txtPlannedQty", "1"))
         Assert.Contains("Please add a raw materials first", Alert(b))
         Assert.Equal(0, CInt(Db.Scalar("select count(*) from productionorderh where productNo=@p0", product)))
+        Dim typed = NewItem("None", 0)
+        Db.Execute("update item set itmcode=@p1 where itmcode=@p0", typed, typed & "\1")
+        b.PostBack("txtProductNo", "", Fields("txtProductNo", typed & "\1"))
+        Assert.Equal("Item " & typed, b.Text("lblProductName"))
     End Sub
 #End Region
 

@@ -515,6 +515,37 @@ Public Class PayablesTests
                 Assert.Equal(2L, CLng(Db.Scalar("select count(*) from apcreditmemol where transno=@p0 and basedTransNo=@p1", b.Text("txtTransNo"), ret)))
             End Sub)
     End Sub
+
+    <Fact>
+    Public Sub CreditMemo_SavedAsDraftAndEdited_KeepsItsTextsAsTyped()
+        WithDimensions(0,
+            Sub()
+                Dim vendor = NewVendor()
+                Dim item = NewItem(vendor, "A")
+                Dim ret = FixtureNo("GRT")
+                Db.Execute("insert into goodsreturnh (transNo, brcode, status, transDate, deliveryDate, documentDate, vendorcode, vendorRefNo, totalBeforeDiscount, discount, freight, tax, " &
+                           "totalPaymentDue, paymentTerms, docType, dtAdded, addedByUser) values (@p0, '000', 'Open', now(), now(), now(), @p1, 'RT', 100, 0, 0, 0, 100, @p2, 'Item', now(), 'manager')", ret, vendor, "T" & vendor)
+                Db.Execute("insert into goodsreturnl (transno, brcode, usercd, serNo, itemcd, itemnm, qty, openQty, unitPrice, UoMCode, wrhse, itemsperunit, lnstatus, dtAdded) " &
+                           "values (@p0, '000', 'manager', @p1, @p1, @p1, 1, 1, 100, 'PC', 'WHSEMAIN', 1, '', now())", ret, item)
+
+                Dim b = NewUserBrowser()
+                b.Get("Purchasing/apcreditMemoListForm.aspx")
+                b.Click("btnNewBranch")
+                b.Click("btnSearchVendor", Fields("txtSearchVendor", vendor))
+                b.PostBack("gvVendorList", "Select$0")
+                b.Click("btnCopyFromReturn")
+                b.PostBack("gvCopyFromReturn", "Select$" & RowIndex(b, "gvCopyFromReturn", ret))
+                b.Click("btnApplyChanges")
+                b.Click("btnSaveAsDraft", Fields("txtVendorRefNo", "SI\2024"))
+                Assert.Equal("Record Successfully Saved!", Alert(b))
+                Assert.Equal("SI\2024", CStr(Db.Scalar("select vendorRefNo from apcreditmemoh where vendorcode=@p0", vendor)))
+                b.Click("btnEdit")
+                b.Click("btnApplyChanges")
+                b.Click("btnSaveAsDraft", Fields("txtRemarks", "see C:\boms"))
+                Assert.Equal("Record Successfully Updated!", Alert(b))
+                Assert.Equal("see C:\boms", CStr(Db.Scalar("select remarks from apcreditmemoh where vendorcode=@p0", vendor)))
+            End Sub)
+    End Sub
 #End Region
 
 #Region "Procurement plans"
