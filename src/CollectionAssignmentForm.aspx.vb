@@ -148,7 +148,7 @@ Partial Public Class CollectionAssignmentForm
 
 
         ' An empty Session("bCode") means a new record. Otherwise it holds the id of the row
-        ' picked in gvList.
+        ' picked in gvList or of the row this page has just added.
         If Session("bCode") = "" Then
 
             mSQL = "Insert Into collectassignment ( " &
@@ -169,7 +169,7 @@ Partial Public Class CollectionAssignmentForm
                     " '" & Format(CDate(txtAssignedDate.Text), "yyyy-MM-dd") & "',  " &
                     " now(),  " &
                     " '" & SqlLiteral(Session("usercd")) & "'" &
-                    " ) "
+                    " ); select LAST_INSERT_ID() as id"
 
         Else
 
@@ -183,11 +183,14 @@ Partial Public Class CollectionAssignmentForm
         End If
 
         Try
-            mDB.RunSQL(mSQL, Session("dbName"))
+            ' The insert returns the new row's id, which becomes the record's key so a later save
+            ' updates it.
+            Dim dtSaved As DataTable = mDB.GetSQLQuery(mSQL, Session("dbName"))
             ShowPopupMessage("Record Successfully Updated!", "Saved!")
 
             EnableFields(False)
             Session("code") = txtCode.Text
+            If Session("bCode") = "" Then Session("bCode") = CStr(dtSaved.Rows(0)("id"))
 
             ViewData()
 

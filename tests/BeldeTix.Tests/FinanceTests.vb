@@ -801,10 +801,14 @@ Public Class FinanceTests
         b.Click("btnSave", F("txtAddress", "Main St", "txtAssignedDate", "01/15/2025", "cboUsers", "manager", "cboStatus", "1"))
         Assert.Contains("Record Successfully Updated!", Alerts(b))
         Assert.Equal("manager", Db.Scalar("SELECT usercd FROM collectassignment WHERE customercode = @p0", customer))
+        ' Edit and Save right after adding update the new row
+        b.Click("btnEdit")
+        b.Click("btnSave", F("txtAddress", "First St"))
+        Assert.Equal("First St", Db.Scalar("SELECT group_concat(customerAddress) FROM collectassignment WHERE customercode = @p0", customer))
 
         b.Click("btnSearch", F("txtSearch", customer))
         b.PostBack("gvList", "Select$0")
-        Assert.Equal("Main St", b.Text("txtAddress"))
+        Assert.Equal("First St", b.Text("txtAddress"))
         b.Click("btnEdit")
         b.Click("btnSave", F("txtAddress", "Second St"))
         Assert.Equal("Second St", Db.Scalar("SELECT customerAddress FROM collectassignment WHERE customercode = @p0", customer))
