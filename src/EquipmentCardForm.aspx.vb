@@ -208,7 +208,7 @@ Public Class EquipmentCardForm
                     sUDF = sUDF & "ifnull(U_" & drUDF("aliasID") & ",'') as U_" & drUDF("aliasID") & ","
                 End If
 
-                If drUDF("dataType") = "A" Then
+                If drUDF("dataType") = "A" OrElse drUDF("dataType") = "T" Then
                     Select Case drUDF("validationType")
                         Case "N"
                             Dim txt2 As TextBox = TryCast(pnlUDF.FindControl("txtU_" & drUDF("aliasID")), TextBox)
@@ -229,6 +229,12 @@ Public Class EquipmentCardForm
                             If cboUDF.Items.FindByValue(CStr(row("U_" & drUDF("aliasID")))) IsNot Nothing Then
                                 cboUDF.SelectedValue = row("U_" & drUDF("aliasID"))
                             End If
+                    End Select
+                ElseIf drUDF("dataType") = "D" Then
+                    Select Case drUDF("validationType")
+                        Case "N"
+                            Dim txt4 As TextBox = TryCast(pnlUDF.FindControl("txtU_" & drUDF("aliasID")), TextBox)
+                            If IsDate(row("U_" & drUDF("aliasID"))) Then txt4.Text = Format(CDate(row("U_" & drUDF("aliasID"))), "yyyy-MM-dd")
                     End Select
                 End If
 
@@ -371,7 +377,7 @@ Public Class EquipmentCardForm
                     sFld = sFld & "U_" & drFields("aliasID") & ","
                 End If
 
-                If drFields("dataType") = "A" Then
+                If drFields("dataType") = "A" OrElse drFields("dataType") = "T" Then
                     Select Case drFields("validationType")
                         Case "N"
                             Dim txt As TextBox = TryCast(pnlUDF.FindControl("txtU_" & drFields("aliasID")), TextBox)
@@ -418,6 +424,13 @@ Public Class EquipmentCardForm
                                 ShowPopupMessage("Please enter a valid numeric value for " & Replace(drFields("descr"), "'", ""), "Invalid entry")
 
                             End If
+                    End Select
+                ElseIf drFields("dataType") = "D" Then
+                    Select Case drFields("validationType")
+                        Case "N"
+                            Dim txt As TextBox = TryCast(pnlUDF.FindControl("txtU_" & drFields("aliasID")), TextBox)
+                            Dim sParam As String = AddUDFParameter(cmd, Trim(txt.Text))
+                            sUDFValue = sUDFValue & "CASE WHEN " & sParam & " = '' THEN NULL ELSE " & sParam & " END,"
                     End Select
                 End If
             Next
@@ -503,7 +516,7 @@ Public Class EquipmentCardForm
             dt = CustomFields(g_TableName)
             Dim drFields As Object
             For Each drFields In dt.Rows
-                If drFields("dataType") = "A" Then
+                If drFields("dataType") = "A" OrElse drFields("dataType") = "T" Then
                     Select Case drFields("validationType")
                         Case "N"
                             Dim txt As TextBox = TryCast(pnlUDF.FindControl("txtU_" & drFields("aliasID")), TextBox)
@@ -549,6 +562,13 @@ Public Class EquipmentCardForm
                             Else
                                 ShowPopupMessage("Please enter a valid numeric value for " & Replace(drFields("descr"), "'", ""), "Invalid entry")
                             End If
+                    End Select
+                ElseIf drFields("dataType") = "D" Then
+                    Select Case drFields("validationType")
+                        Case "N"
+                            Dim txt As TextBox = TryCast(pnlUDF.FindControl("txtU_" & drFields("aliasID")), TextBox)
+                            Dim sParam As String = AddUDFParameter(cmd, Trim(txt.Text))
+                            sUDFValue = sUDFValue & "U_" & drFields("aliasID") & " = CASE WHEN " & sParam & " = '' THEN NULL ELSE " & sParam & " END,"
                     End Select
                 End If
             Next

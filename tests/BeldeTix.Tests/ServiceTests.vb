@@ -187,6 +187,35 @@ Public Class ServiceTests
     End Sub
 
     <Fact>
+    Public Sub EquipmentCardDateAndTextCustomFieldsAreSavedAndShown()
+        Dim c = NewCustomer()
+        Dim serial = Code("SN"), installed = Code("D"), note = Code("T")
+        Db.Execute("alter table equipmentcard add column U_" & installed & " datetime null, add column U_" & note & " varchar(50) null")
+        Db.Execute("insert into oudf (tableID, fieldID, aliasID, descr, datatype, structureType, typeSize, validationType, isActive) values " &
+                   "('equipmentcard', @p1, @p0, 'Installed', 'D', 'D', '10', 'N', 1), ('equipmentcard', @p1 + 1, @p2, 'Note', 'T', 'R', '50', 'N', 1)",
+                   installed, New Random().Next(1000, 99999), note)
+        Try
+            Dim b = Manager()
+            b.Get("Service/EquipmentCardListForm.aspx")
+            b.Click("btnNewBranch")
+            b.Click("btnSearchCustomer", Fields("txtSearchCustomer", c))
+            SelectRow(b, "gvCustomerList", c)
+            b.Click("btnPost", Fields("txtSerialNo", serial, "txtItemcode", "IT" & serial, "txtItemName", "Item " & serial, "txtU_" & installed, "2027-03-01", "txtU_" & note, "north wing"))
+            Assert.Contains("Record Successfully Saved!", Alert(b))
+            Assert.Equal(New Date(2027, 3, 1), CDate(Db.Scalar("select U_" & installed & " from equipmentcard where internalSN=@p0", serial)))
+            Assert.Equal("north wing", Db.Scalar("select U_" & note & " from equipmentcard where internalSN=@p0", serial))
+            Find(b, "Service/EquipmentCardListForm.aspx", serial)
+            Assert.Equal("2027-03-01", b.Text("txtU_" & installed))
+            b.Click("btnEdit")
+            b.Click("btnPost", Fields("txtU_" & installed, "2027-04-01"))
+            Assert.Equal(New Date(2027, 4, 1), CDate(Db.Scalar("select U_" & installed & " from equipmentcard where internalSN=@p0", serial)))
+        Finally
+            Db.Execute("delete from oudf where aliasID in (@p0, @p1)", installed, note)
+            Db.Execute("alter table equipmentcard drop column U_" & installed & ", drop column U_" & note)
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub HomePageListsPMsDueThisWeekForTheServiceDepartmentAndOpensTheCard()
         Dim c = NewCustomer()
         Dim dueSerial = Code("SN")
