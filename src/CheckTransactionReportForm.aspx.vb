@@ -86,7 +86,8 @@ Public Class CheckTransactionReportForm
         If Not IsDate(txtStartDate.Text) Then txtStartDate.Text = Format(Now(), "MM/dd/yyyy")
         If Not IsDate(txtEndDate.Text) Then txtEndDate.Text = Format(Now(), "MM/dd/yyyy")
 
-        strSQLQuery = "select d.isbank, " _
+        strSQLQuery = "select d.transno, " _
+                & "       d.isbank, " _
                 & "       date_format(d.dtCheck, '%m/%d/%Y') as dtCheck, " _
                 & "       ifnull(d.transCode,'') as transCode, " _
                 & "       ifnull(d.checkBranch,'') as checkBranch, " _

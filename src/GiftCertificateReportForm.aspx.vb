@@ -122,7 +122,8 @@ Public Class GiftCertificateReportForm
         ' The end date gets 23:59:59 added so postings during the last day are included. For
         ' example, start and end on the same day cover that whole day. The WHERE on i.status drops
         ' payments that have no invh row.
-        strSQL = "select d.isbank, " _
+        strSQL = "select d.transno, " _
+       & "       d.isbank, " _
        & "       ifnull(d.transCode,'') as transCode, " _
        & "       date_format(d.dtCheck, '%m/%d/%Y') as dtCheck, " _
        & "       format(ifnull(d.payamnt,0),2) as payamnt " _

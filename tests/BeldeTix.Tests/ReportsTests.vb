@@ -313,16 +313,24 @@ Public Class ReportsTests
         Dim p = NewPosData()
         Dim b = LoggedIn()
         RunPosReport(b, "CheckTransactionReportLink", p, "999")
-        Dim found = Rows(b, "gvList").FindAll(Function(r) r.Length > 1 AndAlso r(1) = "BANK" & p.S)
+        Dim chkRows = Rows(b, "gvList")
+        Dim found = chkRows.FindAll(Function(r) r.Length > 2 AndAlso r(2) = "BANK" & p.S)
         Assert.Single(found)
-        Assert.Equal({"Print", "BANK" & p.S, Mdy(p.Day.AddDays(30)), "CK" & p.Inv2, "Main", "200.00"}, found(0))
+        Assert.Equal({"Print", p.Inv2, "BANK" & p.S, Mdy(p.Day.AddDays(30)), "CK" & p.Inv2, "Main", "200.00"}, found(0))
+        ' Print opens the row's own transaction
+        b.PostBack("gvList", "Select$" & (chkRows.IndexOf(found(0)) - 1))
+        Assert.EndsWith("id=" & p.Inv2, b.Url)
         b.Get("Operation/Reports/DailyCheckTransactionReportForm.aspx?b=999&bn=All&s=" & Mdy(p.Day) & "&e=" & Mdy(p.Day))
         Assert.NotNull(RowWith(b, "gvList", "CK" & p.Inv2))
 
         RunPosReport(b, "GiftCertificateReportLink", p, "999")
-        found = Rows(b, "gvList").FindAll(Function(r) r.Length > 1 AndAlso r(1) = "BANK" & p.S)
+        Dim gcRows = Rows(b, "gvList")
+        found = gcRows.FindAll(Function(r) r.Length > 2 AndAlso r(2) = "BANK" & p.S)
         Assert.Single(found)
-        Assert.Equal({"Print", "BANK" & p.S, "CK" & p.Inv3, Mdy(p.Day.AddDays(30)), "150.00"}, found(0))
+        Assert.Equal({"Print", p.Inv3, "BANK" & p.S, "CK" & p.Inv3, Mdy(p.Day.AddDays(30)), "150.00"}, found(0))
+        ' Print opens the row's own transaction
+        b.PostBack("gvList", "Select$" & (gcRows.IndexOf(found(0)) - 1))
+        Assert.EndsWith("id=" & p.Inv3, b.Url)
         b.Get("Operation/Reports/DailyCertificateReportForm.aspx?b=" & p.B1 & "&bn=A&s=" & Mdy(p.Day) & "&e=" & Mdy(p.Day))
         Assert.Null(RowWith(b, "gvList", "CK" & p.Inv3))
     End Sub

@@ -26,6 +26,7 @@
         OnSelectedIndexChanged="OnSelectedIndexChanged" OnPageIndexChanging="OnPageIndexChanging" EmptyDataText="No records.">
         <Columns>
             <asp:CommandField ShowSelectButton="true" SelectText="Print" />
+            <asp:BoundField DataField="transno" HeaderText="Trans. No" />
             <asp:BoundField DataField="isbank" HeaderText="Bank" />
             <asp:BoundField DataField="transCode" HeaderText="Check No" />
             <asp:BoundField DataField="dtCheck" HeaderText="Check Date" />
