@@ -38,7 +38,7 @@ Public Class ChangePasswordForm
             TxtNewPassword.Text = ""
             TxtRePassword.Text = ""
             LblNote.Text = "Password did not match. Please re enter a new password."
-        ElseIf System.Text.RegularExpressions.Regex.IsMatch(Trim(TxtNewPassword.Text), "[^A-Za-z0-9$]") Then
+        ElseIf Regex.IsMatch(Trim(TxtNewPassword.Text), "[^A-Za-z0-9$]") Then
             LblNote.Text = "Password can only accept Alpha and Numeric values."
 
         Else
