@@ -158,7 +158,9 @@ Public Class ProductionOrderForm
         If Session("transNo") = "" Then
             ClearFields()
             EnableFields(True)
-            RemoveMaterials()
+            ' An add or delete saves the header to the session before it reloads the page; its
+            ' unsaved lines are kept then, and removed on a fresh open.
+            If Session("txtTransDate") = "" Then RemoveMaterials()
 
             txtTransDate.Text = Format(Now(), "MM/dd/yyyy")
             txtStartDate.Text = Format(Now(), "MM/dd/yyyy")

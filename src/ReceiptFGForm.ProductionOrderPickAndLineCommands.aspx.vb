@@ -267,7 +267,7 @@ Partial Public Class ReceiptFGForm
 
             strSQL = "Delete From serialtrans Where itemcode='" & Replace(Trim(prodCode), "'", "''") & "' " &
                       "      and fromModule='RP'" &
-                      "      and remqty = '" & lineID & "' " &
+                      "      and LID = '" & lineID & "' " &
                       "      and transno='" & Session("transNo") & "'" &
                       "      and addedByUser = '" & Session("usercd") & "' "
             obj.RunSQL(strSQL, Session("dbName"))

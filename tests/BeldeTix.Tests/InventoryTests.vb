@@ -762,6 +762,12 @@ Public Class InventoryTests
         Db.Execute("update item set itmcode=@p1 where itmcode=@p0", typed, typed & "\1")
         b.PostBack("txtProductNo", "", Fields("txtProductNo", typed & "\1"))
         Assert.Equal("Item " & typed, b.Text("lblProductName"))
+        ' an item added to the new order stays in its grid after the page reloads
+        Dim extra = NewItem("None", 0)
+        b.Click("btnSearchItem", Fields("txtSearchItem", "Item " & extra))
+        b.PostBack("ctl00$MainContent$gvItemList", "Select$" & RowOf(b, "gvItemList", extra))
+        b.Click("btnSaveEdit", Fields("txtQty", "4"))
+        Assert.True(RowOf(b, "gvList", extra) >= 0)
     End Sub
 #End Region
 
@@ -852,6 +858,14 @@ Public Class InventoryTests
         b.Click("btnSearchProduct", Fields("txtSearchProduct", "Item " & order(0)))
         b.PostBack("ctl00$MainContent$gvProductList", "Select$" & RowOf(b, "gvProductList", order(4)))
         Assert.Equal(order(4), b.Text("txtProductionOrder"))
+        ' a removed line takes its serials with it
+        b.PostBack("ctl00$MainContent$gvList", "Select$" & RowOf(b, "gvList", order(0)))
+        b.Click("btnAutoCreate", Fields("txtString", Code("FG") & "-", "txtNumber", "1"))
+        Assert.Equal("2.000000", b.Text("lblTotalSelected"))
+        b.PostBack("ctl00$MainContent$gvList", "Remove$" & RowOf(b, "gvList", order(0)))
+        Assert.Equal(0, CInt(Db.Scalar("select count(*) from serialtrans where fromModule='RP' and itemcode=@p0", order(0))))
+        b.Click("btnSearchProduct", Fields("txtSearchProduct", "Item " & order(0)))
+        b.PostBack("ctl00$MainContent$gvProductList", "Select$" & RowOf(b, "gvProductList", order(4)))
         b.Click("btnApplyChanges")
         b.PostBack("ctl00$MainContent$gvList", "Select$" & RowOf(b, "gvList", order(0)))
         Dim prefix = Code("FG") & "-"

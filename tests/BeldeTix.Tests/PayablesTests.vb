@@ -559,8 +559,8 @@ Public Class PayablesTests
         b.Click("btnSelect", CheckAll(b, "gvItemList", "chkRow"))
         Dim qty = RowFields(b, "gvList", "txtItemQty")
         Assert.Equal(2, qty.Count)
-        b.Click("btnApplyChanges", Fields(qty(0), "2", qty(1), "3", "cboDepartment", "ADMIN"))
-        Assert.Equal(125.0, Num(b.Text("txtTotalPaymentDue")))
+        b.Click("btnApplyChanges", Fields(qty(0), "2", qty(1), "3", "cboDepartment", "ADMIN", "txtFreight", "10"))
+        Assert.Equal(135.0, Num(b.Text("txtTotalPaymentDue")))
     End Sub
 
     <Fact>
@@ -581,9 +581,11 @@ Public Class PayablesTests
         Assert.Contains("PPMPReport", b.Html)
         b.Get("Purchasing/ProcurementPlanForm.aspx")
         b.Click("btnApproved")
-        Dim h = Db.Table("select status, departmentCode, totalPaymentDue from procurementh where transNo=@p0", transNo).Rows(0)
+        Dim h = Db.Table("select status, departmentCode, totalBeforeDiscount, totalPaymentDue from procurementh where transNo=@p0", transNo).Rows(0)
         Assert.Equal("Approved", h("status"))
         Assert.Equal("ADMIN", h("departmentCode"))
+        Assert.Equal(125.0, Num(h("totalBeforeDiscount")))
+        Assert.Equal(135.0, Num(h("totalPaymentDue")))
         Assert.Equal(5.0, Num(Db.Scalar("select sum(qty) from procurementl where transno=@p0", transNo)))
         Assert.True(RowIndex(b, "gvList", transNo) >= 0)
     End Sub
@@ -600,10 +602,20 @@ Public Class PayablesTests
         b.Click("btnSaveAsDraft", Fields("cboDepartment", "ADMIN"))
         Dim draftNo = b.Text("txtTransNo")
         Assert.Equal("Draft", Db.Scalar("select status from procurementh where draftNo=@p0", draftNo))
+        Assert.Equal(125.0, Num(Db.Scalar("select totalBeforeDiscount from procurementh where draftNo=@p0", draftNo)))
         OpenFromList(b, "Purchasing/ProcurementPlanlistForm.aspx", draftNo)
         b.Click("btnClose")
         Assert.Equal("Closed", Db.Scalar("select status from procurementh where draftNo=@p0", draftNo))
         Assert.Equal(-1, RowIndex(b, "gvList", draftNo))
+        ' a draft posted keeps its total before discount
+        NewProcurementPlan(b, vendor)
+        b.Click("btnSaveAsDraft")
+        draftNo = b.Text("txtTransNo")
+        b.Click("btnEdit")
+        b.Click("btnApplyChanges")
+        b.Click("btnPost")
+        Assert.Equal("For Approval", b.Text("lblStatus"))
+        Assert.Equal(125.0, Num(Db.Scalar("select totalBeforeDiscount from procurementh where draftNo=@p0", draftNo)))
     End Sub
 
     <Fact>
