@@ -188,6 +188,7 @@ Public Class ContractTemplateForm
             ' for a DropDownList is the selected value, so the value round-trips unchanged.
             cboContractType.SelectedValue = DR("CntrctType")
             cboResponseTime.SelectedValue = DR("ResponsUnt")
+            If Not IsDBNull(DR("ResponsVal")) Then cboResolutionTime.SelectedValue = DR("ResponsVal")
             txtDescription.Text = DR("Description")
             chkMonday.Checked = IIf(DR("MonEnabled") = "Y", True, False)
             chkTuesday.Checked = IIf(DR("TueEnabled") = "Y", True, False)
@@ -460,6 +461,7 @@ Public Class ContractTemplateForm
                    "                                  RemindUnit, " & _
                    "                                  Duration, " & _
                    "                                  responsUnt, " & _
+                   "                                  ResponsVal, " & _
                    "                                  CntrctType, " & _
                    "                                  MonEnabled, " & _
                    "                                  TueEnabled, " & _
@@ -497,6 +499,7 @@ Public Class ContractTemplateForm
                    "                                                 '" & SqlEscape(Trim(cboReminder.Text)) & "', " & _
                    "                                                 '" & SqlEscape(Trim(txtDuration.Text)) & "', " & _
                    "                                                 '" & SqlEscape(Trim(cboResponseTime.Text)) & "', " & _
+                   "                                                 '" & SqlEscape(Trim(cboResolutionTime.Text)) & "', " & _
                    "                                                 '" & SqlEscape(Trim(cboContractType.Text)) & "', " & _
                    "                                                 '" & IIf(chkMonday.Checked, "Y", "N") & "', " & _
                    "                                                 '" & IIf(chkTuesday.Checked, "Y", "N") & "', " & _
@@ -556,6 +559,7 @@ Public Class ContractTemplateForm
                 "    RemindUnit = '" & SqlEscape(Trim(cboReminder.Text)) & "', " & _
                 "    Duration = '" & SqlEscape(Trim(txtDuration.Text)) & "', " & _
                 "    ResponsUnt = '" & SqlEscape(Trim(cboResponseTime.Text)) & "', " & _
+                "    ResponsVal = '" & SqlEscape(Trim(cboResolutionTime.Text)) & "', " & _
                 "    CntrctType = '" & SqlEscape(Trim(cboContractType.Text)) & "', " & _
                 "    MonEnabled = '" & IIf(chkMonday.Checked, "Y", "N") & "', " & _
                 "    TueEnabled = '" & IIf(chkTuesday.Checked, "Y", "N") & "', " & _

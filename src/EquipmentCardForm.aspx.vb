@@ -409,7 +409,7 @@ Public Class EquipmentCardForm
                                 End If
                             Else
                                 ShowPopupMessage("Please enter a valid numeric value for " & Replace(drFields("descr"), "'", ""), "Invalid entry")
-
+                                Exit Sub
                             End If
                         Case "V"
                             Dim cboUDF As DropDownList = TryCast(pnlUDF.FindControl("cboU_" & drFields("aliasID")), DropDownList)
@@ -422,7 +422,7 @@ Public Class EquipmentCardForm
                                 End If
                             Else
                                 ShowPopupMessage("Please enter a valid numeric value for " & Replace(drFields("descr"), "'", ""), "Invalid entry")
-
+                                Exit Sub
                             End If
                     End Select
                 ElseIf drFields("dataType") = "D" Then
@@ -548,7 +548,7 @@ Public Class EquipmentCardForm
                                 End If
                             Else
                                 ShowPopupMessage("Please enter a valid numeric value for " & Replace(drFields("descr"), "'", ""), "Invalid entry")
-
+                                Exit Sub
                             End If
                         Case "V"
                             Dim cboUDF As DropDownList = TryCast(pnlUDF.FindControl("cboU_" & drFields("aliasID")), DropDownList)
@@ -561,6 +561,7 @@ Public Class EquipmentCardForm
                                 End If
                             Else
                                 ShowPopupMessage("Please enter a valid numeric value for " & Replace(drFields("descr"), "'", ""), "Invalid entry")
+                                Exit Sub
                             End If
                     End Select
                 ElseIf drFields("dataType") = "D" Then

@@ -387,6 +387,8 @@ Public Class ServicesForm
                     myAdapter.Dispose()
                     myCmd.Dispose()
                     myConn.Close()
+                    ShowPopupMessage("Record was not saved. Please check the details and try again.", "Not Saved!", PopupMessageType.Error)
+                    Return
                 End Try
             End If
         End While

@@ -93,6 +93,7 @@ Public Class UDFMgmtForm
                 txtAlias.Text = FDR("AliasID")
                 txtDescription.Text = FDR("Descr")
                 ddlDataType.SelectedValue = FDR("datatype")
+                PopulateStructuretype()
                 ddlStructure.SelectedValue = FDR("structuretype")
                 txtTypeSize.Text = FDR("typeSize")
                 ddlValidationType.SelectedValue = FDR("validationType")

@@ -327,9 +327,14 @@ Public Class AdminTests
             Assert.True(open.Success, field & " is not in the list")
             b.Get("Maintenance/" & Net.WebUtility.HtmlDecode(open.Groups(1).Value))
             Assert.Equal({field, "Vessel " & field, "15"}, {b.Text("txtAlias"), b.Text("txtDescription"), b.Text("txtTypeSize")})
+            b.Get("Maintenance/" & Net.WebUtility.HtmlDecode(add.Groups(1).Value))
+            b.PostBack("ddlDataType", "", Fields("ddlDataType", "D"))
+            b.Click("btnSave", Fields("txtAlias", field & "T", "txtDescription", "Sailing " & field, "ddlStructure", "T"))
+            b.Get("Maintenance/" & Net.WebUtility.HtmlDecode(add.Groups(1).Value) & "&AliasID=" & field & "T")
+            Assert.Equal("T", b.FormFields()(b.FieldName("ddlStructure")))
         Finally
-            Db.Execute("delete from oudf where aliasID = @p0", field)
-            Db.Execute("alter table apcreditmemoh drop column if exists U_" & field)
+            Db.Execute("delete from oudf where aliasID in (@p0, @p1)", field, field & "T")
+            Db.Execute("alter table apcreditmemoh drop column if exists U_" & field & ", drop column if exists U_" & field & "T")
         End Try
     End Sub
 

@@ -189,18 +189,18 @@ Public Class ServiceTests
     <Fact>
     Public Sub EquipmentCardDateAndTextCustomFieldsAreSavedAndShown()
         Dim c = NewCustomer()
-        Dim serial = Code("SN"), installed = Code("D"), note = Code("T")
-        Db.Execute("alter table equipmentcard add column U_" & installed & " datetime null, add column U_" & note & " varchar(50) null")
+        Dim serial = Code("SN"), installed = Code("D"), note = Code("T"), units = Code("N")
+        Db.Execute("alter table equipmentcard add column U_" & installed & " datetime null, add column U_" & note & " varchar(50) null, add column U_" & units & " decimal(19,6) null")
         Db.Execute("insert into oudf (tableID, fieldID, aliasID, descr, datatype, structureType, typeSize, validationType, isActive) values " &
-                   "('equipmentcard', @p1, @p0, 'Installed', 'D', 'D', '10', 'N', 1), ('equipmentcard', @p1 + 1, @p2, 'Note', 'T', 'R', '50', 'N', 1)",
-                   installed, New Random().Next(1000, 99999), note)
+                   "('equipmentcard', @p1, @p0, 'Installed', 'D', 'D', '10', 'N', 1), ('equipmentcard', @p1 + 1, @p2, 'Note', 'T', 'R', '50', 'N', 1), " &
+                   "('equipmentcard', @p1 + 2, @p3, 'Units', 'N', 'R', '10', 'N', 1)", installed, New Random().Next(1000, 99999), note, units)
         Try
             Dim b = Manager()
             b.Get("Service/EquipmentCardListForm.aspx")
             b.Click("btnNewBranch")
             b.Click("btnSearchCustomer", Fields("txtSearchCustomer", c))
             SelectRow(b, "gvCustomerList", c)
-            b.Click("btnPost", Fields("txtSerialNo", serial, "txtItemcode", "IT" & serial, "txtItemName", "Item " & serial, "txtU_" & installed, "2027-03-01", "txtU_" & note, "north wing"))
+            b.Click("btnPost", Fields("txtSerialNo", serial, "txtItemcode", "IT" & serial, "txtItemName", "Item " & serial, "txtU_" & installed, "2027-03-01", "txtU_" & note, "north wing", "txtU_" & units, "3"))
             Assert.Contains("Record Successfully Saved!", Alert(b))
             Assert.Equal(New Date(2027, 3, 1), CDate(Db.Scalar("select U_" & installed & " from equipmentcard where internalSN=@p0", serial)))
             Assert.Equal("north wing", Db.Scalar("select U_" & note & " from equipmentcard where internalSN=@p0", serial))
@@ -209,9 +209,14 @@ Public Class ServiceTests
             b.Click("btnEdit")
             b.Click("btnPost", Fields("txtU_" & installed, "2027-04-01"))
             Assert.Equal(New Date(2027, 4, 1), CDate(Db.Scalar("select U_" & installed & " from equipmentcard where internalSN=@p0", serial)))
+            Find(b, "Service/EquipmentCardListForm.aspx", serial)
+            b.Click("btnEdit")
+            b.Click("btnPost", Fields("txtU_" & note, "south wing", "txtU_" & units, ""))
+            Assert.Contains("Please enter a valid numeric value for Units", Alert(b))
+            Assert.Equal("north wing", Db.Scalar("select U_" & note & " from equipmentcard where internalSN=@p0", serial))
         Finally
-            Db.Execute("delete from oudf where aliasID in (@p0, @p1)", installed, note)
-            Db.Execute("alter table equipmentcard drop column U_" & installed & ", drop column U_" & note)
+            Db.Execute("delete from oudf where aliasID in (@p0, @p1, @p2)", installed, note, units)
+            Db.Execute("alter table equipmentcard drop column U_" & installed & ", drop column U_" & note & ", drop column U_" & units)
         End Try
     End Sub
 
@@ -348,7 +353,7 @@ Public Class ServiceTests
         b.Click("btnNewTemplate")
         b.Click("chkMonday", Fields("chkMonday", "on"))
         b.Click("btnSave", Fields("chkMonday", "on", "txtName", name, "txtDescription", "Gold cover", "txtMondayStart", "08:00",
-                                  "txtMondayEnd", "17:00", "txtDuration", "12", "txtReminder", "2", "chkParts", "on"))
+                                  "txtMondayEnd", "17:00", "txtDuration", "12", "txtReminder", "2", "chkParts", "on", "cboResolutionTime", "D"))
         Assert.Contains("Record Successfully Saved!", Alert(b))
         Dim row = Db.Table("select * from contracttemplate where TmpltName=@p0", name).Rows(0)
         Assert.Equal(New TimeSpan(8, 0, 0), row("MonStart"))
@@ -359,12 +364,14 @@ Public Class ServiceTests
         b.Click("btnSearch", Fields("txtSearch", name))
         SelectRow(b, "gvList", name)
         Assert.Equal("17:00:00", b.Text("txtMondayEnd"))
+        Assert.Equal("D", b.FormFields()(b.FieldName("cboResolutionTime")))
         b.Click("btnEdit")
         b.Click("btnSave", Fields("chkTuesday", "on", "txtTuesdayStart", "09:00:00", "txtTuesdayEnd", "12:00:00"))
         row = Db.Table("select * from contracttemplate where TmpltName=@p0", name).Rows(0)
         Assert.Equal("Y", row("TueEnabled"))
         Assert.Equal(New TimeSpan(12, 0, 0), row("TueEnd"))
         Assert.Equal(New TimeSpan(17, 0, 0), row("MonEnd"))
+        Assert.Equal("D", row("ResponsVal"))
     End Sub
 
     <Fact>
@@ -709,6 +716,16 @@ Public Class ServiceTests
         b.Click("btnSearch", Fields("txtSearch", piece))
         SelectRow(b, "gvList", transNo)
         Assert.Equal(piece, b.Text("txtRtnSerialNo"))
+
+        ' a unit with no sale behind it has no invoice date, so its record cannot be stored
+        Dim unsold = NewPiece()
+        b.Get("Transactions/ServicesListForm.aspx")
+        b.Click("btnNewBranch")
+        b.Click("txtSerialNo", Fields("txtSerialNo", unsold))
+        b.Click("btnAddItem")
+        b.Click("btnPost")
+        Assert.Equal("Not Saved!", b.Text("lblMessagePopupHeading"))
+        Assert.Equal(0L, CLng(Db.Scalar("select count(*) from service where hserno=@p0", unsold)))
     End Sub
 
     <Fact>
