@@ -194,6 +194,7 @@ Public Class IncomingPaymentForm
                 lSQL = "SELECT transNo, " &
                         "       invTransNo, " &
                         "       invType, " &
+                        "       invSched, " &
                         "       totalPayment " &
                         "FROM incomingpaymentschedule " &
                          "WHERE transNo = '" & MySqlHelper.EscapeString(Trim(txtTransNo.Text)) & "' "
@@ -207,6 +208,7 @@ Public Class IncomingPaymentForm
                         incomestock.Parameters.Clear()
                         incomestock.Parameters.AddWithValue("@amount", CDbl(row("totalPayment")))
                         incomestock.Parameters.AddWithValue("@invTransNo", row("invTransNo").ToString)
+                        incomestock.Parameters.AddWithValue("@invSched", row("invSched").ToString)
                         If row("invType") = "A/R Downpayment Invoice" Then
                             lSQL = "UPDATE ardownpaymentinvoiceh " & _
                                                 "SET amountBalance = (amountBalance + @amount), " & _
@@ -221,7 +223,7 @@ Public Class IncomingPaymentForm
                             lSQL = "UPDATE ardownpaymentinvoiceschedule " & _
                                                "SET amountBalance = (amountBalance + @amount), " & _
                                                "    amountPaid = (amountPaid - @amount) " & _
-                                               "WHERE transNo = @invTransNo "
+                                               "WHERE transNo = @invTransNo and sched = @invSched "
                             incomestock.CommandText = lSQL
                             incomestock.CommandType = CommandType.Text
                             incomestock.CommandTimeout = 360
@@ -239,7 +241,7 @@ Public Class IncomingPaymentForm
                             lSQL = "UPDATE apcreditmemoschedule " & _
                                                "SET amountBalance = (amountBalance - @amount), " & _
                                                "    amountPaid = (amountPaid + @amount) " & _
-                                               "WHERE transNo = @invTransNo "
+                                               "WHERE transNo = @invTransNo and sched = @invSched "
                             incomestock.CommandText = lSQL
                             incomestock.CommandType = CommandType.Text
                             incomestock.CommandTimeout = 360
@@ -256,7 +258,7 @@ Public Class IncomingPaymentForm
                             lSQL = "UPDATE invoiceschedule " & _
                                                "SET amountBalance = (amountBalance + " & CDbl(row("totalPayment")) & "), " & _
                                                "    amountPaid = (amountPaid - " & CDbl(row("totalPayment")) & ") " & _
-                                               "WHERE transNo = '" & nInvTransNo & "' "
+                                               "WHERE transNo = '" & nInvTransNo & "' and sched = @invSched "
                             incomestock.CommandText = lSQL
                             incomestock.CommandType = CommandType.Text
                             incomestock.CommandTimeout = 360
@@ -280,7 +282,7 @@ Public Class IncomingPaymentForm
                             lSQL = "UPDATE arcreditmemoschedule " & _
                                                "SET amountBalance = (amountBalance - " & CDbl(row("totalPayment")) & "), " & _
                                                "    amountPaid = (amountPaid + " & CDbl(row("totalPayment")) & ") " & _
-                                               "WHERE transNo = '" & nInvTransNo & "' "
+                                               "WHERE transNo = '" & nInvTransNo & "' and sched = @invSched "
                             incomestock.CommandText = lSQL
                             incomestock.CommandType = CommandType.Text
                             incomestock.CommandTimeout = 360

@@ -123,8 +123,8 @@ Public Class WithHoldingTaxForm
             cboCategory.SelectedValue = RWITEM("category")
             ' The stored date is shown as MM/dd/yyyy for the text box and its calendar extender.
             txtEffectivity.Text = Format(CDate(RWITEM("effecDate")), "MM/dd/yyyy")
-            ' FormatPercent multiplies by 100 and adds a percent sign, so a stored rate of 0.05
-            ' shows as "5.00%".
+            ' FormatPercent (FormatModule) only rounds to two decimals, so a stored rate of 5
+            ' shows as "5.00" and saves back unchanged.
             txtRate.Text = FormatPercent(RWITEM("rate"))
             txtAccount.Text = RWITEM("account")
             txtBaseAmount.Text = FormatPercent(RWITEM("PrctBsAmnt"))

@@ -184,6 +184,7 @@ Public Class OutgoingPaymentForm
                 mSQLQuery = "SELECT transNo," & _
                        "       invTransNo," & _
                             "       invType," & _
+                            "       invSched," & _
                         "       totalPayment" & _
                         " FROM outgoingpaymentschedule" & _
                         " WHERE transNo = '" & EscapeSQL(Trim(txtTransNo.Text)) & "' "
@@ -192,11 +193,34 @@ Public Class OutgoingPaymentForm
                 If mDt.Rows.Count > 0 Then
 
                     ' Each applied schedule is reversed by adding totalPayment back to the balance
-                    ' and taking it off amountpaid. The document is then reopened.
+                    ' and taking it off amountpaid. A credit memo's totalPayment is stored negated,
+                    ' so its reversal subtracts it. The document is then reopened.
                     For Each mDtRow In mDt.Rows
-                        ' Credit memo rows update the credit memo tables; every other type updates
-                        ' the A/P invoice tables.
-                        If mDtRow("invType") <> "A/P Credit Memo" Then
+                        mDBCmd.Parameters.Clear()
+                        mDBCmd.Parameters.AddWithValue("@amount", CDbl(mDtRow("totalPayment")))
+                        mDBCmd.Parameters.AddWithValue("@invTransNo", mDtRow("invTransNo").ToString)
+                        mDBCmd.Parameters.AddWithValue("@invSched", mDtRow("invSched").ToString)
+                        ' Credit memo and down payment invoice rows update their own tables; every
+                        ' other type updates the A/P invoice tables.
+                        If mDtRow("invType") = "A/P Downpayment Invoice" Then
+                            mSQLQuery = "UPDATE apdownpaymentinvoiceh SET amountBalance = (amountBalance + @amount), " & _
+                                        "    remainingDP = (ifnull(remainingDP,0) - @amount)," & _
+                                        "    amountPaid = (amountPaid - @amount)," & _
+                                        "    `status` = 'Open'" & _
+                                        " WHERE transNo = @invTransNo "
+                            mDBCmd.CommandText = mSQLQuery
+                            mDBCmd.CommandType = CommandType.Text
+                            mDBCmd.CommandTimeout = 360
+                            mDBCmd.ExecuteNonQuery()
+
+                            mSQLQuery = "UPDATE apdownpaymentinvoiceschedule SET amountBalance = (amountBalance + @amount), " & _
+                                           "    amountPaid = (amountPaid - @amount)" & _
+                                           " WHERE transNo = @invTransNo and sched = @invSched "
+                            mDBCmd.CommandText = mSQLQuery
+                            mDBCmd.CommandType = CommandType.Text
+                            mDBCmd.CommandTimeout = 360
+                            mDBCmd.ExecuteNonQuery()
+                        ElseIf mDtRow("invType") <> "A/P Credit Memo" Then
                             mSQLQuery = "UPDATE apinvoiceh SET amountBalance = (amountBalance + " & CDbl(mDtRow("totalPayment")) & "), " & _
                                         "    amountPaid = (amountPaid - " & CDbl(mDtRow("totalPayment")) & ")" & _
                                         " WHERE transNo = '" & EscapeSQL(mDtRow("invTransNo")) & "' "
@@ -207,7 +231,7 @@ Public Class OutgoingPaymentForm
 
                             mSQLQuery = "UPDATE apinvoiceschedule SET amountBalance = (amountBalance + " & CDbl(mDtRow("totalPayment")) & "), " & _
                                            "    amountPaid = (amountPaid - " & CDbl(mDtRow("totalPayment")) & ")" & _
-                                           " WHERE transNo = '" & EscapeSQL(mDtRow("invTransNo")) & "' "
+                                           " WHERE transNo = '" & EscapeSQL(mDtRow("invTransNo")) & "' and sched = @invSched "
                             mDBCmd.CommandText = mSQLQuery
                             mDBCmd.CommandType = CommandType.Text
                             mDBCmd.CommandTimeout = 360
@@ -220,17 +244,17 @@ Public Class OutgoingPaymentForm
                             mDBCmd.CommandTimeout = 360
                             mDBCmd.ExecuteNonQuery()
                         ElseIf mDtRow("invType") = "A/P Credit Memo" Then
-                            mSQLQuery = "UPDATE apcreditmemoh SET amountBalance = (amountBalance + " & CDbl(mDtRow("totalPayment")) & "), " & _
-                                        "    amountPaid = (amountPaid - " & CDbl(mDtRow("totalPayment")) & ")" & _
+                            mSQLQuery = "UPDATE apcreditmemoh SET amountBalance = (amountBalance - " & CDbl(mDtRow("totalPayment")) & "), " & _
+                                        "    amountPaid = (amountPaid + " & CDbl(mDtRow("totalPayment")) & ")" & _
                                         " WHERE transNo = '" & EscapeSQL(mDtRow("invTransNo")) & "' "
                             mDBCmd.CommandText = mSQLQuery
                             mDBCmd.CommandType = CommandType.Text
                             mDBCmd.CommandTimeout = 360
                             mDBCmd.ExecuteNonQuery()
 
-                            mSQLQuery = "UPDATE apcreditmemoschedule SET amountBalance = (amountBalance + " & CDbl(mDtRow("totalPayment")) & "), " & _
-                                           "    amountPaid = (amountPaid - " & CDbl(mDtRow("totalPayment")) & ")" & _
-                                           " WHERE transNo = '" & EscapeSQL(mDtRow("invTransNo")) & "' "
+                            mSQLQuery = "UPDATE apcreditmemoschedule SET amountBalance = (amountBalance - " & CDbl(mDtRow("totalPayment")) & "), " & _
+                                           "    amountPaid = (amountPaid + " & CDbl(mDtRow("totalPayment")) & ")" & _
+                                           " WHERE transNo = '" & EscapeSQL(mDtRow("invTransNo")) & "' and sched = @invSched "
                             mDBCmd.CommandText = mSQLQuery
                             mDBCmd.CommandType = CommandType.Text
                             mDBCmd.CommandTimeout = 360

@@ -578,12 +578,12 @@ Public Class FinanceTests
     Public Sub CancellingAnIncomingPaymentRestoresTheCreditMemoAndCancelsAnAccountPayment()
         Dim s = Suffix()
         Dim customer = ArFixture(s, 100, 100)
-        ' a credit memo of 200 of which the payment applied 100, shown and posted as -100
+        ' a credit memo of 200 in two schedules of 100, of which the payment applied the first, shown and posted as -100
         Dim memo = "FCM-" & s & "X00000", payment = "FIP-" & s & "X00000", account = "FIA-" & s & "X00000"
         Db.Execute("INSERT INTO arcreditmemoh (transNo, brcode, customercode, transDate, totalPaymentDue, amountBalance, amountPaid, status, invType) " &
                    "VALUES (@p0, '000', @p1, curdate(), 200, 100, 100, 'Open', 'A/R Credit Memo')", memo, customer)
         Db.Execute("INSERT INTO arcreditmemoschedule (transNo, sched, invType, customercode, brcode, transDate, duedate, amountDue, amountBalance, amountPaid) " &
-                   "VALUES (@p0, '1', 'A/R Credit Memo', @p1, '000', curdate(), curdate(), 200, 100, 100)", memo, customer)
+                   "VALUES (@p0, '1', 'A/R Credit Memo', @p1, '000', curdate(), curdate(), 100, 0, 100), (@p0, '2', 'A/R Credit Memo', @p1, '000', curdate(), curdate(), 100, 100, 0)", memo, customer)
         For Each p In {payment, account}
             Db.Execute("INSERT INTO incomingpaymenth (transNo, status, brcode, docType, customercode, documentDate, transdate, incomingStat, invoiceTransNo, amntdue, amntpaid, remarks) " &
                        "VALUES (@p0, 'Closed', '000', @p1, @p2, curdate(), curdate(), 'Posted', '', -100, -100, '')", p, If(p = payment, "Customer", "Account"), If(p = payment, customer, "10100"))
@@ -601,7 +601,7 @@ Public Class FinanceTests
             Assert.Equal("Cancelled", Db.Scalar("SELECT status FROM incomingpaymenth WHERE transNo = @p0", p))
         Next
         Assert.Equal(200D, Num(Db.Scalar("SELECT amountBalance FROM arcreditmemoh WHERE transNo = @p0", memo)))
-        Assert.Equal(0D, Num(Db.Scalar("SELECT amountPaid FROM arcreditmemoschedule WHERE transNo = @p0", memo)))
+        Assert.Equal(0L, Convert.ToInt64(Db.Scalar("SELECT count(*) FROM arcreditmemoschedule WHERE transNo = @p0 AND (amountBalance <> amountDue OR amountPaid <> 0)", memo)))
     End Sub
 
     <Fact>
@@ -652,6 +652,50 @@ Public Class FinanceTests
         b.Click("btnPost")
         Assert.Contains("Please enter an amount to be paid.", Alerts(b))
         Assert.Equal(0L, Convert.ToInt64(Db.Scalar("SELECT count(*) FROM outgoingpaymenth WHERE vendorcode = @p0", vendor)))
+    End Sub
+
+    <Fact>
+    Public Sub CancellingAnOutgoingPaymentRestoresThePaidScheduleTheCreditMemoAndTheDownPayment()
+        Dim s = Suffix()
+        Dim vendor = ApFixture(s, 550, 300)
+        ' the first bill falls due in two installments; a credit memo of 200 and a down payment invoice of 100 are open
+        Db.Execute("UPDATE apinvoiceschedule SET amountDue = 300, amountBalance = 300 WHERE transNo = @p0", ApNo(s, 1))
+        Db.Execute("INSERT INTO apinvoiceschedule (transNo, sched, invType, vendorcode, brcode, transDate, duedate, amountDue, amountBalance, amountpaid, dtAdded) " &
+                   "VALUES (@p0, 2, 'A/P Invoice', @p1, '000', curdate(), curdate(), 250, 250, 0, now())", ApNo(s, 1), vendor)
+        Dim memo = "FCM-" & s & "X00000"
+        Db.Execute("INSERT INTO apcreditmemoh (transNo, brcode, vendorcode, transDate, totalPaymentDue, amountBalance, amountPaid, status, invType) " &
+                   "VALUES (@p0, '000', @p1, curdate(), 200, 200, 0, 'Open', 'A/P Credit Memo')", memo, vendor)
+        Db.Execute("INSERT INTO apcreditmemoschedule (transNo, sched, invType, vendorcode, brcode, transDate, duedate, amountDue, amountBalance, amountpaid, dtAdded) " &
+                   "VALUES (@p0, '1', 'A/P Credit Memo', @p1, '000', curdate(), curdate(), 200, 200, 0, now())", memo, vendor)
+        Dim dp = "FDP-" & s & "X00000"
+        Db.Execute("INSERT INTO apdownpaymentinvoiceh (transNo, brcode, vendorcode, transDate, totalPaymentDue, amountBalance, amountPaid, remainingDP, status, invType) " &
+                   "VALUES (@p0, '000', @p1, curdate(), 100, 100, 0, 0, 'Open', 'A/P Downpayment Invoice')", dp, vendor)
+        Db.Execute("INSERT INTO apdownpaymentinvoiceschedule (transNo, sched, invType, vendorcode, brcode, transDate, duedate, amountDue, amountBalance, amountPaid, dtAdded) " &
+                   "VALUES (@p0, '1', 'A/P Downpayment Invoice', @p1, '000', curdate(), curdate(), 100, 100, 0, now())", dp, vendor)
+        Db.Execute("DELETE FROM outgoingpaymentl WHERE transno = 'temp_manager' AND addedbyuser = 'manager'")
+        Dim b = LoggedIn()
+        b.Get("Banking/outgoingPaymentListForm.aspx")
+        b.Click("btnNewBranch")
+        b.Click("btnSearchCustomer", F("txtSearchCustomer", "Vendor " & s))
+        b.PostBack("gvCustomerList", "Select$0")
+        b.Click("btnApply", F(RowField("gvList", RowOf(b, "gvList", ApNo(s, 1)), "chkRow"), "on", RowField("gvList", RowOf(b, "gvList", memo), "chkRow"), "on",
+                              RowField("gvList", RowOf(b, "gvList", dp), "chkRow"), "on"))
+        b.Click("btnSavePaymentCash", F("cboGLAccountCash", "10100", "txtPaymentCashAmount", b.Text("txtTotalAmountDue")))
+        b.Click("btnPost")
+        Assert.Contains("Record Successfully Saved!", Alerts(b))
+        Assert.Equal(0D, Num(Db.Scalar("SELECT amountBalance FROM apcreditmemoh WHERE transNo = @p0", memo)))
+        Assert.Equal(100D, Num(Db.Scalar("SELECT remainingDP FROM apdownpaymentinvoiceh WHERE transNo = @p0", dp)))
+
+        b.Click("btnCancel")
+        Assert.Contains("Cancelled Successfully", Alerts(b))
+        Assert.Equal(0L, Convert.ToInt64(Db.Scalar("SELECT count(*) FROM apinvoiceschedule WHERE transNo = @p0 AND (amountBalance <> amountDue OR amountpaid <> 0)", ApNo(s, 1))))
+        Assert.Equal(550D, Num(Db.Scalar("SELECT amountBalance FROM apinvoiceh WHERE transNo = @p0", ApNo(s, 1))))
+        For Each memoTable In {"apcreditmemoh", "apcreditmemoschedule"}
+            Assert.Equal(200D, Num(Db.Scalar("SELECT amountBalance FROM " & memoTable & " WHERE transNo = @p0", memo)))
+            Assert.Equal(0D, Num(Db.Scalar("SELECT amountPaid FROM " & memoTable & " WHERE transNo = @p0", memo)))
+        Next
+        Assert.Equal(1L, Convert.ToInt64(Db.Scalar("SELECT count(*) FROM apdownpaymentinvoiceschedule WHERE transNo = @p0 AND amountBalance = 100 AND amountPaid = 0", dp)))
+        Assert.Equal("100.000000 0.000000 0.000000", Db.Scalar("SELECT concat_ws(' ', amountBalance, amountPaid, remainingDP) FROM apdownpaymentinvoiceh WHERE transNo = @p0", dp))
     End Sub
 
     ' ---------------------------------------------------------------------------------------------
