@@ -195,7 +195,7 @@ Partial Public Class DeliveryForm
                                 customValues &
                                 "   customerRefNo = '" & Replace(Replace(Trim(txtCustomerRefNo.Text), "\", "\\"), "'", "''") & "', " &
                                 "   remarks = '" & Replace(Replace(Trim(txtRemarks.Text), "\", "\\"), "'", "''") & "', " &
-                                "   totalBeforeDiscount = '" & CDbl(txtTotalPaymentDue.Text) & "', " &
+                                "   totalBeforeDiscount = '" & CDbl(txtTotalBeforeDiscount.Text) & "', " &
                                 "   discount = '" & CDbl(txtDiscount.Text) & "', " &
                                 "   freight = '" & CDbl(txtFreight.Text) & "', " &
                                 "   tax = '" & CDbl(txtTax.Text) & "', " &
@@ -306,7 +306,7 @@ Partial Public Class DeliveryForm
                             End If
 
 
-                            If drow("dataType") = "A" Then
+                            If drow("dataType") = "A" OrElse drow("dataType") = "T" Then
                                 Select Case drow("validationType")
                                     Case "N"
                                         Dim txtSearch As TextBox
@@ -338,6 +338,7 @@ Partial Public Class DeliveryForm
                                             End If
                                         Else
                                             ShowPopupMessage("Please enter a valid numeric value for " & Replace(drow("descr"), "'", ""), "Invalid entry")
+                                            Exit Sub
                                         End If
 
                                     Case "V"
@@ -351,7 +352,15 @@ Partial Public Class DeliveryForm
                                             End If
                                         Else
                                             ShowPopupMessage("Please enter a valid numeric value for " & Replace(drow("descr"), "'", ""), "Invalid entry")
+                                            Exit Sub
                                         End If
+                                End Select
+                            ElseIf drow("dataType") = "D" Then
+                                Select Case drow("validationType")
+                                    Case "N"
+                                        Dim txtDate As TextBox
+                                        txtDate = pnlUDF.FindControl("txtU_" & drow("aliasID"))
+                                        headValues = headValues & If(Trim(txtDate.Text) = "", "NULL,", "'" & Format(CDate(txtDate.Text), "yyyy-MM-dd HH:mm:ss") & "',")
                                 End Select
                             End If
                         Next
@@ -399,7 +408,7 @@ Partial Public Class DeliveryForm
                                 " '" & Replace(cboDocType.SelectedValue, "'", "''") & "', " & _
                                 " '" & Replace(Replace(Trim(txtCustomerRefNo.Text), "\", "\\"), "'", "''") & "', " & _
                                 " '" & Replace(Replace(Trim(txtRemarks.Text), "\", "\\"), "'", "''") & "', " & _
-                                " '" & CDbl(txtTotalPaymentDue.Text) & "', " & _
+                                " '" & CDbl(txtTotalBeforeDiscount.Text) & "', " & _
                                 " '" & CDbl(Me.txtDiscount.Text) & "', " & _
                                 " '" & CDbl(Me.txtFreight.Text) & "', " & _
                                 " '" & CDbl(Me.txtTax.Text) & "', " & _

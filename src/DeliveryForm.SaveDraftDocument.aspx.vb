@@ -75,10 +75,10 @@ Partial Public Class DeliveryForm
 
                         '' Get User-Defined Fields ======================================================================================================
                         dt = New DataTable
-                        ' Each row describes one user-defined field. dataType A is stored as text
-                        ' and N as a number. validationType N reads a txtU_ textbox and V reads a
-                        ' cboU_ dropdown. The row order drives both the column list and the value
-                        ' list, so the two must stay in the same order.
+                        ' Each row describes one user-defined field. dataType A and T are stored as
+                        ' text, D as a date and N as a number. validationType N reads a txtU_
+                        ' textbox and V reads a cboU_ dropdown. The row order drives both the
+                        ' column list and the value list, so the two must stay in the same order.
                         dt = CustomFields(g_TableName)
                         For Each row In dt.Rows
                             If Trim(lvTableFields) = "" Then
@@ -89,7 +89,7 @@ Partial Public Class DeliveryForm
 
                             ' Text values go through parameters named after the column. For
                             ' example, aliasID Color gives column U_Color and parameter @U_Color.
-                            If row("dataType") = "A" Then
+                            If row("dataType") = "A" OrElse row("dataType") = "T" Then
                                 Select Case row("validationType")
                                     Case "N"
                                         Dim txtAlpha As TextBox = TryCast(pnlUDF.FindControl("txtU_" & row("aliasID")), TextBox)
@@ -111,6 +111,10 @@ Partial Public Class DeliveryForm
                                         End If
                                         dbSQLServerCommand.Parameters.AddWithValue("@U_" & row("aliasID"), Trim(cboAlpha.SelectedValue))
                                 End Select
+                            ElseIf row("dataType") = "D" Then
+                                Dim txtDate As TextBox = TryCast(pnlUDF.FindControl("txtU_" & row("aliasID")), TextBox)
+                                lvTableFieldData = lvTableFieldData & "@U_" & row("aliasID") & ","
+                                dbSQLServerCommand.Parameters.AddWithValue("@U_" & row("aliasID"), If(Trim(txtDate.Text) = "", CObj(DBNull.Value), Format(CDate(txtDate.Text), "yyyy-MM-dd HH:mm:ss")))
                             ElseIf row("dataType") = "N" Then
                                 Select Case row("validationType")
                                     Case "N"
@@ -184,7 +188,7 @@ Partial Public Class DeliveryForm
                                 " @docType, " & _
                                 " @customerRefNo, " & _
                                 " @remarks, " & _
-                                " '" & CDbl(txtTotalPaymentDue.Text) & "', " & _
+                                " '" & CDbl(txtTotalBeforeDiscount.Text) & "', " & _
                                 " '" & CDbl(txtDiscount.Text) & "', " & _
                                 " '" & CDbl(txtFreight.Text) & "', " & _
                                 " '" & CDbl(txtTax.Text) & "', " & _
@@ -346,7 +350,7 @@ Partial Public Class DeliveryForm
                 dt = CustomFields(g_TableName)
                 For Each row In dt.Rows
 
-                    If row("dataType") = "A" Then
+                    If row("dataType") = "A" OrElse row("dataType") = "T" Then
                         Select Case row("validationType")
                             Case "N"
                                 Dim txtAlpha As TextBox = TryCast(pnlUDF.FindControl("txtU_" & row("aliasID")), TextBox)
@@ -365,6 +369,10 @@ Partial Public Class DeliveryForm
                                 End If
                                 dbSQLServerCommand.Parameters.AddWithValue("@U_" & row("aliasID"), Trim(cboAlpha.SelectedValue))
                         End Select
+                    ElseIf row("dataType") = "D" Then
+                        Dim txtDate As TextBox = TryCast(pnlUDF.FindControl("txtU_" & row("aliasID")), TextBox)
+                        lvTableFieldData = lvTableFieldData & "U_" & row("aliasID") & " = @U_" & row("aliasID") & ","
+                        dbSQLServerCommand.Parameters.AddWithValue("@U_" & row("aliasID"), If(Trim(txtDate.Text) = "", CObj(DBNull.Value), Format(CDate(txtDate.Text), "yyyy-MM-dd HH:mm:ss")))
                     ElseIf row("dataType") = "N" Then
                         Select Case row("validationType")
                             Case "N"
@@ -405,7 +413,7 @@ Partial Public Class DeliveryForm
                                 "   doctype = @docType, " & _
                                 "   customerRefNo = @customerRefNo, " & _
                                 "   remarks = @remarks, " & _
-                                "   totalBeforeDiscount = '" & CDbl(txtTotalPaymentDue.Text) & "', " & _
+                                "   totalBeforeDiscount = '" & CDbl(txtTotalBeforeDiscount.Text) & "', " & _
                                 "   discount = '" & CDbl(txtDiscount.Text) & "', " & _
                                 "   freight = '" & CDbl(txtFreight.Text) & "', " & _
                                 "   tax = '" & CDbl(txtTax.Text) & "', " & _

@@ -51,8 +51,9 @@ Partial Public Class SalesOrderForm
 
     ''' <summary>
     ''' For each open line: set its open quantity to zero, store the chosen reason, and subtract the
-    ''' same quantity from committed stock overall and in the warehouse. Example: open quantity 5
-    ''' with isComitted 12 leaves 7 in both tables.
+    ''' same quantity, in the base units that posting committed, from committed stock overall and in
+    ''' the line's warehouse. Example: open quantity 5 of one item per unit with isComitted 12
+    ''' leaves 7 in both tables.
     ''' </summary>
     Protected Sub btnCloseDocument_click(sender As Object, e As EventArgs) Handles btnCloseDocument.Click
         Dim sqlstr As String = ""
@@ -68,13 +69,13 @@ Partial Public Class SalesOrderForm
                         "   closedReason = '" & MySqlHelper.EscapeString(cboGvReason.SelectedValue) & "' Where solid = '" & MySqlHelper.EscapeString(lblGVLineID.Text) & "'"
             ClsBase.RunSQL(sqlstr, Session("dbName"))
 
-            ' The open quantity label must hold a number, or CDbl throws.
-            sqlstr = "UPDATE item SET isComitted = isComitted - " & CDbl(lblopenQty.Text) & " WHERE itmcode = '" & MySqlHelper.EscapeString(itemCode) & "'"
+            ' The open quantity label must hold a number, or CDbl throws. It counts sales units, so
+            ' the line's items per unit turns it into the base units that posting committed.
+            sqlstr = "UPDATE item i JOIN salesOrderL l ON l.solid = '" & MySqlHelper.EscapeString(lblGVLineID.Text) & "' SET i.isComitted = i.isComitted - " & CDbl(lblopenQty.Text) & " * ifnull(l.ItemsPerUnit, 1) WHERE i.itmcode = '" & MySqlHelper.EscapeString(itemCode) & "'"
             ClsBase.RunSQL(sqlstr, Session("dbName"))
 
-            ' The warehouse comes from cboWarehouse on the page, so every line is released from
-            ' that same warehouse.
-            sqlstr = "UPDATE itembranch SET isComitted = isComitted - " & CDbl(lblopenQty.Text) & " WHERE itemcode = '" & MySqlHelper.EscapeString(itemCode) & "' AND warehouse = '" & MySqlHelper.EscapeString(cboWarehouse.SelectedValue) & "'"
+            ' Each line is released from its own warehouse, where posting committed it.
+            sqlstr = "UPDATE itembranch b JOIN salesOrderL l ON l.solid = '" & MySqlHelper.EscapeString(lblGVLineID.Text) & "' AND b.warehouse = l.wrhse SET b.isComitted = b.isComitted - " & CDbl(lblopenQty.Text) & " * ifnull(l.ItemsPerUnit, 1) WHERE b.itemcode = '" & MySqlHelper.EscapeString(itemCode) & "'"
             ClsBase.RunSQL(sqlstr, Session("dbName"))
         Next
 

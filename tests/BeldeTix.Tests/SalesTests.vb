@@ -294,6 +294,8 @@ Public Class SalesTests
         Dim draft = Value("select draftNo from salesorderh where customercode = @p0", fx.Customer)
         Assert.StartsWith("DRAFT-SO-", draft)
         Assert.Equal("0.000000", Value("select isComitted from itembranch where itemcode = @p0", fx.Items(0)))
+        ' the second line sold in pairs
+        Db.Execute("update salesorderl set ItemsPerUnit = 2 where transNo = @p0 and itemcd = @p1", draft, fx.Items(1))
 
         b.Get("Sales/SalesOrderListForm.aspx")
         Assert.Contains(draft, b.Html)
@@ -304,11 +306,12 @@ Public Class SalesTests
         Dim so = Value("select transNo from salesorderh where draftNo = @p0 and status = 'Open'", draft)
         Assert.StartsWith("SO-000-", so)
         Assert.Equal("10.000000", Value("select discountPercentage from salesorderh where transNo = @p0", so))
-        Assert.Equal("2.000000", Value("select isComitted from itembranch where itemcode = @p0", fx.Items(1)))
+        Assert.Equal("4.000000", Value("select isComitted from itembranch where itemcode = @p0", fx.Items(1)))
 
         b.Click("btnClose")
         Assert.Equal(2, GridFields(b, "gvCloseDocumentList", "cboGvReason").Count)
-        b.Click("btnCloseDocument")
+        ' each line is released from its own warehouse, whatever the header's list shows
+        b.Click("btnCloseDocument", Fields("cboWarehouse", "0"))
         Assert.Contains("SalesOrderListForm.aspx", b.Url)
         Assert.Equal("Closed", Value("select status from salesorderh where transNo = @p0", so))
         Assert.Equal("Cancelled", Value("select group_concat(distinct closedReason) from salesorderl where transNo = @p0", so))
@@ -469,6 +472,8 @@ Public Class SalesTests
 
         Dim del = Value("select transNo from deliveryh where customercode = @p0", fx.Customer)
         Assert.StartsWith("DEL-000-", del)
+        ' 450 with its VAT: 401.79 before it
+        Assert.Equal("401.790000", Value("select totalBeforeDiscount from deliveryh where transNo = @p0", del))
         For Each item In fx.Items
             Assert.Equal("47.000000", Value("select onHand from itembranch where itemcode = @p0 and warehouse = 'WHSEMAIN'", item))
             Assert.Equal("0.000000", Value("select isComitted from itembranch where itemcode = @p0 and warehouse = 'WHSEMAIN'", item))
@@ -488,24 +493,46 @@ Public Class SalesTests
     <Fact>
     Public Sub DeliveryOfPickedItemsIsPostedAndClosedByTheManager()
         Dim fx As New Fixture({100, 50})
-        Dim b As New Browser
-        b.Login("manager", "manager")
-        NewDocument(b, "Sales/DeliveryListForm.aspx", fx.Customer)
-        b.Click("btnSearchItem", Fields("txtSearchItem", fx.Customer))
-        Dim f As New Dictionary(Of String, String)
-        For Each n In GridFields(b, "gvItemList", "chkRow")
-            f(n) = "on"
-        Next
-        b.Click("btnSelect", f)
-        b.Click("btnApplyChanges", LineFields(b, "txtItemQty", "2"))
-        b.Click("btnPost")
-        Assert.Contains("Record Successfully Saved!", Alert(b))
-        Dim del = Value("select transNo from deliveryh where customercode = @p0", fx.Customer)
-        Assert.Equal("48.000000", Value("select onHand from itembranch where itemcode = @p0", fx.Items(0)))
+        ' a date and a text custom field of deliveries
+        Dim shipped = Code("D"), note = Code("T")
+        Db.Execute("alter table deliveryh add column U_" & shipped & " datetime null, add column U_" & note & " varchar(50) null")
+        Db.Execute("insert into oudf (tableID, fieldID, aliasID, descr, datatype, structureType, typeSize, validationType, notNull, isActive) values " &
+                   "('deliveryh', @p1, @p0, 'Shipped', 'D', 'D', '10', 'N', 'N', 1), ('deliveryh', @p1 + 1, @p2, 'Note', 'T', 'R', '50', 'N', 'N', 1)",
+                   shipped, New Random().Next(1000, 99999), note)
+        Try
+            Dim b As New Browser
+            b.Login("manager", "manager")
+            NewDocument(b, "Sales/DeliveryListForm.aspx", fx.Customer)
+            b.Click("btnSearchItem", Fields("txtSearchItem", fx.Customer))
+            Dim f As New Dictionary(Of String, String)
+            For Each n In GridFields(b, "gvItemList", "chkRow")
+                f(n) = "on"
+            Next
+            b.Click("btnSelect", f)
+            b.Click("btnApplyChanges", LineFields(b, "txtItemQty", "2"))
+            b.Click("btnPost", Fields("txtU_" & shipped, "2027-03-01", "txtU_" & note, "north wing"))
+            Assert.Contains("Record Successfully Saved!", Alert(b))
+            Dim del = Value("select transNo from deliveryh where customercode = @p0", fx.Customer)
+            Assert.Equal("48.000000", Value("select onHand from itembranch where itemcode = @p0", fx.Items(0)))
+            Assert.Equal(New Date(2027, 3, 1), CDate(Db.Scalar("select U_" & shipped & " from deliveryh where transNo = @p0", del)))
+            Assert.Equal("north wing", Value("select U_" & note & " from deliveryh where transNo = @p0", del))
 
-        b.Click("btnClose")
-        Assert.Contains("Delivery closed Successfully!", Alert(b))
-        Assert.Equal("Closed", Value("select status from deliveryh where transNo = @p0", del))
+            b.Click("btnClose")
+            Assert.Contains("Delivery closed Successfully!", Alert(b))
+            Assert.Equal("Closed", Value("select status from deliveryh where transNo = @p0", del))
+
+            ' a second one kept as a draft keeps them too
+            NewDocument(b, "Sales/DeliveryListForm.aspx", fx.Customer)
+            b.Click("btnSearchItem", Fields("txtSearchItem", fx.Customer))
+            b.Click("btnSelect", f)
+            b.Click("btnApplyChanges", LineFields(b, "txtItemQty", "1"))
+            b.Click("btnSaveAsDraft", Fields("txtU_" & shipped, "2027-03-02", "txtU_" & note, "south wing"))
+            Assert.Equal(New Date(2027, 3, 2), CDate(Db.Scalar("select U_" & shipped & " from deliveryh where customercode = @p0 and status = 'Draft'", fx.Customer)))
+            Assert.Equal("south wing", Value("select U_" & note & " from deliveryh where customercode = @p0 and status = 'Draft'", fx.Customer))
+        Finally
+            Db.Execute("delete from oudf where aliasID in (@p0, @p1)", shipped, note)
+            Db.Execute("alter table deliveryh drop column U_" & shipped & ", drop column U_" & note)
+        End Try
     End Sub
 
     <Fact>
