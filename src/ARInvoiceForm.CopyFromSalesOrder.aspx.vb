@@ -55,10 +55,10 @@ Partial Public Class ARInvoiceForm
                     "   p.inventoryUOM, " &
                     "   p.ItemsPerUnit, " &
                     "   p.taxCode, " &
-                    "   p.taxAmount, " &
-                    "   p.lineTotalLocal, " &
+                    "   p.taxAmount * p.openqty / p.qty as taxAmount, " &
+                    "   p.lineTotalLocal * p.openqty / p.qty as lineTotalLocal, " &
                     "   p.lineCurrency, " &
-                    "   p.lineTotalForeign, " &
+                    "   p.lineTotalForeign * p.openqty / p.qty as lineTotalForeign, " &
                     "   ifnull(i.isSalesBom,0) as isSalesBom, " &
                     "   ifnull(p.bomID,0) as bomID, " &
                     "   ifnull(p.bomClass,'') as bomClass, " &
@@ -78,7 +78,8 @@ Partial Public Class ARInvoiceForm
         For Each dr As DataRow In dt.Rows
 
             ' Each invoice line takes openqty as its qty, so only the quantity still open on the
-            ' order is invoiced. basedFrom 'SO', basedTransNo and basedLineID (the order's solID)
+            ' order is invoiced, and its tax and line totals are the order line's scaled to that
+            ' quantity. basedFrom 'SO', basedTransNo and basedLineID (the order's solID)
             ' link the line back to its source order line.
             strSQL = "Insert Into invoicel " &
                                        "( transno,    " &

@@ -161,13 +161,14 @@ Public Class InvoiceListForm
         ' Closed invoices are listed only when there is search text. The same search filter is
         ' also ANDed onto every status, so a search narrows open and draft rows too. Drafts with
         ' approvalStat 0 or 4 show only to the user who added them. Only the newest 1000 rows by
-        ' dtAdded are fetched, and sorting reorders just those.
+        ' dtAdded are fetched, and sorting reorders just those. The date and amounts are shown as
+        ' formatted text, so the grid sorts them by the raw values kept beside them as "...Sort".
         SQL = "select (case p.`status` when 'Draft' then p.draftNo else p.transNo end) as transNo, " & _
-              "       date_format(p.transdate,'%m/%d/%Y') as transdate, " & _
+              "       date_format(p.transdate,'%m/%d/%Y') as transdate, p.transdate as transdateSort, " & _
               "       ifnull(C.customerName,'') as customer, " & _
-              "       format(P.totalPaymentDue,2) as totalPaymentDue, " & _
-              "       format(P.amountPaid,2) as amountPaid, " & _
-              "       format(P.amountBalance,2) as amountBalance, " & _
+              "       format(P.totalPaymentDue,2) as totalPaymentDue, P.totalPaymentDue as totalPaymentDueSort, " & _
+              "       format(P.amountPaid,2) as amountPaid, P.amountPaid as amountPaidSort, " & _
+              "       format(P.amountBalance,2) as amountBalance, P.amountBalance as amountBalanceSort, " & _
               "       ifnull(p.`status`,'') as `status`, " & _
               "       ifNUll((Case p.approvalStat " & _
               "               when 1 then 'Pending' " & _

@@ -78,6 +78,7 @@ Partial Public Class NewReturnForm
         mManageItemBy = arr(3)
         mDeliveryID = arr(4)
         mlblWarehouse = arr(5)
+        mItemsPerUnit = CType(TryCast(sender, LinkButton).NamingContainer.FindControl("lblItemsPerUnit"), Label)
 
         If (mManageItemBy = "NONE") Then
             ShowPopupMessage("There is no serial/batch for this item.", "Not Manage by Serial / Batch")
@@ -88,6 +89,7 @@ Partial Public Class NewReturnForm
         txtItemNamePop.Text = mItemName
         txtItemQtyPop.Text = mItemQty
         txtLineIDPop.Text = mDeliveryID
+        txtItemsPerUnitPop.Text = CDbl(mItemsPerUnit.Text)
         lblSerialPopStat.Text = ""
         PopulateSerialAndBatches(mItemCode, Session("transNo"), mManageItemBy, mDeliveryID, mlblWarehouse)
         ScriptManager.RegisterStartupScript(Page, GetType(Page), "SerialPopup", "ShowSerialPop();", True)

@@ -14,11 +14,11 @@
         <Columns>
             <asp:CommandField ShowSelectButton="true" SelectText="Open" />
             <asp:BoundField DataField="transNo" HeaderText="Document No." SortExpression="transNo" />
-            <asp:BoundField DataField="transdate" HeaderText="Date" SortExpression="transdate" />
+            <asp:BoundField DataField="transdate" HeaderText="Date" SortExpression="transdateSort" />
             <asp:BoundField DataField="customer" HeaderText="Customer" SortExpression="customer" />
-            <asp:BoundField DataField="totalPaymentDue" HeaderText="Total Payment Due" SortExpression="totalPaymentDue" ItemStyle-HorizontalAlign="Right" />
-            <asp:BoundField DataField="amountPaid" HeaderText="Amount Paid" SortExpression="amountPaid" ItemStyle-HorizontalAlign="Right" />
-            <asp:BoundField DataField="amountBalance" HeaderText="Balance" SortExpression="amountBalance" ItemStyle-HorizontalAlign="Right" />
+            <asp:BoundField DataField="totalPaymentDue" HeaderText="Total Payment Due" SortExpression="totalPaymentDueSort" ItemStyle-HorizontalAlign="Right" />
+            <asp:BoundField DataField="amountPaid" HeaderText="Amount Paid" SortExpression="amountPaidSort" ItemStyle-HorizontalAlign="Right" />
+            <asp:BoundField DataField="amountBalance" HeaderText="Balance" SortExpression="amountBalanceSort" ItemStyle-HorizontalAlign="Right" />
             <asp:BoundField DataField="status" HeaderText="Status" SortExpression="status" />
             <asp:BoundField DataField="approvalStat" HeaderText="Approval" SortExpression="approvalStat" />
         </Columns>

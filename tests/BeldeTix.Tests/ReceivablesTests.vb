@@ -186,7 +186,8 @@ Public Class ReceivablesTests
     <Fact>
     Public Sub ARInvoice_TwoItemsSavedAsDraftThenPostedFromTheList()
         Dim f As New Fixture
-        Dim b = NewUserBrowser()
+        Dim user As String = Nothing
+        Dim b = NewUserBrowser(user)
         NewDocument(b, "Sales/InvoiceListForm.aspx", f)
         AddItems(b, f)
         b.Click("btnApplyChanges", LineFields(b, "txtItemQty", "2", "3"))
@@ -212,6 +213,20 @@ Public Class ReceivablesTests
         Assert.Equal(97.0, f.Stock(f.ItemB))
         OpenFromList(b, "Sales/InvoiceListForm.aspx", transNo)
         Assert.Equal("Open", Label(b, "lblStatus"))
+
+        ' the list sorts its date and amounts by value: the first sort is descending, the next ascending
+        Dim older = "X" & f.Suffix, newer = "Y" & f.Suffix
+        Db.Execute("insert into invoiceh (transNo, brcode, status, invType, transDate, totalPaymentDue, amountPaid, amountBalance, addedByUser, dtAdded) " &
+                   "values (@p0, '000', 'Open', 'A/R Invoice', '2019-12-31', 1000, 0, 1000, @p2, now()), (@p1, '000', 'Open', 'A/R Invoice', '2020-01-05', 200, 0, 200, @p2, now())", older, newer, user)
+        b.Get("Sales/InvoiceListForm.aspx")
+        b.Click("btnSearch", Fields("txtSearch", f.Suffix))
+        For Each column In {"Date", "Total Payment Due"}
+            Dim sort = Regex.Match(b.Html, "(Sort\$[^&']+)(&#39;|')\)"">" & column & "<")
+            Assert.True(sort.Success, column)
+            b.PostBack("gvList", sort.Groups(1).Value)
+            Dim first = b.Html.IndexOf(">" & newer & "<")
+            Assert.True(first > 0 AndAlso first < b.Html.IndexOf(">" & older & "<"), column)
+        Next
     End Sub
 
     <Fact>
@@ -276,6 +291,8 @@ Public Class ReceivablesTests
         ' a backslash in the customer's code finds its down payment and is posted as typed
         Dim f As New Fixture("C\")
         Dim order = f.SalesDocument("salesorderh", "salesorderl", "SO")
+        ' one of the three B is delivered already, so the invoice takes the other two, at 2 x 50 with their tax
+        Db.Execute("update salesorderl set openQty = 2 where transno = @p0 and itemcd = @p1", order, f.ItemB)
         Dim dp = f.DownPayment()
         Dim b = CopyFromSOBrowser()
         NewDocument(b, "Sales/InvoiceListForm.aspx", f)
@@ -288,13 +305,13 @@ Public Class ReceivablesTests
         Assert.Single(dpRow)
         b.Click("btnApplyDp", Fields(dpRow(0), "on"))
         Assert.Equal("100.00", b.Text("txtDownPayment"))
-        Assert.Equal("250.00", b.Text("txtTotalPaymentDue"))
+        Assert.Equal("200.00", b.Text("txtTotalPaymentDue"))
         b.Click("btnApplyChanges", LineFields(b, "txtItemQty"))
         b.Click("btnPost", Fields("cbosalesPerson", f.Seller, "cboShipTo", "Ship " & f.Suffix))
         Assert.Contains("Record Successfully Saved!", Alerts(b))
 
         Dim transNo = CStr(Header("invoiceh", f.Customer, "transNo"))
-        Assert.Equal(250D, CDec(Header("invoiceh", f.Customer, "totalPaymentDue")))
+        Assert.Equal(200D, CDec(Header("invoiceh", f.Customer, "totalPaymentDue")))
         Assert.Equal(transNo, CStr(Db.Scalar("select invtransNo from invoicedp where dptransNo = @p0", dp)))
         Assert.Equal("Closed", CStr(Db.Scalar("select status from ardownpaymentinvoiceh where transNo = @p0", dp)))
         Assert.Equal("Closed", CStr(Db.Scalar("select status from salesorderh where transNo = @p0", order)))
@@ -769,11 +786,14 @@ Public Class ReceivablesTests
         Assert.Equal(2L, CLng(Db.Scalar("select count(*) from osri where itemcode = @p0 and status = 0 and warehouseCode = 'WHSEMAIN'", f.ItemA)))
         Assert.Equal(102.0, f.Stock(f.ItemA))
 
+        ' a line whose unit holds two: its View link counts the two serials as one unit
+        Db.Execute("update returnl set ItemsPerUnit = '2' where transno = @p0 and itemcd = @p1", transNo, f.ItemA)
         OpenFromList(b, "Sales/newreturnlistForm.aspx", transNo)
         Dim links = Regex.Matches(b.Html, "__doPostBack\(&#39;([^&]*\$lnkViewSerial)&#39;").Cast(Of Match)().Select(Function(m) m.Groups(1).Value).ToList()
         b.PostBack(links(row), "")
         Assert.Contains("SN" & f.Suffix & "001", b.Html)
         Assert.Contains("SN" & f.Suffix & "002", b.Html)
+        Assert.Equal("1.000000", Label(b, "lblTotalSelected"))
     End Sub
 #End Region
 
