@@ -52,10 +52,10 @@ Partial Public Class DeliveryForm
                 "p.inventoryUOM, " & _
                 " ifnull(p.ItemsPerUnit, 0) as ItemsPerUnit, " & _
                 " p.taxCode, " & _
-                " ifnull(p.taxAmount, 0) as taxAmount, " & _
-                " ifnull(p.lineTotalLocal, 0) as lineTotalLocal, " & _
+                " ifnull(p.taxAmount * p.openqty / p.qty, 0) as taxAmount, " & _
+                " ifnull(p.lineTotalLocal * p.openqty / p.qty, 0) as lineTotalLocal, " & _
                 " p.lineCurrency, " & _
-                " ifnull(p.lineTotalForeign, 0) as lineTotalForeign, " & _
+                " ifnull(p.lineTotalForeign * p.openqty / p.qty, 0) as lineTotalForeign, " & _
                 " ifnull(i.isSalesBom,0) as isSalesBom, " & _
                 " ifnull(p.bomID,0) as bomID, " & _
                 " ifnull(p.bomClass,'') as bomClass, " & _

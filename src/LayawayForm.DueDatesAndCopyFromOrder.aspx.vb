@@ -108,10 +108,10 @@ Partial Public Class LayawayForm
             & "       p.inventoryUOM, " _
             & "       p.ItemsPerUnit, " _
             & "       p.taxCode, " _
-            & "       p.taxAmount, " _
-            & "       p.lineTotalLocal, " _
+            & "       p.taxAmount * p.openqty / p.qty as taxAmount, " _
+            & "       p.lineTotalLocal * p.openqty / p.qty as lineTotalLocal, " _
             & "       p.lineCurrency, " _
-            & "       p.lineTotalForeign, " _
+            & "       p.lineTotalForeign * p.openqty / p.qty as lineTotalForeign, " _
             & "       ifnull(i.isSalesBom,0) as isSalesBom, " _
             & "       ifnull(p.bomID,0) as bomID, " _
             & "       ifnull(p.bomClass,'') as bomClass, " _

@@ -510,6 +510,8 @@ Public Class ReceivablesTests
     Public Sub Layaway_CopiedFromSalesOrderWithDownPaymentPosted()
         Dim f As New Fixture
         Dim order = f.SalesDocument("salesorderh", "salesorderl", "SL")
+        ' one of the three B is delivered already, so the lay-away takes the other two with their tax
+        Db.Execute("update salesorderl set openQty = 2 where transno = @p0 and itemcd = @p1", order, f.ItemB)
         Dim dp = f.DownPayment()
         Dim b = NewUserBrowser()
         NewDocument(b, "Sales/LayawayListForm.aspx", f)
@@ -518,14 +520,14 @@ Public Class ReceivablesTests
         ' the header comes from the sales order
         Assert.Equal("REF" & f.Suffix, b.Text("txtCustomerRefNo"))
         b.Click("btnApplyDp", Fields(GridFields(b, "gridDP", "chkDPRow")(0), "on"))
-        Assert.Equal("250.00", b.Text("txtTotalPaymentDue"))
+        Assert.Equal("200.00", b.Text("txtTotalPaymentDue"))
         b.Click("btnApplyChanges", LineFields(b, "txtItemQty"))
         b.Click("btnPost", Fields("txtDeliveryDate", TodayText()))
         Assert.Contains("Record Successfully Saved!", Alerts(b))
         Dim transNo = CStr(Header("invoiceh", f.Customer, "transNo"))
         Assert.StartsWith("LA-000-", transNo)
         Assert.Equal("Lay Away", CStr(Header("invoiceh", f.Customer, "invType")))
-        Assert.Equal(250D, CDec(Header("invoiceh", f.Customer, "totalPaymentDue")))
+        Assert.Equal(200D, CDec(Header("invoiceh", f.Customer, "totalPaymentDue")))
         Assert.Equal("Closed", CStr(Db.Scalar("select status from ardownpaymentinvoiceh where transNo = @p0", dp)))
         Assert.Equal("Closed", CStr(Db.Scalar("select status from salesorderh where transNo = @p0", order)))
         OpenFromList(b, "Sales/LayawayListForm.aspx", transNo)

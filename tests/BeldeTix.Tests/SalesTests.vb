@@ -460,20 +460,24 @@ Public Class SalesTests
         Dim fx As New Fixture({100, 50})
         Dim b = NewUserBrowser()
         Dim so = PostedOrder(b, fx)
+        ' one of the three of the second item is delivered already, so the delivery takes the other two, at 2 x 50 with their tax
+        Db.Execute("update salesorderl set openQty = 2 where transno = @p0 and itemcd = @p1", so, fx.Items(1))
+        Db.Execute("update itembranch set onHand = 49, isComitted = 2 where itemcode = @p0 and warehouse = 'WHSEMAIN'", fx.Items(1))
 
         NewDocument(b, "Sales/DeliveryListForm.aspx", fx.Customer)
         b.Click("btnCopyFrom")
         Assert.Contains(so, b.Html)
         b.PostBack("gvCopyFrom", "Select$0")
         Assert.Equal(2, GridFields(b, "gvList", "txtItemQty").Count)
-        b.Click("btnApplyChanges", LineFields(b, "txtItemQty", "3"))
+        Assert.Equal("400.00", b.Text("txtTotalPaymentDue"))
+        b.Click("btnApplyChanges")
         b.Click("btnPost")
         Assert.Contains("Record Successfully Saved!", Alert(b))
 
         Dim del = Value("select transNo from deliveryh where customercode = @p0", fx.Customer)
         Assert.StartsWith("DEL-000-", del)
-        ' 450 with its VAT: 401.79 before it
-        Assert.Equal("401.790000", Value("select totalBeforeDiscount from deliveryh where transNo = @p0", del))
+        ' 400 with its VAT: 357.14 before it
+        Assert.Equal("357.140000", Value("select totalBeforeDiscount from deliveryh where transNo = @p0", del))
         For Each item In fx.Items
             Assert.Equal("47.000000", Value("select onHand from itembranch where itemcode = @p0 and warehouse = 'WHSEMAIN'", item))
             Assert.Equal("0.000000", Value("select isComitted from itembranch where itemcode = @p0 and warehouse = 'WHSEMAIN'", item))
