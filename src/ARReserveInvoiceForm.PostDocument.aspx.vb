@@ -220,7 +220,7 @@ Partial Public Class ARReserveInvoiceForm
                                     "   customercode = @customercode, " & _
                                     "   customerRefNo = @customerRefNo, " & _
                                     "   remarks = @remarks, " & _
-                                    "   totalBeforeDiscount = '" & CDbl(txtTotalPaymentDue.Text) & "', " & _
+                                    "   totalBeforeDiscount = '" & CDbl(txtTotalBeforeDiscount.Text) & "', " & _
                                     "   discount = '" & CDbl(txtDiscount.Text) & "', " & _
                                     "   downpayment = '" & CDbl(txtDownPayment.Text) & "', " & _
                                     "   tax = '" & CDbl(txtTax.Text) & "', " & _
@@ -409,7 +409,7 @@ Partial Public Class ARReserveInvoiceForm
                                             " @customercode, " & _
                                             " @customerRefNo, " & _
                                             " @remarks, " & _
-                                            " '" & CDbl(txtTotalPaymentDue.Text) & "', " & _
+                                            " '" & CDbl(txtTotalBeforeDiscount.Text) & "', " & _
                                             " '" & CDbl(txtDiscount.Text) & "', " & _
                                             " '" & CDbl(txtDownPayment.Text) & "', " & _
                                             " '" & CDbl(txtTax.Text) & "', " & _

@@ -241,7 +241,7 @@ Partial Public Class ARReserveInvoiceForm
                                 ' CDbl throws on empty or non-numeric text, so every amount box
                                 ' must hold a number for the save to succeed. The exchange rate
                                 ' alone gets a default first.
-                                .Parameters.AddWithValue("@totalBeforeDiscount", CDbl(txtTotalPaymentDue.Text))
+                                .Parameters.AddWithValue("@totalBeforeDiscount", CDbl(txtTotalBeforeDiscount.Text))
                                 .Parameters.AddWithValue("@discount", CDbl(txtDiscount.Text))
                                 .Parameters.AddWithValue("@downpayment", CDbl(txtDownPayment.Text))
                                 .Parameters.AddWithValue("@tax", CDbl(txtTax.Text))
@@ -400,7 +400,7 @@ Partial Public Class ARReserveInvoiceForm
                                 .Parameters.AddWithValue("@customercode", Trim(txtCustomerCode.Text))
                                 .Parameters.AddWithValue("@customerRefNo", Trim(txtCustomerRefNo.Text))
                                 .Parameters.AddWithValue("@remarks", Trim(txtRemarks.Text))
-                                .Parameters.AddWithValue("@totalBeforeDiscount", CDbl(txtTotalPaymentDue.Text))
+                                .Parameters.AddWithValue("@totalBeforeDiscount", CDbl(txtTotalBeforeDiscount.Text))
                                 .Parameters.AddWithValue("@discount", CDbl(txtDiscount.Text))
                                 .Parameters.AddWithValue("@downpayment", CDbl(txtDownPayment.Text))
                                 .Parameters.AddWithValue("@tax", CDbl(txtTax.Text))
@@ -640,7 +640,7 @@ Partial Public Class ARReserveInvoiceForm
                     .Parameters.AddWithValue("@doctype", cboDocType.SelectedValue)
                     .Parameters.AddWithValue("@customerRefNo", Trim(txtCustomerRefNo.Text))
                     .Parameters.AddWithValue("@remarks", Trim(txtRemarks.Text))
-                    .Parameters.AddWithValue("@totalBeforeDiscount", CDbl(txtTotalPaymentDue.Text))
+                    .Parameters.AddWithValue("@totalBeforeDiscount", CDbl(txtTotalBeforeDiscount.Text))
                     .Parameters.AddWithValue("@discount", CDbl(txtDiscount.Text))
                     .Parameters.AddWithValue("@freight", CDbl(txtFreight.Text))
                     .Parameters.AddWithValue("@tax", CDbl(txtTax.Text))

@@ -198,7 +198,7 @@ Partial Class SalesOrderForm
                                         " @doctype, " & _
                                         " @customerRefNo, " & _
                                         " @remarks, " & _
-                                        " '" & CDbl(txtTotalPaymentDue.Text) & "', " & _
+                                        " '" & CDbl(txtTotalBeforeDiscount.Text) & "', " & _
                                         " '" & CDbl(txtDiscount.Text) & "', " & _
                                         " '" & CDbl(txtFreight.Text) & "', " & _
                                         " '" & CDbl(txtTax.Text) & "', " & _
@@ -433,7 +433,7 @@ Partial Class SalesOrderForm
                             "   doctype = @doctype, " & _
                             "   customerRefNo = @customerRefNo, " & _
                             "   remarks = @remarks, " & _
-                            "   totalBeforeDiscount = '" & CDbl(txtTotalPaymentDue.Text) & "', " & _
+                            "   totalBeforeDiscount = '" & CDbl(txtTotalBeforeDiscount.Text) & "', " & _
                             "   discount = '" & CDbl(txtDiscount.Text) & "', " & _
                             "   freight = '" & CDbl(txtFreight.Text) & "', " & _
                             "   tax = '" & CDbl(txtTax.Text) & "', " & _

@@ -478,6 +478,8 @@ Public Class ReceivablesTests
         Dim transNo = CStr(Header("invoiceh", f.Customer, "transNo"))
         Assert.Equal("A/R Reserve Invoice", CStr(Header("invoiceh", f.Customer, "invType")))
         Assert.Equal(100D, CDec(Header("invoiceh", f.Customer, "downpayment")))
+        ' 350 with its VAT: 312.50 before it
+        Assert.Equal(312.5D, CDec(Header("invoiceh", f.Customer, "totalBeforeDiscount")))
         Assert.Equal(0D, CDec(Db.Scalar("select remainingDP from ardownpaymentinvoiceh where transNo = @p0", dp)))
         Assert.Equal("Closed", CStr(Db.Scalar("select status from salesorderh where transNo = @p0", order)))
         Assert.Contains("PrintReportForm.aspx?m=58&amp;l=", b.Html.Replace("&l=", "&amp;l="))
@@ -504,6 +506,14 @@ Public Class ReceivablesTests
         Dim line = Db.Table("select discount, lineTotalLocal from invoicel where transno = '' and itemcd = @p0", f.ItemA).Rows(0)
         Assert.Equal(20D, CDec(line("discount")))
         Assert.Equal(160D, CDec(line("lineTotalLocal")))
+        ' kept as a draft, then saved again after Edit: 310 with its VAT is 276.79 before it
+        b.Click("btnSaveAsDraft")
+        Assert.Equal(276.79D, CDec(Header("invoiceh", f.Customer, "totalBeforeDiscount")))
+        b.Click("btnEdit")
+        b.Click("btnApplyChanges", LineFields(b, "txtItemQty"))
+        b.Click("btnSaveAsDraft")
+        Assert.Contains("Record Successfully Updated!", Alerts(b))
+        Assert.Equal(276.79D, CDec(Header("invoiceh", f.Customer, "totalBeforeDiscount")))
     End Sub
 
     <Fact>

@@ -132,6 +132,7 @@ Public Class SalesTests
         Dim sq = Value("select transNo from salesquotationh where customercode = @p0", fx.Customer)
         Assert.StartsWith("SQ-000-", sq)
         Assert.Equal("450.000000", Value("select totalPaymentDue from salesquotationh where transNo = @p0", sq))
+        Assert.Equal("401.790000", Value("select totalBeforeDiscount from salesquotationh where transNo = @p0", sq))
         Assert.Equal("2", Value("select count(*) from salesquotationl where transNo = @p0 and openQty = 3", sq))
 
         b.Get("Sales/SalesQuotationListForm.aspx")
@@ -140,6 +141,12 @@ Public Class SalesTests
         Assert.Contains("SalesQuotationForm.aspx?id=" & sq, b.Url)
         Assert.Contains(fx.Items(1), b.Html)
         Assert.Matches("PrintReportForm\.aspx\?m=33&(amp;)?l=\d+&(amp;)?t=" & sq, b.Html)
+        ' posted again after Edit, it keeps its total before discount
+        b.Click("btnEdit")
+        b.Click("btnApplyChanges", LineFields(b, "txtItemQty", "3"))
+        b.Click("btnPost")
+        Assert.Contains("Record Successfully Saved!", Alert(b))
+        Assert.Equal("401.790000", Value("select totalBeforeDiscount from salesquotationh where transNo = @p0", sq))
     End Sub
 
     <Fact>
@@ -155,12 +162,23 @@ Public Class SalesTests
         Assert.Contains(first, b.Html)
         b.PostBack("gvCopyFrom", "Select$0")
         Assert.Equal(2, GridFields(b, "gvList", "txtItemQty").Count)
-        b.Click("btnApplyChanges", LineFields(b, "txtItemQty", "2"))
+        ' with a freight of 10
+        Dim lines = LineFields(b, "txtItemQty", "2")
+        lines("txtFreight") = "10"
+        b.Click("btnApplyChanges", lines)
         b.Click("btnSaveAsDraft")
         Assert.Contains("Record Successfully Saved!", Alert(b))
         Dim draft = Value("select draftNo from salesquotationh where customercode = @p0 and status = 'Draft'", fx.Customer)
         Assert.StartsWith("DRAFT-SQ-", draft)
         Assert.Equal("2", Value("select count(*) from salesquotationl where transNo = @p0", draft))
+        ' 200 before the freight, on the first save and on the next
+        Assert.Equal("200.000000", Value("select totalBeforeDiscount from salesquotationh where draftNo = @p0", draft))
+        b.Get("Sales/SalesQuotationForm.aspx?id=" & draft)
+        b.Click("btnEdit")
+        b.Click("btnApplyChanges", LineFields(b, "txtItemQty", "2"))
+        b.Click("btnSaveAsDraft")
+        Assert.Contains("Record Successfully Updated!", Alert(b))
+        Assert.Equal("200.000000", Value("select totalBeforeDiscount from salesquotationh where draftNo = @p0", draft))
 
         ' the first quotation is closed from its form: its open lines drop to zero
         b.Get("Sales/SalesQuotationForm.aspx?id=" & first)
@@ -254,6 +272,8 @@ Public Class SalesTests
 
         Dim so = Value("select transNo from salesorderh where customercode = @p0", fx.Customer)
         Assert.StartsWith("SO-000-", so)
+        ' 450 with its VAT: 401.79 before it
+        Assert.Equal("401.790000", Value("select totalBeforeDiscount from salesorderh where transNo = @p0", so))
         Assert.Equal("2", Value("select count(*) from salesorderl where transNo = @p0 and basedFrom = 'SQ' and basedTransNo = @p1", so, sq))
         For Each item In fx.Items
             Assert.Equal("3.000000", Value("select isComitted from itembranch where itemcode = @p0 and warehouse = 'WHSEMAIN'", item))
@@ -294,6 +314,13 @@ Public Class SalesTests
         Dim draft = Value("select draftNo from salesorderh where customercode = @p0", fx.Customer)
         Assert.StartsWith("DRAFT-SO-", draft)
         Assert.Equal("0.000000", Value("select isComitted from itembranch where itemcode = @p0", fx.Items(0)))
+        Assert.Equal("267.860000", Value("select totalBeforeDiscount from salesorderh where draftNo = @p0", draft))
+        ' saved again after Edit, it keeps its total before discount
+        b.Click("btnEdit")
+        b.Click("btnApplyChanges", LineFields(b, "txtItemQty", "2"))
+        b.Click("btnSaveAsDraft")
+        Assert.Contains("Record Successfully Updated!", Alert(b))
+        Assert.Equal("267.860000", Value("select totalBeforeDiscount from salesorderh where draftNo = @p0", draft))
         ' the second line sold in pairs
         Db.Execute("update salesorderl set ItemsPerUnit = 2 where transNo = @p0 and itemcd = @p1", draft, fx.Items(1))
 
@@ -306,6 +333,7 @@ Public Class SalesTests
         Dim so = Value("select transNo from salesorderh where draftNo = @p0 and status = 'Open'", draft)
         Assert.StartsWith("SO-000-", so)
         Assert.Equal("10.000000", Value("select discountPercentage from salesorderh where transNo = @p0", so))
+        Assert.Equal("267.860000", Value("select totalBeforeDiscount from salesorderh where transNo = @p0", so))
         Assert.Equal("4.000000", Value("select isComitted from itembranch where itemcode = @p0", fx.Items(1)))
 
         b.Click("btnClose")
