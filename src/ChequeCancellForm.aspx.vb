@@ -127,7 +127,7 @@ Public Class ChequeCancellForm
                             & "       format(s.amountBalance,2) as amountBalance, " _
                             & "        format(s.totalPayment,2) as totalPayment " _
                             & " From incomingpaymentschedule s " _
-                            & "where s.transno='" & MySqlHelper.EscapeString(CStr(Session("transNo"))) & "' " _
+                            & "where s.transno='" & MySqlHelper.EscapeString(CStr(Session("paymentTransNo"))) & "' " _
                             & "Order by s.invTransNo, s.invSched "
         End If
 
@@ -194,6 +194,17 @@ Public Class ChequeCancellForm
                         If CInt(comm.ExecuteScalar()) = 0 Then
                             Throw New Exception("Cheque is already cancelled.")
                         End If
+
+                        'Insert to Header
+                        comm.Parameters.AddWithValue("@transNo", Trim(txtTransNo.Text))
+                        comm.Parameters.AddWithValue("@brcode", Session("brcode"))
+                        comm.Parameters.AddWithValue("@transDate", Format(CDate(txtTransDate.Text), "yyyy-MM-dd"))
+                        comm.Parameters.AddWithValue("@depositDate", Format(CDate(txtDepositDate.Text), "yyyy-MM-dd"))
+                        comm.Parameters.AddWithValue("@branch", Trim(txtBranch.Text))
+                        comm.CommandText = "Insert Into deposith (transno, brcode, incomingStat, transdate, amount, noofcheque, bankCode, branch, accountNo, depositDate, remarks) " _
+                            & "Values (@transNo, @brcode, 'Posted', @transDate, @amount, 1, '', @branch, @accountNo, @depositDate, '')"
+                        comm.CommandType = CommandType.Text
+                        comm.ExecuteNonQuery()
 
                         sql = "Update depositl " _
                             & "SET    stat = 1 " _

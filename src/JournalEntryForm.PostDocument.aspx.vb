@@ -88,6 +88,9 @@ Partial Public Class JournalEntryForm
                         txtExchangeRate.Text = "1"
                     End If
 
+                    Dim strFields As String = ""
+                    Dim strValues As String = ""
+
                     If lblStatus.Text = "Draft" And txtTransNo.Text <> "" Then
                         sQuery = "Update JEH Set " & _
                                  "    transNo = '" & transNo & "', " & _
@@ -115,12 +118,15 @@ Partial Public Class JournalEntryForm
                         End With
 
                         'Update Details entry
-                        sQuery = "Delete from JEL where transID = '" & lblTransID.Text & "' "
+                        sQuery = "Delete from JEL where transID = (select transID from JEH where draftNo = @draftNo) "
+                        With sqlComm
+                            .Parameters.AddWithValue("@draftNo", Trim(txtTransNo.Text))
+                            .CommandText = sQuery
+                            .CommandType = CommandType.Text
+                            .ExecuteNonQuery()
+                        End With
                     Else
 
-
-                        Dim strFields As String = ""
-                        Dim strValues As String = ""
 
                         Dim dsUDF As New DataSet
                         Dim dtUDF As New DataTable
@@ -259,6 +265,7 @@ Partial Public Class JournalEntryForm
                             .CommandType = CommandType.Text
                             .ExecuteNonQuery()
                         End With
+                    End If
 
                         Dim ds1 As New DataSet
                         Dim dt1 As New DataTable
@@ -470,7 +477,6 @@ Partial Public Class JournalEntryForm
 
                             iLineCtr = iLineCtr + 1
                         Next
-                    End If
 
                     txtTransNo.Text = transNo
                     sqlTrans.Commit()

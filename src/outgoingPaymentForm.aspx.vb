@@ -268,21 +268,19 @@ Public Class OutgoingPaymentForm
                             mDBCmd.ExecuteNonQuery()
                         End If
 
-                        ' The header is marked Cancelled inside the loop, once per schedule row. A
-                        ' document with no schedule rows keeps its header status.
-                        mSQLQuery = "UPDATE outgoingpaymenth" & _
-                                    " SET incomingstat = 'Cancelled'," & _
-                                    "     `status` = 'Cancelled'" & _
-                                    " WHERE transNo = '" & EscapeSQL(Trim(txtTransNo.Text)) & "' "
-
-                        mDBCmd.CommandText = mSQLQuery
-                        mDBCmd.CommandType = CommandType.Text
-                        mDBCmd.CommandTimeout = 360
-                        mDBCmd.ExecuteNonQuery()
-
                     Next
 
                 End If
+
+                mSQLQuery = "UPDATE outgoingpaymenth" & _
+                            " SET incomingstat = 'Cancelled'," & _
+                            "     `status` = 'Cancelled'" & _
+                            " WHERE transNo = '" & EscapeSQL(Trim(txtTransNo.Text)) & "' "
+
+                mDBCmd.CommandText = mSQLQuery
+                mDBCmd.CommandType = CommandType.Text
+                mDBCmd.CommandTimeout = 360
+                mDBCmd.ExecuteNonQuery()
 
                 ' The commit covers all reversals and the header change. On failure, the Catch
                 ' rolls them all back.
@@ -298,6 +296,10 @@ Public Class OutgoingPaymentForm
                 ViewData()
                 btnCancel.Visible = False
             Else
+                mDBTrans.Rollback()
+                mDBAdapter.Dispose()
+                mDBCmd.Dispose()
+                mDBConn.Close()
                 ShowPopupMessage("You are not authorized to cancel this document.", "Authorization Error")
             End If
         Catch ex As Exception

@@ -204,12 +204,14 @@ Public Class FinanceTests
         Assert.Equal(b.Text("txtTransNo"), draft.Rows(0)("draftNo"))
         Assert.Equal(2L, Convert.ToInt64(Db.Scalar("SELECT count(*) FROM jel WHERE transID = @p0", draft.Rows(0)("transID"))))
 
+        ' the lines as edited in the grid before posting are the ones posted
         b.Click("btnEdit")
-        b.Click("btnPost")
+        b.Click("btnPost", F(RowField("gvList", 0, "txtDebit"), "800", RowField("gvList", 1, "txtCredit"), "800"))
         Dim posted = Db.Table("SELECT transNo, status FROM jeh WHERE transID = @p0", draft.Rows(0)("transID"))
         Assert.Equal("Open", posted.Rows(0)("status"))
         Assert.Equal(posted.Rows(0)("transNo"), b.Text("txtTransNo"))
-        Assert.Equal(700D, Num(Db.Scalar("SELECT sum(Debit) FROM jel WHERE transID = @p0", draft.Rows(0)("transID"))))
+        Assert.Equal(2L, Convert.ToInt64(Db.Scalar("SELECT count(*) FROM jel WHERE transID = @p0", draft.Rows(0)("transID"))))
+        Assert.Equal(800D, Num(Db.Scalar("SELECT sum(Debit) FROM jel WHERE transID = @p0", draft.Rows(0)("transID"))))
         Assert.Equal(70D, Num(Db.Scalar("SELECT sum(SYSDeb) FROM jel WHERE transID = @p0", draft.Rows(0)("transID"))))
     End Sub
 
@@ -226,6 +228,14 @@ Public Class FinanceTests
         Assert.Equal(draftNo, b.Text("txtTransNo"))
         Assert.Equal("JO " & s, b.Text("txtRemarks"))
         Assert.Contains("value=""400.00""", b.Html)
+
+        ' lines edited in the reopened draft are saved with it
+        b.Click("btnEdit")
+        b.Click("btnSaveAsDraft", F(RowField("gvList", 0, "txtDebit"), "450", RowField("gvList", 1, "txtCredit"), "450"))
+        Assert.Contains("Record Successfully Updated!", Alerts(b))
+        Dim lines = Db.Table("SELECT count(*) AS n, sum(l.Debit) AS debit FROM jel l JOIN jeh h ON h.transID = l.transID WHERE h.draftNo = @p0", draftNo)
+        Assert.Equal(2L, Convert.ToInt64(lines.Rows(0)("n")))
+        Assert.Equal(450D, Num(lines.Rows(0)("debit")))
     End Sub
 
     <Fact>
@@ -696,6 +706,17 @@ Public Class FinanceTests
         Next
         Assert.Equal(1L, Convert.ToInt64(Db.Scalar("SELECT count(*) FROM apdownpaymentinvoiceschedule WHERE transNo = @p0 AND amountBalance = 100 AND amountPaid = 0", dp)))
         Assert.Equal("100.000000 0.000000 0.000000", Db.Scalar("SELECT concat_ws(' ', amountBalance, amountPaid, remainingDP) FROM apdownpaymentinvoiceh WHERE transNo = @p0", dp))
+
+        ' a payment that applied no schedule is cancelled as well
+        Dim unapplied = "FOP-" & s & "X00000"
+        Db.Execute("INSERT INTO outgoingpaymenth (transNo, brcode, vendorcode, documentDate, transdate, incomingStat, status, amntdue, amntpaid, remarks) " &
+                   "VALUES (@p0, '000', @p1, curdate(), curdate(), 'Posted', 'Open', 0, 100, '')", unapplied, vendor)
+        b.Get("Banking/outgoingPaymentListForm.aspx")
+        b.Click("btnSearch", F("txtSearch", unapplied))
+        b.PostBack("gvList", "Select$0")
+        b.Click("btnCancel")
+        Assert.Contains("Cancelled Successfully", Alerts(b))
+        Assert.Equal("Cancelled", Db.Scalar("SELECT incomingStat FROM outgoingpaymenth WHERE transNo = @p0", unapplied))
     End Sub
 
     ' ---------------------------------------------------------------------------------------------
@@ -755,6 +776,9 @@ Public Class FinanceTests
         Assert.Contains(ArNo(s, 1), b.Html)
         b.Click("btnPost")
         Assert.Contains("Record Successfully Saved!", Alerts(b))
+        ' the posted cancellation is stored under its number and still lists what the cheque paid
+        Assert.Equal(700D, Num(Db.Scalar("SELECT amount FROM deposith WHERE transNo = @p0", b.Text("txtTransNo"))))
+        Assert.Contains(ArNo(s, 2), b.Html)
         Assert.Equal(600D, Num(Db.Scalar("SELECT amountBalance FROM invoiceh WHERE transNo = @p0", ArNo(s, 1))))
         Assert.Equal("Open", Db.Scalar("SELECT status FROM invoiceh WHERE transNo = @p0", ArNo(s, 1)))
         Assert.Equal(100D, Num(Db.Scalar("SELECT amountBalance FROM invoiceh WHERE transNo = @p0", ArNo(s, 2))))
