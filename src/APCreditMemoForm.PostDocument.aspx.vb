@@ -150,7 +150,7 @@ Partial Public Class APCreditMemoForm
                                 "   vendorcode = '" & MySqlHelper.EscapeString(Trim(txtVendorCode.Text)) & "', " & _
                                 "   vendorRefNo = '" & MySqlHelper.EscapeString(Trim(txtVendorRefNo.Text)) & "', " & _
                                 "   remarks = '" & MySqlHelper.EscapeString(Trim(txtRemarks.Text)) & "', " & _
-                                "   totalBeforeDiscount = '" & CDbl(txtTotalPaymentDue.Text) & "', " & _
+                                "   totalBeforeDiscount = '" & CDbl(txtTotalBeforeDiscount.Text) & "', " & _
                                 "   discount = '" & CDbl(txtDiscount.Text) & "', " & _
                                 "   downpayment = '" & CDbl(txtDownPayment.Text) & "', " & _
                                 "   tax = '" & CDbl(txtTax.Text) & "', " & udfValues & _
@@ -195,7 +195,7 @@ Partial Public Class APCreditMemoForm
                                 udfAliasIDHeader = udfAliasIDHeader & "U_" & drCUDF("aliasID") & ","
                             End If
 
-                            If drCUDF("dataType") = "A" Then
+                            If drCUDF("dataType") = "A" OrElse drCUDF("dataType") = "T" Then
                                 Select Case drCUDF("validationType")
                                     Case "N"
                                         Dim ctrlTextBox As TextBox = pnlUDF.FindControl("txtU_" & drCUDF("aliasID"))
@@ -214,6 +214,9 @@ Partial Public Class APCreditMemoForm
                                     Case Else
 
                                 End Select
+                            ElseIf drCUDF("dataType") = "D" Then
+                                Dim ctrlDate As TextBox = pnlUDF.FindControl("txtU_" & drCUDF("aliasID"))
+                                udfValuesHeader = udfValuesHeader & If(Trim(ctrlDate.Text) = "", "NULL,", "'" & Format(CDate(ctrlDate.Text), "yyyy-MM-dd HH:mm:ss") & "',")
                             ElseIf drCUDF("dataType") = "N" Then
                                 Select Case drCUDF("validationType")
                                     Case "N"
@@ -292,7 +295,7 @@ Partial Public Class APCreditMemoForm
                                     " '" & MySqlHelper.EscapeString(Trim(txtVendorCode.Text)) & "', " & _
                                     " '" & MySqlHelper.EscapeString(Trim(txtVendorRefNo.Text)) & "', " & _
                                     " '" & MySqlHelper.EscapeString(Trim(txtRemarks.Text)) & "', " & _
-                                    " '" & CDbl(txtTotalPaymentDue.Text) & "', " & _
+                                    " '" & CDbl(txtTotalBeforeDiscount.Text) & "', " & _
                                     " '" & CDbl(txtDiscount.Text) & "', " & _
                                     " '" & CDbl(txtDownPayment.Text) & "', " & _
                                     " '" & CDbl(txtTax.Text) & "', " & _

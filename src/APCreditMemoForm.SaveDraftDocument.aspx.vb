@@ -59,7 +59,7 @@ Partial Class APCreditMemoForm
                                 Else
                                     strUDFNames = strUDFNames & "U_" & drUDFlist("aliasID") & ","
                                 End If
-                                If drUDFlist("dataType") = "A" Then
+                                If drUDFlist("dataType") = "A" OrElse drUDFlist("dataType") = "T" Then
                                     'Header UDFs
                                     Select Case drUDFlist("validationType")
                                         Case "N" 'TEXT
@@ -80,6 +80,10 @@ Partial Class APCreditMemoForm
                                                 strUDFValues = strUDFValues & "@U_" & drUDFlist("aliasID") & ","
                                             End If
                                     End Select
+                                ElseIf drUDFlist("dataType") = "D" Then
+                                    Dim udfDate As TextBox = TryCast(pnlUDF.FindControl("txtU_" & drUDFlist("aliasID")), TextBox)
+                                    cmdTrans.Parameters.AddWithValue("@U_" & drUDFlist("aliasID"), If(Trim(udfDate.Text) = "", CObj(DBNull.Value), Format(CDate(udfDate.Text), "yyyy-MM-dd HH:mm:ss")))
+                                    strUDFValues = strUDFValues & "@U_" & drUDFlist("aliasID") & ","
                                 ElseIf drUDFlist("dataType") = "N" Then
                                     Select Case drUDFlist("validationType")
                                         Case "N" 'TEXT
@@ -159,7 +163,7 @@ Partial Class APCreditMemoForm
                                     " @vendorcode, " &
                                     " @vendorRefNo, " &
                                     " @remarks, " &
-                                    " '" & CDbl(txtTotalPaymentDue.Text) & "', " &
+                                    " '" & CDbl(txtTotalBeforeDiscount.Text) & "', " &
                                     " '" & CDbl(txtDiscount.Text) & "', " &
                                     " '" & CDbl(txtDownPayment.Text) & "', " &
                                     " '" & CDbl(txtTax.Text) & "', " &
@@ -267,7 +271,7 @@ Partial Class APCreditMemoForm
                                         "   vendorcode = @vendorcode, " &
                                         "   vendorRefNo = @vendorRefNo, " &
                                         "   remarks = @remarks, " &
-                                        "   totalBeforeDiscount = '" & CDbl(txtTotalPaymentDue.Text) & "', " &
+                                        "   totalBeforeDiscount = '" & CDbl(txtTotalBeforeDiscount.Text) & "', " &
                                         "   discount = '" & CDbl(txtDiscount.Text) & "', " &
                                      "   downpayment = '" & CDbl(txtDownPayment.Text) & "', " &
                                         "   tax = '" & CDbl(txtTax.Text) & "', " &
@@ -444,7 +448,7 @@ Partial Class APCreditMemoForm
                     "   doctype = @docType, " &
                     "   vendorRefNo = @vendorRefNo, " &
                     "   remarks = @remarks, " &
-                    "   totalBeforeDiscount = '" & CDbl(txtTotalPaymentDue.Text) & "', " &
+                    "   totalBeforeDiscount = '" & CDbl(txtTotalBeforeDiscount.Text) & "', " &
                     "   discount = '" & CDbl(txtDiscount.Text) & "', " &
                     "   freight = '" & CDbl(txtFreight.Text) & "', " &
                     "   tax = '" & CDbl(txtTax.Text) & "', " &

@@ -86,7 +86,7 @@ Partial Public Class APNewInvoiceForm
                         Dim udfLineTable As DataTable = CustomFields(g_TableName)
                         For Each dr In udfLineTable.Rows
                             Select Case dr("dataType")
-                                Case "A"
+                                Case "A", "T"
                                     Select Case dr("validationType")
                                         Case "N"
                                             Dim txt As TextBox = pnlUDF.FindControl("txtU_" & dr("aliasID"))
@@ -105,6 +105,10 @@ Partial Public Class APNewInvoiceForm
                                             End If
                                             mycmd.Parameters.AddWithValue("@U_" & dr("aliasID"), Trim(ddl.SelectedValue))
                                     End Select
+                                Case "D"
+                                    Dim txtDate As TextBox = pnlUDF.FindControl("txtU_" & dr("aliasID"))
+                                    strItems = strItems & "U_" & dr("aliasID") & " = @U_" & dr("aliasID") & ","
+                                    mycmd.Parameters.AddWithValue("@U_" & dr("aliasID"), If(Trim(txtDate.Text) = "", CObj(DBNull.Value), Format(CDate(txtDate.Text), "yyyy-MM-dd HH:mm:ss")))
                                 Case "N"
                                     Select Case dr("validationType")
                                         Case "N"
@@ -117,6 +121,11 @@ Partial Public Class APNewInvoiceForm
                                                 End If
                                             Else
                                                 ShowPopupMessage("Please enter a valid numeric value for " & Replace(dr("descr"), "'", ""), "Invalid entry")
+                                                mytrans.Rollback()
+                                                myAdapter.Dispose()
+                                                mycmd.Dispose()
+                                                mycon.Close()
+                                                Exit Sub
                                             End If
                                         Case "V"
                                             Dim ddl As DropDownList = pnlUDF.FindControl("cboU_" & dr("aliasID"))
@@ -128,6 +137,11 @@ Partial Public Class APNewInvoiceForm
                                                 End If
                                             Else
                                                 ShowPopupMessage("Please enter a valid numeric value for " & Replace(dr("descr"), "'", ""), "Invalid entry")
+                                                mytrans.Rollback()
+                                                myAdapter.Dispose()
+                                                mycmd.Dispose()
+                                                mycon.Close()
+                                                Exit Sub
                                             End If
                                     End Select
                             End Select
@@ -144,7 +158,7 @@ Partial Public Class APNewInvoiceForm
                                         "   Vendorcode = @vendorCode, " & _
                                         "   VendorRefNo = @vendorRefNo, " & _
                                         "   remarks = @remarks, " & _
-                                        "   totalBeforeDiscount = '" & CDbl(txtTotalPaymentDue.Text) & "', " & _
+                                        "   totalBeforeDiscount = '" & CDbl(txtTotalBeforeDiscount.Text) & "', " & _
                                         "   discount = '" & CDbl(txtDiscount.Text) & "', " & _
                                         "   downpayment = '" & CDbl(txtDownPayment.Text) & "', " & _
                                         "   tax = '" & CDbl(txtTax.Text) & "', " & _
@@ -201,7 +215,7 @@ Partial Public Class APNewInvoiceForm
                             End If
 
                             Select Case dr("dataType")
-                                Case "A"
+                                Case "A", "T"
                                     Select Case dr("validationType")
                                         Case "N"
                                             Dim txt As TextBox = pnlUDF.FindControl("txtU_" & dr("aliasID"))
@@ -222,6 +236,10 @@ Partial Public Class APNewInvoiceForm
                                             End If
                                             mycmd.Parameters.AddWithValue("@U_" & dr("aliasID"), Trim(ddl.SelectedValue))
                                     End Select
+                                Case "D"
+                                    Dim txtDate As TextBox = pnlUDF.FindControl("txtU_" & dr("aliasID"))
+                                    strItemValues = strItemValues & "@U_" & dr("aliasID") & ","
+                                    mycmd.Parameters.AddWithValue("@U_" & dr("aliasID"), If(Trim(txtDate.Text) = "", CObj(DBNull.Value), Format(CDate(txtDate.Text), "yyyy-MM-dd HH:mm:ss")))
                                 Case "N"
                                     Select Case dr("validationType")
                                         Case "N"
@@ -235,6 +253,11 @@ Partial Public Class APNewInvoiceForm
                                                 End If
                                             Else
                                                 ShowPopupMessage("Please enter a valid numeric value for " & Replace(dr("descr"), "'", ""), "Invalid entry")
+                                                mytrans.Rollback()
+                                                myAdapter.Dispose()
+                                                mycmd.Dispose()
+                                                mycon.Close()
+                                                Exit Sub
                                             End If
                                         Case "V"
                                             Dim ddl As DropDownList = pnlUDF.FindControl("cboU_" & dr("aliasID"))
@@ -247,6 +270,11 @@ Partial Public Class APNewInvoiceForm
                                                 End If
                                             Else
                                                 ShowPopupMessage("Please enter a valid numeric value for " & Replace(dr("descr"), "'", ""), "Invalid entry")
+                                                mytrans.Rollback()
+                                                myAdapter.Dispose()
+                                                mycmd.Dispose()
+                                                mycon.Close()
+                                                Exit Sub
                                             End If
                                     End Select
                             End Select
@@ -292,7 +320,7 @@ Partial Public Class APNewInvoiceForm
                                        "  @vendorCode, " & _
                                        "  @vendorRefNo, " & _
                                        "  @remarks, " & _
-                                       "  '" & CDbl(txtTotalPaymentDue.Text) & "', " & _
+                                       "  '" & CDbl(txtTotalBeforeDiscount.Text) & "', " & _
                                        "  '" & CDbl(txtDiscount.Text) & "', " & _
                                        "  '" & CDbl(txtDownPayment.Text) & "', " & _
                                        "  '" & CDbl(txtTax.Text) & "', " & _

@@ -22,7 +22,7 @@ Partial Class GoodsReceiptForm
                 sUDF1 &= "U_" & dr.Item("aliasID") & ","
             End If
             '/ GET VALUE
-            If dr.Item("dataType") = "A" Then
+            If dr.Item("dataType") = "A" OrElse dr.Item("dataType") = "T" Then
                 Select Case dr.Item("validationType")
                     Case "N"
                         Dim txtEdit As TextBox = TryCast(pnlUDF.FindControl("txtU_" & dr.Item("aliasID")), TextBox)
@@ -41,6 +41,9 @@ Partial Class GoodsReceiptForm
                             sUDFValue &= "@U_" & dr.Item("aliasID") & ","
                         End If
                 End Select
+            ElseIf dr.Item("dataType") = "D" Then
+                Dim txtDate As TextBox = TryCast(pnlUDF.FindControl("txtU_" & dr.Item("aliasID")), TextBox)
+                sUDFValue &= If(Trim(txtDate.Text) = "", "NULL,", "'" & Format(CDate(txtDate.Text), "yyyy-MM-dd HH:mm:ss") & "',")
             ElseIf dr.Item("dataType") = "N" Then
                 Select Case dr.Item("validationType")
                     Case "N"
@@ -107,7 +110,7 @@ GenerateNewTransNo:
                 ds = CustomFields(g_TableName)
                 For Each dr In ds.Rows
                     '/ GET VALUE
-                    If dr.Item("dataType") = "A" Then
+                    If dr.Item("dataType") = "A" OrElse dr.Item("dataType") = "T" Then
                         Select Case dr.Item("validationType")
                             Case "N"
                                 Dim txtEdit As TextBox = TryCast(pnlUDF.FindControl("txtU_" & dr.Item("aliasID")), TextBox)
@@ -124,6 +127,9 @@ GenerateNewTransNo:
                                     updtUdf &= "U_" & dr.Item("aliasID") & " = @U_" & dr.Item("aliasID") & ","
                                 End If
                         End Select
+                    ElseIf dr.Item("dataType") = "D" Then
+                        Dim txtDate As TextBox = TryCast(pnlUDF.FindControl("txtU_" & dr.Item("aliasID")), TextBox)
+                        updtUdf &= "U_" & dr.Item("aliasID") & " = " & If(Trim(txtDate.Text) = "", "NULL,", "'" & Format(CDate(txtDate.Text), "yyyy-MM-dd HH:mm:ss") & "',")
                     ElseIf dr.Item("dataType") = "N" Then
                         Select Case dr.Item("validationType")
                             Case "N"
@@ -136,6 +142,11 @@ GenerateNewTransNo:
                                     End If
                                 Else
                                     ShowPopupMessage("Please enter a valid numeric value for " & Replace(dr.Item("descr"), "'", ""), "Invalid entry")
+                                    tr.Rollback()
+                                    da.Dispose()
+                                    cm.Dispose()
+                                    cn.Close()
+                                    Exit Sub
                                 End If
                             Case "V"
                                 Dim cboEdit As DropDownList = TryCast(pnlUDF.FindControl("cboU_" & dr.Item("aliasID")), DropDownList)
@@ -147,6 +158,11 @@ GenerateNewTransNo:
                                     End If
                                 Else
                                     ShowPopupMessage("Please enter a valid numeric value for " & Replace(dr.Item("descr"), "'", ""), "Invalid entry")
+                                    tr.Rollback()
+                                    da.Dispose()
+                                    cm.Dispose()
+                                    cn.Close()
+                                    Exit Sub
                                 End If
                         End Select
                     End If

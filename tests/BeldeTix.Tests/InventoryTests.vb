@@ -376,23 +376,32 @@ Public Class InventoryTests
 
     <Fact>
     Public Sub GoodsReceiptKeepsItsUserDefinedFieldAsTyped()
-        Db.Execute("alter table greceipth add column if not exists U_GRBIN varchar(50) null")
-        Db.Execute("delete from oudf where tableID='greceipth' and aliasID='GRBIN'")
-        Db.Execute("insert into oudf (tableID, fieldID, aliasID, descr, datatype, structureType, typeSize, validationType, isActive) values ('greceipth', 0, 'GRBIN', 'Bin', 'A', 'R', '50', 'N', 1)")
+        Db.Execute("alter table greceipth add column if not exists U_GRBIN varchar(50) null, add column if not exists U_GRDAY datetime null, " &
+                   "add column if not exists U_GRNOTE varchar(50) null, add column if not exists U_GRBOXES decimal(18,6) null")
+        Db.Execute("delete from oudf where tableID='greceipth' and aliasID in ('GRBIN', 'GRDAY', 'GRNOTE', 'GRBOXES')")
+        Db.Execute("insert into oudf (tableID, fieldID, aliasID, descr, datatype, structureType, typeSize, validationType, isActive) values ('greceipth', 0, 'GRBIN', 'Bin', 'A', 'R', '50', 'N', 1), " &
+                   "('greceipth', 0, 'GRDAY', 'Counted', 'D', 'D', '10', 'N', 1), ('greceipth', 0, 'GRNOTE', 'Note', 'T', 'R', '50', 'N', 1), ('greceipth', 0, 'GRBOXES', 'Boxes', 'N', 'R', '10', 'N', 1)")
         Try
             ' posted at once, and posted from a draft (the draft's row is updated)
             Dim b = NewReceiptOfTwo(ReceiptType, NewItem("None", 0))
-            b.Click("btnPost", Fields("cboType", ReceiptType, "txtDocReference", "GR4", "txtU_GRBIN", "Rack 4\12"))
+            b.Click("btnPost", Fields("cboType", ReceiptType, "txtDocReference", "GR4", "txtU_GRBIN", "Rack 4\12", "txtU_GRDAY", "2027-03-01", "txtU_GRNOTE", "north wing", "txtU_GRBOXES", "3"))
             Assert.Equal("Posted", Status(b))
-            Assert.Equal("Rack 4\12", CStr(Db.Scalar("select U_GRBIN from greceipth where transno=@p0", b.Text("txtTransNo"))))
+            Dim h = Db.Table("select U_GRBIN, U_GRDAY, U_GRNOTE, U_GRBOXES from greceipth where transno=@p0", b.Text("txtTransNo")).Rows(0)
+            Assert.Equal({"Rack 4\12", "2027-03-01", "north wing", "3"}, {CStr(h("U_GRBIN")), CDate(h("U_GRDAY")).ToString("yyyy-MM-dd"), CStr(h("U_GRNOTE")), CDec(h("U_GRBOXES")).ToString("0.##")})
             b = NewReceiptOfTwo(ReceiptType, NewItem("None", 0))
             b.Click("btnSaveAsDraft", Fields("cboType", ReceiptType, "txtDocReference", "GR5"))
+            Dim draft = b.Text("txtTransNo")
             b.Click("btnEdit")
-            b.Click("btnPost", Fields("cboType", ReceiptType, "txtDocReference", "GR5", "txtU_GRBIN", "Rack 5\13"))
+            ' the number emptied stops the post: the draft stays a draft
+            b.Click("btnPost", Fields("cboType", ReceiptType, "txtDocReference", "GR5", "txtU_GRBIN", "Rack 5\13", "txtU_GRBOXES", ""))
+            Assert.Contains("Please enter a valid numeric value for Boxes", Alert(b))
+            Assert.Equal("Draft", CStr(Db.Scalar("select status from greceipth where draftNo=@p0", draft)))
+            b.Click("btnPost", Fields("cboType", ReceiptType, "txtDocReference", "GR5", "txtU_GRBIN", "Rack 5\13", "txtU_GRDAY", "2027-03-02", "txtU_GRNOTE", "south wing", "txtU_GRBOXES", "5"))
             Assert.Equal("Posted", Status(b))
-            Assert.Equal("Rack 5\13", CStr(Db.Scalar("select U_GRBIN from greceipth where transno=@p0", b.Text("txtTransNo"))))
+            h = Db.Table("select U_GRBIN, U_GRDAY, U_GRNOTE, U_GRBOXES from greceipth where transno=@p0", b.Text("txtTransNo")).Rows(0)
+            Assert.Equal({"Rack 5\13", "2027-03-02", "south wing", "5"}, {CStr(h("U_GRBIN")), CDate(h("U_GRDAY")).ToString("yyyy-MM-dd"), CStr(h("U_GRNOTE")), CDec(h("U_GRBOXES")).ToString("0.##")})
         Finally
-            Db.Execute("delete from oudf where tableID='greceipth' and aliasID='GRBIN'")
+            Db.Execute("delete from oudf where tableID='greceipth' and aliasID in ('GRBIN', 'GRDAY', 'GRNOTE', 'GRBOXES')")
         End Try
     End Sub
 #End Region

@@ -278,10 +278,11 @@ Public Class PayablesTests
                 Assert.Equal("Record Successfully Saved!", Alert(b))
                 Dim transNo = b.Text("txtTransNo")
 
-                Dim h = Db.Table("select invType, status, tax, totalPaymentDue, amountBalance from apinvoiceh where transNo=@p0", transNo).Rows(0)
+                Dim h = Db.Table("select invType, status, tax, totalPaymentDue, amountBalance, totalBeforeDiscount from apinvoiceh where transNo=@p0", transNo).Rows(0)
                 Assert.Equal("A/P Invoice", h("invType"))
                 Assert.Equal("Open", h("status"))
                 Assert.Equal(336.0, Num(h("amountBalance")))
+                Assert.Equal(300.0, Num(h("totalBeforeDiscount")))
                 Assert.Equal(2L, CLng(Db.Scalar("select count(*) from apinvoicel where transno=@p0 and ocrCode=@p1", transNo, center)))
                 Assert.Equal(336.0, Num(Db.Scalar("select sum(amountDue) from apinvoiceschedule where transNo=@p0", transNo)))
 
@@ -291,6 +292,34 @@ Public Class PayablesTests
                 OpenFromList(b, "Sales/APInvoiceListForm.aspx", transNo)
                 Assert.EndsWith("Sales/APNewInvoiceForm.aspx", b.Url)
                 Assert.Equal(transNo, b.Text("txtTransNo"))
+
+                ' a second one, with a date, a text and a number custom field of A/P invoices
+                Dim due = Code("D"), note = Code("T"), units = Code("N")
+                Db.Execute("alter table apinvoiceh add column U_" & due & " datetime null, add column U_" & note & " varchar(50) null, add column U_" & units & " decimal(18,6) null")
+                Db.Execute("insert into oudf (tableID, fieldID, aliasID, descr, datatype, structureType, typeSize, validationType, isActive) values " &
+                           "('apinvoiceh', @p1, @p0, 'Due', 'D', 'D', '10', 'N', 1), ('apinvoiceh', @p1 + 1, @p2, 'Note', 'T', 'R', '50', 'N', 1), " &
+                           "('apinvoiceh', @p1 + 2, @p3, 'Units', 'N', 'R', '10', 'N', 1)", due, New Random().Next(1000, 99999), note, units)
+                Try
+                    NewItemInvoice(b, vendor)
+                    For row = 0 To 1
+                        b.Click("btnSearchDimension", Fields("txtRow", row.ToString(), "txtDimCode", "1", "txtSearchDimension", center))
+                        b.PostBack("gvDimensionList", "Select$0")
+                    Next
+                    b.Click("btnApplyChanges")
+                    ' the number left empty stops the post, and nothing is saved
+                    b.Click("btnPost", Fields("txtU_" & due, "2027-03-01", "txtU_" & note, "north wing"))
+                    Assert.Equal("Please enter a valid numeric value for Units", Alert(b))
+                    Assert.Equal(1L, CLng(Db.Scalar("select count(*) from apinvoiceh where vendorcode=@p0", vendor)))
+                    b.Click("btnPost", Fields("txtU_" & due, "2027-03-01", "txtU_" & note, "north wing", "txtU_" & units, "3"))
+                    Assert.Equal("Record Successfully Saved!", Alert(b))
+                    Dim u = Db.Table("select U_" & due & " as due, U_" & note & " as note, U_" & units & " as units from apinvoiceh where transNo=@p0", b.Text("txtTransNo")).Rows(0)
+                    Assert.Equal(New Date(2027, 3, 1), CDate(u("due")))
+                    Assert.Equal("north wing", u("note"))
+                    Assert.Equal(3.0, Num(u("units")))
+                Finally
+                    Db.Execute("delete from oudf where aliasID in (@p0, @p1, @p2)", due, note, units)
+                    Db.Execute("alter table apinvoiceh drop column U_" & due & ", drop column U_" & note & ", drop column U_" & units)
+                End Try
             End Sub)
     End Sub
 
@@ -367,11 +396,26 @@ Public Class PayablesTests
                 Assert.StartsWith("DRAFT-AP-", draftNo)
                 Assert.Equal(1L, CLng(Db.Scalar("select count(*) from apinvoiceh where draftNo=@p0", draftNo)))
                 Assert.Equal("Draft", Db.Scalar("select status from apinvoiceh where draftNo=@p0", draftNo))
+                Assert.Equal(3000.0, Num(Db.Scalar("select totalBeforeDiscount from apinvoiceh where draftNo=@p0", draftNo)))
 
-                OpenFromList(b, "Sales/APNewInvoiceListForm.aspx", draftNo)
-                Assert.Equal("3,360.00", b.Text("txtTotalPaymentDue"))
-                b.Click("btnPost")
-                Assert.Equal("Record Successfully Saved!", Alert(b))
+                ' a number custom field of A/P invoices, left empty, stops the draft's post
+                Dim units = Code("N")
+                Db.Execute("alter table apinvoiceh add column U_" & units & " decimal(18,6) null")
+                Db.Execute("insert into oudf (tableID, fieldID, aliasID, descr, datatype, structureType, typeSize, validationType, isActive) values ('apinvoiceh', @p1, @p0, 'Units', 'N', 'R', '10', 'N', 1)",
+                           units, New Random().Next(1000, 99999))
+                Try
+                    OpenFromList(b, "Sales/APNewInvoiceListForm.aspx", draftNo)
+                    Assert.Equal("3,360.00", b.Text("txtTotalPaymentDue"))
+                    b.Click("btnPost")
+                    Assert.Equal("Please enter a valid numeric value for Units", Alert(b))
+                    Assert.Equal("Draft", Db.Scalar("select status from apinvoiceh where draftNo=@p0", draftNo))
+                    b.Click("btnPost", Fields("txtU_" & units, "2"))
+                    Assert.Equal("Record Successfully Saved!", Alert(b))
+                    Assert.Equal(2.0, Num(Db.Scalar("select U_" & units & " from apinvoiceh where draftNo=@p0", draftNo)))
+                Finally
+                    Db.Execute("delete from oudf where aliasID = @p0", units)
+                    Db.Execute("alter table apinvoiceh drop column U_" & units)
+                End Try
                 Dim h = Db.Table("select transNo, status, docType, totalPaymentDue from apinvoiceh where draftNo=@p0", draftNo).Rows(0)
                 Assert.Equal("Open", h("status"))
                 Assert.Equal("Service", h("docType"))
@@ -473,8 +517,11 @@ Public Class PayablesTests
                 Assert.Equal("Record Successfully Saved!", Alert(b))
                 Dim transNo = b.Text("txtTransNo")
 
-                Dim h = Db.Table("select invType, status from apcreditmemoh where transNo=@p0", transNo).Rows(0)
+                Dim h = Db.Table("select invType, status, totalBeforeDiscount from apcreditmemoh where transNo=@p0", transNo).Rows(0)
                 Assert.Equal("A/P Credit Memo", h("invType"))
+                ' the total before discount the page shows, not the total payment due
+                Assert.Equal(Num(b.Text("txtTotalBeforeDiscount")), Num(h("totalBeforeDiscount")))
+                Assert.NotEqual(Num(b.Text("txtTotalPaymentDue")), Num(h("totalBeforeDiscount")))
                 Assert.Equal(2L, CLng(Db.Scalar("select count(*) from apcreditmemol where transno=@p0 and basedTransNo=@p1", transNo, inv)))
                 Dim invoice = Db.Table("select status, amountBalance, amountPaid from apinvoiceh where transNo=@p0", inv).Rows(0)
                 Assert.Equal("Closed", invoice("status"))
@@ -508,11 +555,24 @@ Public Class PayablesTests
                 b.PostBack("gvCopyFromReturn", "Select$" & RowIndex(b, "gvCopyFromReturn", ret))
                 Assert.Equal("Based From: " & ret, b.Text("txtRemarks"))
                 Assert.Equal(150.0, Num(Db.Scalar("select sum(lineTotalLocal) from apcreditmemol where transno = '' and basedTransNo = @p0", ret)))
-                b.Click("btnApplyChanges")
-                Assert.Equal("150.00", b.Text("txtTotalPaymentDue"))
-                b.Click("btnPost")
-                Assert.Equal("Record Successfully Saved!", Alert(b))
-                Assert.Equal(2L, CLng(Db.Scalar("select count(*) from apcreditmemol where transno=@p0 and basedTransNo=@p1", b.Text("txtTransNo"), ret)))
+                ' a date and a text custom field of A/P credit memos
+                Dim due = Code("D"), note = Code("T")
+                Db.Execute("alter table apcreditmemoh add column U_" & due & " datetime null, add column U_" & note & " varchar(50) null")
+                Db.Execute("insert into oudf (tableID, fieldID, aliasID, descr, datatype, structureType, typeSize, validationType, isActive) values " &
+                           "('apcreditmemoh', @p1, @p0, 'Due', 'D', 'D', '10', 'N', 1), ('apcreditmemoh', @p1 + 1, @p2, 'Note', 'T', 'R', '50', 'N', 1)",
+                           due, New Random().Next(1000, 99999), note)
+                Try
+                    b.Click("btnApplyChanges")
+                    Assert.Equal("150.00", b.Text("txtTotalPaymentDue"))
+                    b.Click("btnPost", Fields("txtU_" & due, "2027-03-01", "txtU_" & note, "north wing"))
+                    Assert.Equal("Record Successfully Saved!", Alert(b))
+                    Assert.Equal(2L, CLng(Db.Scalar("select count(*) from apcreditmemol where transno=@p0 and basedTransNo=@p1", b.Text("txtTransNo"), ret)))
+                    Assert.Equal(New Date(2027, 3, 1), CDate(Db.Scalar("select U_" & due & " from apcreditmemoh where transNo=@p0", b.Text("txtTransNo"))))
+                    Assert.Equal("north wing", CStr(Db.Scalar("select U_" & note & " from apcreditmemoh where transNo=@p0", b.Text("txtTransNo"))))
+                Finally
+                    Db.Execute("delete from oudf where aliasID in (@p0, @p1)", due, note)
+                    Db.Execute("alter table apcreditmemoh drop column U_" & due & ", drop column U_" & note)
+                End Try
             End Sub)
     End Sub
 
@@ -535,15 +595,29 @@ Public Class PayablesTests
                 b.PostBack("gvVendorList", "Select$0")
                 b.Click("btnCopyFromReturn")
                 b.PostBack("gvCopyFromReturn", "Select$" & RowIndex(b, "gvCopyFromReturn", ret))
-                b.Click("btnApplyChanges")
-                b.Click("btnSaveAsDraft", Fields("txtVendorRefNo", "SI\2024"))
-                Assert.Equal("Record Successfully Saved!", Alert(b))
-                Assert.Equal("SI\2024", CStr(Db.Scalar("select vendorRefNo from apcreditmemoh where vendorcode=@p0", vendor)))
-                b.Click("btnEdit")
-                b.Click("btnApplyChanges")
-                b.Click("btnSaveAsDraft", Fields("txtRemarks", "see C:\boms"))
-                Assert.Equal("Record Successfully Updated!", Alert(b))
-                Assert.Equal("see C:\boms", CStr(Db.Scalar("select remarks from apcreditmemoh where vendorcode=@p0", vendor)))
+                ' a date and a text custom field of A/P credit memos
+                Dim due = Code("D"), note = Code("T")
+                Db.Execute("alter table apcreditmemoh add column U_" & due & " datetime null, add column U_" & note & " varchar(50) null")
+                Db.Execute("insert into oudf (tableID, fieldID, aliasID, descr, datatype, structureType, typeSize, validationType, isActive) values " &
+                           "('apcreditmemoh', @p1, @p0, 'Due', 'D', 'D', '10', 'N', 1), ('apcreditmemoh', @p1 + 1, @p2, 'Note', 'T', 'R', '50', 'N', 1)",
+                           due, New Random().Next(1000, 99999), note)
+                Try
+                    b.Click("btnApplyChanges")
+                    b.Click("btnSaveAsDraft", Fields("txtVendorRefNo", "SI\2024", "txtU_" & due, "2027-03-01", "txtU_" & note, "north wing"))
+                    Assert.Equal("Record Successfully Saved!", Alert(b))
+                    Assert.Equal("SI\2024", CStr(Db.Scalar("select vendorRefNo from apcreditmemoh where vendorcode=@p0", vendor)))
+                    Assert.Equal(New Date(2027, 3, 1), CDate(Db.Scalar("select U_" & due & " from apcreditmemoh where vendorcode=@p0", vendor)))
+                    Assert.Equal("north wing", CStr(Db.Scalar("select U_" & note & " from apcreditmemoh where vendorcode=@p0", vendor)))
+                    b.Click("btnEdit")
+                    b.Click("btnApplyChanges")
+                    b.Click("btnSaveAsDraft", Fields("txtRemarks", "see C:\boms"))
+                    Assert.Equal("Record Successfully Updated!", Alert(b))
+                    Assert.Equal("see C:\boms", CStr(Db.Scalar("select remarks from apcreditmemoh where vendorcode=@p0", vendor)))
+                    Assert.Equal(New Date(2027, 3, 1), CDate(Db.Scalar("select U_" & due & " from apcreditmemoh where vendorcode=@p0", vendor)))
+                Finally
+                    Db.Execute("delete from oudf where aliasID in (@p0, @p1)", due, note)
+                    Db.Execute("alter table apcreditmemoh drop column U_" & due & ", drop column U_" & note)
+                End Try
             End Sub)
     End Sub
 #End Region
