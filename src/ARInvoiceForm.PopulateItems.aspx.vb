@@ -221,7 +221,7 @@ Partial Public Class ARInvoiceForm
             End If
 
         Catch ex As Exception
-            Response.Write(ex.StackTrace)
+            ShowPopupMessage("Error: " & Replace(ex.Message, "'", ""), "Error Occurred!")
             Exit Sub
         End Try
 

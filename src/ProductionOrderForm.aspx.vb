@@ -216,7 +216,6 @@ Public Class ProductionOrderForm
             btnPost.Visible = False
             btnClose.Visible = False
             btnCancel.Visible = False
-            btnEdit.Visible = True
             btnAddNew.Visible = True
 
             If cboStatus.SelectedValue = "Closed" Then
@@ -1654,11 +1653,11 @@ Public Class ProductionOrderForm
                     & " Where polID = '" & MySqlHelper.EscapeString(lblPolID.Text) & "' "
 
                 Using conn = dbCon.GetConnection(Session("dbName")), cmd As New MySqlCommand(mSQL, conn)
-                    cmd.Parameters.AddWithValue("@ocrCode", Trim(Me.txtPopOcrCode.Text))
-                    cmd.Parameters.AddWithValue("@ocrCode2", Trim(Me.txtPopOcrCode2.Text))
-                    cmd.Parameters.AddWithValue("@ocrCode3", Trim(Me.txtPopOcrCode3.Text))
-                    cmd.Parameters.AddWithValue("@ocrCode4", Trim(Me.txtPopOcrCode4.Text))
-                    cmd.Parameters.AddWithValue("@ocrCode5", Trim(Me.txtPopOcrCode5.Text))
+                    cmd.Parameters.AddWithValue("@ocrCode", Trim(txtOcrCode.Text))
+                    cmd.Parameters.AddWithValue("@ocrCode2", Trim(txtOcrCode2.Text))
+                    cmd.Parameters.AddWithValue("@ocrCode3", Trim(txtOcrCode3.Text))
+                    cmd.Parameters.AddWithValue("@ocrCode4", Trim(txtOcrCode4.Text))
+                    cmd.Parameters.AddWithValue("@ocrCode5", Trim(txtOcrCode5.Text))
                     conn.Open()
                     cmd.ExecuteNonQuery()
                 End Using

@@ -867,7 +867,8 @@ Public Class ServicesForm
                     myAdapter.Dispose()
                     myCmd.Dispose()
                     myConn.Close()
-
+                    ShowPopupMessage("Record was not saved. Please check the details and try again.", "Not Saved!", PopupMessageType.Error)
+                    Return
                 End Try
             End If
         End While
@@ -964,6 +965,8 @@ Public Class ServicesForm
                     myAdapter.Dispose()
                     myCmd.Dispose()
                     myConn.Close()
+                    ShowPopupMessage("Record was not saved. Please check the details and try again.", "Not Saved!", PopupMessageType.Error)
+                    Return
                 End Try
 
 
@@ -1065,6 +1068,8 @@ Public Class ServicesForm
                     myAdapter.Dispose()
                     myCmd.Dispose()
                     myConn.Close()
+                    ShowPopupMessage("Record was not saved. Please check the details and try again.", "Not Saved!", PopupMessageType.Error)
+                    Return
                 End Try
 
 
@@ -1164,6 +1169,8 @@ Public Class ServicesForm
                     myAdapter.Dispose()
                     myCmd.Dispose()
                     myConn.Close()
+                    ShowPopupMessage("Record was not saved. Please check the details and try again.", "Not Saved!", PopupMessageType.Error)
+                    Return
                 End Try
 
 

@@ -745,13 +745,31 @@ Public Class InventoryTests
         b.Click("btnEdit")
         b.Click("btnSave", Fields("cboStatus", "Closed"))
         Assert.Contains("You cannot close", Alert(b))
-        b.Click("btnSave", Fields("cboStatus", "Released"))
+        ' each material line keeps the dimension chosen on its own row
+        Dim release = Fields("cboStatus", "Released")
+        Dim rows = RowNames(b, "gvList", "txtOcrCode")
+        For i = 0 To rows.Count - 1
+            release(rows(i)) = "R" & i
+        Next
+        b.Click("btnSave", release)
         Assert.Equal("Released", CStr(Db.Scalar("select productionStat from productionorderh where transno=@p0", transNo)))
+        Assert.Equal({"R0", "R1", "R2"}, Db.Table("select ocrCode from productionorderl where transno=@p0 order by ocrCode", transNo).Rows.Cast(Of DataRow).Select(Function(r) CStr(r("ocrCode"))).ToArray())
 
         b.Get("Production/ProductionOrderListForm.aspx")
         b.PostBack("ctl00$MainContent$gvList", "Select$" & RowOf(b, "gvList", transNo))
         Assert.Equal(transNo, b.Text("txtTransNo"))
         Assert.True(RowOf(b, "gvList", extra) >= 0)
+        Assert.NotNull(b.Text("btnEdit"))
+        ' cancelled from another session meanwhile, the order reloads without its Edit button
+        Dim other = NewUserBrowser()
+        other.Get("Production/ProductionOrderListForm.aspx")
+        other.PostBack("ctl00$MainContent$gvList", "Select$" & RowOf(other, "gvList", transNo))
+        other.Click("btnEdit")
+        other.Click("btnSave", Fields("cboStatus", "Cancelled"))
+        Assert.Equal("Cancelled", CStr(Db.Scalar("select productionStat from productionorderh where transno=@p0", transNo)))
+        b.Get("Production/ProductionOrderForm.aspx")
+        Assert.Equal(transNo, b.Text("txtTransNo"))
+        Assert.Null(b.Text("btnEdit"))
     End Sub
 
     <Fact>
