@@ -42,8 +42,8 @@ if ! alive mariadb mariadbd; then
 fi
 for i in $(seq 60); do
   mariadb-admin --no-defaults --socket="$SOCK" -uroot ping >/dev/null 2>&1 && break
-  alive mariadb mariadbd || { echo "start: MariaDB stopped; see run/logs/mariadb.log" >&2; tail -20 "$LOGS/mariadb.log" >&2; exit 1; }
   sleep 1
+  alive mariadb mariadbd || { echo "start: MariaDB stopped; see run/logs/mariadb.log" >&2; tail -20 "$LOGS/mariadb.log" >&2; exit 1; }
 done
 mariadb-admin --no-defaults --socket="$SOCK" -uroot ping >/dev/null
 
