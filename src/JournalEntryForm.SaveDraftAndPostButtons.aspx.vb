@@ -119,82 +119,9 @@ Partial Public Class JournalEntryForm
 
                         ' The header just inserted: the newest by dtAdded may be another entry of the same second.
                         Dim mTransID As Object = cmd.LastInsertedId
-                        Dim mLineID As Integer = 0
 
                         ' The draft's lines, as PostDocument writes them when it posts a new entry.
-                        For Each mRow As GridViewRow In gvList.Rows
-                            Dim mType As String = UCase(CType(mRow.FindControl("lblType"), Label).Text)
-                            QueryString = "Insert Into JEL " &
-                                          "(" &
-                                          " transID, " &
-                                          " LineID, " &
-                                          " lType, " &
-                                          " Account, " &
-                                          " Debit, " &
-                                          " Credit, " &
-                                          " SYSCred, " &
-                                          " SYSDeb, " &
-                                          " FCDebit, " &
-                                          " FCCredit, " &
-                                          " FCCurrency, " &
-                                          " DueDate, " &
-                                          " ContraAct, " &
-                                          " LineMemo, " &
-                                          " ref1, " &
-                                          " ref2, " &
-                                          " ref3, " &
-                                          " vatAmount, " &
-                                          " vatCode, " &
-                                          " basetAmount, " &
-                                          " balDueCre, " &
-                                          " balDueDeb, " &
-                                          " balDueFCCre, " &
-                                          " balDueFCDeb, " &
-                                          " balDueSCCre, " &
-                                          " balDueSCDeb, " &
-                                          " ocrcode, " &
-                                          " ocrcode2, " &
-                                          " ocrcode3, " &
-                                          " ocrcode4, " &
-                                          " ocrcode5, " &
-                                          " isActive, " &
-                                          " remarks, " &
-                                          " dtAdded, " &
-                                          " addedByuser " &
-                                          " ) Values " &
-                                          "( @transID, @lineID, @lType, @account, @debit, @credit, @creditSC, @debitSC, @debitFC, @creditFC, " &
-                                          " @currency, @dueDate, '', @remarks, @ref1, @ref2, @ref3, @vatAmount, @vatCode, @baseAmount, " &
-                                          " 0, 0, 0, 0, 0, 0, @ocrCode, @ocrCode2, @ocrCode3, @ocrCode4, @ocrCode5, '1', @remarks, now(), @addedByUser ) "
-                            cmd.CommandText = QueryString
-                            cmd.Parameters.Clear()
-                            cmd.Parameters.AddWithValue("@transID", mTransID)
-                            cmd.Parameters.AddWithValue("@lineID", mLineID)
-                            cmd.Parameters.AddWithValue("@lType", IIf(mType = "CUSTOMER", "2", IIf(mType = "SUPPLIER", "3", "1")))
-                            cmd.Parameters.AddWithValue("@account", Trim(CType(mRow.FindControl("txtControlAcct"), TextBox).Text))
-                            cmd.Parameters.AddWithValue("@debit", CheckIfNumber(CType(mRow.FindControl("txtDebit"), TextBox).Text))
-                            cmd.Parameters.AddWithValue("@credit", CheckIfNumber(CType(mRow.FindControl("txtCredit"), TextBox).Text))
-                            cmd.Parameters.AddWithValue("@debitSC", CheckIfNumber(CType(mRow.FindControl("txtDebitSC"), TextBox).Text))
-                            cmd.Parameters.AddWithValue("@creditSC", CheckIfNumber(CType(mRow.FindControl("txtCreditSC"), TextBox).Text))
-                            cmd.Parameters.AddWithValue("@debitFC", CheckIfNumber(CType(mRow.FindControl("txtDebitFC"), TextBox).Text))
-                            cmd.Parameters.AddWithValue("@creditFC", CheckIfNumber(CType(mRow.FindControl("txtCreditFC"), TextBox).Text))
-                            cmd.Parameters.AddWithValue("@currency", IIf(cboCurrency.SelectedValue = "", "PHP", cboCurrency.SelectedValue))
-                            cmd.Parameters.AddWithValue("@dueDate", Format(CDate(txtDueDate.Text), "yyyy-MM-dd"))
-                            cmd.Parameters.AddWithValue("@remarks", CType(mRow.FindControl("txtRemarks"), TextBox).Text)
-                            cmd.Parameters.AddWithValue("@ref1", CType(mRow.FindControl("txtRef1"), TextBox).Text)
-                            cmd.Parameters.AddWithValue("@ref2", CType(mRow.FindControl("txtRef2"), TextBox).Text)
-                            cmd.Parameters.AddWithValue("@ref3", CType(mRow.FindControl("txtRef3"), TextBox).Text)
-                            cmd.Parameters.AddWithValue("@vatAmount", CheckIfNumber(CType(mRow.FindControl("txtTaxAmount"), TextBox).Text))
-                            cmd.Parameters.AddWithValue("@vatCode", CType(mRow.FindControl("cboGvTaxCode"), DropDownList).SelectedValue)
-                            cmd.Parameters.AddWithValue("@baseAmount", CheckIfNumber(CType(mRow.FindControl("txtBaseAmount"), TextBox).Text))
-                            cmd.Parameters.AddWithValue("@ocrCode", CType(mRow.FindControl("txtOcrCode"), TextBox).Text)
-                            cmd.Parameters.AddWithValue("@ocrCode2", CType(mRow.FindControl("txtOcrCode2"), TextBox).Text)
-                            cmd.Parameters.AddWithValue("@ocrCode3", CType(mRow.FindControl("txtOcrCode3"), TextBox).Text)
-                            cmd.Parameters.AddWithValue("@ocrCode4", CType(mRow.FindControl("txtOcrCode4"), TextBox).Text)
-                            cmd.Parameters.AddWithValue("@ocrCode5", CType(mRow.FindControl("txtOcrCode5"), TextBox).Text)
-                            cmd.Parameters.AddWithValue("@addedByUser", Session("usercd"))
-                            cmd.ExecuteNonQuery()
-                            mLineID = mLineID + 1
-                        Next
+                        InsertDraftLines(cmd, mTransID)
 
                         trans.Commit()
                         mDraftSaved = True
@@ -295,84 +222,11 @@ Partial Public Class JournalEntryForm
                 ' The draft's lines are replaced by the grid's, as a new draft writes them.
                 cmd.CommandText = "Select transID From JEH Where draftNo = @draftNo"
                 Dim mTransID As Object = cmd.ExecuteScalar()
-                Dim mLineID As Integer = 0
                 QueryString = "Delete from JEL where transID = @transID "
                 cmd.CommandText = QueryString
                 cmd.Parameters.AddWithValue("@transID", mTransID)
                 cmd.ExecuteNonQuery()
-                For Each mRow As GridViewRow In gvList.Rows
-                    Dim mType As String = UCase(CType(mRow.FindControl("lblType"), Label).Text)
-                    QueryString = "Insert Into JEL " &
-                                  "(" &
-                                  " transID, " &
-                                  " LineID, " &
-                                  " lType, " &
-                                  " Account, " &
-                                  " Debit, " &
-                                  " Credit, " &
-                                  " SYSCred, " &
-                                  " SYSDeb, " &
-                                  " FCDebit, " &
-                                  " FCCredit, " &
-                                  " FCCurrency, " &
-                                  " DueDate, " &
-                                  " ContraAct, " &
-                                  " LineMemo, " &
-                                  " ref1, " &
-                                  " ref2, " &
-                                  " ref3, " &
-                                  " vatAmount, " &
-                                  " vatCode, " &
-                                  " basetAmount, " &
-                                  " balDueCre, " &
-                                  " balDueDeb, " &
-                                  " balDueFCCre, " &
-                                  " balDueFCDeb, " &
-                                  " balDueSCCre, " &
-                                  " balDueSCDeb, " &
-                                  " ocrcode, " &
-                                  " ocrcode2, " &
-                                  " ocrcode3, " &
-                                  " ocrcode4, " &
-                                  " ocrcode5, " &
-                                  " isActive, " &
-                                  " remarks, " &
-                                  " dtAdded, " &
-                                  " addedByuser " &
-                                  " ) Values " &
-                                  "( @transID, @lineID, @lType, @account, @debit, @credit, @creditSC, @debitSC, @debitFC, @creditFC, " &
-                                  " @currency, @dueDate, '', @remarks, @ref1, @ref2, @ref3, @vatAmount, @vatCode, @baseAmount, " &
-                                  " 0, 0, 0, 0, 0, 0, @ocrCode, @ocrCode2, @ocrCode3, @ocrCode4, @ocrCode5, '1', @remarks, now(), @addedByUser ) "
-                    cmd.CommandText = QueryString
-                    cmd.Parameters.Clear()
-                    cmd.Parameters.AddWithValue("@transID", mTransID)
-                    cmd.Parameters.AddWithValue("@lineID", mLineID)
-                    cmd.Parameters.AddWithValue("@lType", IIf(mType = "CUSTOMER", "2", IIf(mType = "SUPPLIER", "3", "1")))
-                    cmd.Parameters.AddWithValue("@account", Trim(CType(mRow.FindControl("txtControlAcct"), TextBox).Text))
-                    cmd.Parameters.AddWithValue("@debit", CheckIfNumber(CType(mRow.FindControl("txtDebit"), TextBox).Text))
-                    cmd.Parameters.AddWithValue("@credit", CheckIfNumber(CType(mRow.FindControl("txtCredit"), TextBox).Text))
-                    cmd.Parameters.AddWithValue("@debitSC", CheckIfNumber(CType(mRow.FindControl("txtDebitSC"), TextBox).Text))
-                    cmd.Parameters.AddWithValue("@creditSC", CheckIfNumber(CType(mRow.FindControl("txtCreditSC"), TextBox).Text))
-                    cmd.Parameters.AddWithValue("@debitFC", CheckIfNumber(CType(mRow.FindControl("txtDebitFC"), TextBox).Text))
-                    cmd.Parameters.AddWithValue("@creditFC", CheckIfNumber(CType(mRow.FindControl("txtCreditFC"), TextBox).Text))
-                    cmd.Parameters.AddWithValue("@currency", IIf(cboCurrency.SelectedValue = "", "PHP", cboCurrency.SelectedValue))
-                    cmd.Parameters.AddWithValue("@dueDate", Format(CDate(txtDueDate.Text), "yyyy-MM-dd"))
-                    cmd.Parameters.AddWithValue("@remarks", CType(mRow.FindControl("txtRemarks"), TextBox).Text)
-                    cmd.Parameters.AddWithValue("@ref1", CType(mRow.FindControl("txtRef1"), TextBox).Text)
-                    cmd.Parameters.AddWithValue("@ref2", CType(mRow.FindControl("txtRef2"), TextBox).Text)
-                    cmd.Parameters.AddWithValue("@ref3", CType(mRow.FindControl("txtRef3"), TextBox).Text)
-                    cmd.Parameters.AddWithValue("@vatAmount", CheckIfNumber(CType(mRow.FindControl("txtTaxAmount"), TextBox).Text))
-                    cmd.Parameters.AddWithValue("@vatCode", CType(mRow.FindControl("cboGvTaxCode"), DropDownList).SelectedValue)
-                    cmd.Parameters.AddWithValue("@baseAmount", CheckIfNumber(CType(mRow.FindControl("txtBaseAmount"), TextBox).Text))
-                    cmd.Parameters.AddWithValue("@ocrCode", CType(mRow.FindControl("txtOcrCode"), TextBox).Text)
-                    cmd.Parameters.AddWithValue("@ocrCode2", CType(mRow.FindControl("txtOcrCode2"), TextBox).Text)
-                    cmd.Parameters.AddWithValue("@ocrCode3", CType(mRow.FindControl("txtOcrCode3"), TextBox).Text)
-                    cmd.Parameters.AddWithValue("@ocrCode4", CType(mRow.FindControl("txtOcrCode4"), TextBox).Text)
-                    cmd.Parameters.AddWithValue("@ocrCode5", CType(mRow.FindControl("txtOcrCode5"), TextBox).Text)
-                    cmd.Parameters.AddWithValue("@addedByUser", Session("usercd"))
-                    cmd.ExecuteNonQuery()
-                    mLineID = mLineID + 1
-                Next
+                InsertDraftLines(cmd, mTransID)
 
                 trans.Commit()
                 mDraftSaved = True
@@ -409,6 +263,85 @@ Partial Public Class JournalEntryForm
             End Try
         End If
 
+    End Sub
+
+    ' Writes the grid's lines under the draft header mTransID, numbered from 0.
+    Private Sub InsertDraftLines(ByVal cmd As MySqlCommand, ByVal mTransID As Object)
+        Dim QueryString As String = ""
+        Dim mLineID As Integer = 0
+        For Each mRow As GridViewRow In gvList.Rows
+            Dim mType As String = UCase(CType(mRow.FindControl("lblType"), Label).Text)
+            QueryString = "Insert Into JEL " &
+                          "(" &
+                          " transID, " &
+                          " LineID, " &
+                          " lType, " &
+                          " Account, " &
+                          " Debit, " &
+                          " Credit, " &
+                          " SYSCred, " &
+                          " SYSDeb, " &
+                          " FCDebit, " &
+                          " FCCredit, " &
+                          " FCCurrency, " &
+                          " DueDate, " &
+                          " ContraAct, " &
+                          " LineMemo, " &
+                          " ref1, " &
+                          " ref2, " &
+                          " ref3, " &
+                          " vatAmount, " &
+                          " vatCode, " &
+                          " basetAmount, " &
+                          " balDueCre, " &
+                          " balDueDeb, " &
+                          " balDueFCCre, " &
+                          " balDueFCDeb, " &
+                          " balDueSCCre, " &
+                          " balDueSCDeb, " &
+                          " ocrcode, " &
+                          " ocrcode2, " &
+                          " ocrcode3, " &
+                          " ocrcode4, " &
+                          " ocrcode5, " &
+                          " isActive, " &
+                          " remarks, " &
+                          " dtAdded, " &
+                          " addedByuser " &
+                          " ) Values " &
+                          "( @transID, @lineID, @lType, @account, @debit, @credit, @creditSC, @debitSC, @debitFC, @creditFC, " &
+                          " @currency, @dueDate, '', @remarks, @ref1, @ref2, @ref3, @vatAmount, @vatCode, @baseAmount, " &
+                          " 0, 0, 0, 0, 0, 0, @ocrCode, @ocrCode2, @ocrCode3, @ocrCode4, @ocrCode5, '1', @remarks, now(), @addedByUser ) "
+            cmd.CommandText = QueryString
+            cmd.Parameters.Clear()
+            cmd.Parameters.AddWithValue("@transID", mTransID)
+            cmd.Parameters.AddWithValue("@lineID", mLineID)
+            cmd.Parameters.AddWithValue("@lType", IIf(mType = "CUSTOMER", "2", IIf(mType = "SUPPLIER", "3", "1")))
+            cmd.Parameters.AddWithValue("@account", Trim(CType(mRow.FindControl("txtControlAcct"), TextBox).Text))
+            cmd.Parameters.AddWithValue("@debit", CheckIfNumber(CType(mRow.FindControl("txtDebit"), TextBox).Text))
+            cmd.Parameters.AddWithValue("@credit", CheckIfNumber(CType(mRow.FindControl("txtCredit"), TextBox).Text))
+            cmd.Parameters.AddWithValue("@debitSC", CheckIfNumber(CType(mRow.FindControl("txtDebitSC"), TextBox).Text))
+            cmd.Parameters.AddWithValue("@creditSC", CheckIfNumber(CType(mRow.FindControl("txtCreditSC"), TextBox).Text))
+            cmd.Parameters.AddWithValue("@debitFC", CheckIfNumber(CType(mRow.FindControl("txtDebitFC"), TextBox).Text))
+            cmd.Parameters.AddWithValue("@creditFC", CheckIfNumber(CType(mRow.FindControl("txtCreditFC"), TextBox).Text))
+            cmd.Parameters.AddWithValue("@currency", IIf(cboCurrency.SelectedValue = "", "PHP", cboCurrency.SelectedValue))
+            cmd.Parameters.AddWithValue("@dueDate", Format(CDate(txtDueDate.Text), "yyyy-MM-dd"))
+            cmd.Parameters.AddWithValue("@remarks", CType(mRow.FindControl("txtRemarks"), TextBox).Text)
+            cmd.Parameters.AddWithValue("@ref1", CType(mRow.FindControl("txtRef1"), TextBox).Text)
+            cmd.Parameters.AddWithValue("@ref2", CType(mRow.FindControl("txtRef2"), TextBox).Text)
+            cmd.Parameters.AddWithValue("@ref3", CType(mRow.FindControl("txtRef3"), TextBox).Text)
+            cmd.Parameters.AddWithValue("@vatAmount", CheckIfNumber(CType(mRow.FindControl("txtTaxAmount"), TextBox).Text))
+            cmd.Parameters.AddWithValue("@vatCode", CType(mRow.FindControl("cboGvTaxCode"), DropDownList).SelectedValue)
+            cmd.Parameters.AddWithValue("@baseAmount", CheckIfNumber(CType(mRow.FindControl("txtBaseAmount"), TextBox).Text))
+            cmd.Parameters.AddWithValue("@ocrCode", CType(mRow.FindControl("txtOcrCode"), TextBox).Text)
+            cmd.Parameters.AddWithValue("@ocrCode2", CType(mRow.FindControl("txtOcrCode2"), TextBox).Text)
+            cmd.Parameters.AddWithValue("@ocrCode3", CType(mRow.FindControl("txtOcrCode3"), TextBox).Text)
+            cmd.Parameters.AddWithValue("@ocrCode4", CType(mRow.FindControl("txtOcrCode4"), TextBox).Text)
+            cmd.Parameters.AddWithValue("@ocrCode5", CType(mRow.FindControl("txtOcrCode5"), TextBox).Text)
+            cmd.Parameters.AddWithValue("@addedByUser", Session("usercd"))
+            cmd.ExecuteNonQuery()
+            mLineID = mLineID + 1
+        Next
     End Sub
 
     Protected Sub btnPost_Click(sender As Object, e As EventArgs) Handles btnPost.Click
