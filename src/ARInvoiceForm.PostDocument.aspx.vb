@@ -140,7 +140,7 @@ Partial Public Class ARInvoiceForm
                            "   customercode = @customerCode, " & _
                            "   customerRefNo = '" & Replace(Trim(txtCustomerRefNo.Text), "'", "''") & "', " & _
                            "   remarks = '" & Replace(Trim(txtRemarks.Text), "'", "''") & "', " & _
-                           "   totalBeforeDiscount = '" & CDbl(txtTotalPaymentDue.Text) & "', " & _
+                           "   totalBeforeDiscount = '" & CDbl(txtTotalBeforeDiscount.Text) & "', " & _
                            "   discount = '" & CDbl(txtDiscount.Text) & "', " & _
                            "   downpayment = '" & CDbl(txtDownPayment.Text) & "', " & _
                            "   tax = '" & CDbl(txtTax.Text) & "', " & _
@@ -318,7 +318,7 @@ Partial Public Class ARInvoiceForm
                                   " @customerCode, " & _
                                   " '" & Replace(Trim(txtCustomerRefNo.Text), "'", "''") & "', " & _
                                   " '" & Replace(Trim(txtRemarks.Text), "'", "''") & "', " & _
-                                  " '" & CDbl(txtTotalPaymentDue.Text) & "', " & _
+                                  " '" & CDbl(txtTotalBeforeDiscount.Text) & "', " & _
                                   " '" & CDbl(txtDiscount.Text) & "', " & _
                                   " '" & CDbl(txtDownPayment.Text) & "', " & _
                                   " '" & CDbl(txtTax.Text) & "', " & _

@@ -221,7 +221,7 @@ Partial Class ARInvoiceForm
                                         " @customerCode, " & _
                                         " @customerRefNo, " & _
                                         " @remarks, " & _
-                                        " '" & CDbl(txtTotalPaymentDue.Text) & "', " & _
+                                        " '" & CDbl(txtTotalBeforeDiscount.Text) & "', " & _
                                         " '" & CDbl(txtDiscount.Text) & "', " & _
                                         " '" & CDbl(txtDownPayment.Text) & "', " & _
                                         " '" & CDbl(txtTax.Text) & "', " & _
@@ -378,7 +378,7 @@ Partial Class ARInvoiceForm
                                         "   customercode = @customerCode, " & _
                                         "   customerRefNo = @customerRefNo, " & _
                                         "   remarks = @remarks, " & _
-                                        "   totalBeforeDiscount = '" & CDbl(txtTotalPaymentDue.Text) & "', " & _
+                                        "   totalBeforeDiscount = '" & CDbl(txtTotalBeforeDiscount.Text) & "', " & _
                                         "   discount = '" & CDbl(txtDiscount.Text) & "', " & _
                                         "   downpayment = '" & CDbl(txtDownPayment.Text) & "', " & _
                                         "   tax = '" & CDbl(txtTax.Text) & "', " & _
@@ -609,7 +609,7 @@ Partial Class ARInvoiceForm
                                 "   doctype = @docType, " & _
                                 "   customerRefNo = @customerRefNo, " & _
                                 "   remarks = @remarks, " & _
-                                "   totalBeforeDiscount = '" & CDbl(txtTotalPaymentDue.Text) & "', " & _
+                                "   totalBeforeDiscount = '" & CDbl(txtTotalBeforeDiscount.Text) & "', " & _
                                 "   discount = '" & CDbl(txtDiscount.Text) & "', " & _
                                 "   freight = '" & CDbl(txtFreight.Text) & "', " & _
                                 "   tax = '" & CDbl(txtTax.Text) & "', " & _

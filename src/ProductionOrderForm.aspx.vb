@@ -1215,6 +1215,11 @@ Public Class ProductionOrderForm
         Dim dbCon As New BasePage
         Dim mSQL As String = ""
 
+        If IsNumeric(txtPlannedQty.Text) = False Then
+            ShowPopupMessage("Please select a valid number in the planned qty.", "Invalid Qty")
+            Exit Sub
+        End If
+
         If Session("transNo") = "" Then
             mSQL = "Update productionorderl set " _
                 & "   plannedQty = (basedQty * " & CDbl(txtPlannedQty.Text) & ") " _

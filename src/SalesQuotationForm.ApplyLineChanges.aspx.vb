@@ -486,6 +486,12 @@ Partial Public Class SalesQuotationForm
                                 lineTotalLocal = ((CDbl(txtUnitPrice.Text) * CDbl(txtQty.Text)) - discountAmt) + TaxAmount
                             End If
                             lineTotalForeign = lineTotalLocal * CDbl(txtExchangeRate.Text)
+                            If cboCurrency.SelectedValue <> "PHP" Then
+                                ' The shown price is converted already: the total above is the foreign one, as adding the line stores it.
+                                lineTotalForeign = lineTotalLocal
+                                lineTotalLocal = lineTotalForeign / CDbl(txtExchangeRate.Text)
+                                TaxAmount = TaxAmount / CDbl(txtExchangeRate.Text)
+                            End If
 
                             'Update row
 
@@ -665,6 +671,12 @@ Partial Public Class SalesQuotationForm
                                 lineTotalLocal = ((CDbl(txtUnitPrice.Text) * CDbl(txtQty.Text)) - discountAmt) + TaxAmount
                             End If
                             lineTotalForeign = lineTotalLocal * CDbl(txtExchangeRate.Text)
+                            If cboCurrency.SelectedValue <> "PHP" Then
+                                ' The shown price is converted already: the total above is the foreign one, as adding the line stores it.
+                                lineTotalForeign = lineTotalLocal
+                                lineTotalLocal = lineTotalForeign / CDbl(txtExchangeRate.Text)
+                                TaxAmount = TaxAmount / CDbl(txtExchangeRate.Text)
+                            End If
 
                             'update row
                             sqlString = "Update salesquotationl " & _

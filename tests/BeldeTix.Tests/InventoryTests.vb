@@ -784,6 +784,8 @@ Public Class InventoryTests
         b.PostBack("ctl00$MainContent$gvProductList", "Select$" & RowOf(b, "gvProductList", product))
         b.Click("btnPost", Fields("txtPlannedQty", "1"))
         Assert.Contains("Please add a raw materials first", Alert(b))
+        b.Click("btnApply", Fields("txtPlannedQty", ""))
+        Assert.Contains("Please select a valid number in the planned qty.", Alert(b))
         Assert.Equal(0, CInt(Db.Scalar("select count(*) from productionorderh where productNo=@p0", product)))
         Dim typed = NewItem("None", 0)
         Db.Execute("update item set itmcode=@p1 where itmcode=@p0", typed, typed & "\1")

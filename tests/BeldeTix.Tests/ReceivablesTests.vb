@@ -198,6 +198,7 @@ Public Class ReceivablesTests
         Assert.Contains("Record Successfully Saved!", Alerts(b))
         Dim draftNo = CStr(Header("invoiceh", f.Customer, "draftNo"))
         Assert.Equal("Draft", CStr(Header("invoiceh", f.Customer, "status")))
+        Assert.Equal(312.5D, CDec(Header("invoiceh", f.Customer, "totalBeforeDiscount")))
 
         OpenFromList(b, "Sales/InvoiceListForm.aspx", draftNo)
         Assert.Equal("Draft", Label(b, "lblStatus"))
@@ -209,6 +210,7 @@ Public Class ReceivablesTests
         Assert.StartsWith("AR-000-", transNo)
         Assert.Equal("Open", CStr(Header("invoiceh", f.Customer, "status")))
         Assert.Equal(350D, CDec(Header("invoiceh", f.Customer, "totalPaymentDue")))
+        Assert.Equal(312.5D, CDec(Header("invoiceh", f.Customer, "totalBeforeDiscount")))
         Assert.Equal(98.0, f.Stock(f.ItemA))
         Assert.Equal(97.0, f.Stock(f.ItemB))
         OpenFromList(b, "Sales/InvoiceListForm.aspx", transNo)
@@ -247,6 +249,7 @@ Public Class ReceivablesTests
         Next
         Dim draftNo = CStr(Header("invoiceh", f.Customer, "draftNo"))
         Assert.Equal(2L, CLng(Db.Scalar("select count(*) from invoicel where transno = @p0", draftNo)))
+        Assert.Equal(Math.Round(CDec(Header("invoiceh", f.Customer, "totalPaymentDue")) / 1.12D, 2), CDec(Header("invoiceh", f.Customer, "totalBeforeDiscount")))
     End Sub
 
     <Fact>
@@ -426,6 +429,7 @@ Public Class ReceivablesTests
         Dim transNo = CStr(Header("invoiceh", f.Customer, "transNo"))
         Assert.Equal(6.25D, CDec(Header("invoiceh", f.Customer, "wtaxamount")))
         Assert.Equal(343.75D, CDec(Header("invoiceh", f.Customer, "totalPaymentDue")))
+        Assert.Equal(312.5D, CDec(Header("invoiceh", f.Customer, "totalBeforeDiscount")))
         Assert.Equal(6.25D, CDec(Db.Scalar("select wtamntSC from invoicewtax where transNo = @p0 and wtcode = @p1", transNo, wt)))
         Assert.Equal(warranty, CStr(Db.Scalar("select WarrntTmpl from invoicel where transno = @p0 and itemcd = @p1", transNo, f.ItemA)))
     End Sub

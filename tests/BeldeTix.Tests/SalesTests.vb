@@ -189,6 +189,21 @@ Public Class SalesTests
     End Sub
 
     <Fact>
+    Public Sub QuotationInAForeignCurrencyKeepsItsLineTotalsWhenChangesAreApplied()
+        Dim fx As New Fixture({100})
+        Db.Execute("insert into currencies (currencyCode, currencyName, isactive) select 'USD', 'US Dollar', 1 from dual where not exists (select 1 from currencies where currencyCode = 'USD')")
+        Db.Execute("update customer set currencyCode = 'USD' where code = @p0", fx.Customer)
+        Dim b = NewUserBrowser()
+        NewDocument(b, "Sales/SalesQuotationListForm.aspx", fx.Customer)
+        b.Click("btnSearchItem", Fields("txtSearchItem", fx.Customer, "txtExchangeRate", "2"))
+        b.Click("btnSelect", Fields(GridFields(b, "gvItemList", "chkRow")(0), "on"))
+        Dim line = "select concat_ws(' ', format(unitprice, 2), format(lineTotalLocal, 2), format(lineTotalForeign, 2), format(taxAmount, 2)) from salesquotationl where itemcd = @p0"
+        b.Click("btnApplyChanges", LineFields(b, "txtItemQty", "1"))
+        ' 200 VAT-inclusive at a rate of 2: the line total is the price, its local total and tax are halved
+        Assert.Equal("200.00 100.00 200.00 10.71", Value(line, fx.Items(0)))
+    End Sub
+
+    <Fact>
     Public Sub QuotationOfAKitAddsItsComponentsAndKeepsTheChosenWarranty()
         Dim fx As New Fixture({100, 50})
         Dim kit = Code("K")
